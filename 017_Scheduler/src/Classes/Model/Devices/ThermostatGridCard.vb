@@ -1,0 +1,7 @@
+Namespace Classes.Model.Devices
+    ''' <summary>
+    ''' Declares no members of its own.
+    ''' </summary>
+    Public Class ThermostatGridCard
+    End Class
+End Namespace
