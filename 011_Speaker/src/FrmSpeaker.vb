@@ -1622,7 +1622,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 
     Public Delegate Function StartListenDelegate() As Object
 
-    Public Sub StartListen()
+    Public Sub StartListen() Implements IFromSpeaker.StartListen
 
         Try
 
@@ -1644,7 +1644,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
     End Function
     Public Delegate Sub StopListenDelegate()
 
-    Public Sub StopListen()
+    Public Sub StopListen() Implements IFromSpeaker.StopListen
 
         If Me.InvokeRequired Then
 
@@ -1877,6 +1877,18 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
         End Try
 
     End Sub
+
+    Public Function Init(ByVal instance As String) As Boolean Implements IFromSpeaker.Init
+        ' Connects to the server as the given instance.
+        gInstanceName = instance
+        ConnectLocalProc()
+        Return gSpeakHost IsNot Nothing
+    End Function
+
+    Public Function Recognize(ByVal phrase As String, ByVal instance As String) As Object Implements IFromSpeaker.Recognize
+        ' Passes a phrase heard here to the server, as this host and the given instance.
+        Return gSpeakHost.RecognizeRaw(phrase, gLocalHostName, instance)
+    End Function
 
     Private Function GetIPv4_6(ByVal ipHostInfo As IPHostEntry, AddrFamily As AddressFamily) As IPAddress
         GetIPv4_6 = ipHostInfo.AddressList(0)

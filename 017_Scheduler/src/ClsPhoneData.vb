@@ -11,7 +11,7 @@ Public Class ClsPhoneData
     Public gExePath As String
     Public PhoneAppRef As PhoneApp = Nothing
 
-    Dim Rst As Recordset
+    Dim Rst As DataTable
     ''' <summary>
     ''' The seed is the seconds elapsed since midnight, rounded to an Integer, so it falls in 0 to
     ''' 86400. For example, 01:00:30 gives 3630. Two instances created within the same second get

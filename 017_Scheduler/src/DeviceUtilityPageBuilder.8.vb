@@ -13,7 +13,7 @@ Imports HSTCommonClass = Scheduler.clsDeviceTypeCodeBase
 Partial Public Class DeviceUtilityPageBuilder
     Inherits PageBuilderAndMenu.clsPageBuilder
 
-    Public Const PAGE_NAME As String = "deviceutility"
+    ' Public Const PAGE_NAME As String = "deviceutility" ' declared in DeviceUtilityPageBuilder.vb
 
 #Region "Status Graphics"
 

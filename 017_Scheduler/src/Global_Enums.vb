@@ -1,6 +1,6 @@
 Imports System.Web.HttpUtility
 
-Module Global_Enums
+Public Module Global_Enums
 
     ''' <summary>
     ''' Must equal the highest CONDITION_TYPE value (TYPE_DAY_OF_WEEK = 9); raise it when a
@@ -72,6 +72,7 @@ Module Global_Enums
 
     End Enum
 
+#If False Then ' Out of the build: Classes.EventItem (built with its constructor in Trigger.vb) and Global_Vars2.SaveDBItem (Scheduler.vb, the save queue's item) are the copies in use.
     ''' <summary>
     ''' The string fields start as "" so a new instance never holds Nothing in them; evref starts at
     ''' 0 and t_time at Date.MinValue.
@@ -99,6 +100,7 @@ Module Global_Enums
         Public DBName As String
         Public CancelIgnore As Boolean = False
     End Class
+#End If
 
     ''' <summary>
     ''' Sequential layout marshals fields in declaration order, so reordering or retyping a field
@@ -153,6 +155,7 @@ Module Global_Enums
         Dim dwFileDateLS As Int32
     End Structure
 
+#If False Then ' Out of the build: Classes.TIME_ZONE_INFORMATION is the copy in use (Global_Utils.vb).
     <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)> _
     Public Structure TIME_ZONE_INFORMATION
         Dim bias As Integer
@@ -177,6 +180,7 @@ Module Global_Enums
         End Sub
 
     End Structure
+#End If
 
     <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)> _
     Public Structure SYSTEMTIME
@@ -411,6 +415,7 @@ Module Global_Enums
 #End Region
 
 #Region "Trigger"
+#If False Then ' Out of the build: the event engine's TRIGGER_TYPE is Classes.TRIGGER_TYPE (Classes/EventEnums.vb).
     ''' <summary>
     ''' Implicitly numbered from 0 (TYPE_TIME = 0, TYPE_MANUAL_WCOND = 14); reordering changes every
     ''' value.
@@ -434,6 +439,7 @@ Module Global_Enums
 
 
     End Enum
+#End If
 
 #End Region
 

@@ -95,6 +95,7 @@ Partial Module Global_UtilsHS4
             End Try
             Return ret
         End Function
+#If False Then ' Out of the build: functions.timer_item and counter_item are declared in Global_UtilsHS4.13.vb (same members).
         Public Class timer_item
             Public Property timername As String
             Public Property running As Boolean
@@ -106,6 +107,7 @@ Partial Module Global_UtilsHS4
             Public Property id As String
             Public Property value As Double
         End Class
+#End If
 
         ''' <summary> List of HomeSeer Timers </summary>
         ''' <returns></returns>

@@ -1,3 +1,4 @@
+#If False Then ' Out of the build: HomeSeerAPI.RemoteHost (Api/LegacyTypes.vb) is the copy in use: the same fields, with the speaker callback (IFromSpeaker) as client.
 Public Class RemoteHost
    Public uri As String = ""
    Public hostname As String = ""
@@ -13,3 +14,4 @@ Public Class RemoteHost
    ''' </summary>
    Public Lock As New Object
 End Class
+#End If

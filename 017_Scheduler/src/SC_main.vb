@@ -838,7 +838,7 @@ Imports Scheduler.Classes
 
     Private Sub StartUp_RunStartScript()
         Try
-            If Not clsRegister.GetRegistrationStatus("hslicensepro.lf") = clsRegister.REGISTRATION_MODES.REG_UNREG Then
+            If Not clsRegister.GetRegistrationStatus("hslicensepro.lf") = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_UNREG Then
 
 
                 'Run the startup script
@@ -1102,9 +1102,9 @@ Imports Scheduler.Classes
             ghsp.gPhoneApp = gPhoneApp
             gPhoneApp.PreInit()
             clsRegister.InitLF("hsphone.lf")
-            Dim t_status As clsRegister.REGISTRATION_MODES
+            Dim t_status As HomeSeerAPI.Enums.REGISTRATION_MODES
             t_status = clsRegister.GetRegistrationStatus("hsphone.lf")
-            If t_status = clsRegister.REGISTRATION_MODES.REG_REGISTERED Or t_status = clsRegister.REGISTRATION_MODES.REG_TRIAL Then
+            If t_status = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_REGISTERED Or t_status = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_TRIAL Then
                 Phone_Licensed = True
             Else
                 Phone_Licensed = False
@@ -1310,15 +1310,15 @@ Imports Scheduler.Classes
     Private Sub StartUp_CheckMoney()
         Try
             Select Case clsRegister.GetRegistrationStatus("hslicensepro.lf", True)
-                Case clsRegister.REGISTRATION_MODES.REG_UNREG
+                Case HomeSeerAPI.Enums.REGISTRATION_MODES.REG_UNREG
                     WriteMon("Warning", "This version of BravoBex is not registered and is currently disabled")
-                Case clsRegister.REGISTRATION_MODES.REG_TRIAL
+                Case HomeSeerAPI.Enums.REGISTRATION_MODES.REG_TRIAL
                     If clsRegister.DaysLeftOnTrial("hslicensepro.lf") > 7 Then
                         WriteMon("Startup", "This version of BravoBex is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial("hslicensepro.lf") & " days remaining.")
                     Else
                         WriteMon("Warning", "This version of BravoBex is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial("hslicensepro.lf") & " days remaining.")
                     End If
-                Case clsRegister.REGISTRATION_MODES.REG_REGISTERED
+                Case HomeSeerAPI.Enums.REGISTRATION_MODES.REG_REGISTERED
                     WriteMon("Startup", "This version of BravoBex is registered.")
                 Case Else
                     WriteMon("Error", "This version of BravoBex is not registered and is currently disabled")

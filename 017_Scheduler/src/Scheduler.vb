@@ -128,7 +128,7 @@ Module Global_Vars2
     Friend ReadOnly en_US As New System.Globalization.CultureInfo("en-US")
     Friend Class Reminder_People
         Friend Label As String
-        Friend Type As Classes.Reminder_Type
+        Friend Type As Reminder_Type
         Friend Dest_Info As String
         Friend Phone_Line As Integer
         Public Sub New()

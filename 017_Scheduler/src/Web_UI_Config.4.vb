@@ -89,9 +89,9 @@ Partial Module Web_UI_Config
         End If
 
 
-        If (clsRegister.GetRegistrationStatus("hslicensepro.lf", False) = clsRegister.REGISTRATION_MODES.REG_REGISTERED) Then
+        If (clsRegister.GetRegistrationStatus("hslicensepro.lf", False) = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_REGISTERED) Then
             lstat = "Registered Copy, Thank You."
-        ElseIf (clsRegister.GetRegistrationStatus("hslicensepro.lf", False) = clsRegister.REGISTRATION_MODES.REG_TRIAL) Then
+        ElseIf (clsRegister.GetRegistrationStatus("hslicensepro.lf", False) = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_TRIAL) Then
             lstat = "Trial Version. " & clsRegister.DaysLeftOnTrial("hslicensepro.lf") & " days left."
         Else
             lstat = "Unregistered Copy"

@@ -64,7 +64,7 @@ Partial Module Web_UI_Config
         s.Add(HTML_StartCell(trclass(ColorRow Mod 2), CONF_POWERFAIL, 3, False, 0))
         ' Phone_Licensed is set as a side effect of drawing the page. Both a registered licence
         ' and a demo licence count as licensed; only the unregistered case clears it.
-        If clsRegister.GetRegistrationStatus("hsphone.lf", False) = clsRegister.REGISTRATION_MODES.REG_REGISTERED Then
+        If clsRegister.GetRegistrationStatus("hsphone.lf", False) = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_REGISTERED Then
             Phone_Licensed = True
             s.Add("<img border=" & Chr(34) & 0 & Chr(34) & " src=" & Chr(34) & "/images/HomeSeer/button_registered.gif" & Chr(34) & " alt=" & Chr(34) & "Registered" & Chr(34) & ">")
         Else

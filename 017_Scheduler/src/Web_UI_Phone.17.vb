@@ -4,8 +4,8 @@ Imports System.Web
 Imports Scheduler.Classes
 Partial Module Web_UI_Phone
 
-    Public intHeadStyle As Short
-    Public strUserName As String
+    ' Public intHeadStyle As Short ' declared in Web_UI_Phone.vb
+    ' Public strUserName As String ' declared in Web_UI_Phone.4.vb
 
 
     Private Function addphonebook(ByRef strName As String, ByRef strNumb As String, Optional bReverse As Boolean = False) As Integer

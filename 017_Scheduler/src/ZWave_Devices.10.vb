@@ -2,6 +2,7 @@ Imports Scheduler.Classes
 
 Partial Module ZWave_Devices
 
+#If False Then ' Out of the build: Schlage_Lock_Enum and Schlage_Decode_Enum are declared in ZWave_Devices.vb (Unknown = 0 there, the value of an unset lock version).
     Public Enum Schlage_Lock_Enum As Integer
         Version1
         After_Version1
@@ -12,6 +13,7 @@ Partial Module ZWave_Devices
         Product
         Version
     End Enum
+#End If
     Private Structure MCPacket
         Public EP As Byte
         Public Generic As ZW_Constants.ZW_GENERIC_DEVICE_CLASS

@@ -11,6 +11,7 @@ Partial Public Class ZwaveAPI
 
     Inherits MarshalByRefObject
 
+#If False Then ' Out of the build: these fields are declared in ZwaveAPI.vb (HomeIDRaw there is sized to 4 bytes).
     ''' <summary>
     ''' Set from frame(5) by the add-node, learn-mode and controller-change status frames.
     ''' </summary>
@@ -50,6 +51,7 @@ Partial Public Class ZwaveAPI
     Friend NodeNeighborUpdateResponse As Integer
     Private RemoveFailedNodeStatus As Enum_RemoveFailedNodeResult
     Public LibType As ZW_Constants.ZW_Controller_Types 'the library type (controller type) as retrived from this PC Controller
+#End If
 
 #Region "Property Report Q"
 
@@ -57,7 +59,7 @@ Partial Public Class ZwaveAPI
     ''' Shared, so every instance adds to the same queue. Entries are tagged with node 0 and the
     ''' function ID.
     ''' </summary>
-    Private Shared ReportQ As ArrayList
+    ' Private Shared ReportQ As ArrayList ' declared in ZwaveAPI.vb
 
 #End Region
 

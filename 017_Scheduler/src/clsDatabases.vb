@@ -18,7 +18,7 @@ Public Class ClsDataBases
 	''' <summary>
 	''' Shared by every method and replaced on each call, so these methods must not overlap.
 	''' </summary>
-	Dim rs As ADODB.Recordset
+	Dim rs As DataTable
 
 	Public Sub Init(ByVal phone_app As PhoneApp)
 		PhoneAppRef = phone_app

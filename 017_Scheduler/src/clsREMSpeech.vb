@@ -9,7 +9,7 @@ Public Class clsREMSpeech
     Public Shared clientProxy As IFromSpeaker
 
 
-    Public Function GetTestNumber() As Integer
+    Public Function GetTestNumber() As Integer Implements ISpeechAPI.GetTestNumber
         Return 1971
     End Function
 
@@ -339,7 +339,7 @@ Public Class clsREMSpeech
         End Try
     End Sub
 
-    Public Function IsHostConnected(ByVal host As String, ByVal instance As String) As Boolean
+    Public Function IsHostConnected(ByVal host As String, ByVal instance As String) As Boolean Implements ISpeechAPI.IsHostConnected
 
         Dim i As Integer
 
@@ -636,7 +636,7 @@ Public Class clsREMSpeech
 
     End Sub
 
-    Public Function Speak(ByVal txt As String, ByVal wait As Boolean, ByVal host_Specified As String, ByVal mtype As speak_type_values, ByVal showballoon As Boolean, ByVal fsize As Integer) As speak_error_values Implements ISpeechAPI.Speak
+    Public Function Speak(ByVal txt As String, ByVal wait As Boolean, ByVal host_Specified As String, ByVal mtype As speak_type_values, ByVal showballoon As Boolean, Optional ByVal fsize As Integer = 0) As speak_error_values Implements ISpeechAPI.Speak
         Dim L As Collection = Nothing
         Dim RH As RemoteHost
         Dim H As HostItem
@@ -792,7 +792,7 @@ Public Class clsREMSpeech
 
     End Function
 
-    Public Sub WaveDone(ByVal host As String, ByVal instance As String)
+    Public Sub WaveDone(ByVal host As String, ByVal instance As String) Implements ISpeechAPI.WaveDone
 
         Dim i As Integer
         Dim p As RemoteHost
@@ -819,7 +819,7 @@ Public Class clsREMSpeech
 
     End Sub
 
-    Public Sub SpeakDone(ByVal host As String, ByVal instance As String)
+    Public Sub SpeakDone(ByVal host As String, ByVal instance As String) Implements ISpeechAPI.SpeakDone
 
         Dim i As Integer
         Dim p As RemoteHost

@@ -347,6 +347,7 @@ End Class
     End Property
 End Class
 
+#If False Then ' Out of the build: HomeSeerAPI.CAPI.CAPIControl and HomeSeerAPI.CAPI.CAPIStatus (Api/LegacyCAPI.vb) are the copies in use; clients see one type under each name.
 'In 2.1 renamed clsCAPI_Control to CAPIControl
 <Microsoft.VisualBasic.ComClass(CAPIControl.ClassId, CAPIControl.InterfaceId, CAPIControl.EventsId)> Public Class CAPIControl
     Inherits System.MarshalByRefObject
@@ -417,6 +418,7 @@ End Class
         End Get
     End Property
 End Class
+#End If
 #End Region
 Friend Class TVTimer
     Private mvarTotalTime As Short

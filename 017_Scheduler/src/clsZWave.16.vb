@@ -20,7 +20,7 @@ Partial Public Class clsZwave
     ''' Indexed by node ID. Send_Alarm_Report_Real sets entries for listed nodes when enabling and
     ''' clears entries 1 to 233 when disabling.
     ''' </summary>
-    Public IgnoreHAIL() As Boolean ' If True, do not update CYNOREL status when a HAIL message is received from this node.
+    ' Public IgnoreHAIL() As Boolean ' If True, do not update CYNOREL status when a HAIL message is received from this node.  ' declared in clsZwave.vb
 
 #End Region
 
@@ -31,7 +31,7 @@ Partial Public Class clsZwave
     ''' <summary>
     ''' Level value sent in the alarm report when Enabled is True.
     ''' </summary>
-    Const SWITCHED_ON = 255
+    ' Const SWITCHED_ON = 255  ' declared in clsZwave.vb
 
 #End Region
 

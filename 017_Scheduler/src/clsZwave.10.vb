@@ -15,8 +15,8 @@ Partial Public Class clsZwave
 
 #End Region
 
-    Private Const SWITCHED_ON As Integer = 255
-    Private Const SWITCHED_ON_FULL As Integer = 99
+    ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
+    ' Private Const SWITCHED_ON_FULL As Integer = 99  ' declared in clsZwave.vb
 
 
 #Region "FormatStatus"

@@ -13,11 +13,11 @@ Partial Public Class clsZwave
     ''' <summary>
     ''' 255 also means "Device Default" as a ramp rate and "On or Last Level" as a member level.
     ''' </summary>
-    Const SWITCHED_ON As Integer = 255 ' Z-Wave scene on command
+    ' Const SWITCHED_ON As Integer = 255 ' Z-Wave scene on command  ' declared in clsZwave.vb
     ''' <summary>
     ''' A member level of 99 is reported as "On Full", not as 99%.
     ''' </summary>
-    Const SWITCHED_ON_FULL As Integer = 99 ' Z-Wave scene on full command
+    ' Const SWITCHED_ON_FULL As Integer = 99 ' Z-Wave scene on full command  ' declared in clsZwave.vb
 
     ''' <summary>
     ''' Appends an HTML audit of each button of a multi-button scene controller to bup. It covers

@@ -8,12 +8,12 @@ Imports ZWaveWrapper
 Partial Public Class clsZwave
 Inherits MarshalByRefObject
 
-    Private Const SWITCHED_ON As Integer = 255
+    ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
     ''' <summary>
     ''' Ceiling for dimmer levels in Set_SwitchMultilevel_Real. SWITCHED_ON is the only larger value
     ''' passed through unchanged.
     ''' </summary>
-    Private Const SWITCHED_ON_FULL As Integer = 99
+    ' Private Const SWITCHED_ON_FULL As Integer = 99  ' declared in clsZwave.vb
 
     ''' <summary>
     ''' Puts an entry back at the tail of zwCmdQ. A Nothing entry is ignored, and any failure while

@@ -24,7 +24,7 @@ Imports Zensys.ZWave.CommandClasses.Maps
 Partial Public Class clsZwave
     Inherits MarshalByRefObject
 
-    Private Const SWITCHED_ON As Integer = 255
+    ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
 
     ''' <summary>
     ''' Reads which Simple AV keys a node supports, stores them on dv as a pipe-separated list of

@@ -14,30 +14,30 @@ Imports System.Net.Sockets
 Partial Public Class clsZwave
     Inherits MarshalByRefObject
 #If ZWAVE Then
-    Const MAX_NODES_IN_GROUP As Integer = 64
+    ' Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZWave.16.vb
 
 #Region "Module Variables"
 
 #Region "DECLARATIONS BASIC"
 
-    Const SWITCHED_ON_FULL As Integer = 99
+    ' Const SWITCHED_ON_FULL As Integer = 99  ' declared in clsZwave.vb
 
 #End Region
 
-    Friend SyncingNodes As Boolean
-    Public Replicating As Boolean
+    ' Friend SyncingNodes As Boolean  ' declared in clsZwave.vb
+    ' Public Replicating As Boolean  ' declared in clsZwave.vb
 
 #Region "SET_NEW_LEVEL"
 
-    Dim Set_New_Level_MRE As ManualResetEvent
-    Dim Set_New_Level_Thread As Thread
-    Dim SetLevelQ As Queue
+    ' Dim Set_New_Level_MRE As ManualResetEvent  ' declared in clsZwave.vb
+    ' Dim Set_New_Level_Thread As Thread  ' declared in clsZwave.vb
+    ' Dim SetLevelQ As Queue  ' declared in clsZwave.vb
 
 #End Region
 
 #End Region
 
-    Dim GetAllLevels_Check() As Date
+    ' Dim GetAllLevels_Check() As Date  ' declared in clsZwave.vb
 
     Friend Function Get_BasicWindow_Real(ByVal NodeID As Integer, ByVal eWait As eWaitOrNot, Optional ByVal Instance As Integer = -1, Optional ByVal noqueue As Boolean = True) As Byte()
         Dim Frame(1) As Byte

@@ -24,21 +24,21 @@ Partial Public Class clsZwave
 
 
 #Region "Library Variables"
-    Friend zwCmdQ As Queue
-    Public zwave1 As ZwaveAPI
+    ' Friend zwCmdQ As Queue  ' declared in clsZwave.vb
+    ' Public zwave1 As ZwaveAPI  ' declared in clsZwave.vb
 #End Region
 
 #Region "Library Constants"
     ' Number of nodes in group
-    Private Const MAX_NODES_IN_GROUP As Integer = 64
-    Private Const SWITCHED_ON As Integer = 255
+    ' Private Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZWave.16.vb
+    ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
 
 #End Region
 
     ''' <summary>
     ''' This is True only while Get_Assoc_Group_Node_Limits walks a device's groups.
     ''' </summary>
-    Public PollingSuspended As Boolean
+    ' Public PollingSuspended As Boolean  ' declared in clsZwave.vb
 
 #Region "Z-Wave Device Association Info"
     ''' <summary>

@@ -6,7 +6,7 @@ Imports Zensys.ZWave
 
 Partial Public Class clsZwave
     Inherits MarshalByRefObject
-    Private Const SWITCHED_ON As Integer = 255
+    ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
 
     ''' <summary>
     ''' Reads the node's version report and returns it as text such as "Lib: 3.67 App: 1.2" when

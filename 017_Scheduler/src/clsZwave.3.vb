@@ -21,7 +21,7 @@ Partial Public Class clsZwave
 
 #Region "Methods related to ZWaveHealth instance"
 
-    Private Const SWITCHED_ON As Integer = 255
+    ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
 
     '====================   Beginning of Zwave ping process    ======================
     Private Sub ZHealth_Proc()

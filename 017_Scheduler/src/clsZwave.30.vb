@@ -6,7 +6,7 @@ Partial Public Class clsZwave
     Inherits MarshalByRefObject
 
 
-    Private Const SWITCHED_ON As Integer = 255
+    ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
 
 
     Friend Function Set_Scene_Config_in_Device(ByVal dv As DeviceClass, ByVal scene_id As Integer, ByVal duration As Integer, ByVal level As Integer) As String

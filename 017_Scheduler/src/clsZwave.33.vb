@@ -13,7 +13,7 @@ Partial Public Class clsZwave
     ''' return routes. Each failure appends the node id and a space to ErrorList. ContinueDoo is set
     ''' only on the controller path and the did-not-respond path.
     ''' </summary>
-    Private Function RequestNodeNeighborUpdate_ProcessNode(ByRef dv As DeviceClass, ByRef ErrorList As String, ByRef ContinueDoo As Boolean, ByRef RemoteIFUpdated As Boolean, ByRef ReturnRouteAdded As Boolean, ByRef TimeToWait As TimeSpan, ByVal NoQueue As Boolean, ByVal SkipARR As Integer, ByVal Quietly As Boolean) As ZW_Constants.RNNU_ARR_Returns
+    Private Overloads Function RequestNodeNeighborUpdate_ProcessNode(ByRef dv As DeviceClass, ByRef ErrorList As String, ByRef ContinueDoo As Boolean, ByRef RemoteIFUpdated As Boolean, ByRef ReturnRouteAdded As Boolean, ByRef TimeToWait As TimeSpan, ByVal NoQueue As Boolean, ByVal SkipARR As Integer, ByVal Quietly As Boolean) As ZW_Constants.RNNU_ARR_Returns
 
         If dv Is Nothing Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
 

@@ -22,7 +22,7 @@ Partial Public Class clsZwave
 
     'Have to define this here so that the Imported ZWC as Zensys.... disc like ZW_Company Works
 
-    Private Const SWITCHED_ON_FULL As Integer = 99
+    ' Private Const SWITCHED_ON_FULL As Integer = 99  ' declared in clsZwave.vb
 
 
     Friend Function Handle_Sensor_Multilevel_Report( _

@@ -192,19 +192,19 @@ Partial Public Class hsapplication
 		DaysInMonth = DaysInMonth_Real(inDate)
 	End Function
 
-	Public Function EvenOddDay(ByVal inDate As Date) As CD_DAY_EvenOdd Implements IHSApplication.EvenOddDay, _hsapplication.EvenOddDay
+	Public Function EvenOddDay(ByVal inDate As Date) As HomeSeerAPI.CD_DAY_EvenOdd Implements IHSApplication.EvenOddDay, _hsapplication.EvenOddDay
 		EvenOddDay = EvenOddDay_Real(inDate)
 	End Function
 
-	Public Function EvenOddMonth(ByVal indate As Date) As CD_DAY_EvenOdd Implements IHSApplication.EvenOddMonth, _hsapplication.EvenOddMonth
+	Public Function EvenOddMonth(ByVal indate As Date) As HomeSeerAPI.CD_DAY_EvenOdd Implements IHSApplication.EvenOddMonth, _hsapplication.EvenOddMonth
 		EvenOddMonth = EvenOddMonth_Real(indate)
 	End Function
 
-	Public Function IsSpecialDay(ByVal inDate As Date, ByVal DOW As DayOfWeek, ByVal inst As CD_DAY_IS_TYPE, ByVal ForMonth As Date) As Boolean Implements IHSApplication.IsSpecialDay, _hsapplication.IsSpecialDay
+	Public Function IsSpecialDay(ByVal inDate As Date, ByVal DOW As DayOfWeek, ByVal inst As HomeSeerAPI.CD_DAY_IS_TYPE, ByVal ForMonth As Date) As Boolean Implements IHSApplication.IsSpecialDay, _hsapplication.IsSpecialDay
 		IsSpecialDay = IsSpecialDay_Real(inDate, DOW, inst, ForMonth)
 	End Function
 
-	Public Function GetSpecialDay(ByVal DOW As DayOfWeek, ByVal inst As CD_DAY_IS_TYPE, ByVal ForMonth As Date, ByVal GetNext As Boolean) As Date Implements IHSApplication.GetSpecialDay, _hsapplication.GetSpecialDay
+	Public Function GetSpecialDay(ByVal DOW As DayOfWeek, ByVal inst As HomeSeerAPI.CD_DAY_IS_TYPE, ByVal ForMonth As Date, ByVal GetNext As Boolean) As Date Implements IHSApplication.GetSpecialDay, _hsapplication.GetSpecialDay
 		GetSpecialDay = GetSpecialDay_Real(DOW, inst, ForMonth, GetNext)
 	End Function
 

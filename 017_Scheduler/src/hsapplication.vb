@@ -296,8 +296,8 @@ Partial Public Class hsapplication
             For Each de As KeyValuePair(Of EProperty, Object) In dr
                 Select Case de.Key
                     Case EProperty.StatusControls
-                        Dim slist = DirectCast(de.Value, Controls.StatusControlCollection)
-                        For Each sc As Controls.StatusControl In slist.Values
+                        Dim slist = DirectCast(de.Value, Devices.Controls.StatusControlCollection)
+                        For Each sc As Devices.Controls.StatusControl In slist.Values
                             Me.AddStatusControlToFeature(dc.HSRef, sc)
                         Next
 
@@ -346,8 +346,8 @@ Partial Public Class hsapplication
         For Each de As KeyValuePair(Of EProperty, Object) In featureData.Feature
             Select Case de.Key
                 Case EProperty.StatusControls
-                    Dim slist = DirectCast(de.Value, Controls.StatusControlCollection)
-                    For Each sc As Controls.StatusControl In slist.Values
+                    Dim slist = DirectCast(de.Value, Devices.Controls.StatusControlCollection)
+                    For Each sc As Devices.Controls.StatusControl In slist.Values
                         Me.AddStatusControlToFeature(dc.HSRef, sc)
                     Next
                 Case EProperty.StatusGraphics

@@ -41,7 +41,7 @@ Partial Public Class hspLine
     ''' Hands a recognized phrase from this line on as a voice trigger. If reading the phrase fails
     ''' it exits early, so nothing is broadcast and vrPhraseActive is left unchanged.
     ''' </summary>
-    Private Sub ProcessVRPhrase(ByRef vr As clsVR.RecognitionInfo)
+    Private Sub ProcessVRPhraseBroadcast(ByRef vr As clsVR.RecognitionInfo)
         If vr Is Nothing Then Exit Sub
 
         Try

@@ -283,6 +283,7 @@ Public Structure SMTPTRANSFERSTATUS
     Public dwTimeEstimated As Integer                       ' DWORD
 End Structure
 
+#If False Then ' Out of the build: Global_Enums.SYSTEMTIME (same fields) is the copy in use.
 ''' <summary>
 ''' Win32 SYSTEMTIME: eight 16-bit fields, 16 bytes with no padding. Short is signed, but calendar
 ''' values stay well inside its range.
@@ -297,6 +298,7 @@ Public Structure SYSTEMTIME
     Public wSecond As Short                          ' WORD
     Public wMilliseconds As Short                    ' WORD
 End Structure
+#End If
 
 ''' <summary>
 ''' Every callback delegate here has the same shape (client handle, event id, error, parameter), so

@@ -38,7 +38,7 @@ Public Class EvACT_CHANGE_AUDIO
     ''' This is excluded from JSON, so it is not persisted with the action.
     ''' </summary>
     <Newtonsoft.Json.JsonIgnore>
-    Property UIMessage() As String
+    Property UIMessage() As String Implements EvAct_BASE.UIMessage
         Get
             ' Nothing is normalized to "", so callers never get Nothing.
             If (mvarMessage Is Nothing) Then mvarMessage = ""
@@ -90,14 +90,14 @@ Public Class EvACT_CHANGE_AUDIO
         End Set
     End Property
 
-    ReadOnly Property ActionName As String
+    ReadOnly Property ActionName As String Implements EvAct_BASE.ActionName
 
         Get
             Return "Change the System's Audio Output"
         End Get
     End Property
 
-    Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean
+    Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
         ' This is True when any bit of CheckMisc is set in the stored flags, not only when all of
         ' them are.
         If (mvar_aMisc And CheckMisc) Then
@@ -107,17 +107,17 @@ Public Class EvACT_CHANGE_AUDIO
         End If
     End Function
 
-    Sub Misc_Set(ByVal Misc As evActMISC)
+    Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         ' CLng widens to Long for the bitwise operation, and the result is narrowed back to UInt32
         ' on assignment.
         mvar_aMisc = mvar_aMisc Or CLng(Misc)
     End Sub
 
-    Sub Misc_Clear(ByVal Misc As evActMISC)
+    Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         mvar_aMisc = mvar_aMisc And Not CLng(Misc)
     End Sub
 
-    Property Misc As UInt32
+    Property Misc As UInt32 Implements EvAct_BASE.Misc
         Get
             Return mvar_aMisc
         End Get
@@ -126,7 +126,7 @@ Public Class EvACT_CHANGE_AUDIO
         End Set
     End Property
 
-    Property evRef As Integer
+    Property evRef As Integer Implements EvAct_BASE.evRef
         Get
             evRef = mvarevref
         End Get
@@ -143,7 +143,7 @@ Public Class EvACT_CHANGE_AUDIO
     ''' <remarks></remarks>
     <System.ComponentModel.DefaultValue(0)>
     <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
-    Property Action_Order As Integer
+    Property Action_Order As Integer Implements EvAct_BASE.Action_Order
         Get
             Return mvaraction_order
         End Get
@@ -152,7 +152,7 @@ Public Class EvACT_CHANGE_AUDIO
         End Set
     End Property
 
-    ReadOnly Property Action_Type As ACTION_TYPE 'Must not be changed
+    ReadOnly Property Action_Type As ACTION_TYPE Implements EvAct_BASE.Action_Type 'Must not be changed
         Get
             Return ACTION_TYPE.ACTION_CHANGE_AUDIO
         End Get
@@ -161,7 +161,7 @@ Public Class EvACT_CHANGE_AUDIO
     ''' <summary>
     ''' This always reports True, and assigned values are discarded.
     ''' </summary>
-    Property ActionAdvancedMode As Boolean
+    Property ActionAdvancedMode As Boolean Implements EvAct_BASE.ActionAdvancedMode
         Get
             Return True
         End Get
@@ -173,7 +173,7 @@ Public Class EvACT_CHANGE_AUDIO
     ''' Reading this property has a side effect: it sets or clears the ACTION_CONFIGURED bit in Misc
     ''' to match the result.
     ''' </summary>
-    ReadOnly Property ActionConfigured As Boolean
+    ReadOnly Property ActionConfigured As Boolean Implements EvAct_BASE.ActionConfigured
         Get
             Dim ok As Boolean = True
 
@@ -375,7 +375,7 @@ Public Class EvACT_CHANGE_AUDIO
 
     End Function
 
-    Function FormatUIBS() As String
+    Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         Return FormatUI()
     End Function
 

@@ -51,7 +51,7 @@ Namespace Classes
 		''' UIMessage is not serialized.
 		''' </summary>
 		<JsonIgnore()>
-		Public Property UIMessage As String
+		Public Property UIMessage As String Implements EvAct_BASE.UIMessage
 			Get
 				If (mvarMessage Is Nothing) Then mvarMessage = ""
 				Return mvarMessage
@@ -73,13 +73,13 @@ Namespace Classes
 		''' </summary>
 		Dim mvarValueSet As Boolean = False
 
-		ReadOnly Property ActionName As String
+		ReadOnly Property ActionName As String Implements EvAct_BASE.ActionName
 			Get
 				Return "Control a Counter"
 			End Get
 		End Property
 
-		Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean
+		Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
 
 			' True when any bit of CheckMisc is set.
 			If (mvar_aMisc And CheckMisc) Then Return True
@@ -87,15 +87,15 @@ Namespace Classes
 
 		End Function
 
-		Public Sub Misc_Set(ByVal Misc As evActMISC)
+		Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
 			mvar_aMisc = mvar_aMisc Or Misc
 		End Sub
 
-		Public Sub Misc_Clear(ByVal Misc As evActMISC)
+		Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
 			mvar_aMisc = mvar_aMisc And Not Misc
 		End Sub
 
-		Public Property Misc As UInt32
+		Public Property Misc As UInt32 Implements EvAct_BASE.Misc
 			Get
 				Return mvar_aMisc
 			End Get
@@ -110,7 +110,7 @@ Namespace Classes
 		''' <value></value>
 		''' <returns></returns>
 		''' <remarks></remarks>
-		Public Property evRef() As Integer
+		Public Property evRef() As Integer Implements EvAct_BASE.evRef
 			Get
 				Return mvarevref
 			End Get
@@ -125,7 +125,7 @@ Namespace Classes
 		''' </summary>
 		<System.ComponentModel.DefaultValue(0)>
 		<JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-		Public Property Action_Order As Integer
+		Public Property Action_Order As Integer Implements EvAct_BASE.Action_Order
 			Get
 				Return mvaraction_order
 			End Get
@@ -135,7 +135,7 @@ Namespace Classes
 		End Property
 
 
-		Public ReadOnly Property Action_Type As ACTION_TYPE
+		Public ReadOnly Property Action_Type As ACTION_TYPE Implements EvAct_BASE.Action_Type
 			Get
 				Return ACTION_TYPE.ACTION_COUNTER
 			End Get
@@ -144,7 +144,7 @@ Namespace Classes
 		''' <summary>
 		''' Always reports advanced mode. Assignments are discarded.
 		''' </summary>
-		Public Property ActionAdvancedMode As Boolean
+		Public Property ActionAdvancedMode As Boolean Implements EvAct_BASE.ActionAdvancedMode
 			Get
 				Return True
 			End Get
@@ -156,7 +156,7 @@ Namespace Classes
 		''' Reading this property also sets or clears the ACTION_CONFIGURED misc flag to match its
 		''' result.
 		''' </summary>
-		Public ReadOnly Property ActionConfigured As Boolean
+		Public ReadOnly Property ActionConfigured As Boolean Implements EvAct_BASE.ActionConfigured
 			Get
 				Dim bResult As Boolean = True
 
@@ -507,7 +507,7 @@ Namespace Classes
 		''' <summary>
 		''' Public entry to the Friend FormatUI.
 		''' </summary>
-		Public Function FormatUIBS() As String
+		Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
 			Return FormatUI()
 		End Function
 

@@ -32,7 +32,7 @@ Namespace Classes
     Public delay As New TimeSpan(0)
 
     <JsonIgnore()>
-    Public Property UIMessage As String
+    Public Property UIMessage As String Implements EvAct_BASE.UIMessage
         Get
             ' Never returns Nothing; a Nothing value is stored as "".
             If mvarMessage Is Nothing Then mvarMessage = ""
@@ -52,17 +52,17 @@ Namespace Classes
             Return "Control a Device"
         End Get
     End Property
-    Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean
+    Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
         ' With Option Strict Off, a non-zero result of the bitwise And converts to True.
         If (mvar_aMisc And CheckMisc) Then MiscCheck = True Else MiscCheck = False
     End Function
-    Public Sub Misc_Set(ByVal Misc As evActMISC)
+    Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         mvar_aMisc = mvar_aMisc Or Misc
     End Sub
-    Public Sub Misc_Clear(ByVal Misc As evActMISC)
+    Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         mvar_aMisc = mvar_aMisc And Not Misc
     End Sub
-    Public Property Misc As UInt32
+    Public Property Misc As UInt32 Implements EvAct_BASE.Misc
         Get
             Return mvar_aMisc
 
@@ -71,7 +71,7 @@ Namespace Classes
             mvar_aMisc = Value
         End Set
     End Property
-    Public Property evRef() As Int32
+    Public Property evRef() As Int32 Implements EvAct_BASE.evRef
         Get
 
             evRef = mvarevref
@@ -87,7 +87,7 @@ Namespace Classes
     ''' </summary>
     <System.ComponentModel.DefaultValue(0)>
     <JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
-    Property Action_Order() As Integer
+    Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
         Get
 
             Action_Order = mvaraction_order
@@ -107,7 +107,7 @@ Namespace Classes
     ''' <summary>
     ''' Always reports True and ignores writes, so BuildUI always shows the string field and hint.
     ''' </summary>
-    Public Property ActionAdvancedMode As Boolean
+    Public Property ActionAdvancedMode As Boolean Implements EvAct_BASE.ActionAdvancedMode
         Get
             Return True
         End Get
@@ -543,7 +543,7 @@ Namespace Classes
     ''' Selected)" appears only when devices has entries but none is a usable clsDevAction.
     ''' Exceptions are only logged.
     ''' </summary>
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
 
         Dim sb As New StringBuilder
         Dim tempdev As DeviceClass = Nothing

@@ -20,7 +20,7 @@ Public Class EvACT_LAUNCH
     Private mvarMessage As String = ""
 
     <Newtonsoft.Json.JsonIgnore>
-    Public Property UIMessage As String
+    Public Property UIMessage As String Implements EvAct_BASE.UIMessage
         Get
             If mvarMessage Is Nothing Then mvarMessage = ""
             Return mvarMessage
@@ -61,7 +61,7 @@ Public Class EvACT_LAUNCH
         End Set
     End Property
 
-    Public Property evRef As Integer
+    Public Property evRef As Integer Implements EvAct_BASE.evRef
         Get
             Return mvarevref
         End Get
@@ -73,7 +73,7 @@ Public Class EvACT_LAUNCH
     '(used by JSON)
     <System.ComponentModel.DefaultValue(0)>
     <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
-    Public Property Action_Order As Integer
+    Public Property Action_Order As Integer Implements EvAct_BASE.Action_Order
         Get
             Return mvaraction_order
         End Get
@@ -193,7 +193,7 @@ Public Class EvACT_LAUNCH
         Return sb.ToString
     End Function
 
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         Return FormatUI()
     End Function
     Friend Function FormatUI() As String Implements EvAct_BASE.FormatUI

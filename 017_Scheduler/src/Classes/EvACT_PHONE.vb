@@ -273,7 +273,7 @@ Namespace Classes
             End Try
             Return stb.ToString
         End Function
-        Friend Function FormatUI() As String Implements EvAct_BASE.FormatUI
+        Friend Function FormatUI() As String Implements EvAct_BASE.FormatUI, EvAct_BASE.FormatUIBS
             Dim stb As New StringBuilder
             Return stb.ToString
         End Function

@@ -38,7 +38,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property GlobalAction() As Boolean Implements EvAct_BASE.GlobalAction
+        Public Property GlobalAction() As Boolean
             Get
                 Return mvarGlobal
             End Get
@@ -75,7 +75,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean
+        Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
             If (mvar_aMisc And CheckMisc) Then
                 Return True
             Else
@@ -83,10 +83,10 @@ Namespace Classes
             End If
         End Function
 
-        Public Sub Misc_Set(ByVal Misc As evActMISC)
+        Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
             mvar_aMisc = mvar_aMisc Or Misc
         End Sub
-        Public Sub Misc_Clear(ByVal Misc As evActMISC)
+        Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             mvar_aMisc = mvar_aMisc And (Not Misc)
         End Sub
 
@@ -116,7 +116,7 @@ Namespace Classes
                 mvaraction_order = Val
             End Set
         End Property
-        Public ReadOnly Property Action_Type() As ACTION_TYPE
+        Public ReadOnly Property Action_Type() As ACTION_TYPE Implements EvAct_BASE.Action_Type
             Get
                 Return ACTION_TYPE.ACTION_WAVE_FILE
             End Get
@@ -480,7 +480,7 @@ Namespace Classes
             Return stb.ToString
         End Function
 
-        Public Function Handle(Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Public Function Handle(Phone_Line As Integer) As Boolean
             Try
 
                 Dim sClients As String = ""

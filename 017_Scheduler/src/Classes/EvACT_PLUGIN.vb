@@ -256,7 +256,7 @@ Public Class EvACT_PLUGIN : Implements EvAct_BASE
     ''' <summary>
     ''' Any failure, including no plug-in, reports that the device is not referenced.
     ''' </summary>
-    Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+    Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean
         Dim Buf As Boolean = False
         Try
             Buf = CBool(Me.Plug.ActionReferencesDevice(Me.mvarAI, dvRef))
@@ -467,7 +467,7 @@ Public Class EvACT_PLUGIN : Implements EvAct_BASE
     ''' <summary>
     ''' Same output as FormatUI.
     ''' </summary>
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         Return FormatUI()
     End Function
 
@@ -509,7 +509,7 @@ Public Class EvACT_PLUGIN : Implements EvAct_BASE
     ''' call throws; the exception is logged. Voice_Command and Phone_Line are not passed to the
     ''' plug-in.
     ''' </summary>
-    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean
         'the plug-in has to handle the action, if it returns false, then the action failed in some way and we get true.
         Dim out As Boolean
         Try

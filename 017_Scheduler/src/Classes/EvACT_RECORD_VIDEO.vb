@@ -32,7 +32,7 @@ Public Class EvACT_RECORD_VIDEO
 
 
     <JsonIgnore>
-    Property UIMessage() As String
+    Property UIMessage() As String Implements EvAct_BASE.UIMessage
         Get
             If (mvarMessage Is Nothing) Then mvarMessage = ""
             Return mvarMessage
@@ -49,14 +49,14 @@ Public Class EvACT_RECORD_VIDEO
     Private mvar_aMisc As UInt32 'mvar_tMisc is defined in the trigger specific implementation of the IPlugInAPI_trg class.
     Private mvarActionAdvanced As Boolean '// Set by DLL, retrieved by CopyTo function
 
-    ReadOnly Property ActionName As String
+    ReadOnly Property ActionName As String Implements EvAct_BASE.ActionName
 
         Get
             Return "Record From a Camera"
         End Get
     End Property
 
-    Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean
+    Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
         If (mvar_aMisc And CheckMisc) Then
             Return True
         Else
@@ -64,15 +64,15 @@ Public Class EvACT_RECORD_VIDEO
         End If
     End Function
 
-    Sub Misc_Set(ByVal Misc As evActMISC)
+    Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         mvar_aMisc = mvar_aMisc Or CLng(Misc)
     End Sub
 
-    Sub Misc_Clear(ByVal Misc As evActMISC)
+    Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         mvar_aMisc = mvar_aMisc And Not CLng(Misc)
     End Sub
 
-    Property Misc As UInt32
+    Property Misc As UInt32 Implements EvAct_BASE.Misc
         Get
             Return mvar_aMisc
         End Get
@@ -81,7 +81,7 @@ Public Class EvACT_RECORD_VIDEO
         End Set
     End Property
 
-    Property evRef As Integer
+    Property evRef As Integer Implements EvAct_BASE.evRef
         Get
             evRef = mvarevref
         End Get
@@ -97,7 +97,7 @@ Public Class EvACT_RECORD_VIDEO
     ''' <returns></returns>
     ''' <remarks></remarks>
     <DefaultValue(0), JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-    Property Action_Order As Integer
+    Property Action_Order As Integer Implements EvAct_BASE.Action_Order
         Get
             ' DefaultValue(0) with IgnoreAndPopulate omits 0 when writing JSON and restores 0 when
             ' the field is missing on read.
@@ -108,13 +108,13 @@ Public Class EvACT_RECORD_VIDEO
         End Set
     End Property
 
-    ReadOnly Property Action_Type As ACTION_TYPE 'Must not be changed
+    ReadOnly Property Action_Type As ACTION_TYPE Implements EvAct_BASE.Action_Type 'Must not be changed
         Get
             Return ACTION_TYPE.ACTION_RECORD_VIDEO
         End Get
     End Property
 
-    Property ActionAdvancedMode As Boolean
+    Property ActionAdvancedMode As Boolean Implements EvAct_BASE.ActionAdvancedMode
         Get
             Return True
         End Get
@@ -125,7 +125,7 @@ Public Class EvACT_RECORD_VIDEO
     ''' <summary>
     ''' ok is never set False, so this always reports configured and sets the ACTION_CONFIGURED bit.
     ''' </summary>
-    ReadOnly Property ActionConfigured As Boolean
+    ReadOnly Property ActionConfigured As Boolean Implements EvAct_BASE.ActionConfigured
         Get
             Dim ok As Boolean = True
 
@@ -192,7 +192,7 @@ Public Class EvACT_RECORD_VIDEO
         Return stb.ToString
     End Function
 
-    Function FormatUIBS() As String
+    Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         Try
             Dim CamName As String = Me.CameraName
             ' In VB, comparing Nothing with "" is True, so a camera with no name also shows

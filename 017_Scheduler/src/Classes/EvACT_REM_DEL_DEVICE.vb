@@ -39,7 +39,7 @@ Namespace Classes
         ''' Not serialized; the getter never returns Nothing.
         ''' </summary>
         <JsonIgnore()>
-        Public Property UIMessage As String
+        Public Property UIMessage As String Implements EvAct_BASE.UIMessage
             Get
                 If mvarMessage Is Nothing Then mvarMessage = ""
                 Return mvarMessage
@@ -57,27 +57,27 @@ Namespace Classes
 
 #Region "Action Interface implementations"
 
-        Public ReadOnly Property ActionName() As String
+        Public ReadOnly Property ActionName() As String Implements EvAct_BASE.ActionName
             Get
                 Return "Cancel a Delayed Device Action"
             End Get
         End Property
 
-        Public Function MiscCheck(CheckMisc As evActMISC) As Boolean
+        Public Function MiscCheck(CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
             ' True when any of the bits in CheckMisc are set in the flags.
             Return CBool(mvar_aMisc And CheckMisc)
         End Function
 
-        Public Sub Misc_Set(Misc As evActMISC)
+        Public Sub Misc_Set(Misc As evActMISC) Implements EvAct_BASE.Misc_Set
             mvar_aMisc = mvar_aMisc Or Misc
         End Sub
 
-        Public Sub Misc_Clear(Misc As evActMISC)
+        Public Sub Misc_Clear(Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             mvar_aMisc = mvar_aMisc And Not (Misc)
         End Sub
 
         Dim mvar_aMisc As UInt32
-        Public Property Misc() As UInt32
+        Public Property Misc() As UInt32 Implements EvAct_BASE.Misc
             Get
                 Return mvar_aMisc
             End Get
@@ -86,7 +86,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property evRef() As Integer
+        Public Property evRef() As Integer Implements EvAct_BASE.evRef
             Get
                 Return mvarevref
             End Get
@@ -150,7 +150,7 @@ Namespace Classes
         ''' Reading this property also sets or clears the ACTION_CONFIGURED bit in Misc, so even a
         ''' display read updates the flags.
         ''' </summary>
-        Public ReadOnly Property ActionConfigured() As Boolean
+        Public ReadOnly Property ActionConfigured() As Boolean Implements EvAct_BASE.ActionConfigured
             Get
                 Dim retval As Boolean = False
                 If Not Devices Is Nothing Then
@@ -373,7 +373,7 @@ Namespace Classes
 
 #End Region
 
-        Public Function FormatUIBS() As String
+        Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
             Return FormatUI()
         End Function
 

@@ -26,7 +26,7 @@ Namespace Classes
         Private mvarMessage As String = ""
 
         <JsonIgnore>
-        Public Property UIMessage As String
+        Public Property UIMessage As String Implements EvAct_BASE.UIMessage
             Get
                 ' Never returns Nothing. A Nothing value is stored as "".
                 If mvarMessage Is Nothing Then mvarMessage = ""
@@ -47,7 +47,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public Function MiscCheck(CheckMisc As evActMISC) As Boolean
+        Public Function MiscCheck(CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
             ' True when any bit of CheckMisc is set in the stored flags.
             If (mvar_aMisc And CheckMisc) Then
                 Return True
@@ -56,16 +56,16 @@ Namespace Classes
             End If
         End Function
 
-        Public Sub Misc_Set(Misc As evActMISC)
+        Public Sub Misc_Set(Misc As evActMISC) Implements EvAct_BASE.Misc_Set
             ' Misc_Set and Misc_Clear change only the given bits and leave the others as they
             ' were.
             mvar_aMisc = mvar_aMisc Or Misc
         End Sub
-        Public Sub Misc_Clear(Misc As evActMISC)
+        Public Sub Misc_Clear(Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             mvar_aMisc = mvar_aMisc And (Not Misc)
         End Sub
 
-        Public Property Misc() As UInt32
+        Public Property Misc() As UInt32 Implements EvAct_BASE.Misc
             Get
                 Return mvar_aMisc
             End Get
@@ -408,7 +408,7 @@ Namespace Classes
         ''' <summary>
         ''' Public entry to FormatUI, which is Friend.
         ''' </summary>
-        Public Function FormatUIBS() As String
+        Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
             Return FormatUI()
         End Function
 
@@ -456,7 +456,7 @@ Namespace Classes
         ''' evRef_Remove. Returns True only if at least one copy was removed. Returns False if the
         ''' chosen event or this action's own event cannot be found.
         ''' </summary>
-        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Public Function Handle() As Boolean
             'Cancel delayed execution of an event.
 
             Dim trig_event As Scheduler.Classes.EventClass = Nothing

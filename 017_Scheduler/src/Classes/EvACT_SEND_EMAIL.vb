@@ -619,7 +619,7 @@ Namespace Classes
         ''' <summary>
         ''' Short plain summary. Empty fields are left out, and the body is never shown.
         ''' </summary>
-        Public Function FormatUIBS() As String
+        Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
 
             Dim stb As New StringBuilder
 
@@ -811,7 +811,7 @@ Namespace Classes
         ''' Sends the e-mail at event run time, applying the default To, subject and message where
         ''' the action's own values are blank.
         ''' </summary>
-        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Public Function Handle() As Boolean
             Try
                 Dim subject_str As String = ""
                 Dim message_str As String = ""

@@ -41,7 +41,7 @@ Namespace Classes
         ''' The UI message is not written to JSON.
         ''' </summary>
         <Newtonsoft.Json.JsonIgnore()>
-        Public Property UIMessage() As String
+        Public Property UIMessage() As String Implements EvAct_BASE.UIMessage
             Get
                 ' A null value is normalized to "", so callers never get Nothing.
                 If mvarMessage Is Nothing Then mvarMessage = ""
@@ -62,7 +62,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean
+        Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
             ' True if any bit of CheckMisc is set. With mvar_aMisc = 5, a mask of 4 gives True and
             ' a mask of 2 gives False.
             If (mvar_aMisc And CheckMisc) <> 0 Then
@@ -72,16 +72,16 @@ Namespace Classes
             End If
         End Function
 
-        Public Sub Misc_Set(ByVal Misc As evActMISC)
+        Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
             mvar_aMisc = mvar_aMisc Or Misc
         End Sub
 
-        Public Sub Misc_Clear(ByVal Misc As evActMISC)
+        Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             ' Only the given bits are cleared. For example, 5 And Not 4 leaves 1.
             mvar_aMisc = mvar_aMisc And Not Misc
         End Sub
 
-        Public Property Misc() As UInt32
+        Public Property Misc() As UInt32 Implements EvAct_BASE.Misc
             Get
                 Return mvar_aMisc
             End Get
@@ -91,7 +91,7 @@ Namespace Classes
         End Property
 
 
-        Public Property evRef() As Integer
+        Public Property evRef() As Integer Implements EvAct_BASE.evRef
             Get
                 Return mvarevref
             End Get
@@ -572,7 +572,7 @@ Namespace Classes
             Return Me.ProcessPostUI(Data, ActionID)
         End Function
 
-        Public Function FormatUIBS() As String
+        Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
 
             Return FormatUI()
 

@@ -220,7 +220,7 @@ Public Class EvACT_WAIT : Implements EvAct_BASE
     ''' <summary>
     ''' A formatting exception gives "" rather than an error text.
     ''' </summary>
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         Try
             Return " Wait " & FormatTimeSpan(WaitPeriod, True, True, True)
         Catch

@@ -20,7 +20,7 @@ Namespace Classes
         Dim mvarMessage As String = ""
 
         <JsonIgnore>
-        Public Property UIMessage As String
+        Public Property UIMessage As String Implements EvAct_BASE.UIMessage
             Get
                 If mvarMessage Is Nothing Then mvarMessage = ""
                 Return mvarMessage
@@ -34,7 +34,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Public Property Enabled As Object
             Get
                 Return mvarEnabled
             End Get
@@ -247,7 +247,7 @@ Namespace Classes
             Public Value As String
         End Structure
 
-        Friend Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Friend Function Handle() As Boolean
             If mvarEnabled = False Then Return True
 
             Dim hsevent As EventClass = Nothing

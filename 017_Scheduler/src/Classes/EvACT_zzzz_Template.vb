@@ -23,7 +23,7 @@ Namespace Classes
   ''' This property is NOT SERIALIZED because it is decorated with the <c>JsonIgnoreAttribute()</c>.
   ''' </summary>
   <Newtonsoft.Json.JsonIgnoreAttribute>
-  Public Property UIMessage As String
+  Public Property UIMessage As String Implements EvAct_BASE.UIMessage
     Get
       ' The getter and the setter both turn Nothing into "", so UIMessage never returns Nothing.
       ' This property is left out of JSON, so it always starts from the field value.
@@ -106,7 +106,7 @@ Namespace Classes
   ''' User configurable action order.
   ''' </summary>
   <System.ComponentModel.DefaultValue(0)> <Newtonsoft.Json.JsonPropertyAttribute(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
-  Public Property Action_Order As Integer
+  Public Property Action_Order As Integer Implements EvAct_BASE.Action_Order
     Get
       Action_Order = mvaraction_order
     End Get

@@ -67,7 +67,7 @@ Namespace Classes
         ''' Not written to JSON. A missing message reads back as an empty string.
         ''' </summary>
         <JsonIgnore()>
-        Public Property UIMessage As String
+        Public Property UIMessage As String Implements EvTrig_BASE.UIMessage
             Get
                 If (mvarMessage Is Nothing) Then mvarMessage = ""
                 Return mvarMessage
@@ -125,7 +125,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public ReadOnly Property HasTriggers As Boolean
+        Public ReadOnly Property HasTriggers As Boolean Implements EvTrig_BASE.HasTriggers
             Get
                 Try
                     Dim p As AbstractPluginHolder = Plug()
@@ -170,7 +170,7 @@ Namespace Classes
                 Return ""
             End Get
         End Property
-        Private ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.Item
+        Private ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Try
                     Return Plug().SubTriggerName(mvarTI.TANumber, iSubTrig)
@@ -192,7 +192,7 @@ Namespace Classes
         ''' Reading this property also sets or clears the TRIGGER_CONFIGURED flag. When no plug-in
         ''' is found it returns False before that step, so the flag keeps its earlier value.
         ''' </summary>
-        Public ReadOnly Property TriggerConfigured As Boolean
+        Public ReadOnly Property TriggerConfigured As Boolean Implements EvTrig_BASE.TriggerConfigured
             Get
                 Dim hasit As Boolean = False
                 Try
@@ -226,7 +226,7 @@ Namespace Classes
         ''' </summary>
         <DefaultValue(0)>
         <JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-        Public Property TriggerGroupID As Short
+        Public Property TriggerGroupID As Short Implements EvTrig_BASE.TriggerGroupID
             Get
                 Return mvarTriggerGroupID
             End Get
@@ -235,7 +235,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property evRef As Integer
+        Public Property evRef As Integer Implements EvTrig_BASE.evRef
             Get
                 Return mvarTI.evRef
             End Get
@@ -244,12 +244,12 @@ Namespace Classes
             End Set
         End Property
 
-        Public ReadOnly Property TriggerType As TRIGGER_TYPE
+        Public ReadOnly Property TriggerType As TRIGGER_TYPE Implements EvTrig_BASE.TriggerType
             Get
                 Return TRIGGER_TYPE.TYPE_PLUGIN
             End Get
         End Property
-        Public ReadOnly Property TriggerName As String
+        Public ReadOnly Property TriggerName As String Implements EvTrig_BASE.TriggerName
             Get
                 Try
                     ' Without a plug-in name, a generic description is used.
@@ -281,7 +281,7 @@ Namespace Classes
                 mvarTI.TANumber = value
             End Set
         End Property
-        Public Property TriggerSubType As Integer
+        Public Property TriggerSubType As Integer Implements EvTrig_BASE.TriggerSubType
             Get
                 Return mvarTI.SubTANumber
             End Get
@@ -297,7 +297,7 @@ Namespace Classes
         ''' TriggerConfigured is read.
         ''' </summary>
         <JsonIgnore()>
-        Public Property iTrigMisc As UInt32
+        Public Property iTrigMisc As UInt32 Implements EvTrig_BASE.iTrigMisc
             Get
                 Return mvarTrigMISC
             End Get
@@ -309,14 +309,14 @@ Namespace Classes
         ''' True when any bit of CheckMisc is set. For example, flags 5 (binary 101) checked with 4
         ''' gives True, and checked with 2 gives False. A combined mask needs only one matching bit.
         ''' </summary>
-        Public Function Misc(CheckMisc As evTrigMISC) As Boolean
+        Public Function Misc(CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
             If (mvarTrigMISC And CheckMisc) Then Return True
             Return False
         End Function
-        Public Sub Misc_Set(Misc As evTrigMISC)
+        Public Sub Misc_Set(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
             mvarTrigMISC = mvarTrigMISC Or Misc
         End Sub
-        Public Sub Misc_Clear(Misc As evTrigMISC)
+        Public Sub Misc_Clear(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
             ' And Not clears just the given bits. For example, flags 7 with Misc 2 leaves 5.
             mvarTrigMISC = mvarTrigMISC And Not Misc
         End Sub

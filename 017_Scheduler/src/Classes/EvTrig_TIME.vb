@@ -30,7 +30,7 @@ Friend Class EvTrig_TIME
 	''' </summary>
 	Private TriggerTrueTimeLock As Object = New Object
 	<Newtonsoft.Json.JsonIgnore>
-	Public Property UIMessage As String
+	Public Property UIMessage As String Implements EvTrig_BASE.UIMessage
 		Get
 			' Never returns Nothing; Nothing is stored as "".
 			If mvarMessage Is Nothing Then mvarMessage = ""

@@ -61,7 +61,7 @@ Namespace Classes
         ''' Valid values are 1 (equals), 2 (less than) and 3 (more than). Any other value leaves the
         ''' trigger unconfigured, and BuildUI and FormatUI then return "".
         ''' </summary>
-        Public Property TriggerSubType() As Integer
+        Public Property TriggerSubType() As Integer Implements EvTrig_BASE.TriggerSubType
             Get
                 Return mvarTriggerSubType
             End Get
@@ -70,7 +70,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public ReadOnly Property SubTriggerCount() As Integer
+        Public ReadOnly Property SubTriggerCount() As Integer Implements EvTrig_BASE.SubTriggerCount
             Get
                 'for triggers / conditions... the number of ways you can trigger this thing
                 '[1] = Timer equals
@@ -80,14 +80,14 @@ Namespace Classes
             End Get
         End Property
 
-        Public ReadOnly Property SubTriggerName() As String
+        Public ReadOnly Property SubTriggerName() As String Implements EvTrig_BASE.SubTriggerName
             Get
                 ' Passing -1 makes the indexed overload use the current subtype.
                 Return SubTriggerName(-1)
             End Get
         End Property
 
-        Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Dim sTrigger As String
                 Dim iTrig As Integer
@@ -141,7 +141,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public ReadOnly Property Version() As Double Implements EvTrig_BASE.Version
+        Public ReadOnly Property Version() As Double
             Get
                 Return 2.0
             End Get

@@ -3,7 +3,7 @@ Namespace Classes
 '''     Represents a Scheduler Event
 ''' </summary>
 <Serializable>
-Friend Class EventClass
+Public Class EventClass
 
     Public Sub New()
 

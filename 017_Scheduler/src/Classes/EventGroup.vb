@@ -219,7 +219,7 @@ Namespace Classes
     ' A negative group number is treated as group 0.
     If Trig.TriggerGroupID < 0 Then Trig.TriggerGroupID = 0
 
-    If Trig.TriggerType = Enums.TRIGGER_TYPE.TYPE_TIME Then
+    If Trig.TriggerType = TRIGGER_TYPE.TYPE_TIME Then
       ' always set seconds offset when adding, if it's a time type
       Dim tmp As Classes.EvTrig_TIME = Nothing
 
@@ -240,7 +240,7 @@ Namespace Classes
       ' The event reference is set before AddTrigRef so that the registered reference and the log
       ' message name this event.
       Trig.evRef = Me.mvarevRef
-      If Trig.TriggerType = Enums.TRIGGER_TYPE.TYPE_PLUGIN Then
+      If Trig.TriggerType = TRIGGER_TYPE.TYPE_PLUGIN Then
         Dim _trig_as_PlugTrig As EvTrig_PLUGIN = Nothing
 
         Try
@@ -297,7 +297,7 @@ Namespace Classes
         Next
       End If
       Global_Utils.SetConfigChangeEvent(ConfigChangeType.change_event, 0, mvarevRef, Delete_Add_Change.Change, "Event Trigger Added")
-      If Trig.TriggerType = Enums.TRIGGER_TYPE.TYPE_VOICE_REC Then
+      If Trig.TriggerType = TRIGGER_TYPE.TYPE_VOICE_REC Then
         ' Voice commands are rebuilt only when the added trigger is a voice-recognition trigger.
         gSpeech.CreateVoiceCommands()
       End If
@@ -329,10 +329,10 @@ Namespace Classes
     If Not atrig Is Nothing Then
 
       Select Case atrig.TriggerType
-        Case Enums.TRIGGER_TYPE.TYPE_COUNTER, Enums.TRIGGER_TYPE.TYPE_TIMER
+        Case TRIGGER_TYPE.TYPE_COUNTER, TRIGGER_TYPE.TYPE_TIMER
           ' nothing more to do for now.
 
-        Case Enums.TRIGGER_TYPE.TYPE_VOICE_REC
+        Case TRIGGER_TYPE.TYPE_VOICE_REC
           bCreateVoiceCommands = True
         Case Else
           ' nothing to do
@@ -340,7 +340,7 @@ Namespace Classes
       End Select
 
       ' handle the PLUG IN specific part.
-      If atrig.TriggerType = Enums.TRIGGER_TYPE.TYPE_PLUGIN Then
+      If atrig.TriggerType = TRIGGER_TYPE.TYPE_PLUGIN Then
 
         Dim PlugTrig As EvTrig_PLUGIN = Nothing
 
@@ -562,7 +562,7 @@ Namespace Classes
   ''' </summary>
   ''' <returns>Triggers of the given type.  Will return an empty list if there are no TrigType triggers present in the event.</returns>
   ''' <remarks>If the TrigType is undefined, then the list is empty anyway.</remarks>
-  Public Function GetAllOf(ByVal TrigType As Enums.TRIGGER_TYPE) As List(Of EvTrig_BASE)
+  Public Function GetAllOf(ByVal TrigType As TRIGGER_TYPE) As List(Of EvTrig_BASE)
     Dim AllTrigs() As EvTrig_BASE = GetAll()
     Dim ReturnTrigs As New List(Of EvTrig_BASE)
 

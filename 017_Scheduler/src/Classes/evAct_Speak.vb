@@ -52,7 +52,7 @@ Namespace Classes
         ''' Never returns Nothing. Assigning Nothing stores "".
         ''' </summary>
         <JsonIgnore()>
-        Public Property UIMessage() As String
+        Public Property UIMessage() As String Implements EvAct_BASE.UIMessage
             Get
                 If (mvarMessage Is Nothing) Then
                     mvarMessage = ""
@@ -125,7 +125,7 @@ Namespace Classes
 
         Public ReadOnly Property Action_Type() As ACTION_TYPE Implements EvAct_BASE.Action_Type
             Get
-                Action_Type = HomeSeerAPI.ACTION_TYPE.ACTION_SPEAK
+                Action_Type = ACTION_TYPE.ACTION_SPEAK
             End Get
         End Property
 
@@ -438,7 +438,7 @@ Namespace Classes
             ProcessPostUI = sError
         End Function
 
-        Public Function FormatUIBS() As String
+        Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
             Return FormatUI()
         End Function
 
@@ -561,7 +561,7 @@ Namespace Classes
         ''' Returns False when the event cannot be found or sending fails, and True otherwise.
         ''' Logging is suppressed when the event has EVNO_LOG set.
         ''' </summary>
-        Public Function Handle(Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Public Function Handle(Phone_Line As Integer) As Boolean
             Dim TempEvent As EventClass = Nothing
             Try
                 TempEvent = EventManager.GetEvent(evRef)

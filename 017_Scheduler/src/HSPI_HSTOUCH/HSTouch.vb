@@ -675,6 +675,18 @@ Namespace HSPI_HSTOUCH
         Public Sub VRChanged() Implements HomeSeerAPI.IFromSpeaker.VRChanged
 
         End Sub
+
+        Public Sub AudioPlayDone() Implements HomeSeerAPI.IFromSpeaker.AudioPlayDone
+
+        End Sub
+
+        Public Sub UpdateStatusLine(txt As String) Implements HomeSeerAPI.IFromSpeaker.UpdateStatusLine
+
+        End Sub
+
+        Public Sub WriteLog(txt As String) Implements HomeSeerAPI.IFromSpeaker.WriteLog
+            Global_Vars2.hsiface.WriteLog("HSTouch Server", txt)
+        End Sub
     End Class
 
 End Namespace

@@ -910,7 +910,7 @@ Namespace HSPI_HSTOUCH
         ''' Return Nothing on a value type yields its default: zero for integers and enums, False
         ''' for Boolean. The media members below behave the same way.
         ''' </summary>
-        Public ReadOnly Property State As player_state_values Implements IAllRemoteAPI.State
+        Public ReadOnly Property State As HomeSeerAPI.player_state_values Implements IAllRemoteAPI.State
             Get
                 Return Nothing
             End Get
