@@ -43,6 +43,9 @@ Public Class Service1
         ServicesToRun = New System.ServiceProcess.ServiceBase() {New Service1}
 
         System.ServiceProcess.ServiceBase.Run(ServicesToRun)
+        ' Run returns once the service has stopped (OnStop waited for the core's shutdown); the core's
+        ' own threads would keep the process alive, so it ends here.
+        End
     End Sub
 
     ' Required by the Component Designer
@@ -56,7 +59,7 @@ Public Class Service1
         '
         'Service1
         '
-        Me.ServiceName = "Service1"
+        Me.ServiceName = "TalteLix"
 
     End Sub
 

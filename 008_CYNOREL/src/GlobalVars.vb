@@ -1,4 +1,4 @@
-Module GlobalVars
+Public Module GlobalVars
     ''' <summary>
     ''' Module-wide, so every form shares one instance; Nothing until assigned.
     ''' </summary>

@@ -15,7 +15,7 @@ Partial Public NotInheritable Class HS_main1
     ''' System.Timers.Timer raises Elapsed on a thread-pool thread unless SynchronizingObject is
     ''' set, so its handlers must marshal to the UI thread before touching any control.
     ''' </summary>
-    Private WithEvents ServiceTimer As System.Timers.Timer
+    Private WithEvents ServiceTimer As New System.Timers.Timer
 
     ''' <summary>
     ''' Assigning a new SC_main detaches the Handles-clause handlers from the old instance and
@@ -27,6 +27,6 @@ Partial Public NotInheritable Class HS_main1
     ''' Unlike ServiceTimer, a Windows Forms timer raises Tick on the UI thread, so its handler can
     ''' update controls directly but blocks the window while it runs.
     ''' </summary>
-    Private WithEvents logtimer As System.Windows.Forms.Timer
+    Private WithEvents logtimer As New System.Windows.Forms.Timer
 
 End Class

@@ -14,10 +14,6 @@ Partial Public NotInheritable Class HS_main1
 	Implements Scheduler.IAdminMessageReceiver
 	Public EXEVersion As String = ""
 
-    Dim logtimer As New Windows.Forms.Timer
-
-    Private ServiceTimer As New Timers.Timer
-
 #Region "LogQ"
 	Private gLogName As String = ""
 	Private gLogMemEnabled As Boolean = True
@@ -257,7 +253,7 @@ Partial Public NotInheritable Class HS_main1
             InitStatusBar()
 
             ' The service check runs only on NT.
-            If IsNT() Then
+            If IsNT() OrElse ServiceAnswers() Then
                 gServiceInstalled = ServiceInstalled()
             Else
                 gServiceInstalled = False
@@ -642,8 +638,6 @@ Partial Public NotInheritable Class HS_main1
 #End Region
 
 #Region "UpdateStatusBar (2) "
-
-  Delegate Sub UpdateStatusBarDelegate(ByVal txt As String)
 
   Private Sub UpdateStatusBar(ByVal txt As String)
     If Me.InvokeRequired Then

@@ -373,13 +373,13 @@ asdf:
         Dim LogDirFlag As Boolean = False
 
         If Len(gLogName) = 0 Then
-            gLogName = Trim(GetINISetting("AutoHome", "Settings", "gLogName", "BRAVOBEX.LOG"))
+            gLogName = Trim(GetINISetting("Settings", "gLogName", "BRAVOBEX.LOG"))
             ' Only ah.log and bravobex.log are accepted, in any case. Any other name falls back to
             ' BravoBex.LOG, which is the same file as bravobex.log on Windows.
             If LCase(gLogName) <> "ah.log" And LCase(gLogName) <> "bravobex.log" Then gLogName = "BravoBex.LOG"
         End If
         ' The INI text is converted to Boolean, so the setting must read True or False.
-        LogDirFlag = Trim(GetINISetting("AutoHome", "Settings", "gLogDir", "False"))
+        LogDirFlag = Trim(GetINISetting("Settings", "gLogDir", "False"))
 
         If LogDirFlag Then
             If Not System.IO.Directory.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "Logs") Then
@@ -556,13 +556,13 @@ asdf:
 
     Private Function ServiceStatus() As String
         GetServiceRef()
-        If myService Is Nothing Then Return ""
+        If myService Is Nothing Then Return If(ServiceAnswers(), "Running", "")
         ServiceStatus = myService.Status.ToString
     End Function
 
     Private Function ServiceInstalled() As Boolean
         GetServiceRef()
-        If myService Is Nothing Then Return False
+        If myService Is Nothing Then Return ServiceAnswers()
         Return True
     End Function
 
@@ -626,7 +626,11 @@ asdf:
     Private Sub GetServiceRef()
         Dim hs As ServiceProcess.ServiceController
         Dim list As ServiceProcess.ServiceController()
-        list = ServiceProcess.ServiceController.GetServices()
+        Try
+            list = ServiceProcess.ServiceController.GetServices()
+        Catch ex As NotImplementedException
+            list = New ServiceProcess.ServiceController() {}
+        End Try
         For Each hs In list
             ' The service is matched by name without regard to case. myService is left as Nothing
             ' when no service matches.

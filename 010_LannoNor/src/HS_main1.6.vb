@@ -193,7 +193,7 @@ Partial Public NotInheritable Class HS_main1
 
     End Function
 
-    Public Sub LogMessage(ByVal msg As String)
+    Public Sub LogMessage(ByVal msg As String) Implements Scheduler.IAdminMessageReceiver.LogMessage
         gSC_main_LogEntry(msg)
     End Sub
 
@@ -300,9 +300,9 @@ Partial Public NotInheritable Class HS_main1
         If FileName <> "" Then
             ' FileName is relative to the config folder under the program folder. Without it,
             ' settings.ini there is used.
-            INI.INIFile = gEXEPath & "\config\" + FileName
+            INI.INIFile = gEXEPath & "\Config\" + FileName
         Else
-            INI.INIFile = gEXEPath & "\config\settings.ini"
+            INI.INIFile = gEXEPath & "\Config\settings.ini"
         End If
 
         DefaultValue = INI.GetFile(section, key)
@@ -330,9 +330,9 @@ Partial Public NotInheritable Class HS_main1
 
 
         If FileName <> "" Then
-            INI.INIFile = gEXEPath & "\config\" + FileName
+            INI.INIFile = gEXEPath & "\Config\" + FileName
         Else
-            INI.INIFile = gEXEPath & "\config\settings.ini"
+            INI.INIFile = gEXEPath & "\Config\settings.ini"
         End If
         INI.WriteFile(section, key, sVal)
 

@@ -72,7 +72,7 @@ Partial Public NotInheritable Class HS_main1
     ''' GetVersionExA is the ANSI entry point. The structure is passed ByRef, so its size field
     ''' must be set before the call. A zero return means the call failed.
     ''' </summary>
-    Private Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFOEX) As Integer
+    Private Declare Function Kernel32GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFOEX) As Integer
 
     Private myService As System.ServiceProcess.ServiceController
 

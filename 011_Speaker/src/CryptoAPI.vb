@@ -120,6 +120,19 @@ Module CryptoAPI
 		End Try
 		Return sDecrypted
 	End Function
+	''' <summary>
+	''' Encrypts data with a key made of Password followed by the two further key parts (the form
+	''' the core calls; its callers pass "" for both parts).
+	''' </summary>
+	Public Function EncryptData(ByVal data As String, ByVal Password As String, ByVal KeyPart2 As String, ByVal KeyPart3 As String) As String
+		Return EncryptData(data, Password & KeyPart2 & KeyPart3)
+	End Function
+	''' <summary>
+	''' Decrypts what the 4-argument EncryptData made with the same key parts; "" when it cannot.
+	''' </summary>
+	Public Function DecryptData(ByVal data As String, ByVal Password As String, ByVal KeyPart2 As String, ByVal KeyPart3 As String) As String
+		Return DecryptData(data, Password & KeyPart2 & KeyPart3)
+	End Function
 	Public Function GetCSPDetails() As String
 		Dim hProv As Integer
 		Dim sBuff As String
@@ -187,8 +200,8 @@ Module CryptoAPI
 		'Next, use Crypto Context handle to initialize encryption, and decryption.
 		
 		'First, attempt to create a new key container, then fall back to the existing one.
-		If CryptAcquireContext(hProv, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, CRYPT_NEWKEYSET) = 0 Then
-			If CryptAcquireContext(hProv, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, 0) = 0 Then
+		If AcquireContext(hProv, CRYPT_NEWKEYSET) = 0 Then
+			If AcquireContext(hProv, 0) = 0 Then
 				HandleError("Error during CryptAcquireContext for a new key container." & vbNewLine & "A container with this name probably already exists.")
 				EncryptDecrypt = ""
 				Exit Function
@@ -245,6 +258,20 @@ TidyUp:
 		
 	End Function
 	
+	''' <summary>
+	''' CryptAcquireContext; where the system has no such library (not Windows), that counts as the
+	''' call failing (0), so the callers' own failure path runs.
+	''' </summary>
+	Private Function AcquireContext(ByRef hProv As Integer, ByVal dwFlags As Integer) As Integer
+		Try
+			Return CryptAcquireContext(hProv, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, dwFlags)
+		Catch ex As DllNotFoundException
+			Return 0
+		Catch ex As EntryPointNotFoundException
+			Return 0
+		End Try
+	End Function
+
 	Private Sub HandleError(ByVal Error_Renamed As String)
 	End Sub
 	

@@ -168,7 +168,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
         Try
 
             sPath = System.Windows.Forms.Application.ExecutablePath
-            i = InStrRev(sPath, "\")
+            i = InStrRev(sPath, IO.Path.DirectorySeparatorChar)
             sPath = Mid(sPath, 1, i - 1)
 
             System.Threading.Thread.CurrentThread.Name = "Speaker Main"
@@ -191,14 +191,14 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 
             Try
                 If My.Computer.FileSystem.FileExists(sPath & "\NotifySkinPhone.bmp") Then
-                    taskbarNotifier1.SetBackgroundBitmap(New Bitmap(sPath & "\NotifySkinPhone.bmp"), Color.FromArgb(255, 0, 255))
+                    taskbarNotifier1.SetBackgroundBitmap(New Bitmap(FixPath(sPath & "\NotifySkinPhone.bmp")), Color.FromArgb(255, 0, 255))
                 Else
                     WriteLog("Error setting background bitmaps for speaker app tray balloons - check your installation: " & sPath & "\NotifySkinPhone.bmp does not exist")
                 End If
 
 
                 If My.Computer.FileSystem.FileExists(sPath & "\NotifyClose.bmp") Then
-                    taskbarNotifier1.SetCloseBitmap(New Bitmap(sPath & "\NotifyClose.bmp"), Color.FromArgb(255, 0, 255), New Point(205, 5))
+                    taskbarNotifier1.SetCloseBitmap(New Bitmap(FixPath(sPath & "\NotifyClose.bmp")), Color.FromArgb(255, 0, 255), New Point(205, 5))
                 Else
                     WriteLog("Error setting background bitmaps for speaker app tray balloons - check your installation: " & sPath & "\NotifyClose.bmp does not exist")
                 End If
@@ -420,7 +420,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
             End If
 
             Try
-                client = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint(svr, 10401), Me)
+                client = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint(svr, CInt(Val(gPortNumber))), Me)
 
             Catch ex As Exception
                 MsgBox("Error creating connection setup: " & ex.Message)
@@ -1151,12 +1151,12 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 
                 'Put sChunk into wave file
                 Try
-                    System.IO.File.WriteAllBytes(fname_full, System.Text.Encoding.Default.GetBytes(sChunk))
+                    System.IO.File.WriteAllBytes(fname_full, System.Text.Encoding.GetEncoding(1252).GetBytes(sChunk))
 
                 Catch ex As Exception
                     Try
                         fname_full = Replace(fname_full, ".", "1.")
-                        System.IO.File.WriteAllBytes(fname_full, System.Text.Encoding.Default.GetBytes(sChunk))
+                        System.IO.File.WriteAllBytes(fname_full, System.Text.Encoding.GetEncoding(1252).GetBytes(sChunk))
 
                     Catch ex2 As Exception
                         ThisForm.WriteLog("Error playing wave file: " & ex2.Message)

@@ -24,8 +24,22 @@ Public Class clsMP
 
     Private WithEvents mp1 As AxWMPLib.AxWindowsMediaPlayer
 
+    ''' <summary>
+    ''' The number of wave output devices; where the system has no winmm library, the call counts as
+    ''' failing and there are none, so the player keeps the default output.
+    ''' </summary>
+    Public Shared Function WaveOutDevs() As Integer
+        Try
+            Return waveOutGetNumDevs()
+        Catch ex As DllNotFoundException
+            Return 0
+        Catch ex As EntryPointNotFoundException
+            Return 0
+        End Try
+    End Function
+
     Private Sub SetSoundCard(ByVal SoundCard As String)
-        Dim numdevs As Integer = waveOutGetNumDevs()
+        Dim numdevs As Integer = WaveOutDevs()
         Dim x As Integer
         For x = 0 To numdevs - 1
             Dim wc As WAVEOUTCAPS

@@ -145,7 +145,7 @@ Module globals
 
             ' With no output devices the loop is skipped and an empty collection is returned.
             ' Nothing is returned only when an exception is caught.
-            i = waveOutGetNumDevs
+            i = clsMP.WaveOutDevs
 
             If i > 0 Then
                 Do

@@ -382,7 +382,7 @@ Public Class sapi
     Public Sub InitTTS()
         'initializes the speech object
         Try
-            gSP = Activator.CreateInstance(System.Type.GetTypeFromCLSID(New Guid("96749377-3391-11D2-9EE3-00C04F797396")))
+            gSP = New SpVoice
             TTSInitialized = True
         Catch ex As Exception
             MsgBox("Error initializing text-to-speech, probably not installed: " & ex.Message)
@@ -397,15 +397,15 @@ Public Class sapi
         Try
 
 
-            Recognizer_t = CType(Activator.CreateInstance(System.Type.GetTypeFromCLSID(New Guid("41B89B6B-9399-11D2-9623-00C04F8EE628"))), SpInprocRecognizer)
+            Recognizer_t = New SpInprocRecognizer
 
             Dim Category As SpObjectTokenCategory
-            Category = Activator.CreateInstance(System.Type.GetTypeFromCLSID(New Guid("A910187F-0C7A-45AC-92CC-59EDAFB77B53")))
+            Category = New SpObjectTokenCategory
             ' Audio input is the default token of the AudioInput category.
             Category.SetId("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Speech\AudioInput")
 
             Dim Obj As SpObjectToken
-            Obj = Activator.CreateInstance(System.Type.GetTypeFromCLSID(New Guid("EF411752-3736-4CB4-9C8C-8EF4CCB58EFE")))
+            Obj = New SpObjectToken
             Obj.SetId(Category.Default)
 
             Recognizer_t.AudioInput() = Obj

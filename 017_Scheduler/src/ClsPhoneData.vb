@@ -1,4 +1,4 @@
-Imports ADODB
+Imports System.Data
 Imports System.IO
 
 ''' <summary>
@@ -11,7 +11,7 @@ Public Class ClsPhoneData
     Public gExePath As String
     Public PhoneAppRef As PhoneApp = Nothing
 
-    Dim Rst As DataTable
+    Dim Rst As DataTable, Row As DataRow, Pos As Integer
     ''' <summary>
     ''' The seed is the seconds elapsed since midnight, rounded to an Integer, so it falls in 0 to
     ''' 86400. For example, 01:00:30 gives 3630. Two instances created within the same second get
@@ -32,21 +32,21 @@ Public Class ClsPhoneData
     ''' </summary>
     Sub SaveMailboxes()
 
-        Rst = New ADODB.Recordset
+        Rst = New DataTable("row")
         With Rst
-            .Fields.Append("attributes", DataTypeEnum.adBigInt)
-            .Fields.Append("cellphone_number", DataTypeEnum.adBSTR)
-            .Fields.Append("email_forward", DataTypeEnum.adBSTR)
-            .Fields.Append("greeting", DataTypeEnum.adBSTR)
-            .Fields.Append("notify_hi_water", DataTypeEnum.adBigInt)
-            .Fields.Append("number", DataTypeEnum.adBigInt)
-            .Fields.Append("pager_number", DataTypeEnum.adBSTR)
-            .Fields.Append("passcode", DataTypeEnum.adBSTR)
-            .Fields.Append("username", DataTypeEnum.adBSTR)
+            .Columns.Add("attributes", GetType(Long))
+            .Columns.Add("cellphone_number", GetType(String))
+            .Columns.Add("email_forward", GetType(String))
+            .Columns.Add("greeting", GetType(String))
+            .Columns.Add("notify_hi_water", GetType(Long))
+            .Columns.Add("number", GetType(Long))
+            .Columns.Add("pager_number", GetType(String))
+            .Columns.Add("passcode", GetType(String))
+            .Columns.Add("username", GetType(String))
 
-            .CursorType = CursorTypeEnum.adOpenStatic
-            .LockType = LockTypeEnum.adLockOptimistic
-            .Open()
+            ' .CursorType = CursorTypeEnum.adOpenStatic ' ADO cursor/lock/open: no DataTable equivalent
+            ' .LockType = LockTypeEnum.adLockOptimistic ' ADO cursor/lock/open: no DataTable equivalent
+            ' .Open() ' ADO cursor/lock/open: no DataTable equivalent
         End With
 
         Dim MB As clsMailbox
@@ -60,17 +60,17 @@ Public Class ClsPhoneData
             MsgCount += 1
 
             With Rst
-                .AddNew()
-                .Fields("attributes").Value = MB.attributes
-                .Fields("cellphone_number").Value = MB.cellphone_number
-                .Fields("email_forward").Value = MB.email_forward
-                .Fields("greeting").Value = MB.greeting
-                .Fields("notify_hi_water").Value = MB.notify_hi_water
-                .Fields("number").Value = MB.Number
-                .Fields("pager_number").Value = MB.pager_number
-                .Fields("passcode").Value = MB.passcode
-                .Fields("username").Value = MB.username
-                .update()
+                Row = .NewRow() : .Rows.Add(Row)
+                Row("attributes") = DbValue(MB.attributes)
+                Row("cellphone_number") = DbValue(MB.cellphone_number)
+                Row("email_forward") = DbValue(MB.email_forward)
+                Row("greeting") = DbValue(MB.greeting)
+                Row("notify_hi_water") = DbValue(MB.notify_hi_water)
+                Row("number") = DbValue(MB.Number)
+                Row("pager_number") = DbValue(MB.pager_number)
+                Row("passcode") = DbValue(MB.passcode)
+                Row("username") = DbValue(MB.username)
+                Row.EndEdit()
             End With
 
         Next
@@ -85,7 +85,7 @@ Public Class ClsPhoneData
                 ' to be removed before saving.
                 IO.File.Delete(gExePath & "\Data\HSPhone\mailboxes.xml")
             End If
-            Rst.Save(gExePath & "\Data\HSPhone\mailboxes.xml", PersistFormatEnum.adPersistXML)
+            Rst.WriteXml(gExePath & "\Data\HSPhone\mailboxes.xml", XmlWriteMode.WriteSchema)
         Else
             ' With zero mailboxes, the existing mailboxes.xml is backed up but left in place. The
             ' next load therefore reads the previous mailboxes back instead of an empty list.
@@ -95,23 +95,23 @@ Public Class ClsPhoneData
             End If
         End If
 
-        Rst.Close()
+        Rst.Dispose()
 
-        Rst = New ADODB.Recordset
+        Rst = New DataTable("row")
         With Rst
-            .Fields.Append("CIDNumber", DataTypeEnum.adBSTR)
-            .Fields.Append("CIDName", DataTypeEnum.adBSTR)
-            .Fields.Append("FileName", DataTypeEnum.adBSTR)
-            .Fields.Append("HasBeenRead", DataTypeEnum.adBoolean)
-            .Fields.Append("length", DataTypeEnum.adBigInt)
-            .Fields.Append("MailboxName", DataTypeEnum.adBSTR)
-            .Fields.Append("mdate", DataTypeEnum.adDate)
-            .Fields.Append("tag", DataTypeEnum.adInteger)
-            .Fields.Append("LineNum", DataTypeEnum.adInteger)
+            .Columns.Add("CIDNumber", GetType(String))
+            .Columns.Add("CIDName", GetType(String))
+            .Columns.Add("FileName", GetType(String))
+            .Columns.Add("HasBeenRead", GetType(Boolean))
+            .Columns.Add("length", GetType(Long))
+            .Columns.Add("MailboxName", GetType(String))
+            .Columns.Add("mdate", GetType(Date))
+            .Columns.Add("tag", GetType(Integer))
+            .Columns.Add("LineNum", GetType(Integer))
 
-            .CursorType = CursorTypeEnum.adOpenStatic
-            .LockType = LockTypeEnum.adLockOptimistic
-            .Open()
+            ' .CursorType = CursorTypeEnum.adOpenStatic ' ADO cursor/lock/open: no DataTable equivalent
+            ' .LockType = LockTypeEnum.adLockOptimistic ' ADO cursor/lock/open: no DataTable equivalent
+            ' .Open() ' ADO cursor/lock/open: no DataTable equivalent
         End With
 
         ' The counter is reset so the zero test below reflects messages only, not mailboxes.
@@ -123,17 +123,17 @@ Public Class ClsPhoneData
                 MsgCount += 1
 
                 With Rst
-                    .AddNew()
-                    .Fields("CIDNumber").Value = MF.CIDNumber
-                    .Fields("CIDName").Value = MF.CIDName
-                    .Fields("FileName").Value = MF.FileName
-                    .Fields("HasBeenRead").Value = MF.HasBeenRead
-                    .Fields("length").Value = MF.length
-                    .Fields("MailboxName").Value = MF.MailboxName
-                    .Fields("mdate").Value = MF.mdate
-                    .Fields("tag").Value = MF.tag
-                    .Fields("LineNum").Value = MF.LineNum
-                    .update()
+                    Row = .NewRow() : .Rows.Add(Row)
+                    Row("CIDNumber") = DbValue(MF.CIDNumber)
+                    Row("CIDName") = DbValue(MF.CIDName)
+                    Row("FileName") = DbValue(MF.FileName)
+                    Row("HasBeenRead") = DbValue(MF.HasBeenRead)
+                    Row("length") = DbValue(MF.length)
+                    Row("MailboxName") = DbValue(MF.MailboxName)
+                    Row("mdate") = DbValue(MF.mdate)
+                    Row("tag") = DbValue(MF.tag)
+                    Row("LineNum") = DbValue(MF.LineNum)
+                    Row.EndEdit()
                 End With
             Next
         Next
@@ -145,7 +145,7 @@ Public Class ClsPhoneData
                 IO.File.Delete(gExePath & "\Config\messages.xml")
             End If
 
-            Rst.Save(gExePath & "\Config\messages.xml", PersistFormatEnum.adPersistXML)
+            Rst.WriteXml(gExePath & "\Config\messages.xml", XmlWriteMode.WriteSchema)
         Else
             ' With zero messages, unlike mailboxes, messages.xml is backed up and then deleted.
             ' The next load sees no messages file.
@@ -156,7 +156,7 @@ Public Class ClsPhoneData
             End If
         End If
 
-        Rst.Close()
+        Rst.Dispose()
 
     End Sub
 
@@ -192,34 +192,34 @@ Public Class ClsPhoneData
             Exit Sub
         End If
 
-        Rst = New ADODB.Recordset
-        Rst.Open(gExePath & "\Data\HSPhone\mailboxes.xml")
+        Rst = New DataTable("row")
+        Rst.ReadXml(gExePath & "\Data\HSPhone\mailboxes.xml") : Pos = 0
 
         ' A Collection is 1-based, so removing index 1 until Count is 0 empties it.
         While PhoneApp.MailBoxes.Count > 0
             PhoneApp.MailBoxes.Remove(1)
         End While
 
-        Dim RecCount As Integer = Rst.RecordCount
+        Dim RecCount As Integer = Rst.Rows.Count
         For i = 1 To RecCount
             Dim M As New clsMailbox
-            M.attributes = Rst.Fields("attributes").Value
-            M.cellphone_number = Rst.Fields("cellphone_number").Value
-            M.email_forward = Rst.Fields("email_forward").Value
-            M.greeting = Rst.Fields("greeting").Value
-            M.notify_hi_water = Rst.Fields("notify_hi_water").Value
-            M.Number = Rst.Fields("number").Value
-            M.pager_number = Rst.Fields("pager_number").Value
-            M.passcode = Rst.Fields("passcode").Value
-            M.username = Rst.Fields("username").Value
+            M.attributes = Rst.Rows(Pos)("attributes")
+            M.cellphone_number = Rst.Rows(Pos)("cellphone_number")
+            M.email_forward = Rst.Rows(Pos)("email_forward")
+            M.greeting = Rst.Rows(Pos)("greeting")
+            M.notify_hi_water = Rst.Rows(Pos)("notify_hi_water")
+            M.Number = Rst.Rows(Pos)("number")
+            M.pager_number = Rst.Rows(Pos)("pager_number")
+            M.passcode = Rst.Rows(Pos)("passcode")
+            M.username = Rst.Rows(Pos)("username")
             M.messages = New Collection
             ' The key is the username. A record whose username is already present fails to Add and
             ' is silently dropped, so only the first of any duplicates is kept.
             PhoneApp.MailBoxes.Add(M, M.username)
-            Rst.MoveNext()
+            Pos += 1
         Next
 
-        Rst.Close()
+        Rst.Dispose()
 
         ' With no messages file, every mailbox keeps an empty message collection. This is the
         ' normal state after a save that found zero messages, because that save deletes the file.
@@ -227,21 +227,21 @@ Public Class ClsPhoneData
             Exit Sub
         End If
 
-        Rst = New ADODB.Recordset
-        Rst.Open(gExePath & "\Config\messages.xml")
+        Rst = New DataTable("row")
+        Rst.ReadXml(gExePath & "\Config\messages.xml") : Pos = 0
 
-        RecCount = Rst.RecordCount
+        RecCount = Rst.Rows.Count
         For i = 1 To RecCount
             Dim M As New clsMessageFile
-            M.CIDNumber = Rst.Fields("CIDNumber").Value
-            M.CIDName = Rst.Fields("CIDName").Value
-            M.FileName = Rst.Fields("FileName").Value
-            M.HasBeenRead = Rst.Fields("HasBeenRead").Value
-            M.length = Rst.Fields("length").Value
-            M.MailboxName = Rst.Fields("MailboxName").Value
-            M.mdate = Rst.Fields("mdate").Value
-            M.tag = Rst.Fields("tag").Value
-            M.LineNum = Rst.Fields("LineNum").Value
+            M.CIDNumber = Rst.Rows(Pos)("CIDNumber")
+            M.CIDName = Rst.Rows(Pos)("CIDName")
+            M.FileName = Rst.Rows(Pos)("FileName")
+            M.HasBeenRead = Rst.Rows(Pos)("HasBeenRead")
+            M.length = Rst.Rows(Pos)("length")
+            M.MailboxName = Rst.Rows(Pos)("MailboxName")
+            M.mdate = Rst.Rows(Pos)("mdate")
+            M.tag = Rst.Rows(Pos)("tag")
+            M.LineNum = Rst.Rows(Pos)("LineNum")
 
             Dim MB As clsMailbox = Nothing
             ' Err is cleared first so that an earlier skipped error cannot block this message from
@@ -256,10 +256,10 @@ Public Class ClsPhoneData
                 MB.messages.Add(M)
             End If
 
-            Rst.MoveNext()
+            Pos += 1
         Next
 
-        Rst.Close()
+        Rst.Dispose()
 
         Dim MB1 As clsMailbox
         Dim FoundOne As Boolean
@@ -285,137 +285,137 @@ Public Class ClsPhoneData
     ''' </summary>
     Sub SaveAddressBook()
 
-        Rst = New ADODB.Recordset
+        Rst = New DataTable("row")
         With Rst
-            .Fields.Append("announce_wav", DataTypeEnum.adBSTR)
-            .Fields.Append("announcement", DataTypeEnum.adBSTR)
-            .Fields.Append("business_phone", DataTypeEnum.adBSTR)
-            .Fields.Append("business_phone_2", DataTypeEnum.adBSTR)
-            .Fields.Append("cell_phone", DataTypeEnum.adBSTR)
-            .Fields.Append("cell_phone_2", DataTypeEnum.adBSTR)
-            .Fields.Append("cidflags", DataTypeEnum.adBigInt)
-            .Fields.Append("email_address", DataTypeEnum.adBSTR)
-            .Fields.Append("email_address_2", DataTypeEnum.adBSTR)
-            .Fields.Append("email_address_3", DataTypeEnum.adBSTR)
-            .Fields.Append("first", DataTypeEnum.adBSTR)
-            .Fields.Append("flags", DataTypeEnum.adBigInt)
-            .Fields.Append("home_phone", DataTypeEnum.adBSTR)
-            .Fields.Append("home_phone_2", DataTypeEnum.adBSTR)
-            .Fields.Append("fax_home", DataTypeEnum.adBSTR)
-            .Fields.Append("fax_work", DataTypeEnum.adBSTR)
-            .Fields.Append("last", DataTypeEnum.adBSTR)
-            .Fields.Append("company_name", DataTypeEnum.adBSTR)
-            .Fields.Append("pager_phone", DataTypeEnum.adBSTR)
-            .Fields.Append("pager_pin", DataTypeEnum.adBSTR)
-            .Fields.Append("custom1", DataTypeEnum.adBSTR)
-            .Fields.Append("custom2", DataTypeEnum.adBSTR)
-            .Fields.Append("answer_rings", DataTypeEnum.adBoolean)
-            .Fields.Append("answer_rings_count", DataTypeEnum.adBSTR)
-            .Fields.Append("cid_name", DataTypeEnum.adBSTR)
-            .Fields.Append("cid_group_category", DataTypeEnum.adBSTR)
-            .Fields.Append("profile", DataTypeEnum.adBSTR)
-            .Fields.Append("announce_local_wav", DataTypeEnum.adBSTR)
+            .Columns.Add("announce_wav", GetType(String))
+            .Columns.Add("announcement", GetType(String))
+            .Columns.Add("business_phone", GetType(String))
+            .Columns.Add("business_phone_2", GetType(String))
+            .Columns.Add("cell_phone", GetType(String))
+            .Columns.Add("cell_phone_2", GetType(String))
+            .Columns.Add("cidflags", GetType(Long))
+            .Columns.Add("email_address", GetType(String))
+            .Columns.Add("email_address_2", GetType(String))
+            .Columns.Add("email_address_3", GetType(String))
+            .Columns.Add("first", GetType(String))
+            .Columns.Add("flags", GetType(Long))
+            .Columns.Add("home_phone", GetType(String))
+            .Columns.Add("home_phone_2", GetType(String))
+            .Columns.Add("fax_home", GetType(String))
+            .Columns.Add("fax_work", GetType(String))
+            .Columns.Add("last", GetType(String))
+            .Columns.Add("company_name", GetType(String))
+            .Columns.Add("pager_phone", GetType(String))
+            .Columns.Add("pager_pin", GetType(String))
+            .Columns.Add("custom1", GetType(String))
+            .Columns.Add("custom2", GetType(String))
+            .Columns.Add("answer_rings", GetType(Boolean))
+            .Columns.Add("answer_rings_count", GetType(String))
+            .Columns.Add("cid_name", GetType(String))
+            .Columns.Add("cid_group_category", GetType(String))
+            .Columns.Add("profile", GetType(String))
+            .Columns.Add("announce_local_wav", GetType(String))
 
-            .Fields.Append("business_address_1", DataTypeEnum.adBSTR)
-            .Fields.Append("business_address_2", DataTypeEnum.adBSTR)
-            .Fields.Append("business_address_3", DataTypeEnum.adBSTR)
-            .Fields.Append("business_city", DataTypeEnum.adBSTR)
-            .Fields.Append("business_country", DataTypeEnum.adBSTR)
-            .Fields.Append("business_postal_code", DataTypeEnum.adBSTR)
-            .Fields.Append("business_state_province", DataTypeEnum.adBSTR)
-            .Fields.Append("home_address_1", DataTypeEnum.adBSTR)
-            .Fields.Append("home_address_2", DataTypeEnum.adBSTR)
-            .Fields.Append("home_address_3", DataTypeEnum.adBSTR)
-            .Fields.Append("home_city", DataTypeEnum.adBSTR)
-            .Fields.Append("home_country", DataTypeEnum.adBSTR)
-            .Fields.Append("home_postal_code", DataTypeEnum.adBSTR)
-            .Fields.Append("home_state_province", DataTypeEnum.adBSTR)
-            .Fields.Append("misc1", DataTypeEnum.adBSTR)
-            .Fields.Append("misc2", DataTypeEnum.adBSTR)
-            .Fields.Append("misc3", DataTypeEnum.adBSTR)
-            .Fields.Append("misc4", DataTypeEnum.adBSTR)
-            .Fields.Append("misc5", DataTypeEnum.adBSTR)
-            .Fields.Append("misc6", DataTypeEnum.adBSTR)
-            .Fields.Append("miscnum1", DataTypeEnum.adBigInt)
-            .Fields.Append("miscnum2", DataTypeEnum.adBigInt)
-            .Fields.Append("miscnum3", DataTypeEnum.adBigInt)
-            .Fields.Append("miscnum4", DataTypeEnum.adBigInt)
+            .Columns.Add("business_address_1", GetType(String))
+            .Columns.Add("business_address_2", GetType(String))
+            .Columns.Add("business_address_3", GetType(String))
+            .Columns.Add("business_city", GetType(String))
+            .Columns.Add("business_country", GetType(String))
+            .Columns.Add("business_postal_code", GetType(String))
+            .Columns.Add("business_state_province", GetType(String))
+            .Columns.Add("home_address_1", GetType(String))
+            .Columns.Add("home_address_2", GetType(String))
+            .Columns.Add("home_address_3", GetType(String))
+            .Columns.Add("home_city", GetType(String))
+            .Columns.Add("home_country", GetType(String))
+            .Columns.Add("home_postal_code", GetType(String))
+            .Columns.Add("home_state_province", GetType(String))
+            .Columns.Add("misc1", GetType(String))
+            .Columns.Add("misc2", GetType(String))
+            .Columns.Add("misc3", GetType(String))
+            .Columns.Add("misc4", GetType(String))
+            .Columns.Add("misc5", GetType(String))
+            .Columns.Add("misc6", GetType(String))
+            .Columns.Add("miscnum1", GetType(Long))
+            .Columns.Add("miscnum2", GetType(Long))
+            .Columns.Add("miscnum3", GetType(Long))
+            .Columns.Add("miscnum4", GetType(Long))
 
-            .Fields.Append("EnableRingPattern", DataTypeEnum.adBoolean)
-            .Fields.Append("RingOn", DataTypeEnum.adBSTR)
-            .Fields.Append("RingOff", DataTypeEnum.adBSTR)
-            .Fields.Append("RingDelay", DataTypeEnum.adBSTR)
-            .Fields.Append("LastCalled", DataTypeEnum.adDate)
+            .Columns.Add("EnableRingPattern", GetType(Boolean))
+            .Columns.Add("RingOn", GetType(String))
+            .Columns.Add("RingOff", GetType(String))
+            .Columns.Add("RingDelay", GetType(String))
+            .Columns.Add("LastCalled", GetType(Date))
 
-            .CursorType = CursorTypeEnum.adOpenStatic
-            .LockType = LockTypeEnum.adLockOptimistic
-            .Open()
+            ' .CursorType = CursorTypeEnum.adOpenStatic ' ADO cursor/lock/open: no DataTable equivalent
+            ' .LockType = LockTypeEnum.adLockOptimistic ' ADO cursor/lock/open: no DataTable equivalent
+            ' .Open() ' ADO cursor/lock/open: no DataTable equivalent
         End With
 
         Dim CC As clsContact
         For Each CC In PhoneApp.AddressBook
             With Rst
-                .AddNew()
-                .Fields("announce_wav").Value = CC.announce_wav
-                .Fields("announcement").Value = CC.announcement
-                .Fields("business_phone").Value = CC.business_phone
-                .Fields("cell_phone").Value = CC.cell_phone
-                .Fields("cidflags").Value = CC.cidflags
-                .Fields("email_address").Value = CC.email_address
-                .Fields("first").Value = CC.First
-                .Fields("flags").Value = CC.flags
-                .Fields("home_phone").Value = CC.home_phone
-                .Fields("last").Value = CC.Last
-                .Fields("pager_phone").Value = CC.pager_phone
-                .Fields("custom1").Value = CC.custom1
-                .Fields("custom2").Value = CC.custom2
-                .Fields("answer_rings").Value = CC.answer_rings
-                .Fields("answer_rings_count").Value = CC.answer_rings_count
-                .Fields("cid_name").Value = CC.cid_name
-                .Fields("profile").Value = CC.profile
-                .Fields("announce_local_wav").Value = CC.announce_local_wav
-                .Fields("EnableRingPattern").Value = CC.EnableRingPattern
-                .Fields("RingOn").Value = CC.RingOn
-                .Fields("RingOff").Value = CC.RingOff
-                .Fields("RingDelay").Value = CC.RingDelay
-                .Fields("business_phone_2").Value = CC.business_phone_2
-                .Fields("cell_phone_2").Value = CC.cell_phone_2
-                .Fields("email_address_2").Value = CC.email_address_2
-                .Fields("email_address_3").Value = CC.email_address_3
-                .Fields("home_phone_2").Value = CC.home_phone_2
-                .Fields("fax_home").Value = CC.fax_home
-                .Fields("fax_work").Value = CC.fax_work
-                .Fields("company_name").Value = CC.company_name
-                .Fields("pager_pin").Value = CC.pager_pin
-                .Fields("cid_group_category").Value = CC.cid_group_category
+                Row = .NewRow() : .Rows.Add(Row)
+                Row("announce_wav") = DbValue(CC.announce_wav)
+                Row("announcement") = DbValue(CC.announcement)
+                Row("business_phone") = DbValue(CC.business_phone)
+                Row("cell_phone") = DbValue(CC.cell_phone)
+                Row("cidflags") = DbValue(CC.cidflags)
+                Row("email_address") = DbValue(CC.email_address)
+                Row("first") = DbValue(CC.First)
+                Row("flags") = DbValue(CC.flags)
+                Row("home_phone") = DbValue(CC.home_phone)
+                Row("last") = DbValue(CC.Last)
+                Row("pager_phone") = DbValue(CC.pager_phone)
+                Row("custom1") = DbValue(CC.custom1)
+                Row("custom2") = DbValue(CC.custom2)
+                Row("answer_rings") = DbValue(CC.answer_rings)
+                Row("answer_rings_count") = DbValue(CC.answer_rings_count)
+                Row("cid_name") = DbValue(CC.cid_name)
+                Row("profile") = DbValue(CC.profile)
+                Row("announce_local_wav") = DbValue(CC.announce_local_wav)
+                Row("EnableRingPattern") = DbValue(CC.EnableRingPattern)
+                Row("RingOn") = DbValue(CC.RingOn)
+                Row("RingOff") = DbValue(CC.RingOff)
+                Row("RingDelay") = DbValue(CC.RingDelay)
+                Row("business_phone_2") = DbValue(CC.business_phone_2)
+                Row("cell_phone_2") = DbValue(CC.cell_phone_2)
+                Row("email_address_2") = DbValue(CC.email_address_2)
+                Row("email_address_3") = DbValue(CC.email_address_3)
+                Row("home_phone_2") = DbValue(CC.home_phone_2)
+                Row("fax_home") = DbValue(CC.fax_home)
+                Row("fax_work") = DbValue(CC.fax_work)
+                Row("company_name") = DbValue(CC.company_name)
+                Row("pager_pin") = DbValue(CC.pager_pin)
+                Row("cid_group_category") = DbValue(CC.cid_group_category)
 
-                .Fields("business_address_1").Value = CC.business_address_1
-                .Fields("business_address_2").Value = CC.business_address_2
-                .Fields("business_address_3").Value = CC.business_address_3
-                .Fields("business_city").Value = CC.business_city
-                .Fields("business_country").Value = CC.business_country
-                .Fields("business_postal_code").Value = CC.business_postal_code
-                .Fields("business_state_province").value = CC.business_state_province
-                .Fields("home_address_1").Value = CC.home_address_1
-                .Fields("home_address_2").Value = CC.home_address_2
-                .Fields("home_address_3").Value = CC.home_address_3
-                .Fields("home_city").Value = CC.home_city
-                .Fields("home_country").Value = CC.home_country
-                .Fields("home_postal_code").Value = CC.home_postal_code
-                .Fields("home_state_province").Value = CC.home_state_province
-                .Fields("misc1").Value = CC.Misc1
-                .Fields("misc2").Value = CC.Misc2
-                .Fields("misc3").Value = CC.Misc3
-                .Fields("misc4").Value = CC.Misc4
-                .Fields("misc5").Value = CC.Misc5
-                .Fields("misc6").Value = CC.Misc6
-                .Fields("miscnum1").Value = CC.MiscNum1
-                .Fields("miscnum2").Value = CC.MiscNum2
-                .Fields("miscnum3").Value = CC.MiscNum3
-                .Fields("miscnum4").Value = CC.MiscNum4
+                Row("business_address_1") = DbValue(CC.business_address_1)
+                Row("business_address_2") = DbValue(CC.business_address_2)
+                Row("business_address_3") = DbValue(CC.business_address_3)
+                Row("business_city") = DbValue(CC.business_city)
+                Row("business_country") = DbValue(CC.business_country)
+                Row("business_postal_code") = DbValue(CC.business_postal_code)
+                Row("business_state_province") = DbValue(CC.business_state_province)
+                Row("home_address_1") = DbValue(CC.home_address_1)
+                Row("home_address_2") = DbValue(CC.home_address_2)
+                Row("home_address_3") = DbValue(CC.home_address_3)
+                Row("home_city") = DbValue(CC.home_city)
+                Row("home_country") = DbValue(CC.home_country)
+                Row("home_postal_code") = DbValue(CC.home_postal_code)
+                Row("home_state_province") = DbValue(CC.home_state_province)
+                Row("misc1") = DbValue(CC.Misc1)
+                Row("misc2") = DbValue(CC.Misc2)
+                Row("misc3") = DbValue(CC.Misc3)
+                Row("misc4") = DbValue(CC.Misc4)
+                Row("misc5") = DbValue(CC.Misc5)
+                Row("misc6") = DbValue(CC.Misc6)
+                Row("miscnum1") = DbValue(CC.MiscNum1)
+                Row("miscnum2") = DbValue(CC.MiscNum2)
+                Row("miscnum3") = DbValue(CC.MiscNum3)
+                Row("miscnum4") = DbValue(CC.MiscNum4)
 
-                .Fields("LastCalled").Value = CC.LastCalled
-                .Update()
+                Row("LastCalled") = DbValue(CC.LastCalled)
+                Row.EndEdit()
             End With
         Next
 
@@ -431,8 +431,8 @@ Public Class ClsPhoneData
 
         ' The address book is saved even when it is empty, so an empty book replaces the previous
         ' file.
-        Rst.Save(gExePath & "\Data\HSPhone\addressbook.xml", PersistFormatEnum.adPersistXML)
-        Rst.Close()
+        Rst.WriteXml(gExePath & "\Data\HSPhone\addressbook.xml", XmlWriteMode.WriteSchema)
+        Rst.Dispose()
     End Sub
 
     ''' <summary>
@@ -469,74 +469,74 @@ Public Class ClsPhoneData
             Exit Sub
         End If
 
-        Rst = New ADODB.Recordset
-        Rst.Open(gExePath & "\Data\HSPhone\addressbook.xml")
+        Rst = New DataTable("row")
+        Rst.ReadXml(gExePath & "\Data\HSPhone\addressbook.xml") : Pos = 0
 
         While PhoneApp.AddressBook.Count > 0
             PhoneApp.AddressBook.Remove(1)
         End While
 
-        Dim RecCount As Integer = Rst.RecordCount
+        Dim RecCount As Integer = Rst.Rows.Count
         For i = 1 To RecCount
             Dim fmy As New clsContact
-            fmy.announce_local_wav = Rst.Fields("announce_local_wav").Value
-            fmy.announce_wav = Rst.Fields("announce_wav").Value
-            fmy.announcement = Rst.Fields("announcement").Value
-            fmy.business_phone = Rst.Fields("business_phone").Value
-            fmy.cell_phone = Rst.Fields("cell_phone").Value
-            fmy.cidflags = Rst.Fields("cidflags").Value
-            fmy.email_address = Rst.Fields("email_address").Value
-            fmy.First = Rst.Fields("first").Value
-            fmy.flags = Rst.Fields("flags").Value
-            fmy.home_phone = Rst.Fields("home_phone").Value
-            fmy.Last = Rst.Fields("last").Value
-            fmy.pager_phone = Rst.Fields("pager_phone").Value
-            fmy.answer_rings = Rst.Fields("answer_rings").Value
-            fmy.answer_rings_count = Rst.Fields("answer_rings_count").Value
-            fmy.cid_name = Rst.Fields("cid_name").Value
-            fmy.profile = Rst.Fields("profile").Value
-            fmy.EnableRingPattern = Rst.Fields("EnableRingPattern").Value
-            fmy.RingOn = Rst.Fields("RingOn").Value
-            fmy.RingOff = Rst.Fields("RingOff").Value
-            fmy.RingDelay = Rst.Fields("RingDelay").Value
-            fmy.custom1 = Rst.Fields("custom1").Value
-            fmy.custom2 = Rst.Fields("custom2").Value
-            fmy.business_phone_2 = Rst.Fields("business_phone_2").Value
-            fmy.cell_phone_2 = Rst.Fields("cell_phone_2").Value
-            fmy.email_address_2 = Rst.Fields("email_address_2").Value
-            fmy.email_address_3 = Rst.Fields("email_address_3").Value
-            fmy.home_phone_2 = Rst.Fields("home_phone_2").Value
-            fmy.fax_home = Rst.Fields("fax_home").Value
-            fmy.fax_work = Rst.Fields("fax_work").Value
-            fmy.company_name = Rst.Fields("company_name").Value
-            fmy.pager_pin = Rst.Fields("pager_pin").Value
-            fmy.cid_group_category = Rst.Fields("cid_group_category").Value
-            fmy.business_address_1 = Rst.Fields("business_address_1").Value
-            fmy.business_address_2 = Rst.Fields("business_address_2").Value
-            fmy.business_address_3 = Rst.Fields("business_address_3").Value
-            fmy.business_city = Rst.Fields("business_city").Value
-            fmy.business_country = Rst.Fields("business_country").Value
-            fmy.business_postal_code = Rst.Fields("business_postal_code").Value
-            fmy.business_state_province = Rst.Fields("business_state_province").Value
-            fmy.home_address_1 = Rst.Fields("home_address_1").Value
-            fmy.home_address_2 = Rst.Fields("home_address_2").Value
-            fmy.home_address_3 = Rst.Fields("home_address_3").Value
-            fmy.home_city = Rst.Fields("home_city").Value
-            fmy.home_country = Rst.Fields("home_country").Value
-            fmy.home_postal_code = Rst.Fields("home_postal_code").Value
-            fmy.home_state_province = Rst.Fields("home_state_province").Value
-            fmy.Misc1 = Rst.Fields("misc1").Value
-            fmy.Misc2 = Rst.Fields("misc2").Value
-            fmy.Misc3 = Rst.Fields("misc3").Value
-            fmy.Misc4 = Rst.Fields("misc4").Value
-            fmy.Misc5 = Rst.Fields("misc5").Value
-            fmy.Misc6 = Rst.Fields("misc6").Value
-            fmy.MiscNum1 = Rst.Fields("miscnum1").Value
-            fmy.MiscNum2 = Rst.Fields("miscnum2").Value
-            fmy.MiscNum3 = Rst.Fields("miscnum3").Value
-            fmy.MiscNum4 = Rst.Fields("miscnum4").Value
+            fmy.announce_local_wav = Rst.Rows(Pos)("announce_local_wav")
+            fmy.announce_wav = Rst.Rows(Pos)("announce_wav")
+            fmy.announcement = Rst.Rows(Pos)("announcement")
+            fmy.business_phone = Rst.Rows(Pos)("business_phone")
+            fmy.cell_phone = Rst.Rows(Pos)("cell_phone")
+            fmy.cidflags = Rst.Rows(Pos)("cidflags")
+            fmy.email_address = Rst.Rows(Pos)("email_address")
+            fmy.First = Rst.Rows(Pos)("first")
+            fmy.flags = Rst.Rows(Pos)("flags")
+            fmy.home_phone = Rst.Rows(Pos)("home_phone")
+            fmy.Last = Rst.Rows(Pos)("last")
+            fmy.pager_phone = Rst.Rows(Pos)("pager_phone")
+            fmy.answer_rings = Rst.Rows(Pos)("answer_rings")
+            fmy.answer_rings_count = Rst.Rows(Pos)("answer_rings_count")
+            fmy.cid_name = Rst.Rows(Pos)("cid_name")
+            fmy.profile = Rst.Rows(Pos)("profile")
+            fmy.EnableRingPattern = Rst.Rows(Pos)("EnableRingPattern")
+            fmy.RingOn = Rst.Rows(Pos)("RingOn")
+            fmy.RingOff = Rst.Rows(Pos)("RingOff")
+            fmy.RingDelay = Rst.Rows(Pos)("RingDelay")
+            fmy.custom1 = Rst.Rows(Pos)("custom1")
+            fmy.custom2 = Rst.Rows(Pos)("custom2")
+            fmy.business_phone_2 = Rst.Rows(Pos)("business_phone_2")
+            fmy.cell_phone_2 = Rst.Rows(Pos)("cell_phone_2")
+            fmy.email_address_2 = Rst.Rows(Pos)("email_address_2")
+            fmy.email_address_3 = Rst.Rows(Pos)("email_address_3")
+            fmy.home_phone_2 = Rst.Rows(Pos)("home_phone_2")
+            fmy.fax_home = Rst.Rows(Pos)("fax_home")
+            fmy.fax_work = Rst.Rows(Pos)("fax_work")
+            fmy.company_name = Rst.Rows(Pos)("company_name")
+            fmy.pager_pin = Rst.Rows(Pos)("pager_pin")
+            fmy.cid_group_category = Rst.Rows(Pos)("cid_group_category")
+            fmy.business_address_1 = Rst.Rows(Pos)("business_address_1")
+            fmy.business_address_2 = Rst.Rows(Pos)("business_address_2")
+            fmy.business_address_3 = Rst.Rows(Pos)("business_address_3")
+            fmy.business_city = Rst.Rows(Pos)("business_city")
+            fmy.business_country = Rst.Rows(Pos)("business_country")
+            fmy.business_postal_code = Rst.Rows(Pos)("business_postal_code")
+            fmy.business_state_province = Rst.Rows(Pos)("business_state_province")
+            fmy.home_address_1 = Rst.Rows(Pos)("home_address_1")
+            fmy.home_address_2 = Rst.Rows(Pos)("home_address_2")
+            fmy.home_address_3 = Rst.Rows(Pos)("home_address_3")
+            fmy.home_city = Rst.Rows(Pos)("home_city")
+            fmy.home_country = Rst.Rows(Pos)("home_country")
+            fmy.home_postal_code = Rst.Rows(Pos)("home_postal_code")
+            fmy.home_state_province = Rst.Rows(Pos)("home_state_province")
+            fmy.Misc1 = Rst.Rows(Pos)("misc1")
+            fmy.Misc2 = Rst.Rows(Pos)("misc2")
+            fmy.Misc3 = Rst.Rows(Pos)("misc3")
+            fmy.Misc4 = Rst.Rows(Pos)("misc4")
+            fmy.Misc5 = Rst.Rows(Pos)("misc5")
+            fmy.Misc6 = Rst.Rows(Pos)("misc6")
+            fmy.MiscNum1 = Rst.Rows(Pos)("miscnum1")
+            fmy.MiscNum2 = Rst.Rows(Pos)("miscnum2")
+            fmy.MiscNum3 = Rst.Rows(Pos)("miscnum3")
+            fmy.MiscNum4 = Rst.Rows(Pos)("miscnum4")
 
-            fmy.LastCalled = Rst.Fields("LastCalled").Value
+            fmy.LastCalled = Rst.Rows(Pos)("LastCalled")
 
             ' An entry with all three ring values at zero gets the defaults 3 on, 2 off, 10 delay.
             ' If any one of them is nonzero, all three are kept as stored.
@@ -549,10 +549,10 @@ Public Class ClsPhoneData
             ' from before a reload will not match the same contact.
             fmy.Ref = GenContactRef()
             PhoneApp.AddressBook.Add(fmy, "K" & fmy.Ref.ToString)
-            Rst.MoveNext()
+            Pos += 1
         Next
 
-        Rst.Close()
+        Rst.Dispose()
 
         Dim OOASet As Boolean = False
         Dim BadConfiguration As Boolean = False
@@ -672,4 +672,9 @@ TryAgain:
 
     End Function
 
+    ''' <summary>A field value for a DataRow: Nothing is stored as DBNull.</summary>
+    Private Shared Function DbValue(ByVal v As Object) As Object
+        If v Is Nothing Then Return DBNull.Value
+        Return v
+    End Function
 End Class

@@ -32,6 +32,10 @@ Friend Class ClsSerialPort
     Declare Auto Function CloseHandle Lib "kernel32.dll" Alias "CloseHandle" (ByVal hObject As IntPtr) As Boolean
 
     Public ReadBufferSize As Integer
+    ''' <summary>
+    ''' The framework's serial port that does the work (the kernel32 calls above exist on Windows only).
+    ''' </summary>
+    Private mPort As System.IO.Ports.SerialPort
 
 
     ''' <summary>
@@ -151,55 +155,24 @@ Friend Class ClsSerialPort
     End Sub
     ' Open the Serial Port
     Public Sub Open()
-        ' Open a handle to the specified com port.
-        hSerialPort = CreateFile("\\.\COM" & Port.ToString, GENERIC_READ Or GENERIC_WRITE, 0, IntPtr.Zero, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL, IntPtr.Zero)
-        ' PortName is set before the handle check, so it names the port even when opening throws.
-        PortName = "COM" & Port.ToString
-        ' CreateFile returns -1 (INVALID_HANDLE_VALUE) on failure. Share mode 0 asks for exclusive
-        ' access, so a port already held elsewhere fails here.
-        If hSerialPort.ToInt32 = -1 Then     ' If handle was not obtained...
-            Throw New CommException("Unable to obtain a handle to the COM port")
-        End If     ' If hSerialPort...
-        ' Get the current configuration of the serial communication port.
-        Success = GetCommState(hSerialPort, MyDCB)
-        ' The current DCB is read first so that fields not assigned below, such as the
-        ' flow-control bits, keep the driver's existing values.
-        If Not Success Then      ' Could not get the state of the port.
-            Throw New CommException("Unable to retrieve the current control settings")
-        End If     ' If Not Success
-        ' Assign user-selected options to the DCB fields.
-        MyDCB.BaudRate = Me.BaudRate
-        MyDCB.ByteSize = Me.DataBits
-        ' The enum values are already in Win32 numbering, so they go into the DCB bytes as they
-        ' are.
-        MyDCB.Parity = Me.Parity
-        MyDCB.StopBits = Me.StopBits
-        ' Reconfigure the serial communication port.
-        Success = SetCommState(hSerialPort, MyDCB)
-        If Not Success Then      'If the configuration could not be changed...
-            Throw New CommException("Unable to reconfigure COM port")
-        End If     '  If Success
-        ' Get the current time-out settings.
-        Success = GetCommTimeouts(hSerialPort, MyCommTimeouts)
-        ' The current time-outs are read first so that the whole structure is valid before the
-        ' five fields below are overwritten.
-        If Not Success Then    'If the current settings could not be retrieved...
-            Throw New CommException("Unable to retrieve current time-out settings")
-        End If    ' If Not Success
-        ' Assign user-selected options to the CommTimeouts fields.
-        MyCommTimeouts.ReadIntervalTimeout = Me.ReadIntervalTimeout
-        MyCommTimeouts.ReadTotalTimeoutConstant = Me.ReadTotalTimeoutConstant
-        MyCommTimeouts.ReadTotalTimeoutMultiplier = Me.ReadTotalTimeoutMultiplier
-        MyCommTimeouts.WriteTotalTimeoutConstant = Me.WriteTotalTimeoutConstant
-        MyCommTimeouts.WriteTotalTimeoutMultiplier = Me.WriteTotalTimeoutMultiplier
-        ' Set the new time-outs...
-        Success = SetCommTimeouts(hSerialPort, MyCommTimeouts)
-        If Not Success Then
-            'If the time-outs could not be reconfigured...
-            Throw New CommException("Unable to reconfigure the time-out settings")
-        End If    '  If Not Success
-        ' IsOpen becomes True only after all four API calls have succeeded. Any CommException
-        ' thrown earlier leaves it as it was.
+        ' COMn on Windows; elsewhere the n-th serial device, /dev/ttyS(n-1) (a USB stick or a
+        ' pseudo-terminal can be linked there).
+        If System.IO.Path.DirectorySeparatorChar = "\"c Then
+            PortName = "COM" & Port.ToString
+        Else
+            PortName = "/dev/ttyS" & (Port - 1).ToString
+        End If
+        Try
+            mPort = New System.IO.Ports.SerialPort(PortName, Me.BaudRate, CType(Me.Parity, System.IO.Ports.Parity), Me.DataBits, CType(IIf(Me.StopBits = StopBitsValues.TwoStopBits, System.IO.Ports.StopBits.Two, IIf(Me.StopBits = StopBitsValues.OneAndOneHalfStopBits, System.IO.Ports.StopBits.OnePointFive, System.IO.Ports.StopBits.One)), System.IO.Ports.StopBits))
+            ' A read returns what has arrived after ReadTotalTimeoutConstant ms at most (the
+            ' receive loop polls with 10 ms); 0 or less waits as long as it takes.
+            If Me.ReadTotalTimeoutConstant > 0 Then mPort.ReadTimeout = Me.ReadTotalTimeoutConstant
+            If Me.WriteTotalTimeoutConstant > 0 Then mPort.WriteTimeout = Me.WriteTotalTimeoutConstant
+            mPort.Open()
+        Catch ex As Exception
+            mPort = Nothing
+            Throw New CommException("Unable to open " & PortName & ": " & ex.Message)
+        End Try
         IsOpen = True
     End Sub
     Public Property DiscardNull() As Boolean
@@ -244,19 +217,13 @@ Friend Class ClsSerialPort
     End Sub
     Public Sub Write(ByRef data() As Byte, ByVal offset As Integer, ByVal count As Integer)
         ' Write to the Serial Port
-        Success = WriteFile(hSerialPort, data, count, BytesWritten, IntPtr.Zero)
-        If Not Success Then   'If Write failed...
-            Throw New CommException("Unable to write to COM port")
-        End If    '  If Not Success
+        If mPort Is Nothing Then Throw New CommException("Unable to write to COM port")
+        mPort.Write(data, offset, count)
     End Sub
     Public Sub Write(ByRef data() As Byte)
         ' Write to the Serial Port
-        Success = WriteFile(hSerialPort, data, data.Length, BytesWritten, IntPtr.Zero)
-        ' BytesWritten receives the count actually sent, but this method does not return it to the
-        ' caller.
-        If Not Success Then   'If Write failed...
-            Throw New CommException("Unable to write to COM port")
-        End If    '  If Not Success
+        If mPort Is Nothing Then Throw New CommException("Unable to write to COM port")
+        mPort.Write(data, 0, data.Length)
     End Sub
     ' *****************************************************************
     ' Read Function
@@ -266,7 +233,8 @@ Friend Class ClsSerialPort
             ' The buffer is sized to the request. For example, a request of 0 gives an empty
             ' array.
             ReDim RBuffer(bytes_to_read - 1)
-            Success = ReadFile(hSerialPort, RBuffer, bytes_to_read, RBytesRead, IntPtr.Zero)
+            RBytesRead = 0
+            If mPort IsNot Nothing AndAlso bytes_to_read > 0 Then RBytesRead = mPort.Read(RBuffer, 0, bytes_to_read)
             If (RBytesRead > 0) Then
                 ' The buffer is shrunk to the bytes actually read: asking for 10 and receiving 4
                 ' leaves RBuffer with 4 elements. When nothing arrives, it keeps the full
@@ -286,7 +254,8 @@ Friend Class ClsSerialPort
         ' Close the Serial Port
         Try
             ' Close the serial port.
-            Success = CloseHandle(hSerialPort)
+            If mPort IsNot Nothing Then mPort.Close()
+            IsOpen = False
         Catch ex As Exception
         End Try
     End Sub
@@ -304,11 +273,7 @@ Friend Class ClsSerialPort
     ''' </summary>
     Public WriteOnly Property RtsEnable() As Boolean
         Set(value As Boolean)
-            If value Then
-                EscapeCommFunction(hSerialPort.ToInt32, 3) '3 RTS on
-            Else
-                EscapeCommFunction(hSerialPort.ToInt32, 4) '4 RTS off
-            End If
+            If mPort IsNot Nothing Then mPort.RtsEnable = value
         End Set
     End Property
 
@@ -318,11 +283,7 @@ Friend Class ClsSerialPort
     ''' </summary>
     Public WriteOnly Property DtrEnable() As Boolean
         Set(value As Boolean)
-            If value Then
-                EscapeCommFunction(hSerialPort.ToInt32, 5) '5 DTR on
-            Else
-                EscapeCommFunction(hSerialPort.ToInt32, 6) '6 DTR off
-            End If
+            If mPort IsNot Nothing Then mPort.DtrEnable = value
         End Set
     End Property
 End Class

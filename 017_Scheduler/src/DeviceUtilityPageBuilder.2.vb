@@ -728,7 +728,7 @@ Partial Public Class DeviceUtilityPageBuilder
                                                 i += 1
                                             Loop
                                             newDev.HSName = tname
-                                            DV_Request(Classes.DeviceList_Request.Add_Device, newDev)
+                                            DV_Request(DeviceList_Request.Add_Device, newDev)
 
                                             AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.SaveDevice, newDev, 0)
                                             SetConfigChangeEvent(Classes.ConfigChangeType.change_device, 0, newDev.HSRef, Classes.Delete_Add_Change.Add, "Device Added")

@@ -100,6 +100,27 @@ Namespace EnergyMod
         End Function
 
         ''' <summary>
+        ''' The calculator with this name (case ignored), Nothing when there is none.
+        ''' </summary>
+        Public Function GetCalcByName(ByVal Name As String) As EnergyAPIModule.EnergyCalcData
+            If Name Is Nothing Then Return Nothing
+            SyncLock mvarCalculators
+                Return mvarCalculators.Find(Function(x) String.Equals(x.Name, Name.Trim, StringComparison.OrdinalIgnoreCase))
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' The calculator at this position (0 to CalcCount - 1, in the order they were defined),
+        ''' Nothing when there is none.
+        ''' </summary>
+        Public Function GetCalcByIndex(ByVal Index As Integer) As EnergyAPIModule.EnergyCalcData
+            SyncLock mvarCalculators
+                If Index < 0 OrElse Index >= mvarCalculators.Count Then Return Nothing
+                Return mvarCalculators(Index)
+            End SyncLock
+        End Function
+
+        ''' <summary>
         ''' The number of calculators defined on this device.
         ''' </summary>
         Public ReadOnly Property CalcCount() As Integer

@@ -462,6 +462,7 @@ Public Module Global_Enums
         GENERIC = 32768
     End Enum
 
+#If False Then ' Out of the build: ConfigChangeType and Delete_Add_Change are Classes.ConfigChangeType and Classes.Delete_Add_Change (Classes/EventEnums.vb), the names most callers use.
     Public Enum ConfigChangeType
         change_device = 0
         change_event = 1
@@ -473,6 +474,7 @@ Public Module Global_Enums
         Delete = 2
         Change = 3
     End Enum
+#End If
 
     Public Enum DBSaveWhat
         Everything = 0

@@ -16,6 +16,30 @@ Module Global_Lists
     ''' </summary>
     Public DeviceListSL As SortedList = SortedList.Synchronized(DeviceListSync)
     Public gInHomeSeer As New List(Of String)
+    ''' <summary>
+    ''' The Z-Wave scenes (clsZWScene) by scene name.
+    ''' </summary>
+    Public ZWaveScenesSL As SortedList = SortedList.Synchronized(New SortedList)
+    ''' <summary>
+    ''' The device types (DeviceType, 1-based) that the older device pages offer.
+    ''' </summary>
+    Public DeviceTypes As New Collection
+
+    ''' <summary>
+    ''' The events keyed "K" &amp; evRef, as the older callers read the event list: a snapshot of
+    ''' EventManager (the event store) taken at each read.
+    ''' </summary>
+    Public ReadOnly Property EventListSL As SortedList
+        Get
+            Dim l As New SortedList
+            If EventManager IsNot Nothing Then
+                For Each ev As EventClass In EventManager.GetEvents("All Groups", "All Types")
+                    If ev IsNot Nothing Then l("K" & ev.evRef.ToString) = ev
+                Next
+            End If
+            Return SortedList.Synchronized(l)
+        End Get
+    End Property
 #Region "EventList_Code"
 
     ''' <summary>

@@ -491,13 +491,14 @@ Partial Module Global_Utils
                     End If
                 End If
 
-                objProcessInfo.FileName = arg
+                ' The program writes paths with "\"; the system is given its own separator.
+                objProcessInfo.FileName = arg.Replace("\"c, IO.Path.DirectorySeparatorChar)
                 If Not params Is Nothing Then objProcessInfo.Arguments = params
 
                 If directory Is Nothing Then
-                    objProcessInfo.WorkingDirectory = FixPath(gExePath & "\scripts")
+                    objProcessInfo.WorkingDirectory = FixPath(gExePath & "\scripts").Replace("\"c, IO.Path.DirectorySeparatorChar)
                 Else
-                    objProcessInfo.WorkingDirectory = directory
+                    objProcessInfo.WorkingDirectory = directory.Replace("\"c, IO.Path.DirectorySeparatorChar)
                 End If
 
                 ps = Process.Start(objProcessInfo)

@@ -602,7 +602,7 @@ NextCheck:
             th = gPOPMail.PopThread
             If Not th Is Nothing Then TCheck.Add(th.Name, th)
 
-            th = Exec.gExecThread
+            th = ExecCommand.gExecThread
             If Not th Is Nothing Then TCheck.Add(th.Name, th)
 
             th = ThreadCheckThread

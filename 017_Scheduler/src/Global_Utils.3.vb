@@ -508,7 +508,7 @@ Partial Module Global_Utils
                 ret.Action_Count = ev.Actions.Count
                 If ev.Actions.Count > 0 Then
                     Dim ga() As EvAct_BASE = ev.Actions.GetAll
-                    For Each a In ga
+                    For Each a As EvAct_BASE In ga
                         ' A failure on one action drops only that action from the list.
                         Try
                             If a Is Nothing Then Continue For

@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.Drawing
 Imports System.Globalization
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -394,9 +393,9 @@ Partial Module Global_Utils
                 End Try
             End If
 
-            ' During startup entries are buffered here, and SetLogEvent is held back until
-            ' gStartingUp is cleared.
-            If gStartingUp Then gLogTempData = gLogTempData & sText
+            ' Entries are buffered here for the log file and the window (SC_main.FlushLog), and
+            ' SetLogEvent is held back until gStartingUp is cleared.
+            gLogTempData = gLogTempData & sText
 
             If gStartingUp = False And DoSetEvent = True Then SetLogEvent(Date.Now, mtype, DebugText, color, Pri, sFrom, ErrorCode)
 

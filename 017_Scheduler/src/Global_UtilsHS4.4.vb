@@ -103,7 +103,7 @@ Partial Module Global_UtilsHS4
     End Function
 
     Public Shared Function device_inc_pages() As Dictionary(Of String, WebPageDesc)
-      Return Web_Server.gRegDeviceIncLinks
+      Return gRegDeviceIncLinks
     End Function
 
     ''' <summary>

@@ -148,7 +148,7 @@ Partial Module Global_UtilsHS4
 
             Try
 
-                Dim culture As Globalization.DateTimeFormatInfo = Globalization.CultureInfo.CurrentCulture.DateTimeFormat
+                Dim culture As System.Globalization.DateTimeFormatInfo = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat
 
                 ' Reflection takes every DateTimeFormatInfo property whose name ends in "Pattern".
                 ' The accepted names therefore follow the framework's property list, not a fixed
@@ -182,7 +182,7 @@ Partial Module Global_UtilsHS4
 
             Try
 
-                Dim culture As Globalization.DateTimeFormatInfo = Globalization.CultureInfo.CurrentCulture.DateTimeFormat
+                Dim culture As System.Globalization.DateTimeFormatInfo = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat
 
                 For Each pi As Object In culture.GetType.GetProperties.Where(Function(P) P.Name.EndsWith("Pattern"))
 

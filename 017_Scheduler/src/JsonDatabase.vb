@@ -333,9 +333,12 @@ Class JsonDatabase
     End Sub
 
     Private Sub AddSaveToQueue(ByVal whatToDo As DBDoWhat)
-        If Not _dataEventTasks.Contains(whatToDo) Then
-            _dataEventTasks.Enqueue(whatToDo)
-        End If
+        InitializeQueue()
+        SyncLock _dataEventTasks
+            If Not _dataEventTasks.Contains(whatToDo) Then
+                _dataEventTasks.Enqueue(whatToDo)
+            End If
+        End SyncLock
     End Sub
 #End Region
 
@@ -433,8 +436,10 @@ Class JsonDatabase
                             End Try
                         End If
                     Loop
-                    copiedQueue = New Queue(Of DBDoWhat)(_dataEventTasks)
-                    _dataEventTasks.Clear()
+                    SyncLock _dataEventTasks
+                        copiedQueue = New Queue(Of DBDoWhat)(_dataEventTasks)
+                        _dataEventTasks.Clear()
+                    End SyncLock
                     If Not gInShutDown Then
                         DoDBConfigItem(DBDoWhat.SaveCounter, gConfigFilename, 0)
                         DoDBConfigItem(DBDoWhat.SaveTimer, gConfigFilename, 0)
@@ -470,6 +475,13 @@ Class JsonDatabase
             WriteMon("Error", $"Error while creating database directory : {ex.Message}", "", 0, "HomeSeer", 0, True)
             Return False
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Writes every file now, on the caller's thread (Database_Utils.SaveConfigDBReal).
+    ''' </summary>
+    Friend Function SaveNow() As Boolean
+        Return SaveEverything()
     End Function
 
     Private Function SaveEverything() As Boolean

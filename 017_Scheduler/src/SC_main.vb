@@ -482,6 +482,9 @@ Imports Scheduler.Classes
 
 
         gloading = True
+        ' Start-up: its log lines also go to Logs\Startup.log (the last start's kept as Previous_Startup.log).
+        gStartingUp = True
+        gStartupLog = True
 
         Thread.CurrentThread.Name = "Main"
 
@@ -638,6 +641,7 @@ Imports Scheduler.Classes
             End If
 
 
+            StartUp_OpenSettings()
             StartUp_StartResourceManager()
             StartUp_StartLogging()
             StartUp_VersionMessage(Local)
@@ -692,6 +696,11 @@ Imports Scheduler.Classes
                     If DYDNSUpdateIntervalChanged = True Then
                         DYDNSUpdateIntervalChanged = False
                         UpdateDYDNSTimerInterval()
+                    End If
+                    If gStartShutdown AndAlso Not gInShutDown Then
+                        ' A shutdown not asked for by the host (ShutDown) is announced to it first.
+                        If Not HostAskedShutdown Then RaiseEvent StartShutdown()
+                        ShutDownApp()
                     End If
                     If gInShutDown = False Then
                         If gSelectedZwaveInterface <> "None" Then
@@ -786,13 +795,14 @@ Imports Scheduler.Classes
 
     Private Sub StartUp_StartResourceManager()
         Try
-            RM = New System.Resources.ResourceManager("Scheduler.Resources", System.Reflection.Assembly.GetExecutingAssembly)
+            RM = New HSResCode(HSCulture)
         Catch ex As Exception
             WriteMon("Startup", "Error starting Resource Manager - messages may not display properly: " & ex.Message)
         End Try
     End Sub
 
     Private Sub StartUp_StartLogging()
+        StartUp_OpenLog()
         gLogThread = New Thread(AddressOf LogThread)
         gLogThread.Name = "(System)_" & Format(Date.Now, "dd-MMM-yyyy HH:mm:ss.ffff") & "_Logging"
         gLogThread.CurrentCulture = HSCulture
@@ -838,7 +848,7 @@ Imports Scheduler.Classes
 
     Private Sub StartUp_RunStartScript()
         Try
-            If Not clsRegister.GetRegistrationStatus("hslicensepro.lf") = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_UNREG Then
+            If Not clsRegister.GetRegistrationStatus("hslicensepro.lf") = clsRegister.REGISTRATION_MODES.REG_UNREG Then
 
 
                 'Run the startup script
@@ -898,7 +908,7 @@ Imports Scheduler.Classes
 
         Try
             ' Start trigger (event) checking thread
-            StartEventThread()
+            StartEventThreads()
         Catch ex As Exception
             WriteMon("Error", "Exception starting the Event Monitor Thread: " & ex.Message)
         End Try
@@ -906,6 +916,7 @@ Imports Scheduler.Classes
 
     Private Sub StartUp_SignalComplete()
         gloading = False
+        gStartingUp = False
         'Signal shutdown is ok to initiate....
         gWaitAppStartingComplete.Set()
     End Sub
@@ -970,8 +981,10 @@ Imports Scheduler.Classes
                 Do While Not ev.Finished
                     curevent = ev.GetNext
                     If Not curevent Is Nothing Then
-                        If (curevent.misc And (EXTRA_EVENTCONDITIONS.EC_SUNDOWN Or EXTRA_EVENTCONDITIONS.EC_SUNDAWN)) <> 0 Then
-                            SetSecOffset(curevent)
+                        If curevent.MiscCheck(evMISC.SECURITY) Then
+                            For Each trig As EvTrig_BASE In curevent.Triggers.GetAll
+                                If TypeOf trig Is EvTrig_TIME Then SetSecOffset(DirectCast(trig, EvTrig_TIME))
+                            Next
                         End If
                     End If
                 Loop
@@ -1028,7 +1041,7 @@ Imports Scheduler.Classes
         ' Z-Wave stuff
         Dim result As String = ""
         Try
-            result = gZwave.Init()
+            result = gZwave.Init(False)
         Catch ex As Exception
             WriteMon("Error", "Loading Z-Wave components: " & ex.Message)
         End Try
@@ -1102,9 +1115,9 @@ Imports Scheduler.Classes
             ghsp.gPhoneApp = gPhoneApp
             gPhoneApp.PreInit()
             clsRegister.InitLF("hsphone.lf")
-            Dim t_status As HomeSeerAPI.Enums.REGISTRATION_MODES
+            Dim t_status As clsRegister.REGISTRATION_MODES
             t_status = clsRegister.GetRegistrationStatus("hsphone.lf")
-            If t_status = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_REGISTERED Or t_status = HomeSeerAPI.Enums.REGISTRATION_MODES.REG_TRIAL Then
+            If t_status = clsRegister.REGISTRATION_MODES.REG_REGISTERED Or t_status = clsRegister.REGISTRATION_MODES.REG_TRIAL Then
                 Phone_Licensed = True
             Else
                 Phone_Licensed = False
@@ -1143,7 +1156,7 @@ Imports Scheduler.Classes
 
         WriteMon("Startup", "Settings Loaded.")
 
-        GetSunRise()
+        GetSunRiseSunSet()
         WriteMon("Startup", "Current sunrise/sunset values calculated.")
     End Sub
 
@@ -1256,35 +1269,35 @@ Imports Scheduler.Classes
             SaveConfigSetting("AutoHome", "Settings", "app_path", gExePath)
 
             If System.IO.Directory.Exists(gExePath & "\updates2") = False Then
-                System.IO.Directory.CreateDirectory(gExePath & "\Updates2")
+                System.IO.Directory.CreateDirectory(gExePath & "\updates2")
             End If
 
             If System.IO.Directory.Exists(gExePath & "\updates2\zips") = False Then
-                System.IO.Directory.CreateDirectory(gExePath & "\Updates2\Zips")
+                System.IO.Directory.CreateDirectory(gExePath & "\updates2\zips")
             End If
 
             If System.IO.Directory.Exists(gExePath & "\html\wave") = False Then
-                System.IO.Directory.CreateDirectory(gExePath & "\HTML\Wave")
+                System.IO.Directory.CreateDirectory(gExePath & "\html\wave")
             End If
             If System.IO.Directory.Exists(gExePath & "\wave") = False Then
-                System.IO.Directory.CreateDirectory(gExePath & "\Wave")
+                System.IO.Directory.CreateDirectory(gExePath & "\wave")
             End If
 
 
             If System.IO.Directory.Exists(gExePath & "\html\bin") = False Then
-                System.IO.Directory.CreateDirectory(gExePath & "\HTML\Bin")
+                System.IO.Directory.CreateDirectory(gExePath & "\html\bin")
             End If
 
-            System.IO.File.Copy(gExePath & "\scheduler.dll", gExePath & "\html\bin\scheduler.dll", True)
-            System.IO.File.Copy(gExePath & "\HS2util.dll", gExePath & "\html\bin\HS2util.dll", True)
-            System.IO.File.Copy(gExePath & "\interop.dll", gExePath & "\html\bin\interop.dll", True)
+            System.IO.File.Copy(gExePath & "\Scheduler.dll", gExePath & "\html\bin\Scheduler.dll", True)
+            If System.IO.File.Exists(gExePath & "\HS2util.dll") Then System.IO.File.Copy(gExePath & "\HS2util.dll", gExePath & "\html\bin\HS2util.dll", True)
+            If System.IO.File.Exists(gExePath & "\interop.dll") Then System.IO.File.Copy(gExePath & "\interop.dll", gExePath & "\html\bin\interop.dll", True)
 
 
             If System.IO.Directory.Exists(gExePath & "\config") = False Then
                 System.IO.Directory.CreateDirectory(gExePath & "\Config")
             End If
-            If System.IO.Directory.Exists(gExePath & "\Temp") = False Then
-                System.IO.Directory.CreateDirectory(gExePath & "\Temp")
+            If System.IO.Directory.Exists(gExePath & "\temp") = False Then
+                System.IO.Directory.CreateDirectory(gExePath & "\temp")
             Else
                 If Dir(gExePath & "\temp\url_temp*") <> "" Then
                     Kill(gExePath & "\temp\url_temp*")
@@ -1310,15 +1323,15 @@ Imports Scheduler.Classes
     Private Sub StartUp_CheckMoney()
         Try
             Select Case clsRegister.GetRegistrationStatus("hslicensepro.lf", True)
-                Case HomeSeerAPI.Enums.REGISTRATION_MODES.REG_UNREG
+                Case clsRegister.REGISTRATION_MODES.REG_UNREG
                     WriteMon("Warning", "This version of BravoBex is not registered and is currently disabled")
-                Case HomeSeerAPI.Enums.REGISTRATION_MODES.REG_TRIAL
+                Case clsRegister.REGISTRATION_MODES.REG_TRIAL
                     If clsRegister.DaysLeftOnTrial("hslicensepro.lf") > 7 Then
                         WriteMon("Startup", "This version of BravoBex is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial("hslicensepro.lf") & " days remaining.")
                     Else
                         WriteMon("Warning", "This version of BravoBex is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial("hslicensepro.lf") & " days remaining.")
                     End If
-                Case HomeSeerAPI.Enums.REGISTRATION_MODES.REG_REGISTERED
+                Case clsRegister.REGISTRATION_MODES.REG_REGISTERED
                     WriteMon("Startup", "This version of BravoBex is registered.")
                 Case Else
                     WriteMon("Error", "This version of BravoBex is not registered and is currently disabled")
@@ -1383,6 +1396,11 @@ Imports Scheduler.Classes
     End Sub
 
     Private Sub StartUp_StartSentryWatchdog()
+        Try
+            StartSentry()
+        Catch ex As Exception
+            WriteMon("Warning", "The HS2 Sentry could not be started: " & ex.Message)
+        End Try
     End Sub
 
     Private Sub StartSentry()
@@ -1700,8 +1718,11 @@ checkit:
 
 #End Region
 
+    Private HostAskedShutdown As Boolean
+
     Public Sub ShutDown()
-        gShutDownComplete = False
+        HostAskedShutdown = True
+        If Not gInShutDown Then gShutDownComplete = False
         gStartShutdown = True
     End Sub
 
@@ -1859,13 +1880,13 @@ skip_z_wave:
         'abort event thread
 
         Try
-            EventThread.Abort()
+            EventTriggerEvalThread.Abort()
             Dim i As Short
 
             i = 0
             Do While i < 2000
                 i += 1
-                If EventThread.ThreadState = System.Threading.ThreadState.Aborted Or EventThread.ThreadState = System.Threading.ThreadState.Stopped Then
+                If EventTriggerEvalThread.ThreadState = System.Threading.ThreadState.Aborted Or EventTriggerEvalThread.ThreadState = System.Threading.ThreadState.Stopped Then
                     Exit Do
                 End If
                 Application.DoEvents()
@@ -1979,6 +2000,7 @@ no_pop_thread:
             WriteMon("Shutdown", "-------------------------------------------------------------------")
             WriteMon("Shutdown", "             BravoBex Successfully Shut Down Now                   ")
             WriteMon("Shutdown", "-------------------------------------------------------------------")
+            If gLogSystem IsNot Nothing Then gLogSystem.ShutdownLogging()
         Catch ex As Exception
 
         End Try
@@ -2087,11 +2109,11 @@ no_pop_thread:
                         Case "speech"
                             WriteMon("Network", "Remote Speaker Client disconnected from " & hi.Address.ToString)
                             Try
-                                gSpeech.REMSpeech.RemoveHost(e.HostInformation.Uri)
+                                gSpeech.REMSpeech.RemoveHost(e.HostInformation.Uri, "")
                             Catch ex As Exception
 
                             End Try
-                            gSpeech.REMSpeech.SpeakDone() 'unblock admin process when quitting
+                            gSpeech.REMSpeech.SpeakDone(e.HostInformation.Uri, "") 'unblock admin process when quitting
                         Case "remote_admin"
                             WriteMon("Network", "Remote Admin client disconnected")
                     End Select

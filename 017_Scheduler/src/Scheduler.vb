@@ -169,6 +169,7 @@ Module Global_Vars2
 
     Friend gEventThreadsLock As New Object
     Friend gEventThreads As New SortedList
+    Friend SaveItemThread As System.Threading.Thread
     Friend gExePath As String = ""
     Friend myhs As New MYHS_Client
 
@@ -182,8 +183,8 @@ Module Global_Vars2
     Friend gBindIP As System.Net.IPAddress
     Friend gFTPError As String
     Friend Const MAX_SCRIPTS As Integer = 40
-    Friend gDebug As Integer
-    Friend hsiface As hsapplication
+    ' Friend gDebug As Integer ' declared in Global_Vars.vb (most callers read it as Global_Vars.gDebug)
+    ' Friend hsiface As hsapplication ' declared in Global_Vars.vb (most callers read it as Global_Vars.hsiface)
 
     Friend gSettingsINI As CiniFile
     Friend gCategories As New clsCategoryManager

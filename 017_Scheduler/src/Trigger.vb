@@ -80,6 +80,39 @@ Module Trigger
 	End Sub
 
     ''' <summary>
+    ''' The evaluator thread (StartEventThreads): takes the records that TriggerEvalEnqueue queues,
+    ''' the priority queue first and then one record of the normal queue at a time, and tests each
+    ''' with ProcessEventTriggerEvalItem. With both queues empty it waits for
+    ''' AREV_TriggerEvaluator_EV (at most a second, so a missed signal costs no more). It ends at
+    ''' shut-down; as a background thread it never holds the program open.
+    ''' </summary>
+    Private Sub EventTriggerEvalDequeueTh()
+        Dim item As clsEventTriggerEval_BASE = Nothing
+        Try
+            Thread.CurrentThread.IsBackground = True
+            Thread.CurrentThread.CurrentCulture = HSCulture
+        Catch ex As Exception
+        End Try
+        Do
+            Try
+                If gInShutDown Then Exit Do
+                item = Nothing
+                If gEventTriggerEvalPriorityQueue IsNot Nothing AndAlso gEventTriggerEvalPriorityQueue.TryDequeue(item) Then
+                    ProcessEventTriggerEvalItem(item)
+                ElseIf gEventTriggerEvalQueue IsNot Nothing AndAlso gEventTriggerEvalQueue.TryDequeue(item) Then
+                    ProcessEventTriggerEvalItem(item)
+                Else
+                    AREV_TriggerEvaluator_EV.WaitOne(1000)
+                End If
+            Catch ex As ThreadAbortException
+                Exit Do
+            Catch ex As Exception
+                WriteMon("Error", "In the event trigger evaluator: " & ex.Message)
+            End Try
+        Loop
+    End Sub
+
+    ''' <summary>
     ''' Tests one trigger record against every event that could match it. For most types an event is
     ''' skipped when it is disabled, during catch-up unless it is flagged INCLUDE_PF, or when
     ''' RetriggerChkOK refuses. Otherwise its main triggers of the record's type are tested, and the
@@ -392,9 +425,30 @@ Module Trigger
 
                     End If
 
-                ' A TYPE_TIMER record does nothing. Timer triggers are tested in the TYPE_TIME
-                ' pass below.
+                ' A TYPE_TIMER record (a timer action changed the timer) tests the timer triggers
+                ' on that timer at once; the TYPE_TIME pass below tests every timer trigger each
+                ' second.
                 Case TRIGGER_TYPE.TYPE_TIMER
+                    Dim tmEval As clsEventTriggerEval_TIMER = CType(TrigEval, clsEventTriggerEval_TIMER)
+                    Dim evlist As List(Of EventClass) = EventManager.GetEventsWithTrigger(TRIGGER_TYPE.TYPE_TIMER)
+                    If (evlist Is Nothing) Then Exit Sub
+                    For Each ev In evlist
+                        If ev Is Nothing Then Continue For
+                        If ev.MiscCheck(evMISC.DISABLED) Then Continue For
+                        If (gCatchingUp And (Not ev.MiscCheck(evMISC.INCLUDE_PF))) Then Continue For
+                        If Not ev.RetriggerChkOK(tmEval.TimeVal) Then Continue For
+                        Dim etA() As EvTrig_BASE = ev.Triggers.GetAllMains
+                        If etA Is Nothing Then Continue For
+                        For Each EBase As EvTrig_BASE In etA
+                            Dim tmT As EvTrig_TIMER = TryCast(EBase, EvTrig_TIMER)
+                            If tmT Is Nothing Then Continue For
+                            If Not String.Equals(tmT.TimerName.Trim, If(tmEval.TimerName, "").Trim, StringComparison.OrdinalIgnoreCase) Then Continue For
+                            If tmT.TriggerConfigured AndAlso tmT.TriggerTrue(tmEval.TimeVal) AndAlso TriggerEval_REMAINING(tmEval.TimeVal, ev, tmT.TriggerGroupID) Then
+                                EventEnqueue(ev, "Timer: " & tmT.TimerName, tmEval.TimeVal, tmEval.Host, tmEval.Phone_Line, tmEval.Voice_CMD)
+                                Exit For
+                            End If
+                        Next
+                    Next
                 Case TRIGGER_TYPE.TYPE_TIME
                     ' One TIME record per second runs four passes in order: time-of-day triggers,
                     ' recurring triggers, timer triggers, then device-value triggers flagged as
@@ -1731,13 +1785,13 @@ trigger_run:
 
         evgroup1 = Nothing
         Try
-            evgroup1 = EventManager.GetEvGroup("Delayed Event")
+            evgroup1 = EventManager.GetEvGroup("Delayed Actions")
         Catch ex As Exception
             evgroup1 = Nothing
         End Try
         If evgroup1 Is Nothing Then
             evgroup1 = New Classes.EventGroup
-            evgroup1.Group = "Delayed Event"
+            evgroup1.Group = "Delayed Actions"
             evgroup1.Ref = EventManager.GetUniqueEvGroupID
         End If
 
@@ -1827,6 +1881,8 @@ trigger_run:
         'HandleTimeChange watches for changes to certain elements that are triggers 
 
         TriggerEvalEnqueue(New clsEventTriggerEval_TIME With {.TimeVal = timeval}, False)
+        ' Date/day triggers used as the main trigger are tested once a day, at midnight.
+        If timeval.TimeOfDay = TimeSpan.Zero Then TriggerEvalEnqueue(New clsEventTriggerEval_DATE_DAY With {.TimeVal = timeval}, False)
         EventManager.UpdateTimerDevices()
 
         Dim ev As EventClass = Nothing

@@ -24,7 +24,7 @@ Partial Module VR_Utilities
         Dim check_for_device As Boolean = False
         Dim Dim_Label As String = ""
 
-        Dim de As Classes.clsDeviceEnumeration
+        Dim de As clsDeviceEnumeration
         Dim readingTime As Boolean = False
 
         Dim cmdType As String

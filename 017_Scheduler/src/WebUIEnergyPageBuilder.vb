@@ -1163,7 +1163,7 @@ Public Class WebUIEnergyPageBuilder
         Dim sValue As String = ""
         Dim sCount As String = ""
         Dim statsList As New List(Of AlvoTra.EnergyDatabase.eGraphStat)
-        Dim sCurrency As String = New System.Globalization.CultureInfo(Globalization.CultureInfo.CurrentCulture.Name).NumberFormat.CurrencySymbol
+        Dim sCurrency As String = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name).NumberFormat.CurrencySymbol
 
         ' Each row has three cells: title, usage, and cost prefixed with the currency symbol.
         sFormat = "" &
@@ -1339,7 +1339,7 @@ Public Class WebUIEnergyPageBuilder
         Dim sb As New StringBuilder
         Dim StatDiv As String = "GraphStats"
         Dim stats As New SortedList(Of System.Enum, String)
-        Dim sCurrency As String = New System.Globalization.CultureInfo(Globalization.CultureInfo.CurrentCulture.Name).NumberFormat.CurrencySymbol
+        Dim sCurrency As String = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name).NumberFormat.CurrencySymbol
 
         sb.Append(HTML_StartTable())
         sb.Append(HTML_StartRow)
@@ -2130,7 +2130,7 @@ Public Class WebUIEnergyPageBuilder
         Dim tempSpan As TimeSpan
         Dim LineColors(3) As Color
         Dim ColorIndex As Integer = 0
-        Dim cult As New System.Globalization.CultureInfo(Globalization.CultureInfo.CurrentCulture.Name)
+        Dim cult As New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name)
         Dim sDatePattern As String = cult.DateTimeFormat.ShortDatePattern
         Dim sDateSeparator As String = cult.DateTimeFormat.DateSeparator
         Dim sTimePattern As String = cult.DateTimeFormat.LongTimePattern

@@ -33,7 +33,7 @@ Partial Class Web_Server
         If String.IsNullOrEmpty(sdata) Then
             sdata = ""
         End If
-        If (Global_Vars2.gDebug And 512) = 512 Then
+        If (Global_Vars.gDebug And 512) = 512 Then
             Global_Utils.fDEBUG_TRACE("Enter ServerRead (Index: " & state.index.ToString & ", Len=" & sdata.Length.ToString & ")")
         End If
         If state.index = state.PreIndex Then
@@ -64,7 +64,7 @@ Partial Class Web_Server
                     track = Add_Check_IP(ripa)
                     If Not track Is Nothing Then
                         If track.Status = IPAddressTrack.IPAT_Status.Block Then
-                            If (Global_Vars2.gDebug And 512) = 512 Then
+                            If (Global_Vars.gDebug And 512) = 512 Then
                                 Global_Utils.fDEBUG_SERVER("Read: Blocking IP " & ripa.ToString)
                             End If
                             state.workSocket.Close()
@@ -76,7 +76,7 @@ Partial Class Web_Server
         End If
 
         localpage = False
-        If (Global_Vars2.gDebug And 512) = 512 Then
+        If (Global_Vars.gDebug And 512) = 512 Then
             Global_Utils.fDEBUG_SERVER("  ")
             Global_Utils.fDEBUG_SERVER("=========================================================")
             Global_Utils.fDEBUG_SERVER("Read Start: Data Arrival #" & state.index.ToString)
@@ -85,13 +85,13 @@ Partial Class Web_Server
             Global_Utils.fDEBUG_SERVER("Read Start: Data (Up to 50)=" & IIf(sdata.Length > 50, Left(sdata, 50), sdata))
             Global_Utils.fDEBUG_SERVER("=========================================================")
         End If
-        If (Global_Vars2.gDebug And 512) = 512 Then
+        If (Global_Vars.gDebug And 512) = 512 Then
             Global_Utils.fDEBUG_SERVER("Read: Getting headers.")
         End If
         PostHeadLen = 0
         ServerRead_GetHeaders(state, DoPost, post_data, sdata, PostHeadLen, x)
         If state.hdrs.Count <= 1 Then
-            If (Global_Vars2.gDebug And 512) = 512 Then
+            If (Global_Vars.gDebug And 512) = 512 Then
                 Global_Utils.fDEBUG_TRACE("Exit  ServerRead(1)")
                 Global_Utils.fDEBUG_SERVER("------------------")
                 Global_Utils.fDEBUG_SERVER("  Read: EXIT (1)")
@@ -104,7 +104,7 @@ Partial Class Web_Server
 
         If i.ToUpper.StartsWith("GET") Or i.ToUpper.StartsWith("HEAD") Then
             If DoPost = False Then
-                If (Global_Vars2.gDebug And 512) = 512 Then
+                If (Global_Vars.gDebug And 512) = 512 Then
                     Global_Utils.fDEBUG_TRACE("Exit  ServerRead(2)")
                     Global_Utils.fDEBUG_SERVER("------------------")
                     Global_Utils.fDEBUG_SERVER("  Read: EXIT (2)")
@@ -113,7 +113,7 @@ Partial Class Web_Server
                 Exit Sub
             End If
         ElseIf i.ToUpper.StartsWith("OPTIONS") Then
-            If (Global_Vars2.gDebug And 512) = 512 Then
+            If (Global_Vars.gDebug And 512) = 512 Then
                 Global_Utils.fDEBUG_TRACE("Exit  ServerRead(3)")
                 Global_Utils.fDEBUG_SERVER("------------------")
                 Global_Utils.fDEBUG_SERVER("  Read: EXIT (3)")
@@ -121,7 +121,7 @@ Partial Class Web_Server
             End If
             Exit Sub
         ElseIf i.ToUpper.StartsWith("POST") Then
-            If (Global_Vars2.gDebug And 512) = 512 Then
+            If (Global_Vars.gDebug And 512) = 512 Then
                 Global_Utils.fDEBUG_SERVER("Found POST")
             End If
             pos = InStr(1, i, "/")
@@ -134,7 +134,7 @@ Partial Class Web_Server
                 End If
             End If
             If post_data = "" Then
-                If (Global_Vars2.gDebug And 512) = 512 Then
+                If (Global_Vars.gDebug And 512) = 512 Then
                     Global_Utils.fDEBUG_SERVER("Read: (POST) Exiting due to no more data.")
                     Global_Utils.fDEBUG_TRACE("Exit  ServerRead(4)")
                     Global_Utils.fDEBUG_SERVER("------------------")
@@ -144,7 +144,7 @@ Partial Class Web_Server
                 Exit Sub
             End If
         End If
-        If (Global_Vars2.gDebug And 512) = 512 Then
+        If (Global_Vars.gDebug And 512) = 512 Then
             Global_Utils.fDEBUG_SERVER("Checking if local IP address")
         End If
         If state.MYHSClientID = 0 Then
@@ -156,12 +156,12 @@ Partial Class Web_Server
         g = state.hdrs(1).ToString.ToUpper
 
         If g.Contains("GET / HTTP") And gStartWithCustom And (gCustomPageFile1.Trim <> "") And (gCustomPassword = False) Then
-            If (Global_Vars2.gDebug And 512) = 512 Then
+            If (Global_Vars.gDebug And 512) = 512 Then
                 Global_Utils.fDEBUG_SERVER("Authorized by Custom Start Page No Password")
             End If
             NeedToLogIn = True
         ElseIf g.Contains(".WML HTTP") Then
-            If (Global_Vars2.gDebug And 512) = 512 Then
+            If (Global_Vars.gDebug And 512) = 512 Then
                 Global_Utils.fDEBUG_SERVER("Authorized by WML")
             End If
             NeedToLogIn = True
@@ -252,18 +252,18 @@ Partial Class Web_Server
                             PostHeadLen = state.boundary.Length * arlen.Length
                         End If
                     End If
-                    If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->POST " & i & ", HeadLen (Old)=" & OldHeadLen.ToString & ", (New)=" & PostHeadLen.ToString)
+                    If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->POST " & i & ", HeadLen (Old)=" & OldHeadLen.ToString & ", (New)=" & PostHeadLen.ToString)
                 End If
-                If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->POST " & i & ", Just Received: " & post_data.Length.ToString & ", Current Total: " & state.post_data.Length.ToString & ", Expected Total: " & state.post_len.ToString & ", New Method=" & state.TotalBytes.ToString)
+                If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->POST " & i & ", Just Received: " & post_data.Length.ToString & ", Current Total: " & state.post_data.Length.ToString & ", Expected Total: " & state.post_len.ToString & ", New Method=" & state.TotalBytes.ToString)
                 If state.post_array_length >= state.post_len Or (hasboundary = True AndAlso state.TotalBytes >= state.post_len) Then
-                    If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Read: (POST) POST_END")
+                    If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Read: (POST) POST_END")
                     pData = i.Split(" ")
                     Dim r As String = pData(1)
                     ts = False
                     If NeedToLogIn = True Then
                         ts = True
                     Else
-                        If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Not Authorized - getting login(1)")
+                        If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Not Authorized - getting login(1)")
                         g = "HTTP/1.0 401 " & vbCrLf & "WWW-Authenticate: Basic realm=" & Chr(34) & "HomeSeer" & gLcnt.ToString & Chr(34) & vbCrLf & vbCrLf
                         state.DevBookmark = 0
                         Send(state, g)
@@ -276,18 +276,18 @@ Partial Class Web_Server
                     End If
                     state.post_data.Length = 0
                     state.post_len = 999999
-                    If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Read: (POST) POST_ACTION_DONE")
+                    If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Read: (POST) POST_ACTION_DONE")
                 End If
             Else
-                If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->POST " & i)
+                If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->POST " & i)
             End If
         ElseIf gWebPostOnly = True Then
             state.workSocket.Shutdown(Net.Sockets.SocketShutdown.Both)
             state.workSocket.Close()
-            If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("POST only exit")
+            If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("POST only exit")
         Else
             If Not NeedToLogIn Then
-                If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Not Authorized - getting login(2)")
+                If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Not Authorized - getting login(2)")
                 h = "HTTP/1.0 401 " & vbCrLf & "WWW-Authenticate: Basic realm=" & Chr(34) & "HomeSeer" & gLcnt.ToString & Chr(34) & vbCrLf & vbCrLf
                 state.DevBookmark = 0
                 Send(state, h)
@@ -295,7 +295,7 @@ Partial Class Web_Server
             End If
             i = state.hdrs(1).ToString
             If i.Contains("HEAD") Then
-                If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->HEAD " & i)
+                If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->HEAD " & i)
                 pos = InStr(1, i, " ")
                 pos2 = InStr(pos + 1, i, " ")
                 g = Mid(i, pos, pos2 - pos).Trim
@@ -306,11 +306,11 @@ Partial Class Web_Server
                     state.workSocket.Shutdown(Net.Sockets.SocketShutdown.Both)
                     state.workSocket.Close()
                 End If
-                If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Not PUT or GET exit")
+                If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Not PUT or GET exit")
             Else
                 Dim tss As String = "" ' this can contain a file extension if it is not a gif or html ie: css or vbs
                 Dim QueryString As String = ""
-                If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->GET " & i)
+                If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->GET " & i)
                 pos = InStr(1, i, "?")
                 state.lPairs = 0
                 If pos <> 0 Then
@@ -340,7 +340,7 @@ Partial Class Web_Server
                 If (tss = ".JS") Or (tss = ".CSS") Or (tss = ".PNG") Or (tss = ".GIF") Or (tss = ".ICO") Or (tss = ".JPG") Or (tss = ".SVG") Then
 
                     TCPSendFile(state, g, False, False)
-                    If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Sending js document exit.")
+                    If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Sending js document exit.")
                 ElseIf gDisplayRegistrationPage Then
                     gDisplayRegistrationPage = False
                     state.redirect = "/register.html?page=userinfo"
@@ -358,11 +358,11 @@ Partial Class Web_Server
                         ' if NeedToLogin = 0 then user did not provide correct Username and Password 
                         g = PageError(RM.GS("UnAuthorized"), "#FF0000", RM.GS("You_must_provide"))
                         tcp_start_send(state, g, True)
-                        If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("NOT Authorized exit")
+                        If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("NOT Authorized exit")
                     ElseIf Not passpage Then
                         g = PageError(RM.GS("UnAuthorized"), "#FF0000", "Secondary authorization denies access to this site.(2)")
                         tcp_start_send(state, g, True)
-                        If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("NOT Secondary Authorized exit")
+                        If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("NOT Secondary Authorized exit")
                     Else
                         ' built in site pages
                         If NeedToLogIn = True And g = "/login" Then g = "/"
@@ -372,21 +372,21 @@ Partial Class Web_Server
                                 If gCustomPageFile1.ToLower.Contains(".aspx") Then
                                     Dim qpos As Integer = InStr(gCustomPageFile1, "?")
                                     If qpos > 0 Then QueryString = Mid(gCustomPageFile1, qpos + 1)
-                                    If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_aspnet for custom web page 1")
+                                    If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_aspnet for custom web page 1")
                                     handle_aspnet(state, "/" & gCustomPageFile1, QueryString, "GET")
                                 ElseIf gCustomPageFile1.ToLower.Contains(".vbs") Or gCustomPageFile1.ToLower.Contains(".asp") Or gCustomPageFile1.ToLower.Contains(".vbh") Or gCustomPageFile1.ToLower.Contains(".vben") Or gCustomPageFile1.ToLower.Contains(".ash") Then
-                                    If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_script for custom web page 1")
+                                    If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_script for custom web page 1")
                                     handle_script(state, "/" & gCustomPageFile1, True)
                                 Else
-                                    If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Sending custom web page 1")
+                                    If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Sending custom web page 1")
                                     TCPSendFile(state, "\" & gCustomPageFile1, False, False)
                                 End If
                             Else
-                                If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Returning status page.")
+                                If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Returning status page.")
                                 g = "/devices.html"
                             End If
                         End If
-                        If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->get page " & g)
+                        If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("tcpserver_Read->get page " & g)
                         gPageViews = gPageViews + 1
 
                         Dim handled As Boolean
@@ -397,27 +397,27 @@ Partial Class Web_Server
                         End If
                         If handled Then Exit Sub
 
-                        If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Checking Registered Links")
+                        If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Checking Registered Links")
                         ServerRead_Handle_Registered_Links(state, handled, g)
                         If handled Then Exit Sub
 
                         If (tss = ".HTM") Or (tss = ".HTML") Then
                             TCPSendFile(state, g, False, False)
                             gPageViews = gPageViews + 1
-                            If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Sending HTM document exit.")
+                            If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Sending HTM document exit.")
                         ElseIf (tss = ".VBS") Or (tss = ".VBH") Then
-                            If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_script for VBS or VBH script - exit.")
+                            If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_script for VBS or VBH script - exit.")
                             handle_script(state, g, True)
                         ElseIf (tss = ".ASP") Or (tss = ".ASH") Then
                             gPageViews = gPageViews + 1
-                            If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_script for ASP or ASH script - exit.")
+                            If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_script for ASP or ASH script - exit.")
                             handle_script(state, g, True)
                         ElseIf (tss = ".ASPX") Or (tss = ".AXD") Or (tss = ".ASMX") Then
                             gPageViews = gPageViews + 1
-                            If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_aspnet for ASPX or AXD page - exit.")
+                            If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("Calling handle_aspnet for ASPX or AXD page - exit.")
                             handle_aspnet(state, g, QueryString, "GET")
                         Else
-                            If (Global_Vars2.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("No match to built-in pages, registered links, or files - exit - sending: " & g)
+                            If (Global_Vars.gDebug And 512) = 512 Then Global_Utils.fDEBUG_SERVER("No match to built-in pages, registered links, or files - exit - sending: " & g)
                             If g.Contains("?") Then g = g.Substring(0, g.IndexOf("?"))
                             TCPSendFile(state, g, False, False)
                         End If
@@ -426,12 +426,12 @@ Partial Class Web_Server
             End If
         End If
 
-        If (Global_Vars2.gDebug And 512) = 512 Then
+        If (Global_Vars.gDebug And 512) = 512 Then
             Global_Utils.fDEBUG_SERVER("-------------------")
             Global_Utils.fDEBUG_SERVER("  Read: DONE EXIT")
             Global_Utils.fDEBUG_SERVER("-------------------")
         End If
-        If (Global_Vars2.gDebug And 512) = 512 Then
+        If (Global_Vars.gDebug And 512) = 512 Then
             Global_Utils.fDEBUG_TRACE("Exit  ServerRead (Index: " & state.index.ToString & ")")
         End If
     End Sub

@@ -251,7 +251,7 @@ ContinueByProcessingDataFromPost:
                     i = InStr(1, sFileName, "/") ' should fix running /default.asp
                     sFileName = Mid(sFileName, i)
                 End If
-                handle_script(state, sFileName)
+                handle_script(state, sFileName, True)
                 state.lPairs = 0
                 Exit Sub
             End If
@@ -400,7 +400,7 @@ ContinueByProcessingDataFromPost:
                     tcpsend_data(state, "&nbsp;")
                 Case "repl"
                     Dim tReplStr As String = HandleReplaceDevicePost(state)
-                    tcpsend_data(state, Replace_Device(confPage, state, tReplStr))
+                    tcpsend_data(state, Replace_Device(state, tReplStr))
                 Case Else
                     page_handled = False
             End Select

@@ -104,7 +104,7 @@ Partial Friend Class Web_Server
 
         tcp_start_send(state, html.ToString(), True)
     End Sub
-    Friend Sub tcpsend_data(ByRef state As StateObject, ByRef data As String, content_type As String)
+    Friend Sub tcpsend_data(ByRef state As StateObject, ByRef data As String, Optional content_type As String = "text/html")
         Dim s As New System.Text.StringBuilder
         Dim errcode As String = "200 OK"
         Dim mydata_bytes() As Byte

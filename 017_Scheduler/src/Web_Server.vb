@@ -643,7 +643,7 @@ End Class
                             Try
 
                                 Dim s As Stopwatch
-                                If (Global_Vars2.gDebug And 2) Then
+                                If (Global_Vars.gDebug And 2) Then
                                     Global_Utils.fDEBUG_EVENTS("Calling Main in vb.net script " & _name)
                                     s = New Stopwatch
                                     s.Start()
@@ -652,7 +652,7 @@ End Class
                                 oMethodInfo = oType.GetMethod("Main")
                                 _result = oMethodInfo.Invoke(Me.oExecInstance, args)
 
-                                If (Global_Vars2.gDebug And 2) Then
+                                If (Global_Vars.gDebug And 2) Then
                                     s.Stop()
                                     Global_Utils.fDEBUG_EVENTS("Done Calling Main in vb.net script " & _name & " Runtime: " & s.ElapsedMilliseconds.ToString & " milliseconds")
                                 End If
@@ -671,7 +671,7 @@ End Class
                             Try
 
                                 Dim s As Stopwatch
-                                If (Global_Vars2.gDebug And 2) Then
+                                If (Global_Vars.gDebug And 2) Then
                                     Global_Utils.fDEBUG_EVENTS("Calling " & _func & " in vb.net script " & _name)
                                     s = New Stopwatch
                                     s.Start()
@@ -680,7 +680,7 @@ End Class
                                 oMethodInfo = oType.GetMethod(_func)
                                 _result = oMethodInfo.Invoke(Me.oExecInstance, args)
 
-                                If (Global_Vars2.gDebug And 2) Then
+                                If (Global_Vars.gDebug And 2) Then
                                     s.Stop()
                                     Global_Utils.fDEBUG_EVENTS("Done Calling " & _func & " in vb.net script " & _name & " Runtime: " & s.ElapsedMilliseconds.ToString & " milliseconds")
                                 End If

@@ -8,7 +8,7 @@ Imports System.Web.UI
 Imports System.Net
 Imports Newtonsoft.Json
 Imports Scheduler.Classes
-Imports Global_UtilsHS4.functions
+Imports Scheduler.Global_UtilsHS4.functions
 
 
 Partial Public Class Web_UI_BootstrapDefault

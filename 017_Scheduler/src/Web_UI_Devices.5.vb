@@ -107,7 +107,7 @@ Partial Module Web_UI_Devices
                             Program_NodeName(dv, Program_NodeName_Function.Both, False)
                         End If
                     End If
-                    SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.ref, Delete_Add_Change.Change)
+                    SetConfigChangeEvent(Classes.ConfigChangeType.change_device, 0, dv.ref, Classes.Delete_Add_Change.Change)
                 Next
             Case "MOVE2"
                 If Len(Trim(sList)) = 0 Then
@@ -139,7 +139,7 @@ Partial Module Web_UI_Devices
                                     ", Device name is: " & dv.Name, "")
                     dv.location2 = sNewLocation
                     SaveConfigItem(DBSaveWhat.Devices, dv, False, 0)
-                    SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.ref, Delete_Add_Change.Change)
+                    SetConfigChangeEvent(Classes.ConfigChangeType.change_device, 0, dv.ref, Classes.Delete_Add_Change.Change)
                     bReturn = True
                     If (dv.misc And 512) = 512 Then
                         If Not ((dv.misc And 64) = 64) Then
@@ -216,7 +216,7 @@ Partial Module Web_UI_Devices
                             Program_NodeName(p, Program_NodeName_Function.Both, False)
                         End If
                     End If
-                    SetConfigChangeEvent(ConfigChangeType.change_device, 0, p.ref, Delete_Add_Change.Add)
+                    SetConfigChangeEvent(Classes.ConfigChangeType.change_device, 0, p.ref, Classes.Delete_Add_Change.Add)
                     bReturn = True
                     If (dv.misc And 512) = 512 Then
                         If Not ((dv.misc And 64) = 64) Then
@@ -250,7 +250,7 @@ Partial Module Web_UI_Devices
                         WriteMon("MultiDevice Hide", "Device: " & DeviceName(dv) & " is being hidden.", "")
                         dv.misc = dv.misc Or 32
                         SaveConfigItem(DBSaveWhat.Devices, dv, False, 0)
-                        SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.ref, Delete_Add_Change.Change)
+                        SetConfigChangeEvent(Classes.ConfigChangeType.change_device, 0, dv.ref, Classes.Delete_Add_Change.Change)
                     End If
                     bReturn = True
                 Next
@@ -277,7 +277,7 @@ Partial Module Web_UI_Devices
                         WriteMon("MultiDevice UnHide", "Device: " & DeviceName(dv) & " is being unhidden.", "")
                         dv.misc = dv.misc And Not 32
                         SaveConfigItem(DBSaveWhat.Devices, dv, False, 0)
-                        SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.ref, Delete_Add_Change.Change)
+                        SetConfigChangeEvent(Classes.ConfigChangeType.change_device, 0, dv.ref, Classes.Delete_Add_Change.Change)
                     Else
                         'already visible
                     End If

@@ -596,7 +596,7 @@ Partial Module Web_UI_Devices
                         SaveConfigItem(DBSaveWhat.Devices, devDef, False, 0)
                         SetLocationsList()
                         gPendDevUpdate = True
-                        SetConfigChangeEvent(ConfigChangeType.change_device, DVon, devDef.ref, Delete_Add_Change.Change)
+                        SetConfigChangeEvent(Classes.ConfigChangeType.change_device, DVon, devDef.ref, Classes.Delete_Add_Change.Change)
                         UpdateEventList()
                         Try
                             If (DV.misc And &H40) <> 0 Then

@@ -411,7 +411,7 @@ Partial Module Web_UI_Events
             End Try
             SaveConfigItem(Global_Enums.DBSaveWhat.Events, EV, False, 0)
             ' Listeners are notified after the save, so they read the new settings.
-            SetConfigChangeEvent(ConfigChangeType.change_event, 0, EV.evref, Global_Enums.Delete_Add_Change.Unknown)
+            SetConfigChangeEvent(ConfigChangeType.change_event, 0, EV.evref, Classes.Delete_Add_Change.Unknown)
             If Not gPhoneApp Is Nothing Then gPhoneApp.ConfigChange()
             UpdateEventList()
             'Voice triggers are in the event list

@@ -175,7 +175,7 @@ Partial Module Web_UI_Events
                 ' through SATURDAY must keep the same numbers as System.DayOfWeek (Sunday = 0
                 ' through Saturday = 6), or the wrong day name is shown.
                 If Day_IS_DOW >= Global_Enums.CD_DAY_IS_DOW.SUNDAY And Day_IS_DOW <= Global_Enums.CD_DAY_IS_DOW.SATURDAY Then
-                    tmp = tmp & Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetDayName(CType(Day_IS_DOW, Global.System.DayOfWeek))
+                    tmp = tmp & System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetDayName(CType(Day_IS_DOW, Global.System.DayOfWeek))
                 ElseIf Day_IS_DOW = Global_Enums.CD_DAY_IS_DOW.DOW_WEEKDAY Then
                     tmp = tmp & "Weekday"
                 ElseIf Day_IS_DOW = Global_Enums.CD_DAY_IS_DOW.DOW_WEEKEND Then
@@ -186,7 +186,7 @@ Partial Module Web_UI_Events
                     ' GetMonthName takes 1 to 13, so JANUARY through DECEMBER must be 1 through
                     ' 12. Any other value that is not ALLMONTHS leaves the sentence ending in "of
                     ' ".
-                    tmp = tmp & Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetMonthName(Day_IS_Month)
+                    tmp = tmp & System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetMonthName(Day_IS_Month)
                 ElseIf Day_IS_Month = Global_Enums.CD_DAY_IS_DOW.ALLMONTHS Then
                     tmp = tmp & "Any Month"
                 End If

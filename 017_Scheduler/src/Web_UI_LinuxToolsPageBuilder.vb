@@ -33,7 +33,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
 
         If parts("id") = "toolslogin" Then
             Dim pwd As String = parts("toolspassword")
-            Dim cmd As New Global_Utils.LinuxCommand
+            Dim cmd As New LinuxCommand
             Dim ret As Integer = cmd.Execute("./check_passwd", QuoteArgument(toolsuser) & " " & QuoteArgument(toolspassword), True)
             If ret = 0 Then 'Good to go
                 last_authorized = Now
@@ -43,7 +43,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
             End If
         End If
         If parts("pass_submit") = "Submit" Then
-            Dim cmd As Global_Utils.LinuxCommand
+            Dim cmd As LinuxCommand
             Dim ret As Integer
             Dim changepass As Boolean = True
             Dim msg As String = ""
@@ -86,7 +86,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
                     End If
                 End If
                 If changepass Then
-                    cmd = New Global_Utils.LinuxCommand
+                    cmd = New LinuxCommand
                     ret = cmd.Execute("./change_password.sh", "homeseer " & QuoteArgument(parts("oldpass")) & " " & QuoteArgument(parts("newpass")), True)
                     msg = cmd.StandardOutput & " " & cmd.StandardError & " "
                     If msg.ToLower.Contains("password changed") Then
@@ -116,7 +116,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
             Me.divToUpdate.Add(PAGE_NAME, "<br><b>Shutting down HomeSeer and the controller, you will no longer have access to this page.</b><br>When the LEDs on the system stop flashing you can power off the unit.")
             Me.divToUpdate.Add("tailfile", "")
             gPISC_Ref.ShutDown()
-            Dim cmd As New Global_Utils.LinuxCommand
+            Dim cmd As New LinuxCommand
             cmd.Execute("./shutdown_controller.sh", "", False)
         End If
         If parts("ConfirmRestart") = "Yes" Then
@@ -128,7 +128,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
                 Dim cmd2 As String = ""
                 cmd2 = parts("commandtext")
                 cmd2 = "'" & cmd2 & "'"
-                Dim cmd As New Global_Utils.LinuxCommand
+                Dim cmd As New LinuxCommand
                 Dim ret As Integer = cmd.Execute("./run_command.sh", cmd2, True)
                 divToUpdate.Add("output", cmd.StandardOutput)
             Else
@@ -142,7 +142,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
     Public Function RunLinuxCommand(cmd As String) As String
 
         cmd = "'" & cmd & "'"
-        Dim cmd2 As New Global_Utils.LinuxCommand
+        Dim cmd2 As New LinuxCommand
         Dim ret As Integer = cmd2.Execute("./run_command_raw.sh", cmd, True)
         Return cmd2.StandardOutput
     End Function
@@ -155,7 +155,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
         If queryString <> "" Then
             parts = System.Web.HttpUtility.ParseQueryString(queryString)
             If parts("restart") = "yes" Then
-                Dim cmd As New Global_Utils.LinuxCommand
+                Dim cmd As New LinuxCommand
                 Dim ret As Integer = cmd.Execute("./restart.sh", "", False)
                 gPISC_Ref.ShutDown()
                 Return RedirectWithCountdown("deviceutility", 90, "Unit is now restarting. When countdown completes you will be redirected to the Device Management page.")

@@ -5,7 +5,7 @@ Imports Scheduler.Classes
 Partial Module Web_UI_Phone
 
     ' Public intHeadStyle As Short ' declared in Web_UI_Phone.vb
-    ' Public strUserName As String ' declared in Web_UI_Phone.4.vb
+    ' Public strUserName As String ' declared in Web_UI_Phone.vb
 
 
     Private Function addphonebook(ByRef strName As String, ByRef strNumb As String, Optional bReverse As Boolean = False) As Integer

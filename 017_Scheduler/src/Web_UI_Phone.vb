@@ -14,8 +14,8 @@ Partial Module Web_UI_Phone
 	Public gFirstEmptyMailbox As Boolean = False
 	Public sFirstEmptyMailbox As String = ""
 
-	' Private Const PluginINI As String = "HSPhone.ini" ' declared in Web_UI_Phone.4.vb
-	' Public strUserName As String ' declared in Web_UI_Phone.4.vb
+	Private Const PluginINI As String = "HSPhone.ini"
+	Public strUserName As String
 	Public intShowLetters As Short
 	Public intUsePPC As Short
 

@@ -59,6 +59,7 @@ Public Module ZW_Constants
         ASCII
         ExtASCII
         UTF16
+        Numeric = ExtASCII : Unicode = UTF16 ' the names the node-naming report reads (clsZwave.30)
     End Enum
 
 #Region "Z-Wave Display Usages"
@@ -154,6 +155,15 @@ Public Module ZW_Constants
         Invalid_Environment = &H8
         Controller_No_Function = &H9
         Unknown = &H63
+        ' The names the optimize callers read for the same outcomes (clsZwave.3/.11/.12/.32, Web_UI_Devices.6):
+        GoodResult = Successful : Optimization_Completed_Successfully = Successful : OptimizedSUCRT = Successful : Completed_OK = Successful : COMMAND_COMPLETE_UPDATE_DONE = Successful
+        AddReturnRoute_Error = RNNU_Success_ARR_Error : ZW_SUC_EXEC_FAILED_ADD_ROUTE_FAILURE = RNNU_Success_ARR_Error : OptimizedFailed = RNNU_Success_ARR_Error : Completed_NoACK = RNNU_Success_ARR_Error : COMMAND_COMPLETE_CONTROLLER_CHANGE = RNNU_Success_ARR_Error
+        No_Return_Route = RNNU_Success_ARR_NoRoute : ZW_SUC_EXEC_SUCCEEDED_ADD_ROUTE_NO_ROUTE_AVAIL = RNNU_Success_ARR_NoRoute : OptimizedNoRt = RNNU_Success_ARR_NoRoute : Completed_NoROUTE = RNNU_Success_ARR_NoRoute : COMMAND_COMPLETE_NO_INFO = RNNU_Success_ARR_NoRoute
+        RNNU_Fail = RNNU_NoStart_ARR_Not_Done : NONZERO_LVL_STR_12_NODE_UNREACHABLE_OR_STARTZERO = RNNU_NoStart_ARR_Not_Done : NoresponseToOptimize = RNNU_NoStart_ARR_Not_Done
+        AddReturnRoute_Not_Applicable = RNNU_Success_ARR_Not_Applicable : ZW_SUC_EXEC_SUCCEEDED_ADD_ROUTE_NA = RNNU_Success_ARR_Not_Applicable : AlreadyOptimized = RNNU_Success_ARR_Not_Applicable : Completed_RegularUsed = RNNU_Success_ARR_Not_Applicable : COMMAND_COMPLETE_SUC_ID_FAILED = RNNU_Success_ARR_Not_Applicable
+        AddReturnRoute_Fail = RNNU_Error_ARR_Not_Done : NONZERO_LVL_STR_11_ERR_ZOBJ_NULL_OR_PT_NODE_ID_INVALID_ = RNNU_Error_ARR_Not_Done : EROptimizeFailed = RNNU_Error_ARR_Not_Done
+        Skip_ARR = RNNU_Success_ARR_Not_Done : Optimization_Completed_Add_Return_Route_Not_Done = RNNU_Success_ARR_Not_Done : OptimizedNotAttempted = RNNU_Success_ARR_Not_Done : NWUP_Completed = RNNU_Success_ARR_Not_Done : COMMAND_COMPLETE_NOT_IDLE = RNNU_Success_ARR_Not_Done
+        EnvironmentError = Invalid_Environment : ARR_Aborted = Controller_No_Function : Controller_Optimization_Not_Done = Controller_No_Function : CantOptimizeaController = Controller_No_Function
     End Enum
 
     ''' <summary>
@@ -736,6 +746,7 @@ Public Module ZW_Constants
         GENERIC_TYPE_NON_INTEROPERABLE = &HFF
         GENERIC_TYPE_SPECIFIC_TYPE_NOT_USED = &H0       'SPECIFIC_TYPE_NOT_USED is "unused" specific device option
 
+        GENERIC_TYPE_SWITCH_REMOTE = GENERIC_TYPE_REMOTE_SWITCH ' the name clsZwave.17 reads
     End Enum
 
 
@@ -1239,6 +1250,7 @@ Public Module ZW_Constants
         GAS = &H2
         WATER = &H3
         UNKNOWN = 0 ' /* Used in Meter SUPPORTED REPORT. */
+        ELECTRIC_METER = ELECTRIC : GAS_METER = GAS : WATER_METER = WATER ' the names clsZwave.18/.20 and ZWave_Devices.7 read
     End Enum
     ''' <summary>
     ''' Bit form of a scale: each value is 2 ^ the matching ZW_CLASS_METER_V2_SCALE index, e.g. W at
@@ -1280,6 +1292,7 @@ Public Module ZW_Constants
         ''' &amp;HF lies outside the index range 0 to 3 yet is a defined member.
         ''' </summary>
         UNKNOWN = &HF ' /* Used to note invalid Scale was requested. */
+        kWh = ELECTRIC_kWh : kVAh = ELECTRIC_kVAh : Watt = ELECTRIC_W : PULSE_COUNT = ELECTRIC_Pulse ' the names ZWave_Devices.7 reads
     End Enum
     <Serializable()> _
     Public Enum ZW_CLASS_METER_SCALE
@@ -1528,6 +1541,7 @@ Public Module ZW_Constants
         Electrical_Conductivity = &H1D
         Loudness = &H1E
         Moisture = &H1F
+        Temperature = Air_Temperature ' the name clsZwave.7/.8 read
     End Enum
 
 

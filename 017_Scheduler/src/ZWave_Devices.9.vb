@@ -26,24 +26,24 @@ Partial Module ZWave_Devices
         Dim _METSupp As Scheduler.ZW_Constants.ZW_CLASS_METER_SUPPORTED = Nothing
         Dim ZWOK As Boolean
 
-        If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+        If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
             Call fDEBUG_ZW("==============================================================================================================================")
         End If
-        If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+        If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
             Call fDEBUG_ZW(" UtilChild called to create METER children of " & Global_Utils.DeviceName(dv) & ", Node=" & dv.zwave_nodeid.ToString & ", Type=" & ccType.ToString & ", Inst=" & Instance.ToString & ", Alone=" & Standalone.ToString)
         End If
-        If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+        If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
             Call fDEBUG_ZW("==============================================================================================================================")
         End If
 
         If ccType <> Zensys.ZWave.CommandClasses.Types.ClassMeter Then
-            If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+            If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                 Call fDEBUG_ZW("==============================================================================================================================")
             End If
-            If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+            If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                 Call fDEBUG_ZW(" UtilChild called to create METER children, but the command class passed to this procedure is not METER! :=" & ccType.ToString)
             End If
-            If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+            If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                 Call fDEBUG_ZW("==============================================================================================================================")
             End If
             Exit Sub
@@ -88,7 +88,7 @@ Partial Module ZWave_Devices
             ' object as Nothing.
             If Not (ZWOK) Or _METSupp Is Nothing Then
                 Call WriteMon("Z-Wave Warning", "Could not get the supported METER information from node " & dv.zwave_nodeid.ToString & ", so devices for the METER class will not be created or rebuilt.", "")
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("Could not get the supported METER information from node " & dv.zwave_nodeid.ToString & ", so devices for the METER class will not be created or rebuilt.")
                 End If
                 Exit Sub
@@ -125,7 +125,7 @@ Partial Module ZWave_Devices
                 ' before this exit.
                 Case Else
                     Call WriteMon("Z-Wave Warning", "Could not get the METER TYPE from node " & dv.zwave_nodeid.ToString & ", so devices for the METER class will not be created or rebuilt.", "")
-                    If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                    If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                         Call fDEBUG_ZW("Could not get the METER TYPE from node " & dv.zwave_nodeid.ToString & ", so devices for the METER class will not be created or rebuilt.")
                     End If
                     Exit Sub
@@ -150,7 +150,7 @@ Partial Module ZWave_Devices
 
         Try
             If dvParent Is Nothing Then
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("ERROR: UtilChild_Meter_Util called with a NOTHING dvParent")
                 End If
                 Exit Sub
@@ -159,28 +159,28 @@ Partial Module ZWave_Devices
             ' The parent must have misc bit 4096 set. Children have that bit cleared further down,
             ' so a meter child can never act as a parent here.
             If (dvParent.misc And 4096) = 0 Or ZW_Constants.InvalidNode(dvParent.zwave_nodeid) Then
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("ERROR: UtilChild_Meter_Util called with a NOTHING dvParent")
                 End If
                 Exit Sub
             End If
 
             If Supp Is Nothing Then
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("ERROR: UtilChild_Meter_Util called with an invalid Meter Support Object")
                 End If
                 Exit Sub
             End If
 
             If Supp.Meter_Type = ZW_Constants.ZW_CLASS_METER_TYPE.UNKNOWN Then
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("ERROR: UtilChild_Meter_Util called with an UNKNOWN Meter Type")
                 End If
                 Exit Sub
             End If
 
             If MeterScaleType = ZW_Constants.ZW_CLASS_METER_V2_SCALE.UNKNOWN Then
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("ERROR: UtilChild_Meter_Util called with an UNKNOWN Meter Scale Type")
                 End If
                 Exit Sub
@@ -189,14 +189,14 @@ Partial Module ZWave_Devices
             ' The UNKNOWN checks above do not catch raw values outside the enums. These checks
             ' stop such values before they reach the lookup and the type and scale strings.
             If Not [Enum].IsDefined(GetType(ZW_Constants.ZW_CLASS_METER_TYPE), Supp.Meter_Type) Then
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("ERROR: UtilChild_Meter_Util called with an UNDEFINED Meter Type=" & Supp.Meter_Type.ToString)
                 End If
                 Exit Sub
             End If
 
             If Not [Enum].IsDefined(GetType(ZW_Constants.ZW_CLASS_METER_V2_SCALE), MeterScaleType) Then
-                If (Global_Vars.gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (Global_Vars.gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("ERROR: UtilChild_Meter_Util called with an UNDEFINED Meter Scale Type=" & MeterScaleType.ToString)
                 End If
                 Exit Sub
@@ -236,13 +236,13 @@ Partial Module ZWave_Devices
                 dv.zwave_MFG_Prod_ID = dvParent.zwave_MFG_Prod_ID
                 dv.zwave_MFG_Prod_Type = dvParent.zwave_MFG_Prod_Type
 
-                If (gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("==============================================================================================================================")
                 End If
-                If (gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW(" Child of " & Global_Utils.DeviceName(dvParent) & " Created, Ref=" & dv.ref.ToString)
                 End If
-                If (gDebug And Global_Enums.Debug.ZWave) = Global_Enums.Debug.ZWave Then
+                If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then
                     Call fDEBUG_ZW("==============================================================================================================================")
                 End If
             End If

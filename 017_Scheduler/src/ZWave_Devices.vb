@@ -65,7 +65,7 @@ Partial Module ZWave_Devices
                     Exit For
                 End If
 
-                If state IsNot Nothing AndAlso state.workSocket IsNot Nothing AndAlso CType(state.workSocket, Org.Mentalis.Security.Ssl.VirtualSocket).Connected = False Then
+                If state IsNot Nothing AndAlso state.workSocket IsNot Nothing AndAlso state.workSocket.Connected = False Then
                     WriteMon("Warning", "Aborting sync because web page was closed.", "")
                     Exit For
                 End If

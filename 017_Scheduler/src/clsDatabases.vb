@@ -18,7 +18,7 @@ Public Class ClsDataBases
 	''' <summary>
 	''' Shared by every method and replaced on each call, so these methods must not overlap.
 	''' </summary>
-	Dim rs As DataTable
+	Dim rs As DataTable, Row As DataRow, Pos As Integer
 
 	Public Sub Init(ByVal phone_app As PhoneApp)
 		PhoneAppRef = phone_app
@@ -28,20 +28,20 @@ Public Class ClsDataBases
 		' Save to XML file in subdir 'config'
 		Dim mb As clsMailbox
 		Dim msgs As clsMessageFile
-		rs = New ADODB.Recordset
+		rs = New DataTable("row")
 		With rs
-			.Fields.Append("attributes", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("cellphone_number", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("email_forward", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("greeting", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("notify_hi_water", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("number", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("pager_number", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("passcode", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("username", ADODB.DataTypeEnum.adBSTR)
-			.CursorType = ADODB.CursorTypeEnum.adOpenStatic
-			.LockType = ADODB.LockTypeEnum.adLockOptimistic
-			.Open()
+			.Columns.Add("attributes", GetType(Long))
+			.Columns.Add("cellphone_number", GetType(String))
+			.Columns.Add("email_forward", GetType(String))
+			.Columns.Add("greeting", GetType(String))
+			.Columns.Add("notify_hi_water", GetType(Long))
+			.Columns.Add("number", GetType(Long))
+			.Columns.Add("pager_number", GetType(String))
+			.Columns.Add("passcode", GetType(String))
+			.Columns.Add("username", GetType(String))
+			' .CursorType = ADODB.CursorTypeEnum.adOpenStatic ' ADO cursor/lock/open: no DataTable equivalent
+			' .LockType = ADODB.LockTypeEnum.adLockOptimistic ' ADO cursor/lock/open: no DataTable equivalent
+			' .Open() ' ADO cursor/lock/open: no DataTable equivalent
 
 		End With
 		Dim I As Short
@@ -49,17 +49,17 @@ Public Class ClsDataBases
 		For Each mb In PhoneApp.MailBoxes
 			I = I + 1
 			With rs
-				.AddNew()
-				.Fields("attributes").Value = mb.attributes
-				.Fields("cellphone_number").Value = mb.cellphone_number
-				.Fields("email_forward").Value = mb.email_forward
-				.Fields("greeting").Value = mb.greeting
-				.Fields("notify_hi_water").Value = mb.notify_hi_water
-				.Fields("number").Value = mb.Number
-				.Fields("pager_number").Value = mb.pager_number
-				.Fields("passcode").Value = mb.passcode
-				.Fields("username").Value = mb.username
-				.Update()
+				Row = .NewRow() : .Rows.Add(Row)
+				Row("attributes") = DbValue(mb.attributes)
+				Row("cellphone_number") = DbValue(mb.cellphone_number)
+				Row("email_forward") = DbValue(mb.email_forward)
+				Row("greeting") = DbValue(mb.greeting)
+				Row("notify_hi_water") = DbValue(mb.notify_hi_water)
+				Row("number") = DbValue(mb.Number)
+				Row("pager_number") = DbValue(mb.pager_number)
+				Row("passcode") = DbValue(mb.passcode)
+				Row("username") = DbValue(mb.username)
+				Row.EndEdit()
 
 			End With
 		Next mb
@@ -74,7 +74,7 @@ Public Class ClsDataBases
 				File.Copy(gExePath & "\config\mailboxes.xml", gExePath & "\config\mailboxes.bak")
 				File.Delete(gExePath & "\config\mailboxes.xml")
 			End If
-			rs.Save(gExePath & "\config\mailboxes.xml", ADODB.PersistFormatEnum.adPersistXML)
+			rs.WriteXml(gExePath & "\config\mailboxes.xml", XmlWriteMode.WriteSchema)
 		Else
 			If My.Computer.FileSystem.FileExists(gExePath & "\config\mailboxes.xml") = True Then
 				File.Delete(gExePath & "\config\mailboxes.bak")
@@ -83,41 +83,41 @@ Public Class ClsDataBases
 			End If
 
 		End If
-		rs.Close()
+		rs.Dispose()
 
-		rs = New ADODB.Recordset
+		rs = New DataTable("row")
 		With rs
 			' Field names here must match those read back in LoadMailboxes, which looks each one
 			' up by name.
-			.Fields.Append("CIDNumber", ADODB.DataTypeEnum.adBSTR) 'clsMessageFile
-			.Fields.Append("CIDName", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("FileName", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("HasBeenRead", ADODB.DataTypeEnum.adBoolean)
-			.Fields.Append("length", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("MailboxName", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("mdate", ADODB.DataTypeEnum.adDate)
-			.Fields.Append("tag", ADODB.DataTypeEnum.adInteger)
-			.Fields.Append("LineNum", ADODB.DataTypeEnum.adInteger)
-			.CursorType = ADODB.CursorTypeEnum.adOpenStatic
-			.LockType = ADODB.LockTypeEnum.adLockOptimistic
-			.Open()
+			.Columns.Add("CIDNumber", GetType(String)) 'clsMessageFile
+			.Columns.Add("CIDName", GetType(String))
+			.Columns.Add("FileName", GetType(String))
+			.Columns.Add("HasBeenRead", GetType(Boolean))
+			.Columns.Add("length", GetType(Long))
+			.Columns.Add("MailboxName", GetType(String))
+			.Columns.Add("mdate", GetType(Date))
+			.Columns.Add("tag", GetType(Integer))
+			.Columns.Add("LineNum", GetType(Integer))
+			' .CursorType = ADODB.CursorTypeEnum.adOpenStatic ' ADO cursor/lock/open: no DataTable equivalent
+			' .LockType = ADODB.LockTypeEnum.adLockOptimistic ' ADO cursor/lock/open: no DataTable equivalent
+			' .Open() ' ADO cursor/lock/open: no DataTable equivalent
 		End With
 		I = 0
 		For Each mb In PhoneApp.MailBoxes
 			For Each msgs In mb.messages
 				I = I + 1
 				With rs
-					.AddNew()
-					.Fields("CIDNumber").Value = msgs.CIDNumber
-					.Fields("CIDName").Value = msgs.CIDName
-					.Fields("FileName").Value = msgs.FileName
-					.Fields("HasBeenRead").Value = msgs.HasBeenRead
-					.Fields("length").Value = msgs.length
-					.Fields("MailboxName").Value = msgs.MailboxName
-					.Fields("mdate").Value = msgs.mdate
-					.Fields("tag").Value = msgs.tag
-					.Fields("LineNum").Value = msgs.LineNum
-					.Update()
+					Row = .NewRow() : .Rows.Add(Row)
+					Row("CIDNumber") = DbValue(msgs.CIDNumber)
+					Row("CIDName") = DbValue(msgs.CIDName)
+					Row("FileName") = DbValue(msgs.FileName)
+					Row("HasBeenRead") = DbValue(msgs.HasBeenRead)
+					Row("length") = DbValue(msgs.length)
+					Row("MailboxName") = DbValue(msgs.MailboxName)
+					Row("mdate") = DbValue(msgs.mdate)
+					Row("tag") = DbValue(msgs.tag)
+					Row("LineNum") = DbValue(msgs.LineNum)
+					Row.EndEdit()
 
 				End With
 			Next msgs
@@ -130,7 +130,7 @@ Public Class ClsDataBases
 				File.Copy(gExePath & "\config\messages.xml", gExePath & "\config\messages.bak")
 				File.Delete(gExePath & "\config\messages.xml")
 			End If
-			rs.Save(gExePath & "\config\messages.xml", ADODB.PersistFormatEnum.adPersistXML)
+			rs.WriteXml(gExePath & "\config\messages.xml", XmlWriteMode.WriteSchema)
 		Else
 			If My.Computer.FileSystem.FileExists(gExePath & "\config\messages.xml") = True Then
 				File.Delete(gExePath & "\config\messages.bak")
@@ -138,7 +138,7 @@ Public Class ClsDataBases
 				File.Delete(gExePath & "\config\messages.xml")
 			End If
 		End If
-		rs.Close()
+		rs.Dispose()
 	End Sub
 
 	Public Sub LoadMailboxes()
@@ -165,8 +165,8 @@ Public Class ClsDataBases
 			Exit Sub
 		End If
 
-		rs = New ADODB.Recordset
-		rs.Open(gExePath & "\config\mailboxes.xml")
+		rs = New DataTable("row")
+		rs.ReadXml(gExePath & "\config\mailboxes.xml") : Pos = 0
 
 		' Delete old copy of mailboxes
 		While PhoneApp.MailBoxes.Count > 0
@@ -175,47 +175,47 @@ Public Class ClsDataBases
 		End While
 		Dim mailboxes_have_default_box As Boolean
 		Dim I As Integer
-		For I = 1 To rs.RecordCount
+		For I = 1 To rs.Rows.Count
 			mb = New clsMailbox
-			mb.attributes = rs.Fields("attributes").Value
-			mb.cellphone_number = rs.Fields("cellphone_number").Value
-			mb.email_forward = rs.Fields("email_forward").Value
-			mb.greeting = rs.Fields("greeting").Value
-			mb.notify_hi_water = rs.Fields("notify_hi_water").Value
+			mb.attributes = rs.Rows(Pos)("attributes")
+			mb.cellphone_number = rs.Rows(Pos)("cellphone_number")
+			mb.email_forward = rs.Rows(Pos)("email_forward")
+			mb.greeting = rs.Rows(Pos)("greeting")
+			mb.notify_hi_water = rs.Rows(Pos)("notify_hi_water")
 			' MakeMail Mailbox sets this negative
-			mb.Number = Math.Abs(rs.Fields("number").Value)
-			mb.pager_number = rs.Fields("pager_number").Value
-			mb.passcode = rs.Fields("passcode").Value
-			mb.username = rs.Fields("username").Value
+			mb.Number = Math.Abs(rs.Rows(Pos)("number"))
+			mb.pager_number = rs.Rows(Pos)("pager_number")
+			mb.passcode = rs.Rows(Pos)("passcode")
+			mb.username = rs.Rows(Pos)("username")
 			mb.messages = New Collection
 			' Keyed by username. A second record with the same username fails to add and is
 			' silently skipped under Resume Next.
 			PhoneApp.MailBoxes.Add(mb, mb.username)
-			rs.MoveNext()
+			Pos += 1
 		Next I
-		rs.Close()
+		rs.Dispose()
 
 		If System.IO.File.Exists(gExePath & "\config\messages.xml") = False Then
 			' Without a messages file the sub returns here, and the default-mailbox check below is
 			' skipped.
 			Exit Sub
 		End If
-		rs = New ADODB.Recordset
-		rs.Open(gExePath & "\config\messages.xml")
+		rs = New DataTable("row")
+		rs.ReadXml(gExePath & "\config\messages.xml") : Pos = 0
 		Dim msg As clsMessageFile
-		For I = 1 To rs.RecordCount
+		For I = 1 To rs.Rows.Count
 			msg = New clsMessageFile
-			msg.CIDNumber = rs.Fields("CIDNumber").Value
-			msg.CIDName = rs.Fields("CIDName").Value
-			msg.FileName = rs.Fields("FileName").Value
-			msg.HasBeenRead = rs.Fields("HasBeenRead").Value
-			msg.length = rs.Fields("length").Value
-			msg.MailboxName = rs.Fields("MailboxName").Value
-			msg.mdate = rs.Fields("mdate").Value
+			msg.CIDNumber = rs.Rows(Pos)("CIDNumber")
+			msg.CIDName = rs.Rows(Pos)("CIDName")
+			msg.FileName = rs.Rows(Pos)("FileName")
+			msg.HasBeenRead = rs.Rows(Pos)("HasBeenRead")
+			msg.length = rs.Rows(Pos)("length")
+			msg.MailboxName = rs.Rows(Pos)("MailboxName")
+			msg.mdate = rs.Rows(Pos)("mdate")
 			' tag is saved as a 32-bit integer, so a value outside Short range fails CShort and
 			' tag stays unset.
-			msg.tag = CShort(rs.Fields("tag").Value)
-			msg.LineNum = CInt(rs.Fields("LineNum").Value)
+			msg.tag = CShort(rs.Rows(Pos)("tag"))
+			msg.LineNum = CInt(rs.Rows(Pos)("LineNum"))
 			' mb and Err are reset on every record. A MailboxName with no matching key then leaves
 			' mb Nothing, and the message is dropped instead of being added to the previous
 			' record's mailbox.
@@ -225,9 +225,9 @@ Public Class ClsDataBases
 			If Err.Number = 0 And (mb Is Nothing) = False Then
 				mb.messages.Add(msg)
 			End If
-			rs.MoveNext()
+			Pos += 1
 		Next I
-		rs.Close()
+		rs.Dispose()
 		For Each mb In PhoneApp.MailBoxes
 			' Bit 1 of attributes marks the default mailbox. If none has it, only a warning is
 			' shown and loading still completes.
@@ -243,130 +243,130 @@ Public Class ClsDataBases
 
 	Public Sub SaveAddressBook()
 		Dim B As clsContact
-		rs = New ADODB.Recordset
+		rs = New DataTable("row")
 		With rs
-			.Fields.Append("announce_wav", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("announcement", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_phone", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_phone_2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("cell_phone", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("cell_phone_2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("cidflags", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("email_address", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("email_address_2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("email_address_3", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("first", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("flags", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("home_phone", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_phone_2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("fax_home", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("fax_work", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("last", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("company_name", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("pager_phone", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("pager_pin", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("custom1", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("custom2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("answer_rings", ADODB.DataTypeEnum.adBoolean)
-			.Fields.Append("answer_rings_count", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("cid_name", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("cid_group_category", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("profile", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("announce_local_wav", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_address_1", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_address_2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_address_3", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_city", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_country", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_postal_code", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("business_state_province", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_address_1", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_address_2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_address_3", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_city", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_country", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_postal_code", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("home_state_province", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("misc1", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("misc2", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("misc3", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("misc4", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("misc5", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("misc6", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("miscnum1", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("miscnum2", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("miscnum3", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("miscnum4", ADODB.DataTypeEnum.adBigInt)
-			.Fields.Append("EnableRingPattern", ADODB.DataTypeEnum.adBoolean)
-			.Fields.Append("RingOn", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("RingOff", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("RingDelay", ADODB.DataTypeEnum.adBSTR)
-			.Fields.Append("LastCalled", ADODB.DataTypeEnum.adDate)
-			.CursorType = ADODB.CursorTypeEnum.adOpenStatic
-			.LockType = ADODB.LockTypeEnum.adLockOptimistic
-			.Open()
+			.Columns.Add("announce_wav", GetType(String))
+			.Columns.Add("announcement", GetType(String))
+			.Columns.Add("business_phone", GetType(String))
+			.Columns.Add("business_phone_2", GetType(String))
+			.Columns.Add("cell_phone", GetType(String))
+			.Columns.Add("cell_phone_2", GetType(String))
+			.Columns.Add("cidflags", GetType(Long))
+			.Columns.Add("email_address", GetType(String))
+			.Columns.Add("email_address_2", GetType(String))
+			.Columns.Add("email_address_3", GetType(String))
+			.Columns.Add("first", GetType(String))
+			.Columns.Add("flags", GetType(Long))
+			.Columns.Add("home_phone", GetType(String))
+			.Columns.Add("home_phone_2", GetType(String))
+			.Columns.Add("fax_home", GetType(String))
+			.Columns.Add("fax_work", GetType(String))
+			.Columns.Add("last", GetType(String))
+			.Columns.Add("company_name", GetType(String))
+			.Columns.Add("pager_phone", GetType(String))
+			.Columns.Add("pager_pin", GetType(String))
+			.Columns.Add("custom1", GetType(String))
+			.Columns.Add("custom2", GetType(String))
+			.Columns.Add("answer_rings", GetType(Boolean))
+			.Columns.Add("answer_rings_count", GetType(String))
+			.Columns.Add("cid_name", GetType(String))
+			.Columns.Add("cid_group_category", GetType(String))
+			.Columns.Add("profile", GetType(String))
+			.Columns.Add("announce_local_wav", GetType(String))
+			.Columns.Add("business_address_1", GetType(String))
+			.Columns.Add("business_address_2", GetType(String))
+			.Columns.Add("business_address_3", GetType(String))
+			.Columns.Add("business_city", GetType(String))
+			.Columns.Add("business_country", GetType(String))
+			.Columns.Add("business_postal_code", GetType(String))
+			.Columns.Add("business_state_province", GetType(String))
+			.Columns.Add("home_address_1", GetType(String))
+			.Columns.Add("home_address_2", GetType(String))
+			.Columns.Add("home_address_3", GetType(String))
+			.Columns.Add("home_city", GetType(String))
+			.Columns.Add("home_country", GetType(String))
+			.Columns.Add("home_postal_code", GetType(String))
+			.Columns.Add("home_state_province", GetType(String))
+			.Columns.Add("misc1", GetType(String))
+			.Columns.Add("misc2", GetType(String))
+			.Columns.Add("misc3", GetType(String))
+			.Columns.Add("misc4", GetType(String))
+			.Columns.Add("misc5", GetType(String))
+			.Columns.Add("misc6", GetType(String))
+			.Columns.Add("miscnum1", GetType(Long))
+			.Columns.Add("miscnum2", GetType(Long))
+			.Columns.Add("miscnum3", GetType(Long))
+			.Columns.Add("miscnum4", GetType(Long))
+			.Columns.Add("EnableRingPattern", GetType(Boolean))
+			.Columns.Add("RingOn", GetType(String))
+			.Columns.Add("RingOff", GetType(String))
+			.Columns.Add("RingDelay", GetType(String))
+			.Columns.Add("LastCalled", GetType(Date))
+			' .CursorType = ADODB.CursorTypeEnum.adOpenStatic ' ADO cursor/lock/open: no DataTable equivalent
+			' .LockType = ADODB.LockTypeEnum.adLockOptimistic ' ADO cursor/lock/open: no DataTable equivalent
+			' .Open() ' ADO cursor/lock/open: no DataTable equivalent
 		End With
 		For Each B In PhoneApp.AddressBook
 			With rs
-				.AddNew()
-				.Fields("announce_wav").Value = B.announce_wav
-				.Fields("announcement").Value = B.announcement
-				.Fields("business_phone").Value = B.business_phone
-				.Fields("cell_phone").Value = B.cell_phone
-				.Fields("cidflags").Value = B.cidflags
-				.Fields("email_address").Value = B.email_address
-				.Fields("first").Value = B.First
-				.Fields("flags").Value = B.flags
-				.Fields("home_phone").Value = B.home_phone
-				.Fields("last").Value = B.Last
-				.Fields("pager_phone").Value = B.pager_phone
-				.Fields("custom1").Value = B.custom1
-				.Fields("custom2").Value = B.custom2
-				.Fields("answer_rings").Value = B.answer_rings
-				.Fields("answer_rings_count").Value = B.answer_rings_count
-				.Fields("cid_name").Value = B.cid_name
-				.Fields("profile").Value = B.profile
-				.Fields("announce_local_wav").Value = B.announce_local_wav
-				.Fields("EnableRingPattern").Value = B.EnableRingPattern
-				.Fields("RingOn").Value = B.RingOn
-				.Fields("RingOff").Value = B.RingOff
-				.Fields("RingDelay").Value = B.RingDelay
-				.Fields("business_phone_2").Value = B.business_phone_2
-				.Fields("cell_phone_2").Value = B.cell_phone_2
-				.Fields("email_address_2").Value = B.email_address_2
-				.Fields("email_address_3").Value = B.email_address_3
-				.Fields("home_phone_2").Value = B.home_phone_2
-				.Fields("fax_home").Value = B.fax_home
-				.Fields("fax_work").Value = B.fax_work
-				.Fields("company_name").Value = B.company_name
-				.Fields("pager_pin").Value = B.pager_pin
-				.Fields("cid_group_category").Value = B.cid_group_category
-				.Fields("business_address_1").Value = B.business_address_1
-				.Fields("business_address_2").Value = B.business_address_2
-				.Fields("business_address_3").Value = B.business_address_3
-				.Fields("business_city").Value = B.business_city
-				.Fields("business_country").Value = B.business_country
-				.Fields("business_postal_code").Value = B.business_postal_code
-				.Fields("business_state_province").Value = B.business_state_province
-				.Fields("home_address_1").Value = B.home_address_1
-				.Fields("home_address_2").Value = B.home_address_2
-				.Fields("home_address_3").Value = B.home_address_3
-				.Fields("home_city").Value = B.home_city
-				.Fields("home_country").Value = B.home_country
-				.Fields("home_postal_code").Value = B.home_postal_code
-				.Fields("home_state_province").Value = B.home_state_province
-				.Fields("misc1").Value = B.Misc1
-				.Fields("misc2").Value = B.Misc2
-				.Fields("misc3").Value = B.Misc3
-				.Fields("misc4").Value = B.Misc4
-				.Fields("misc5").Value = B.Misc5
-				.Fields("misc6").Value = B.Misc6
-				.Fields("miscnum1").Value = B.MiscNum1
-				.Fields("miscnum2").Value = B.MiscNum2
-				.Fields("miscnum3").Value = B.MiscNum3
-				.Fields("miscnum4").Value = B.MiscNum4
-				.Fields("LastCalled").Value = B.LastCalled
-				.Update()
+				Row = .NewRow() : .Rows.Add(Row)
+				Row("announce_wav") = DbValue(B.announce_wav)
+				Row("announcement") = DbValue(B.announcement)
+				Row("business_phone") = DbValue(B.business_phone)
+				Row("cell_phone") = DbValue(B.cell_phone)
+				Row("cidflags") = DbValue(B.cidflags)
+				Row("email_address") = DbValue(B.email_address)
+				Row("first") = DbValue(B.First)
+				Row("flags") = DbValue(B.flags)
+				Row("home_phone") = DbValue(B.home_phone)
+				Row("last") = DbValue(B.Last)
+				Row("pager_phone") = DbValue(B.pager_phone)
+				Row("custom1") = DbValue(B.custom1)
+				Row("custom2") = DbValue(B.custom2)
+				Row("answer_rings") = DbValue(B.answer_rings)
+				Row("answer_rings_count") = DbValue(B.answer_rings_count)
+				Row("cid_name") = DbValue(B.cid_name)
+				Row("profile") = DbValue(B.profile)
+				Row("announce_local_wav") = DbValue(B.announce_local_wav)
+				Row("EnableRingPattern") = DbValue(B.EnableRingPattern)
+				Row("RingOn") = DbValue(B.RingOn)
+				Row("RingOff") = DbValue(B.RingOff)
+				Row("RingDelay") = DbValue(B.RingDelay)
+				Row("business_phone_2") = DbValue(B.business_phone_2)
+				Row("cell_phone_2") = DbValue(B.cell_phone_2)
+				Row("email_address_2") = DbValue(B.email_address_2)
+				Row("email_address_3") = DbValue(B.email_address_3)
+				Row("home_phone_2") = DbValue(B.home_phone_2)
+				Row("fax_home") = DbValue(B.fax_home)
+				Row("fax_work") = DbValue(B.fax_work)
+				Row("company_name") = DbValue(B.company_name)
+				Row("pager_pin") = DbValue(B.pager_pin)
+				Row("cid_group_category") = DbValue(B.cid_group_category)
+				Row("business_address_1") = DbValue(B.business_address_1)
+				Row("business_address_2") = DbValue(B.business_address_2)
+				Row("business_address_3") = DbValue(B.business_address_3)
+				Row("business_city") = DbValue(B.business_city)
+				Row("business_country") = DbValue(B.business_country)
+				Row("business_postal_code") = DbValue(B.business_postal_code)
+				Row("business_state_province") = DbValue(B.business_state_province)
+				Row("home_address_1") = DbValue(B.home_address_1)
+				Row("home_address_2") = DbValue(B.home_address_2)
+				Row("home_address_3") = DbValue(B.home_address_3)
+				Row("home_city") = DbValue(B.home_city)
+				Row("home_country") = DbValue(B.home_country)
+				Row("home_postal_code") = DbValue(B.home_postal_code)
+				Row("home_state_province") = DbValue(B.home_state_province)
+				Row("misc1") = DbValue(B.Misc1)
+				Row("misc2") = DbValue(B.Misc2)
+				Row("misc3") = DbValue(B.Misc3)
+				Row("misc4") = DbValue(B.Misc4)
+				Row("misc5") = DbValue(B.Misc5)
+				Row("misc6") = DbValue(B.Misc6)
+				Row("miscnum1") = DbValue(B.MiscNum1)
+				Row("miscnum2") = DbValue(B.MiscNum2)
+				Row("miscnum3") = DbValue(B.MiscNum3)
+				Row("miscnum4") = DbValue(B.MiscNum4)
+				Row("LastCalled") = DbValue(B.LastCalled)
+				Row.EndEdit()
 
 			End With
 		Next B
@@ -380,8 +380,8 @@ Public Class ClsDataBases
 				PhoneAppRef.log("Error", "Failed to delete \Config\AddressBook.xml in preparation for writing.  Error is: " & Err.Description)
 			End If
 		End If
-		rs.Save(gExePath & "\config\addressbook.xml", ADODB.PersistFormatEnum.adPersistXML)
-		rs.Close()
+		rs.WriteXml(gExePath & "\config\addressbook.xml", XmlWriteMode.WriteSchema)
+		rs.Dispose()
 	End Sub
 
 	Public Sub LoadAddressBook()
@@ -414,8 +414,8 @@ Public Class ClsDataBases
 		End If
 
 		' Load XML file from subdir 'config'
-		rs = New ADODB.Recordset
-		rs.Open(gExePath & "\config\addressbook.xml")
+		rs = New DataTable("row")
+		rs.ReadXml(gExePath & "\config\addressbook.xml") : Pos = 0
 
 		' Delete old copy of Addressbook
 		While PhoneApp.AddressBook.Count > 0
@@ -423,66 +423,66 @@ Public Class ClsDataBases
 		End While
 
 		' Load in this addressbook
-		For I = 1 To rs.RecordCount
+		For I = 1 To rs.Rows.Count
 			B = New clsContact
-			B.announce_local_wav = rs.Fields("announce_local_wav").Value
-			B.announce_wav = rs.Fields("announce_wav").Value
-			B.announcement = rs.Fields("announcement").Value
-			B.business_phone = rs.Fields("business_phone").Value
-			B.cell_phone = rs.Fields("cell_phone").Value
-			B.cidflags = rs.Fields("cidflags").Value
-			B.email_address = rs.Fields("email_address").Value
-			B.First = rs.Fields("first").Value
-			B.flags = rs.Fields("flags").Value
-			B.home_phone = rs.Fields("home_phone").Value
-			B.Last = rs.Fields("last").Value
-			B.pager_phone = rs.Fields("pager_phone").Value
-			B.answer_rings = rs.Fields("answer_rings").Value
-			B.answer_rings_count = rs.Fields("answer_rings_count").Value
-			B.cid_name = rs.Fields("cid_name").Value
-			B.profile = rs.Fields("profile").Value
-			B.EnableRingPattern = rs.Fields("EnableRingPattern").Value
+			B.announce_local_wav = rs.Rows(Pos)("announce_local_wav")
+			B.announce_wav = rs.Rows(Pos)("announce_wav")
+			B.announcement = rs.Rows(Pos)("announcement")
+			B.business_phone = rs.Rows(Pos)("business_phone")
+			B.cell_phone = rs.Rows(Pos)("cell_phone")
+			B.cidflags = rs.Rows(Pos)("cidflags")
+			B.email_address = rs.Rows(Pos)("email_address")
+			B.First = rs.Rows(Pos)("first")
+			B.flags = rs.Rows(Pos)("flags")
+			B.home_phone = rs.Rows(Pos)("home_phone")
+			B.Last = rs.Rows(Pos)("last")
+			B.pager_phone = rs.Rows(Pos)("pager_phone")
+			B.answer_rings = rs.Rows(Pos)("answer_rings")
+			B.answer_rings_count = rs.Rows(Pos)("answer_rings_count")
+			B.cid_name = rs.Rows(Pos)("cid_name")
+			B.profile = rs.Rows(Pos)("profile")
+			B.EnableRingPattern = rs.Rows(Pos)("EnableRingPattern")
 			' The ring values are stored as strings and converted back with CInt.
-			B.RingOn = CInt(rs.Fields("RingOn").Value)
-			B.RingOff = CInt(rs.Fields("RingOff").Value)
-			B.RingDelay = CInt(rs.Fields("RingDelay").Value)
-			B.custom1 = rs.Fields("custom1").Value
-			B.custom2 = rs.Fields("custom2").Value
-			B.business_phone_2 = rs.Fields("business_phone_2").Value
-			B.cell_phone_2 = rs.Fields("cell_phone_2").Value
-			B.email_address_2 = rs.Fields("email_address_2").Value
-			B.email_address_3 = rs.Fields("email_address_3").Value
-			B.home_phone_2 = rs.Fields("home_phone_2").Value
-			B.fax_home = rs.Fields("fax_home").Value
-			B.fax_work = rs.Fields("fax_work").Value
-			B.company_name = rs.Fields("company_name").Value
-			B.pager_pin = rs.Fields("pager_pin").Value
-			B.cid_group_category = rs.Fields("cid_group_category").Value
-			B.business_address_1 = rs.Fields("business_address_1").Value
-			B.business_address_2 = rs.Fields("business_address_2").Value
-			B.business_address_3 = rs.Fields("business_address_3").Value
-			B.business_city = rs.Fields("business_city").Value
-			B.business_country = rs.Fields("business_country").Value
-			B.business_postal_code = rs.Fields("business_postal_code").Value
-			B.business_state_province = rs.Fields("business_state_province").Value
-			B.home_address_1 = rs.Fields("home_address_1").Value
-			B.home_address_2 = rs.Fields("home_address_2").Value
-			B.home_address_3 = rs.Fields("home_address_3").Value
-			B.home_city = rs.Fields("home_city").Value
-			B.home_country = rs.Fields("home_country").Value
-			B.home_postal_code = rs.Fields("home_postal_code").Value
-			B.home_state_province = rs.Fields("home_state_province").Value
-			B.Misc1 = rs.Fields("misc1").Value
-			B.Misc2 = rs.Fields("misc2").Value
-			B.Misc3 = rs.Fields("misc3").Value
-			B.Misc4 = rs.Fields("misc4").Value
-			B.Misc5 = rs.Fields("misc5").Value
-			B.Misc6 = rs.Fields("misc6").Value
-			B.MiscNum1 = rs.Fields("miscnum1").Value
-			B.MiscNum2 = rs.Fields("miscnum2").Value
-			B.MiscNum3 = rs.Fields("miscnum3").Value
-			B.MiscNum4 = rs.Fields("miscnum4").Value
-			B.LastCalled = rs.Fields("LastCalled").Value
+			B.RingOn = CInt(rs.Rows(Pos)("RingOn"))
+			B.RingOff = CInt(rs.Rows(Pos)("RingOff"))
+			B.RingDelay = CInt(rs.Rows(Pos)("RingDelay"))
+			B.custom1 = rs.Rows(Pos)("custom1")
+			B.custom2 = rs.Rows(Pos)("custom2")
+			B.business_phone_2 = rs.Rows(Pos)("business_phone_2")
+			B.cell_phone_2 = rs.Rows(Pos)("cell_phone_2")
+			B.email_address_2 = rs.Rows(Pos)("email_address_2")
+			B.email_address_3 = rs.Rows(Pos)("email_address_3")
+			B.home_phone_2 = rs.Rows(Pos)("home_phone_2")
+			B.fax_home = rs.Rows(Pos)("fax_home")
+			B.fax_work = rs.Rows(Pos)("fax_work")
+			B.company_name = rs.Rows(Pos)("company_name")
+			B.pager_pin = rs.Rows(Pos)("pager_pin")
+			B.cid_group_category = rs.Rows(Pos)("cid_group_category")
+			B.business_address_1 = rs.Rows(Pos)("business_address_1")
+			B.business_address_2 = rs.Rows(Pos)("business_address_2")
+			B.business_address_3 = rs.Rows(Pos)("business_address_3")
+			B.business_city = rs.Rows(Pos)("business_city")
+			B.business_country = rs.Rows(Pos)("business_country")
+			B.business_postal_code = rs.Rows(Pos)("business_postal_code")
+			B.business_state_province = rs.Rows(Pos)("business_state_province")
+			B.home_address_1 = rs.Rows(Pos)("home_address_1")
+			B.home_address_2 = rs.Rows(Pos)("home_address_2")
+			B.home_address_3 = rs.Rows(Pos)("home_address_3")
+			B.home_city = rs.Rows(Pos)("home_city")
+			B.home_country = rs.Rows(Pos)("home_country")
+			B.home_postal_code = rs.Rows(Pos)("home_postal_code")
+			B.home_state_province = rs.Rows(Pos)("home_state_province")
+			B.Misc1 = rs.Rows(Pos)("misc1")
+			B.Misc2 = rs.Rows(Pos)("misc2")
+			B.Misc3 = rs.Rows(Pos)("misc3")
+			B.Misc4 = rs.Rows(Pos)("misc4")
+			B.Misc5 = rs.Rows(Pos)("misc5")
+			B.Misc6 = rs.Rows(Pos)("misc6")
+			B.MiscNum1 = rs.Rows(Pos)("miscnum1")
+			B.MiscNum2 = rs.Rows(Pos)("miscnum2")
+			B.MiscNum3 = rs.Rows(Pos)("miscnum3")
+			B.MiscNum4 = rs.Rows(Pos)("miscnum4")
+			B.LastCalled = rs.Rows(Pos)("LastCalled")
 			' Set default ring pattern
 			If B.RingDelay = 0 And B.RingOff = 0 And B.RingOn = 0 Then
 				B.RingOn = 3
@@ -493,9 +493,9 @@ Public Class ClsDataBases
 			' keys are therefore not stable from one run to the next.
 			B.Ref = GenContactRef()
 			PhoneApp.AddressBook.Add(B, "K" & B.Ref.ToString)
-			rs.MoveNext()
+			Pos += 1
 		Next I
-		rs.Close()
+		rs.Dispose()
 
 		' Make sure we have  an outside address if we need one
 		ooa_exists = False
@@ -603,5 +603,10 @@ Public Class ClsDataBases
 			End If
 			I = I + 1
 		Loop
+	End Function
+	''' <summary>A field value for a DataRow: Nothing is stored as DBNull.</summary>
+	Private Shared Function DbValue(ByVal v As Object) As Object
+		If v Is Nothing Then Return DBNull.Value
+		Return v
 	End Function
 End Class

@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 ''' <summary>
-''' Snapshot enumerator over Scheduler.Lists.EventListSL for scripts. GetNext walks a private array,
+''' Snapshot enumerator over Global_Lists.EventListSL for scripts. GetNext walks a private array,
 ''' so adding or removing events mid-walk does not shift the cursor.
 ''' </summary>
 <Serializable(), ComClass(clsEventEnumeration.ClassId, clsEventEnumeration.InterfaceId, clsEventEnumeration.EventsId)> Public Class clsEventEnumeration
@@ -42,7 +42,7 @@ Option Explicit On
     Private Sub RealNew()
         Dim CurrentEvent As Scheduler.Classes.EventClass = Nothing
 
-        If Scheduler.Lists.EventListSL.Count = 0 Then
+        If Global_Lists.EventListSL.Count = 0 Then
             bFinished = True
         Else
             bFinished = False
@@ -50,11 +50,11 @@ Option Explicit On
             Try
                 ' The lock is held only while copying, so a script stepping through events later
                 ' never holds up the list.
-                SyncLock Scheduler.Lists.EventListSL.SyncRoot
-                    ReDim LocalCopy(Scheduler.Lists.EventListSL.Count - 1)
+                SyncLock Global_Lists.EventListSL.SyncRoot
+                    ReDim LocalCopy(Global_Lists.EventListSL.Count - 1)
                     Dim FLIndex As Integer = 0
                     Dim entry As DictionaryEntry
-                    For Each entry In Scheduler.Lists.EventListSL
+                    For Each entry In Global_Lists.EventListSL
                         CurrentEvent = CType(entry.Value, Scheduler.Classes.EventClass)
                         LocalCopy(FLIndex) = CurrentEvent
                         FLIndex = FLIndex + 1
@@ -89,7 +89,7 @@ Option Explicit On
 
         ' Only a change in count is flagged. An event replaced while the count stays the same
         ' leaves CountChanged False.
-        If TotalCount <> Scheduler.Lists.EventListSL.Count Then bChanged = True
+        If TotalCount <> Global_Lists.EventListSL.Count Then bChanged = True
 
         While True
             If CurrentIndex > TotalCount - 1 Then

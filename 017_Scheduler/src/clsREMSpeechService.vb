@@ -23,7 +23,8 @@ Class clsREMSpeechService
 
         Try
             'Initialize remote speech API
-            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(gHostIP, SPEECH_PORT_DEFAULT))
+            If String.IsNullOrEmpty(gHostIP) Then SetHostAddress()
+            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(gHostIP, If(gSpeechPort > 0, gSpeechPort, SPEECH_PORT_DEFAULT)))
 
 
             ' The instance is kept in gSpeech.REMSpeech so other code works with the same object

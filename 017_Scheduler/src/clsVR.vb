@@ -90,12 +90,12 @@ Partial Public Class clsVR
         End If
         Try
             Dim vrInfo As New clsLastVR
-            vrInfo.Raw = raw_phrase
-            vrInfo.Parsed = parsed_phrase
-            vrInfo.Host = host
-            vrInfo.Instance = instance
-            vrInfo.ID = id
-            vrInfo.Time = Now
+            vrInfo.mvarRaw = raw_phrase
+            vrInfo.mvarParsed = parsed_phrase
+            vrInfo.mvarHost = host
+            vrInfo.mvarInstance = instance
+            vrInfo.mvarID = id
+            vrInfo.mvarTime = Now
             ' Trimmed and upper-cased, so host " pc1 " with instance "a" gives "PC1:A"; vrInfo
             ' still keeps the untrimmed values.
             Dim key As String = host.Trim.ToUpper & ":" & instance.Trim.ToUpper

@@ -104,7 +104,7 @@ Public Class clsZWScene
                 d(I) = ZWData.NodeID.ToString & ":" & ZWData.dvRef.ToString & ":" & ZWData.Level.ToString
                 If Not ZWData.ThermScene Is Nothing Then
                     'Save SceneData
-                    d(I) &= ControlChars.SOH & ZWData.ThermScene.SceneID.ToString & ":"
+                    d(I) &= Chr(1) & ZWData.ThermScene.SceneID.ToString & ":"
                     d(I) &= ZWData.ThermScene.SceneUIIndex.ToString & ":"
                     d(I) &= CInt(ZWData.ThermScene.ThermFanMode).ToString & ":"
                     d(I) &= CInt(ZWData.ThermScene.ThermMode).ToString & ":"
@@ -148,8 +148,8 @@ Public Class clsZWScene
         colData.Clear()
         Dim I As Integer, zwData As clsZWSceneData
         For I = 0 To d.Length - 1
-            If d(I).Contains(ControlChars.SOH) Then
-                D2 = Split(d(I), ControlChars.SOH)
+            If d(I).Contains(Chr(1)) Then
+                D2 = Split(d(I), Chr(1))
             Else
                 ReDim D2(0)
                 D2(0) = d(I)

@@ -544,7 +544,7 @@ Partial Public Class clsZwave
                                 NewCmd.completed = True
                             End If
                         ' Raw sends do not check Replicating and are run at once.
-                        Case command_type_values.SEND_RAW_BYTES
+                        Case command_type_values.SEND_RAW_STRING
                             If ValidNode(NewCmd.nodeid) Then zwPollQ(NewCmd.nodeid) = False
                             If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then WriteDebugLog("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & " data is:" & NewCmd.data_string, MAX_NODES_IN_GROUP, False, False, False, False, False)
 

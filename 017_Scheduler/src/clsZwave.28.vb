@@ -236,7 +236,7 @@ Partial Public Class clsZwave
 
         'Begin Exclusions
         If IsHSM101(dv) Then Exit Sub
-        isHSM100 = (IsHSM100(dv) Or (IsHSM101(dv)))
+        isHSM100 = (clsZwave.IsHSM100(dv) Or (IsHSM101(dv)))
         'End Exclusions
 
         Try

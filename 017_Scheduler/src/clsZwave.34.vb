@@ -125,6 +125,9 @@ Partial Public Class clsZwave
         Meter = 11
         Meter_Pulse = 12
         zzz_Undefined = 13
+        ' The names Request_Node_Level_Real (clsZwave.18) reads:
+        DoorLock = Door_Lock : EntryControl = Entry_Control : BinarySensor = Sensor_Binary : MultilevelSensor = Sensor_Multilevel : WindowCover = Window_Covering
+        Switch = Switch_Binary : Basic = Remote_Switch : ScreenMD = AV_Control_Point
     End Enum
 
     Public Enum SimpleAVKeyCommands As Byte
@@ -163,6 +166,10 @@ Partial Public Class clsZwave
         ADD_NODE_TO_NETWORK = 26
         NODE_STOP = 27
         REMOVE_NODE_FROM_NETWORK = 28
+        ' The names the queue handler (ExecThreadProc, clsZwave.13) reads for the commands queued above:
+        AllLevels = EXEC_HC_DC : SEND_RAW_BYTES_ZWAPI = SEND_RAW_BYTES : SEND_RAW_BYTES_BYTES = SEND_PROTOCOL_RAW : ADD_NODE_TO_NETWORK_REAL = ADD_NODE_STOP
+        ASSIGN_RETURN_ROUTE = ADD_RETURN_ROUTES : DELETE_RETURN_ROUTE = DELETE_RETURN_ROUTES : GET_NODE_PROTOCOL_INFO = GET_NODEINFO : Get_AG_Max = GET_ASSOCIATION_GROUPINGS_LIMIT
+        Get_Controller_Route = GET_ROUTING_INFO : Send_NULL = NULL_COMMAND : REQUEST_NEIGHBOR_UPDATE_Only = REQUEST_NEIGHBOR_UPDATE
     End Enum
 
 #End Region
@@ -235,6 +242,7 @@ Partial Public Class clsZwave
     Public Enum transfer_modes
         LAST_TRANSFER_SEND = 0
         LAST_TRANSFER_RECEIVE = 1
+        LAST_TRANSFER_UNINITIALIZED = -1
     End Enum
 
 
@@ -604,9 +612,9 @@ Partial Public Class clsZwave
     ''' <returns>Name of the Manufacturer : String</returns>
     ''' <remarks></remarks>
     Public Function MfgIDToString(ByVal id As Integer) As String
-        Dim result As ZWave_Company.ZW_Company.clsZW_Manufacturer = ZWave_Company.ZW_Company.Info(id)
+        Dim result As ZWave_Company.ZW_Company.MFG = CType(id, ZWave_Company.ZW_Company.MFG) ' the maker code as 004's MFG
         Dim answer As String = ""
-        answer = result.Name_Short
+        answer = ZWave_Company.ZW_Company.NameShort(result)
         ' Always returns a String, "" when the short name is null or empty, never Nothing.
         If String.IsNullOrEmpty(answer) Then
             Return ""

@@ -175,7 +175,7 @@ Partial Public Class clsZwave
 
         ' An empty setting is treated the same as "None": no interface is created and Init
         ' returns at once.
-        If String.IsNullOrEmpty(gSelectedZwaveInterface) Then gSelectedZwaveInterface = "None"
+        If String.IsNullOrEmpty(gSelectedZwaveInterface) Then Load_ZWave_Interface_Settings() ' unset: the interface from the settings ("None" when there is none)
         If gSelectedZwaveInterface = "None" Then
             gZwaveInitialized = False
             Return ""

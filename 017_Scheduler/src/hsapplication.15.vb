@@ -4,8 +4,9 @@ Imports Scheduler.Classes
 ''' <summary>
 ''' The members that the plug-in SDK controller calls on this class (HSApplication.5,
 ''' hsapplication.vb, .3, .4) and that the other pieces do not hold: the speaker and media state of
-''' a host, the operating system, removing an interface's devices, and adding a device action to
-''' an event from a legacy control record.
+''' a host, the speaker instances and volume, the edition and licence state, the operating system,
+''' removing an interface's devices, and adding a device action to an event from a legacy control
+''' record.
 ''' </summary>
 Partial Public Class hsapplication
     Inherits HSCF.Communication.ScsServices.Service.ScsService
@@ -29,6 +30,41 @@ Partial Public Class hsapplication
         If gSpeech Is Nothing OrElse gSpeech.REMSpeech Is Nothing Then Return False
         Dim result As String = gSpeech.REMSpeech.MEDIAFunction(media_operation_values.MEDIA_OP_ISPLAYING, "", If(host, ""))
         Return String.Equals(If(result, "").Trim, "true", StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' The connected speaker clients as "HOST:INSTANCE" pairs joined by commas ("" for none).
+    ''' </summary>
+    Public Function GetInstanceList() As String
+        If gSpeech Is Nothing Then Return ""
+        Return gSpeech.GetInstanceList()
+    End Function
+
+    ''' <summary>
+    ''' The master volume (0 to 100) of the speaker client on host.
+    ''' </summary>
+    Public Function GetVolume(ByVal host As String) As Integer
+        If gSpeech Is Nothing OrElse gSpeech.REMSpeech Is Nothing Then Return 0
+        Return gSpeech.REMSpeech.GetVolume(If(host, ""))
+    End Function
+
+#End Region
+
+#Region "Licence"
+
+    ''' <summary>
+    ''' The edition the licence reports.
+    ''' </summary>
+    Public Function GetHSEdition() As clsRegister.editions
+        Return clsRegister.GetHSEdition()
+    End Function
+
+    ''' <summary>
+    ''' The licence state of a product or plug-in, as the licence class reports it.
+    ''' </summary>
+    Friend Function GetRegistrationStatus(ByVal Product As String, Optional ByVal ShowMessage As Boolean = False, Optional ByVal Recheck As Boolean = False,
+                                          Optional ByVal HSOwned As Boolean = False, Optional ByVal PluginID As String = "") As Enums.REGISTRATION_MODES
+        Return clsRegister.GetRegistrationStatus(Product, ShowMessage, Recheck, HSOwned, PluginID)
     End Function
 
 #End Region

@@ -125,7 +125,7 @@ Partial Public Class hsapplication
         Do
             dv.HSRef = GenDevRef()
 
-            If DV_Request(Classes.DeviceList_Request.Add_Device, dv) Then Exit Do
+            If DV_Request(DeviceList_Request.Add_Device, dv) Then Exit Do
             i = i + 1
         Loop While i < 10
 

@@ -15,6 +15,7 @@ Partial Public Class ZwaveAPI
         COMPORT_USB = 1
         BOCA_ETHERNET = 2
         USB_HID = 3
+        Com_USB = COMPORT_USB : Ethernet = BOCA_ETHERNET : COM_USB_HID = USB_HID ' the names the receive loop reads (ZwaveAPI.2)
     End Enum
 
 
@@ -289,6 +290,13 @@ Partial Public Class ZwaveAPI
         ZW_FAILED_NODE_REPLACE            ''  The failed node has not been removed due to that traffic was disabled. 
         ZW_FAILED_NODE_REPLACE_DONE       ''  The failed node has been replaced by a new node in the network. 
         ZW_FAILED_NODE_REPLACE_FAILED     ''  The failed node has not been replaced. 
+        ' The names the remove-failed-node callers read (clsZwave.12, Web_UI_Devices.20):
+        FAILED_NODE_NOT_REMOVED__COMM_ACK_RECEIVED_WAKEUP_OR_INCLUSION = ZW_NODE_OK : REMOVE_FAILED_NODE_FAILED_NODE_NOT_FOUND = ZW_NODE_OK
+        FAILED_NODE_REMOVED = ZW_FAILED_NODE_REMOVED : REMOVE_FAILED_NODE_FAILED_NODE_REMOVED = ZW_FAILED_NODE_REMOVED
+        FAILED_NODE_NOT_REMOVED__CONTROLLER_NOT_PRIMARY__NODE_NOT_FOUND = ZW_FAILED_NODE_NOT_REMOVED : REMOVE_FAILED_NODE_FAILED_NODE_NOT_REMOVED = ZW_FAILED_NODE_NOT_REMOVED
+        REPLACE_FAILED_NODE__NODE_READY_TO_BE_REPLACED = ZW_FAILED_NODE_REPLACE : REMOVE_FAILED_NODE_PROGRESS__RECEIVED_NODERMV_PENDING = ZW_FAILED_NODE_REPLACE
+        REPLACE_FAILED_NODE__NEW_NODE_COMPLETED_TO_IN_CLUSION = ZW_FAILED_NODE_REPLACE_DONE : REMOVE_FAILED_NODE_PROGRESS__RECEIVED_NODERMV_DONE = ZW_FAILED_NODE_REPLACE_DONE
+        REPLACE_FAILED_NODE__OLD_NODE_COMPLETED_FROM_EXCLUSION = ZW_FAILED_NODE_REPLACE_FAILED : REMOVE_FAILED_NODE_PROGRESS__RECEIVED_NODERMV_FAILED = ZW_FAILED_NODE_REPLACE_FAILED
     End Enum
 
     Public Enum Enum_RemoveFailedNodeStatus
@@ -439,6 +447,7 @@ Partial Public Class ZwaveAPI
     Public Enum ZW_Therm_Scale
         Celsius = 0
         Fahrenheit = 1
+        C = Celsius : F = Fahrenheit ' the names clsZwave.4 reads
     End Enum
 
     Public Class CThermInfo

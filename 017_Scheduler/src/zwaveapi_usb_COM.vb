@@ -201,7 +201,7 @@ startfunc:
                     rs232.Encoding = System.Text.Encoding.Default
                     rs232.RtsEnable = True
                     rs232.DtrEnable = True
-                    rs232.Handshake = Ports.Handshake.None
+                    rs232.Handshake = Handshake.None
                     rs232.DiscardNull = False
 
                 Catch ex As Exception

@@ -12,7 +12,7 @@ Namespace AlvoTra
         ''' </summary>
         ''' <returns>Connection object or NULL if failure</returns>
         ''' <remarks>Mode specifies the connection will be open for 'Read' or 'ReadWrite'</remarks>
-        Private Function GetConnectionADODB(ByVal Mode As AlvoTrabase.DBOpenMode, Optional ByVal sDBFilename As String = "") As SQLiteConnection
+        Private Function GetConnectionADODB(ByVal Mode As AlvoTrabaseOld.DBOpenMode, Optional ByVal sDBFilename As String = "") As SQLiteConnection
             Dim connStr As String = "" 'connection string
             Dim fiDBFile As FileInfo
             Dim ts As TimeSpan
@@ -43,7 +43,7 @@ Namespace AlvoTra
                 connStr = FixPath(mDBFileName)
             End If
             ' Debug output is written only when bit 256 of gDebug is set.
-            If (Global_Vars2.gDebug And 256) = 256 Then WriteDebugLog("GetADOConnection: " & connStr, 256, False, False, False, False, False)
+            If (Global_Vars.gDebug And 256) = 256 Then WriteDebugLog("GetADOConnection: " & connStr, 256, False, False, False, False, False)
             ' The loop is left only through Return. Each Continue Do starts over with a new
             ' connection object.
             Do
@@ -144,7 +144,7 @@ Namespace AlvoTra
         ''' The path is kept in its FixPath form, and GetDB returns that form.
         ''' </summary>
         Public Sub SetDB(ByVal sDatapath As String)
-            If (Global_Vars2.gDebug And 256) = 256 Then WriteDebugLog("SetDB(" & sDatapath & ")", 256, False, False, False, False, False)
+            If (Global_Vars.gDebug And 256) = 256 Then WriteDebugLog("SetDB(" & sDatapath & ")", 256, False, False, False, False, False)
             mDBFileName = FixPath(sDatapath)
         End Sub
         Private Function FileExists(ByVal fpath As String) As Boolean

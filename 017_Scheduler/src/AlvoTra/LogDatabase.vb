@@ -60,7 +60,8 @@ Namespace AlvoTra
         End Sub
 
         Private Function Open() As SQLiteConnection
-            Dim conn As New SQLiteConnection("Data Source=" & mDBFileName & ";Version=3;")
+            Dim conn As New SQLiteConnection
+            conn.ConnectionString = "Data Source=" & mDBFileName & ";Version=3;"
             conn.Open()
             Return conn
         End Function
@@ -81,8 +82,10 @@ Namespace AlvoTra
                 Try
                     Using conn As SQLiteConnection = Open()
                         Using trans As SQLiteTransaction = conn.BeginTransaction
-                            Using cmd As New SQLiteCommand("INSERT INTO [Log] ([Log_DateTime],[Log_Time_Fraction],[Log_Type],[Log_From],[Log_Entry],[Log_Priority],[Log_ClassColor],[ErrorCode]) " &
-                                                           "VALUES (@dt,0,@type,@from,@entry,@pri,@color,@err);", conn, trans)
+                            Using cmd As SQLiteCommand = conn.CreateCommand
+                                cmd.Transaction = trans
+                                cmd.CommandText = "INSERT INTO [Log] ([Log_DateTime],[Log_Time_Fraction],[Log_Type],[Log_From],[Log_Entry],[Log_Priority],[Log_ClassColor],[ErrorCode]) " &
+                                                  "VALUES (@dt,0,@type,@from,@entry,@pri,@color,@err);"
                                 For Each r As clsAddLog In Records
                                     If r Is Nothing Then Continue For
                                     cmd.Parameters.Clear()

@@ -95,6 +95,29 @@ Namespace Global.HomeSeer.PluginSdk.Devices.Controls
             If IsRange Then Return _targetRange.IsValueInRange(value)
             Return value = TargetValue
         End Function
+
+        ''' <summary>
+        ''' The text the control shows for value: for a range, the value plus the offset, rounded to
+        ''' the decimals, between prefix and suffix; otherwise the label, followed by the value when
+        ''' IncludeValues is set. Tokens @%0@, @%1@ ... take the feature's additional status data.
+        ''' </summary>
+        Public Function GetLabelForValue(value As Double, Optional additionalData As String() = Nothing) As String
+            Dim s As String
+            If IsRange Then
+                Dim dec As Integer = Math.Max(0, RangeDecimals)
+                Dim shown As Double = Math.Round(value + RangeOffset, dec)
+                s = If(RangePrefix, "") & shown.ToString("F" & dec.ToString) & If(RangeSuffix, "")
+            Else
+                s = If(Label, "")
+                If IncludeValues Then s &= " " & value.ToString
+            End If
+            If additionalData IsNot Nothing Then
+                For i As Integer = 0 To additionalData.Length - 1
+                    s = s.Replace("@%" & i.ToString & "@", If(additionalData(i), ""))
+                Next
+            End If
+            Return s
+        End Function
     End Class
 
     ''' <summary>
@@ -113,6 +136,18 @@ Namespace Global.HomeSeer.PluginSdk.Devices.Controls
         Public ReadOnly Property Values As List(Of StatusControl)
             Get
                 Return New List(Of StatusControl)(_controls)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The control whose value (or range) covers controlValue; KeyNotFoundException when none
+        ''' does.
+        ''' </summary>
+        Default Public ReadOnly Property Item(controlValue As Double) As StatusControl
+            Get
+                Dim c = GetControlForValue(controlValue)
+                If c Is Nothing Then Throw New KeyNotFoundException($"No status control for the value {controlValue}")
+                Return c
             End Get
         End Property
 

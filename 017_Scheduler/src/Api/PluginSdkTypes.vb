@@ -3,16 +3,67 @@ Imports System.Collections.Generic
 Namespace Global.HomeSeer.PluginSdk
 
     ''' <summary>
-    ''' What the core asks of a newer plug-in, as the web server and the web pages call it: its id,
-    ''' its page posts and its settings and device configuration pages (page JSON).
+    ''' What the core asks of a newer plug-in: its identity and abilities, start and stop, events,
+    ''' device polling and control, its callable functions and properties, its triggers and actions
+    ''' (as TrigActInfo), its page posts and its settings and device configuration pages (page JSON).
+    ''' The web server, the web pages and the plug-in holder (ModernPluginHolder, which calls the
+    ''' members by name with these argument types) call it, over the plug-in's connection.
     ''' </summary>
     Public Interface IPlugin
         ReadOnly Property Id As String
+        ReadOnly Property Name As String
+        ReadOnly Property AccessLevel As Integer
+        ReadOnly Property Capabilities As Integer
+        ReadOnly Property SupportsMultipleInstances As Boolean
+        ReadOnly Property SupportsMultipleInstancesSingleEXE As Boolean
+        ReadOnly Property SupportsAddDevice As Boolean
+        ReadOnly Property SupportsConfigDevice As Boolean
+        ReadOnly Property SupportsConfigDeviceAll As Boolean
         ReadOnly Property SupportsConfigFeature As Boolean
+        ReadOnly Property RaisesGenericCallbacks As Boolean
+
+        Function InitIO() As Boolean
+        Sub ShutdownIO()
+        Function InterfaceStatus() As HomeSeerAPI.IPlugInAPI.strInterfaceStatus
+        Sub HSEvent(eventType As HomeSeer.PluginSdk.Constants.HSEvent, params As Object())
+        Sub SpeakIn(device As Integer, txt As String, w As Boolean, host As String)
+
+        Function PollDevice(deviceRef As Integer) As HomeSeerAPI.IPlugInAPI.PollResultInfo
+        Sub SetIOMulti(controls As List(Of HomeSeerAPI.CAPI.CAPIControl))
+
+        Function PluginFunction(procName As String, params As Object()) As Object
+        Function PluginPropertyGet(propName As String, params As Object()) As Object
+        Sub PluginPropertySet(propName As String, value As Object)
+
         Function PostBackProc(page As String, data As String, user As String, userRights As Integer) As String
+        Function ConfigDevice(deviceRef As Integer, user As String, userRights As Integer, newDevice As Boolean) As String
+        Function ConfigDevicePost(deviceRef As Integer, data As String, user As String, userRights As Integer) As Integer
         Function SaveJuiSettingsPages(jsonString As String) As Boolean
+        Function HasJuiDeviceConfigPage(deviceRef As Integer) As Boolean
         Function GetJuiDeviceConfigPage(deviceRef As Integer) As String
         Function SaveJuiDeviceConfigPage(pageContent As String, deviceRef As Integer) As Boolean
+
+        Function ActionCount() As Integer
+        Function ActionName(actionNumber As Integer) As String
+        Function ActionBuildUI(actInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As String
+        Function ActionConfigured(actInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As Boolean
+        Function ActionFormatUI(actInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As String
+        Function ActionProcessPostUI(postData As System.Collections.Specialized.NameValueCollection, actInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As HomeSeerAPI.IPlugInAPI.strMultiReturn
+        Function ActionReferencesDevice(actInfo As HomeSeer.PluginSdk.Events.TrigActInfo, devRef As Integer) As Boolean
+        Function HandleAction(actInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As Boolean
+
+        Function HasTriggers() As Boolean
+        Function TriggerCount() As Integer
+        Function TriggerName(triggerNumber As Integer) As String
+        Function HasConditions(triggerNumber As Integer) As Boolean
+        Function SubTriggerCount(triggerNumber As Integer) As Integer
+        Function SubTriggerName(triggerNumber As Integer, subTriggerNumber As Integer) As String
+        Function TriggerBuildUI(trigInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As String
+        Function TriggerConfigured(trigInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As Boolean
+        Function TriggerFormatUI(trigInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As String
+        Function TriggerProcessPostUI(postData As System.Collections.Specialized.NameValueCollection, trigInfo As HomeSeer.PluginSdk.Events.TrigActInfo) As HomeSeerAPI.IPlugInAPI.strMultiReturn
+        Function TriggerReferencesDevice(trigInfo As HomeSeer.PluginSdk.Events.TrigActInfo, devRef As Integer) As Boolean
+        Function TriggerTrue(trigInfo As HomeSeer.PluginSdk.Events.TrigActInfo, isCondition As Boolean) As Boolean
     End Interface
 
 End Namespace

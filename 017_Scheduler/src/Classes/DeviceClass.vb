@@ -12,7 +12,7 @@ Namespace Classes
     ''' </summary>
     <Serializable>
     <Obfuscation(Exclude:=True, ApplyToMembers:=True)>
-    Public Class DeviceClass
+    Partial Public Class DeviceClass
 
 #Region "Variable Declarations"
         Private mvarAddDisplayData() As String

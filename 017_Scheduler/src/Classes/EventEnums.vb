@@ -125,4 +125,22 @@ Namespace Classes
         Vacuum = 15
     End Enum
 
+    ''' <summary>
+    ''' What kind of configuration item changed (Global_Utils.SetConfigChangeEvent).
+    ''' </summary>
+    Public Enum ConfigChangeType
+        change_device = 0
+        change_event = 1
+    End Enum
+
+    ''' <summary>
+    ''' How a configuration item changed (Global_Utils.SetConfigChangeEvent).
+    ''' </summary>
+    Public Enum Delete_Add_Change
+        Unknown = 0
+        Add = 1
+        Delete = 2
+        Change = 3
+    End Enum
+
 End Namespace

@@ -120,6 +120,13 @@ Namespace Classes
         End Function
 
         ''' <summary>
+        ''' The timer's value at AtTime (the timers list of the web templates).
+        ''' </summary>
+        Public Function Elapsed(ByVal AtTime As Date) As TimeSpan
+            Return T_Clock(AtTime)
+        End Function
+
+        ''' <summary>
         ''' The timer's value at AtTime (IHSApplication.TimerValue).
         ''' </summary>
         Public Function ValueNow(ByVal AtTime As Date) As TimeSpan

@@ -57,6 +57,17 @@ Namespace Classes
             End Get
         End Property
 
+        ''' <summary>
+        ''' The number of pairs that are status pairs only (not also control pairs).
+        ''' </summary>
+        Public ReadOnly Property CountStatusOnly() As Integer
+            Get
+                SyncLock Me
+                    Return Pairs.FindAll(Function(p) p IsNot Nothing AndAlso p.ControlStatus = ePairStatusControl.Status).Count
+                End SyncLock
+            End Get
+        End Property
+
         Public ReadOnly Property CountControl() As Integer
             Get
                 SyncLock Me

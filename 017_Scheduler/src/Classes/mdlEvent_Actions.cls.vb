@@ -54,6 +54,7 @@ Namespace Classes
     End Enum
 
     'values for therm_action property
+#If False Then ' One enum: therm_action is Classes.action_thermostat_value (action_types.vb), the names the engine and the pages read.
     Public Enum action_thermostat_value
         ''' <summary>
         ''' No member is 0, so therm_action on a new object matches none of these names until set.
@@ -62,6 +63,7 @@ Namespace Classes
         temp_cool_setpoint = 2
         thermostat_mode = 3
     End Enum
+#End If
 
     'values for zwave_action_subtype property
     Public Enum zwave_action_subtype_value

@@ -501,7 +501,7 @@ Partial Friend Class HSTServer
 
     Protected Sub EnergyCommand_GetGraphTypes(Command_Args As Command_Data)
 
-        Dim sbreturn As New Text.StringBuilder
+        Dim sbreturn As New System.Text.StringBuilder
         Dim slist As SortedList(Of Integer, String)
         Try
             slist = hsiface.Energy_GetGraphDataIDs()
@@ -533,7 +533,7 @@ Partial Friend Class HSTServer
 
         'return a list of devices that could be used to build energy views, and childres of it as well
 
-        Dim sb_return As New Text.StringBuilder
+        Dim sb_return As New System.Text.StringBuilder
 
         Dim slist As SortedList(Of Integer, String)
         Try
@@ -566,8 +566,8 @@ Partial Friend Class HSTServer
     Protected Sub EnergyCommand_GetAll(Command_Args As Command_Data)
         'return a list of devices that could be used to build energy views, and childres of it as well
 
-        Dim sb_return As New Text.StringBuilder
-        Dim dvE As Scheduler.Classes.clsDeviceEnumeration = GetDeviceEnumerator(Command_Args.sender.user)
+        Dim sb_return As New System.Text.StringBuilder
+        Dim dvE As Scheduler.clsDeviceEnumeration = GetDeviceEnumerator(Command_Args.sender.user)
         If dvE Is Nothing Then
 
             WriteMon("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.")
@@ -577,15 +577,15 @@ Partial Friend Class HSTServer
 
         Try
             For Each dv As Scheduler.Classes.DeviceClass In dvE.LocalCopy
-                Dim tdti As DeviceTypeInfo_m.DeviceTypeInfo = dv.DeviceType_Get
+                Dim tdti As DeviceTypeInfo_m.DeviceTypeInfo = dv.DeviceType_Get(Nothing)
                 Dim BaseDev As Scheduler.Classes.DeviceClass = Nothing
                 If tdti.Device_API = Enums.eDeviceAPI.Energy Then
-                    If dv.Relationship = Enums.eRelationship.Child Then
+                    If dv.Relationship(Nothing) = Enums.eRelationship.Child Then
                         Try
                             ' A child's first associated device is taken as its root. A missing or
                             ' empty list throws here; the exception is swallowed and the child is
                             ' skipped.
-                            BaseDev = GetDeviceByRefLocal(dv.AssociatedDevices(0))
+                            BaseDev = GetDeviceByRefLocal(dv.AssociatedDevices(Nothing)(0))
                         Catch ex As Exception
                         End Try
 
@@ -643,9 +643,9 @@ Partial Friend Class HSTServer
         If dvroot IsNot Nothing Then
             If dvroot.AssociatedDevices IsNot Nothing Then
                 For i = 0 To dvroot.AssociatedDevices.Length - 1
-                    Dim dvc As Scheduler.Classes.DeviceClass = GetDeviceByRefLocal(dvroot.AssociatedDevices(i))
+                    Dim dvc As Scheduler.Classes.DeviceClass = GetDeviceByRefLocal(dvroot.AssociatedDevices(Nothing)(i))
                     If dvc IsNot Nothing Then
-                        If dvc.DeviceType_Get.Device_Type = api Then
+                        If dvc.DeviceType_Get(Nothing).Device_Type = api Then
                             answer += hsiface.DeviceValueEx(dvc.Ref)
                         End If
                     End If

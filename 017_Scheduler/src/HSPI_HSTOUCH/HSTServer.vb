@@ -37,8 +37,7 @@ Partial Friend Class HSTServer
                 End Try
 
             End If
-            gHSTouchPlug = New PluginHolder
-            gHSTouchPlug.obj_ref = New HSTouchHSPI
+            gHSTouchPlug = New PluginHolder With {.obj_ref = New HSTouchHSPI, .PluginName = IFACE_NAME}
             gHSTouchEnabled = Trim(GetSettingWithFile("", "Settings", "gHSTouchEnabled", "True", "hspi_HSTouch.ini"))
             gDebugHSTouch = Trim(GetSettingWithFile("", "Settings", "gDebugHSTouch", "False", "hspi_HSTouch.ini"))
             weatherapikey = GetSettingWithFile("", "Settings", "weatherapikey", "", "hspi_HSTouch.ini")

@@ -474,7 +474,7 @@ Namespace HSPI_HSTOUCH
         ''' </summary>
         Public Function Init(instance As String) As Boolean Implements HomeSeerAPI.IFromSpeaker.Init
 
-            Global_Vars2.hsiface.WriteLog("HSTouch Server", "Connecting speaker client to HomeSeer IP " & Global_Vars2.gHostIP)
+            Global_Vars.hsiface.WriteLog("HSTouch Server", "Connecting speaker client to HomeSeer IP " & Global_Vars2.gHostIP)
             Console.WriteLine("Connecting speaker client to HomeSeer IP " & Global_Vars2.gHostIP)
             Try
                 host = Global_Vars2.gThisHostName
@@ -500,7 +500,7 @@ Namespace HSPI_HSTOUCH
                     client_id = Convert.ToInt64(msg)
                 Else
                     If msg <> "" Then
-                        Global_Vars2.hsiface.WriteLog("HSTouch Server", "Error, Unable to connect speaker client interface: " + msg)
+                        Global_Vars.hsiface.WriteLog("HSTouch Server", "Error, Unable to connect speaker client interface: " + msg)
                     End If
                     DisconnectNow()
                     Return False
@@ -685,7 +685,7 @@ Namespace HSPI_HSTOUCH
         End Sub
 
         Public Sub WriteLog(txt As String) Implements HomeSeerAPI.IFromSpeaker.WriteLog
-            Global_Vars2.hsiface.WriteLog("HSTouch Server", txt)
+            Global_Vars.hsiface.WriteLog("HSTouch Server", txt)
         End Sub
     End Class
 

@@ -426,6 +426,16 @@ Namespace HSPI_ZWAVETHERM
     End Sub
     Public Sub ButtonPress(ByVal button_name As String)
     End Sub
+    ''' <summary>
+    ''' The module's ActionTrigger object (ZWTherm_Util.ActionTrigger) that the forwards below call;
+    ''' without it the name would bind to the ActionTrigger class itself.
+    ''' </summary>
+    Private ReadOnly Property ActionTrigger() As HSPI_ZWAVETHERM.ActionTrigger
+        Get
+            Return ZWTherm_Util.ActionTrigger
+        End Get
+    End Property
+
     Public Function SupportsActionUI() As Boolean
         Return ActionTrigger.SupportsActionUI
     End Function

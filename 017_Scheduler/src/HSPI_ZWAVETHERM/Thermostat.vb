@@ -639,7 +639,7 @@ Namespace HSPI_ZWAVETHERM
             ' An exception from these checks is ignored and polling continues.
             If ZW_Constants.InvalidNode(NodeNumber) Then Exit Sub
 
-            If Not gZwave.zwave1.ZWNodes.Item(NodeNumber).Exists Then Exit Sub
+            If Not gZwave.zwave1.ZWNodes(NodeNumber).Exists Then Exit Sub
 
         Catch ex As Exception
 
@@ -1478,7 +1478,7 @@ Namespace HSPI_ZWAVETHERM
         End Set
     End Property
 
-    Public Property SupportsOperating(ByVal Therm As Integer, ByVal Sensor As Integer) As Boolean
+    Public Property SupportsOperating(ByVal Therm As Integer, Optional ByVal Sensor As Integer = 1) As Boolean
         'return true if the indicated thermostat supports operating mode
 
         Get
@@ -2597,10 +2597,10 @@ Namespace HSPI_ZWAVETHERM
             ' and once for "Any Thermostat".
             ThermName = "ZWave Thermostats" & Chr(2) & "ZWave Thermostats Trigger" & Chr(2) & Stat & Chr(2) & BuildTriggerValues(SetVal, ModeVal, OpVal, FanVal, HoldVal, CoolVal, HeatVal, TempVal, SPVal)
 
-            Global_Vars.gHSPI.CheckTrigger(ThermName)
+            Global_Vars2.gHSPI.CheckTrigger(ThermName)
 
             ThermName = "ZWave Thermostats" & Chr(2) & "ZWave Thermostats Trigger" & Chr(2) & "Any Thermostat" & Chr(2) & BuildTriggerValues(SetVal, ModeVal, OpVal, FanVal, HoldVal, CoolVal, HeatVal, TempVal, SPVal)
-            Global_Vars.gHSPI.CheckTrigger(ThermName)
+            Global_Vars2.gHSPI.CheckTrigger(ThermName)
 
             ' A second pair with "Changed to any" lets triggers set for any change fire, as well
             ' as those set for the specific value.
@@ -2617,10 +2617,10 @@ Namespace HSPI_ZWAVETHERM
                 End Select
                 ThermName = "ZWave Thermostats" & Chr(2) & "ZWave Thermostats Trigger" & Chr(2) & Stat & Chr(2) & BuildTriggerValues(SetVal, ModeVal, OpVal, FanVal, HoldVal, CoolVal, HeatVal, TempVal, SPVal)
 
-                Global_Vars.gHSPI.CheckTrigger(ThermName)
+                Global_Vars2.gHSPI.CheckTrigger(ThermName)
 
                 ThermName = "ZWave Thermostats" & Chr(2) & "ZWave Thermostats Trigger" & Chr(2) & "Any Thermostat" & Chr(2) & BuildTriggerValues(SetVal, ModeVal, OpVal, FanVal, HoldVal, CoolVal, HeatVal, TempVal, SPVal)
-                Global_Vars.gHSPI.CheckTrigger(ThermName)
+                Global_Vars2.gHSPI.CheckTrigger(ThermName)
             End If
 
         Catch ex As Exception
@@ -3002,6 +3002,7 @@ Namespace HSPI_ZWAVETHERM
         EnergySaveHeat = 11
         EnergySaveCool = 12
         Away = 13
+        AuxEmerg = Aux : [Resume] = ResumeOperation ' the names the status page and ZWTherm_Util read
     End Enum
 
     ''' <summary>
@@ -3039,6 +3040,7 @@ Namespace HSPI_ZWAVETHERM
         PendingHeat = 4
         PendingCool = 5
         Vent = 6
+        Heat = Heating : Cool = Cooling : VentOn = Vent ' the names the status page reads
     End Enum
 
     ''' <summary>
@@ -3047,7 +3049,28 @@ Namespace HSPI_ZWAVETHERM
     <Serializable()> Public Enum TS
         F = 1
         C = 0
+        Fahrenheit = F ' the name the status page reads
     End Enum
+
+    ''' <summary>
+    ''' Fan modes and fan states under the names the status page reads (same values as TMF and TMFO).
+    ''' </summary>
+    <Serializable()> Public Enum TFM
+        Auto = TMF.Auto : [On] = TMF.FanOn : AutoHigh = TMF.AutoHigh : OnHigh = TMF.OnHigh
+    End Enum
+
+    <Serializable()> Public Enum TFS
+        Idle = TMFO.Idle : OnLow = TMFO.Low : OnHigh = TMFO.High
+    End Enum
+
+    ''' <summary>
+    ''' The setpoint precision/scale/size of a setpoint type (the status page reads HS(Mode)).
+    ''' </summary>
+    Public ReadOnly Property HS(ByVal Index As Integer) As ZW_Constants.ZWSensor_PrecisionScaleSize
+        Get
+            Return SetpointConfig(Index)
+        End Get
+    End Property
 
 End Class
 End Namespace

@@ -14,7 +14,7 @@ Public Module DeviceExtensions
     ''' Returns true when the current or pending value matches a value in either the status pairs or
     ''' the graphic pairs.
     ''' </summary>
-    Public Function IsValueValid(ByVal device As Classes.DeviceClass) As Boolean
+    <Runtime.CompilerServices.Extension> Public Function IsValueValid(ByVal device As Classes.DeviceClass) As Boolean
         Dim vsPairOK = device.VSPairs.ContainsValue(device.HSdevValue) Or device.VSPairs.ContainsValue(device.NewDevValue)
         Dim vgPairOK = device.VGPairs.ContainsValue(device.HSdevValue) Or device.VGPairs.ContainsValue(device.NewDevValue)
         Return vsPairOK Or vgPairOK
@@ -24,7 +24,7 @@ Public Module DeviceExtensions
     ''' Returns the property named by propType. Converted values come back as modern SDK types, a
     ''' list or a hash set, and an unknown property throws.
     ''' </summary>
-    Public Function GetPropertyByType(ByVal device As Classes.DeviceClass, propType As EProperty) As Object
+    <Runtime.CompilerServices.Extension> Public Function GetPropertyByType(ByVal device As Classes.DeviceClass, propType As EProperty) As Object
 
         Dim value As Object
 
@@ -147,7 +147,7 @@ Public Module DeviceExtensions
     ''' Each case checks the runtime type exactly. A boxed Integer is rejected where Double or
     ''' UInteger is required, and Nothing fails every TypeOf test, so it is rejected too.
     ''' </summary>
-    Public Sub SetPropertyByType(ByRef device As Classes.DeviceClass, ByVal propType As EProperty, value As Object)
+    <Runtime.CompilerServices.Extension> Public Sub SetPropertyByType(ByRef device As Classes.DeviceClass, ByVal propType As EProperty, value As Object)
         Select Case propType
             Case EProperty.Address
                 If Not TypeOf value Is String Then Throw New ArgumentException($"Invalid type for property {EProperty.Address}")
@@ -299,7 +299,7 @@ Public Module DeviceExtensions
     ''' <summary>
     ''' Checks if the device priority is default, and initializes it if so.
     ''' </summary>
-    Public Sub CheckInitDevicePriority(ByRef dvroot As Classes.DeviceClass)
+    <Runtime.CompilerServices.Extension> Public Sub CheckInitDevicePriority(ByRef dvroot As Classes.DeviceClass)
 
         ' Every error is only written to the console. If it happens partway through, some features
         ' may already be renumbered and queued for saving.

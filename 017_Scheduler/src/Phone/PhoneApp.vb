@@ -109,16 +109,19 @@ Public Class PhoneApp
 #End Region
 
 #Region "Messages"
-    ''' <summary>A new, unused file name (no folder) for a message in gMessagesPath.</summary>
-    Public Function NewMessageFilename() As String
+    ''' <summary>A new message, dated now, with an unused file name (no folder) in gMessagesPath.</summary>
+    Public Function NewMessageFilename() As clsMessageFile
         Dim stamp As String = Format(Now, "yyyyMMdd_HHmmss")
         Dim n As Integer = 0
         Dim fname As String
         Do
             fname = "msg_" & stamp & If(n > 0, "_" & n.ToString, "") & ".wav"
             n += 1
-        Loop While File.Exists(gMessagesPath & fname)
-        Return fname
+        Loop While File.Exists(gMessagesPath & fname) OrElse FindMessage(fname) IsNot Nothing
+        Dim m As New clsMessageFile
+        m.FileName = fname
+        m.mdate = Now
+        Return m
     End Function
 
     ''' <summary>The message whose file name (with or without the messages folder) matches, or Nothing.</summary>

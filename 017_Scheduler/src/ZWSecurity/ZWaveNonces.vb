@@ -17,7 +17,7 @@ Namespace ZWSecurity
         Public NonceRequestNodeId As Integer
         Public NonceRequestLifeLeft As Integer
         Public NoncePacket As Byte() = New Byte(7) {}
-        Private nonce_Timer As Timer
+        Private nonce_Timer As System.Timers.Timer
         Private securityAPI As ZWaveSecurityAPI
 
         Public Sub New(ByVal securityAPI As ZWaveSecurityAPI)
@@ -29,8 +29,8 @@ Namespace ZWSecurity
             Me.externalNonceNodeId = ILLEGAL_NODE_ID
             Me.NonceRequestNodeId = ILLEGAL_NODE_ID
             Me.NoncePacket(1) = 0
-            Me.nonce_Timer = New Timer
-            AddHandler Me.nonce_Timer.Tick, AddressOf Me.nonce_Timer_Tick
+            Me.nonce_Timer = New System.Timers.Timer
+            AddHandler Me.nonce_Timer.Elapsed, AddressOf Me.nonce_Timer_Tick
             Me.nonce_Timer.Interval = 100
             Me.nonce_Timer.Enabled = True
         End Sub

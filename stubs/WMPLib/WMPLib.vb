@@ -1,0 +1,15 @@
+' Stand-in for the media player type library (WMPLib): the play states and the player object type.
+Namespace WMPLib
+
+    Public Enum WMPPlayState
+        wmppsUndefined = 0
+        wmppsStopped = 1
+        wmppsPaused = 2
+        wmppsPlaying = 3
+    End Enum
+
+    ''' <summary>The player object type; the callers only declare fields of it.</summary>
+    Public Class WindowsMediaPlayer
+    End Class
+
+End Namespace
