@@ -112,12 +112,6 @@ Public Class Sentry
             ' With the default of 6, the sixth consecutive exception triggers the reboot.
             ' AccessError is not reset here, so each later failure tries again.
             If AccessError >= SentryErrorCount Then           'Reboot after this number of failed checks
-                ' The machine is restarted only where the settings allow it (SentryReboot=True); nothing
-                ' writes that key, so by default the failure is logged and the checks go on.
-                If GetINISetting("Settings", "SentryReboot", "False").Trim.ToLower <> "true" Then
-                    SaveToFile(vbCrLf & Now & ":Cannot access BravoBex; restarting the machine is not enabled (SentryReboot), not restarting.")
-                    Exit Sub
-                End If
                 SaveToFile(vbCrLf & Now & ":Cannot access BravoBex, shutting down system and re-starting...")
                 Try
                     Dim LC As New LinuxCommand

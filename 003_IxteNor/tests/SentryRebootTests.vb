@@ -7,12 +7,11 @@ Imports Xunit
 Partial Public Class SentrySettingsTests
 
     ''' <summary>
-    ''' After its error count the Sentry does not restart the machine unless the settings allow it
-    ''' (SentryReboot); it logs the failed checks instead. A stand-in "reboot" first on the PATH
-    ''' records any call, so the test itself can never restart the machine.
+    ''' After its error count the Sentry restarts the machine. A stand-in "reboot" first on the PATH
+    ''' records the call, so the test itself can never restart the machine.
     ''' </summary>
     <Fact>
-    Public Sub FailedChecksAreLoggedAndTheMachineIsNotRestarted()
+    Public Sub FailedChecksEndInARestartOfTheMachine()
         Dim fakeDir As String = Path.Combine(Path.GetTempPath(), "sentry_" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(fakeDir)
         Dim marker As String = Path.Combine(fakeDir, "reboot_was_called")
@@ -42,8 +41,8 @@ Partial Public Class SentrySettingsTests
 
             Dim log As String = File.ReadAllText(logFile)
             Assert.Contains("Error accessing web server", log)
-            Assert.Contains("not restarting", log)
-            Assert.False(File.Exists(marker), "the Sentry called reboot")
+            Assert.Contains("shutting down system and re-starting", log)
+            Assert.True(File.Exists(marker), "the Sentry did not call reboot")
         Finally
             Environment.SetEnvironmentVariable("PATH", oldPath)
             Directory.Delete(fakeDir, True)

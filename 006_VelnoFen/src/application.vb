@@ -125,7 +125,7 @@ Imports Microsoft.VisualBasic
         ' Close the Genuine Host if necessary (does not physically close the connection - only stops to remember the controlled host).
         Try
             GenuineUtility.FetchChannelUriFromMbr(hs_server, RemoteEndPoint, HostInformation)
-            Dim GenuineHostInfo As TransportContext.HostInformation = HostInformation.KnownHosts.Get(RemoteEndPoint)
+            Dim GenuineHostInfo As Belikov.GenuineChannels.TransportContext.HostInformation = HostInformation.KnownHosts.Get(RemoteEndPoint)
             If GenuineHostInfo Is Nothing Then
                 Exit Try
             End If

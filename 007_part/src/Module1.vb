@@ -205,7 +205,7 @@ Public Module Module1
         hs.WriteLog("Updater", "Downloading file: " & fname & " ...")
 
         hs.SetRemoteTimeout(180)
-        data = hs.GetURL("homeseer.com", "/updates2/" & fname, False, 80, False)
+        data = hs.GetURL(hs.GetINISetting("Settings", "updatesserver", "homeseer.com"), "/updates2/" & fname, False, 80, False)
 
         If data = "" Then
             GetFile = "Unable to access server"
@@ -233,7 +233,7 @@ Public Module Module1
         hs.WriteLog("Updater", "Retrieving updates control file...")
 
         Try
-            from_server = hs.GetURL("homeseer.com", "/updates2/updater.txt", False, 80, False)
+            from_server = hs.GetURL(hs.GetINISetting("Settings", "updatesserver", "homeseer.com"), "/updates2/updater.txt", False, 80, False)
         Catch ex As Exception
             GetUpdatesFile = ex.Message
             Exit Function

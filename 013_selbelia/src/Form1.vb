@@ -66,6 +66,7 @@ Public Class Form1
         UpdateVersion = ""
         UpdateControlFile = ""
         HSPath = HsUtilities.GetHSInstallPath()
+        If HSPath = "" Then HSPath = HsUtilities.ProgramFolder()
 
 
         ' A missing or unreadable graphic leaves the picture box blank.
@@ -415,7 +416,7 @@ Public Class Form1
                     Label1.Text = "Registering file " & f
                     Me.Refresh()
                     Application.DoEvents()
-                    If File.Exists(HSPath & "\" & f) Then
+                    If File.Exists(HSPath & "\" & f) And File.Exists(temp & "\regasm.exe") Then
                         Try
 
                             Dim sfn As String
@@ -474,7 +475,7 @@ Public Class Form1
                     End Try
                 End If
 
-                If cnt = 3 Then
+                If cnt = 3 And Environment.OSVersion.Platform = PlatformID.Win32NT Then
                     Label1.Text = "Registering EXE file " & f
                     Me.Refresh()
                     Application.DoEvents()
@@ -597,8 +598,8 @@ Public Class Form1
         ' directory.
         If InterActive = False Then
             Dim p As New Diagnostics.ProcessStartInfo
-            p.FileName = HSPath & "\bravobex.exe"
-            p.WorkingDirectory = HSPath & "\"
+            p.FileName = Path.GetFullPath(HSPath & "\bravobex.exe")
+            p.WorkingDirectory = Path.GetFullPath(HSPath & "\")
             Process.Start(p)
         End If
 
@@ -678,7 +679,11 @@ Public Class Form1
         ' Bytes (2) = 156 bytes. That is the EX size GetVersionExA expects. This size is what
         ' makes it fill wSuiteMask.
         osvi.dwOSVersionInfoSize = Len(osvi)
-        If GetVersionEx(osvi) = 0 Then Return False
+        Try
+            If GetVersionEx(osvi) = 0 Then Return False
+        Catch ex As Exception
+            Return False
+        End Try
         ' 64 is VER_SUITE_EMBEDDEDNT in the Windows suite mask. A failed GetVersionEx counts as
         ' not embedded.
         If (osvi.wSuiteMask And 64) = 64 Then Return True Else Return False

@@ -84,6 +84,18 @@ Module HsUtilities
         Return GetHSInstallPath
     End Function
 
+    ''' <summary>
+    ''' The program folder when the registry names no install path (there is no registry here): the
+    ''' folder the updater runs from, since the program starts it from its own folder. The restore
+    ''' copy (hsrestore.exe) runs from the backup folder inside the program folder, so for it the
+    ''' program folder is the one above.
+    ''' </summary>
+    Public Function ProgramFolder() As String
+        Dim folder As String = Application.StartupPath
+        If Path.GetFileName(Application.ExecutablePath).ToLower = "hsrestore.exe" Then folder = Path.GetDirectoryName(folder)
+        Return folder
+    End Function
+
     Public Function AppendToFile(ByVal fname As String, ByVal data As String) As String
         Dim fno As Integer
         Try

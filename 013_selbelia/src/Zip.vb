@@ -1,6 +1,6 @@
 Imports System
 Imports System.IO
-Imports ICSharpCode.SharpZipLib.Checksums
+Imports ICSharpCode.SharpZipLib.Checksum
 Imports ICSharpCode.SharpZipLib.Zip
 
 Module Zip
@@ -13,7 +13,7 @@ Module Zip
         Try
             z = New ZipFile("d:\software\detachxp.zip")
         Catch ex As Exception
-            MessageBox.Show(ex.Message)
+            System.Windows.Forms.MessageBox.Show(ex.Message)
             Exit Sub
         End Try
 
@@ -105,7 +105,7 @@ Module Zip
                 Else
                     DestinationDirectory = Path.GetDirectoryName(folderName & "\" & destination.Trim() & "\")
                 End If
-            ElseIf InStr(destination, ":\") = 0 Then
+            ElseIf InStr(destination, ":\") = 0 And Not Path.IsPathRooted(destination.Trim()) Then
                 'not a full path
                 If Right(destination.Trim(), 1) = "\" Then
                     DestinationDirectory = Path.GetDirectoryName(folderName & "\" & destination.Trim())
@@ -191,7 +191,7 @@ Module Zip
 
                     Catch ex As Exception
 
-                        MsgBox("Error creating zip file output directory (" & DestinationDirectory & folderName & "), " & ex.Message)
+                        Report("Error creating zip file output directory (" & DestinationDirectory & folderName & "), " & ex.Message)
                         zipStream.Close()
                         Exit Sub
 
@@ -222,7 +222,7 @@ Module Zip
                         End If
 
                     Catch ex As Exception
-                        MsgBox("Error creating zip output file (file read-only or open?) (" & DestinationDirectory & folderName & "\" & filenameonly & "), " & ex.Message)
+                        Report("Error creating zip output file (file read-only or open?) (" & DestinationDirectory & folderName & "\" & filenameonly & "), " & ex.Message)
                         zipStream.Close()
                         Exit Sub
 
@@ -258,7 +258,7 @@ Module Zip
                         Loop
                         outBuffer.Close()
                     Catch ex As Exception
-                        MsgBox("Error processing file " & theEntry.Name & ", size is " & dataSize.ToString & ", and error is " & ex.Message)
+                        Report("Error processing file " & theEntry.Name & ", size is " & dataSize.ToString & ", and error is " & ex.Message)
                     End Try
 
                     Try
@@ -292,6 +292,36 @@ skipit:
 
         If zipStream IsNot Nothing Then zipStream.Close()
 
+    End Sub
+
+    ''' <summary>
+    ''' The updater's unzip (the program's package installer calls it): UnZipFile, except that its
+    ''' errors go to the log instead of a message box, since the updater runs on a thread of the
+    ''' program with nobody at the screen.
+    ''' </summary>
+    Public Sub Updater_UnZipFile(ByVal filename As String, Optional ByVal destination As String = "", Optional ByVal IgnoreZipDirs As Boolean = False, Optional ByVal OverWrite As Boolean = False, Optional ByVal password As String = "")
+        Quiet = True
+        Try
+            UnZipFile(filename, destination, IgnoreZipDirs, OverWrite, password)
+        Finally
+            Quiet = False
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Set while Updater_UnZipFile runs on this thread.
+    ''' </summary>
+    <ThreadStatic()> Private Quiet As Boolean
+
+    ''' <summary>
+    ''' An unzip error: a message box, or the log for the updater's unzip.
+    ''' </summary>
+    Private Sub Report(ByVal msg As String)
+        If Quiet Then
+            WriteMon("Error", msg)
+        Else
+            MsgBox(msg)
+        End If
     End Sub
 
     ''' <summary>

@@ -77,7 +77,9 @@ Public Class frmMain
         ' Copies settings saved by the previous version. Clearing and saving the flag keeps this
         ' from repeating on later starts.
         If My.Settings.UpgradeSettings Then
-            My.Settings.Upgrade()
+            ' Under Mono, Upgrade leaves every setting without a value, and the Save below writes them
+            ' all out blank; there it is skipped, so the settings keep their defaults.
+            If Type.GetType("Mono.Runtime") Is Nothing Then My.Settings.Upgrade()
             My.Settings.UpgradeSettings = False
             My.Settings.Save()
             Log("New Version Detected.  Settings copied from prior version.")

@@ -33,13 +33,13 @@ Public Class ASCIIControl
     Protected Sub ConnectionListener()
         Try
             Try
-                ASCIIPortNumber = Convert.ToInt32(GetSettingWithFile("", "Settings", "ASCIIPortNumber", PORT_NUM.ToString(), ""))
+                ASCIIPortNumber = Convert.ToInt32(GetSettingWithFile("", "Settings", "gASCIIPort", PORT_NUM.ToString(), ""))
             Catch ex As Exception
 
             End Try
             If ASCIIPortNumber = Nothing Then ASCIIPortNumber = PORT_NUM
 
-            Me.Listener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, ASCIIPortNumber)
+            Me.Listener = New System.Net.Sockets.TcpListener(ListenAddress(), ASCIIPortNumber)
             Me.Listener.ExclusiveAddressUse = False
 
             Me.Listener.Start()

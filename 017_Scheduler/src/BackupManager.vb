@@ -65,7 +65,7 @@ Public Class BackupManager
     End Sub
 
     Public Shared Function BackupFolder(Optional ByVal force_default As Boolean = False) As String
-        If force_default = True Or gAutoBackupFolder.ToLower = "default" Then
+        If force_default = True Or gAutoBackupFolder.ToLower = "default" Or gAutoBackupFolder.Trim = "" Then
             Return Global_Utils.FixPath(gExePath & "\html\backups\")
         Else
             Dim tmp As String = gAutoBackupFolder
@@ -424,15 +424,15 @@ Public Class BackupManager
             ' extract these
             ' ignore the json
 
-            ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\" & System.IO.Path.GetFileName(f)), FixPath(gExePath & "\RestoreConfig\"))
+            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\" & System.IO.Path.GetFileName(f)), FixPath(gExePath & "\RestoreConfig\"))
             restore_prep_progress = 30
-            ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\Data.zip"), FixPath(gExePath & "\RestoreConfig\Data"))
+            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\Data.zip"), FixPath(gExePath & "\RestoreConfig\Data"))
             restore_prep_progress = 50
-            ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\Config.zip"), FixPath(gExePath & "\RestoreConfig\Config"))
+            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\Config.zip"), FixPath(gExePath & "\RestoreConfig\Config"))
             restore_prep_progress = 70
-            ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\scripts.zip"), FixPath(gExePath & "\RestoreConfig\scripts"))
+            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\scripts.zip"), FixPath(gExePath & "\RestoreConfig\scripts"))
             restore_prep_progress = 80
-            ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\html.zip"), FixPath(gExePath & "\RestoreConfig\html"))
+            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\html.zip"), FixPath(gExePath & "\RestoreConfig\html"))
 
             ' chances are we just deleted all of our html folder, we need to look at the extracted
             ' directory as it may not contain a full html dir if its just user dashes, so we need to
@@ -455,6 +455,36 @@ Public Class BackupManager
         ' we are all set for restore, the system will be restarted, we make the changes during startup
 
         restore_prep_progress = 100
+    End Sub
+
+    ''' <summary>
+    ''' Puts a prepared restore in place; the start-up calls it before the configuration is read.
+    ''' The folders that RestorePrepProc extracted into RestoreConfig (Data, Config, scripts and, when
+    ''' it holds a full set of pages, html) overlay the program's folders of the same names file by
+    ''' file; RestoreConfig is then removed, so a restore is put in place once.
+    ''' </summary>
+    Public Shared Sub ApplyRestore()
+        Dim restore_dir As String = FixPath(gExePath & "\RestoreConfig")
+        If Not Directory.Exists(restore_dir) Then Exit Sub
+        WriteMon(ELogType.Info, "Restore", "Restoring the configuration from the prepared backup")
+        For Each folder As String In New String() {"Data", "Config", "scripts", "html"}
+            Dim src As String = FixPath(restore_dir & "\" & folder)
+            If Not Directory.Exists(src) Then Continue For
+            For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
+                Try
+                    Dim dest As String = FixPath(gExePath & "\" & folder & "\" & FixPath(f).Substring(src.Length))
+                    Directory.CreateDirectory(Path.GetDirectoryName(dest))
+                    File.Copy(f, dest, True)
+                Catch ex As Exception
+                    WriteMon(ELogType.Error, "Restore", "Restoring " & f & ": " & ex.Message)
+                End Try
+            Next
+        Next
+        Try
+            Directory.Delete(restore_dir, True)
+        Catch ex As Exception
+            WriteMon(ELogType.Error, "Restore", "Removing the restore folder: " & ex.Message)
+        End Try
     End Sub
 
     Private Shared Sub PruneBackups()
@@ -616,16 +646,16 @@ Public Class BackupManager
             ' backup \html to config sub folder ( we do not want to include any files created by users except dash boards )
             CreateFromDirectoryLocal(FixPath(gExePath & "\html"),
                                         FixPath(gExePath & "\ConfigBackup\html.zip"), CompressionLevel.Fastest, False, System.Text.Encoding.UTF8,
-                                        Function(fileName As String) Not fileName.Contains(FixPath("\captures\")) And
-                                                                     Not fileName.Contains(FixPath("\uploads\")) And
-                                                                     Not fileName.Contains(FixPath("\backups\")))
+                                        Function(fileName As String) Not FixPath(fileName).Contains(FixPath("\captures\")) And
+                                                                     Not FixPath(fileName).Contains(FixPath("\uploads\")) And
+                                                                     Not FixPath(fileName).Contains(FixPath("\backups\")))
 
             Dim date_file As String = Date.Now.Month.ToString & "_" & Date.Now.Day.ToString & "_" & Date.Now.Year.ToString & "-" & Date.Now.Hour.ToString & "_" & Date.Now.Minute.ToString & "_" & Date.Now.Second.ToString & ".zip"
             backup_progress = 90
 
             ' zip final filee into backup folder
             Dim sDest As String = BackupFolder() & date_file
-            ZipFile.CreateFromDirectory(FixPath(gExePath & "\ConfigBackup"), sDest)
+            Compression.ZipFile.CreateFromDirectory(FixPath(gExePath & "\ConfigBackup"), sDest)
             ' create backup json
             backup_progress = 95
 

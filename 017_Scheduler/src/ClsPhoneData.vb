@@ -76,22 +76,22 @@ Public Class ClsPhoneData
         Next
 
         If MsgCount > 0 Then
-            If My.Computer.FileSystem.FileExists(gExePath & "\Data\HSPhone\mailboxes.xml") Then
+            If My.Computer.FileSystem.FileExists(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml")) Then
                 ' The old backup is deleted first because File.Copy will not overwrite an existing
                 ' file. File.Delete does nothing when the .bak is absent.
-                IO.File.Delete(gExePath & "\Data\HSPhone\mailboxes.bak")
-                IO.File.Copy(gExePath & "\Data\HSPhone\mailboxes.xml", gExePath & "\Data\HSPhone\mailboxes.bak")
+                IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.bak"))
+                IO.File.Copy(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml"), PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.bak"))
                 ' Recordset.Save raises an error if the target file already exists, so the XML has
                 ' to be removed before saving.
-                IO.File.Delete(gExePath & "\Data\HSPhone\mailboxes.xml")
+                IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml"))
             End If
-            Rst.WriteXml(gExePath & "\Data\HSPhone\mailboxes.xml", XmlWriteMode.WriteSchema)
+            Rst.WriteXml(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml"), XmlWriteMode.WriteSchema)
         Else
             ' With zero mailboxes, the existing mailboxes.xml is backed up but left in place. The
             ' next load therefore reads the previous mailboxes back instead of an empty list.
-            If My.Computer.FileSystem.FileExists(gExePath & "\Data\HSPhone\mailboxes.xml") Then
-                IO.File.Delete(gExePath & "\Data\HSPhone\mailboxes.bak")
-                IO.File.Copy(gExePath & "\Data\HSPhone\mailboxes.xml", gExePath & "\Data\HSPhone\mailboxes.bak")
+            If My.Computer.FileSystem.FileExists(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml")) Then
+                IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.bak"))
+                IO.File.Copy(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml"), PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.bak"))
             End If
         End If
 
@@ -139,20 +139,20 @@ Public Class ClsPhoneData
         Next
 
         If MsgCount > 0 Then
-            If My.Computer.FileSystem.FileExists(gExePath & "\Config\messages.xml") Then
-                IO.File.Delete(gExePath & "\Config\messages.bak")
-                IO.File.Copy(gExePath & "\Config\messages.xml", gExePath & "\Config\messages.bak")
-                IO.File.Delete(gExePath & "\Config\messages.xml")
+            If My.Computer.FileSystem.FileExists(PhoneUtil.OsPath(gExePath & "\Config\messages.xml")) Then
+                IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Config\messages.bak"))
+                IO.File.Copy(PhoneUtil.OsPath(gExePath & "\Config\messages.xml"), PhoneUtil.OsPath(gExePath & "\Config\messages.bak"))
+                IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Config\messages.xml"))
             End If
 
-            Rst.WriteXml(gExePath & "\Config\messages.xml", XmlWriteMode.WriteSchema)
+            Rst.WriteXml(PhoneUtil.OsPath(gExePath & "\Config\messages.xml"), XmlWriteMode.WriteSchema)
         Else
             ' With zero messages, unlike mailboxes, messages.xml is backed up and then deleted.
             ' The next load sees no messages file.
-            If My.Computer.FileSystem.FileExists(gExePath & "\Config\messages.xml") Then
-                IO.File.Delete(gExePath & "\Config\messages.bak")
-                IO.File.Copy(gExePath & "\Config\messages.xml", gExePath & "\Config\messages.bak")
-                IO.File.Delete(gExePath & "\Config\messages.xml")
+            If My.Computer.FileSystem.FileExists(PhoneUtil.OsPath(gExePath & "\Config\messages.xml")) Then
+                IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Config\messages.bak"))
+                IO.File.Copy(PhoneUtil.OsPath(gExePath & "\Config\messages.xml"), PhoneUtil.OsPath(gExePath & "\Config\messages.bak"))
+                IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Config\messages.xml"))
             End If
         End If
 
@@ -173,7 +173,7 @@ Public Class ClsPhoneData
 
         Dim i As Integer
 
-        If IO.File.Exists(gExePath & "\Data\HSPhone\mailboxes.xml") = False Then
+        If IO.File.Exists(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml")) = False Then
             PhoneAppRef.log("Warning", "No mailboxes.xml file exists, creating default")
 
             Dim fmy As New clsMailbox
@@ -193,7 +193,7 @@ Public Class ClsPhoneData
         End If
 
         Rst = New DataTable("row")
-        Rst.ReadXml(gExePath & "\Data\HSPhone\mailboxes.xml") : Pos = 0
+        Rst.ReadXml(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml")) : Pos = 0
 
         ' A Collection is 1-based, so removing index 1 until Count is 0 empties it.
         While PhoneApp.MailBoxes.Count > 0
@@ -223,12 +223,12 @@ Public Class ClsPhoneData
 
         ' With no messages file, every mailbox keeps an empty message collection. This is the
         ' normal state after a save that found zero messages, because that save deletes the file.
-        If IO.File.Exists(gExePath & "\Config\messages.xml") = False Then
+        If IO.File.Exists(PhoneUtil.OsPath(gExePath & "\Config\messages.xml")) = False Then
             Exit Sub
         End If
 
         Rst = New DataTable("row")
-        Rst.ReadXml(gExePath & "\Config\messages.xml") : Pos = 0
+        Rst.ReadXml(PhoneUtil.OsPath(gExePath & "\Config\messages.xml")) : Pos = 0
 
         RecCount = Rst.Rows.Count
         For i = 1 To RecCount
@@ -420,10 +420,10 @@ Public Class ClsPhoneData
         Next
 
         ' The existing file has to be gone before Save, which refuses to overwrite.
-        If IO.File.Exists(gExePath & "\Data\HSPhone\addressbook.xml") Then
-            FileCopy(gExePath & "\Data\HSPhone\addressbook.xml", gExePath & "\Data\HSPhone\addressbook.bak")
+        If IO.File.Exists(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\addressbook.xml")) Then
+            FileCopy(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\addressbook.xml"), PhoneUtil.OsPath(gExePath & "\Data\HSPhone\addressbook.bak"))
             Err.Clear()
-            IO.File.Delete(gExePath & "\Data\HSPhone\addressbook.xml")
+            IO.File.Delete(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\addressbook.xml"))
             If Err.Number <> 0 Then
                 PhoneAppRef.log("Error", "Failed to delete \Data\HSPhone\AddressBook.xml in preparation for writing.  Error is: " & Err.Description)
             End If
@@ -431,7 +431,7 @@ Public Class ClsPhoneData
 
         ' The address book is saved even when it is empty, so an empty book replaces the previous
         ' file.
-        Rst.WriteXml(gExePath & "\Data\HSPhone\addressbook.xml", XmlWriteMode.WriteSchema)
+        Rst.WriteXml(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\addressbook.xml"), XmlWriteMode.WriteSchema)
         Rst.Dispose()
     End Sub
 
@@ -446,7 +446,7 @@ Public Class ClsPhoneData
         On Error Resume Next
 
         Dim i As Integer
-        If IO.File.Exists(gExePath & "\Data\HSPhone\addressbook.xml") = False Then
+        If IO.File.Exists(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\addressbook.xml")) = False Then
             PhoneAppRef.log("Warning", "No addressbook.xml file exists, creating default")
 
             'INCOMING CALLS
@@ -470,7 +470,7 @@ Public Class ClsPhoneData
         End If
 
         Rst = New DataTable("row")
-        Rst.ReadXml(gExePath & "\Data\HSPhone\addressbook.xml") : Pos = 0
+        Rst.ReadXml(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\addressbook.xml")) : Pos = 0
 
         While PhoneApp.AddressBook.Count > 0
             PhoneApp.AddressBook.Remove(1)

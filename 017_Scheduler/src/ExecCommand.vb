@@ -114,6 +114,12 @@ Public Module ExecCommand
                     ' Waits up to 500 ms for the status commit to be free, then runs the command
                     ' whether or not it is.
                     MREV_CommitBusy_EV.WaitOne(500, False)
+                    If TypeOf ExecQ.Peek Is IEnumerable Then
+                        ' Device controls queued for a linked device (Global_Utils.SetDevValue).
+                        Global.Scheduler.Exec.ControlDevice(ExecQ.Peek, True)
+                        ExecQ.Dequeue()
+                        Continue Do
+                    End If
                     ExecQe = ExecQ.Peek
                     If ExecQe Is Nothing Then
                         WriteMon("Warning", "In Exec: dequeuing device command, bad command in queue")
@@ -199,7 +205,7 @@ Public Module ExecCommand
             Else
                 Br = brightness
             End If
-            If DeviceIsIO(housecode) Or (loc_dv.interface <> "") Then
+            If DeviceIsIO(housecode) Or (loc_dv.HSInterface <> "") Then
                 gHSPI.SetIO(loc_dv, housecode, devicecode, command, Br, data1, data2)
                 brightness = Br
                 Exit Function
@@ -311,7 +317,7 @@ Public Module ExecCommand
                     Exit Sub
                 End If
                 If loc_dv IsNot Nothing Then
-                    If DeviceIsIO(housecode) Or (loc_dv.interface <> "") Then
+                    If DeviceIsIO(housecode) Or (loc_dv.HSInterface <> "") Then
                         gHSPI.SetIO(loc_dv, housecode, devicecode, command, br_value, data1, data2, voice_command, host)
                         brightness = br_value
                         Exit Sub

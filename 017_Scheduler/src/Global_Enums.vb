@@ -276,6 +276,10 @@ Public Module Global_Enums
         Add_Device = 2
         Delete_Device = 3
         ''' <summary>
+        ''' An enumerator over the devices a user may see.
+        ''' </summary>
+        Get_Enumerator_User = 4
+        ''' <summary>
         ''' 99 sits well outside the 1..3 request sequence.
         ''' </summary>
         z_Clear_Device_List = 99
@@ -295,6 +299,12 @@ Public Module Global_Enums
         TYPE_DAY_EVEN_ODD = 7
         TYPE_MOON_IS = 8
         TYPE_DAY_OF_WEEK = 9
+        ' The names the older condition pages read.
+        TYPE_DAYS_LEFT = TYPE_D_W_LEFT
+        TYPE_WEEKDAYS_BETWEEN = TYPE_DAYS_BETWEEN
+        TYPE_SPECIALDAY = TYPE_DAY_IS
+        TYPE_EVEN_ODD = TYPE_DAY_EVEN_ODD
+        TYPE_MOONPHASE = TYPE_MOON_IS
     End Enum
 
     ''' <summary>
@@ -323,6 +333,9 @@ Public Module Global_Enums
         AT
         AFTER
         BEFORE
+        EQUALTO = AT
+        a_GREATERTHAN = AFTER
+        b_LESSTHAN = BEFORE
     End Enum
 
     ''' <summary>
@@ -347,6 +360,7 @@ Public Module Global_Enums
     Public Enum CD_DAYS_BETWEEN
         WEEKDAYS_BETWEEN = 1
         WEEKEND_DAYS_BETWEEN = 2
+        WEEKEND_BETWEEN = WEEKEND_DAYS_BETWEEN
     End Enum
 
     Public Enum CD_DAY_EVENODD_TYPE
@@ -381,6 +395,12 @@ Public Module Global_Enums
         DAY_OF_YEAR_IS = 4
         DAY_OF_MONTH_IS = 5
         WEEK_OF_YEAR_IS = 6
+        DAYSLEFTYEAR = DAYS_LEFT_YEAR
+        DAYSLEFTMONTH = DAYS_LEFT_MONTH
+        WEEKSLEFTMONTH = WEEKS_LEFT
+        DAYOFYEAR = DAY_OF_YEAR_IS
+        DAYOFMONTH = DAY_OF_MONTH_IS
+        WEEKOFYEAR = WEEK_OF_YEAR_IS
     End Enum
 
     Public Enum CD_MOON
@@ -392,6 +412,8 @@ Public Module Global_Enums
         f_FIRST_QUARTER = 6
         g_WAXING_CRESCENT = 7
         h_NEW_MOON = 8
+        d_FULL = d_FULL_MOON
+        h_NEW = h_NEW_MOON
     End Enum
 
     ''' <summary>

@@ -173,14 +173,14 @@ Partial Module Global_Utils
 
     End Function
 
-    Public Sub SortAscending(ByRef ValueList() As HomeSeerAPI.Pair)
+    Public Sub SortAscending(ByRef ValueList() As Pair)
         On Error Resume Next
         Dim insertval As String
         Dim insertname As String
         Dim insertat As Integer
         ' Only elements 0 to UBound-1 are copied, sorted and written back. The last element stays
         ' where it is.
-        Dim tList(UBound(ValueList) - 1) As HomeSeerAPI.Pair
+        Dim tList(UBound(ValueList) - 1) As Pair
         Dim DoneFlag As Boolean
         Dim j, i As Integer
 
@@ -606,7 +606,7 @@ GetNextAvail:
 
     End Function
 
-    Public Function FormDropDown(ByRef label As String, ByRef Field_Name As String, ByRef options As HomeSeerAPI.Pair(), ByRef option_count As Integer, ByRef selected As Integer, Optional ByRef OnChange As Boolean = False, Optional ByRef Disabled As Boolean = False) As String
+    Public Function FormDropDown(ByRef label As String, ByRef Field_Name As String, ByRef options As Pair(), ByRef option_count As Integer, ByRef selected As Integer, Optional ByRef OnChange As Boolean = False, Optional ByRef Disabled As Boolean = False) As String
         Dim FormDropDown_result As New StringBuilder
         Dim i As Integer
         Dim s As String = ""

@@ -61,6 +61,11 @@ Partial Module Global_Utils
 
 #Region "Log file"
 
+    ''' <summary>
+    ''' When set, every log entry is also written to the console (WriteMon).
+    ''' </summary>
+    Friend LogToConsole As Boolean = False
+
     Private ReadOnly LogFileLock As New Object
 
     ''' <summary>

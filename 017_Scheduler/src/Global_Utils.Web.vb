@@ -49,4 +49,19 @@ Partial Module Global_Utils
         Return Web_UI_Util.AddLink(url, text, image, width, height, className, target)
     End Function
 
+    ''' <summary>A time span as the timer pages show it: with seconds and short scales (e.g. 1d 2h 3m 4s).</summary>
+    Public Function FormatTimeSpan(ByVal TS As TimeSpan) As String
+        Return FormatTimeSpan(TS, True, True, False)
+    End Function
+
+    ''' <summary>A drop list with no option preselected (the older call shape of FormDropDown).</summary>
+    Public Function FormDropDown(ByRef label As String, ByRef Field_Name As String, ByRef options As Pair(), ByRef option_count As Integer) As String
+        Return FormDropDown(label, Field_Name, options, option_count, -1)
+    End Function
+
+    ''' <summary>A configuration change without a description of what changed (the older call shape).</summary>
+    Public Sub SetConfigChangeEvent(ByVal cond_type As ConfigChangeType, ByVal id As Integer, ByVal dev_or_ev_ref As Integer, ByVal DAC As Delete_Add_Change)
+        SetConfigChangeEvent(cond_type, id, dev_or_ev_ref, DAC, "")
+    End Sub
+
 End Module

@@ -494,7 +494,7 @@ Partial Module Global_UtilsHS4
                         ' are skipped, but Value keeps the original index, so the values can have
                         ' gaps, such as 1, 3, 4.
                         For i As Integer = 1 To trig.SubTriggerCount
-                            Dim sub_name As String = trig(i)
+                            Dim sub_name As String = trig.SubTriggerName(i)
                             If sub_name <> "" Then
                                 Dim nv As New NameValue
                                 nv.Name = sub_name

@@ -143,7 +143,7 @@ Partial Module Global_UtilsHS4
         End Function
         Public Shared Function get_vgpair(pair_ref As Integer, index As Integer) As VSVGPairs.VGPair
             Try
-                If functions.GetDeviceByRef(pair_ref) Is Nothing Then Return Nothing
+                If Global_Utils.GetDeviceByRef(pair_ref) Is Nothing Then Return Nothing
 
                 Dim pairs As List(Of clsSort) = functions.sort_vgpairs(pair_ref)
                 For Each p In pairs
@@ -200,6 +200,7 @@ Partial Module Global_UtilsHS4
                                 If de.ButtonScriptsCount > 0 Then d.has_controls = True
 
                                 If Not devpairs Is Nothing AndAlso devpairs.Count > 0 Then d.has_controls = True
+                                d.vspairs = devpairs
 
                                 alist.Add(d)
 
@@ -211,6 +212,7 @@ Partial Module Global_UtilsHS4
 
                                             Dim devpairs2 As VSVGPairs.VSPair() = DirectCast(d2, DeviceClass).VSPairs.GetControlPairs()
                                             If Not devpairs2 Is Nothing AndAlso devpairs2.Count > 0 Then d1.has_controls = True
+                                            d1.vspairs = devpairs2
 
                                             d1.location = d2.HSLocation
                                             d1.location2 = d2.HSLocation2
@@ -399,7 +401,7 @@ Partial Module Global_UtilsHS4
                 If Not device Is Nothing Then
 
                     Dim statuspair = CAPICode.CAPIGetStatus(device.HSRef)
-                    Dim statusImage = statuspair.ImageFile()
+                    Dim statusImage = statuspair.ImageFile
                     If statusImage = "" Then
                         statusImage = "/images/HomeSeer/status/nostatus.gif"
                     End If
@@ -431,7 +433,7 @@ Partial Module Global_UtilsHS4
                 If Not device Is Nothing Then
 
                     Dim statuspair = CAPICode.CAPIGetStatus(device.HSRef)
-                    Dim statusImage = statuspair.ImageFile()
+                    Dim statusImage = statuspair.ImageFile
                     If statusImage = "" Then
                         statusImage = "/images/HomeSeer/status/nostatus.gif"
                     End If

@@ -240,6 +240,11 @@ Module Global_Vars
     Friend gScriptVariables As New Hashtable
     Friend gWaitScript As String = ""
     Friend gUseOutlook As Integer
+    ''' <summary>
+    ''' Reset while device status changes are committed (ExecCommand waits on it before running a
+    ''' queued command); set, that is free, at start.
+    ''' </summary>
+    Friend MREV_CommitBusy_EV As New Threading.ManualResetEvent(True)
 #End Region
 
 #Region "Folders"
@@ -337,11 +342,7 @@ Module Global_Vars
     ''' When the program started; the log pages' default start date.
     ''' </summary>
     Friend AppStartDateTime As Date = Now
-    ''' <summary>
-    ''' The device locations (first and second level) in use, keyed by the lower-case name.
-    ''' </summary>
-    Friend gLocationsList As New SortedList
-    Friend gLocations2List As New SortedList
+    ' gLocationsList and gLocations2List are declared with SetLocationsList (Global_Utils.StartUp.vb).
 #End Region
 
 #Region "Z-Wave controller replication"

@@ -173,7 +173,7 @@ Class JsonDatabase
             ' Get the list of devices from memory, load, then move on to next step
             Dim devices = ReadDevicesFromFile(False, GetDeviceFile)
             If devices Is Nothing Then
-                WriteMon(Enums.LogType.LogType_Error, "HomeSeer", "Unable to load devices config file, trying backup")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to load devices config file, trying backup")
                 devices = ReadDevicesFromFile(True, GetDeviceFile)
             End If
             If Not devices Is Nothing Then
@@ -184,7 +184,7 @@ Class JsonDatabase
                         End While
                     End Using
                 End SyncLock
-                WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Loaded " & DeviceListSL.Count.ToString & " Devices.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & DeviceListSL.Count.ToString & " Devices.")
             End If
         Catch ex As Exception
         End Try
@@ -196,7 +196,7 @@ Class JsonDatabase
         Try
             Dim eventGroups = ReadEventGroupsFromFile(False, GetEventGroupFile)
             If eventGroups Is Nothing Then
-                WriteMon(Enums.LogType.LogType_Error, "HomeSeer", "Unable to load event groups config file, trying backup")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to load event groups config file, trying backup")
                 eventGroups = ReadEventGroupsFromFile(True, GetEventGroupFile)
             End If
             If Not eventGroups Is Nothing Then EventManager.DBSetGroups(eventGroups.ToArray)
@@ -207,14 +207,14 @@ Class JsonDatabase
         Try
             Dim eventList = ReadEventsFromFile(False, GetEventFile)
             If eventList Is Nothing Then
-                WriteMon(Enums.LogType.LogType_Error, "HomeSeer", "Unable to load events config file, trying backup")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to load events config file, trying backup")
                 eventList = ReadEventsFromFile(True, GetEventFile)
             End If
             If Not eventList Is Nothing Then
                 For Each evt In eventList
                     EventManager.AddEvent(evt)
                 Next
-                WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Loaded " & eventList.Count.ToString & " Events.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & eventList.Count.ToString & " Events.")
             End If
         Catch ex As Exception
         End Try
@@ -227,7 +227,7 @@ Class JsonDatabase
             End If
             If Not counters Is Nothing Then
                 EventManager.DBSetCounters(counters.ToArray)
-                WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Loaded " & counters.Count.ToString & " Counters.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & counters.Count.ToString & " Counters.")
             End If
         Catch ex As Exception
         End Try
@@ -240,10 +240,11 @@ Class JsonDatabase
             End If
             If Not timers Is Nothing Then
                 EventManager.DBSetTimers(timers.ToArray)
-                WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Loaded " & timers.Count.ToString & " Timers.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & timers.Count.ToString & " Timers.")
             End If
         Catch ex As Exception
         End Try
+        result = True
         Return result
     End Function
 #End Region
@@ -456,6 +457,29 @@ Class JsonDatabase
 #End Region
 
 #Region "Utility Functions"
+    ''' <summary>
+    ''' Reports a batch of setting changes of a device (the names ChangedSetting queued, comma
+    ''' separated) as a configuration change, and queues the device file to be written.
+    ''' </summary>
+    Private Sub DeviceSettingChanged(ByVal dv As DeviceClass, ByVal why As String)
+        If dv Is Nothing OrElse String.IsNullOrEmpty(why) Then Exit Sub
+        SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.HSRef, Delete_Add_Change.Change, why)
+        AddSaveToQueue(DBDoWhat.SaveDevice)
+    End Sub
+
+    ''' <summary>
+    ''' Forgets the Z-Wave scene of that name (Global_Lists.ZWaveScenesSL); the JSON store keeps no
+    ''' scenes of its own.
+    ''' </summary>
+    Friend Sub DeleteZWScene(ByVal SceneName As String)
+        If String.IsNullOrEmpty(SceneName) Then Exit Sub
+        SyncLock ZWaveScenesSL.SyncRoot
+            For i As Integer = ZWaveScenesSL.Count - 1 To 0 Step -1
+                If String.Equals(CStr(ZWaveScenesSL.GetKey(i)).Trim, SceneName.Trim, StringComparison.OrdinalIgnoreCase) Then ZWaveScenesSL.RemoveAt(i)
+            Next
+        End SyncLock
+    End Sub
+
     Private Function CheckDatabaseIntegrity(ByVal dbPath As String) As Boolean
         Return True
     End Function
@@ -557,7 +581,7 @@ Class JsonDatabase
                 Try
                     devicesJson.Add(CStr(kvp.Key), New JsonDevice(CType(kvp.Value, DeviceClass)))
                 Catch ex As Exception
-                    WriteMon(Enums.LogType.LogType_Error, "HomeSeer", "Unable to save device with ref: " & kvp.Key.ToString & " : " & ex.Message)
+                    WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to save device with ref: " & kvp.Key.ToString & " : " & ex.Message)
                 End Try
             Next
         End SyncLock
@@ -568,7 +592,7 @@ Class JsonDatabase
         If devices Is Nothing OrElse devices.Count = 0 Then Return True
         Try
             If gInShutDown Then
-                WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Saving " & devices.Count.ToString & " devices...")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & devices.Count.ToString & " devices...")
             End If
             Dim output As String = Me.SerializeToJsonObject(devices)
             If Not output = "" Then
@@ -668,7 +692,7 @@ Class JsonDatabase
         SyncLock EventWriteLock
             Try
                 If gInShutDown Then
-                    WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Saving " & eventList.Count.ToString & " events...")
+                    WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & eventList.Count.ToString & " events...")
                 End If
                 Dim eventFile As String = GetEventFile() & ".temp"
                 Me.SerializeToJsonObject(eventList, eventFile)
@@ -892,7 +916,7 @@ Class JsonDatabase
         If counters Is Nothing Then Return True
         Try
             If gInShutDown Then
-                WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Saving " & counters.Count.ToString & " counters...")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & counters.Count.ToString & " counters...")
             End If
             Dim output As String = Me.SerializeToJsonObject(counters)
             If Not output = "" Then
@@ -966,7 +990,7 @@ Class JsonDatabase
         If timers Is Nothing Or timers.Count = 0 Then Return True
         Try
             If gInShutDown Then
-                WriteMon(Enums.LogType.LogType_Info, "HomeSeer", "Saving " & timers.Count.ToString & " timers...")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & timers.Count.ToString & " timers...")
             End If
             Dim output As String = Me.SerializeToJsonObject(timers)
             If Not output = "" Then

@@ -249,7 +249,6 @@ Namespace PageBuilderAndMenu
             sb.Append(ScriptTag("/js/jquery.min.js"))
             sb.Append(ScriptTag("/js/jquery-ui.min.js"))
             If UsesJqAll Or UsesjqBlockUI Then sb.Append(ScriptTag("/js/jquery.blockUI.js"))
-            If UsesJqAll Or UsesjqTimeSpanPicker Then sb.Append(ScriptTag("/js/jquery.timespan.js"))
             If UsesJqAll Then
                 sb.Append(StyleTag("/css/jquery.multiselect.css"))
                 sb.Append(ScriptTag("/js/jquery.multiselect.js"))

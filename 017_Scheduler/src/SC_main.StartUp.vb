@@ -10,6 +10,11 @@ Partial Public Class SC_main
 #Region "Start-up steps"
 
     ''' <summary>
+    ''' The hidden form that plug-in menus and configuration windows are opened from (SC_SelectMenu).
+    ''' </summary>
+    Private objDisplayForm As New DisplayForm
+
+    ''' <summary>
     ''' Opens the settings file, Config\settings.ini beside the program, as the shared settings
     ''' object (gSettingsINI) that every setting is read from and saved to.
     ''' </summary>
@@ -17,10 +22,15 @@ Partial Public Class SC_main
         Try
             Dim exeDir As String = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
             If Not Directory.Exists(exeDir & "\Config") Then Directory.CreateDirectory(exeDir & "\Config")
+            ' The start-up log (Logs\Startup.log) is written from the first log line on.
+            If Not Directory.Exists(FixPath(gExePath & "\Logs")) Then Directory.CreateDirectory(FixPath(gExePath & "\Logs"))
             Dim ini As New CiniFile
             ini.INIFile = exeDir & "\Config\settings.ini"
             gSettingsINI = ini
+            ' Logging follows its setting from the start, not only once all settings are restored.
+            gLogEnabled = CBool(GetConfigSetting("HomeSeer", "Settings", "gLogEnabled", "True"))
         Catch ex As Exception
+            gLogEnabled = True
             WriteMon("Error", "Opening the settings file: " & ex.Message)
         End Try
     End Sub
@@ -75,6 +85,37 @@ Partial Public Class SC_main
             WriteMon("Error", "Restoring the device states: " & ex.Message)
         End Try
     End Sub
+
+#End Region
+
+#Region "Configuration files (File menu of the window)"
+
+    ''' <summary>
+    ''' Loads a configuration (File, Open of the window): a store folder or an older .hsd
+    ''' configuration database, which the configuration store imports. With Import its devices and
+    ''' events are added to the present configuration instead (File, Import). The store logs why a
+    ''' file it cannot read (such as an Access .mdb database) was not loaded.
+    ''' </summary>
+    Private Function LoadConfigDB(ByVal ConfigFile As String, Optional ByVal Import As Boolean = False) As Boolean
+        If String.IsNullOrEmpty(ConfigFile) Then Return False
+        If Not Import Then Return AlvoTra.Database_Utils.LoadConfig(ConfigFile)
+        Try
+            If HSDB Is Nothing Then HSDB = New JsonDatabase
+            Return HSDB.LoadConfig(ConfigFile, False)
+        Catch ex As Exception
+            WriteMon("Error", "Importing the configuration " & ConfigFile & ": " & ex.Message)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Loads an XML configuration of the oldest versions (File, Open). The configuration store has
+    ''' no reader for that format, so it is refused with a log line.
+    ''' </summary>
+    Private Function LoadConfigXML(ByVal ConfigFile As String) As Boolean
+        WriteMon("Error", "The XML configuration " & ConfigFile & " cannot be loaded: the configuration store reads store folders and .hsd configuration databases only.")
+        Return False
+    End Function
 
 #End Region
 

@@ -232,10 +232,10 @@ Imports Scheduler.Classes
         Dim sresult As String = ""
 
         If HSDB Is Nothing Then
-            HSDB = New BravoBexDB
+            HSDB = New JsonDatabase
         End If
 
-        Dim success As Boolean = SaveConfigDBReal(dbfile, True, DBSaveWhat.Everything)
+        Dim success As Boolean = AlvoTra.Database_Utils.SaveConfigDBReal(dbfile, True, DBSaveWhat.Everything)
         If (success = True) Then
             sresult = " Database saved successfully."
         Else
@@ -262,7 +262,7 @@ Imports Scheduler.Classes
             End If
             done = LoadConfigXML(ConfigFile)
             If done = True Then
-                done = SaveConfigDBReal(newname, True, DBSaveWhat.Everything)
+                done = AlvoTra.Database_Utils.SaveConfigDBReal(newname, True, DBSaveWhat.Everything)
             End If
         Else
             'invalid
@@ -1136,10 +1136,10 @@ Imports Scheduler.Classes
 
     Private Sub StartUp_Database()
         Try
-            SaveItemThreadInit()
+            AlvoTra.Database_Utils.SaveItemThreadInit()
             WriteMon("Startup", "Database SAVE process started.")
             WriteMon("Startup", "Loading configuration file ...")
-            LoadConfig(gConfigFilename)
+            AlvoTra.Database_Utils.LoadConfig(gConfigFilename)
         Catch ex As Exception
             WriteMon("Error", "Exception starting database services, " & Err.Erl.ToString & " = " & ex.Message)
         End Try
@@ -1529,7 +1529,7 @@ Imports Scheduler.Classes
 
                     If (gSMTPTo <> "") And (Not DYNDNSResult.ToLower.Contains("nochg")) And (Not DYNDNSResult.ToLower.Contains("badauth")) Then
                         If gSMTPFrom <> "" Then
-                            gSendEmail.SendEMail(DYNDNSDomain, gSMTPFrom, "The IP address of " & hname & " changed from " & LastWANIP & " to " & WANIP & ".", "The IP address of " & hname & " changed from " & LastWANIP & " to " & WANIP & ".", "", "", Nothing)
+                            gSendEmail.aq(DYNDNSDomain, gSMTPFrom, "The IP address of " & hname & " changed from " & LastWANIP & " to " & WANIP & ".", "The IP address of " & hname & " changed from " & LastWANIP & " to " & WANIP & ".", "", "", Nothing)
                         Else
                             WriteMon("Error", "Dynamic DNS updater unable to send email.  The default ""FROM"" address is blank.")
                         End If
@@ -1849,12 +1849,12 @@ skip_z_wave:
         ' shutdown database
         Try
             WriteMon("Shutdown", "Shutting down database...")
-            StopSaveItemThread()
+            AlvoTra.Database_Utils.StopSaveItemThread()
         Catch ex As Exception
 
         End Try
         Try
-            If (Not SaveConfigDBReal(gConfigFilename, False, DBSaveWhat.Everything)) Then
+            If (Not AlvoTra.Database_Utils.SaveConfigDBReal(gConfigFilename, False, DBSaveWhat.Everything)) Then
                 WriteMon("Database", "The system configuration was NOT saved successfully.")
                 System.Windows.Forms.Application.DoEvents()
             End If

@@ -187,6 +187,10 @@ Module Global_Vars2
     ' Friend hsiface As hsapplication ' declared in Global_Vars.vb (most callers read it as Global_Vars.hsiface)
 
     Friend gSettingsINI As CiniFile
+    ''' <summary>
+    ''' An object the core holds until shutdown (ShutDownApp releases it); nothing sets it.
+    ''' </summary>
+    Friend cp As Object
     Friend gCategories As New clsCategoryManager
 
     ''' <summary>
@@ -304,7 +308,7 @@ Module Global_Vars2
     Friend GlobalSysVariables_Sync As SortedList
 
     Friend GlobalSysVariables As SortedList
-    Friend gCookiePairs() As HomeSeerAPI.Pair
+    Friend gCookiePairs() As Pair
     Friend gLastScriptPath As String
     Friend gIEAppPath As String
     Friend gLastCPDisplayString As String
@@ -740,7 +744,7 @@ Public Class StateObject
     Public post_array_length As Integer
     Public post_len As Integer
     Public boundary As String = ""
-    Public tPair() As HomeSeerAPI.Pair
+    Public tPair() As Pair
     Public lPairs As Integer
     Public DevBookmark As Integer ' remembers index for query strings
     Public EvBookmark As Integer ' remembers index for query strings

@@ -2237,7 +2237,7 @@ trigger_run:
                 gPRELastEventTriggeredTime = gLastEventTriggeredTime
                 gLastEventTriggered = evToRun.Name
                 gLastEventTriggeredTime = ev_time
-                gLastEventTriggeredFull = evToRun.EvGroup.Group & " " & evToRun.Name
+                gLastEventTriggeredFull = If(evToRun.EvGroup Is Nothing, "", evToRun.EvGroup.Group & " ") & evToRun.Name
 
                 If gPRELastEventTriggered Is Nothing Or gPRELastEventTriggered = "" Then
                     SetLastEventVariables(gPRELastEventTriggered, gPRELastEventTriggeredTime)
@@ -2282,7 +2282,7 @@ trigger_run:
                 If evToRun.MiscCheck(evMISC.DEL_AFTER_TRIG) = True Then
                     Dim reason As Boolean 'True = there is a reason to report this
                     reason = EvLog(evToRun)
-                    egroup = evToRun.EvGroup.Group & " " & evToRun.Name
+                    egroup = If(evToRun.EvGroup Is Nothing, "", evToRun.EvGroup.Group & " ") & evToRun.Name
 
                     ' The event is removed from the database first, then from EventManager.
                     DoDBConfigItem(DBDoWhat.DeleteEvent, evToRun, evToRun.evRef)

@@ -665,6 +665,21 @@ oldversion:
 
     End Function
 
+    ''' <summary>
+    ''' A URL of the update server that the code names, sent instead to the server of the setting
+    ''' updatesserver ([Settings], e.g. http://127.0.0.1:8742) when that is set: its scheme, host and
+    ''' port take the place of the named ones, path and query stay.
+    ''' </summary>
+    Friend Function UpdatesServerURL(ByVal url As String) As String
+        Dim server As String = GetSettingWithFile("", "Settings", "updatesserver", "", "").Trim
+        If server = "" Then Return url
+        Try
+            Return server.TrimEnd("/"c) & New Uri(url).PathAndQuery
+        Catch ex As Exception
+            Return url
+        End Try
+    End Function
+
     Friend Function GetUpdatesFile(ByVal save_path As String) As String
         Dim retval As String = ""
         Dim wc As New System.Net.WebClient
@@ -672,7 +687,7 @@ oldversion:
         control_file_name = GetSettingWithFile("", "Settings", "updatesfilename", "updater.txt", "")
 
         Try
-            retval = wc.DownloadString("https://updatercontrol.homeseer.com/updates3/" & control_file_name & "?lic=" & clsRegister.GetLicenseID("hs4").ToString & "ver=" & EXEVersion)
+            retval = wc.DownloadString(UpdatesServerURL("https://updatercontrol.homeseer.com/updates3/" & control_file_name & "?lic=" & clsRegister.GetLicenseID("hs4").ToString & "ver=" & EXEVersion))
 
         Catch ex As Exception
             retval = ""
@@ -681,7 +696,7 @@ oldversion:
         'Just in case the result is OK but no data
         If retval = "" Or Not retval.Contains("HomeSeer Updates File") = True Then
             Try
-                retval = wc.DownloadString("http://updatercontrol.homeseer.com/updates3/" & control_file_name & "?lic=" & clsRegister.GetLicenseID("hs4").ToString & "ver=" & EXEVersion)
+                retval = wc.DownloadString(UpdatesServerURL("http://updatercontrol.homeseer.com/updates3/" & control_file_name & "?lic=" & clsRegister.GetLicenseID("hs4").ToString & "ver=" & EXEVersion))
             Catch ex As Exception
                 retval = ""
             End Try
@@ -947,7 +962,7 @@ EndLoop:
         If fhost.Trim.Length > 0 Then
             fhost = "http://" & fhost
         Else
-            fhost = "http://updater.homeseer.com"
+            fhost = UpdatesServerURL("http://updater.homeseer.com")
         End If
 
         'define the path
@@ -1806,6 +1821,7 @@ EndLoop:
                             RegisterActiveX(module_name, False)
                         End If
                     Case "[WINSYS]"
+                        If GetSysPath() = "" Then Continue For ' no Windows system folder here
                         module_name = GetSysPath() & "\" & ssource
                         If Not Dir(FixPath(module_name), FileAttribute.Normal) = "" Then
                             'file exists, so we consider it a failure to overwrite the file unless we are exempted
@@ -1842,6 +1858,7 @@ EndLoop:
                             RegisterActiveX(module_name, False)
                         End If
                     Case "[FONT]"
+                        If GetWinFont() = "" Then Continue For ' no Windows fonts folder here
                         module_name = GetWinFont() & "\" & ssource
                         If My.Computer.FileSystem.FileExists(FixPath(module_name)) Then
                             FileCopy(FixPath(module_name), FixPath(backup_dir & "\" & ssource))

@@ -44,7 +44,7 @@ Class UpdaterV2
                 result = System.IO.File.ReadAllText(Global_Utils.FixPath(gExePath & "\updater_override.json"))
                 WriteMon("Warning", "Using updater override file: updater_override.json for updates!", "")
             Else
-                result = wc.DownloadString($"{UpdaterV2URL}?license={clsRegister.GetLicenseID("hs4").ToString()}ver={EXEVersion}")
+                result = wc.DownloadString(UpdatesServerURL($"{UpdaterV2URL}?license={clsRegister.GetLicenseID("hs4").ToString()}ver={EXEVersion}"))
             End If
             'JSON from hs.web, dump into updateritem
             If result <> "" Then
@@ -190,6 +190,7 @@ Class UpdaterV2
             If found = True Then
                 WriteMon(ELogType.Info, "Plugin Updater", "Plugin install for " & u.PackageName & " starting...")
                 f = FixPath(gExePath & "\Updates4\Zips\" & System.IO.Path.GetFileName(u.ZipFile))
+                System.IO.Directory.CreateDirectory(FixPath(gExePath & "\Updates4\Zips"))
                 If u.ZipFile.Contains("//") Then
                     'download the file to a zip name
                     Try

@@ -22,6 +22,17 @@ Friend Class Users
     ''' </summary>
     Public Const DefaultPageAccess = 63
 
+    ''' <summary>
+    ''' The bits of Rights (the USER_* values of Global_Vars2): guest 1, admin 2, local 4, normal 8.
+    ''' </summary>
+    <Flags()>
+    Public Enum UserRights
+        vGuest = 1
+        vAdmin = 2
+        vLocalConnection = 4
+        vNormal = 8
+    End Enum
+
     Private mvarUserName As String = ""
     Private mvarPassword As String = ""
     Private mvarRights As Integer

@@ -2205,17 +2205,17 @@ Public Class WebUIEnergyPageBuilder
             'print modified Values based on calendar settings
             If Data.DynamicCalc = 0 Then    'Not Dynamic
                 Select Case Data.Interval
-                    Case eGraphInterval.Week
+                    Case EnergyAPIModule.eGraphInterval.Week
                         ' Static weekly ranges are widened to whole weeks, Sunday through
                         ' Saturday. DayOfWeek counts from Sunday = 0.
                         StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.DayOfWeek, StartDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Day, 6 - EndDateFirstOfInterval.DayOfWeek, EndDateFirstOfInterval)
-                    Case eGraphInterval.Month
+                    Case EnergyAPIModule.eGraphInterval.Month
                         StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Day, -EndDateFirstOfInterval.Day, EndDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Month, 1, EndDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Day, -1, EndDateFirstOfInterval)
-                    Case eGraphInterval.Quarter
+                    Case EnergyAPIModule.eGraphInterval.Quarter
                         StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Day, -EndDateFirstOfInterval.Day, EndDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Month, 1, EndDateFirstOfInterval)
@@ -2236,7 +2236,7 @@ Public Class WebUIEnergyPageBuilder
                             Case 2, 5, 8, 11
                                 EndDateFirstOfInterval = DateAdd(DateInterval.Month, 1, EndDateFirstOfInterval)
                         End Select
-                    Case eGraphInterval.Year
+                    Case EnergyAPIModule.eGraphInterval.Year
                         StartDateFirstOfInterval = DateAdd(DateInterval.Month, -StartDateFirstOfInterval.Month, StartDateFirstOfInterval)
                         StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
                         ' Static yearly ranges move the end to December, then to day 31. For
@@ -2263,11 +2263,11 @@ Public Class WebUIEnergyPageBuilder
             ' local, while a bare DateInterval is the step chosen here. Minute layers step by
             ' seconds, Hour by minutes, Day by hours, and all others by days.
             Select Case Data.Interval
-                Case eGraphInterval.Minute
+                Case EnergyAPIModule.eGraphInterval.Minute
                     DateInterval = DateInterval.Second
-                Case eGraphInterval.Hour
+                Case EnergyAPIModule.eGraphInterval.Hour
                     DateInterval = DateInterval.Minute
-                Case eGraphInterval.Day
+                Case EnergyAPIModule.eGraphInterval.Day
                     DateInterval = DateInterval.Hour
                 Case Else
                     DateInterval = DateInterval.Day
@@ -2374,7 +2374,7 @@ Public Class WebUIEnergyPageBuilder
             PointBeginDate = StartDateFirstOfInterval
             ' Month buckets use calendar months instead of the fixed 2627424 s, so 28 and 31 day
             ' months each form one bucket.
-            If Data.Interval = eGraphInterval.Month Then
+            If Data.Interval = EnergyAPIModule.eGraphInterval.Month Then
                 PointEndDate = DateAdd(DateInterval.Month, 1, PointBeginDate)
             Else
                 PointEndDate = DateAdd(DateInterval.Second, PointInterval, PointBeginDate)
@@ -2429,7 +2429,7 @@ Public Class WebUIEnergyPageBuilder
                         PointSum = 0
 
                         j += 1
-                        If Data.Interval = eGraphInterval.Month Then
+                        If Data.Interval = EnergyAPIModule.eGraphInterval.Month Then
                             PointBeginDate = DateAdd(DateInterval.Second, 1, PointEndDate)
                             PointEndDate = DateAdd(DateInterval.Month, 1, PointBeginDate)
                             PointEndDate = DateAdd(DateInterval.Second, -1, PointEndDate)
@@ -2462,7 +2462,7 @@ Public Class WebUIEnergyPageBuilder
                 Dim strXLabels() As String = New String(PointPairData.Count - 1) {}
                 Dim strXAxisLabel As String = ""
                 Select Case Data.Interval
-                    Case eGraphInterval.Minute
+                    Case EnergyAPIModule.eGraphInterval.Minute
                         'Specifies the interval needed to do the Step Values
                         'I attempted to put in Minutes but ZgKit allows only
                         'Zero in the minute scale.
@@ -2482,19 +2482,19 @@ Public Class WebUIEnergyPageBuilder
                                 oPane.XAxis.Scale.MinorStep = 0
                             End If
                         End If
-                    Case eGraphInterval.Hour
+                    Case EnergyAPIModule.eGraphInterval.Hour
                         If PointPairData.Count > 100 Then
                             oPane.XAxis.Scale.FontSpec.Angle = 90
                         End If
                         oPane.XAxis.Scale.MajorStep = 1
                         oPane.XAxis.Scale.MinorStep = 0
-                    Case eGraphInterval.Day
+                    Case EnergyAPIModule.eGraphInterval.Day
                         If PointPairData.Count > 100 Then
                             oPane.XAxis.Scale.FontSpec.Angle = 90
                         End If
                         oPane.XAxis.Scale.MajorStep = 1
                         oPane.XAxis.Scale.MinorStep = 0
-                    Case eGraphInterval.Week
+                    Case EnergyAPIModule.eGraphInterval.Week
 
                         If PointPairData.Count > 30 Then
                             oPane.XAxis.Scale.FontSpec.Angle = 90
@@ -2503,7 +2503,7 @@ Public Class WebUIEnergyPageBuilder
                         oPane.XAxis.Scale.MajorStep = 1
                         oPane.XAxis.Scale.MinorStep = 0
 
-                    Case eGraphInterval.Month
+                    Case EnergyAPIModule.eGraphInterval.Month
 
                         If PointPairData.Count > 30 Then
                             oPane.XAxis.Scale.FontSpec.Angle = 90
@@ -2512,7 +2512,7 @@ Public Class WebUIEnergyPageBuilder
                         oPane.XAxis.Scale.MajorStep = 1
                         oPane.XAxis.Scale.MinorStep = 0
 
-                    Case eGraphInterval.Quarter
+                    Case EnergyAPIModule.eGraphInterval.Quarter
 
                         If PointPairData.Count > 30 Then
                             oPane.XAxis.Scale.FontSpec.Angle = 90
@@ -2521,7 +2521,7 @@ Public Class WebUIEnergyPageBuilder
                         oPane.XAxis.Scale.MajorStep = 1
                         oPane.XAxis.Scale.MinorStep = 0
 
-                    Case eGraphInterval.Year
+                    Case EnergyAPIModule.eGraphInterval.Year
                         If PointPairData.Count > 30 Then
                             oPane.XAxis.Scale.FontSpec.Angle = 90
 
@@ -2540,7 +2540,7 @@ Public Class WebUIEnergyPageBuilder
                 Dim PointInterval_Traveller As Date = StartDateFirstOfInterval
                 For j = 0 To PointPairData.Count - 1
                     Select Case Data.Interval
-                        Case eGraphInterval.Minute
+                        Case EnergyAPIModule.eGraphInterval.Minute
 
                             ' An hour maps to its eHour name with "_" removed: hour 0 gives "12A"
                             ' and hour 13 gives "1P". Midnight is shown as the date instead.
@@ -2558,35 +2558,35 @@ Public Class WebUIEnergyPageBuilder
 
                             End If
 
-                        Case eGraphInterval.Hour
+                        Case EnergyAPIModule.eGraphInterval.Hour
                             strXAxisLabel = CType(PointInterval_Traveller.Hour, eHour).ToString
                             strXAxisLabel = Replace(strXAxisLabel, "_", "")
 
                             If strXAxisLabel = "12A" Then
                                 strXAxisLabel = PointInterval_Traveller.ToString(sDatePattern)
                             End If
-                        Case eGraphInterval.Day
+                        Case EnergyAPIModule.eGraphInterval.Day
                             ' eWeek runs Su to S in DayOfWeek order, Sunday = 0. Each Sunday label
                             ' is replaced by the date to mark week starts.
                             strXAxisLabel = CType(PointInterval_Traveller.DayOfWeek, eWeek).ToString
                             If strXAxisLabel = "Su" Then
                                 strXAxisLabel = PointInterval_Traveller.ToString(sDatePattern)
                             End If
-                        Case eGraphInterval.Week
+                        Case EnergyAPIModule.eGraphInterval.Week
 
                             strXAxisLabel = PointInterval_Traveller.ToString(sDatePattern)
-                        Case eGraphInterval.Month
+                        Case EnergyAPIModule.eGraphInterval.Month
 
                             strXAxisLabel = PointInterval_Traveller.ToString("MMM")
-                        Case eGraphInterval.Quarter
+                        Case EnergyAPIModule.eGraphInterval.Quarter
 
                             strXAxisLabel = PointInterval_Traveller.ToString("MM/yy")
-                        Case eGraphInterval.Year
+                        Case EnergyAPIModule.eGraphInterval.Year
                             strXAxisLabel = PointInterval_Traveller.ToString("yyyy")
                     End Select
                     strXLabels(j) = strXAxisLabel
 
-                    If Data.Interval = eGraphInterval.Month Then
+                    If Data.Interval = EnergyAPIModule.eGraphInterval.Month Then
                         PointInterval_Traveller = DateAdd(DateInterval.Month, 1, PointInterval_Traveller)
                     Else
                         PointInterval_Traveller = DateAdd(DateInterval.Second, DateListIntervals, PointInterval_Traveller)
@@ -2620,7 +2620,7 @@ Public Class WebUIEnergyPageBuilder
                         labels(j) = CStr(PPP.Y / 1000000)
                         j += 1
                     Next
-                    oPane.AddPieSlices(dPie, labels, True)
+                    oPane.AddPieSlices(dPie, labels)
                 Case Else
                     ' Any Type other than Bar, Line or Pie is drawn with AddJapaneseCandleStick.
                     oPane.AddJapaneseCandleStick(sTitle, PointPairData)

@@ -1684,7 +1684,7 @@ Friend Class WebUIInterfaces
     Private Shared Function Generate_Featured_Products() As String
         Dim sFeatured As String
         Try
-            sFeatured = UpdaterGetURL("updater.vendor.example", "/updates3/featured.html")
+            sFeatured = UpdaterGetURL("updater.vendor.example", "/updates3/featured.html", False, 80)
         Catch ex As Exception
             WriteMon("Error", "Getting featured products: " & ex.Message)
             Return ""
@@ -2275,7 +2275,7 @@ Friend Class WebUIInterfaces
             'shopping cart buy now maybe
             If EOL = False And product_id.Length > 2 And Not Cart_URL = "" Then
                 sb.Append("<br>" & vbCrLf & vbCrLf)
-                sb.Append(UpdaterUtils.Updater_Hyperlink(Cart_URL.Replace("<SKU>", product_id), , "/images/HomeSeer/ui/buy-now-70x13.png", 70, 13) & vbCrLf)
+                sb.Append(UpdaterUtils.Updater_Hyperlink(Cart_URL.Replace("<SKU>", product_id), "", "/images/HomeSeer/ui/buy-now-70x13.png", 70, 13, 0) & vbCrLf)
             End If
 
             sb.Append("</td>" & vbCrLf) 'end cost cell

@@ -102,7 +102,7 @@ Partial Friend Class Web_Server
         html += "<META HTTP-EQUIV=REFRESH CONTENT=""0;URL=" & redirect & """>"
         html += "</head><body></body></html>"
 
-        tcp_start_send(state, html.ToString(), True)
+        tcpsend_data(state, html.ToString())
     End Sub
     Friend Sub tcpsend_data(ByRef state As StateObject, ByRef data As String, Optional content_type As String = "text/html")
         Dim s As New System.Text.StringBuilder
@@ -357,6 +357,7 @@ returnBadRequest:
 
                     content_type.Append("HTTP/1.0 404 OK" & vbCrLf)
                     content_type.Append("Server: HomeSeer" + vbCrLf + vbCrLf)
+                    state.returnErrorCode = "404 Not Found"
                     tcpsend_data(state, scribanpage, errorPageBuilder.ContentType)
 
                     Exit Sub

@@ -78,7 +78,7 @@ Partial Friend Class Web_Server
             state.boundary = ""
         End If
 
-        Dim plist As New List(Of HomeSeerAPI.Pair)()
+        Dim plist As New List(Of Pair)()
 
         'if we have a boundary string, then this is multipart form data
         If Not String.IsNullOrEmpty(boundary) Then
@@ -101,7 +101,7 @@ Partial Friend Class Web_Server
             fDEBUG_SERVER("GetFormData: Parts=" & Lines.Length.ToString & ", Boundary=[" & boundary & "]")
 
             For i = 0 To UBound(Lines)
-                Dim sPair As New HomeSeerAPI.Pair
+                Dim sPair As New Pair
 
                 'split string on return-newline-newline to separate header from data
                 iAPersand = InStr(Lines(i), vbCrLf & vbCrLf)
@@ -208,7 +208,7 @@ Partial Friend Class Web_Server
                     Exit Do
                 End If
 
-                Dim sPair As New HomeSeerAPI.Pair
+                Dim sPair As New Pair
                 ' For example, "a=1&b=x%20y" gives the pairs a="1" and b="x y". The name and the
                 ' value are decoded separately with WebEncoding.
                 sPair.Name = HttpUtility.UrlDecode(Mid(sSearch, iStart, iEqual - iStart), WebEncoding)

@@ -27,7 +27,27 @@ Partial Friend Class Web_Server
         Normal = 2
     End Enum
 
-XX The old fields: obj_ref is the object the page was registered
+    ''' <summary>User rights as bits of Users.Rights (CheckUserAccess(cAcessLevels.Guest) is True for a guest).</summary>
+    Friend Enum cAcessLevels As Integer
+        Guest = USER_GUEST
+        Admin = USER_ADMIN
+        Local = USER_LOCAL
+        Normal = USER_NORMAL
+    End Enum
+
+    ''' <summary>The bits of gDebug that the script pages test.</summary>
+    <Flags()>
+    Friend Enum debug_types As Integer
+        DebugASP = DEBUG_SCRIPTS
+        DebugTrace = DEBUG_TRACE
+        DebugServer = DEBUG_SERVER
+    End Enum
+
+    ''' <summary>The prefix of the product's own page files in the html folder ("" for none).</summary>
+    Friend Shared sOEM As String = ""
+
+    ''' <summary>
+    ''' A registered plug-in page. The old fields: obj_ref is the object the page was registered
     ''' with (its link and linktext), plugin_name the plug-in's name.
     ''' </summary>
     Partial Public Class RegLinks
@@ -96,6 +116,14 @@ XX The old fields: obj_ref is the object the page was registered
         If gRegLinks Is Nothing Then gRegLinks = New List(Of RegLinks)
         If WebEncoding Is Nothing Then WebEncoding = New UTF8Encoding(False)
         If gSessions Is Nothing Then gSessions = New SortedList
+        ' the listeners compare their address with this host's (ListenThread, ListenThreadSSL)
+        If String.IsNullOrEmpty(gThisHostName) Then
+            Try
+                gThisHostName = Dns.GetHostName()
+            Catch ex As Exception
+                gThisHostName = "localhost"
+            End Try
+        End If
         Try
             Directory.CreateDirectory(FixPath(gExePath & "\temp"))
         Catch ex As Exception
@@ -106,17 +134,31 @@ XX The old fields: obj_ref is the object the page was registered
         If Web_UI_Util.RunStatus = 0 Then Web_UI_Util.RunStatus = run_status_values.RUN_STATUS_NOT_STARTED
         gHTTPServerRunning = True
 
-        HTTPServerThread = New Thread(AddressOf ListenThread)
+        HTTPServerThread = New Thread(Sub() RunListener(AddressOf ListenThread, "Web Server"))
         HTTPServerThread.Name = "(System)_WebServer"
         HTTPServerThread.IsBackground = True
         HTTPServerThread.Start()
 
         If gWebSvrSSLEnabled Then
-            HTTPServerSSLThread = New Thread(AddressOf ListenThreadSSL)
+            HTTPServerSSLThread = New Thread(Sub() RunListener(AddressOf ListenThreadSSL, "SSL Web Server"))
             HTTPServerSSLThread.Name = "(System)_WebServerSSL"
             HTTPServerSSLThread.IsBackground = True
             HTTPServerSSLThread.Start()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Runs a listener; an error it does not handle itself (e.g. the host name not resolving)
+    ''' ends the start with RUN_STATUS_START_ERROR instead of ending the program.
+    ''' </summary>
+    Private Shared Sub RunListener(ByVal listener As Action, ByVal what As String)
+        Try
+            listener.Invoke()
+        Catch ex As ThreadAbortException
+        Catch ex As Exception
+            WriteMon("Error", what & " could not start: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            Web_UI_Util.RunStatus = run_status_values.RUN_STATUS_START_ERROR
+        End Try
     End Sub
 
     ''' <summary>
@@ -200,6 +242,7 @@ XX The old fields: obj_ref is the object the page was registered
             End Try
         Next
         If confPage Is Nothing Then confPage = New confPageBuilder("")
+        WebUIEnergyPage = TryCast(PageBuilderAndMenu.clsPageBuilder.findRegisteredPage(WebUIEnergyPageBuilder.PAGE_NAME), WebUIEnergyPageBuilder)
     End Sub
 
 #End Region
@@ -361,8 +404,8 @@ XX The old fields: obj_ref is the object the page was registered
     Public Function GetCookieValue(ByVal name As String) As String
         Try
             If gCookiePairs Is Nothing OrElse name Is Nothing Then Return ""
-            For Each p As HomeSeerAPI.Pair In gCookiePairs
-                If p Is Nothing OrElse p.Name Is Nothing Then Continue For
+            For Each p As Pair In gCookiePairs
+                If p.Name Is Nothing Then Continue For
                 If p.Name.Trim.ToLower = name.Trim.ToLower Then Return If(p.Value, "")
             Next
         Catch ex As Exception
@@ -707,17 +750,10 @@ XX The old fields: obj_ref is the object the page was registered
                 Return ModDevice_Zwave_SyncSingle(lnk, state)
             Case "zwuc"
                 Return ZWave_User_Codes(state, lnk)
-            Case "evdr"
-                Dim dvref As String = ""
-                For i As Integer = 0 To state.lPairs - 1
-                    If state.tPair(i).Name.ToLower = "dvref" Then dvref = state.tPair(i).Value
-                Next
-                Return GetDeviceReferenceEvents(state, dvref)
-            Case "even"
-                If IsNumeric(Mid(name, 5)) Then Return ModEditEventName(lnk, state)
-                Return GetEventsPage(state, lnk)
-            Case "trig"
-                Return ModEditEventTrigger(lnk, state)
+            Case "even", "trig", "evdr"
+                ' the events are edited on the events page
+                state.redirect = "/Events"
+                Return ""
             Case "conf"
                 Return ModConfigSettings(state, lnk)
         End Select
@@ -731,7 +767,8 @@ XX The old fields: obj_ref is the object the page was registered
     ''' <summary>
     ''' The JSON requests (/json?request=name&amp;...): getstatus (devices, all or ref=, location=,
     ''' location2=), getcontrol (ref=: the control values of a device), controldevicebyvalue (ref=,
-    ''' value=), getevents, runevent (ref=, or group= and name=), register (the licence state).
+    ''' value=), getevents, runevent (ref=, or group= and name=), voicecommand (phrase=: the spoken
+    ''' answer), register (the licence state).
     ''' </summary>
     Friend Function HandleJSONRequest(ByRef state As StateObject, ByVal query As String) As String
         Dim parts As NameValueCollection = HttpUtility.ParseQueryString(If(query, ""))
@@ -843,6 +880,14 @@ XX The old fields: obj_ref is the object the page was registered
                     If evRef = 0 Then Return JsonResponse("error, event not found")
                     If hsiface.TriggerEventByRef(evRef) Then Return JsonResponse("ok")
                     Return JsonResponse("error, event " & evRef.ToString & " was not run")
+
+                Case "voicecommand"
+                    If Not CanControl(state) Then Return JsonResponse("error, the user may not give voice commands")
+                    If String.IsNullOrEmpty(parts("phrase")) Then Return JsonResponse("error, no phrase")
+                    Dim r As New Dictionary(Of String, Object)
+                    r.Add("Response", "ok")
+                    r.Add("SpeakPhrase", WebUIJSONPage.RunVoiceCommand(parts("phrase"), state.UserName))
+                    Return Newtonsoft.Json.JsonConvert.SerializeObject(r)
 
                 Case "register"
                     Dim mode As Object = clsRegister.GetRegistrationStatus("hs4", False, False, False, "")

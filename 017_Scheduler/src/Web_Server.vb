@@ -364,6 +364,7 @@ End Class
                 End If
                 ExtractParms()
                 fpath = Global_Utils.FixPath(dir_add & _name)
+                fpath = ScriptShapes.ScriptFileOnDisk(fpath)
                 Try
                     scr = Global_Utils.ReadScript(fpath, dir_add)
                     file_date = System.IO.File.GetLastWriteTime(fpath)
@@ -400,14 +401,14 @@ End Class
                 oCParams.ReferencedAssemblies.Add("System.Data.Linq.dll")
                 oCParams.ReferencedAssemblies.Add("System.Xml.Linq.dll")
 
-                oCParams.ReferencedAssemblies.Add(Global_Utils.FixPath(Global_Vars2.gExePath & "/bin/homeseer/Newtonsoft.Json.dll"))
-                oCParams.ReferencedAssemblies.Add(Global_Utils.FixPath(Global_Vars2.gExePath & "/bin/homeseer/PluginSdk.dll"))
+                oCParams.ReferencedAssemblies.Add(GetType(Newtonsoft.Json.JsonConvert).Assembly.Location)
+                oCParams.ReferencedAssemblies.Add(GetType(IHsController).Assembly.Location)
 
 
                 Dim s2 As HomeSeerAPI.IHSApplication
                 Dim s4 As IHsController
                 oCParams.ReferencedAssemblies.Add(Global_Utils.FixPath(Global_Vars2.gExePath & "/HSCF.dll"))
-                oCParams.ReferencedAssemblies.Add(Global_Utils.FixPath(Global_Vars2.gExePath & "/HomeSeerAPI.dll"))
+                oCParams.ReferencedAssemblies.Add(GetType(HomeSeerAPI.IHSApplication).Assembly.Location)
 
                 oCParams.ReferencedAssemblies.Add(Global_Utils.FixPath(Global_Vars2.gExePath & "/Scheduler.dll"))
 
@@ -441,6 +442,9 @@ End Class
                 oCParams.GenerateInMemory = True
 
 
+                If ScriptShapes.IsClassShapedVB(scr) Then
+                    stbScript.Append(ScriptShapes.ClassShapedVB(scr, nspace))
+                Else
                 stbScript.Append("Imports System" & vbCrLf)
                 stbScript.Append("Imports System.Xml" & vbCrLf)
                 stbScript.Append("Imports System.Data" & vbCrLf)
@@ -479,9 +483,10 @@ End Class
                 stbScript.Append(scr)
                 stbScript.Append("End Class " & vbCrLf)
                 stbScript.Append("End Namespace" & vbCrLf)
+                End If
 
                 Try
-                    oCResults = oCodeProvider.CompileAssemblyFromSource(oCParams, stbScript.ToString)
+                    oCResults = VBScriptCompiler.Compile(oCodeProvider, oCParams, stbScript.ToString)
                     ' Every compiler error is logged, and compiled stays False.
                     If oCResults.Errors.Count <> 0 Then
                         For i = 0 To oCResults.Errors.Count - 1

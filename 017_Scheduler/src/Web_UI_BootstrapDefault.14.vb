@@ -37,7 +37,7 @@ Partial Public Class Web_UI_BootstrapDefault
             If Not Global_Utils.StringIsNullOrEmpty(parts("feature")) Then
                 plugin_feature = parts("feature")
             End If
-            For Each tab In Global_UtilsHS4.functions.device_tabs(parts("ref"), changed, plugin_feature)
+            For Each tab As Global_UtilsHS4.functions.tabitem In Global_UtilsHS4.functions.device_tabs(parts("ref"), changed, plugin_feature)
                 If tab.id = parts("id") AndAlso tab.is_plugin_tab Then
                     parts.Add("tab", parts("id"))
                     parts("action") = "devprop_tab_html"

@@ -157,7 +157,7 @@ Partial Public Class Web_UI_BootstrapDefault
         End If
 
 
-        postBackProc = MyBase.postBackProc(state, QueryString)
+        postBackProc = MyBase.postBackProc(state, QueryString) : If RawData IsNot Nothing Then postBackProc = RawData : RawData = Nothing
 
     End Function
 

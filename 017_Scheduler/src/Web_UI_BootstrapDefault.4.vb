@@ -103,7 +103,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Try
                         gHSPI.InitializingPlugins = True
-                        Dim uline As clsUpdaterLine = Nothing
+                        Dim uline As WebUIInterfaces.clsUpdaterLine = Nothing
 
                         uline = CType(WebUIInterfaces.colUpdaterLines(filename), WebUIInterfaces.clsUpdaterLine)
 

@@ -186,7 +186,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                         System.Threading.Thread.Sleep(1000)
                                         gPISC_Ref.MyHSStartStop(True)
                                     End If
-                                    If state.ctx.Request.IsSecureConnection Then
+                                    If state._IsSSL Then
                                         'remove password div
                                         divToUpdate.Add("step3-summary-txt", "Registration Successful")
                                         pageCommands.Add("data", "step3")

@@ -53,7 +53,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If Not StringIsNullOrEmpty(value) Then
                             Dim plugin As Classes.clsPlugInfo = gHSPI.TifList.GetByIndex(CInt(index))
 
-                            Dim iface As IPlugInAPI = gHSPI.gPlugins(plugin.InterfaceName)
+                            Dim iface As IPlugInAPI = gHSPI.gPlugins(plugin.PluginName)
 
                             If Not iface Is Nothing Then
 

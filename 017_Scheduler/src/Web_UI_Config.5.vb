@@ -382,7 +382,7 @@ Partial Module Web_UI_Config
             s.Append(HTML_StartCell(Web_UI.trclass(rowalt), 1, 2, True))
             ' For any level other than 1, the badge links to the license page. The anchor is the
             ' plug-in name with spaces removed, so "My IF" targets "#MyIF".
-            If PluginInfo.RegistrationLevel = 1 Then 'license included
+            If PluginInfo.AccessLevel = 1 Then 'license included
                 s.Append("<img border=""0"" src=""/images/BravoBex/button_included.gif"" alt=""License Included"">")
             Else
                 Select Case clsRegister.GetRegistrationStatus(PluginInfo.PluginName, False)
@@ -410,7 +410,7 @@ Partial Module Web_UI_Config
 
                 If plugin_status Is Nothing Then
                     Dim ifStatus As Integer
-                    ifStatus = gHSPI.InterfaceStatus(PluginInfo.PluginName)
+                    ifStatus = gHSPI.InterfaceStatus(PluginInfo.PluginName).intStatus
                     ' Codes 0 to 3 have labels here. Any other value is shown raw, for example
                     ' "Status=7".
                     Select Case ifStatus

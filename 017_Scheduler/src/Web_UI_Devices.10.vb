@@ -35,7 +35,7 @@ Partial Module Web_UI_Devices
         devRef = CType(Val(Mid(lnk, i + 1)), Integer)
 
         ' Devices are keyed by "K" followed by the reference number.
-        DV = lists.DeviceListSL("K" & devRef.ToString)
+        DV = Global_Lists.DeviceListSL("K" & devRef.ToString)
 
         Dim sPageTitle As String = "Z-Wave Device Options"
         If DV Is Nothing Then

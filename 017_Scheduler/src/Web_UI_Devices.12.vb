@@ -116,7 +116,7 @@ Partial Module Web_UI_Devices
             ' set the defaults for the scene type dropdown list
             Dim i() As Global_Enums.pair
             ' go through each scene that exists, to fill the dropdown list
-            If Lists.ZWaveScenesSL.Count = 0 Then
+            If Global_Lists.ZWaveScenesSL.Count = 0 Then
                 ReDim i(0)
                 With i(0)
                     .Name = "Manually configure scene here"
@@ -128,13 +128,13 @@ Partial Module Web_UI_Devices
             Else
                 ' Count + 1 slots. Slot 0 is the manual choice, and named scene xx goes in slot xx
                 ' + 1, so sel_scene_num is a list index, not a scene number.
-                ReDim i(Lists.ZWaveScenesSL.Count)
+                ReDim i(Global_Lists.ZWaveScenesSL.Count)
                 With i(0)
                     .Name = "Manually configure scene here"
                     .Value = "0"
                 End With
-                For xx = 0 To Lists.ZWaveScenesSL.Count - 1
-                    zs = Lists.ZWaveScenesSL.GetByIndex(xx)
+                For xx = 0 To Global_Lists.ZWaveScenesSL.Count - 1
+                    zs = Global_Lists.ZWaveScenesSL.GetByIndex(xx)
                     If Not zs Is Nothing Then
                         With i(xx + 1)
                             .Name = zs.SceneName.Trim

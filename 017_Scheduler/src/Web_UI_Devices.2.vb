@@ -568,7 +568,7 @@ Partial Module Web_UI_Devices
                 End If
             End If
 
-            devs = DV_Request(DeviceList_Request.Get_Enumerator, 0)
+            devs = DV_Request(DeviceList_Request.Get_Enumerator)
 
             While Not devs.Finished
 
@@ -797,7 +797,7 @@ PostProcessing:
 
             sUserNote = "window.open('swpb?operation=devicenote&title=Device%20Note&dvevref=" & dv.ref.ToString & "', '_blank', 'width=600,height=200,top=0,left=0,location=no,menubar=no,resizable=yes,scrollbars=no,status=no,titlebar=yes,toolbar=no');"
 
-            If dv.UserNote.Trim = "" Then
+            If dv.HSUserNote.Trim = "" Then
                 stb.Append("<a onClick=""" & sUserNote & """ href=""javascript://""><img src=""/images/BravoBex/note.gif"" alt=""Display or Edit User Note for " & dv.Name & """ border=""0""></a>")
             Else
                 stb.Append("<a onClick=""" & sUserNote & """ href=""javascript://""><img src=""/images/BravoBex/note-filled.gif"" alt=""Display or Edit User Note for " & dv.Name & """ border=""0""></a>")

@@ -115,7 +115,7 @@ Partial Module Web_UI_Devices
             End If
         End If
 
-        If dv.buttons <> "" Then
+        If dv.HSButtons <> "" Then
             Dim buttons() As String
             Dim buttname, dispname As String
             Dim i1, i2 As Integer
@@ -125,7 +125,7 @@ Partial Module Web_UI_Devices
             ' Entries are separated by Chr(1), and each entry is name Chr(2) display text. A
             ' Chr(4) anywhere in the display text is removed and adds a line break after that
             ' button.
-            buttons = Split(dv.buttons, Chr(1))
+            buttons = Split(dv.HSButtons, Chr(1))
             ' This can add a second ref_page hidden field when one of the branches above already
             ' wrote one.
             sb.Append(AddHidden("ref_page", "stif") & vbCrLf)

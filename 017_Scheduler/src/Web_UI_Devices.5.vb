@@ -368,7 +368,7 @@ Partial Module Web_UI_Devices
                     End If
                     dv = CType(DeviceListSL("K" & myArray(n)), Scheduler.Classes.DeviceClass)
                     If dv Is Nothing Then Continue For
-                    gotone = SaveConfigItem(DBSaveWhat.Devices, dv, True, 0)
+                    gotone = HSDB_IE.SaveDevice(dv)
                     If gotone = False Then
                         WriteMon("Multi-Device Export", "Export failed.", "")
                     End If

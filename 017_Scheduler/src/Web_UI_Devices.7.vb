@@ -229,7 +229,7 @@ Partial Module Web_UI_Devices
             If dv.values <> curValues Or dv.graphics <> curGraphics Then
                 Dim tDv = CType(DeviceListSL.Item("K" & gTempDV.Ref), DeviceClass)
                 If tDv IsNot Nothing Then
-                    Lists.CopyDeviceClass(tDv, dv)
+                    Global_Lists.CopyDeviceClass(tDv, dv)
                     tDv.Ref = dv.Ref
                     Global_Utils.SaveConfigItem(DBSaveWhat.Devices, dv, False, 0)
                 End If

@@ -93,13 +93,13 @@ Module Web_UI_Devices
 
                 If bChange Then
                     ' The first time we edit it, the global device should be set to the device being edited
-                    DIDF = Lists.DeviceListSL("K" + iRef.ToString)
+                    DIDF = Global_Lists.DeviceListSL("K" + iRef.ToString)
 
                     ' clear out the old temp device
                     gTempDV = Nothing
                     gTempDV = New Classes.DeviceClass(CType(hsiface, hsapplication))
                     gTempDV.suppress_change_callbacks = True
-                    Lists.CopyDeviceClass(gTempDV, DIDF)
+                    Global_Lists.CopyDeviceClass(gTempDV, DIDF)
                     gTempDV.ref = DIDF.ref
                 End If
 
@@ -373,20 +373,20 @@ Module Web_UI_Devices
             stb.Append(DIDF.dev_type_string)
             stb.Append("</td>")
         Else
-            ReDim pairs(Lists.DeviceTypes.Count + 1)
+            ReDim pairs(Global_Lists.DeviceTypes.Count + 1)
             pairs(0).Name = ""
             pairs(0).Value = ""
             sType = 0
             Try
-                For loop1 = 1 To Lists.DeviceTypes.Count
-                    pairs(loop1).Name = Lists.DeviceTypes.Item(loop1).dev_type
-                    pairs(loop1).Value = Lists.DeviceTypes.Item(loop1).dev_type
-                    If Lists.DeviceTypes.Item(loop1).dev_type = DIDF.dev_type_string Then
+                For loop1 = 1 To Global_Lists.DeviceTypes.Count
+                    pairs(loop1).Name = Global_Lists.DeviceTypes.Item(loop1).dev_type
+                    pairs(loop1).Value = Global_Lists.DeviceTypes.Item(loop1).dev_type
+                    If Global_Lists.DeviceTypes.Item(loop1).dev_type = DIDF.dev_type_string Then
                         sType = loop1
                     End If
                 Next
                 SortAscending(pairs)
-                For loop1 = 1 To Lists.DeviceTypes.Count
+                For loop1 = 1 To Global_Lists.DeviceTypes.Count
                     If pairs(loop1).Name = DIDF.dev_type_string Then
                         sType = loop1
                     End If
@@ -403,9 +403,9 @@ Module Web_UI_Devices
             stb.Append("Device Type:")
             stb.Append("</td>")
             stb.Append(HTML_StartCell(trclass(iTR), 1, 0, False, 0))
-            stb.Append(FormDropDown("", "sel_type", pairs, Lists.DeviceTypes.Count + 1, CShort(sType), True, False))
+            stb.Append(FormDropDown("", "sel_type", pairs, Global_Lists.DeviceTypes.Count + 1, CShort(sType), True, False))
             If (DIDF.misc And 4) Then
-                If Lists.DeviceListSL.ContainsKey("K" & DIDF.ref.ToString) = True Then
+                If Global_Lists.DeviceListSL.ContainsKey("K" & DIDF.ref.ToString) = True Then
                     stb.Append(AddLink("/swlo?hsdevicenumber=" & DIDF.ref.ToString, "SwitchLinc Options", Nothing, 0, 0, ""))
                 End If
             End If
@@ -455,7 +455,7 @@ Module Web_UI_Devices
                 iTR = iTR Xor 1
             Else
                 If ((DIDF.misc And dvMISC.ZWAVE) Or (DIDF.misc And dvMISC.ZWAVE_CHILD) And clsZwave.IsSceneControllerButton(DIDF)) Then
-                    sdv = Asc(UCase(DIDF.hc)) - Asc("A")
+                    sdv = Asc(UCase(DIDF.hc & "A")) - Asc("A")
                     stb.Append("<tr>")
                     stb.Append(HTML_StartCell(trclass(iTR), 1, 2, True, 0))
                     stb.Append("Lettercode/Unitcode:<br>")
@@ -471,7 +471,7 @@ Module Web_UI_Devices
                     If add_device Then
                         sdv = 0
                     Else
-                        sdv = Asc(UCase(DIDF.hc)) - Asc("A")
+                        sdv = Asc(UCase(DIDF.hc & "A")) - Asc("A")
                     End If
                     'start of Letter Code/Unit Code row
                     stb.Append("<tr>")
@@ -1218,13 +1218,13 @@ stfound:
         iTR = iTR Xor 1
 
         'Interface
-        If Not String.IsNullOrEmpty(DIDF.[interface]) Then
+        If Not String.IsNullOrEmpty(DIDF.HSInterface) Then
             stb.Append("<tr>" & vbCrLf)
             stb.Append(HTML_StartCell(trclass(iTR), 1, 2, False, 0))
             stb.Append("<b>Interface</b>")
             stb.Append("</td>" & vbCrLf)
             stb.Append(HTML_StartCell(trclass(iTR), 9, 2, False, 0))
-            stb.Append(HtmlEncode(DIDF.[interface]))
+            stb.Append(HtmlEncode(DIDF.HSInterface))
             stb.Append("</td>" & vbCrLf)
             stb.Append("</tr>" & vbCrLf & vbCrLf)
             iTR = iTR Xor 1
@@ -1398,7 +1398,7 @@ stfound:
         stb.Append(FormGraphicInputButton("del_device", "/images/BravoBex/button_delete.gif", "Delete Device", "Delete this Device", ""))
 
         If Not add_device Then
-            If String.IsNullOrEmpty(DIDF.[interface]) Then
+            If String.IsNullOrEmpty(DIDF.HSInterface) Then
                 stb.Append("<img border=""0"" src=""/images/BravoBex/button_edit_graphics_pairs.gif"" " _
                 & "OnClick=""location.href='/dvgp?dvref=" & DIDF.ref.ToString & "'"" >")
                 stb.Append("&nbsp;")

@@ -50,7 +50,7 @@ Partial Module Web_UI_Devices
         ' notice.
         If DeviceListSL.Count = 0 Then GoTo endit
 
-        dvES = DV_Request(DeviceList_Request.Get_Enumerator, 0)
+        dvES = DV_Request(DeviceList_Request.Get_Enumerator)
 
         Do While Not dvES.Finished
 
@@ -103,7 +103,7 @@ Partial Module Web_UI_Devices
                 ' On a closed socket the sub returns without sending the footer.
                 If state.workSocket.Connected = False Then Exit Sub
 
-                If dv.Interface.Trim = "" Then
+                If dv.HSInterface.Trim = "" Then
 
                     Dim sStatus As String
                     sStatus = CheckStatus(dv)

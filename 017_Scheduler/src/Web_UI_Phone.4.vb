@@ -1,4 +1,4 @@
-#If hs3App Then
+' Built always: the phone pages call these menus (the file was under #If hs3App).
 Imports System.Math
 Imports HomeSeerAPI
 Imports HSCF
@@ -13,13 +13,13 @@ Partial Module Web_UI_Phone
     ''' &lt;name&gt;_&lt;label&gt; images, the admin button bar and the pocket-PC menu use. It must
     ''' be set before either is called. phoneMenu reads gCurrentUserObj instead.
     ''' </summary>
-    Public strUserName As String
+    ' Public strUserName As String ' declared in Web_UI_Phone.vb
 
     ''' <summary>
     ''' All settings, labels and per-user permissions are read from this INI file through
     ''' GetSettingWithFile.
     ''' </summary>
-    Const PluginINI As String = "HSPhone.ini"
+    ' Const PluginINI As String = "HSPhone.ini" ' declared in Web_UI_Phone.vb
 
     ''' <summary>
     ''' Builds the admin sub-menu as four links and highlights the one matching the current page. A
@@ -537,4 +537,3 @@ Partial Module Web_UI_Phone
     End Function
 
 End Module
-#End If

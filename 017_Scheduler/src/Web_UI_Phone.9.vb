@@ -82,19 +82,19 @@ Partial Module Web_UI_Phone
             End If
         End If
 
-        strSelectedVoiceMailBox = GetSettingWithFile(, "Settings", strUserName & "selectmbox", "", PluginIni)
+        strSelectedVoiceMailBox = GetSettingWithFile("", "Settings", strUserName & "selectmbox", "", PluginIni)
 
         ghsp.MBSort()
 
         If Trim(strSelectedVoiceMailBox) = "" Then
             objMailBox = ghsp.MBGetDefault()
-            SaveSettingWithFile(, "Settings", strUserName & "selectmbox", objMailBox.username, PluginIni)
+            SaveSettingWithFile("", "Settings", strUserName & "selectmbox", objMailBox.username, PluginIni)
             strSelectedVoiceMailBox = objMailBox.username
         Else
             objMailBox = ghsp.MBGetByName(strSelectedVoiceMailBox)
             If objMailBox Is Nothing Then
                 objMailBox = ghsp.MBGetDefault()
-                SaveSettingWithFile(, "Settings", strUserName & "selectmbox", objMailBox.username, PluginIni)
+                SaveSettingWithFile("", "Settings", strUserName & "selectmbox", objMailBox.username, PluginIni)
                 strSelectedVoiceMailBox = objMailBox.username
             End If
         End If
@@ -187,7 +187,7 @@ MailboxSelected:
             sb.Append("<table width=""100%"">")
             sb.Append(HTML_StartRow)
             sb.Append("<td  colspan=""5"" bgcolor=""")
-            sb.Append(GetSettingWithFile(, "PocketPC", "titleColor", "#ffffff", "hspi_touchpad.ini"))
+            sb.Append(GetSettingWithFile("", "PocketPC", "titleColor", "#ffffff", "hspi_touchpad.ini"))
             sb.Append(""">")
             sb.Append("<font size=""4""><b>Messages</b></font></td>")
             sb.Append("</tr>" & vbNewLine)
@@ -230,7 +230,7 @@ MailboxSelected:
                 For Iterate3 = 1 To funkyCollection.Count
                     objCall = funkyCollection.Item(Iterate3)
                     sb.Append("<tr valign=""top"" bgcolor=""")
-                    sb.Append(GetSettingWithFile(, "PocketPC", "tablecell", "#ffffff", "hspi_touchpad.ini"))
+                    sb.Append(GetSettingWithFile("", "PocketPC", "tablecell", "#ffffff", "hspi_touchpad.ini"))
                     sb.Append(""">")
                     sb.Append("<td>")
                     If objCall.CallFrom = "No Messages" Then
@@ -260,7 +260,7 @@ MailboxSelected:
                     sb.Append("</tr>" & vbNewLine)
                     sb.Append(vbNewLine)
                     If objCall.Display <> "" Then
-                        If CBool(GetSettingWithFile(, "Settings", strUserName & "ppcshowanswer", "", PluginIni)) Then
+                        If CBool(GetSettingWithFile("", "Settings", strUserName & "ppcshowanswer", "", PluginIni)) Then
                             sb.Append("<tr bgcolor=""")
                             sb.Append(strSectionColor)
                             sb.Append(""">")

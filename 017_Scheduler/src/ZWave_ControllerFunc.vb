@@ -912,7 +912,7 @@ Module ZWave_ControllerFunc
         ' Send the timed events which run a scene known to the controller.
         ' ******************************************************************
 
-        Dim ThisEvent As Scheduler.Classes.EventClass = Nothing
+        Dim ThisEvent As ZWaveEvent = Nothing ' the Z-Wave view of an engine event (ZWave_Events.vb)
         Dim ThisEventAction As Scheduler.Classes.EventActionClass = Nothing
         Dim MustSend As Boolean = False
         Dim CandidateScene As clsZWScene = Nothing
@@ -934,7 +934,7 @@ Module ZWave_ControllerFunc
 
             For CoopEventIndex As Integer = 0 To Send_Events.Count - 1
 
-                ThisEvent = CType(Send_Events.GetByIndex(CoopEventIndex), Scheduler.Classes.EventClass)
+                ThisEvent = CType(Send_Events.GetByIndex(CoopEventIndex), ZWaveEvent)
 
                 If ThisEvent Is Nothing Then
                     Continue For
@@ -1768,7 +1768,7 @@ Module ZWave_ControllerFunc
 
             Dim workHasTable2 As clsDeviceEnumeration
 
-            workHasTable2 = CType(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, 0), clsDeviceEnumeration)
+            workHasTable2 = CType(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
 
             Do Until workHasTable2.Finished
                 thisDevice = workHasTable2.GetNext
@@ -1877,7 +1877,7 @@ Module ZWave_ControllerFunc
             ' ******************************************************************
             num_events = 0
 
-            Dim TempEvent As Scheduler.Classes.EventClass = Nothing
+            Dim TempEvent As ZWaveEvent = Nothing ' the Z-Wave view of an engine event (ZWave_Events.vb)
             Dim hea As Scheduler.Classes.EventActionClass = Nothing
             Dim GotItThree As Boolean = False
             MustSend = False
@@ -1888,7 +1888,7 @@ Module ZWave_ControllerFunc
 
             If myHashTable IsNot Nothing Then
                 Do Until myHashTable.Finished
-                    TempEvent = myHashTable.GetNext
+                    TempEvent = New ZWaveEvent(myHashTable.GetNext)
 
                     If Not TempEvent Is Nothing Then
                         ' Only TYPE_TIME events with a Z-Wave action of subtype 3 that names a

@@ -194,6 +194,7 @@ Partial Module ZWave_Devices
                 If gZwave.Handle_Sensor_Multilevel_Report(resp, Scale, SenseType, Units, StartNewTemperature, Nothing) Then
                     Dim SensorString As String = nm
                     If Not Child Is Nothing Then Child.ZWave_SensorType = StartNewTemperature
+                    If Standalone Then dv.ZWave_SensorType = StartNewTemperature ' the node's own device is the sensor
                     Sensor_Type_String = clsZwave.Get_Multilevel_Sensor_Type_String(StartNewTemperature)
                     If String.IsNullOrEmpty(Sensor_Type_String) Then Sensor_Type_String = CmdClassString
                     ' The name is the parent name plus the type string. For example, "Hall" plus

@@ -346,7 +346,7 @@ Partial Module ZWave_Devices
                                     Try
                                         ' An index outside the list throws, and the catch puts in
                                         ' the default location instead.
-                                        dvNew.location = FixedLocations.Item(dv.Location_Index)
+                                        dvNew.location = FixedLocations(dv.Location_Index)
                                     Catch ex As Exception
                                         If (gDebug And 64) = 64 Then fDEBUG_ZW("Exception loading entry from fixed location list (RESOURCE): " & ex.Message)
                                         dvNew.location = dloc

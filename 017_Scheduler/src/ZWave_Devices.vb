@@ -100,7 +100,7 @@ Partial Module ZWave_Devices
                 ' With an empty device list there is nothing to enumerate, so every node goes
                 ' straight to the add path.
                 If DeviceListSL.Count = 0 Then GoTo AS2
-                dvEnum = CType(DV_Request(DeviceList_Request.Get_Enumerator, 0), clsDeviceEnumeration)
+                dvEnum = CType(DV_Request(DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
                 Do While Not dvEnum.Finished
                     dv = dvEnum.GetNext
                     If dv Is Nothing Then Continue Do

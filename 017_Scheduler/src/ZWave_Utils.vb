@@ -76,7 +76,7 @@ Module ZWave_Utils
             Try
                 ' Device list keys are the device ref prefixed with "K". A missing key throws and
                 ' the member is skipped.
-                dv = Lists.DeviceListSL("K" & sceneData.dvRef.ToString)
+                dv = Global_Lists.DeviceListSL("K" & sceneData.dvRef.ToString)
             Catch : End Try
             If dv Is Nothing Then Continue For
 
@@ -437,7 +437,7 @@ Module ZWave_Utils
                     Dim sceneR As clsZWScene = Nothing
                     Dim sceneD As clsZWSceneData = Nothing
                     Try
-                        sceneR = CType(Lists.ZWaveScenesSL.Item(dv.ZWave_Scene_Named.Trim), clsZWScene)
+                        sceneR = CType(Global_Lists.ZWaveScenesSL.Item(dv.ZWave_Scene_Named.Trim), clsZWScene)
                     Catch ex As Exception
                         sceneR = Nothing
                     End Try
@@ -554,7 +554,7 @@ Manual_Scene:
                     Dim sceneR As clsZWScene = Nothing
                     Dim sceneD As clsZWSceneData = Nothing
                     Try
-                        sceneR = CType(Lists.ZWaveScenesSL.Item(dv.ZWave_Scene_Named.Trim), clsZWScene)
+                        sceneR = CType(Global_Lists.ZWaveScenesSL.Item(dv.ZWave_Scene_Named.Trim), clsZWScene)
                     Catch ex As Exception
                         sceneR = Nothing
                     End Try
@@ -590,7 +590,7 @@ Manual_Scene:
 
                             dev = Nothing
                             Try
-                                dev = Lists.DeviceListSL("K" & sceneD.dvRef.ToString)
+                                dev = Global_Lists.DeviceListSL("K" & sceneD.dvRef.ToString)
                             Catch ex As Exception
                                 dev = Nothing
                             End Try
@@ -873,7 +873,7 @@ Manual_Scene:
                             If Not dvT Is Nothing Then
 
                                 'create a delayed, one time event
-                                Dim EventDLY As New Scheduler.Classes.EventClass
+                                Dim EventDLY As New ZWaveEvent ' added to the event engine by Add (ZWave_Events.vb)
                                 Dim actD As New Scheduler.Classes.EventActionClass
                                 EventDLY.evref = GenEvRef()
                                 EventDLY.actions = New Collection
@@ -913,7 +913,7 @@ Manual_Scene:
                                 EventDLY.Name = MakeNameUnique(dvT.Name & " (delayed action)")
                                 Global_Utils.fDEBUG_ZW("Activating CONTROLLER MANUAL scene " & SceneID.ToString & " resulting in a DELAYED DEVICE ACTION being created for " & Global_Utils.DeviceName(dvT))
                                 EventDLY.ev_conditions = New ArrayListSync
-                                EV_Request(Global_Enums.EventList_Request.Add_Event, EventDLY)
+                                EventDLY.Add()
                                 SaveConfigItem(DBSaveWhat.Events, EventDLY, False, 0)
                                 ExecutedSavedScene = True
 
@@ -1068,7 +1068,7 @@ Manual_Scene:
             ' The parent is taken from AssociatedDevices only when it holds exactly one ref.
             If dv.AssociatedDevices.Trim <> "" And Not dv.AssociatedDevices.Contains(",") Then
                 Try
-                    dvParent = Lists.DeviceListSL("K" & dv.AssociatedDevices.Trim)
+                    dvParent = Global_Lists.DeviceListSL("K" & dv.AssociatedDevices.Trim)
                 Catch ex As Exception
                     dvParent = Nothing
                 End Try
@@ -1331,7 +1331,7 @@ Manual_Scene:
             Try
                 ' The lookup result is returned through the function name. A missing key throws
                 ' and Nothing is returned.
-                Get_ZWave_Parent = CType(Lists.DeviceListSL("K" & dv.AssociatedDevices.Trim), Classes.DeviceClass)
+                Get_ZWave_Parent = CType(Global_Lists.DeviceListSL("K" & dv.AssociatedDevices.Trim), Classes.DeviceClass)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -1461,7 +1461,7 @@ Manual_Scene:
 
         Try
 
-            Dim devEnum As clsDeviceEnumeration = DirectCast(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, 0), clsDeviceEnumeration)
+            Dim devEnum As clsDeviceEnumeration = DirectCast(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
             Do Until devEnum.Finished
                 Dim dv As Classes.DeviceClass = devEnum.GetNext
                 If dv Is Nothing Then Continue Do
@@ -1492,7 +1492,7 @@ Manual_Scene:
 
         Try
 
-            Dim devEnum As clsDeviceEnumeration = DirectCast(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, 0), clsDeviceEnumeration)
+            Dim devEnum As clsDeviceEnumeration = DirectCast(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
             Do Until devEnum.Finished
                 Dim dv As Classes.DeviceClass = devEnum.GetNext
                 If dv Is Nothing Then Continue Do

@@ -563,6 +563,8 @@ FUNC_ID_ZW_SEND_DATA_ABORT_Wait_For_Response:
     Public Sub ShutDown_ZWaveAPI()
         If gInterfaceType = ZwaveInterfaceType.BOCA_ETHERNET Then
             Try
+                ExitReceiveThread = True : If client IsNot Nothing Then client.Close() ' the receive thread ends (RThreadProcBocaEthernet)
+                If RThread IsNot Nothing AndAlso RThread.IsAlive AndAlso RThread IsNot Threading.Thread.CurrentThread Then RThread.Join(2000)
             Catch bocaex As Exception
             End Try
         Else

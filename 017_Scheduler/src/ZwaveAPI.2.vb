@@ -485,6 +485,7 @@ tLoop_future:
         Do 'Loop forever looking for messages.
             Dim need_init As Boolean
             Do 'Loop to reconnect if disconnected.
+                If ExitReceiveThread Then Exit Sub ' ShutDown_ZWaveAPI
                 Try
                     ' Pending transmits are dropped on every connect attempt, so frames queued for
                     ' a lost link are not sent on the new one.
@@ -525,6 +526,7 @@ ByeBye:
                     Else
                         need_init = False
                     End If
+                    If ExitReceiveThread Then Exit Sub ' ShutDown_ZWaveAPI closed the link
                     If need_init Then          'Check that we didn't lose the connection.
                         WriteMon("Warning", "Trying to re-connect to Ethernet interface at IP " & gIPAddress & "...", "")
                         Exit Do 'Resets the communication link.

@@ -215,8 +215,8 @@ Public Class clsHSPI
     End Function
 
     ''' <summary>The collection of running plug-in objects by name (for the old COM interface).</summary>
-    Public Function GetPlugins() As Object
-        Dim l As New SortedList(StringComparer.OrdinalIgnoreCase)
+    Public Function GetPlugins() As HSCollections.HSCollection
+        Dim l As New HSCollections.HSCollection
         For Each h As AbstractPluginHolder In Holders()
             If h Is Nothing OrElse h.HasNoInterface Then Continue For
             Dim k As String = If(h.InstanceName = "", h.PluginName, h.PluginName & ":" & h.InstanceName)
@@ -1121,6 +1121,11 @@ Public Class clsHSPI
             h.IsShuttingDown = True
             Try
                 h.ShutdownIO()
+            Catch ex As Exception
+            End Try
+            ' A plug-in process is also let go of its connection, which ends it.
+            Try
+                If h.IsRemotePlugin AndAlso h.client IsNot Nothing Then h.client.Disconnect()
             Catch ex As Exception
             End Try
             SyncLock IOobjs

@@ -44,7 +44,11 @@ Public Class clsJQuery
         "if(!window.hsPB){window.hsPB={" &
         "handlers:[],timer:null,interval:0,data:''," &
         "el:function(id){return $(document.getElementById(id));}," &
-        "post:function(page,data,from){var d=data||'';if(from){var f=$(from).closest('form');if(f.length){var s=f.serialize();if(s){d=d?d+'&'+s:s;}}}" &
+        "ser:function(f,skip){var a=[];skip=skip||{};f.find(':input[name]').each(function(){var e=this,n=e.name,t=(e.type||'').toLowerCase();" &
+        "if(!n||skip[n]||e.disabled||t=='button'||t=='submit'||t=='reset'||t=='file'||t=='image'){return;}" &
+        "if(t=='checkbox'){a.push(encodeURIComponent(n)+'='+(e.checked?'checked':'unchecked'));return;}if(t=='radio'){if(e.checked){a.push(encodeURIComponent(n)+'='+encodeURIComponent(e.value));}return;}" &
+        "var v=$(e).val();if($.isArray(v)){for(var i=0;i<v.length;i++){a.push(encodeURIComponent(n)+'='+encodeURIComponent(v[i]));}}else{a.push(encodeURIComponent(n)+'='+encodeURIComponent(v==null?'':v));}});return a.join('&');}," &
+        "post:function(page,data,from){var d=data||'';if(from){var f=$(from).closest('form');if(f.length){var k={};$.each(String(d).split('&'),function(i,p){if(p){k[decodeURIComponent(p.split('=')[0])]=1;}});var s=hsPB.ser(f,k);if(s){d=d?d+'&'+s:s;}}}" &
         "var u=String(page||'');if(u.charAt(0)!='/'&&u.indexOf('://')<0){u='/'+u;}" &
         "return $.ajax({type:'POST',url:u,data:d,cache:false,dataType:'text',success:function(r){hsPB.process(r);}});}," &
         "process:function(r){if(!r){return;}var a=null;try{a=JSON.parse(r);}catch(e){return;}if(!$.isArray(a)){return;}" &
@@ -141,7 +145,7 @@ Public Class clsJQuery
                                      Optional ByVal showCancel As Boolean = False, Optional ByVal refreshOnSubmit As Boolean = False,
                                      Optional ByVal autoOpen As Boolean = False) As String
         If String.IsNullOrEmpty(buttonText) Then buttonText = "Submit"
-        Dim submitJs As String = "var f=d.find('form');var s=f.length?f.serialize():d.find(':input').serialize();" &
+        Dim submitJs As String = "var f=d.find('form');var s=hsPB.ser(f.length?f:d,{});" &
             "hsPB.post(" & JsStr(page) & ",s,null)" & If(refreshOnSubmit, ".always(function(){location.reload();})", "") & ";"
         Dim js As New StringBuilder
         js.Append("var d=hsPB.el(" & JsStr(dialogDIV) & ");")
@@ -927,14 +931,27 @@ Public Class clsJQuery
     End Class
 
     ''' <summary>
-    ''' Tabs (jQuery UI tabs when loaded). defaultTab is the index of the tab shown first. With
-    ''' postOnTabClick a click posts "id=tabDIVID".
+    ''' Tabs (jQuery UI tabs when loaded). defaultTab names the tab shown first: its index, its
+    ''' tabDIVID or its title (case ignored); the first tab otherwise. With postOnTabClick a click
+    ''' posts "id=tabDIVID".
     ''' </summary>
     Public Class jqTabs
         Public id As String
         Public pageName As String
         Public tabs As New List(Of Tab)
-        Public defaultTab As Integer
+        Public defaultTab As String = ""
+
+        ''' <summary>The index of the tab defaultTab names (0 when it names none).</summary>
+        Private Function DefaultIndex() As Integer
+            Dim d As String = If(defaultTab, "").Trim
+            Dim n As Integer
+            If Integer.TryParse(d, n) Then Return If(n >= 0 AndAlso n < tabs.Count, n, 0)
+            For i As Integer = 0 To tabs.Count - 1
+                If String.Equals(If(tabs(i).tabDIVID, ""), d, StringComparison.OrdinalIgnoreCase) OrElse
+                   String.Equals(If(tabs(i).tabTitle, ""), d, StringComparison.OrdinalIgnoreCase) Then Return i
+            Next
+            Return 0
+        End Function
         Public postOnTabClick As Boolean
 
         Public Sub New(ByVal id As String, ByVal page As String)
@@ -963,7 +980,7 @@ Public Class clsJQuery
                 s.Append("<div id='" & Att(DivId(t)) & "' class='hstab'>" & t.tabContent & "</div>" & vbCrLf)
             Next
             s.Append("</div>" & vbCrLf)
-            Dim sel As Integer = If(defaultTab >= 0 AndAlso defaultTab < tabs.Count, defaultTab, 0)
+            Dim sel As Integer = DefaultIndex()
             s.Append(ReadyScript("if(!hsPB.tabShow){hsPB.tabShow=function(id,n){var w=hsPB.el(id);if($.fn.tabs&&w.hasClass('ui-tabs')){return;}" &
                                  "w.children('.hstab').hide().eq(n).show();};}" &
                                  "var w=hsPB.el(" & JsStr(id) & ");if($.fn.tabs){w.tabs({active:" & sel.ToString & "});}else{hsPB.tabShow(" & JsStr(id) & "," & sel.ToString & ");}"))
@@ -1011,7 +1028,8 @@ Public Class clsJQuery
 
         Public Function Build() As String
             Dim selTitle As String = If(String.IsNullOrEmpty(tab.tabName.Selected), tab.tabName.Unselected, tab.tabName.Selected)
-            Dim toggle As String = "var c=hsPB.el(" & JsStr(id & "_content") & ");var o=!c.is(':visible');hsPB.slide(" & JsStr(id) & ",o);"
+            Dim toggle As String = "if($(event.target).closest('input,select,textarea,button,a,img,label').length){return true;}" &
+                "var c=hsPB.el(" & JsStr(id & "_content") & ");var o=!c.is(':visible');hsPB.slide(" & JsStr(id) & ",o);"
             If callGetOnOpenClose Then toggle &= "hsPB.post(" & JsStr(pageName) & ",encodeURIComponent(" & JsStr(id) & ")+'='+(o?'tab_open':'tab_close'),null);"
             toggle &= "return false;"
             Dim s As New StringBuilder

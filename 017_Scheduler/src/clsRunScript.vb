@@ -285,7 +285,7 @@ Class clsRunScript
                 If ovs IsNot Nothing Then
                     ovs.Reset()
 
-                    Marshal.ReleaseComObject(ovs)
+                    If Marshal.IsComObject(ovs) Then Marshal.ReleaseComObject(ovs)
                     ovs = Nothing
 
                 End If

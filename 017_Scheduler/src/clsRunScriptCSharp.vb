@@ -35,6 +35,7 @@ Class clsRunScriptCSharp
 
   Dim hs_legacy As Object = Nothing
   Dim hs_hs4 As Object = Nothing
+  Dim class_shaped As Boolean = False ' the file holds a whole class (ScriptShapes)
 
   ''' <summary>
   ''' Builds and runs a single C# script statement.
@@ -126,6 +127,7 @@ Class clsRunScriptCSharp
       ' The "(...)" suffix must be stripped before the file path is built.
       ExtractParms()
       fpath = FixPath(dir & _name)
+      fpath = ScriptShapes.ScriptFileOnDisk(fpath)
 
       Try
         scr = ReadScript(fpath, dir)
@@ -159,6 +161,10 @@ Class clsRunScriptCSharp
       sb.Append("using Scheduler;" & vbCrLf)
       sb.Append("using HomeSeerAPI;" & vbCrLf)
       sb.Append("using HomeSeer.PluginSdk;" & vbCrLf)
+      class_shaped = ScriptShapes.IsClassShapedCS(scr)
+      If class_shaped Then
+        sb.Append(scr)
+      Else
       sb.Append("public class Script {" & vbCrLf)
       sb.Append("  hsapplication hs;" & vbCrLf)
       sb.Append("  HomeSeer.PluginSdk.IHsController hs4;" & vbCrLf)
@@ -170,15 +176,16 @@ Class clsRunScriptCSharp
       ' Main(object[]), and a named entry point must be a method of that class.
       sb.Append(scr)
       sb.Append("}")
+      End If
       Try
-        _script = CSScript.Evaluator.LoadCode(sb.ToString)
+        _script = If(class_shaped, ScriptShapes.LoadClassShapedCS(sb.ToString, hs_legacy, hs_hs4), CSScript.Evaluator.LoadCode(sb.ToString))
         If _script Is Nothing Then Exit Sub
         Dim args(1) As Object
         ' These instances stay in fields. ExecuteScript stamps evref on them and passes them to
         ' InitHS.
-        hs_legacy = CType(New hsapplication, IHSApplication)
+        If hs_legacy Is Nothing Then hs_legacy = CType(New hsapplication, IHSApplication)
         args(0) = hs_legacy
-        hs_hs4 = CType(New hsapplication, HomeSeer.PluginSdk.IHsController)
+        If hs_hs4 Is Nothing Then hs_hs4 = CType(New hsapplication, HomeSeer.PluginSdk.IHsController)
         args(1) = hs_hs4
 
       Catch ex As Exception
@@ -281,8 +288,8 @@ Class clsRunScriptCSharp
           If _func.Trim = "" Then 'Run entire script from top to bottom.
 
             Try
-              _result = _script.InitHS(hs_legacy, hs_hs4)
-              _result = _script.Main(mScrobj)
+              If Not class_shaped Then _result = _script.InitHS(hs_legacy, hs_hs4)
+              _result = If(class_shaped, CallByNameLocal(_script, _script.GetType, "Main", CallType.Method, mScrobj), _script.Main(mScrobj))
 
             Catch ex As Exception
               WriteMon("Error 1", "Running script " & _name & " :" & ex.Message)
@@ -294,7 +301,7 @@ Class clsRunScriptCSharp
           Else 'execute a specific function in the script
 
             Try
-              _result = _script.InitHS(hs_legacy, hs_hs4)
+              If Not class_shaped Then _result = _script.InitHS(hs_legacy, hs_hs4)
               _result = CallByNameLocal(_script, _script.GetType, _func, CallType.Method, mScrobj)
             Catch ex As Exception
               WriteMon("Error 3", "Running script " & _name & " :" & ex.Message & "->Does entry point " & _func & " exist in script?" & ex.StackTrace)

@@ -440,7 +440,7 @@ Class clsSpeech
 
         Return sReturn
     End Function
-    Public Function speakdev(ByRef device As Short, ByRef txt1 As String, ByRef w As Boolean, ByVal host As String, ByVal LogTTS As Boolean, Optional ByVal IsVR As Boolean = False) As HomeSeerAPI.speak_error_values
+    Public Function speakdev(ByRef device As Short, ByRef txt1 As String, ByRef w As Boolean, ByVal host As String, Optional ByVal LogTTS As Boolean = True, Optional ByVal IsVR As Boolean = False) As HomeSeerAPI.speak_error_values
         Dim txt As String = ""
         'Modify outgoing voice commands if they are the result of a voice command detected by this server
         If host = "json:" Then

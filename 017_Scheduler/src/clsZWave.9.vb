@@ -20,7 +20,7 @@ Partial Public Class clsZwave
     ''' </summary>
     Public Function Find_Associated_Button_Device(ByVal NodeID As Integer, ByVal Button As Integer) As Scheduler.Classes.DeviceClass
 
-        Dim DV As clsDeviceEnumeration = DV_Request(DeviceList_Request.Get_Enumerator, Nothing)
+        Dim DV As clsDeviceEnumeration = DV_Request(DeviceList_Request.Get_Enumerator, "")
         If DV Is Nothing Then Return Nothing
 
         Dim GotDV, d2 As Scheduler.Classes.DeviceClass
@@ -47,7 +47,7 @@ Partial Public Class clsZwave
 
                                     Dim dv2 As Scheduler.Classes.DeviceClass = Nothing
                                     Try
-                                        dv2 = Lists.DeviceListSL.Item("K" & tmp_id.ToString)
+                                        dv2 = Global_Lists.DeviceListSL.Item("K" & tmp_id.ToString)
                                     Catch ex As Exception
                                         dv2 = Nothing
                                     End Try
@@ -84,7 +84,7 @@ Partial Public Class clsZwave
             NodeID = GotDV.zwave_nodeid
         Else
             Dim FoundDV As Boolean = False
-            Dim DV As clsDeviceEnumeration = DV_Request(DeviceList_Request.Get_Enumerator, Nothing)
+            Dim DV As clsDeviceEnumeration = DV_Request(DeviceList_Request.Get_Enumerator, "")
             If DV Is Nothing Then Return Nothing
             Do Until DV.Finished
                 d = DV.GetNext
@@ -109,7 +109,7 @@ Partial Public Class clsZwave
 
                                 d2 = Nothing
                                 Try
-                                    d2 = Lists.DeviceListSL.Item("K" & tmp_id.ToString)
+                                    d2 = Global_Lists.DeviceListSL.Item("K" & tmp_id.ToString)
                                 Catch ex As Exception
                                     d2 = Nothing
                                 End Try
@@ -136,7 +136,7 @@ Partial Public Class clsZwave
     Private Function GetZWaveSceneDevice(ByVal NodeID As Integer, ByVal ButtonID As Integer) As Scheduler.Classes.DeviceClass
         Dim retDv As Scheduler.Classes.DeviceClass = Nothing
 
-        Dim ndv As clsDeviceEnumeration = DV_Request(DeviceList_Request.Get_Enumerator, 0)
+        Dim ndv As clsDeviceEnumeration = DV_Request(DeviceList_Request.Get_Enumerator, "")
         If Not ndv Is Nothing Then
             Do Until ndv.Finished
                 retDv = ndv.GetNext
@@ -269,7 +269,7 @@ Partial Public Class clsZwave
                     If (GotDV.ZWave_Scene_Number > 0 And GotDV.ZWave_Scene_Number < 256) Then
                         ' With no saved scenes at all, ZWave_Scene_Is_Manual keeps whatever value
                         ' it already had.
-                        If (Lists.ZWaveScenesSL.Count = 0) Then
+                        If (Global_Lists.ZWaveScenesSL.Count = 0) Then
                             ' no zwave scenes set up - this is probably a longstanding preference
                             ' and not a good idea to change it
                         Else
@@ -433,7 +433,7 @@ Partial Public Class clsZwave
                 ElseIf (GotDV.ZWave_Scene_Number > 0 And GotDV.ZWave_Scene_Number < 256) Then
                     If GotDV.ZWave_Scene_Named.Trim <> "" Then
                         ' try to find a scene by that name
-                        If (Lists.ZWaveScenesSL.Count = 0) Then
+                        If (Global_Lists.ZWaveScenesSL.Count = 0) Then
                             ' no zwave scenes set up - this is probably a longstanding preference
                             ' and not a good idea to change it
                         Else

@@ -112,7 +112,7 @@ Partial Public Class clsZwave
                             ' see if a number was selected
                             If Dev.ZWave_Scene_Number > 0 And Dev.ZWave_Scene_Number < 256 Then
                                 ' see if we can find one in the Saved Scenes Named
-                                If Lists.ZWaveScenesSL.Count = 0 Then
+                                If Global_Lists.ZWaveScenesSL.Count = 0 Then
 
                                 Else
                                     Dim scn As Scheduler.clsZWScene = Nothing

@@ -164,7 +164,7 @@ Partial Public Class clsZwave
             ' enumeration time is not counted towards the next second.
             LastRunTimer.Reset()
             Try
-                en = DV_Request(DeviceList_Request.Get_Enumerator, 0)
+                en = DV_Request(DeviceList_Request.Get_Enumerator, "")
                 Do Until en.Finished
                     dv = en.GetNext
                     If dv Is Nothing Then Continue Do

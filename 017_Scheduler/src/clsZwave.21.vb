@@ -216,10 +216,10 @@ Partial Public Class clsZwave
         Dim dv As Classes.DeviceClass = Nothing
 
         Dim DeviceEnum As clsDeviceEnumeration
-        DeviceEnum = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, 0)
+        DeviceEnum = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, "")
 
         'Iterate through our entire devices array
-        If Lists.DeviceListSL.Count = 0 Then
+        If Global_Lists.DeviceListSL.Count = 0 Then
             Exit Sub
         End If
 

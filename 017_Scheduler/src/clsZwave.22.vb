@@ -364,7 +364,7 @@ Partial Public Class clsZwave
     ''' Returns False on an exception. On a timeout it returns whatever response_boolean holds at
     ''' that moment.
     ''' </summary>
-    Public Function Set_Indicator_Real(ByVal nodeid As Integer, ByVal value As Byte, ByVal DoNotQueueCommand As Boolean) As Boolean
+    Public Function Set_Indicator_Real(ByVal nodeid As Integer, ByVal value As Byte, Optional ByVal DoNotQueueCommand As Boolean = False) As Boolean
         If (gDebug And &H40) = &H40 Then fDEBUG_ZW_RAW("Set_Indicator_Real, nodeid: " & nodeid.ToString & " DoNotQ=" & DoNotQueueCommand.ToString)
         If DoNotQueueCommand = True Then
             Return Set_Indicator_Real_Local(nodeid, value)
@@ -424,7 +424,7 @@ Partial Public Class clsZwave
     ''' Returns the indicator level, or -1 on failure. The local path also returns -1 when not
     ''' waiting for a reply, so -1 does not always mean the send failed.
     ''' </summary>
-    Public Function Get_Indicator_Real(ByVal nodeid As Integer, ByVal eWait As eWaitOrNot, ByVal DoNotQueueCommand As Boolean) As Integer
+    Public Function Get_Indicator_Real(ByVal nodeid As Integer, ByVal eWait As eWaitOrNot, Optional ByVal DoNotQueueCommand As Boolean = False) As Integer
         If (gDebug And &H40) = &H40 Then fDEBUG_ZW_RAW("Get_Indicator_Real, nodeid: " & nodeid.ToString & ", DoNotQ=" & DoNotQueueCommand.ToString)
         If DoNotQueueCommand = True Then
             Return Get_Indicator_Real_Local(nodeid, eWait)

@@ -166,7 +166,7 @@ Partial Public Class clsZwave
 		WriteMon("Z-Wave", "Z-Wave Manufacturer report for node " & frame(4), "")
 
 		Dim DLIST As clsDeviceEnumeration, DV As Scheduler.Classes.DeviceClass = Nothing
-		DLIST = DV_Request(DeviceList_Request.Get_Enumerator, 0)
+		DLIST = DV_Request(DeviceList_Request.Get_Enumerator, "")
 
 		Dim NodeID As Integer = frame(4)
 		' FrameData holds the bytes from index 6 onward. The frame needs at least 6 bytes: a

@@ -609,7 +609,7 @@ Partial Public Class clsZwave
                                                                     'Build delayed action for long delay
                                                                     Dim d2 As DeviceClass = Find_First_Device_Using_ZWave_NodeID(Val(s2(0)))
                                                                     If Not d2 Is Nothing Then
-                                                                        Dim eTemp As New EventClass
+                                                                        Dim eTemp As New ZWaveEvent ' added to the event engine by Add (ZWave_Events.vb)
                                                                         Dim aTemp As New EventActionClass
                                                                         eTemp.evref = GenEvRef()
                                                                         eTemp.actions = New Collection
@@ -648,7 +648,7 @@ Partial Public Class clsZwave
                                                                         eTemp.group = "Delayed Actions"
                                                                         eTemp.Name = MakeNameUnique(d2.Name & " (delayed action)")
                                                                         eTemp.ev_conditions = New ArrayListSync
-                                                                        EV_Request(Global_Enums.EventList_Request.Add_Event, eTemp)
+                                                                        eTemp.Add()
                                                                         SaveConfigItem(Global_Enums.DBSaveWhat.Events, eTemp, False, 0)
                                                                     End If
                                                                 End If

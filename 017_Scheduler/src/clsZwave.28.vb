@@ -45,7 +45,7 @@ Partial Public Class clsZwave
             ByVal Decrease As Boolean, ByVal Device_Level As Boolean, ByVal Start_Level As Integer, ByVal Command_Class As Zensys.ZWave.CommandClasses.Types)
         Dim FoundDV As DeviceClass = Nothing
         Dim found As clsDeviceEnumeration = Nothing
-        found = DV_Request(DeviceList_Request.Get_Enumerator, 0)
+        found = DV_Request(DeviceList_Request.Get_Enumerator, "")
         If (gDebug And debug.Z_Wave) = debug.Z_Wave Then
             fDEBUG_ZW("Z-Wave Node LEVEL Change, ID: " & NodeID.ToString & " Decrease: " & Decrease.ToString & " command_class: " & Command_Class)
         End If

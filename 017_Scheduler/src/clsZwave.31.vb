@@ -436,7 +436,7 @@ Partial Public Class clsZwave
         End Try
 
         Try
-            devEnum = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, 0)
+            devEnum = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, "")
             Do While Not devEnum.Finished
                 dv = devEnum.GetNext
                 If dv Is Nothing Then Continue Do
@@ -495,7 +495,7 @@ Partial Public Class clsZwave
         Dim alreadyin(255) As Boolean
         Dim devEnum As clsDeviceEnumeration
         Try
-            devEnum = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, 0)
+            devEnum = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, "")
             Do While Not devEnum.Finished 'all devices in the list
                 dv = devEnum.GetNext
                 If dv Is Nothing Then Continue Do

@@ -392,7 +392,7 @@ Partial Public Class clsZwave
         'initiated by the PC, or report in.
 
         If gZwaveRemoteCol.Count <= 0 Then Exit Sub
-        Dim devenum1 As clsDeviceEnumeration = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, 0)
+        Dim devenum1 As clsDeviceEnumeration = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, "")
         Dim dv As DeviceClass
         Dim z_dev As Boolean
 

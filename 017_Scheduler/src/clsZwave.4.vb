@@ -34,7 +34,7 @@ Partial Public Class clsZwave
         Dim thisDev As DeviceClass = Nothing
         Dim devFound As Boolean
         Dim thisCSDI As ZwaveAPI.CDeviceInfo
-        Dim ev As EventClass
+        Dim ev As ZWaveEvent ' added to the event engine by Add (ZWave_Events.vb)
 
         Dim act As EventActionClass
         Dim scene As clsZWScene = Nothing
@@ -261,11 +261,11 @@ skipISD:
                     ' removed from the list and the scene is deleted from the database before the
                     ' new one is added.
                     If oldScene Is Nothing = False Then
-                        For i As Integer = 0 To Lists.ZWaveScenesSL.Count - 1
-                            oldScene = Lists.ZWaveScenesSL.GetByIndex(i)
+                        For i As Integer = 0 To Global_Lists.ZWaveScenesSL.Count - 1
+                            oldScene = Global_Lists.ZWaveScenesSL.GetByIndex(i)
                             If oldScene Is Nothing = False Then
                                 If oldScene.SceneName.Trim.ToUpper = scene.SceneName.Trim.ToUpper Then
-                                    Lists.ZWaveScenesSL.RemoveAt(i)
+                                    Global_Lists.ZWaveScenesSL.RemoveAt(i)
                                     Exit For
                                 End If
                             End If
@@ -281,7 +281,7 @@ skipISD:
                     If (gDebug And 64) = 64 Then fDEBUG_ZW("LOAD COOPER DATA: Finished with Scene - adding and saving scene: " & scene.SceneName)
                     Try
                         ' A failed add is ignored, but the scene configuration is still saved.
-                        Lists.ZWaveScenesSL.Add(scene.SceneName, scene)
+                        Global_Lists.ZWaveScenesSL.Add(scene.SceneName, scene)
                     Catch ex As Exception
                     End Try
                     Try
@@ -302,7 +302,7 @@ skipISD:
                     For Each csd In zwave1.CScenes
                         If csd.Scene_UI_Index = ce.Scene_UI_Index Then
                             If (gDebug And 64) = 64 Then fDEBUG_ZW("LOAD COOPER DATA: Processing an Event - Found Matching Scene at index " & ce.Scene_UI_Index.ToString)
-                            ev = New EventClass
+                            ev = New ZWaveEvent
                             ev.evref = Global_Utils.GenEvRef
                             ev.actions = New Collection
 
@@ -384,7 +384,7 @@ skipISD:
                                         ' A replaced event keeps its old group unless that group
                                         ' is empty, in which case it falls back to "Aspire
                                         ' Events".
-                                        ev.group = tmpEv.group
+                                        ev.group = New ZWaveEvent(tmpEv).group
                                         If ev.group Is Nothing Then ev.group = ""
                                         If String.IsNullOrEmpty(ev.group) Then ev.group = "Aspire Events"
                                         ' Every event with this name is deleted, not just the
@@ -401,7 +401,7 @@ skipISD:
                                 Catch ex As Exception
                                 End Try
                                 If (gDebug And 64) = 64 Then fDEBUG_ZW("COOPER: Done Processing Event - Adding and Saving")
-                                EV_Request(EventList_Request.Add_Event, ev)
+                                ev.Add()
                                 SaveConfigItem(DBSaveWhat.Events, ev, False, 0)
                                 WriteMon("Z-Wave", "Saved Aspire event " & ev.Name, "")
                             Else

@@ -170,6 +170,38 @@ Partial Public Class clsZwave
             WriteMon("Z-Wave Warning", "Could not load the command classes of the Z-Wave devices: " & ex.Message, "")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' At start, once the interface has read its node list: when a node of the controller (other
+    ''' than the controller itself) has no device yet, the node sync (ZWave_Devices.SyncNodes_Start)
+    ''' runs on its own thread and creates the missing devices and their child devices, then starts
+    ''' the thermostat functions when a thermostat is among them.
+    ''' </summary>
+    Private Sub SyncNodes_AtStart()
+        Try
+            If Not gZwaveInitialized OrElse zwave1 Is Nothing OrElse SyncingNodes Then Exit Sub
+            Dim list As String = zwave1.GetNodeList
+            If String.IsNullOrEmpty(list) Then Exit Sub
+            Dim missing As Boolean = False
+            For Each entry As String In Split(list, ";")
+                Dim node As Integer = CInt(Val(Split(entry, ",")(0)))
+                If ZW_Constants.InvalidNode(node) OrElse node = zwave1.NodeID Then Continue For
+                If Find_First_Device_Using_ZWave_NodeID(node) Is Nothing Then
+                    missing = True
+                    Exit For
+                End If
+            Next
+            If Not missing Then Exit Sub
+            WriteMon("Z-Wave", "Z-Wave nodes without a device were found - synchronizing the nodes with the device list.", "")
+            Dim t As New Thread(Sub() SyncNodes_Start(False, Nothing, False))
+            t.Name = "(System)_Z-Wave node sync"
+            t.IsBackground = True
+            t.CurrentCulture = HSCulture
+            t.Start()
+        Catch ex As Exception
+            WriteMon("Z-Wave Warning", "Could not start the Z-Wave node sync: " & ex.Message, "")
+        End Try
+    End Sub
 #End Region
 
 #Region "Node tests"

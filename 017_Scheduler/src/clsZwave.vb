@@ -363,7 +363,7 @@ Partial Public Class clsZwave
             ' Restores each node's secure command class list from the saved devices so secure
             ' messaging works without asking the nodes again.
             Try
-                Dim DEnum As clsDeviceEnumeration = CType(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, Nothing), clsDeviceEnumeration)
+                Dim DEnum As clsDeviceEnumeration = CType(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
                 Dim dv As Scheduler.Classes.DeviceClass = Nothing
                 If Not DEnum Is Nothing Then
                     Do While Not DEnum.Finished
@@ -453,6 +453,7 @@ Partial Public Class clsZwave
         ' start it.
         If gZwaveInitialized = True Then
             SyncPolling()
+            SyncNodes_AtStart() ' nodes without a device get one (the node sync)
         End If
 
         Return ""

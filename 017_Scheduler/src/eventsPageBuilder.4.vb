@@ -294,7 +294,7 @@ Partial Friend Class eventsPageBuilder
     ''' image so the slot is still filled.
     ''' </summary>
     Private Shared Function Util_Add_Event_End_Buttons(sUnique As String, FormToPost As String, evRef As Integer, Edit As enumEditButtonMode, Run As Boolean, Enabled As Boolean, EventDisabled As Boolean,
-                                                 Delete As Boolean, Add As Boolean, AddType As enumAddButtonsType, Copy As Boolean) As String
+                                                 Delete As Boolean, Add As Boolean, AddType As enumAddButtonsType, Optional Copy As Boolean = False) As String
 
         If StringIsNullOrEmpty(sUnique) Then Return ""
         If StringIsNullOrEmpty(FormToPost) Then Return ""

@@ -32,6 +32,7 @@ Partial Friend Class eventsPageBuilder
         NoButton
         EditTop_Expand
         EditTop_Collapse
+        EditTab_Expand
     End Enum
 
     ''' <summary>
@@ -235,7 +236,7 @@ Partial Friend Class eventsPageBuilder
                 TNUI = New structTNUI
                 ' The indexer returns the name of the 1-based sub-trigger; blank names are skipped
                 ' but the remaining entries keep their original index.
-                TNUI.Text = Trig(SubIdx)
+                TNUI.Text = Trig.SubTriggerName(SubIdx)
                 If Not Global_Utils.StringIsNullOrEmpty(TNUI.Text) Then
                     TNUI.Trigger = Trig.TriggerType
                     TNUI.SubTrigger = SubIdx

@@ -600,6 +600,7 @@ Partial Public Class hsapplication
         If String.IsNullOrEmpty(ipaddr) Then
             If String.IsNullOrEmpty(user) Then Return "No name given"
             WriteMon("Info", "Remote plug-in connected: " & user)
+            gHSPI.AddRemotePlugin(user, "", CurrentClient)
             Return ""
         End If
         If Not CheckUser(user, password) Then
@@ -607,6 +608,7 @@ Partial Public Class hsapplication
             Return "Not Authorized"
         End If
         WriteMon("Info", "Remote client connected from " & ipaddr & " User: " & user)
+        RemoteClients.AddCaller()
         Return ""
     End Function
 

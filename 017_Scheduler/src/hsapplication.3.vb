@@ -349,7 +349,7 @@ Partial Public Class hsapplication
             Dim d As DeviceClass = DirectCast(DeviceListSync("K" & devRef.ToString), DeviceClass)
             ' A missing device, missing pairs or no pair for the value all return Nothing, as does
             ' a failed lookup through the catch.
-            Dim pair As VSVGPairs.VSPair = d?.VSPairs?.GetPairByValue(value)
+            Dim pair As VSVGPairs.VSPair = d?.VSPairs?.GetPairByValue(value, ePairStatusControl.Control)
             Return pair?.ToStatusControl()
         Catch ex As Exception
             Return Nothing
@@ -371,9 +371,9 @@ Partial Public Class hsapplication
             ' A ranged control is resolved by its RangeStart, so a range of 0 to 99 returns the
             ' pair found for 0. Without a range the control's own value is used.
             If cc.Range Is Nothing Then
-                Return d?.VSPairs?.GetPairByValue(cc.ControlValue)?.ToStatusControl()
+                Return d?.VSPairs?.GetPairByValue(cc.ControlValue, ePairStatusControl.Control)?.ToStatusControl()
             Else
-                Return d?.VSPairs?.GetPairByValue(cc.Range.RangeStart)?.ToStatusControl()
+                Return d?.VSPairs?.GetPairByValue(cc.Range.RangeStart, ePairStatusControl.Control)?.ToStatusControl()
             End If
         Catch ex As Exception
             Return Nothing

@@ -136,7 +136,7 @@ Partial Public Class hsapplication
         End If
 
         'save config
-        DoDBConfigItem(DBDoWhat.SaveDevice, dv)
+        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, dv)
 
         ' Saved to the database only after the add succeeded. On failure the result is Nothing and
         ' nothing is saved.
@@ -469,13 +469,13 @@ Partial Public Class hsapplication
 
     Public Function RecurseFiles(ByVal SourceDir As String) As String Implements IHSApplication.RecurseFiles
         'returns comma list of filenames in dir and subs dirs
-        Dim s() As String = New String(0) {}
+        Dim s() As String = New String(-1) {}
         Dim sb As New Text.StringBuilder
         On Error Resume Next
         RecurseDirectories(SourceDir, s)
         ' The names are joined with commas, so a name that contains a comma cannot be told apart
         ' from two names.
-        If UBound(s) = 0 Then Return ""
+        If UBound(s) < 0 Then Return ""
         For i = 0 To UBound(s)
             If sb.Length = 0 Then
                 sb.Append(s(i))
@@ -494,7 +494,7 @@ Partial Public Class hsapplication
         Dim s() As String = Nothing
         On Error Resume Next
         RecurseDirectories(SourceDir, s)
-        If UBound(s) = 0 Then Return Nothing
+        If s Is Nothing OrElse UBound(s) < 0 Then Return Nothing
         For i = 0 To s.Length - 1
             l.Add(s(i))
         Next

@@ -306,7 +306,7 @@ Partial Public Class hsapplication
                                                     ' Runs with Wait set to True, so registered scripts
                                                     ' execute one after another on this thread. A slow
                                                     ' script delays every event queued behind it.
-                                                    TriggerRunScript(scr.script, False, 1, , True, , , , scr.func, cbo.Parms, , True)
+                                                    TriggerRunScript(scr.script, False, 1, "", True, , , , scr.func, cbo.Parms, , True)
                                                 Catch exception As Exception
                                                 End Try
                                             End If
@@ -344,6 +344,8 @@ Partial Public Class hsapplication
             Catch e As Exception
 
             End Try
+
+            RemoteClients.SendEvent(EventType, Parms)
 
             SyncLock CBObjList.SyncRoot
                 For Each va In CBObjList

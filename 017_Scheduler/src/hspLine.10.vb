@@ -32,14 +32,14 @@ Partial Public Class hspLine
         If mCurHSPEvent >= 92001 And mCurHSPEvent <= 92004 Then
             fDEBUG_VR("Recognize_Phone: Event 1-4")
 
-            Scheduler.RunEvents_VR(mPhoneNumber, mCurHSPEvent, mRecognizedText, "", gLineNumber)
+            VoiceCommandEventComplex(mPhoneNumber, mCurHSPEvent, mRecognizedText, "", gLineNumber)
 
         ElseIf mCurHSPEvent >= 93011 And mCurHSPEvent <= 93012 Then
             fDEBUG_VR("Recognize_Phone: Cancel Event 1-2")
             RemoveVREvents(mPhoneNumber, mCurHSPEvent, mRecognizedText, "")
         ElseIf mCurHSPEvent = 92005 Then
             fDEBUG_VR("Recognize_Phone: Event 5")
-            Scheduler.RunEvents_VR(mPhoneNumber, mCurHSPEvent, mRecognizedText, "", gLineNumber)
+            VoiceCommandEventComplex(mPhoneNumber, mCurHSPEvent, mRecognizedText, "", gLineNumber)
 
         ElseIf mCurHSPEvent < 90000 Then
             fDEBUG_VR("Recognize_Phone: Event (plain)")
@@ -47,7 +47,7 @@ Partial Public Class hspLine
             Try
                 ' A failed lookup becomes Nothing and is logged below instead of ending
                 ' recognition.
-                myevent = hs.EventByGroup(mCurHSPEvent)
+                myevent = EventManager.GetEvent(mCurHSPEvent)
             Catch ex As Exception
                 myevent = Nothing
             End Try
@@ -58,7 +58,7 @@ Partial Public Class hspLine
                 Try
                     ' The last non-empty script action wins. Its text is kept only up to the first
                     ' "(", so "Lights.vbs(on)" gives "Lights.vbs".
-                    For Each evb2 In myevent.Actions
+                    For Each evb2 In myevent.Actions.GetAll
                         If evb2 IsNot Nothing Then
                             If evb2.Action_Type = Classes.ACTION_TYPE.ACTION_GLOBAL_ACTIONS Then foundGlobalAction = True
 
@@ -83,7 +83,7 @@ Partial Public Class hspLine
                     Next
 
                     If foundGlobalAction Then
-                        For Each evb2 In myevent.Actions
+                        For Each evb2 In myevent.Actions.GetAll
                             If evb2 IsNot Nothing Then
                                 If evb2.Action_Type = Classes.ACTION_TYPE.ACTION_SCRIPT Then
 

@@ -64,7 +64,7 @@ Partial Public Class hspLine
             PA = Split(m_cooked_phrase, " ")
             If PA(1) Is Nothing Then PA(1) = ""
             AddIndex = Val(PA(1).Trim)
-            If (gCFG.gDebugLevel And 1024) Then
+            If (gDebug And 1024) Then
                 WriteDebugLog("VoiceDial Phone Line " & gLineNumber.ToString & ": Index is set at " & AddIndex.ToString & " From cooked phrase " & m_cooked_phrase, 1024, False, False, False, False, False)
             End If
             ' Each range selects one phone field, and the offset is the entry number. For example,
@@ -373,7 +373,7 @@ Partial Public Class hspLine
             ' setup the scripting control object
             TempScript.Language = "vbscript"
             TempScript.AddObject("hsp", gPhoneLib.ghsp, False)
-            TempScript.AddObject("hs", hs, False)
+            TempScript.AddObject("hs", hsiface, False)
             ' This is in milliseconds: a script running longer than 30 seconds is stopped.
             TempScript.Timeout = 30000
             ' With no UI allowed, a script cannot open a dialog that would block the server
@@ -541,17 +541,17 @@ Partial Public Class hspLine
     Sub BuildHSCommands()
 
         'give all the possible menu branchs their freinldy names and indexes
-        If gDetailedLogging = True Then WriteMon("HSPhone", "Building HomeSeer voice commands: " & Timer.ToString, "", 0, "", 0, True)
+        If gDetailedLogging = True Then WriteMon("HSPhone", "Building HomeSeer voice commands: " & DateAndTime.Timer.ToString, "", 0, "", 0, True)
 
         Try
             ' The build appends to mGrammar without clearing it. Callers reset the grammar first
             ' or the commands are duplicated.
-            mGrammar &= gCmd2VrStr.BuildCommandMenu(False, True)
+            mGrammar &= gLegacyVR.BuildCommandMenu(False, True)
         Catch ex As Exception
             WriteMon("Error", "Building phone voice recognition commands: " & ex.Message, "", 0, "", 0, True)
         End Try
 
-        If gDetailedLogging = True Then WriteMon("HSPhone", "Finished build HomeSeer voice commands: " & Timer.ToString, "", 0, "", 0, True)
+        If gDetailedLogging = True Then WriteMon("HSPhone", "Finished build HomeSeer voice commands: " & DateAndTime.Timer.ToString, "", 0, "", 0, True)
     End Sub
 
 End Class

@@ -275,6 +275,8 @@ Partial Public Class hspLine
         ANSWER_MODE_CID_ONLY = 2
         ANSWER_MODE_INTERNAL = 3
         ANSWER_MODE_DISABLED = 4
+        ANSWER_MODE_ENABLED = 5
+        ANSWER_MODE_TEST = 6
     End Enum
 
     Enum event_values
@@ -310,6 +312,7 @@ Partial Public Class hspLine
         LINE_DIALING
         LINE_REORDER
         LINE_RESETTING
+        LINE_NOT_CONNECTED
     End Enum
 
     ' Flags in the info_element element

@@ -212,14 +212,14 @@ errmsg:
         ' Text that names an existing file after FixPath is spoken as given, with no CID prefix
         ' and no comma removal.
         If IO.File.Exists(FixPath(tstr.Trim)) Then
-            Project.hs.Speak(tstr, False, gSpeakerApp)
+            hsiface.Speak(tstr, False, gSpeakerApp)
         Else
             If announceCIDAlert Then
                 tstr = gCIDAnnounceProceed & " " & tstr
                 ' Commas are replaced by spaces only in the prefixed CID announcement.
                 tstr = Replace(tstr, ",", " ")
             End If
-            Project.hs.Speak(tstr, False, gSpeakerApp)
+            hsiface.Speak(tstr, False, gSpeakerApp)
         End If
         ' A call that is connected locally with the handset off hook also hears the announcement
         ' through Speak.
@@ -254,14 +254,14 @@ errmsg:
         ' The INI file is read again on every first ring, so a change applies to the next call.
         ' Text that CBool cannot convert raises an error that is skipped, which leaves the
         ' previous setting in place.
-        gFakeCIDEnable = CBool(Project.hs.GetINISetting("HSPhone", "fakecidenable", "false", "hsphone.ini"))
+        gFakeCIDEnable = CBool(hsiface.GetINISetting("HSPhone", "fakecidenable", "false", "hsphone.ini"))
 
         gdriver.FakeCIDEnable = gFakeCIDEnable
 
         If gFakeCIDEnable = True Then
             ' The defaults are used when the INI keys are missing.
-            gdriver.FakeCIDName = Project.hs.GetINISetting("HSPhone", "fakecidname", "Smith Bill", "hsphone.ini")
-            gdriver.FakeCIDNumber = Project.hs.GetINISetting("HSPhone", "fakecidnumber", "5551212", "hsphone.ini")
+            gdriver.FakeCIDName = hsiface.GetINISetting("HSPhone", "fakecidname", "Smith Bill", "hsphone.ini")
+            gdriver.FakeCIDNumber = hsiface.GetINISetting("HSPhone", "fakecidnumber", "5551212", "hsphone.ini")
             WriteMon("Warning", "Fake CID information is enabled for testing and is set to Name=" & gdriver.FakeCIDName & " Number=" & gdriver.FakeCIDNumber)
         End If
         ' The first-ring event fires only after the CID state is cleared and the fake CID settings
@@ -405,7 +405,7 @@ punch:
         End If
         ' SetLastVR receives the raw phrase. gVROrigPhrase is replaced with yes/no only after this
         ' call.
-        Project.myVR.SetLastVR(gVROrigPhrase, gVRPhrase, gVRCommandID, "Phone", gLineNumber.ToString)
+        gLegacyVR.SetLastVR(gVROrigPhrase, gVRPhrase, gVRCommandID, "Phone", gLineNumber.ToString)
 
         If gVRCommandID = 94001 Then
             gVROrigPhrase = "yes"
@@ -532,7 +532,7 @@ enqueue:
             'Detect a Duplicate Phrase Rule
             If phrase.Phrase_ID >= 410000 AndAlso phrase.Phrase_ID <= 419999 Then
 
-                Dim trigevents = Project.gEvents.gettriggersbysubtype(Scheduler.Classes.TRIGGER_TYPE.TYPE_VOICE_REC)
+                Dim trigevents = EventManager.GetEventsWithTrigger(Scheduler.Classes.TRIGGER_TYPE.TYPE_VOICE_REC)
 
                 ' With no voice trigger events, a duplicate-rule phrase is dropped and nothing is
                 ' queued.
@@ -605,7 +605,7 @@ enqueue:
             ' Items marked SkipAnyTrigs skip evaluation but still reach NonHeldDupeCommandExists.
             If Not phrase.SkipAnyTrigs Then
                 If gDetailedLogging Then WriteMon("HSPhone", "Checking Triggers for VR Phrase from Phone Line " & gLineNumber.ToString & ", Phrase=" & phrase.Raw_Phrase)
-                GState.SubmitVRPhrase(New Scheduler.Classes.clsEventTriggerEval_VOICEREC With {.TimeVal = Now, .Voice_CMD = phrase.Raw_Phrase, .Phrase = phrase.Parsed_Phrase, .RecID = 0, .VRFrom = Scheduler.Classes.clsEventTriggerEval_VOICEREC.enumFrom.Phone, .Phone_Line = gLineNumber}, False)
+                TriggerEvalEnqueue(New Scheduler.Classes.clsEventTriggerEval_VOICEREC With {.TimeVal = Now, .Voice_CMD = phrase.Raw_Phrase, .Phrase = phrase.Parsed_Phrase, .RecID = 0, .VRFrom = Scheduler.Classes.clsEventTriggerEval_VOICEREC.enumFrom.Phone, .Phone_Line = gLineNumber}, False)
 
             End If
 

@@ -73,14 +73,14 @@ Partial Public Class hspLine
         End If
 
         Try
-            gVRProcessor.BroadcastVR(New Classes.clsEventTriggerEval_VOICEREC With {.TimeVal = Now, .VRFrom = Classes.clsEventTriggerEval_VOICEREC.enumFrom.Phone, .Voice_CMD = vrRawPhrase, .Host = "", .Phone_Line = gLineNumber, .Phrase = Me.gVRPhrase, .RecID = vrPhraseID}, False)
+            TriggerEvalEnqueue(New Classes.clsEventTriggerEval_VOICEREC With {.TimeVal = Now, .VRFrom = Classes.clsEventTriggerEval_VOICEREC.enumFrom.Phone, .Voice_CMD = vrRawPhrase, .Host = "", .Phone_Line = gLineNumber, .Phrase = Me.gVRPhrase, .RecID = vrPhraseID}, False)
         Catch ex As Exception
             WriteMon("Error", "Exception loading trigger data for VR Phrase from Phone Line " & Me.gLineNumber.ToString & ": " & ex.Message, "", 0, "", 0, True)
         End Try
 
         'Set Last VR
         Try
-            hs.VR.SetLastVR(vrRawPhrase, gVRPhrase, vrPhraseID, "Phone", gLineNumber.ToString)
+            gLegacyVR.SetLastVR(vrRawPhrase, gVRPhrase, vrPhraseID, "Phone", gLineNumber.ToString)
         Catch
         End Try
 
@@ -423,7 +423,7 @@ skipped:
             Try
                 ' Appends one line per call to Callers.log under the web root. A write failure is
                 ' logged and not raised.
-                My.Computer.FileSystem.WriteAllText(hs.WWWRootPath & "\Data\HSPhone\Callers.log", Date.Now & " ~!~Info~!~Outgoing call, Number: " & PhoneNumber & " Name: " & name & vbCrLf, True)
+                My.Computer.FileSystem.WriteAllText(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\Callers.log"), Date.Now & " ~!~Info~!~Outgoing call, Number: " & PhoneNumber & " Name: " & name & vbCrLf, True)
             Catch ex As Exception
                 WriteMon("Error", "Writing to callers.log file in LogOutGoingCall: " & ex.Message, "", 0, "", 0, True)
             End Try

@@ -107,7 +107,7 @@ local_err:
         ForceDisconnect(False)
     End Sub
 
-    Public Sub ForceDisconnect(ByVal shutdown As Boolean)
+    Public Sub ForceDisconnect(Optional ByVal shutdown As Boolean = False, Optional ByVal blog As Boolean = True)
 
         ' Re-entrancy guard: ForceDisconnect triggers further resets while it runs, so a second
         ' call made during a reset returns here and does nothing. gResetting is set only after
@@ -132,7 +132,7 @@ local_err:
             ' make sure we are resetting SimCall active
             If gSimCallActive Then gHandsetOffHook = True
 
-            If gDetailedLogging Then WriteMon("HSPhone", "Resetting line: " & gLineName, "", 0, "", 0, True)
+            If gDetailedLogging And blog Then WriteMon("HSPhone", "Resetting line: " & gLineName, "", 0, "", 0, True)
 
             StopSpeaking()
             StopListening()
@@ -229,7 +229,7 @@ local_err:
 
             If gEnableVolumeBoost > 0 AndAlso Dir(fname) <> "" Then
 
-                temp_fname = HSPI.AppPath & "\temp\voltemp.wav"
+                temp_fname = gExePath & "\temp\voltemp.wav"
 
                 ' The stale temp file is removed first, so an old boosted copy cannot be copied
                 ' over this message if sox writes nothing.
@@ -237,7 +237,7 @@ local_err:
 
                 ' gRaiseVolume is passed as the sox -v volume factor. For example, 2 doubles the
                 ' sample amplitude.
-                Dim cmd As String = HSPI.AppPath & "\sox.exe -v " & gRaiseVolume.ToString & " """ & fname & """ """ & HSPI.AppPath & "\temp\voltemp.wav" & """"
+                Dim cmd As String = gExePath & "\sox.exe -v " & gRaiseVolume.ToString & " """ & fname & """ """ & gExePath & "\temp\voltemp.wav" & """"
                 Err.Clear()
                 ' This waits for sox to exit, up to 60000 ms (60 s).
                 Shell(cmd, vbHide, True, 60000)
@@ -261,7 +261,7 @@ local_err:
             If gRecordMP3 = 1 Then
                 fname_mp3 = Replace(fname, ".wav", ".mp3")
                 ' lame encodes at 16 kbps. The .wav file is kept next to the .mp3.
-                Dim cmd As String = HSPI.AppPath & "\lame.exe -b 16 """ & fname & """ """ & fname_mp3 & """"
+                Dim cmd As String = gExePath & "\lame.exe -b 16 """ & fname & """ """ & fname_mp3 & """"
                 Err.Clear()
                 Shell(cmd, vbHide, True, 60000)
 
@@ -278,7 +278,7 @@ local_err:
     Public Sub EnableRecognition(Optional Quiet As Boolean = False)
 
         ' first play the ready tone 
-        If gFullDuplex <> 1 AndAlso Not Quiet AndAlso gPlayVRTone = 1 Then PlayWav(HSPI.AppPath & "\phonewaves\ready.wav")
+        If gFullDuplex <> 1 AndAlso Not Quiet AndAlso gPlayVRTone = 1 Then PlayWav(gExePath & "\phonewaves\ready.wav")
 
         If gDetailedLogging Then WriteMon("HSPhone", "Start Listening", "", 0, "", 0, True)
         gdriver.EnableRecognition()
@@ -300,7 +300,7 @@ local_err:
             If gGrammarLoadedLast <> True Then
 
                 Dim grammar_name As String = "Grammar_Phone_" & gLineNumber.ToString & ".xml"
-                gdriver.LoadGrammarFromFile(HSPI.AppPath & "\Grammar\" & grammar_name)
+                gdriver.LoadGrammarFromFile(gExePath & "\Grammar\" & grammar_name)
                 gGrammarLoadedLast = True
             End If
 
@@ -503,7 +503,7 @@ local_err:
         Dim fname As String = ""
 
         On Error Resume Next
-        fname = HSPI.AppPath & "\ivr\" & gAnswerScript
+        fname = gExePath & "\ivr\" & gAnswerScript
 
         ' does main external script
         ReadScript(fname)
@@ -525,7 +525,7 @@ local_err:
         Dim fname As String
 
         On Error Resume Next
-        fname = HSPI.AppPath & "\ivr\" & gInternalScript
+        fname = gExePath & "\ivr\" & gInternalScript
 
         ' does main internal script
         ReadScript(fname)
@@ -551,7 +551,7 @@ local_err:
         Dim scriptcode As String = ""
 
         Try
-            scriptcode = My.Computer.FileSystem.ReadAllText(fname, System.Text.Encoding.Default)
+            scriptcode = My.Computer.FileSystem.ReadAllText(PhoneUtil.OsPath(fname), System.Text.Encoding.Default)
         Catch ex As Exception
             WriteMon("HSPhone", "Error reading IVR file " & fname & " :" & ex.Message, "", 0, "", 0, True)
             Exit Sub

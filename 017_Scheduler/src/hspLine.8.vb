@@ -347,7 +347,7 @@ Partial Public Class hspLine
                             ' IDs below 90000 are passed straight to hs.GetEventByRef. Higher IDs
                             ' are resolved from the phrase.
                             If gLastVR_ID < 90000 Then
-                                evt = hs.GetEventByRef(gLastVR_ID)
+                                evt = EventManager.GetEvent(gLastVR_ID)
                             Else
                                 evt = GetEventByGroupNameSub(gLastPhrase, gLastVR_ID, gCleanPhrase)
                             End If
@@ -1013,7 +1013,7 @@ Partial Public Class hspLine
                         ' Here 92001-92004 are also passed to hs.GetEventByRef. Other IDs of 90000
                         ' or more are resolved from the spoken phrase.
                         If gLastVR_ID < 90000 Or (gLastVR_ID >= 92001 And gLastVR_ID <= 92004) Then
-                            evt = hs.GetEventByRef(gLastVR_ID)
+                            evt = EventManager.GetEvent(gLastVR_ID)
                         Else
 
                             evt = GetEventByGroupNameSub(gLastPhrase, gLastVR_ID, gCleanPhrase)
@@ -1025,7 +1025,7 @@ Partial Public Class hspLine
                             'do nothing
                         Else
                             ' Only phone line events take the true branch.
-                            If evt.IsPhoneLineEvent() Then
+                            If evt.VoiceRecConfirm() Then
                                 'its a phone line event
 
                                 ExecuteCommand(sLine, 1)

@@ -141,15 +141,15 @@ Partial Public Class hspLine
         Dim ln As Integer
         ln = Len(dtmf)
         wasfound = False
-        If gEventsBase Is Nothing Then Exit Sub
+        If EventManager Is Nothing Then Exit Sub
         Try
-            Dim applicableTriggers As List(Of Classes.EventClass) = gEventsBase.EventsByTrigType(Classes.TRIGGER_TYPE.TYPE_PHONE)
+            Dim applicableTriggers As List(Of Classes.EventClass) = EventManager.GetEventsWithTrigger(Classes.TRIGGER_TYPE.TYPE_PHONE)
             If applicableTriggers Is Nothing Then Exit Sub
             If applicableTriggers.Count < 1 Then Exit Sub
 
             For Each ev In applicableTriggers
                 If ev Is Nothing Then Continue For
-                If ev.MISC_Check(Classes.evMISC.DISABLED) Then Continue For
+                If ev.MiscCheck(Classes.evMISC.DISABLED) Then Continue For
 
                 Dim triggers() As Classes.EvTrig_BASE = ev.Triggers.GetAllMains
                 If triggers Is Nothing OrElse triggers.Count < 1 Then
@@ -381,7 +381,7 @@ Partial Public Class hspLine
         TSP_HSRef = -1
         Dim d1 As DeviceClass = Nothing
         Try
-            d1 = gDeviceManager.FindByApiInterfaces(TSP_OBJID, TSP_DTMF, cur_vr_phrase)
+            d1 = VoiceCommandGetDevice(cur_vr_phrase, TSP_DTMF, cur_vr_phrase)
         Catch ex As Exception
             d1 = Nothing
             Exit Sub

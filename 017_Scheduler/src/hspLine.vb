@@ -240,6 +240,7 @@ Partial Public Class hspLine
         Q_VR = Queue.Synchronized(Q_VR_Source)
         ' The recognition thread starts inside the constructor, so ThreadProcessQueue can run
         ' before any caller has set this line's fields.
+        InitLineObjects()
         ThreadQueue = New Thread(AddressOf ThreadProcessQueue)
         ' The name is built once, while gLineNumber still holds its default of 1. Setting
         ' gLineNumber later does not rename the thread. The "ffff" part adds ten-thousandths of a

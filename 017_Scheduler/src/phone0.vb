@@ -45,7 +45,7 @@ Public Class phone0
                     sHS3Host = host
                 End If
 
-                gSpeechEngine.speak_cynorel(100, txt, wait, sHS3Host, True, False)
+                gSpeech.speakdev(100, txt, wait, sHS3Host, True, False)
 
             Else
                 gPhoneApp.Speak(source_line_num, txt, wait)

@@ -168,7 +168,7 @@ Partial Friend Class AlvoTrabaseOld
         Dim dbCom As SQLiteCommand = Nothing
         Dim dbRet As SQLiteDataReader = Nothing
 
-        dbCon = GetConnectionADODB()
+        dbCon = GetConnectionADODB(DBOpenMode.Read)
         If (dbCon Is Nothing) Then Return Nothing
 
 
@@ -232,7 +232,7 @@ Partial Friend Class AlvoTrabaseOld
         Dim dbCom As SQLiteCommand = Nothing
         Dim dbRet As SQLiteDataReader = Nothing
 
-        dbCon = GetConnectionADODB()
+        dbCon = GetConnectionADODB(DBOpenMode.Read)
         If (dbCon Is Nothing) Then Return Nothing
 
 

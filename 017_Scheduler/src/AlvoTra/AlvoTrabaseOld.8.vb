@@ -285,7 +285,7 @@ NextLoop:
 		''' </summary>
 		Private Function DeleteEventGroup(GroupName As String) As Boolean
 			If StringIsNullOrEmpty(GroupName) Then Return False
-			If (gDebug And DebugSettings.debug_DataBase) = DebugSettings.debug_DataBase Then WriteDebugLog("DeleteEventGroup(Group=" & GroupName & ")", DebugSettings.debug_DataBase, False, False, False, False, False)
+			If (gDebug And DebugFlags.DebugDatabase) = DebugFlags.DebugDatabase Then WriteDebugLog("DeleteEventGroup(Group=" & GroupName & ")", DebugFlags.DebugDatabase, False, False, False, False, False)
 			Dim connection As SQLiteConnection = Nothing
 			Dim command As SQLiteCommand = Nothing
 

@@ -158,6 +158,9 @@ Namespace AlvoTra
                 Dim o As Object = Reader.GetValue(Ordinal)
                 If o Is Nothing Then Return False
                 Dim target As Type = GetType(T)
+                ' A single-precision value is widened through its shortest text, so a stored 1.2
+                ' reads as 1.2 and not 1.2000000476837158.
+                If TypeOf o Is Single AndAlso Not target Is GetType(Single) Then o = Double.Parse(CSng(o).ToString("R", P), P)
                 If target.IsAssignableFrom(o.GetType) Then
                     Value = DirectCast(o, T)
                     Return True

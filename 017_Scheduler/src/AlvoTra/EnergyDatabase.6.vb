@@ -161,7 +161,7 @@ Partial Class EnergyDatabase
                 ' DateDiff below converts them back with that same culture. The two formats must
                 ' stay the same. The stat number tags each UNION ALL row so the loop below can
                 ' tell which rows need projecting.
-                SELECTSQL = SELECTSQL & "SELECT " & stat.ToInt & " as stat, '" & FromDate.ToString(shortDatePattern & " " & longTimePattern) &
+                SELECTSQL = SELECTSQL & "SELECT " & CInt(stat) & " as stat, '" & FromDate.ToString(shortDatePattern & " " & longTimePattern) &
                 "' as StartDate, '" & ToDate.ToString(shortDatePattern & " " & longTimePattern) &
                 "' as EndDate, Sum(Amount) as Usage, Sum(Amount * Rate) as Cost FROM EnergyData WHERE Amount_Start >= '" & FromDateDB & "' AND Amount_End <= '" & ToDateDB & "' "
 

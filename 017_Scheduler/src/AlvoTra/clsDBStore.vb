@@ -54,4 +54,44 @@ Namespace AlvoTra
         Inherits clsDBStore
     End Class
 
+    ''' <summary>
+    ''' A device's plug-in extra data as the later store format keeps it inside its clsDBStoreV2:
+    ''' the named values (by key) and the unnamed ones (in order).
+    ''' </summary>
+    <Serializable()>
+    Public Class clsPlugExtraDataV2
+
+        Private mvarNamed As New Dictionary(Of String, Object)
+        Private mvarUnNamed As New List(Of Object)
+
+        Public Sub AddNamed(ByVal Key As String, ByVal Value As Object)
+            If Key Is Nothing Then Exit Sub
+            If mvarNamed Is Nothing Then mvarNamed = New Dictionary(Of String, Object)
+            mvarNamed(Key) = Value
+        End Sub
+
+        Public Function GetNamed(ByVal Key As String) As Object
+            If Key Is Nothing OrElse mvarNamed Is Nothing Then Return Nothing
+            Dim v As Object = Nothing
+            mvarNamed.TryGetValue(Key, v)
+            Return v
+        End Function
+
+        Public Function GetNamedKeys() As String()
+            If mvarNamed Is Nothing Then Return New String() {}
+            Return New List(Of String)(mvarNamed.Keys).ToArray
+        End Function
+
+        Public Sub AddUnNamed(ByVal Value As Object)
+            If mvarUnNamed Is Nothing Then mvarUnNamed = New List(Of Object)
+            mvarUnNamed.Add(Value)
+        End Sub
+
+        Public Function GetAllUnNamed() As Object()
+            If mvarUnNamed Is Nothing Then Return New Object() {}
+            Return mvarUnNamed.ToArray
+        End Function
+
+    End Class
+
 End Namespace

@@ -124,6 +124,11 @@ Namespace Global.HomeSeerAPI
             Public MobileWidth As Integer
             Public MobileHeight As Integer
             Public YAxis As Integer
+            ''' <summary>
+            ''' When the energy page last drew the graph's image (not a database column); the page
+            ''' draws it again once it is more than 15 minutes old.
+            ''' </summary>
+            Public DateGenerated As Date
         End Class
 
         ''' <summary>
@@ -136,8 +141,12 @@ Namespace Global.HomeSeerAPI
             Public Name As String = ""
             Public Type As Integer
             Public Interval As Integer
-            Public StartDate As Date
-            Public EndDate As Date
+            ''' <summary>
+            ''' The first and last day of a graph that is not dynamic; Nothing while unset (the
+            ''' database keeps an unset date as an empty text).
+            ''' </summary>
+            Public StartDate As Date?
+            Public EndDate As Date?
             Public GoBack As Integer
             Public gbInterval As Integer
             Public Timespan As Integer

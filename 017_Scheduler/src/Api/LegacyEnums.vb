@@ -202,6 +202,66 @@ Namespace Global.HomeSeerAPI
             VoiceCommand
         End Enum
 
+        ''' <summary>
+        ''' What a plug-in can do (IPlugInAPI.Capabilities, a bit mask). CA_IO is the bit the
+        ''' energy-monitor plug-in gives as its own CA_IO constant (4).
+        ''' </summary>
+        <Serializable()>
+        Public Enum eCapabilities
+            CA_IO = 4
+        End Enum
+
+        ''' <summary>
+        ''' Bits of a device type's Attributes (Classes.DeviceType), as the device page sets them
+        ''' from its dimming, status and protocol choices (Web_UI_Devices.6).
+        ''' </summary>
+        <Serializable()>
+        Public Enum DevAttr
+            CanDim = &H1
+            CanStatusOnly = &H2
+            CanDim_PresetDim = &H4
+            CanDimExtended = &H8
+            SmartLincProtocol = &H10
+            StatusOnly = &H20
+            CanThermostat = &H40
+            CompProtocol = &H80
+            CanDimDirect = &H400
+        End Enum
+
+        ''' <summary>
+        ''' Bits of a device type's Attributes that the engine reads: RunTimer (the first bit) marks
+        ''' a type whose script is run on its poll rate.
+        ''' </summary>
+        <Serializable()>
+        Public Enum DeviceTypeAttributeMask
+            RunTimer = &H1
+        End Enum
+
+        ''' <summary>
+        ''' Device MISC bits as the device status page reads them. Status_Only, Thermostat and
+        ''' Non_Dimmable are the bits of the core's dvMISC (Global_Enums) STATUS_ONLY, THERMOSTAT and
+        ''' ON_OFF_ONLY; AccumMeterRes and SortByValue take its unused bits MISC_UNUSED_15 and 16.
+        ''' </summary>
+        <Serializable()>
+        Public Enum DeviceMisc
+            Status_Only = &H10
+            Thermostat = &H40
+            Non_Dimmable = &H10000
+            AccumMeterRes = &H10000000
+            SortByValue = &H20000000
+        End Enum
+
+        ''' <summary>
+        ''' Device MISC bits that the thermostat poll (SC_main.ThermProc) reads: the devices that
+        ''' poll are the thermostats (dvMISC.THERMOSTAT), and MISC_DEVICE_NOSCRIPT keeps a device's
+        ''' poll script from running (dvMISC's unused bit MISC_UNUSED_17).
+        ''' </summary>
+        <Serializable()>
+        Public Enum DeviceExtraDataPropertyMask
+            MISC_Device_Polls = &H40
+            MISC_DEVICE_NOSCRIPT = &H40000000
+        End Enum
+
     End Class
 
     ''' <summary>

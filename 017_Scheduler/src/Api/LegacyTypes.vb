@@ -170,14 +170,6 @@ Namespace Global.HomeSeerAPI
 
     End Class
 
-    ''' <summary>
-    ''' A name with a value (drop list entries, cookies, files ...).
-    ''' </summary>
-    <Serializable()>
-    Public Structure Pair
-        Public Name As String
-        Public Value As String
-    End Structure
 
     ''' <summary>
     ''' A connected speaker client: where it is, its callback interface and its voice recognition.

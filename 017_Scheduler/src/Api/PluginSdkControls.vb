@@ -63,8 +63,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices.Controls
         Public Property RangeOffset As Double
         ''' <summary>Whether the value is shown with the label.</summary>
         Public Property IncludeValues As Boolean
-        ''' <summary>The entries of a list control.</summary>
-        Public Property ControlStates As New List(Of String)
 
         Public Sub New()
         End Sub
@@ -163,20 +161,8 @@ Namespace Global.HomeSeer.PluginSdk.Devices.Controls
             Next
         End Sub
 
-        Public Sub RemoveAll()
-            _controls.Clear()
-        End Sub
-
-        Public Function ContainsValue(value As Double) As Boolean
-            Return _controls.Any(Function(c) c.IsValueInRange(value))
-        End Function
-
         Public Function GetControlForValue(value As Double) As StatusControl
             Return _controls.FirstOrDefault(Function(c) c.IsValueInRange(value))
-        End Function
-
-        Public Function GetControlForLabel(label As String) As StatusControl
-            Return _controls.FirstOrDefault(Function(c) String.Equals(c.Label, label, StringComparison.OrdinalIgnoreCase))
         End Function
 
         ''' <summary>The controls whose value or range lies within min..max.</summary>
@@ -198,7 +184,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices.Controls
         Public Property ControlType As EControlType = EControlType.Button
         Public Property ControlUse As EControlUse = EControlUse.NotSpecified
         Public Property ControlIndex As Integer
-        Public Property TargetRange As ValueRange
 
         Public Sub New()
         End Sub
@@ -309,14 +294,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices.Identification
         Public Property SubTypeDescription As String = ""
         Public Property Summary As String = ""
 
-        Public Sub New()
-        End Sub
-
-        Public Sub New(apiType As EApiType, type As Integer, subType As Integer)
-            Me.ApiType = apiType
-            Me.Type = type
-            Me.SubType = subType
-        End Sub
     End Class
 
 End Namespace

@@ -67,11 +67,6 @@ Namespace Global.Scheduler.Util.Devices
             Next
             Return vgPairs
         End Function
-
-        <Runtime.CompilerServices.Extension> Friend Function GetVgPairCount(dv As DeviceClass) As Integer
-            Dim vg = dv.VGPairs
-            Return If(vg?.Count, 0)
-        End Function
     End Module
 
     ''' <summary>
@@ -89,5 +84,34 @@ Namespace Global.Scheduler.Util.Devices
             Return Not IsFeature(dv)
         End Function
     End Module
+
+End Namespace
+
+Namespace Global.Scheduler
+
+    ''' <summary>
+    ''' The section reader that the controller's GetIniSection uses (the INI class itself comes
+    ''' from the watchdog part, linked into the core).
+    ''' </summary>
+    Partial Public Class CiniFile
+
+        ''' <summary>
+        ''' The settings of a section by key (original key text), each value as GetFile reads it
+        ''' (trimmed, surrounding quotes removed). An unknown section gives an empty dictionary.
+        ''' </summary>
+        Public Function GetSectionDict(ByVal sectionName As String) As Dictionary(Of String, String)
+            Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            If sectionName Is Nothing Then Return result
+            For Each entry As String In GetSection(sectionName)
+                If entry Is Nothing Then Continue For
+                Dim eq As Integer = entry.IndexOf("="c)
+                If eq < 0 Then Continue For
+                Dim key As String = entry.Substring(0, eq).Trim
+                If key = "" OrElse result.ContainsKey(key) Then Continue For
+                result.Add(key, GetFile(sectionName, key))
+            Next
+            Return result
+        End Function
+    End Class
 
 End Namespace

@@ -117,36 +117,16 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             End Get
         End Property
 
-        Public ReadOnly Property NamedCount As Integer
-            Get
-                Return _named.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property UnNamedCount As Integer
-            Get
-                Return _unNamed.Count
-            End Get
-        End Property
-
         Public Function AddNamed(key As String, data As Object) As Boolean
             If key Is Nothing OrElse _named.ContainsKey(key) Then Return False
             _named.Add(key, data)
             Return True
         End Function
 
-        Public Function ContainsNamed(key As String) As Boolean
-            Return key IsNot Nothing AndAlso _named.ContainsKey(key)
-        End Function
-
         Public Function GetNamed(key As String) As Object
             Dim data As Object = Nothing
             If key IsNot Nothing AndAlso _named.TryGetValue(key, data) Then Return data
             Return Nothing
-        End Function
-
-        Public Function RemoveNamed(key As String) As Boolean
-            Return key IsNot Nothing AndAlso _named.Remove(key)
         End Function
 
         Public Sub AddUnNamed(data As Object)
@@ -156,14 +136,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
         Public Function GetAllUnNamed() As List(Of Object)
             Return New List(Of Object)(_unNamed)
         End Function
-
-        Public Sub ClearAllNamed()
-            _named.Clear()
-        End Sub
-
-        Public Sub ClearAllUnNamed()
-            _unNamed.Clear()
-        End Sub
     End Class
 
     ''' <summary>
@@ -200,12 +172,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             End Get
         End Property
 
-        Public ReadOnly Property HasChanges As Boolean
-            Get
-                Return _changes.Count > 0
-            End Get
-        End Property
-
         ''' <summary>Drops the pending changes; the values stay as they are.</summary>
         Public Sub RevertChanges()
             _changes.Clear()
@@ -232,15 +198,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             End Get
             Set(value As String)
                 SetValue(EProperty.Address, value)
-            End Set
-        End Property
-
-        Public Property Code As String
-            Get
-                Return GetValue(Of String)(EProperty.Code, "")
-            End Get
-            Set(value As String)
-                SetValue(EProperty.Code, value)
             End Set
         End Property
 
@@ -315,10 +272,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
                 SetValue(EProperty.Misc, value)
             End Set
         End Property
-
-        Public Function IsMiscFlagSet(flag As EMiscFlag) As Boolean
-            Return (Misc And CUInt(flag)) <> 0UI
-        End Function
 
         Public Property Relationship As ERelationship
             Get
@@ -428,10 +381,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
                 _featureDisplayPriority = If(value, New List(Of Integer))
             End Set
         End Property
-
-        Public Function GetFeatureByRef(featRef As Integer) As HsFeature
-            Return _features.FirstOrDefault(Function(f) f.Ref = featRef)
-        End Function
     End Class
 
     ''' <summary>
@@ -513,8 +462,8 @@ Namespace Global.HomeSeer.PluginSdk.Devices
         Public Property Graphic As String = ""
         Public Property Label As String = ""
         Public Property IsRange As Boolean
-        Public Property ControlUse As EControlUse = EControlUse.NotSpecified
-        ''' <summary>Whether the value (or range) is shown with the label.</summary>
+        ''' <summary>Whether the label takes the feature's additional status data (the device
+        ''' page's "has additional data" option of a range graphic).</summary>
         Public Property HasAdditionalData As Boolean
 
         Public Sub New()
@@ -530,21 +479,19 @@ Namespace Global.HomeSeer.PluginSdk.Devices
         Public Sub New(imagePath As String, range As ValueRange, Optional label As String = "")
             Graphic = imagePath
             _targetRange = If(range, New ValueRange)
+            _value = _targetRange.Min
             Me.Label = label
             IsRange = True
         End Sub
 
-        ''' <summary>The value of a single-value graphic; for a range, its start.</summary>
+        ''' <summary>The value of a single-value graphic (a range graphic starts with its range's
+        ''' start here; the range itself is TargetRange, RangeMin and RangeMax).</summary>
         Public Property Value As Double
             Get
-                Return If(IsRange, _targetRange.Min, _value)
+                Return _value
             End Get
             Set(value As Double)
-                If IsRange Then
-                    _targetRange.Min = value
-                Else
-                    _value = value
-                End If
+                _value = value
             End Set
         End Property
 
@@ -557,22 +504,25 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             End Set
         End Property
 
-        Public ReadOnly Property RangeMin As Double
+        ''' <summary>The start of the range (the value of a single-value graphic).</summary>
+        Public Property RangeMin As Double
             Get
                 Return If(IsRange, _targetRange.Min, _value)
             End Get
+            Set(value As Double)
+                _targetRange.Min = value
+            End Set
         End Property
 
-        Public ReadOnly Property RangeMax As Double
+        ''' <summary>The end of the range (the value of a single-value graphic).</summary>
+        Public Property RangeMax As Double
             Get
                 Return If(IsRange, _targetRange.Max, _value)
             End Get
+            Set(value As Double)
+                _targetRange.Max = value
+            End Set
         End Property
-
-        Public Function IsValueInRange(value As Double) As Boolean
-            If IsRange Then Return _targetRange.IsValueInRange(value)
-            Return value = _value
-        End Function
     End Class
 
     ''' <summary>
@@ -606,14 +556,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             Next
         End Sub
 
-        Public Sub RemoveAll()
-            _graphics.Clear()
-        End Sub
-
-        Public Function GetGraphicForValue(value As Double) As StatusGraphic
-            Return _graphics.FirstOrDefault(Function(g) g.IsValueInRange(value))
-        End Function
-
         ''' <summary>The graphics whose value or range lies within min..max.</summary>
         Public Function GetGraphicsForRange(min As Double, max As Double) As List(Of StatusGraphic)
             Return _graphics.Where(Function(g) g.RangeMin >= min AndAlso g.RangeMax <= max).ToList()
@@ -645,13 +587,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
     <Serializable()>
     Public Class NewFeatureData
         Public Property Feature As New Dictionary(Of EProperty, Object)
-
-        Public Sub New()
-        End Sub
-
-        Public Sub New(feature As Dictionary(Of EProperty, Object))
-            Me.Feature = If(feature, New Dictionary(Of EProperty, Object))
-        End Sub
     End Class
 
     ''' <summary>
@@ -674,12 +609,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             Return ff
         End Function
 
-        Public Shared Function CreateFeature(pluginId As String, devRef As Integer) As FeatureFactory
-            Dim ff = CreateFeature(pluginId)
-            ff._data(EProperty.AssociatedDevices) = New HashSet(Of Integer) From {devRef}
-            Return ff
-        End Function
-
         Public Function WithName(name As String) As FeatureFactory
             _data(EProperty.Name) = If(name, "")
             Return Me
@@ -695,16 +624,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             Return Me
         End Function
 
-        Public Function WithAddress(address As String) As FeatureFactory
-            _data(EProperty.Address) = If(address, "")
-            Return Me
-        End Function
-
-        Public Function WithValue(value As Double) As FeatureFactory
-            _data(EProperty.Value) = value
-            Return Me
-        End Function
-
         Public Function AddButton(targetValue As Double, targetLabel As String, Optional location As ControlLocation = Nothing, Optional controlUse As EControlUse = EControlUse.NotSpecified) As FeatureFactory
             Dim sc As New StatusControl(EControlType.Button)
             sc.TargetValue = targetValue
@@ -715,23 +634,8 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             Return Me
         End Function
 
-        Public Function AddControl(statusControl As StatusControl) As FeatureFactory
-            _controls.Add(statusControl)
-            Return Me
-        End Function
-
         Public Function AddGraphicForValue(imagePath As String, targetValue As Double, Optional statusText As String = "") As FeatureFactory
             _graphics.Add(New StatusGraphic(imagePath, targetValue, statusText))
-            Return Me
-        End Function
-
-        Public Function AddGraphicForRange(imagePath As String, minValue As Double, maxValue As Double, Optional statusText As String = "") As FeatureFactory
-            _graphics.Add(New StatusGraphic(imagePath, New ValueRange(minValue, maxValue), statusText))
-            Return Me
-        End Function
-
-        Public Function AddGraphic(statusGraphic As StatusGraphic) As FeatureFactory
-            _graphics.Add(statusGraphic)
             Return Me
         End Function
 
@@ -741,14 +645,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
             If _controls.Count > 0 Then d(EProperty.StatusControls) = _controls
             If _graphics.Count > 0 Then d(EProperty.StatusGraphics) = _graphics
             Return d
-        End Function
-
-        ''' <summary>The data for CreateFeatureForDevice (the factory must know its device).</summary>
-        Public Function PrepareForHs() As NewFeatureData
-            If Not _data.ContainsKey(EProperty.AssociatedDevices) Then
-                Throw New InvalidOperationException("The feature has no device: create it with CreateFeature(pluginId, devRef).")
-            End If
-            Return New NewFeatureData(ToData())
         End Function
     End Class
 
@@ -782,11 +678,6 @@ Namespace Global.HomeSeer.PluginSdk.Devices
 
         Public Function WithLocation2(location2 As String) As DeviceFactory
             _data(EProperty.Location2) = If(location2, "")
-            Return Me
-        End Function
-
-        Public Function WithAddress(address As String) As DeviceFactory
-            _data(EProperty.Address) = If(address, "")
             Return Me
         End Function
 

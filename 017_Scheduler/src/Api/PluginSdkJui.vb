@@ -147,12 +147,6 @@ Namespace Global.HomeSeer.Jui.Views
     Public Class SettingsCollection
         Private ReadOnly _pages As New List(Of Page)
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _pages.Count
-            End Get
-        End Property
-
         Public Function ContainsPageId(pageId As String) As Boolean
             Return _pages.Any(Function(p) p.Id = pageId)
         End Function
@@ -173,18 +167,6 @@ Namespace Global.HomeSeer.Jui.Views
 
         Public Function ToJsonString() As String
             Return JsonConvert.SerializeObject(_pages)
-        End Function
-
-        Public Shared Function FromJsonString(json As String) As SettingsCollection
-            Dim sc As New SettingsCollection
-            If String.IsNullOrWhiteSpace(json) Then Return sc
-            Dim pages = JsonConvert.DeserializeObject(Of List(Of Page))(json)
-            If pages IsNot Nothing Then
-                For Each p In pages
-                    sc.Add(p)
-                Next
-            End If
-            Return sc
         End Function
     End Class
 

@@ -279,7 +279,7 @@ Public Class EvACT_CHANGE_AUDIO
 
         Dim parts As Collections.Specialized.NameValueCollection
         Dim stb As New Text.StringBuilder
-        Dim devEvent As clsDeviceValue = Nothing
+        Dim devEvent As Object = Nothing
         Dim optMatch As Boolean
         Dim sHosts As String() = Nothing
         Dim sValue As String

@@ -1373,9 +1373,9 @@ Namespace Classes
                             ' the user this. Strings that are only whitespace never reach this
                             ' point, because dvString reads them as "".
                             If DA.dvString.Trim.ToUpper = "CLEAR" Then
-                                SetDevString(dev, "")
+                                SetDevString(dev, "", True)
                             Else
-                                SetDevString(dev, DA.dvString)
+                                SetDevString(dev, DA.dvString, True)
                             End If
 
                         End If

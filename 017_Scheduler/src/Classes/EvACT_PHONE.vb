@@ -206,7 +206,7 @@ Namespace Classes
             If StringIsNullOrEmpty(Data) Then Return ""
             Dim collection As Specialized.NameValueCollection
             Dim pKey As String, pVal As String
-            Dim objVar As clsPageData
+            Dim objVar As eventsPageBuilder.EventWebControlInfo
             Try
 
                 collection = ParseQueryString(Data)
@@ -217,11 +217,11 @@ Namespace Classes
                     ' The bare "id" key and empty keys carry no field value and are skipped.
                     If StringIsNullOrEmpty(pKey) OrElse pKey.Trim = "id" Then
                     Else
-                        objVar = New clsPageData(pKey.Trim)
+                        objVar = eventsPageBuilder.Util_Get_Control_Info(pKey.Trim)
                         ' Only keys whose parsed id equals ActionID are applied, so several
                         ' actions on one page do not overwrite each other.
-                        If objVar.success AndAlso objVar.id = ActionID Then
-                            Select Case objVar.Field
+                        If objVar.Decoded AndAlso objVar.TriggerORActionID = ActionID Then
+                            Select Case objVar.Name_or_ID
                                 Case "phoneringcount"
                                     ' A value that does not parse as an integer leaves the
                                     ' previous ring count unchanged. The same rule holds for the
@@ -292,7 +292,7 @@ Namespace Classes
             Dim dtid As EvTrig_TIME
             Dim myevent As EventClass = Nothing
             Try
-                myevent = hs.GetEventByRef(Me.evRef)
+                myevent = EventManager.GetEvent(Me.evRef)
             Catch
                 myevent = Nothing
             End Try
@@ -347,7 +347,7 @@ Namespace Classes
 
                             'make a new event
                             edev = New EventClass()
-                            edev.evRef = hs.GenerateRef()
+                            edev.evRef = EventManager.GenEvRef()
                             entry = New EvACT_PHONE
                             entry.phone_action = phone_action
                             entry.phone_line_number = phone_line_number
@@ -368,7 +368,7 @@ Namespace Classes
                             ' If the line is still busy then, that run schedules another one, so
                             ' retries continue every minute until the call goes through.
                             delayedDateTime = DateAdd("s", 60, Now)
-                            dtid.TriggerSubType = EvTrig_TIME.TriggerType.Trigger_AbsoluteTime
+                            dtid.TriggerSubType = TRIGGER_TIME_Types.tt_Time
                             dtid.ev_time = delayedDateTime
                             If dtid.TriggerConfigured Then
                             End If
@@ -380,11 +380,11 @@ Namespace Classes
                             edev.EvGroup.Group = "Delayed Actions"
                             ' The suffix is removed before it is appended again, so a retry of a
                             ' retry carries " (Delayed Action)" only once.
-                            edev.Name = hs.UniqueEventName(Replace(myevent.Name, "(Delayed Action)", "") & " (Delayed Action)")
+                            edev.Name = EventManager.MakeNameUnique(Replace(myevent.Name, "(Delayed Action)", "") & " (Delayed Action)")
                             edev.Triggers.Add(dtid, 0)
 
                             'save event
-                            hs.SaveEvent(edev)
+                            EventManager.AddEvent(edev)
 
 
                         End If
@@ -436,7 +436,7 @@ ResetLine:
 
                             'make a new event
                             edev = New EventClass()
-                            edev.evRef = hs.GenerateRef()
+                            edev.evRef = EventManager.GenEvRef()
                             entry = New EvACT_PHONE
                             entry.phone_action = phone_action
                             entry.phone_line_number = phone_line_number
@@ -457,7 +457,7 @@ ResetLine:
                             'set trigger to be now + 60 sec
                             delayedDateTime = DateAdd("s", 60, Now)
                             dtid = New EvTrig_TIME
-                            dtid.TriggerSubType = EvTrig_TIME.TriggerType.Trigger_AbsoluteTime
+                            dtid.TriggerSubType = TRIGGER_TIME_Types.tt_Time
                             dtid.ev_time = delayedDateTime
                             If dtid.TriggerConfigured Then
                             End If
@@ -466,11 +466,11 @@ ResetLine:
                             edev.Misc_Set(evMISC.DELAYED_ACTION)
                             edev.EvGroup.Group = "Delayed Actions"
                             ' The suffix is handled the same way as in the dialing branch.
-                            edev.Name = hs.UniqueEventName(Replace(myevent.Name, "(Delayed Action)", "") & " (Delayed Action)")
+                            edev.Name = EventManager.MakeNameUnique(Replace(myevent.Name, "(Delayed Action)", "") & " (Delayed Action)")
                             edev.Triggers.Add(dtid, 0)
 
                             'save event
-                            hs.SaveEvent(edev)
+                            EventManager.AddEvent(edev)
                         End If
 
                 End Select

@@ -498,7 +498,7 @@ Namespace Classes
                 stb.Append("</table>" & vbCrLf & vbCrLf)
                 If Not ActionAdvancedMode Then
                     stb.Append("<br>" & vbCrLf)
-                    stb.Append(eventsPageBuilder.AddAdvancedButton("AdvancedModeA_", ActionAdvancedMode, evRef.ToString))
+                    stb.Append(eventsPageBuilder.AddAdvancedButton("AdvancedModeA_", ActionAdvancedMode, evRef.ToString, True))
                 End If
 
             Catch ex As Exception
@@ -849,7 +849,7 @@ Namespace Classes
                     SendTo = email_to.Trim
                 End If
                 ' CC, BCC, From and the attachment are passed as stored, including empty strings.
-                gSendEmail.SendEmail(SendTo, email_from, subject_str, message_str, email_cc, email_bcc, email_attachment)
+                gSendEmail.aq(SendTo, email_from, subject_str, message_str, email_cc, email_bcc, email_attachment)
                 ' True means SendEmail returned without throwing. Any exception is logged and
                 ' yields False.
                 Return True

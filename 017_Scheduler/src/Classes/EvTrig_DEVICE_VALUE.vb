@@ -141,8 +141,6 @@ Namespace Classes
             End Get
             Set(ByVal v As Double)
                 mvarValue = v
-                UseRange = False
-                AnyValue = False
             End Set
         End Property
 
@@ -212,7 +210,9 @@ Namespace Classes
             End If
             Dim v As Double
             If Double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, v) OrElse Double.TryParse(s, v) Then
-                Value = v
+                mvarValue = v
+                UseRange = False
+                AnyValue = False
             End If
         End Sub
 

@@ -393,7 +393,7 @@ Namespace Classes
 
                     Dim Key As String
                     Dim Val As String
-                    Dim Parse As clsJCCode.ScriptKeyParse
+                    Dim Parse As eventsPageBuilder.EventWebControlInfo
 
                     For A As Integer = 0 To nvcFormElements.Count - 1
                         Key = nvcFormElements.GetKey(A)
@@ -405,14 +405,14 @@ Namespace Classes
 
                         'Now we finally have a valid Key and Val.  Parse the key. 
                         'Note that this is the Name you set on the UI when creating the controls.
-                        Parse = clsJCCode.ParseScriptKey(Key.Trim)
+                        Parse = eventsPageBuilder.Util_Get_Control_Info(Key.Trim)
 
                         ' Only keys for this trigger group and this trigger id are applied. Others
                         ' on the same page belong to other triggers.
-                        If Parse.bValid = True AndAlso Parse.iTriggerGroup = mvarTriggerGroupID And Parse.iTrigger = TriggerID Then
+                        If Parse.Decoded = True AndAlso Parse.EventTriggerGroupID = mvarTriggerGroupID And Parse.TriggerORActionID = TriggerID Then
 
                             'If we made it this far then the data is for this event and trigger.  Save it.
-                            Select Case Parse.sControl
+                            Select Case Parse.Name_or_ID
 
 
                                 Case "PhoneSelect"

@@ -214,7 +214,8 @@ Namespace Classes
   ''' </param>
   ''' <remarks>Well, do I really need to document this?  To me, an eVENT (not this euphemism) is a TRIGGER
   ''' that has action(s) bound to it.  This is the trigger part!</remarks>
-  Public Sub Add(ByRef Trig As Classes.EvTrig_BASE, Optional ByVal InsertAt As Integer = (-1))
+  Public Sub Add(ByRef Trig As Classes.EvTrig_BASE, Optional ByVal Index As Integer = (-1))
+    Dim InsertAt As Integer = Index ' callers name the position Index
     If Trig Is Nothing Then Exit Sub
     ' A negative group number is treated as group 0.
     If Trig.TriggerGroupID < 0 Then Trig.TriggerGroupID = 0
@@ -310,7 +311,8 @@ Namespace Classes
   ''' <param name="TriggerGroup">0 based OR'd collection of conditions.  AND is between groups.  So all conditions from group 0
   ''' must be met to include group 1 conditions for consideration of action execution.</param>
   ''' <remarks>Whatever the trigger is, remove it.  Not a big deal.</remarks>
-  Public Sub RemoveAt(ByVal Index As Integer, ByVal TriggerGroup As Short)
+  Public Sub RemoveAt(ByVal Index As Integer, ByVal GroupIdx As Short)
+    Dim TriggerGroup As Short = GroupIdx ' callers name the group GroupIdx
     If TriggerGroup < 0 Then Exit Sub
     Dim TempList As List(Of EvTrig_BASE) = Nothing
     Dim atrig As EvTrig_BASE = Nothing
@@ -519,7 +521,8 @@ Namespace Classes
   ''' </summary>
   ''' <param name="TrigGroup">Group of triggers to find out how many there are wihin the group.</param>
   ''' <returns>Count of triggers within the group.  Will return zero if no triggers in group, or group is not set.</returns>
-  Public Function CountInGroup(ByVal TrigGroup As Short) As Integer
+  Public Function CountInGroup(ByVal GroupIdx As Short) As Integer
+    Dim TrigGroup As Short = GroupIdx ' callers name the group GroupIdx
     Dim TempList As List(Of EvTrig_BASE) = Nothing
     ' This creates the group if it is missing, so a count of 0 can leave an empty group behind.
     TempList = GetTrigGroup(TrigGroup)
@@ -608,7 +611,8 @@ Namespace Classes
   ''' <param name="TriggerGroup">Group to search.</param>
   ''' <returns>Nothing or trigger at Index</returns>
   ''' <remarks>Gets a specific trigger that may not be the first one in a given category.</remarks>
-  Public Function GetOne(ByVal Index As Integer, ByVal TriggerGroup As Short) As Classes.EvTrig_BASE
+  Public Function GetOne(ByVal Index As Integer, ByVal GroupIdx As Short) As Classes.EvTrig_BASE
+    Dim TriggerGroup As Short = GroupIdx ' callers name the group GroupIdx
     Dim TempList As List(Of EvTrig_BASE) = Nothing
 
     Try

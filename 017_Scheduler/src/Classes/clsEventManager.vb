@@ -70,6 +70,22 @@ Namespace Classes
         End Function
 
         ''' <summary>
+        ''' The event named Name in the group named Group (both case ignored); Nothing when there is
+        ''' none. An empty group name matches an event in any group.
+        ''' </summary>
+        Public Function GetEvent(ByVal Group As String, ByVal Name As String) As EventClass
+            If Name Is Nothing Then Return Nothing
+            Dim n As String = Name.Trim
+            Dim g As String = If(Group, "").Trim
+            For Each ev As EventClass In AllEvents()
+                If Not String.Equals(ev.Name.Trim, n, StringComparison.OrdinalIgnoreCase) Then Continue For
+                If g = "" Then Return ev
+                If ev.EvGroup IsNot Nothing AndAlso String.Equals(ev.EvGroup.Group.Trim, g, StringComparison.OrdinalIgnoreCase) Then Return ev
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>
         ''' Every event, in reference order.
         ''' </summary>
         Private Function AllEvents() As List(Of EventClass)

@@ -22,5 +22,6 @@ Public Enum device_dimto_value
     DIMTO_RELATIVE = 0
     DIMTO_ABSOLUTE = 1
     DIMTO_ABSOLUTE_BRIGHT = 2
+    DIMTO_RELATIVE_BRIGHT = 3
 End Enum
 End Namespace

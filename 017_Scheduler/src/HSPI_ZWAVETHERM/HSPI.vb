@@ -347,7 +347,7 @@ Namespace HSPI_ZWAVETHERM
                 Try
                     ' DeviceListSL keys are "K" plus the ref, e.g. "K123" for ref 123. A missing
                     ' key leaves dv as Nothing.
-                    dv = CType(Lists.DeviceListSL.Item("K" & DevRef.ToString), DeviceClass)
+                    dv = CType(Global_Lists.DeviceListSL.Item("K" & DevRef.ToString), DeviceClass)
                 Catch ex As Exception
                     dv = Nothing
                 End Try
@@ -1341,7 +1341,7 @@ Namespace HSPI_ZWAVETHERM
             Dim de As clsDeviceEnumeration
             ' Blocks, retrying once a second, until HomeSeer hands out a device enumerator.
             Do
-                de = CType(DV_Request(DeviceList_Request.Get_Enumerator, Nothing), clsDeviceEnumeration)
+                de = CType(DV_Request(DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
                 If de Is Nothing Then
                     System.Threading.Thread.Sleep(1000)
                 Else

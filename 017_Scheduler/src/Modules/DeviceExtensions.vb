@@ -217,7 +217,7 @@ Public Module DeviceExtensions
                 Exit Select
 
             Case EProperty.PlugExtraData
-                If Not TypeOf value Is PlugExtraData Then Throw New ArgumentException($"Invalid type for property {EProperty.PlugExtraData}")
+                If Not TypeOf value Is HomeSeer.PluginSdk.Devices.PlugExtraData Then Throw New ArgumentException($"Invalid type for property {EProperty.PlugExtraData}")
                 device.HSPlugExtraData = Ped.ToLegacyType(value)
                 Exit Select
 

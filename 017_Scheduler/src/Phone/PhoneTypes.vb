@@ -30,6 +30,12 @@ Public NotInheritable Class PhoneUtil
         Next
         Return String.Join(" ", words)
     End Function
+
+    ''' <summary>A path the program builds with "\" made usable on the system it runs on.</summary>
+    Public Shared Function OsPath(ByVal p As String) As String
+        If p Is Nothing Then Return ""
+        Return p.Replace("\"c, IO.Path.DirectorySeparatorChar)
+    End Function
 End Class
 
 Public Module PhoneGlobals

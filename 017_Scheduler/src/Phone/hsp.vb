@@ -152,6 +152,12 @@ Public Class hsp
         Return c
     End Function
 
+    ''' <summary>The contact at a 1-based place in the address book, or Nothing.</summary>
+    Public Function ADRGet(ByVal index As Integer) As clsContact
+        If index < 1 OrElse index > PhoneApp.AddressBook.Count Then Return Nothing
+        Return CType(PhoneApp.AddressBook(index), clsContact)
+    End Function
+
     Public Function ADRGetByRef(ByVal ref As Integer) As clsContact
         If PhoneApp.AddressBook.Contains("K" & ref.ToString) Then Return CType(PhoneApp.AddressBook("K" & ref.ToString), clsContact)
         Return Nothing

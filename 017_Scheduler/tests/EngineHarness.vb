@@ -1,0 +1,112 @@
+Imports System.IO
+Imports System.Threading
+Imports Scheduler
+Imports Scheduler.Classes
+Imports HomeSeerAPI
+
+''' <summary>
+''' Brings up the parts of the core that the event engine and the store need, without the rest of
+''' the program: a program folder under the temp folder, the event manager, the trigger evaluator
+''' and the clock (Trigger.StartEventThreads and InitScheduler, as SC_main starts them), and
+''' devices with On (100) and Off (0) status/control pairs.
+''' </summary>
+Friend Module EngineHarness
+
+    Private started As Boolean
+    Private ReadOnly startLock As New Object
+    Private nextRef As Integer = 1000
+
+    Friend Sub StartEngine()
+        SyncLock startLock
+            If started Then Exit Sub
+            Dim folder As String = Path.Combine(Path.GetTempPath(), "h15_engine_" & Guid.NewGuid.ToString("N"))
+            Directory.CreateDirectory(Path.Combine(folder, "Data"))
+            Directory.CreateDirectory(Path.Combine(folder, "Config"))
+            Global_Vars2.gExePath = folder
+            If Global_Lists.gInHomeSeer.Count = 0 Then Global_Lists.gInHomeSeer.Add("test")
+            Global_Utils.LogToConsole = (Environment.GetEnvironmentVariable("SCHEDULER_TEST_LOG") = "1")
+            Global_Vars.gEnableEventProcessing = True
+            Global_Vars2.gStartingUp = False
+            Global_Vars2.gInShutDown = False
+            Global_Vars2.gCatchingUp = False
+            Global_Vars.gPauseSystem = False
+            Trigger.StartEventThreads()
+            Trigger.InitScheduler()
+            started = True
+        End SyncLock
+    End Sub
+
+    Friend Function NewRef() As Integer
+        Return Interlocked.Increment(nextRef)
+    End Function
+
+    ''' <summary>
+    ''' A device with On (100) and Off (0) pairs, stored in the device list.
+    ''' </summary>
+    Friend Function AddDevice(ByVal name As String) As DeviceClass
+        Dim dv As New DeviceClass
+        dv.HSRef = NewRef()
+        dv.HSName = name
+        Dim pOn As New VSVGPairs.VSPair(ePairStatusControl.Both)
+        pOn.PairType = VSVGPairs.VSVGPairType.SingleValue
+        pOn.Value = 100
+        pOn.Status = "On"
+        Dim pOff As New VSVGPairs.VSPair(ePairStatusControl.Both)
+        pOff.PairType = VSVGPairs.VSVGPairType.SingleValue
+        pOff.Value = 0
+        pOff.Status = "Off"
+        dv.VSPairs.SetValue(pOn)
+        dv.VSPairs.SetValue(pOff)
+        SyncLock Global_Lists.DeviceListSL.SyncRoot
+            Global_Lists.DeviceListSL("K" & dv.HSRef.ToString) = dv
+        End SyncLock
+        Return dv
+    End Function
+
+    ''' <summary>
+    ''' An event in group "Tests" with the given triggers (first one the main trigger) and actions.
+    ''' </summary>
+    Friend Function AddEvent(ByVal name As String, ByVal triggers() As EvTrig_BASE, ByVal actions() As EvAct_BASE) As EventClass
+        Dim g As EventGroup = Global_Vars2.EventManager.GetEvGroup("Tests")
+        If g Is Nothing Then
+            g = New EventGroup
+            g.Group = "Tests"
+            Global_Vars2.EventManager.AddGroup(g)
+        End If
+        Dim ev As New EventClass
+        ev.evRef = Global_Vars2.EventManager.GenEvRef
+        ev.Name = name
+        ev.SetEvGroup = g.Ref
+        For Each t As EvTrig_BASE In triggers
+            ev.Triggers.Add(t, -1)
+        Next
+        For Each a As EvAct_BASE In actions
+            ev.Actions.Add(a)
+        Next
+        Global_Vars2.EventManager.AddEvent(ev)
+        Return ev
+    End Function
+
+    ''' <summary>
+    ''' A device action that sends the device's control labelled Label.
+    ''' </summary>
+    Friend Function DeviceAction(ByVal dv As DeviceClass, ByVal Label As String, Optional ByVal DelaySeconds As Integer = 0) As EvACT_DEVICE
+        Dim a As New EvACT_DEVICE
+        Dim da As New EvACT_DEVICE.clsDevAction
+        da.dvRef = dv.HSRef
+        da.ControlLabel = Label
+        a.DVAdd(da)
+        a.delay = TimeSpan.FromSeconds(DelaySeconds)
+        Return a
+    End Function
+
+    Friend Function WaitFor(ByVal test As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        Dim until As Date = Now.AddSeconds(seconds)
+        Do
+            If test() Then Return True
+            Thread.Sleep(100)
+        Loop While Now < until
+        Return test()
+    End Function
+
+End Module

@@ -1,0 +1,235 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports Xunit
+Imports Scheduler
+Imports Scheduler.Classes
+
+''' <summary>
+''' The core's phone system against the phone device stand-in (stubs/PhoneDevice, the PCI voice card
+''' on a loopback control port): one line configured in the phone settings, the address book with
+''' one contact, and events (group "Phone tests") with phone triggers (caller id available, message
+''' left, digits 5).
+''' The line's device is driven as the telephone line would: RING, CID name|number, DTMF, HANGUP.
+''' </summary>
+Public Class PhoneFixture
+    Implements IDisposable
+
+    Public ReadOnly App As PhoneApp
+    Public ReadOnly Line As hspLine
+    Public ReadOnly CidEvent As EventClass
+    Public ReadOnly MessageEvent As EventClass
+    Public ReadOnly DtmfEvent As EventClass
+    Public ReadOnly ProgramFolder As String
+    Private ReadOnly mDevice As TcpClient
+    Private ReadOnly mWriter As StreamWriter
+    Private ReadOnly mReports As New List(Of String)
+
+    Public Sub New()
+        ProgramFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
+        ' the answer scripts of the lines (017_Scheduler/ivr) in the program folder
+        Dim ivr As String = Path.Combine(ProgramFolder, "ivr")
+        Directory.CreateDirectory(ivr)
+        For Each f As String In Directory.GetFiles(Path.Combine(RepoRoot, "017_Scheduler", "ivr"))
+            File.Copy(f, Path.Combine(ivr, Path.GetFileName(f)), True)
+        Next
+        ' the phone data of an earlier run (the other settings of the folder stay)
+        If Directory.Exists(Path.Combine(ProgramFolder, "Data", "HSPhone")) Then Directory.Delete(Path.Combine(ProgramFolder, "Data", "HSPhone"), True)
+        For Each f As String In New String() {"messages.xml", "messages.bak"}
+            If File.Exists(Path.Combine(ProgramFolder, "Config", f)) Then File.Delete(Path.Combine(ProgramFolder, "Config", f))
+        Next
+
+        Global_Vars2.gExePath = ProgramFolder
+        Global_Utils.LogToConsole = (Environment.GetEnvironmentVariable("SCHEDULER_TEST_LOG") = "1")
+        Global_Vars.gEnableEventProcessing = True
+        Global_Vars2.gStartingUp = False
+        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
+
+        SaveSettingWithFile("HSPhone", "Line1", "Test Line", PhoneApp.PHONE_INI)
+        SaveSettingWithFile("HSPhone", "gMinRecordTime", "1", PhoneApp.PHONE_INI)
+        SaveSettingWithFile("Test Line", "gModemName", "hspci", PhoneApp.PHONE_INI)
+        SaveSettingWithFile("Test Line", "gModemType", "Digium1", PhoneApp.PHONE_INI)
+        SaveSettingWithFile("Test Line", "gNumRings", "2", PhoneApp.PHONE_INI)
+        SaveSettingWithFile("Test Line", "gRecordMP3", "0", PhoneApp.PHONE_INI)
+        SaveSettingWithFile("Test Line", "ControlPort", "0", PhoneApp.PHONE_INI)
+
+        CidEvent = AddPhoneEvent("Phone test caller id", 3, "")
+        MessageEvent = AddPhoneEvent("Phone test message", 6, "")
+        DtmfEvent = AddPhoneEvent("Phone test digits", 11, "5")
+
+        ' as SC_main.StartUp_HSPhone starts the phone system
+        App = New PhoneApp
+        PhoneGlobals.gPhoneApp = App
+        PhoneApp.gExePath = ProgramFolder
+        PhoneApp.hs = Global_Vars.hsiface
+        PhoneGlobals.ghsp = New hsp With {.gPhoneApp = App}
+        App.PreInit()
+        Dim c As clsContact = PhoneGlobals.ghsp.ADRNew()
+        c.First = "Bob"
+        c.Last = "Smith"
+        c.home_phone = "555-123-4567"
+        c.cidflags = 2
+        PhoneGlobals.ghsp.ADRSave()
+        App.Init()
+
+        Line = App.GetLineRef(1)
+        mDevice = New TcpClient("127.0.0.1", Line.gControlPort)
+        mWriter = New StreamWriter(mDevice.GetStream())
+        Dim reader As New StreamReader(mDevice.GetStream())
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              Do
+                                                  Dim l As String = reader.ReadLine()
+                                                  If l Is Nothing Then Exit Do
+                                                  SyncLock mReports
+                                                      mReports.Add(l)
+                                                  End SyncLock
+                                              Loop
+                                          Catch ex As Exception
+                                          End Try
+                                      End Sub)
+        t.IsBackground = True
+        t.Start()
+        Send("TIMESCALE 10")
+    End Sub
+
+    Public Shared ReadOnly Property RepoRoot As String
+        Get
+            Dim d As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            Do While d IsNot Nothing AndAlso Not Directory.Exists(Path.Combine(d.FullName, "017_Scheduler"))
+                d = d.Parent
+            Loop
+            Return d.FullName
+        End Get
+    End Property
+
+    Private Shared Function AddPhoneEvent(ByVal name As String, ByVal subType As Integer, ByVal digits As String) As EventClass
+        Dim g As EventGroup = Global_Vars2.EventManager.GetEvGroup("Phone tests")
+        If g Is Nothing Then
+            g = New EventGroup
+            g.Group = "Phone tests"
+            Global_Vars2.EventManager.AddGroup(g)
+        End If
+        Dim ev As New EventClass
+        ev.Name = name
+        ev.SetEvGroup = g.Ref
+        Dim trig As New EvTrig_PHONE
+        trig.TriggerSubType = subType
+        trig.dtmf = digits
+        GetType(EvTrig_PHONE).GetField("phone_line", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(trig, 1)
+        ev.Triggers.Add(trig)
+        Dim act As New EvACT_COUNTER
+        act.CounterName = name
+        ev.Actions.Add(act)
+        Global_Vars2.EventManager.AddEvent(ev)
+        Return ev
+    End Function
+
+    ''' <summary>Sends a command to the line's device (what happens on the telephone line).</summary>
+    Public Sub Send(ByVal command As String)
+        mWriter.WriteLine(command)
+        mWriter.Flush()
+        Threading.Thread.Sleep(150)
+    End Sub
+
+    ''' <summary>True once the device reported a line starting with text (what the program made it do).</summary>
+    Public Function Reported(ByVal text As String) As Boolean
+        SyncLock mReports
+            Return mReports.Exists(Function(r) r.StartsWith(text))
+        End SyncLock
+    End Function
+
+    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        Do
+            Try
+                If condition() Then Return True
+            Catch ex As Exception
+            End Try
+            Threading.Thread.Sleep(50)
+        Loop While sw.Elapsed.TotalSeconds < seconds
+        Return condition()
+    End Function
+
+    ''' <summary>Ends any call and waits until the line waits for the next one.</summary>
+    Public Sub Reset()
+        If Line.gLineStatus <> hspLine.line_status_values.LINE_IDLE AndAlso Line.gLineStatus <> hspLine.line_status_values.LINE_NOT_CONNECTED Then Line.LineReset()
+        WaitFor(Function() Line.gLineStatus = hspLine.line_status_values.LINE_IDLE OrElse Line.gLineStatus = hspLine.line_status_values.LINE_NOT_CONNECTED, 5)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            mDevice.Close()
+        Catch ex As Exception
+        End Try
+        App.ShutDown()
+    End Sub
+
+End Class
+
+<CollectionDefinition("Phone")>
+Public Class PhoneCollection
+    Implements ICollectionFixture(Of PhoneFixture)
+End Class
+
+<Collection("Phone")>
+Public Class PhoneTests
+
+    Private ReadOnly F As PhoneFixture
+
+    Public Sub New(ByVal fixture As PhoneFixture)
+        F = fixture
+        F.Reset()
+    End Sub
+
+    <Fact>
+    Public Sub Call_rings_the_line_and_caller_id_reaches_the_call_log_and_its_trigger()
+        Dim start As Date = Now
+        F.Send("RING")
+        F.Send("CID SMITH BOB|5551234567")
+        Assert.True(PhoneFixture.WaitFor(Function() F.CidEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the caller id trigger did not fire")
+        Assert.Equal(hspLine.line_status_values.LINE_RINGING, F.Line.gLineStatus)
+        Assert.Equal("5551234567", F.Line.gCIDInfo.Number)
+        Dim log As String = File.ReadAllText(Path.Combine(F.ProgramFolder, "Data", "HSPhone", "Callers.log"))
+        Assert.Contains("~!~Caller ID~!~Line 1 Number: 5551234567 Name: Smith Bob", log)
+        ' the address book's name is the last caller's name
+        Assert.Equal("Bob Smith", Uri.UnescapeDataString(GetSettingWithFile("", "LastCaller-1", "CIDName", "", PhoneApp.PHONE_INI).Replace("+", " ")))
+        F.Line.LineReset()
+    End Sub
+
+    <Fact>
+    Public Sub A_message_left_is_saved_in_the_mailbox_and_listed()
+        Dim start As Date = Now
+        Dim mb As clsMailbox = PhoneGlobals.ghsp.MBGetDefault()
+        Dim before As Integer = mb.total_messages
+        F.Send("RING")
+        F.Send("CID SMITH BOB|5551234567")
+        F.Send("RING")
+        Assert.True(PhoneFixture.WaitFor(Function() F.Reported("ANSWER"), 5), "the call was not answered")
+        ' no digits: after the greeting and the wait for a key the message is recorded
+        Assert.True(PhoneFixture.WaitFor(Function() F.Reported("RECORD "), 15), "no recording started")
+        PhoneFixture.WaitFor(Function() False, 3)
+        F.Send("HANGUP")
+        Assert.True(PhoneFixture.WaitFor(Function() mb.total_messages = before + 1, 5), "the message is not in the mailbox")
+        Dim msg As clsMessageFile = CType(mb.messages(mb.messages.Count), clsMessageFile)
+        Assert.Equal("5551234567", msg.CIDNumber)
+        Assert.False(msg.HasBeenRead)
+        Assert.True(File.Exists(F.App.gMessagesPath & msg.FileName))
+        ' the saved mailboxes list it (as the phone pages and the next start read them)
+        Assert.Contains(msg.FileName, File.ReadAllText(Path.Combine(F.ProgramFolder, "Config", "messages.xml")))
+        Assert.True(PhoneFixture.WaitFor(Function() F.MessageEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the message trigger did not fire")
+    End Sub
+
+    <Fact>
+    Public Sub A_touch_tone_command_runs_its_event()
+        Dim start As Date = Now
+        F.Send("RING")
+        F.Send("RING")
+        Assert.True(PhoneFixture.WaitFor(Function() F.Line.gLineStatus = hspLine.line_status_values.LINE_CONNECTED, 5), "the call was not answered")
+        F.Send("DTMF 5#")
+        Assert.True(PhoneFixture.WaitFor(Function() F.DtmfEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the event of the digits did not run")
+        ' the answer script says good bye and hangs up
+        Assert.True(PhoneFixture.WaitFor(Function() F.Line.gLineStatus = hspLine.line_status_values.LINE_IDLE, 5))
+    End Sub
+
+End Class

@@ -1,0 +1,158 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Data.SQLite
+Imports Xunit
+Imports Scheduler
+Imports Scheduler.Classes
+
+''' <summary>
+''' The configuration store: what the program saves to its JSON files is read back the same on
+''' the next start, and an old .hsd configuration (written with the importer's own tables and
+''' record code) is imported into the live store.
+''' </summary>
+Public Class StoreTests
+
+    Public Sub New()
+        EngineHarness.StartEngine()
+    End Sub
+
+    Private Shared Function MakeEvents() As EventClass
+        Dim dv = EngineHarness.AddDevice("Porch light")
+        Dim t As New EvTrig_TIME
+        t.TriggerSubType = 1
+        t.ev_time = #10:15:00 PM#
+        Dim dd As New EvTrig_DATE_DAY
+        dd.TriggerSubType = 4
+        dd.SetDOW(Global_Enums.HSDAY.Weekends)
+        Dim rec As New EvTrig_RECURRING
+        rec.TriggerSubType = 1
+        rec.RecurringInterval = TimeSpan.FromMinutes(15)
+        Dim vt As New EvTrig_DEVICE_VALUE
+        vt.TriggerSubType = 4
+        vt.ev_trig_dvRef = dv.HSRef
+        vt.ProcessPostDeviceValue("50")
+        Dim run As New EvACT_RUN_EVENT
+        run.run_event_ref = 1
+        run.Delay_Time = TimeSpan.FromSeconds(30)
+        Dim scr As New EvACT_SCRIPT
+        scr.ScriptFileOnly = "scripts/porch.vb"
+        scr.ScriptMethod = "Main"
+        Dim ev = EngineHarness.AddEvent("Porch at night", {t, dd}, {EngineHarness.DeviceAction(dv, "On"), run, scr})
+        ev.Triggers.Add(rec, -1)
+        Dim ev2 = EngineHarness.AddEvent("Porch above half", {vt}, {EngineHarness.DeviceAction(dv, "Off")})
+        Return ev
+    End Function
+
+    <Fact>
+    Public Sub JsonFilesAreReadBackOnTheNextStart()
+        Dim folder As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\Data\roundtrip.json")
+        Dim db As New JsonDatabase
+        Global_Vars2.HSDB = db
+        Assert.True(db.LoadConfig(folder, True))
+        Dim ev = MakeEvents()
+        Global_Vars2.EventManager.AddCounter(New clsCOUNTER("Doorbell"))
+        Global_Vars2.EventManager.CounterGet("Doorbell").mvarValue = 7
+        Dim tm As New clsTIMER("Sprinkler")
+        Global_Vars2.EventManager.AddTimer(tm)
+        Dim deviceCount As Integer = Global_Lists.DeviceListSL.Count
+        Dim eventNames As New List(Of String)
+        For Each e As EventClass In Global_Vars2.EventManager.GetEvents("All Groups", "All Types")
+            eventNames.Add(e.Name)
+        Next
+
+        Assert.True(AlvoTra.Database_Utils.SaveConfigDBReal("roundtrip.json", False, 0))
+        For Each f As String In {"devices.json", "events.json", "eventgroups.json", "counters.json", "timers.json"}
+            Assert.True(File.Exists(Path.Combine(folder, f)), f & " was not written")
+        Next
+
+        ' The next start: a new store reads the folder into emptied lists.
+        Global_Vars2.EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
+        Global_Vars2.EventManager.DBSetCounters(Nothing)
+        Global_Vars2.EventManager.DBSetTimers(Nothing)
+        Global_Lists.DeviceListSL.Clear()
+        Dim db2 As New JsonDatabase
+        Global_Vars2.HSDB = db2
+        db2.LoadConfig(folder, True)
+
+        Assert.Equal(deviceCount, Global_Lists.DeviceListSL.Count)
+        Dim names As New List(Of String)
+        For Each e As EventClass In Global_Vars2.EventManager.GetEvents("All Groups", "All Types")
+            names.Add(e.Name)
+        Next
+        Assert.Equal(eventNames.OrderBy(Function(s) s), names.OrderBy(Function(s) s))
+        Dim back = Global_Vars2.EventManager.GetEvent("Porch at night")
+        Assert.NotNull(back)
+        Assert.Equal("Tests", back.EvGroup.Group)
+        Dim trigs = back.Triggers.GetAll
+        Assert.Contains(trigs, Function(x) TypeOf x Is EvTrig_TIME AndAlso CType(x, EvTrig_TIME).ev_time.TimeOfDay = New TimeSpan(22, 15, 0))
+        Assert.Contains(trigs, Function(x) TypeOf x Is EvTrig_DATE_DAY AndAlso CType(x, EvTrig_DATE_DAY).GetDOW = Global_Enums.HSDAY.Weekends)
+        Assert.Contains(trigs, Function(x) TypeOf x Is EvTrig_RECURRING AndAlso CType(x, EvTrig_RECURRING).RecurringInterval = TimeSpan.FromMinutes(15))
+        Dim acts = back.Actions.GetAll
+        Assert.Contains(acts, Function(x) TypeOf x Is EvACT_DEVICE)
+        Assert.Contains(acts, Function(x) TypeOf x Is EvACT_RUN_EVENT AndAlso CType(x, EvACT_RUN_EVENT).Delay_Time = TimeSpan.FromSeconds(30))
+        Assert.Contains(acts, Function(x) TypeOf x Is EvACT_SCRIPT AndAlso CType(x, EvACT_SCRIPT).Script = "porch.vb(""Main"","""")")
+        Dim vt = CType(Global_Vars2.EventManager.GetEvent("Porch above half").Triggers.GetAll(0), EvTrig_DEVICE_VALUE)
+        Assert.Equal(50.0, vt.Value)
+        Assert.Equal(4, vt.TriggerSubType)
+        Assert.Equal(7.0, Global_Vars2.EventManager.CounterGet("Doorbell").Value)
+        Assert.True(Global_Vars2.EventManager.TimerExists("Sprinkler"))
+    End Sub
+
+    Private Shared Sub CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object)
+        Dim m As MethodInfo = target.GetType.GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+        Assert.True(CBool(m.Invoke(target, args)), name & " failed")
+    End Sub
+
+    <Fact>
+    Public Sub HsdConfigurationIsImported()
+        ' The tables the importer reads and writes, with its own record code filling them.
+        Dim file As String = Path.Combine(Global_Vars2.gExePath, "Data", "old.hsd")
+        Using conn As New SQLiteConnection
+            conn.ConnectionString = "Data Source=" & file & ";Version=3;"
+            conn.Open()
+            Using cmd As SQLiteCommand = conn.CreateCommand
+                cmd.CommandText =
+                    "CREATE TABLE [Control] ([ID] integer PRIMARY KEY, [database_version] integer);" &
+                    "INSERT INTO [Control] ([ID],[database_version]) VALUES (1,20130227);" &
+                    "CREATE TABLE [Devices] ([ref] integer PRIMARY KEY, [name] text, [location] text, [location2] text, [Last_Change] text, [devValue] real, [devString] text, [object_version] integer, [object_data] blob);" &
+                    "CREATE TABLE [Events] ([evref] integer PRIMARY KEY, [name] text, [group] text, [type] text, [object_version] real, [object_data] blob);" &
+                    "CREATE TABLE [EventGroups] ([GroupUCASE] text, [Group] text, [object_version] real, [object_data] blob);" &
+                    "CREATE TABLE [Counters] ([CounterNameUCASE] text, [CounterName] text, [object_version] real, [object_data] blob);" &
+                    "CREATE TABLE [Timers] ([TimerNameUCASE] text, [TimerName] text, [object_version] real, [object_data] blob);"
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Dim writer As New AlvoTra.AlvoTrabaseOld
+        writer.SetDB(file)
+        Dim dv = EngineHarness.AddDevice("Garage door")
+        CallPrivate(writer, "DeviceAdd", dv, Nothing)
+        Dim vt As New EvTrig_DEVICE_VALUE
+        vt.TriggerSubType = 8
+        vt.ev_trig_dvRef = dv.HSRef
+        Dim ev = EngineHarness.AddEvent("Garage moved", {vt}, {EngineHarness.DeviceAction(dv, "Off")})
+        CallPrivate(writer, "EventGroupAdd", ev.EvGroup)
+        CallPrivate(writer, "EventAdd", ev)
+        CallPrivate(writer, "CounterAdd", New clsCOUNTER("Garage opens"))
+        CallPrivate(writer, "TimerAdd", New clsTIMER("Garage open for"))
+
+        Global_Vars2.EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
+        Global_Lists.DeviceListSL.Clear()
+        Global_Vars.gConfigFilename = file
+        Dim db As New JsonDatabase
+        Global_Vars2.HSDB = db
+        Assert.True(db.LoadConfig(file, True), "the .hsd file was not imported")
+
+        Assert.NotNull(Global_Lists.DeviceListSL("K" & dv.HSRef.ToString))
+        Assert.Equal("Garage door", CType(Global_Lists.DeviceListSL("K" & dv.HSRef.ToString), DeviceClass).HSName)
+        Dim back = Global_Vars2.EventManager.GetEvent("Garage moved")
+        Assert.NotNull(back)
+        Assert.Equal("Tests", back.EvGroup.Group)
+        Dim t = Assert.IsType(Of EvTrig_DEVICE_VALUE)(back.Triggers.GetAll(0))
+        Assert.Equal(dv.HSRef, t.ev_trig_dvRef)
+        Assert.True(Global_Vars2.EventManager.CounterExists("Garage opens"))
+        Assert.True(Global_Vars2.EventManager.TimerExists("Garage open for"))
+        ' The import moves the configuration to a JSON store folder named after it.
+        Assert.EndsWith(".json", Global_Vars.gConfigFilename)
+    End Sub
+
+End Class

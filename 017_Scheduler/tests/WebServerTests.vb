@@ -1,0 +1,257 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports Xunit
+Imports Scheduler
+
+''' <summary>
+''' The core, started as the program starts it (SC_main.Init) in an application domain of its own
+''' (its own globals and its own Config\settings.ini), with its web server on 127.0.0.1 and a free
+''' port and a program folder of its own (the html pages beside it, the default user).
+''' </summary>
+Public Class CoreHost
+    Inherits MarshalByRefObject
+
+    Private sc As SC_main
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    Public Sub Start(ByVal exePath As String)
+        Global_Vars.gServerAddressBind = "127.0.0.1"
+        sc = New SC_main
+        sc.SetPath(exePath)
+        sc.SetEXEVersion("4.0.0.0")
+        sc.Init()
+    End Sub
+
+    Public Sub StopServer()
+        If sc IsNot Nothing Then sc.StopWebServer()
+    End Sub
+
+    Public Function DeviceValue(ByVal ref As Integer) As Double
+        Return Global_Vars.hsiface.DeviceValueEx(ref)
+    End Function
+
+    ''' <summary>The first feature of a device (the device itself when it has none).</summary>
+    Public Function FeatureOf(ByVal ref As Integer) As Integer
+        Dim dv As Classes.DeviceClass = Global_Utils.GetDeviceByRef(ref)
+        If dv IsNot Nothing AndAlso dv.HSAssociatedDevices IsNot Nothing AndAlso dv.HSAssociatedDevices.Length > 0 Then Return dv.HSAssociatedDevices(0)
+        Return ref
+    End Function
+
+    Public Function EventName(ByVal ref As Integer) As String
+        Dim ev As Classes.EventClass = Global_Vars2.EventManager.GetEvent(ref)
+        If ev Is Nothing Then Return Nothing
+        Return ev.Name
+    End Function
+End Class
+
+Public Class WebServerFixture
+    Implements IDisposable
+
+    Public ReadOnly Port As Integer
+    Public ReadOnly Folder As String
+    Public ReadOnly Host As CoreHost
+    Private ReadOnly Domain As AppDomain
+
+    Public Sub New()
+        Folder = Path.Combine(Path.GetTempPath(), "webserver_tests_" & Guid.NewGuid.ToString("N"))
+        Dim bin As String = Path.Combine(Folder, "bin")
+        Directory.CreateDirectory(Path.Combine(bin, "Config"))
+        For Each f As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            Dim ext As String = Path.GetExtension(f).ToLower
+            If (ext = ".dll" OrElse ext = ".pdb" OrElse ext = ".config") AndAlso Not Path.GetFileName(f).Contains("\") Then
+                File.Copy(f, Path.Combine(bin, Path.GetFileName(f)))
+            End If
+        Next
+        CopyTree(HtmlTree(), Path.Combine(Folder, "html"))
+        ' a file of the program folder that requests for the html folder must not reach
+        File.WriteAllText(Path.Combine(Folder, "outside.css"), "not-for-the-web")
+
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Port = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        File.WriteAllText(Path.Combine(bin, "Config", "settings.ini"),
+                          "[Settings]" & vbCrLf & "gWebSvrPort=" & Port.ToString & vbCrLf & "gServerAddressBind=127.0.0.1" & vbCrLf &
+                          "gNoPW192=False" & vbCrLf & "gLaunchWebStartup=False" & vbCrLf & "DisableSplash=True" & vbCrLf)
+
+        Domain = AppDomain.CreateDomain("core", Nothing, New AppDomainSetup With {.ApplicationBase = bin & Path.DirectorySeparatorChar})
+        Host = CType(Domain.CreateInstanceAndUnwrap(GetType(CoreHost).Assembly.FullName, GetType(CoreHost).FullName), CoreHost)
+        Host.Start(Folder)
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        Do Until Answers() OrElse sw.Elapsed.TotalSeconds > 120
+            Threading.Thread.Sleep(250)
+        Loop
+    End Sub
+
+    ''' <summary>The html tree of the program (beside the tests' output, or 017_Scheduler/html).</summary>
+    Private Shared Function HtmlTree() As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Do While d IsNot Nothing
+            If File.Exists(Path.Combine(d, "html", "devices.html")) Then Return Path.Combine(d, "html")
+            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Throw New DirectoryNotFoundException("html tree")
+    End Function
+
+    Private Shared Sub CopyTree(ByVal src As String, ByVal dst As String)
+        Directory.CreateDirectory(dst)
+        For Each f As String In Directory.GetFiles(src)
+            File.Copy(f, Path.Combine(dst, Path.GetFileName(f)))
+        Next
+        For Each d As String In Directory.GetDirectories(src)
+            CopyTree(d, Path.Combine(dst, Path.GetFileName(d)))
+        Next
+    End Sub
+
+    Private Function Answers() As Boolean
+        Try
+            Using c As New TcpClient
+                c.Connect(IPAddress.Loopback, Port)
+                Return True
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>A request to the server: the status code, the content type and the body.</summary>
+    Public Function Request(ByVal method As String, ByVal page As String, Optional ByVal user As String = "default",
+                            Optional ByVal password As String = "default", Optional ByVal form As String = Nothing) As (Status As Integer, Type As String, Body As String)
+        Dim r As HttpWebRequest = CType(WebRequest.Create("http://127.0.0.1:" & Port.ToString & page), HttpWebRequest)
+        r.Method = method
+        r.KeepAlive = False
+        r.Timeout = 60000
+        r.ReadWriteTimeout = 60000
+        If user IsNot Nothing Then r.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(user & ":" & password)))
+        If form IsNot Nothing Then
+            Dim b() As Byte = Encoding.UTF8.GetBytes(form)
+            r.ContentType = "application/x-www-form-urlencoded"
+            r.ContentLength = b.Length
+            Using s As Stream = r.GetRequestStream
+                s.Write(b, 0, b.Length)
+            End Using
+        End If
+        Dim resp As HttpWebResponse
+        Try
+            resp = CType(r.GetResponse, HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resp = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using resp
+            Using rd As New StreamReader(resp.GetResponseStream)
+                Return (CInt(resp.StatusCode), resp.ContentType, rd.ReadToEnd)
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>The raw answer to a GET whose path the client sends as it is (e.g. with "..").</summary>
+    Public Function RawGet(ByVal page As String) As String
+        Using c As New TcpClient
+            c.Connect(IPAddress.Loopback, Port)
+            c.ReceiveTimeout = 60000
+            Dim s As NetworkStream = c.GetStream
+            Dim req() As Byte = Encoding.ASCII.GetBytes("GET " & page & " HTTP/1.0" & vbCrLf & "Host: 127.0.0.1" & vbCrLf &
+                                                       "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("default:default")) & vbCrLf & vbCrLf)
+            s.Write(req, 0, req.Length)
+            Using rd As New StreamReader(s)
+                Return rd.ReadToEnd
+            End Using
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Host.StopServer()
+        Catch ex As Exception
+        End Try
+        Try
+            AppDomain.Unload(Domain)
+        Catch ex As Exception
+        End Try
+        Try
+            Directory.Delete(Folder, True)
+        Catch ex As Exception
+        End Try
+    End Sub
+End Class
+
+''' <summary>
+''' The core's web server on 127.0.0.1: logins, the licence gate in front of the pages (no licence
+''' is found here), static files, and the page posts that create and control a device and create
+''' an event.
+''' </summary>
+Public Class WebServerTests
+    Implements IClassFixture(Of WebServerFixture)
+
+    Private ReadOnly F As WebServerFixture
+
+    Public Sub New(ByVal fixture As WebServerFixture)
+        F = fixture
+    End Sub
+
+    <Fact>
+    Public Sub LoginsAreCheckedAndAWrongPasswordIsRefused()
+        Dim ok = F.Request("GET", "/about")
+        Assert.Equal(200, ok.Status)
+        Assert.Contains("About", ok.Body)
+        Assert.Equal(401, F.Request("GET", "/about", "default", "wrong").Status)
+        Assert.Equal(401, F.Request("GET", "/about", Nothing).Status)
+        Assert.Equal(401, F.Request("POST", "/devices.html", "default", "wrong", "action=update_status").Status)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutALicenceThePagesLeadToTheRegistrationPage()
+        For Each page As String In {"/devices.html", "/events.html", "/log.html", "/timerscounters.html", "/energy.html",
+                                    "/deviceutility", "/Events", "/files", "/json?request=getstatus"}
+            Dim r = F.Request("GET", page)
+            Assert.Equal(200, r.Status)
+            Assert.True(r.Body.Contains("URL=/register.html"), page & " answered: " & r.Body)
+        Next
+        Dim reg = F.Request("GET", "/register.html")
+        Assert.Equal(200, reg.Status)
+        Assert.Contains("<title>Registration</title>", reg.Body)
+        Assert.Contains("""Registration"":""REGISTER_REQUIRED""", F.Request("GET", "/json?request=register").Body)
+    End Sub
+
+    <Fact>
+    Public Sub StaticFilesAreServedFromTheHtmlFolderOnly()
+        Dim css = F.Request("GET", "/css/site.css")
+        Assert.Equal(200, css.Status)
+        Assert.StartsWith("text/css", css.Type)
+        Dim js = F.Request("GET", "/js/site.js")
+        Assert.Equal(200, js.Status)
+        Assert.Contains("hsPage", js.Body)
+        Dim outside As String = F.RawGet("/../outside.css")
+        Assert.DoesNotContain(" 200 ", outside.Split(CChar(vbLf))(0))
+        Assert.DoesNotContain("not-for-the-web", outside)
+        Assert.NotEqual(200, F.Request("GET", "/css/missing.css").Status)
+    End Sub
+
+    <Fact>
+    Public Sub ADeviceIsCreatedAndControlledThroughTheDevicesPage()
+        Dim created = F.Request("POST", "/devices.html", form:="action=new_device&device_type=virtual&virtual_device_name=Lamp")
+        Assert.Equal(200, created.Status)
+        Dim m = RegularExpressions.Regex.Match(created.Body, "devices\.html\?ref=(\d+)")
+        Assert.True(m.Success, created.Body)
+        Dim feature As Integer = F.Host.FeatureOf(CInt(m.Groups(1).Value))
+        Assert.Equal(200, F.Request("POST", "/devices.html", form:="action=control&ref=" & feature.ToString & "&value=100").Status)
+        Assert.Equal(100.0, F.Host.DeviceValue(feature))
+        Assert.Equal(200, F.Request("POST", "/devices.html", form:="action=control&ref=" & feature.ToString & "&value=0").Status)
+        Assert.Equal(0.0, F.Host.DeviceValue(feature))
+    End Sub
+
+    <Fact>
+    Public Sub AnEventIsCreatedThroughTheEventsPage()
+        Dim created = F.Request("POST", "/events.html", form:="action=new_event&groupid=-1&eventname=Porch%20light")
+        Assert.Equal(200, created.Status)
+        Dim m = RegularExpressions.Regex.Match(created.Body, "events\.html\?ref=(\d+)")
+        Assert.True(m.Success, created.Body)
+        Assert.Equal("Porch light", F.Host.EventName(CInt(m.Groups(1).Value)))
+    End Sub
+
+End Class

@@ -1,0 +1,211 @@
+Imports System.Net
+Imports Xunit
+Imports Scheduler
+Imports Scheduler.Classes
+Imports ZWaveController
+
+''' <summary>
+''' The core's Z-Wave code against the controller stand-in (stubs/ZWaveController) on a loopback
+''' port, configured as the program's "Ethernet" interface: the controller and its nodes are read
+''' into devices, a device set from the core sends SEND_DATA to its node and takes the value, a
+''' node's report changes its device, and the thermostat functions list the thermostat node.
+''' </summary>
+Public Class ZWaveFixture
+    Implements IDisposable
+
+    Public ReadOnly Controller As SerialApiController
+    Public ReadOnly InitResult As String
+
+    Public Sub New()
+        Controller = New SerialApiController
+        Dim port As Integer = Controller.Start(IPAddress.Loopback, 0)
+        Global_Vars.gSelectedZwaveInterface = "Ethernet"
+        Global_Vars.gZwaveIPAddress = "127.0.0.1"
+        Global_Vars.gZwaveEthernetPort = port
+        ' The classes the start-up creates before the Z-Wave interface (SC_main.StartUp_CreateClasses_1).
+        ' (Other tests of this assembly may have made them already; they are shared.)
+        If String.IsNullOrEmpty(Global_Vars2.gExePath) Then
+            Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "zwave_tests_" & Guid.NewGuid.ToString("N"))
+            IO.Directory.CreateDirectory(IO.Path.Combine(folder, "Config"))
+            Global_Vars2.gExePath = folder
+        End If
+        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication()
+        If Global_Vars2.gHSPI Is Nothing Then Global_Vars2.gHSPI = New clsHSPI
+        Global_Vars.gZwave = New clsZwave
+        InitResult = Global_Vars.gZwave.Init(False)
+        ' The node sync runs on its own thread; the devices of nodes 2 to 5 appear when it is done.
+        WaitFor(Function() DeviceOfNode(2) IsNot Nothing AndAlso DeviceOfNode(3) IsNot Nothing AndAlso
+                           DeviceOfNode(4) IsNot Nothing AndAlso DeviceOfNode(5) IsNot Nothing AndAlso
+                           Not Global_Vars.gZwave.SyncingNodes, 120)
+        ' The levels the sync read are applied once it is done (Set_New_Level_Proc holds them).
+        Threading.Thread.Sleep(5000)
+    End Sub
+
+    Public Shared Function DeviceOfNode(ByVal node As Integer) As DeviceClass
+        Return ZWave_Utils.Find_First_Device_Using_ZWave_NodeID(node)
+    End Function
+
+    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        Do
+            Try
+                If condition() Then Return True
+            Catch ex As Exception
+            End Try
+            Threading.Thread.Sleep(100)
+        Loop While sw.Elapsed.TotalSeconds < seconds
+        Return condition()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Global_Vars.gZwave.ShutDown_ZWave()
+        Catch ex As Exception
+        End Try
+        Controller.Stop()
+    End Sub
+
+End Class
+
+<CollectionDefinition("Z-Wave")>
+Public Class ZWaveCollection
+    Implements ICollectionFixture(Of ZWaveFixture)
+End Class
+
+<Collection("Z-Wave")>
+Public Class ZWaveTests
+
+    Private ReadOnly F As ZWaveFixture
+
+    Public Sub New(ByVal fixture As ZWaveFixture)
+        F = fixture
+    End Sub
+
+    <Fact>
+    Public Sub TheControllerAndItsNodesAreReadIntoDevices()
+        Assert.Equal("", F.InitResult)
+        Assert.True(Global_Vars.gZwaveInitialized, "the interface did not come up")
+        Dim api As ZwaveAPI = Global_Vars.gZwave.zwave1
+        Assert.Equal(1, api.NodeID)
+        Assert.Equal(5, api.SerialAPIVersion)
+        Assert.Equal(New Byte() {&HC0, &HFF, &HEE, &H1}, api.HomeIDRaw)
+        For Each node As Integer In {1, 2, 3, 4, 5}
+            Assert.True(api.ZWNodes(node).Exists, "node " & node.ToString & " is not in the node list")
+        Next
+        ' Every node but the controller itself has its device, marked as a Z-Wave node device.
+        Assert.Null(ZWaveFixture.DeviceOfNode(1))
+        For Each node As Integer In {2, 3, 4, 5}
+            Dim dv As DeviceClass = ZWaveFixture.DeviceOfNode(node)
+            Assert.True(dv IsNot Nothing, "no device for node " & node.ToString)
+            Assert.NotEqual(0UI, dv.Misc And 4096UI)
+            Assert.False(String.IsNullOrEmpty(dv.hc & dv.dc), "the device of node " & node.ToString & " has no code")
+        Next
+        Assert.Equal(ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_THERMOSTAT, ZWaveFixture.DeviceOfNode(4).zwave_nodetype)
+        Assert.True(ZWaveFixture.DeviceOfNode(3).ZWave_CheckClass(Zensys.ZWave.CommandClasses.Types.SWITCH_MULTILEVEL))
+        ' The temperature sensor's device knows its sensor type from the node's first report.
+        Assert.Equal(CInt(ZW_Constants.ZW_Multilevel_Sensor_Type.Air_Temperature), ZWaveFixture.DeviceOfNode(5).ZWave_SensorType)
+    End Sub
+
+    <Fact>
+    Public Sub SettingANodesDeviceSendsSendDataAndTheDeviceTakesTheValue()
+        Dim dv As DeviceClass = ZWaveFixture.DeviceOfNode(3)
+        Assert.NotNull(dv)
+        Dim before As Integer = F.Controller.SentToNodes.Length
+        ' Dim to 40 %, as the device page and the events send it through the executive.
+        ExecCommand.ExecWait(dv, dv.hc, dv.dc, 4, 40)
+        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.SentToNodes.Skip(before).Any(Function(s) s.StartsWith("3: 26 01 28") OrElse s.StartsWith("3: 20 01 28")), 30),
+                    "no SEND_DATA with the level went to node 3: " & String.Join(" | ", F.Controller.SentToNodes))
+        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(3).Level = 40, 10), "the node did not take the level")
+        Assert.True(ZWaveFixture.WaitFor(Function() dv.HSdevValue = 40, 30), "the device value is " & dv.HSdevValue.ToString)
+        Assert.Equal(4, Global_Utils.GetDeviceStatus(dv.hc, dv.dc))
+        ' On and off of the switch: SWITCH_BINARY_SET FF / 00, the device at 100 (on) and 0 (off).
+        Dim sw As DeviceClass = ZWaveFixture.DeviceOfNode(2)
+        ExecCommand.ExecWait(sw, sw.hc, sw.dc, 2)
+        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(2).Level = 255, 30), "the switch was not turned on: " & String.Join(" | ", F.Controller.SentToNodes))
+        Assert.True(ZWaveFixture.WaitFor(Function() sw.HSdevValue = 100, 30), "the switch device value is " & sw.HSdevValue.ToString)
+        Assert.Equal(2, Global_Utils.GetDeviceStatus(sw.hc, sw.dc))
+        ExecCommand.ExecWait(sw, sw.hc, sw.dc, 3)
+        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(2).Level = 0, 30), "the switch was not turned off")
+        Assert.True(ZWaveFixture.WaitFor(Function() sw.HSdevValue = 0, 30), "the switch device value is " & sw.HSdevValue.ToString)
+        Assert.Equal(3, Global_Utils.GetDeviceStatus(sw.hc, sw.dc))
+    End Sub
+
+    <Fact>
+    Public Sub AReportOfTheNodeChangesTheDeviceValue()
+        Dim dv As DeviceClass = ZWaveFixture.DeviceOfNode(2)
+        Assert.NotNull(dv)
+        ' The switch is turned on at the wall: it reports 255.
+        Assert.True(F.Controller.ReportLevel(2, 255))
+        Assert.True(ZWaveFixture.WaitFor(Function() dv.HSdevValue <> 0, 30), "the device value stayed " & dv.HSdevValue.ToString)
+        Assert.Equal(2, Global_Utils.GetDeviceStatus(dv.hc, dv.dc))
+        Assert.True(F.Controller.ReportLevel(2, 0))
+        Assert.True(ZWaveFixture.WaitFor(Function() dv.HSdevValue = 0, 30), "the device value stayed " & dv.HSdevValue.ToString)
+        Assert.Equal(3, Global_Utils.GetDeviceStatus(dv.hc, dv.dc))
+        ' The dimmer is dimmed at the wall to 70 %.
+        Dim dm As DeviceClass = ZWaveFixture.DeviceOfNode(3)
+        Assert.True(F.Controller.ReportLevel(3, 70))
+        Assert.True(ZWaveFixture.WaitFor(Function() dm.HSdevValue = 70, 30), "the dimmer device value is " & dm.HSdevValue.ToString)
+        Assert.Equal(4, Global_Utils.GetDeviceStatus(dm.hc, dm.dc))
+        ' The sensor reports 72.5 F; the device shows it in the program's scale.
+        Dim sn As DeviceClass = ZWaveFixture.DeviceOfNode(5)
+        Dim expected As String = If(Global_Vars.gGlobalTempScaleF, "72.5", "22.5")
+        Assert.True(F.Controller.ReportLevel(5, 725))
+        Assert.True(ZWaveFixture.WaitFor(Function() If(sn.HSdevString, "").Contains(expected), 30), "the sensor device shows " & sn.HSdevString)
+    End Sub
+
+    <Fact>
+    Public Sub ADelayedDeviceActionOfASceneButtonBecomesAnEventOfTheEngine()
+        ' What a scene controller button's manual scene makes for a node with a delay: a one-off
+        ' event that dims the device to 30 % in five minutes, deleted after it ran.
+        Dim dm As DeviceClass = ZWaveFixture.DeviceOfNode(3)
+        Dim at As Date = Now.AddMinutes(5)
+        Dim e As New ZWaveEvent
+        e.evref = Global_Utils.GenEvRef()
+        e.ev_abs_time = trigger_type_values.TYPE_TIME
+        e.ev_time = CDate(Format(at, "T"))
+        e.ev_date = FormatDateTime(at, DateFormat.ShortDate)
+        e.misc = 16
+        e.misc2 = 16
+        Dim a As New EventActionClass
+        a.action_type = action_type_value.ACTION_DEVICE
+        a.device_refs = dm.Ref.ToString
+        a.device_command = 4
+        a.device_dimto = device_dimto_value.DIMTO_ABSOLUTE
+        a.device_dimval = 30
+        e.actions.Add(a)
+        e.group = "Delayed Actions"
+        e.Name = Global_Utils.MakeNameUnique(dm.Name & " (delayed action)")
+        Dim ev As EventClass = e.Add()
+        Try
+            Assert.Same(ev, Global_Vars2.EventManager.GetEvent(ev.evRef))
+            Assert.True(ev.MiscCheck(evMISC.DELAYED_ACTION))
+            Assert.True(ev.MiscCheck(evMISC.DEL_AFTER_TRIG))
+            Assert.Equal("Delayed Actions", ev.EvGroup.Group)
+            Dim back As New ZWaveEvent(ev)
+            Assert.Equal(CInt(trigger_type_values.TYPE_TIME), back.ev_abs_time)
+            Assert.Equal(Format(at, "T"), Format(back.ev_time, "T"))
+            Assert.Equal(1, back.actions.Count)
+            Dim ba As EventActionClass = CType(back.actions(1), EventActionClass)
+            Assert.Equal(dm.Ref.ToString, ba.device_refs)
+            Assert.Equal(4, ba.device_command)
+            Assert.Equal(30, ba.device_dimval)
+        Finally
+            Global_Vars2.EventManager.RemoveEvent(ev.evRef)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheThermostatFunctionsListTheThermostatNode()
+        Assert.True(ZWaveFixture.WaitFor(Function() Global_Vars.ThermPlug IsNot Nothing, 60), "the thermostat functions were not started")
+        Dim tp As HSPI_ZWAVETHERM.HSPI = Global_Vars.ThermPlug
+        Assert.True(ZWaveFixture.WaitFor(Function() tp.NThermostats >= 1, 60), "no thermostat in the thermostat functions")
+        Dim n As Integer = tp.GetThermByAddress(4)
+        Assert.True(n >= 1, "node 4 is not among the thermostats")
+        Assert.Equal("4", tp.ThermAddress(n))
+        ' The status page (ZWStat_status) shows one form per thermostat, headed by its name.
+        Dim page As String = HSPI_ZWAVETHERM.ZWTherm_Util.sp.GenPage("ZWStat_status")
+        Assert.Contains("Therm" & n.ToString, page)
+        Assert.Contains(tp.ThermName(n), page)
+    End Sub
+
+End Class
