@@ -459,14 +459,14 @@ Partial Public Class Chart01
         'Delete any older charts that are in the cache
         Dim Cs As String()
         Dim C As String
-        Cs = System.IO.Directory.GetFiles("html\tenHsEcm12xx\", "Chart*.png")
+        Cs = System.IO.Directory.GetFiles(Server.MapPath("~/tenHsEcm12xx/"), "chart*.png")
         For Each C In Cs
             System.IO.File.Delete(C)
         Next
 
         'Draw the chart and save it with a random filename
         ImageIndex = rand.Next
-        Pane.GetImage.Save("html\tenHsEcm12xx\chart" & ImageIndex.ToString & ".png", System.Drawing.Imaging.ImageFormat.Png)
+        Pane.GetImage.Save(Server.MapPath("~/tenHsEcm12xx/chart" & ImageIndex.ToString & ".png"), System.Drawing.Imaging.ImageFormat.Png)
         Image1.ImageUrl = "/tenHsEcm12xx/chart" & ImageIndex.ToString & ".png"
 
         If CDbl(thePlugin.GetSetting("General", "SavePoints")) = 1 Then

@@ -80,9 +80,9 @@ Public Class Service1
             Exit Sub
         End If
         gSC_main = New SC_main
-        ' BaseDirectory ends with a separator, so GetDirectoryName yields the folder itself, e.g.
-        ' "C:\App\" gives "C:\App".
-        sPath = System.IO.Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+        ' The program folder without a trailing separator, e.g. "C:\App\" gives "C:\App" (mono-service gives
+        ' BaseDirectory without the separator, so GetDirectoryName would give the parent folder).
+        sPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar)
         gSC_main.SetPath(sPath)
         sVersion = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileMajorPart & "." & _
          FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileMinorPart & "." & _

@@ -3,6 +3,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Runtime.Remoting
 Imports System.Runtime.Remoting.Channels
+Imports System.Runtime.Remoting.Messaging
 Imports System.Threading
 Imports Belikov.GenuineChannels.GenuineTcp
 Imports Xunit
@@ -11,8 +12,10 @@ Imports Scheduler.Classes
 Imports HomeSeerAPI
 
 ''' <summary>
-''' The client library against a core run in this process, published on the remoting port as
-''' StartClientRemoting publishes it (gtcp, port 8737, hs_server.rem).
+''' The client library against a core run in this process, published as StartClientRemoting
+''' publishes it (gtcp, hs_server.rem). The library always calls the fixed remoting port (8737),
+''' which a running program may hold; here its calls for that port go to the free port that the test
+''' core listens on.
 ''' </summary>
 Public Class ClientTests
 
@@ -46,14 +49,13 @@ Public Class ClientTests
     <Fact>
     Public Sub ConnectsReadsADeviceReceivesItsEventAndRefusesAWrongPassword()
         Dim dv As DeviceClass = StartCore()
-        Dim server As GenuineTcpChannel = PublishCore()
+        Dim port As Integer = FreePort()
+        Dim server As GenuineTcpChannel = PublishCore(port)
+        Dim redirect As New PortRedirect(port)
+        ChannelServices.RegisterChannel(redirect, False)
         Dim client As New VelnoFen.application
         Try
             client.SetHost("127.0.0.1")
-
-            Assert.Contains("Not Authorized", client.Connect(USER, "wrong"))
-            Assert.Null(client.GetHSRef)
-            client.Disconnect()
 
             Assert.Equal("", client.Connect(USER, PASSWORD))
             Dim hs As hsapplication = client.GetHSRef
@@ -66,9 +68,16 @@ Public Class ClientTests
             hs.SetDeviceValueByRef(dv.HSRef, 100, True)
             Assert.Equal(100.0, hs.DeviceValueEx(dv.HSRef))
             Assert.True(WaitFor(Function() sink.HasValueChange(dv.HSRef), 15), "the value change did not reach the registered object")
+
+            client.Disconnect()
+            Assert.Null(client.GetHSRef)
+
+            Assert.Contains("Not Authorized", client.Connect(USER, "wrong"))
+            Assert.Null(client.GetHSRef)
         Finally
             client.Disconnect()
             RemotingServices.Disconnect(Global_Vars.hsiface)
+            ChannelServices.UnregisterChannel(redirect)
             ChannelServices.UnregisterChannel(server)
         End Try
     End Sub
@@ -108,23 +117,68 @@ Public Class ClientTests
     End Function
 
     ''' <summary>
-    ''' Publishes the core's API object on the remoting port (waiting while another program holds
-    ''' the port).
+    ''' Publishes the core's API object as StartClientRemoting does, on the given loopback port.
     ''' </summary>
-    Private Shared Function PublishCore() As GenuineTcpChannel
-        Dim props As New Hashtable From {{"port", REMOTE_PORT}, {"name", "remote"}, {"priority", 100}, {"bindTo", "127.0.0.1"}}
-        Dim server As GenuineTcpChannel = Nothing
-        Dim until As Date = Now.AddMinutes(3)
-        Do
-            Try
-                server = New GenuineTcpChannel(props, Nothing, Nothing)
-            Catch ex As Exception When Now < until
-                Thread.Sleep(1000)
-            End Try
-        Loop While server Is Nothing
+    Private Shared Function PublishCore(ByVal port As Integer) As GenuineTcpChannel
+        Dim props As New Hashtable From {{"port", port}, {"name", "remote"}, {"priority", 100}, {"bindTo", "127.0.0.1"}}
+        Dim server As New GenuineTcpChannel(props, Nothing, Nothing)
         ChannelServices.RegisterChannel(server, False)
         RemotingServices.Marshal(Global_Vars.hsiface, "hs_server.rem")
         Return server
+    End Function
+
+    ''' <summary>
+    ''' Sends what the library addresses to the fixed remoting port (gtcp://127.0.0.1:8737/...) to
+    ''' the test core's port, through the library's own channel ("gtcp"), so that its calls still
+    ''' carry its address for the core's callbacks. Consulted before every other channel.
+    ''' </summary>
+    Private NotInheritable Class PortRedirect
+        Implements IChannelSender
+
+        Private ReadOnly _from As String
+        Private ReadOnly _to As String
+
+        Public Sub New(ByVal port As Integer)
+            _from = "gtcp://127.0.0.1:" & REMOTE_PORT & "/"
+            _to = "gtcp://127.0.0.1:" & port & "/"
+        End Sub
+
+        Public ReadOnly Property ChannelName As String Implements IChannel.ChannelName
+            Get
+                Return "test redirect"
+            End Get
+        End Property
+
+        Public ReadOnly Property ChannelPriority As Integer Implements IChannel.ChannelPriority
+            Get
+                Return 1000
+            End Get
+        End Property
+
+        Public Function Parse(ByVal url As String, ByRef objectURI As String) As String Implements IChannel.Parse
+            objectURI = Nothing
+            Return Nothing
+        End Function
+
+        Public Function CreateMessageSink(ByVal url As String, ByVal remoteChannelData As Object, ByRef objectURI As String) As IMessageSink Implements IChannelSender.CreateMessageSink
+            objectURI = Nothing
+            If url Is Nothing OrElse Not url.StartsWith(_from, StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            For Each ch As IChannel In ChannelServices.RegisteredChannels
+                Dim library As GenuineTcpChannel = TryCast(ch, GenuineTcpChannel)
+                If library IsNot Nothing AndAlso library.ChannelName = "gtcp" Then
+                    Return library.CreateMessageSink(_to & url.Substring(_from.Length), Nothing, objectURI)
+                End If
+            Next
+            Return Nothing
+        End Function
+    End Class
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return port
     End Function
 
     Private Shared Function WaitFor(ByVal test As Func(Of Boolean), ByVal seconds As Integer) As Boolean

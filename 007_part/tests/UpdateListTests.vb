@@ -34,32 +34,38 @@ Public Class UpdateListTests
         probe.Start()
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Dim settings As String = Path.Combine(Bin, "Config", "settings.ini")
+        ' the settings file where the program reads it (Config beside the folder of the application base)
+        Dim settings As String = Path.Combine(Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory), "Config", "settings.ini")
         Directory.CreateDirectory(Path.GetDirectoryName(settings))
         File.WriteAllText(settings, "[Settings]" & vbCrLf & "updatesserver=http://127.0.0.1:" & port.ToString & vbCrLf)
 
-        Using server As New UpdateServer.UpdateServer(Path.Combine(root, "server"), port)
-            server.Start()
-            Module1.hs = New Scheduler.hsapplication
-            Module1.LastUpdatesFileLines = New String() {"Updates File,2.0,,notices of yesterday,icons 1"}
+        Try
+            Using server As New UpdateServer.UpdateServer(Path.Combine(root, "server"), port)
+                server.Start()
+                Module1.hs = New Scheduler.hsapplication
+                Module1.LastUpdatesFileLines = New String() {"Updates File,2.0,,notices of yesterday,icons 1"}
+                ' (the list is asked of the stand-in only; never of the server the code names)
+                Assert.Equal(server.Url, Module1.hs.GetINISetting("Settings", "updatesserver", ""))
 
-            Assert.Equal("", Module1.GetUpdatesFile(save))
+                Assert.Equal("", Module1.GetUpdatesFile(save))
 
-            Assert.Contains("GET /updates2/updater.txt", server.Requests)
-            Assert.Equal(list, File.ReadAllText(Path.Combine(save, "updater.txt")))
-            Module1.UpdatesFileLines = Split(File.ReadAllText(Path.Combine(save, "updater.txt")).TrimEnd(), vbCrLf)
-            Assert.True(Module1.NeedNewNotices())
-            Assert.False(Module1.NeedNewDescriptions())
+                Assert.Contains("GET /updates2/updater.txt", server.Requests)
+                Assert.Equal(list, File.ReadAllText(Path.Combine(save, "updater.txt")))
+                Module1.UpdatesFileLines = Split(File.ReadAllText(Path.Combine(save, "updater.txt")).TrimEnd(), vbCrLf)
+                Assert.True(Module1.NeedNewNotices())
+                Assert.False(Module1.NeedNewDescriptions())
 
-            Dim needed As New List(Of String)
-            For Each line As String In Module1.UpdatesFileLines.Skip(1)
-                Dim part As String() = Split(line, ",")
-                If Module1.OlderVersion(Module1.GetFileVersion(Path.Combine(Bin, part(Module1.PART_FNAME))), part(Module1.PART_VER)) Then needed.Add(part(Module1.PART_NAME))
-            Next
-            Assert.Equal(New String() {"Zip library"}, needed.ToArray)
-        End Using
-        File.Delete(settings)
-        Directory.Delete(root, True)
+                Dim needed As New List(Of String)
+                For Each line As String In Module1.UpdatesFileLines.Skip(1)
+                    Dim part As String() = Split(line, ",")
+                    If Module1.OlderVersion(Module1.GetFileVersion(Path.Combine(Bin, part(Module1.PART_FNAME))), part(Module1.PART_VER)) Then needed.Add(part(Module1.PART_NAME))
+                Next
+                Assert.Equal(New String() {"Zip library"}, needed.ToArray)
+            End Using
+        Finally
+            File.Delete(settings)
+            Directory.Delete(root, True)
+        End Try
     End Sub
 
 End Class

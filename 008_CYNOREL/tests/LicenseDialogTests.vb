@@ -20,7 +20,7 @@ Public Class LicenseDialogTests
         Public ReadOnly Server As New LicenseServer.LicenseServer(FreePort())
         Public Sub New()
             Server.Start()
-            Dim dir As String = Path.Combine(Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory), "Config")
+            Dim dir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar), "Config")
             Directory.CreateDirectory(dir)
             File.WriteAllText(Path.Combine(dir, "settings.ini"), "[Settings]" & vbCrLf & "gLicenseServer=" & Server.Url & vbCrLf)
         End Sub

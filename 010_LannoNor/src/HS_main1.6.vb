@@ -350,7 +350,7 @@ Partial Public NotInheritable Class HS_main1
 
 
     ''' <summary>
-    ''' A running HS2SENTRY process is killed first and the method returns. The sentry service is
+    ''' The running HS2SENTRY process that this program's core started is killed first and the method returns. The sentry service is
     ''' stopped only when no such process was found.
     ''' </summary>
     Public Sub KillSentry()
@@ -362,6 +362,12 @@ Partial Public NotInheritable Class HS_main1
         myProcesses = Process.GetProcesses()
 
         Dim cServices() As System.ServiceProcess.ServiceController
+        ' The Sentry is found by the process ID the core recorded when it started it, so no other program's process is ended.
+        Dim sentryID As Integer = 0
+        Try
+            sentryID = gSC_main.SentryProcessID
+        Catch ex As Exception
+        End Try
 
 
 
@@ -370,7 +376,7 @@ Partial Public NotInheritable Class HS_main1
                 ' Some processes refuse access to their details. The error is caught so the scan
                 ' goes on to the next process.
                 Try
-                    If myProcesses(i).ProcessName.Trim.ToUpper = "HS2SENTRY" Then
+                    If sentryID <> 0 AndAlso myProcesses(i).Id = sentryID Then
                         myProcesses(i).Kill()
                         Exit Sub
                     End If

@@ -157,7 +157,7 @@ Public Class Form1
         End If
 
         ' HS2Sentry is killed outright rather than waited for like the other programs.
-        If IsRunning("HS2Sentry") Then KillProcess("HS2Sentry")
+        If IsRunning("HS2Sentry") And File.Exists(HSPath & "\HS2Sentry.exe") Then KillProcess("HS2Sentry")
 
         Label1.Text = "Waiting for BravoBex and Speaker to shut down..."
         Me.Refresh()

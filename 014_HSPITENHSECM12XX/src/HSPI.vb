@@ -1335,7 +1335,7 @@ Imports System.Net
     Public Sub ShutdownIO()
         EcmReceiver.ShutDown()
         Try
-            hs.UnRegisterHelpLinks(IFACE_NAME)
+            hs.UnRegisterHelpLinks(IFACE_NAME, "")
             hs.RegisterHelpLink("http://www.ecm-plugin.example/help/tenHsEcm12xx", "tenHsEcm12xx Help", IFACE_NAME, 0)
         Catch ex As Exception
 

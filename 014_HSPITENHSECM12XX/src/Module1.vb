@@ -191,7 +191,7 @@ Module Module1
                     Device = dv.GetNext
                     ' Entries that come back as Nothing are skipped.
                     If Device Is Nothing = False Then
-                        If Trim(Device.interface) = IFACE_NAME Then
+                        If Trim(Device.Interface(hs)) = IFACE_NAME Then
                             sBaseCode = Device.hc
                             ' The key test is needed because SortedList.Add throws on an existing
                             ' key, and every device CreateDevices makes shares one code.
@@ -233,7 +233,7 @@ Module Module1
                     ' The Device Object properties contain the state details.
                     Device = dv.GetNext
                     If Device Is Nothing = False Then
-                        If Trim(Device.interface) = IFACE_NAME Then
+                        If Trim(Device.Interface(hs)) = IFACE_NAME Then
                             RefList.Add(Device.ref)
                             hs.WriteLog(IFACE_NAME, Device.location & "." & Device.Name & "     will be deleted")
                         End If
@@ -1104,8 +1104,8 @@ Module Module1
         dv.location = IFACE_NAME
         ' This is the field EnumerateDevices and RemoveAllPluginDevices compare against
         ' IFACE_NAME.
-        dv.interface = IFACE_NAME
-        dv.misc = 16  ' MISC_SHOW_VALUE
+        dv.Interface(hs) = IFACE_NAME
+        dv.MISC_Set(hs, 16)  ' MISC_SHOW_VALUE
         dv.dev_type_string = IFACE_NAME
         dv.iotype = 4 ' IOTYPE_CONTROL
         dv.can_dim = False

@@ -77,9 +77,7 @@ Public Class frmMain
         ' Copies settings saved by the previous version. Clearing and saving the flag keeps this
         ' from repeating on later starts.
         If My.Settings.UpgradeSettings Then
-            ' Under Mono, Upgrade leaves every setting without a value, and the Save below writes them
-            ' all out blank; there it is skipped, so the settings keep their defaults.
-            If Type.GetType("Mono.Runtime") Is Nothing Then My.Settings.Upgrade()
+            My.Settings.Upgrade()
             My.Settings.UpgradeSettings = False
             My.Settings.Save()
             Log("New Version Detected.  Settings copied from prior version.")

@@ -36,6 +36,15 @@ Public Class frmSearch
         MainForm.cboName.SelectedIndex = i
     End Sub
 
+    ''' <summary>
+    ''' Each time the list is shown it is placed below the main window's search box, so it does not
+    ''' cover the box that is being typed into.
+    ''' </summary>
+    Private Sub frmSearch_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
+        If Not Me.Visible OrElse MainForm Is Nothing Then Exit Sub
+        Me.Location = MainForm.txtSearch.PointToScreen(New Point(0, MainForm.txtSearch.Height))
+    End Sub
+
     Private Sub frmSearch_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Closing with the [X] only hides the form, so it is reused for the next search.
         If e.CloseReason = CloseReason.UserClosing Then

@@ -1,5 +1,10 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Reflection
+Imports System.Runtime.Remoting.Channels
+Imports System.Runtime.Remoting.Channels.Tcp
+Imports System.Runtime.Remoting.Messaging
 Imports System.Threading
 Imports System.Windows.Forms
 Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
@@ -11,10 +16,11 @@ Imports HomeSeerAPI
 Imports galteRel
 
 ''' <summary>
-''' The program against a core run in this process and served on the plug-in API port (10400), as
-''' PluginInit serves it: connect and list the devices (frmConnect), find and show one (frmSearch,
-''' the main window's device panel), run one of its controls and trigger an event from the main
-''' window.
+''' The program against a core run in this process and served as PluginInit serves it: connect and
+''' list the devices (frmConnect), find and show one (frmSearch, the main window's device panel), run
+''' one of its controls and trigger an event from the main window. The program always connects to
+''' the fixed plug-in API port (10400), which a running program may hold; here its calls for that
+''' port go to the free port that the test core is served on.
 ''' </summary>
 Public Class ConnectTests
 
@@ -23,8 +29,11 @@ Public Class ConnectTests
     <Fact>
     Public Sub ConnectsListsShowsAndControlsADevice()
         Dim dv As DeviceClass = StartCore()
-        Dim ev As EventClass = AddEvent("Lamp on from galteRel", dv)
-        Dim service As IScsServiceApplication = ServeCore()
+        Dim ev As EventClass = AddEvent("Lamp off from galteRel", dv)
+        Dim port As Integer = FreePort()
+        Dim service As IScsServiceApplication = ServeCore(port)
+        Dim redirect As New PortRedirect(port)
+        ChannelServices.RegisterChannel(redirect, False)
         Try
             G.mf = New frmMain
             Dim host As IHSApplication = G.mf.OpenHsConnection("127.0.0.1")
@@ -67,6 +76,7 @@ Public Class ConnectTests
                 If G.mf IsNot Nothing AndAlso G.mf.client IsNot Nothing Then G.mf.client.Dispose()
             Catch ex As Exception
             End Try
+            ChannelServices.UnregisterChannel(redirect)
             service.Stop()
         End Try
     End Sub
@@ -139,26 +149,94 @@ Public Class ConnectTests
     End Function
 
     ''' <summary>
-    ''' Serves the core's API object on the plug-in API port (waiting while another program holds
-    ''' the port).
+    ''' Serves the core's API object as PluginInit does, on the given loopback port.
     ''' </summary>
-    Private Shared Function ServeCore() As IScsServiceApplication
-        Dim until As Date = Now.AddMinutes(3)
-        Do
-            Dim service As IScsServiceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint("127.0.0.1", PLUGIN_API_PORT))
-            service.AddService(Of IHSApplication, hsapplication)(Global_Vars.hsiface)
-            Try
-                service.Start()
-                Return service
-            Catch ex As Exception When Now < until
-                Try
-                    service.Stop()
-                Catch
-                End Try
-                Thread.Sleep(1000)
-            End Try
-        Loop
+    Private Shared Function ServeCore(ByVal port As Integer) As IScsServiceApplication
+        Dim service As IScsServiceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint("127.0.0.1", port))
+        service.AddService(Of IHSApplication, hsapplication)(Global_Vars.hsiface)
+        service.Start()
+        Return service
     End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>
+    ''' Sends what the program addresses to the service framework's host on the fixed plug-in API
+    ''' port (tcp://127.0.0.1:10400/hscf-10400.rem) to the host on the test core's port instead.
+    ''' Consulted before every other channel.
+    ''' </summary>
+    Private NotInheritable Class PortRedirect
+        Implements IChannelSender
+
+        Private ReadOnly _from As String
+        Private ReadOnly _to As String
+        Private ReadOnly _sender As New TcpClientChannel("test redirect sender", New BinaryClientFormatterSinkProvider)
+
+        Public Sub New(ByVal port As Integer)
+            _from = "tcp://127.0.0.1:" & PLUGIN_API_PORT & "/hscf-" & PLUGIN_API_PORT & ".rem"
+            _to = "tcp://127.0.0.1:" & port & "/hscf-" & port & ".rem"
+        End Sub
+
+        Public ReadOnly Property ChannelName As String Implements IChannel.ChannelName
+            Get
+                Return "test redirect"
+            End Get
+        End Property
+
+        Public ReadOnly Property ChannelPriority As Integer Implements IChannel.ChannelPriority
+            Get
+                Return 1000
+            End Get
+        End Property
+
+        Public Function Parse(ByVal url As String, ByRef objectURI As String) As String Implements IChannel.Parse
+            objectURI = Nothing
+            Return Nothing
+        End Function
+
+        Public Function CreateMessageSink(ByVal url As String, ByVal remoteChannelData As Object, ByRef objectURI As String) As IMessageSink Implements IChannelSender.CreateMessageSink
+            objectURI = Nothing
+            If url Is Nothing OrElse Not url.Equals(_from, StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            Return New UriSink(_sender.CreateMessageSink(_to, Nothing, objectURI), _to)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Puts the address of the test core's host into each call before sending it on.
+    ''' </summary>
+    Private NotInheritable Class UriSink
+        Implements IMessageSink
+
+        Private ReadOnly _next As IMessageSink
+        Private ReadOnly _uri As String
+
+        Public Sub New(ByVal nextSink As IMessageSink, ByVal uri As String)
+            _next = nextSink
+            _uri = uri
+        End Sub
+
+        Public ReadOnly Property NextSink As IMessageSink Implements IMessageSink.NextSink
+            Get
+                Return _next
+            End Get
+        End Property
+
+        Public Function SyncProcessMessage(ByVal msg As IMessage) As IMessage Implements IMessageSink.SyncProcessMessage
+            msg.Properties("__Uri") = _uri
+            Return _next.SyncProcessMessage(msg)
+        End Function
+
+        Public Function AsyncProcessMessage(ByVal msg As IMessage, ByVal replySink As IMessageSink) As IMessageCtrl Implements IMessageSink.AsyncProcessMessage
+            msg.Properties("__Uri") = _uri
+            Return _next.AsyncProcessMessage(msg, replySink)
+        End Function
+    End Class
 
     Private Shared Function WaitFor(ByVal test As Func(Of Boolean), ByVal seconds As Integer) As Boolean
         Dim until As Date = Now.AddSeconds(seconds)

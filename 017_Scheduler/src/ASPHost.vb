@@ -236,6 +236,9 @@ Namespace ASPHost
         Inherits SimpleWorkerRequest
 
         Private ReadOnly mVerb As String
+        ''' <summary>The page's virtual path from the application root ("/dir/page.aspx").</summary>
+        Private ReadOnly mPath As String
+        Private ReadOnly mQuery As String
         Private ReadOnly mHeaders As New List(Of KeyValuePair(Of String, String))
         Private ReadOnly mBody() As Byte
         Private ReadOnly mRemote As String
@@ -249,6 +252,8 @@ Namespace ASPHost
         Public Sub New(ByVal verb As String, ByVal vpath As String, ByVal query As String, ByVal headers() As String, ByVal body() As Byte, ByVal remoteIp As String, ByVal user As String)
             MyBase.New(vpath.TrimStart("/"c), query, New StringWriter)
             mVerb = verb.ToUpper
+            mPath = "/" & vpath.TrimStart("/"c)
+            mQuery = If(query, "")
             If headers IsNot Nothing Then
                 For i As Integer = 0 To headers.Length - 2 Step 2
                     mHeaders.Add(New KeyValuePair(Of String, String)(headers(i), headers(i + 1)))
@@ -279,6 +284,34 @@ Namespace ASPHost
                 If kv.Key.Equals(name, StringComparison.OrdinalIgnoreCase) Then Return kv.Value
             Next
             Return Nothing
+        End Function
+
+        ' The base class takes its page for one in the application's root folder (a "/" in it starts
+        ' the path info); pages in folders below it are named here in full.
+        Public Overrides Function GetUriPath() As String
+            Return CombineVirtual(GetAppPath, mPath)
+        End Function
+
+        Public Overrides Function GetFilePath() As String
+            Return GetUriPath()
+        End Function
+
+        Public Overrides Function GetPathInfo() As String
+            Return ""
+        End Function
+
+        Public Overrides Function GetRawUrl() As String
+            If mQuery = "" Then Return GetUriPath()
+            Return GetUriPath() & "?" & mQuery
+        End Function
+
+        Public Overrides Function GetFilePathTranslated() As String
+            Return Path.Combine(GetAppPathTranslated, mPath.TrimStart("/"c).Replace("/"c, Path.DirectorySeparatorChar))
+        End Function
+
+        Private Shared Function CombineVirtual(ByVal app As String, ByVal page As String) As String
+            If String.IsNullOrEmpty(app) OrElse app = "/" Then Return page
+            Return app.TrimEnd("/"c) & page
         End Function
 
         Public Overrides Function GetHttpVerbName() As String

@@ -502,7 +502,7 @@ Partial Module Global_Utils
                 End If
 
                 ps = Process.Start(objProcessInfo)
-                If params IsNot Nothing AndAlso params.Contains("IxteNor") Then
+                If (params IsNot Nothing AndAlso params.Contains("IxteNor")) OrElse file.ToUpper.EndsWith("\HS2SENTRY.EXE") Then
                     IxteNorProcessID = ps.Id
                 End If
             Catch ex As Exception

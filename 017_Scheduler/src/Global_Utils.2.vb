@@ -134,9 +134,9 @@ Partial Module Global_Utils
             ' default.
             If Value Is Nothing Then Value = ""
 
-            ' BaseDirectory ends in a separator; GetDirectoryName strips it, so "C:\App\" becomes
-            ' "C:\App" and the "\Config\" appended below isn't doubled.
-            ExePath = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) 'path to .exe
+            ' The trailing separator is trimmed, so "C:\App\" becomes "C:\App" and the "\Config\" appended
+            ' below isn't doubled (under mono-service BaseDirectory has no trailing separator).
+            ExePath = System.AppDomain.CurrentDomain.BaseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar) 'path to .exe
             Config_File = ""
 
             ' An empty file name writes to the shared settings object rather than opening
@@ -167,7 +167,7 @@ Partial Module Global_Utils
             If section = "" Or gPauseSystem = True Then Exit Sub
 
 
-            ExePath = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) 'path to .exe
+            ExePath = System.AppDomain.CurrentDomain.BaseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar) 'path to .exe
             Config_File = ""
 
             If FileName <> "" Then
@@ -198,7 +198,7 @@ Partial Module Global_Utils
         Dim Config_File As String
 
         Try
-            ExePath = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) 'path to .exe
+            ExePath = System.AppDomain.CurrentDomain.BaseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar) 'path to .exe
             Config_File = ""
 
             If strFileName <> "" Then

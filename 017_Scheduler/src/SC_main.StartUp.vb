@@ -20,7 +20,7 @@ Partial Public Class SC_main
     ''' </summary>
     Private Sub StartUp_OpenSettings()
         Try
-            Dim exeDir As String = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+            Dim exeDir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
             If Not Directory.Exists(exeDir & "\Config") Then Directory.CreateDirectory(exeDir & "\Config")
             ' The start-up log (Logs\Startup.log) is written from the first log line on.
             If Not Directory.Exists(FixPath(gExePath & "\Logs")) Then Directory.CreateDirectory(FixPath(gExePath & "\Logs"))
@@ -85,6 +85,20 @@ Partial Public Class SC_main
             WriteMon("Error", "Restoring the device states: " & ex.Message)
         End Try
     End Sub
+
+#End Region
+
+#Region "Sentry"
+
+    ''' <summary>
+    ''' The process ID of the Sentry (HS2Sentry.exe) this program started, 0 while it started none; the
+    ''' window ends that process, and no other, when the program stops (KillSentry).
+    ''' </summary>
+    Public ReadOnly Property SentryProcessID() As Integer
+        Get
+            Return IxteNorProcessID
+        End Get
+    End Property
 
 #End Region
 

@@ -450,6 +450,7 @@ Imports Scheduler.Classes
     Public Sub SetPath(ByVal newpath As String)
         gExePath = newpath
         gExePath = Replace(gExePath, "/", "\")
+        gAppPath = gExePath
     End Sub
 
     'lets user set exe version so he doesn't have to use assembly version
@@ -646,13 +647,14 @@ Imports Scheduler.Classes
             StartUp_StartLogging()
             StartUp_VersionMessage(Local)
             gPISC_Ref = Me
-            KillPluginProcesses()
+            ' Not KillPluginProcesses(): it ends HSPI_ processes by name, none of which this run has started yet; the plug-in manager ends the ones it starts.
             StartUp_CreateDirectories()
             CRYPTO_PW = DecodeHex(CRYPTO_PW, en_US)
             StartUp_InitDeviceStatus()
             StartUp_StartSADThread()
             StartUp_CreateClasses_1()
             StartUp_GetSettings()
+            SetHostAddress()
             StartUp_CreateClasses_2()
             StartUp_Database()
             WriteMon("Startup", "BravoBex version is: " & EXEVersion)

@@ -581,9 +581,8 @@ Partial Module Web_UI_Config
         Else
             TLineWorkOn = 0
         End If
-        ' the next page shows the line as it is
+        ' the next page shows the line as it is (GetConfTempValues reads it again)
         bChanged = False
-        bConfigSaved = True
     End Sub
 
     ''' <summary>

@@ -262,7 +262,7 @@ Module ZWave_ControllerFunc
             End If
             ' DoEvents plus a 100 ms sleep keeps the message loop running while this call
             ' blocks, for at most about 15 s.
-            Call Application.DoEvents()
+            Call ZWave_DoEvents()
             Thread.Sleep(100)
         Loop
 
@@ -2089,14 +2089,14 @@ Module ZWave_ControllerFunc
 
                 LocationWatch.Start()
                 Do
-                    Call Application.DoEvents()
+                    Call ZWave_DoEvents()
                     If Cooper_Ack_Received() Then
                         Cooper_Ack_Count_Match()
                         gZwave.zwave1.CooperReplication_LocTherm = True
                         Exit Do
                     End If
                     System.Threading.Thread.Sleep(100)
-                    Call Application.DoEvents()
+                    Call ZWave_DoEvents()
                     If LocationWatch.ElapsedMilliseconds > 4999 Then
                         Call fDEBUG_ZW("Cooper Replication - ACK to Location/Thermostat message NOT received in time - FALSE assumed.")
                         Exit Do
@@ -2115,13 +2115,13 @@ Module ZWave_ControllerFunc
                     LocationWatch.Reset()
                     LocationWatch.Start()
                     Do
-                        Call Application.DoEvents()
+                        Call ZWave_DoEvents()
                         If Cooper_Ack_Received() Then
                             Cooper_Ack_Count_Match()
                             Exit Do
                         End If
                         System.Threading.Thread.Sleep(100)
-                        Call Application.DoEvents()
+                        Call ZWave_DoEvents()
                         ' CInt rounds to the nearest whole second, so 1600 ms gives 2. The
                         ' waiting line is logged once each time that value changes, except at
                         ' 0.
@@ -2345,7 +2345,7 @@ Module ZWave_ControllerFunc
         End If
 
         For j = 1 To 15
-            Application.DoEvents()
+            ZWave_DoEvents()
             Thread.Sleep(10)
         Next
 
@@ -2411,7 +2411,7 @@ Module ZWave_ControllerFunc
         If gZwave.zwave1.CooperReplication_ProtocolVer = ZwaveAPI.CooperReplication_VersionEnum.z_1_1_2_or_Less Then
             Call fDEBUG_ZW("Cooper Application Data Exchange: Waiting 150ms")
             For ffi As Integer = 1 To 15
-                Application.DoEvents()
+                ZWave_DoEvents()
                 Thread.Sleep(10)
             Next
             Return True
@@ -2431,7 +2431,7 @@ Module ZWave_ControllerFunc
                 Call fDEBUG_ZW("Cooper Application Data Exchange: ERROR - ACK NOT RECEIVED BEFORE TIMEOUT.")
                 Return False
             End If
-            Application.DoEvents()
+            ZWave_DoEvents()
             Thread.Sleep(50)
         Loop
 
@@ -2514,7 +2514,7 @@ Module ZWave_ControllerFunc
                         ' Pauses 500 ms (5 × 100 ms) after requesting protocol info before
                         ' ZWNodes is read below.
                         For waitCount = 1 To 5
-                            Application.DoEvents()
+                            ZWave_DoEvents()
                             Thread.Sleep(100)
                         Next
 
@@ -2914,7 +2914,7 @@ Module ZWave_ControllerFunc
                         Watch.Start()
                     End If
 
-                    Call Application.DoEvents()
+                    Call ZWave_DoEvents()
                     Thread.Sleep(100)
 
                     LimitedElapsed = Watch2.Elapsed
@@ -2961,7 +2961,7 @@ Module ZWave_ControllerFunc
                 Do
 
                     Thread.Sleep(100)
-                    Call Application.DoEvents()
+                    Call ZWave_DoEvents()
 
                     ' Each CooperReplication_Awake restarts the 30 s inactivity timer and is
                     ' cleared here so the next one is seen.
@@ -3103,7 +3103,7 @@ Module ZWave_ControllerFunc
         waitTimer.Start()
 
         Do
-            System.Windows.Forms.Application.DoEvents()
+            ZWave_DoEvents()
             System.Threading.Thread.Sleep(100)
             If Not ReplicateFinishThread Is Nothing Then
                 If Not ReplicateFinishThread.IsAlive Then Exit Do

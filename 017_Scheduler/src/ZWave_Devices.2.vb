@@ -463,7 +463,7 @@ Partial Module ZWave_Devices
             ' verify flag becomes True.
             Do
 
-                System.Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
                 Thread.Sleep(100)
 
             Loop While clsZwave.gZWSecurity.NetworkKeyVerifyReceived = False
@@ -538,7 +538,7 @@ Partial Module ZWave_Devices
                 ' either ZInterface or the main zwave1 interface ends the wait.
                 Do
 
-                    System.Windows.Forms.Application.DoEvents()
+                    ZWave_DoEvents()
 
                     If ZInterface.ZWNodes(dv.zwave_nodeid).HaveClassInfo Then
                         If (gDebug And 64) = 64 Then fDEBUG_ZW("SyncNodes_GetNodeInfo_Classes for node " & dv.zwave_nodeid.ToString & ", ZInterface have_class_info is now TRUE")

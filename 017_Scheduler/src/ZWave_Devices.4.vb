@@ -593,7 +593,7 @@ Partial Module ZWave_Devices
                                 ' This lets the Windows Forms message loop run between the
                                 ' round-trips. Other UI events can therefore run in the middle of
                                 ' this loop.
-                                Application.DoEvents()
+                                ZWave_DoEvents()
                                 If Not gZwave.Get_BravoBex_Association(dv, SB, NoQueue) Then
                                     WriteMon("Z-Wave", "Setting association for device " & DeviceName(dv) & ", Button " & SB.ToString & ", to BravoBex (" & gZwave.zwave1.NodeID.ToString & ").", "")
                                     res = ""

@@ -138,7 +138,7 @@ Partial Module ZWave_Devices
                     Exit Do
                 End If
                 System.Threading.Thread.Sleep(100)
-                System.Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
             Loop While st.ElapsedMilliseconds <= 5999
 
             If gZwave.zwave1.ZWNodes(nodeid).HaveSecureClassInfo Then

@@ -434,7 +434,7 @@ AS2:
                             Dim stpw As New System.Diagnostics.Stopwatch
                             stpw.Start()
                             Do
-                                Application.DoEvents()
+                                ZWave_DoEvents()
                                 Threading.Thread.Sleep(100)
                                 If gZwave.zwCmdQ.Count = 0 Then Exit Do
                                 If stpw.ElapsedMilliseconds > 19999 Then Exit Do
@@ -458,7 +458,7 @@ AS2:
                         stpw.Start()
                         Do
                             Threading.Thread.Sleep(100)
-                            Application.DoEvents()
+                            ZWave_DoEvents()
                             If stpw.ElapsedMilliseconds > 4999 Then Exit Do
                         Loop
                         stpw.Stop()
@@ -492,7 +492,7 @@ AS2:
                             stw.Start()
                             Do
                                 Threading.Thread.Sleep(100)
-                                Application.DoEvents()
+                                ZWave_DoEvents()
                                 If dvNew.zwave_MFG_ID > 0 Then Exit Do
                                 If stw.ElapsedMilliseconds > 9999 Then Exit Do
                             Loop
@@ -542,7 +542,7 @@ AS2:
                             stw.Start()
                             Do
                                 Threading.Thread.Sleep(100)
-                                Application.DoEvents()
+                                ZWave_DoEvents()
                                 If dvNew.zwave_MFG_ID > 0 Then Exit Do
                                 If stw.ElapsedMilliseconds > 9999 Then Exit Do
                             Loop

@@ -1101,7 +1101,7 @@ Manual_Scene:
             If dvParent.zwave_nodeid = gLastControllerSceneProg_ID Then
                 WriteMon("Z-Wave", "Waiting for " & DeviceName(dvParent) & " to complete saving of previous scene programming command...", "")
                 Do
-                    System.Windows.Forms.Application.DoEvents()
+                    ZWave_DoEvents()
                     Thread.Sleep(20)
                 Loop Until Math.Abs(Now.Subtract(gLastControllerSceneProg_Date).TotalSeconds) > 7
             End If

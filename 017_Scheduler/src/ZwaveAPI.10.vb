@@ -66,7 +66,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
         ' roughly four-second pause. RestartingZWI stays True for the whole wait and is cleared on
         ' every exit path.
         Do
-            System.Windows.Forms.Application.DoEvents()
+            ZWave_DoEvents()
             System.Threading.Thread.Sleep(100)
         Loop While sw.ElapsedMilliseconds <= 3999
 

@@ -111,7 +111,7 @@ SendData_Wait_For_Ack:
             ' GotAck and GotNak are set outside this method. The 1 ms sleep plus DoEvents keeps
             ' this poll from pinning the CPU and keeps the message pump running while it waits.
             Threading.Thread.Sleep(1)
-            System.Windows.Forms.Application.DoEvents()
+            ZWave_DoEvents()
             If GotAckTimer.ElapsedMilliseconds >= waitTime Then
                 If (gDebug And &H40) = &H40 Then fDEBUG_ZW("--------------> SendData: Command Acknowledgement not received, aborting the transmission.")
                 If (gDebug And &H40) = &H40 Then fDEBUG_ZW_RAW("--------------> SendData: Command Acknowledgement not received, aborting the transmission.")
@@ -201,7 +201,7 @@ SendData_Wait_For_Response:
                 End If
 
                 Threading.Thread.Sleep(1)
-                System.Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
                 If GotAckTimer.ElapsedMilliseconds >= waitTime Then
                     If (gDebug And &H40) = &H40 Then fDEBUG_ZW("--------------> SendData: Response not received before timeout - aborting transmission.")
                     If (gDebug And &H40) = &H40 Then fDEBUG_ZW_RAW("--------------> SendData: Response not received before timeout - aborting transmission.")
@@ -349,7 +349,7 @@ FUNC_ID_ZW_SEND_DATA_ABORT_Wait_For_Ack:
                 ' This loop does not check PortInitStatus, so it always runs until an ack, a NAK
                 ' or Protocol_Wait.
                 Threading.Thread.Sleep(10)
-                System.Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
                 If GotAckTimer.ElapsedMilliseconds >= waitTime Then
                     If (gDebug And &H40) = &H40 Then fDEBUG_ZW("--------------> FUNC_ID_ZW_SEND_DATA_ABORT: Command Acknowledgement not received, aborting the transmission.")
                     If (gDebug And &H40) = &H40 Then fDEBUG_ZW_RAW("--------------> FUNC_ID_ZW_SEND_DATA_ABORT: Command Acknowledgement not received, aborting the transmission.")
@@ -368,7 +368,7 @@ FUNC_ID_ZW_SEND_DATA_ABORT_Wait_For_Ack:
                     GotAckTimer.Start()
 FUNC_ID_ZW_SEND_DATA_ABORT_Wait_For_Response:
                     Threading.Thread.Sleep(10)
-                    System.Windows.Forms.Application.DoEvents()
+                    ZWave_DoEvents()
                     ' The wait for the abort's own response is fixed at 4000 ms, not taken from
                     ' gZwave settings.
                     If GotAckTimer.ElapsedMilliseconds > 4000 Then
@@ -488,7 +488,7 @@ FUNC_ID_ZW_SEND_DATA_ABORT_Wait_For_Response:
             lProcessedInitDataTimer.Start()
             ' Waits up to 30 s for the init data to be processed elsewhere.
             Do
-                System.Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
                 Threading.Thread.Sleep(1)
             Loop Until mvarProcessedInitData Or lProcessedInitDataTimer.ElapsedMilliseconds > 30000
         End If
@@ -584,7 +584,7 @@ FUNC_ID_ZW_SEND_DATA_ABORT_Wait_For_Response:
                         Dim myTime As Integer = Nothing
                         Do
                             Threading.Thread.Sleep(10)
-                            System.Windows.Forms.Application.DoEvents()
+                            ZWave_DoEvents()
                             myTime = myTime + 10
                         Loop While myTime < 1000
                     End If

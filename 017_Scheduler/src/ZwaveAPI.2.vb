@@ -182,7 +182,7 @@ tLoop_future:
                 End If
                 ' DoEvents plus a 10 ms sleep keeps the UI responsive and bounds the poll rate
                 ' while waiting.
-                System.Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
                 Thread.Sleep(10)
             Loop While tStart.ElapsedMilliseconds < IIf(ShortWait, CInt(TotalWaitTime / 2), TotalWaitTime)
             If (gDebug And 64) = 64 Then _
@@ -264,7 +264,7 @@ tLoop_future:
 tLoop_future:
                     End While
                 End If
-                System.Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
                 Thread.Sleep(10)
             Loop While tStart.ElapsedMilliseconds < IIf(ShortWait, CInt(TotalWaitTime / 2), TotalWaitTime)
             If (gDebug And 64) = 64 Then
@@ -518,7 +518,7 @@ ByeBye:
             Dim nextitem As transmitq_item = Nothing
             Do 'Loop forever transmitting from the queue and processing receives.
                 Try
-                    System.Windows.Forms.Application.DoEvents()
+                    ZWave_DoEvents()
                     If client Is Nothing Then
                         need_init = True
                     ElseIf Not client.Connected Or PortInitStatus <> "ok" Then
@@ -554,7 +554,7 @@ ByeBye:
                             ProcessFrame()
                         End If
                     End If
-                    System.Windows.Forms.Application.DoEvents()
+                    ZWave_DoEvents()
 
                     ' Nothing is sent while an incoming frame is only part received. GotAck and
                     ' GotNak are cleared just before the write, so the next ACK or NAK seen
@@ -566,7 +566,7 @@ ByeBye:
                             GotNak = False
                             zstream.Write(nextitem.buf, 0, nextitem.count)
                             zstream.Flush()
-                            System.Windows.Forms.Application.DoEvents()
+                            ZWave_DoEvents()
                         Catch ex As Exception
                             PortInitStatus = "error sending to Ethernet"
                             WriteMon("Error", "Sending to Ethernet interface at IP " & gIPAddress & ":" & ex.Message, "")
@@ -580,7 +580,7 @@ ByeBye:
                     Else
                         ' The 1 ms sleep keeps the idle loop from spinning a core.
                         System.Threading.Thread.Sleep(1) 'Wait around for some data to send.
-                        System.Windows.Forms.Application.DoEvents()
+                        ZWave_DoEvents()
                     End If
                 Catch ex As Exception
                     PortInitStatus = "error in Ethernet recieve"

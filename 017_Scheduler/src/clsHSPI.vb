@@ -471,6 +471,14 @@ Public Class clsHSPI
 
 #Region "Finding plug-ins"
 
+    ''' <summary>
+    ''' A path of the program (backslash separated) as this system writes it: the assembly loader
+    ''' and the processes started here take no backslash paths.
+    ''' </summary>
+    Private Shared Function OsPath(ByVal p As String) As String
+        Return p.Replace("\"c, Path.DirectorySeparatorChar)
+    End Function
+
     Private Shared Function PluginFiles() As List(Of String)
         Dim l As New List(Of String)
         Try
@@ -478,7 +486,7 @@ Public Class clsHSPI
                 Dim n As String = Path.GetFileName(f)
                 If n.StartsWith("HSPI", StringComparison.OrdinalIgnoreCase) AndAlso (n.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) OrElse n.EndsWith(".dll", StringComparison.OrdinalIgnoreCase)) Then
                     If n.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) AndAlso Not n.StartsWith("HSPI_", StringComparison.OrdinalIgnoreCase) Then Continue For
-                    l.Add(f)
+                    l.Add(OsPath(f))
                 End If
             Next
         Catch ex As Exception
@@ -899,7 +907,7 @@ Public Class clsHSPI
     ''' address and port of the plug-in API and its instance; it connects back by itself.
     ''' </summary>
     Private Sub StartPluginProcess(ByVal pi As clsPlugInfo, ByVal key As String, ByVal quiet As Boolean)
-        Dim exe As String = FixPath(gExePath & "\" & pi.FileName)
+        Dim exe As String = OsPath(FixPath(gExePath & "\" & pi.FileName))
         If Not File.Exists(exe) Then
             WriteMon("Error", "Plug-in " & pi.PluginName & ": " & exe & " not found.")
             Exit Sub
@@ -912,7 +920,7 @@ Public Class clsHSPI
         Else
             psi = New ProcessStartInfo(exe, args)
         End If
-        psi.WorkingDirectory = FixPath(gExePath)
+        psi.WorkingDirectory = OsPath(FixPath(gExePath))
         psi.UseShellExecute = False
         psi.CreateNoWindow = gStartPluginsInBackground OrElse (gPISC_Ref IsNot Nothing AndAlso gPISC_Ref.RunningAsService)
         Try
@@ -937,7 +945,7 @@ Public Class clsHSPI
             mOldObjects.TryGetValue(pi.PluginName, obj)
         End SyncLock
         If obj Is Nothing Then
-            DllPluginInfo(FixPath(gExePath & "\" & pi.FileName))
+            DllPluginInfo(OsPath(FixPath(gExePath & "\" & pi.FileName)))
             SyncLock mLock
                 mOldObjects.TryGetValue(pi.PluginName, obj)
             End SyncLock

@@ -289,7 +289,7 @@ Partial Public Class clsZwave
         Do
             If ozq.completed Then Exit Do
             System.Threading.Thread.Sleep(10)
-            System.Windows.Forms.Application.DoEvents()
+            ZWave_DoEvents()
         Loop Until (Timer.ElapsedMilliseconds() >= (2 * 60000))
         Timer.Stop()
         Return ozq.response_string
@@ -330,7 +330,7 @@ Partial Public Class clsZwave
         Do
             If ozq.completed Then Exit Do
             System.Threading.Thread.Sleep(10)
-            System.Windows.Forms.Application.DoEvents()
+            ZWave_DoEvents()
         Loop Until (Timer.ElapsedMilliseconds() >= (2 * 60000))
         Timer.Stop()
         Return ozq.response_bytes

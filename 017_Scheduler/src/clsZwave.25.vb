@@ -188,7 +188,7 @@ Partial Public Class clsZwave
                         Exit Do
                     End If
                     System.Threading.Thread.Sleep(10)
-                    System.Windows.Forms.Application.DoEvents()
+                    ZWave_DoEvents()
                     If wait_watch.ElapsedMilliseconds >= 10000 Then
                         Exit Do
                     End If

@@ -773,7 +773,7 @@ Partial Public Class clsZwave
                 Threading.Thread.Sleep(10)
                 ' Pumps the Windows Forms message loop so the UI keeps running while this thread
                 ' waits, so other event handlers can run during the wait.
-                Windows.Forms.Application.DoEvents()
+                ZWave_DoEvents()
             Loop While SW.ElapsedMilliseconds < zdelay
 
             Return zw.returned_level

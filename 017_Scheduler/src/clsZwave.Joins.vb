@@ -94,6 +94,17 @@ Partial Public Class clsZwave
     End Enum
 #End Region
 
+#Region "Waits"
+    ''' <summary>
+    ''' The pieces' Application.DoEvents() in their waits (see ZWave_DoEvents).
+    ''' </summary>
+    Private NotInheritable Class Application
+        Friend Shared Sub DoEvents()
+            ZWave_DoEvents()
+        End Sub
+    End Class
+#End Region
+
 #Region "House/unit codes"
     ''' <summary>
     ''' A house code as the device codes hold it: one upper-case letter ("a" gives "A").
@@ -428,6 +439,23 @@ End Class
 Partial Module ZWave_Devices
 
     ''' <summary>
+    ''' Lets the program's window handle its messages while Z-Wave code waits, when that code runs
+    ''' on the window's thread. On any other thread (the Z-Wave receive, command, poll and sync
+    ''' threads, a service without a window) there are no messages of its own to handle, and
+    ''' pumping the window's messages from there is not safe (the X11 driver of Mono hangs when
+    ''' several threads do it at once).
+    ''' </summary>
+    Friend Sub ZWave_DoEvents()
+        Try
+            Dim forms As System.Windows.Forms.FormCollection = System.Windows.Forms.Application.OpenForms
+            If forms.Count = 0 Then Exit Sub
+            If forms(0).InvokeRequired Then Exit Sub
+            System.Windows.Forms.Application.DoEvents()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Manufacturer ids the lock handling compares against (clsZwave.6).
     ''' </summary>
     Friend Enum ePanelMFG_lookup As Integer
@@ -482,6 +510,15 @@ Partial Module ZWave_Devices
 End Module
 
 Partial Public Class ZwaveAPI
+
+    ''' <summary>
+    ''' The pieces' Application.DoEvents() in their waits (see ZWave_DoEvents).
+    ''' </summary>
+    Private NotInheritable Class Application
+        Friend Shared Sub DoEvents()
+            ZWave_DoEvents()
+        End Sub
+    End Class
 
     ''' <summary>
     ''' The multi-channel (version 2 of class &amp;H60) class id the report matcher compares

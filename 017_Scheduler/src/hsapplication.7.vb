@@ -331,7 +331,7 @@ Partial Public Class hsapplication
         Return l.ToArray
     End Function
 
-    Public Function PluginFunction(ByVal plugname As String, ByVal pluginstance As String, ByVal func As String, ByVal parms() As Object) As Object Implements IHSApplication.PluginFunction
+    Public Function PluginFunction(ByVal plugname As String, ByVal pluginstance As String, ByVal func As String, ByVal ParamArray parms() As Object) As Object Implements IHSApplication.PluginFunction
         Dim ph As AbstractPluginHolder
         Dim result As Object = Nothing
         ' "hstouch server" is matched in any letter case and goes to the HSTouch plugin instead of

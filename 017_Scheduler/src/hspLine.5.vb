@@ -423,7 +423,7 @@ skipped:
             Try
                 ' Appends one line per call to Callers.log under the web root. A write failure is
                 ' logged and not raised.
-                My.Computer.FileSystem.WriteAllText(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\Callers.log"), Date.Now & " ~!~Info~!~Outgoing call, Number: " & PhoneNumber & " Name: " & name & vbCrLf, True)
+                My.Computer.FileSystem.WriteAllText(PhoneUtil.OsPath(PhoneApp.gExePath & "\Data\HSPhone\Callers.log"), Date.Now & " ~!~Info~!~Outgoing call, Number: " & PhoneNumber & " Name: " & name & vbCrLf, True)
             Catch ex As Exception
                 WriteMon("Error", "Writing to callers.log file in LogOutGoingCall: " & ex.Message, "", 0, "", 0, True)
             End Try

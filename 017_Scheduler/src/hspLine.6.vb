@@ -229,7 +229,7 @@ local_err:
 
             If gEnableVolumeBoost > 0 AndAlso Dir(fname) <> "" Then
 
-                temp_fname = gExePath & "\temp\voltemp.wav"
+                temp_fname = PhoneApp.gExePath & "\temp\voltemp.wav"
 
                 ' The stale temp file is removed first, so an old boosted copy cannot be copied
                 ' over this message if sox writes nothing.
@@ -237,7 +237,7 @@ local_err:
 
                 ' gRaiseVolume is passed as the sox -v volume factor. For example, 2 doubles the
                 ' sample amplitude.
-                Dim cmd As String = gExePath & "\sox.exe -v " & gRaiseVolume.ToString & " """ & fname & """ """ & gExePath & "\temp\voltemp.wav" & """"
+                Dim cmd As String = PhoneApp.gExePath & "\sox.exe -v " & gRaiseVolume.ToString & " """ & fname & """ """ & PhoneApp.gExePath & "\temp\voltemp.wav" & """"
                 Err.Clear()
                 ' This waits for sox to exit, up to 60000 ms (60 s).
                 Shell(cmd, vbHide, True, 60000)
@@ -261,7 +261,7 @@ local_err:
             If gRecordMP3 = 1 Then
                 fname_mp3 = Replace(fname, ".wav", ".mp3")
                 ' lame encodes at 16 kbps. The .wav file is kept next to the .mp3.
-                Dim cmd As String = gExePath & "\lame.exe -b 16 """ & fname & """ """ & fname_mp3 & """"
+                Dim cmd As String = PhoneApp.gExePath & "\lame.exe -b 16 """ & fname & """ """ & fname_mp3 & """"
                 Err.Clear()
                 Shell(cmd, vbHide, True, 60000)
 
@@ -278,7 +278,7 @@ local_err:
     Public Sub EnableRecognition(Optional Quiet As Boolean = False)
 
         ' first play the ready tone 
-        If gFullDuplex <> 1 AndAlso Not Quiet AndAlso gPlayVRTone = 1 Then PlayWav(gExePath & "\phonewaves\ready.wav")
+        If gFullDuplex <> 1 AndAlso Not Quiet AndAlso gPlayVRTone = 1 Then PlayWav(PhoneApp.gExePath & "\phonewaves\ready.wav")
 
         If gDetailedLogging Then WriteMon("HSPhone", "Start Listening", "", 0, "", 0, True)
         gdriver.EnableRecognition()
@@ -300,7 +300,7 @@ local_err:
             If gGrammarLoadedLast <> True Then
 
                 Dim grammar_name As String = "Grammar_Phone_" & gLineNumber.ToString & ".xml"
-                gdriver.LoadGrammarFromFile(gExePath & "\Grammar\" & grammar_name)
+                gdriver.LoadGrammarFromFile(PhoneApp.gExePath & "\Grammar\" & grammar_name)
                 gGrammarLoadedLast = True
             End If
 
@@ -503,7 +503,7 @@ local_err:
         Dim fname As String = ""
 
         On Error Resume Next
-        fname = gExePath & "\ivr\" & gAnswerScript
+        fname = PhoneApp.gExePath & "\ivr\" & gAnswerScript
 
         ' does main external script
         ReadScript(fname)
@@ -525,7 +525,7 @@ local_err:
         Dim fname As String
 
         On Error Resume Next
-        fname = gExePath & "\ivr\" & gInternalScript
+        fname = PhoneApp.gExePath & "\ivr\" & gInternalScript
 
         ' does main internal script
         ReadScript(fname)

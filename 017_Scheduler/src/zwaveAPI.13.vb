@@ -77,7 +77,7 @@ Partial Public Class ZwaveAPI
             End If
             ' DoEvents keeps the Windows Forms message loop running while Init blocks the calling
             ' thread.
-            System.Windows.Forms.Application.DoEvents()
+            ZWave_DoEvents()
         Loop While PortInitStatus = ""
         If PortInitStatus = "" Then Return "Timeout looking for Z-Wave interface."
         ' Any status other than "" or "ok" is passed back to the caller as the error text.
@@ -92,7 +92,7 @@ Partial Public Class ZwaveAPI
             If time_past = 30000 Then
                 Exit Do
             End If
-            System.Windows.Forms.Application.DoEvents()
+            ZWave_DoEvents()
         Loop While Initialized = False
 
         Return ""

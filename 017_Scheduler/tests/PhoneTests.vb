@@ -39,7 +39,6 @@ Public Class PhoneFixture
             If File.Exists(Path.Combine(ProgramFolder, "Config", f)) Then File.Delete(Path.Combine(ProgramFolder, "Config", f))
         Next
 
-        Global_Vars2.gExePath = ProgramFolder
         Global_Utils.LogToConsole = (Environment.GetEnvironmentVariable("SCHEDULER_TEST_LOG") = "1")
         Global_Vars.gEnableEventProcessing = True
         Global_Vars2.gStartingUp = False

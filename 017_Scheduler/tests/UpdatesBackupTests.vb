@@ -12,9 +12,14 @@ Imports Scheduler
 ''' install.txt.
 ''' </summary>
 Public Class UpdatesBackupTests
+    Implements IDisposable
 
     Private Shared ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
     Private Shared ReadOnly ScriptsSource As String = Path.GetFullPath(Path.Combine(ProgramFolder, "..", "..", "..", "..", "012_VBscripts", "src"))
+
+    ' the program folder and settings file of the other tests, put back after each test
+    Private ReadOnly mExePath As String = Global_Vars2.gExePath
+    Private ReadOnly mSettings As CiniFile = Global_Vars2.gSettingsINI
 
     Public Sub New()
         Global_Vars2.gExePath = ProgramFolder
@@ -26,8 +31,13 @@ Public Class UpdatesBackupTests
         If Not File.Exists(Path.Combine(ProgramFolder, "html", "index.html")) Then File.WriteAllText(Path.Combine(ProgramFolder, "html", "index.html"), "<html></html>")
         ' the settings file, opened as the start-up opens it, and the backup settings as the settings
         ' page leaves them (default folder, keep one backup)
-        If Global_Vars2.gSettingsINI Is Nothing Then OpenSettings()
+        OpenSettings()
         BackupManager.Init()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Global_Vars2.gExePath = mExePath
+        Global_Vars2.gSettingsINI = mSettings
     End Sub
 
     Private Shared Sub OpenSettings()
@@ -67,6 +77,16 @@ Public Class UpdatesBackupTests
         Return found
     End Function
 
+    ''' <summary>Waits for the backup just started: True when it made a new zip, False when it ended without one.</summary>
+    Private Shared Function BackupMade(ByVal before As List(Of String)) As Boolean
+        WaitFor(Function() (NewBackup(before) IsNot Nothing AndAlso Not BackupManager.backup_is_running) OrElse
+                           BackupManager.backup_status.StartsWith("Cannot") OrElse BackupManager.backup_status.StartsWith("Failed"), 120)
+        If NewBackup(before) Is Nothing OrElse BackupManager.backup_status <> "Completed OK" Then Return False
+        ' the older backups beyond the number to keep (one) are pruned after it
+        WaitFor(Function() Backups().Count <= 1, 10)
+        Return True
+    End Function
+
     <Fact>
     Public Sub AScheduledBackupMakesAZipOfTheConfiguration()
         File.WriteAllText(Path.Combine(ProgramFolder, "Data", "backup_test.txt"), "data of the test")
@@ -79,14 +99,14 @@ Public Class UpdatesBackupTests
         ' a backup is named by the second it is made in; an earlier one of the same second would clash
         Threading.Thread.Sleep(1100)
         Dim before As List(Of String) = Backups()
+        BackupManager.backup_status = "Ready"
         Try
             BackupManager.CheckTimeToBackup(at)
-            Assert.True(WaitFor(Function() NewBackup(before) IsNot Nothing AndAlso Not BackupManager.backup_is_running, 120), "no backup was made: " & BackupManager.backup_status)
+            Assert.True(BackupMade(before), "no backup was made: " & BackupManager.backup_status)
         Finally
             Global_Vars.gAutoBackup = False
             Global_Vars.gMyHomeSeerEnabled = False
         End Try
-        Assert.Equal("Completed OK", BackupManager.backup_status)
 
         Dim zip As String = NewBackup(before)
         Dim names As New List(Of String)
@@ -108,8 +128,9 @@ Public Class UpdatesBackupTests
         SaveConfigSetting("", "Settings", "gBackupTestSetting", "as backed up")
         Threading.Thread.Sleep(1100)
         Dim before As List(Of String) = Backups()
+        BackupManager.backup_status = "Ready"
         Assert.Equal("", BackupManager.BackupConfigStart(True))
-        Assert.True(WaitFor(Function() NewBackup(before) IsNot Nothing AndAlso Not BackupManager.backup_is_running, 120), "no backup was made: " & BackupManager.backup_status)
+        Assert.True(BackupMade(before), "no backup was made: " & BackupManager.backup_status)
         Dim zip As String = NewBackup(before)
 
         Threading.Thread.Sleep(1100)

@@ -127,6 +127,7 @@ Namespace Global.HomeSeerAPI
         <Serializable()>
         Public Class CAPIStatus
             Public Status As String = ""
+            Public Value As Double
             ''' <summary>
             ''' The status as HTML (it may hold an image tag); empty when there is none.
             ''' </summary>

@@ -105,6 +105,7 @@ Friend Module CAPICode
         If dv Is Nothing Then Return Nothing
         Dim st As New CAPI.CAPIStatus
         Dim value As Double = dv.HSdevValue
+        st.Value = value
         Dim devString As String = dv.HSdevString
         Dim pairText As String = ""
         Try

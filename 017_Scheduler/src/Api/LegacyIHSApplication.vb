@@ -72,7 +72,7 @@ Namespace Global.HomeSeerAPI
         Function ping(ByVal host As String, Optional ByVal timeout As Integer = 0) As Integer
         Sub PlayWavFile(ByVal FileName As String, Optional ByVal Host As String = "", Optional ByVal Wait As Boolean = False)
         Sub PlayWavFileVol(ByVal FileName As String, ByVal vol_left As Integer, ByVal vol_right As Integer, Optional ByVal Host As String = "", Optional ByVal Wait As Boolean = False)
-        Function PluginFunction(ByVal plugname As String, ByVal pluginstance As String, ByVal func As String, ByVal parms() As Object) As Object
+        Function PluginFunction(ByVal plugname As String, ByVal pluginstance As String, ByVal func As String, ByVal ParamArray parms() As Object) As Object
         Function PluginLicenseMode(ByVal IfaceName As String) As Enums.REGISTRATION_MODES
         Function PluginPropertyGet(ByVal plugname As String, ByVal pluginstance As String, ByVal prop As String, ByVal parms() As Object) As Object
         Sub PluginPropertySet(ByVal plugname As String, ByVal pluginstance As String, ByVal prop As String, ByVal value As Object)

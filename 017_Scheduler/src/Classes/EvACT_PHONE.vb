@@ -377,7 +377,8 @@ Namespace Classes
                             ' retries do not pile up in the event list.
                             edev.Misc_Set(evMISC.DEL_AFTER_TRIG)
                             edev.Misc_Set(evMISC.DELAYED_ACTION)
-                            edev.EvGroup.Group = "Delayed Actions"
+                            If EventManager.GetEvGroup("Delayed Actions") Is Nothing Then EventManager.AddGroup(New EventGroup With {.Group = "Delayed Actions"})
+                            edev.SetEvGroup = EventManager.GetEvGroup("Delayed Actions").Ref
                             ' The suffix is removed before it is appended again, so a retry of a
                             ' retry carries " (Delayed Action)" only once.
                             edev.Name = EventManager.MakeNameUnique(Replace(myevent.Name, "(Delayed Action)", "") & " (Delayed Action)")
@@ -464,7 +465,8 @@ ResetLine:
 
                             edev.Misc_Set(evMISC.DEL_AFTER_TRIG)
                             edev.Misc_Set(evMISC.DELAYED_ACTION)
-                            edev.EvGroup.Group = "Delayed Actions"
+                            If EventManager.GetEvGroup("Delayed Actions") Is Nothing Then EventManager.AddGroup(New EventGroup With {.Group = "Delayed Actions"})
+                            edev.SetEvGroup = EventManager.GetEvGroup("Delayed Actions").Ref
                             ' The suffix is handled the same way as in the dialing branch.
                             edev.Name = EventManager.MakeNameUnique(Replace(myevent.Name, "(Delayed Action)", "") & " (Delayed Action)")
                             edev.Triggers.Add(dtid, 0)

@@ -232,7 +232,7 @@ Partial Friend Class HSTServer
 #End Region
 							Else
 								' unauthorized
-								Command_Args.sender.SendData(Command_Args.id & "|Unauthorized")
+								Command_Args.sender.SendData(Command_Args.id & "|Unauthorized" & Chr(2))
 								WriteMon("HSTouch Server ERROR", Command_Args.sender.Name & " command refused.  Client is not logged in.", "")
 							End If
 

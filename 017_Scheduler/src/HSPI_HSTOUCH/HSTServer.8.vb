@@ -13,6 +13,16 @@ Partial Friend Class HSTServer
     ''' <summary>The end mark of every message to and from a client.</summary>
     Friend Const STX As String = ChrW(2)
 
+    ''' <summary>
+    ''' The address the server listens on: the server address setting (gServerAddressBind) when it
+    ''' holds one, otherwise every address.
+    ''' </summary>
+    Private Shared Function ListenAddress() As IPAddress
+        Dim ip As IPAddress = Nothing
+        If Not String.IsNullOrEmpty(gServerAddressBind) AndAlso IPAddress.TryParse(gServerAddressBind.Trim, ip) Then Return ip
+        Return IPAddress.Any
+    End Function
+
 #Region "Sending to clients"
 
     Private Function Clients() As List(Of ClientConnection)

@@ -147,7 +147,7 @@ Partial Friend Class HSTServer
                 If PortNumber = 0 Then
                     PortNumber = PORT_NUM
                 End If
-                Listener = New TcpListener(IPAddress.Any, PortNumber)
+                Listener = New TcpListener(ListenAddress(), PortNumber)
                 Listener.ExclusiveAddressUse = False
                 Listener.Start()
                 Listener.BeginAcceptTcpClient(AddressOf DoAcceptClient, Nothing)

@@ -1462,7 +1462,7 @@ Namespace HSPI_ZWAVETHERM
         ' loop running in the meantime.
         While hsiface.AppStarting(False)
             Thread.Sleep(100)
-            Application.DoEvents()
+            ZWave_DoEvents()
         End While
         Log("Entering ConvertDevices", LT.Debug)
 

@@ -1,0 +1,236 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports Xunit
+Imports Scheduler
+Imports HomeSeerAPI
+
+''' <summary>
+''' The core started as the program starts it (SC_main.Init), in a domain of its own over a
+''' program folder of its own, with its touch server on a free port (Config\hspi_HSTouch.ini) and
+''' its web server on 127.0.0.1.
+''' </summary>
+Public Class TouchCoreHost
+    Inherits MarshalByRefObject
+
+    Private sc As SC_main
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    Public Sub Start(ByVal exePath As String)
+        Global_Vars.gServerAddressBind = "127.0.0.1"
+        Global_Utils.LogToConsole = (Environment.GetEnvironmentVariable("SCHEDULER_TEST_LOG") = "1")
+        sc = New SC_main
+        sc.SetPath(exePath)
+        sc.SetEXEVersion("4.0.0.0")
+        sc.Init()
+    End Sub
+
+    Public Sub StopCore()
+        Try
+            If Global_Vars2.HST_Server IsNot Nothing Then Global_Vars2.HST_Server.Shutdown()
+        Catch ex As Exception
+        End Try
+        If sc IsNot Nothing Then sc.StopWebServer()
+    End Sub
+
+    Public ReadOnly Property TouchServerRunning As Boolean
+        Get
+            Return Global_Vars2.HST_Server IsNot Nothing
+        End Get
+    End Property
+
+    ''' <summary>True once the start-up has made the API object and the touch server.</summary>
+    Public ReadOnly Property Ready As Boolean
+        Get
+            Return Global_Vars.hsiface IsNot Nothing AndAlso Global_Vars2.HST_Server IsNot Nothing AndAlso Not Global_Vars2.gStartingUp
+        End Get
+    End Property
+
+    ''' <summary>A device with On (100) and Off (0) controls; returns its reference.</summary>
+    Public Function AddSwitch(ByVal name As String) As Integer
+        Dim dv As New Classes.DeviceClass
+        dv.HSRef = Global_Vars.hsiface.NewDeviceRef(name)
+        dv = Global_Utils.GetDeviceByRef(dv.HSRef)
+        For Each p As VSVGPairs.VSPair In {OnOff(100, "On", ePairControlUse._On), OnOff(0, "Off", ePairControlUse._Off)}
+            dv.VSPairs.SetValue(p)
+        Next
+        Return dv.HSRef
+    End Function
+
+    Private Shared Function OnOff(ByVal value As Double, ByVal label As String, ByVal use As ePairControlUse) As VSVGPairs.VSPair
+        Dim p As New VSVGPairs.VSPair(ePairStatusControl.Both)
+        p.PairType = VSVGPairs.VSVGPairType.SingleValue
+        p.Value = value
+        p.Status = label
+        p.ControlUse = use
+        Return p
+    End Function
+
+    Public Function DeviceValue(ByVal ref As Integer) As Double
+        Return Global_Vars.hsiface.DeviceValueEx(ref)
+    End Function
+End Class
+
+Public Class TouchServerFixture
+    Implements IDisposable
+
+    Public ReadOnly TouchPort As Integer
+    Public ReadOnly Folder As String
+    Public ReadOnly Host As TouchCoreHost
+    Public ReadOnly LampRef As Integer
+    Private ReadOnly Domain As AppDomain
+
+    Public Sub New()
+        Folder = Path.Combine(Path.GetTempPath(), "touch_tests_" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(Folder, "Config"))
+        Directory.CreateDirectory(Path.Combine(Folder, "html"))
+        For Each f As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            Dim ext As String = Path.GetExtension(f).ToLower
+            If ext = ".dll" OrElse ext = ".pdb" OrElse ext = ".config" Then File.Copy(f, Path.Combine(Folder, Path.GetFileName(f)))
+        Next
+        TouchPort = FreePort()
+        File.WriteAllText(Path.Combine(Folder, "Config", "settings.ini"),
+                          "[Settings]" & vbCrLf & "gWebSvrPort=" & FreePort().ToString & vbCrLf & "gServerAddressBind=127.0.0.1" & vbCrLf &
+                          "gLaunchWebStartup=False" & vbCrLf & "DisableSplash=True" & vbCrLf)
+        File.WriteAllText(Path.Combine(Folder, "Config", "hspi_HSTouch.ini"),
+                          "[Settings]" & vbCrLf & "PortNumber=" & TouchPort.ToString & vbCrLf & "gFoscamDiscover=False" & vbCrLf)
+
+        Domain = AppDomain.CreateDomain("touch", Nothing, New AppDomainSetup With {.ApplicationBase = Folder & Path.DirectorySeparatorChar})
+        Host = CType(Domain.CreateInstanceAndUnwrap(GetType(TouchCoreHost).Assembly.FullName, GetType(TouchCoreHost).FullName), TouchCoreHost)
+        Host.Start(Folder)
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        Do Until (Host.Ready AndAlso Answers()) OrElse sw.Elapsed.TotalSeconds > 120
+            Threading.Thread.Sleep(250)
+        Loop
+        LampRef = Host.AddSwitch("Touch Lamp")
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Private Function Answers() As Boolean
+        Try
+            Using c As New TcpClient
+                c.Connect(IPAddress.Loopback, TouchPort)
+                Return True
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Host.StopCore()
+        Catch ex As Exception
+        End Try
+        Try
+            AppDomain.Unload(Domain)
+        Catch ex As Exception
+        End Try
+        Try
+            Directory.Delete(Folder, True)
+        Catch ex As Exception
+        End Try
+    End Sub
+End Class
+
+''' <summary>
+''' A touch client on loopback: messages type|id|command|parameters ended by Chr(2); the answer to
+''' a request starts with its id.
+''' </summary>
+Public Class TouchClient
+    Implements IDisposable
+
+    Private ReadOnly mClient As New TcpClient
+    Private ReadOnly mStream As NetworkStream
+    Private ReadOnly mPending As New StringBuilder
+    Private mId As Integer
+
+    Public Sub New(ByVal port As Integer)
+        mClient.Connect(IPAddress.Loopback, port)
+        mClient.ReceiveTimeout = 30000
+        mStream = mClient.GetStream
+    End Sub
+
+    ''' <summary>Sends a request and returns the answer to it (after "id|").</summary>
+    Public Function Ask(ByVal type As String, ByVal command As String, ByVal parms As String) As String
+        mId += 1
+        Dim id As String = mId.ToString
+        Dim b() As Byte = Encoding.UTF8.GetBytes(type & "|" & id & "|" & command & If(parms Is Nothing, "", "|" & parms) & Chr(2))
+        mStream.Write(b, 0, b.Length)
+        Do
+            Dim m As String = NextMessage()
+            If m.StartsWith(id & "|") Then Return m.Substring(id.Length + 1)
+        Loop
+    End Function
+
+    Private Function NextMessage() As String
+        Dim buf(65535) As Byte
+        Do
+            Dim s As String = mPending.ToString
+            Dim i As Integer = s.IndexOf(Chr(2))
+            If i >= 0 Then
+                mPending.Remove(0, i + 1)
+                Return s.Substring(0, i)
+            End If
+            Dim n As Integer = mStream.Read(buf, 0, buf.Length)
+            If n <= 0 Then Throw New IOException("The touch server closed the connection")
+            mPending.Append(Encoding.UTF8.GetString(buf, 0, n))
+        Loop
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mClient.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' The built-in touch server: a client connects on loopback, logs in, lists the devices and sets
+''' one; a wrong password is refused and device commands stay closed to it.
+''' </summary>
+Public Class TouchServerTests
+    Implements IClassFixture(Of TouchServerFixture)
+
+    Private ReadOnly F As TouchServerFixture
+
+    Public Sub New(ByVal fixture As TouchServerFixture)
+        F = fixture
+    End Sub
+
+    <Fact>
+    Public Sub AClientConnectsLogsInListsTheDevicesAndSetsOne()
+        Assert.True(F.Host.TouchServerRunning)
+        Using c As New TouchClient(F.TouchPort)
+            Assert.Equal("ok", c.Ask("CONNECT", "connect", "Kitchen:Panel"))
+            Assert.Equal("OK", c.Ask("COMMAND", "authenticate", "default|default"))
+            Dim devices() As String = c.Ask("COMMAND", "getalldevices", Nothing).Split(Chr(6))
+            Dim lamp As String = devices.FirstOrDefault(Function(d) d.Split(Chr(3)).Length > 4 AndAlso d.Split(Chr(3))(1) = "Touch Lamp")
+            Assert.NotNull(lamp)
+            Assert.Equal(F.LampRef.ToString, lamp.Split(Chr(3))(4))
+            Assert.Equal("OK", c.Ask("COMMAND", "setdevicevalue", F.LampRef.ToString & "|100"))
+            Assert.Equal(100.0, F.Host.DeviceValue(F.LampRef))
+            Assert.Equal("OK", c.Ask("COMMAND", "setdevicevalue", F.LampRef.ToString & "|0"))
+            Assert.Equal(0.0, F.Host.DeviceValue(F.LampRef))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AWrongPasswordIsRefused()
+        Using c As New TouchClient(F.TouchPort)
+            Assert.Equal("ok", c.Ask("CONNECT", "connect", "Hall:Panel"))
+            Assert.Equal("Unauthorized", c.Ask("COMMAND", "authenticate", "default|wrong"))
+            Assert.Equal("Unauthorized", c.Ask("COMMAND", "getalldevices", Nothing))
+        End Using
+    End Sub
+
+End Class
