@@ -43,9 +43,6 @@ Public Class Service1
         ServicesToRun = New System.ServiceProcess.ServiceBase() {New Service1}
 
         System.ServiceProcess.ServiceBase.Run(ServicesToRun)
-        ' Run returns once the service has stopped (OnStop waited for the core's shutdown); the core's
-        ' own threads would keep the process alive, so it ends here.
-        End
     End Sub
 
     ' Required by the Component Designer
@@ -106,6 +103,9 @@ Public Class Service1
         Do Until Now > StopTime Or gSC_main.gShutDownComplete = True
             System.Threading.Thread.Sleep(1000)
         Loop
+        ' The core's own threads would keep the process alive after the stop (under mono-service, too,
+        ' which does not run Main), so the process ends here, once the core has shut down.
+        End
 
     End Sub
     Function IsBravoBexRunning() As Boolean

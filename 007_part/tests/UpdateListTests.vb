@@ -34,15 +34,15 @@ Public Class UpdateListTests
         probe.Start()
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        ' the settings file where the program reads it (Config beside the folder of the application base)
-        Dim settings As String = Path.Combine(Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory), "Config", "settings.ini")
-        Directory.CreateDirectory(Path.GetDirectoryName(settings))
-        File.WriteAllText(settings, "[Settings]" & vbCrLf & "updatesserver=http://127.0.0.1:" & port.ToString & vbCrLf)
+        ' the update server of the settings, saved through the program's API into its settings file
+        ' (Config beside the program)
+        Directory.CreateDirectory(Path.Combine(Bin, "Config"))
+        Module1.hs = New Scheduler.hsapplication
+        Module1.hs.SaveINISetting("Settings", "updatesserver", "http://127.0.0.1:" & port.ToString, "settings.ini")
 
         Try
             Using server As New UpdateServer.UpdateServer(Path.Combine(root, "server"), port)
                 server.Start()
-                Module1.hs = New Scheduler.hsapplication
                 Module1.LastUpdatesFileLines = New String() {"Updates File,2.0,,notices of yesterday,icons 1"}
                 ' (the list is asked of the stand-in only; never of the server the code names)
                 Assert.Equal(server.Url, Module1.hs.GetINISetting("Settings", "updatesserver", ""))
@@ -63,7 +63,7 @@ Public Class UpdateListTests
                 Assert.Equal(New String() {"Zip library"}, needed.ToArray)
             End Using
         Finally
-            File.Delete(settings)
+            Module1.hs.SaveINISetting("Settings", "updatesserver", "", "settings.ini")
             Directory.Delete(root, True)
         End Try
     End Sub

@@ -2,8 +2,9 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' The core runs as the service (TalteLix.exe under mono-service), and the window started beside it
-''' connects to it through the admin link instead of starting a core of its own.
+''' The core runs as the service (TalteLix.exe under mono-service); the window started beside it
+''' connects to it through the admin link instead of starting a core of its own; the service stops
+''' (SIGTERM) with the core shut down.
 ''' </summary>
 <Collection("Program folder")>
 Public Class ServiceTests
@@ -30,25 +31,20 @@ Public Class ServiceTests
             Assert.False(window.HasExited, "the window ended")
             Dim starts As Integer = ProgramFolder.ProgramLog().Split({"Starting Now"}, StringSplitOptions.None).Length - 1
             Assert.Equal(1, starts)
-            window.Kill()
-            window.WaitForExit(10000)
+
+            ' File, Exit ends the window; the service goes on.
+            Threading.Thread.Sleep(2000)
+            Assert.True(ProgramFolder.ChooseFileExit(), "File, Exit could not be chosen")
+            Assert.True(window.WaitForExit(60000), "the window did not end")
+            Assert.True(ProgramFolder.WebServerAnswers(port), "the service stopped with the window")
 
             ' Stopping the service (SIGTERM to mono-service) shuts the core down and ends the process.
             Process.Start("kill", servicePid.ToString).WaitForExit()
             Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ProgramLog().Contains("Successfully Shut Down"), 120), "the core did not shut down")
-            Assert.True(ProgramFolder.WaitFor(Function() Not IsRunning(servicePid), 30), "the service's process did not end")
+            Assert.True(ProgramFolder.WaitFor(Function() Not ProgramFolder.IsRunning(servicePid), 30), "the service's process did not end")
         Finally
-            If window IsNot Nothing AndAlso Not window.HasExited Then window.Kill()
-            If servicePid <> 0 AndAlso IsRunning(servicePid) Then Process.GetProcessById(servicePid).Kill()
+            ProgramFolder.EndOwn(window)
         End Try
     End Sub
-
-    Private Shared Function IsRunning(ByVal pid As Integer) As Boolean
-        Try
-            Return Not Process.GetProcessById(pid).HasExited
-        Catch ex As ArgumentException
-            Return False
-        End Try
-    End Function
 
 End Class

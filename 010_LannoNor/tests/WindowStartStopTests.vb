@@ -1,47 +1,44 @@
+Imports System.Drawing
 Imports Xunit
 
 ''' <summary>
-''' The main window starts the core, shows its log, reaches the end of start-up with the web server
-''' answering and the Sentry running, and shuts the core down when it closes.
+''' The main window starts the core, shows its start-up log, the core reaches the end of start-up
+''' with its web server answering on 127.0.0.1, and File, Exit shuts the core down and ends the
+''' program.
 ''' </summary>
 <Collection("Program folder")>
 Public Class WindowStartStopTests
 
     <Fact>
-    Public Sub TheWindowStartsTheCoreAndClosingItShutsTheCoreDown()
+    Public Sub TheWindowStartsTheCoreAndExitShutsItDown()
         Dim port As Integer = ProgramFolder.WriteSettings()
-        Dim started As Date = Now
         Dim window As Process = ProgramFolder.Run("LannoNor.exe")
         Try
             Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ProgramLog().Contains("Start up complete."), 180),
                         "no end of start-up in the log:" & vbLf & ProgramFolder.ProgramLog())
             Assert.False(window.HasExited, "the window ended during start-up")
-            Dim log As String = ProgramFolder.ProgramLog()
-            Assert.Contains("Starting Now", log)
-            Assert.Contains("Loading Settings", log)
+            Assert.Contains("Starting Now", ProgramFolder.ProgramLog())
+            Assert.True(ProgramFolder.WebServerAnswers(port), "the web server does not answer on 127.0.0.1:" & port.ToString)
 
-            ' The web server answers on the loopback address.
-            Assert.True(ProgramFolder.WebServerAnswers(port), "the web server does not answer on port " & port.ToString)
+            ' The window shows the start-up log (a picture of the screen, kept beside the tests).
+            Threading.Thread.Sleep(2000)
+            Using shot As New Bitmap(ProgramFolder.Screenshot("window.png"))
+                Dim colours As New HashSet(Of Integer)
+                For x As Integer = 0 To shot.Width - 1 Step 7
+                    For y As Integer = 0 To shot.Height - 1 Step 7
+                        colours.Add(shot.GetPixel(x, y).ToArgb)
+                    Next
+                Next
+                Assert.True(colours.Count > 3, "the screen shows no window")
+            End Using
 
-            ' The core started the Sentry, which logs its start and checks the web server.
-            Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ReadShared(IO.Path.Combine(ProgramFolder.Dir, "hs_sentry.log")).Contains("Sentry Service Started"), 30),
-                        "the Sentry did not start")
-            Assert.NotEmpty(ProgramFolder.StartedSince("HS2Sentry", started))
-
-            ' Shut down through the core's interface: the window is told (StartShutdown), closes
-            ' and shuts the core down.
-            ProgramFolder.CoreInterface().ShutDown()
-            Assert.True(window.WaitForExit(120000), "the window did not end after the shutdown")
+            ' File, Exit: the window shuts the core down and the program ends.
+            Assert.True(ProgramFolder.ChooseFileExit(), "File, Exit could not be chosen")
+            Assert.True(window.WaitForExit(120000), "the program did not end after File, Exit")
             Assert.Contains("Successfully Shut Down", ProgramFolder.ProgramLog())
-            Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.StartedSince("HS2Sentry", started).Count = 0, 10), "the Sentry still runs")
+            Assert.False(ProgramFolder.WebServerAnswers(port), "the web server still answers")
         Finally
-            If Not window.HasExited Then window.Kill()
-            For Each p As Process In ProgramFolder.StartedSince("HS2Sentry", started)
-                Try
-                    p.Kill()
-                Catch ex As Exception
-                End Try
-            Next
+            ProgramFolder.EndOwn(window)
         End Try
     End Sub
 

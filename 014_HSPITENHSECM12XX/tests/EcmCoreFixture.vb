@@ -138,10 +138,9 @@ Public Class EcmCoreFixture
             Dim ext As String = Path.GetExtension(f).ToLower
             If ext = ".dll" OrElse ext = ".pdb" OrElse ext = ".config" OrElse ext = ".exe" Then File.Copy(f, Path.Combine(Folder, Path.GetFileName(f)))
         Next
-        ' The pages' dll and what it uses beside the core's own (which the ASP.NET host copies).
-        For Each n As String In {"Options.dll", "HSPITENHSECM12XX.dll", "ZedGraph.dll"}
-            File.Copy(Path.Combine(here, n), Path.Combine(bin, n))
-        Next
+        ' The pages' dll; the ASP.NET host copies the core beside it and finds the rest (the
+        ' plug-in, ZedGraph) in the program folder.
+        File.Copy(Path.Combine(here, "Options.dll"), Path.Combine(bin, "Options.dll"))
         For Each f As String In Directory.GetFiles(Path.Combine(here, "pages"), "*.aspx")
             File.Copy(f, Path.Combine(pages, Path.GetFileName(f)))
         Next

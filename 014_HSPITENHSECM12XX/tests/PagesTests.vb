@@ -74,6 +74,16 @@ Public Class PagesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ThePacketsPageCountsTheReceivedPackets()
+        F.Sender.Send(1)
+        Assert.True(PluginTests.WaitFor(Function() F.Host.ChartPoints > 0, 30))
+        Dim page As String = F.Host.AspPage("GET", "tenHsEcm12xx/tenEcmPackets.aspx", "", Nothing)
+        Dim total As Match = Regex.Match(page, "<td id=""stat0"">(\d+)</td>")
+        Assert.True(total.Success, page)
+        Assert.True(CInt(total.Groups(1).Value) > 0, page)
+    End Sub
+
     ''' <summary>The fields a browser would post from the page's form (no buttons).</summary>
     Friend Shared Function FormOf(ByVal page As String) As Dictionary(Of String, String)
         Dim f As New Dictionary(Of String, String)

@@ -439,7 +439,7 @@ Partial Module Global_Utils
         If drives.Count > 0 Then
             For Each ds As DriveSpace In drives
                 Console.WriteLine("Drive: " & ds.drive & " Space: " & ds.space.ToString())
-                If ds.drive.Substring(0, 1) = FixPath(gExePath).Substring(0, 1) Then
+                If String.Equals(ds.drive, Path.GetPathRoot(Path.GetFullPath(FixPath(gExePath))), StringComparison.OrdinalIgnoreCase) Then
                     space = ds.space
                     Exit For
                 End If

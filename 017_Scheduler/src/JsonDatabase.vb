@@ -15,6 +15,7 @@ Class JsonDatabase
     Const EventGroupFileName = "eventgroups.json"
     Const CounterFileName = "counters.json"
     Const TimerFileName = "timers.json"
+    Const ZWSceneFileName = "zwscenes.json"
     Private _dataEventTasks As Queue(Of DBDoWhat)
     Private _updatedDevices As Dictionary(Of Integer, DeviceClass)
     Private _dbFolderName As String = ""
@@ -244,6 +245,21 @@ Class JsonDatabase
             End If
         Catch ex As Exception
         End Try
+
+        ' Z-Wave scenes - Load
+        Try
+            Dim scenes = ReadZWScenesFromFile(False, GetZWSceneFile)
+            If scenes Is Nothing Then scenes = ReadZWScenesFromFile(True, GetZWSceneFile)
+            SyncLock ZWaveScenesSL.SyncRoot
+                ZWaveScenesSL.Clear()
+                If scenes IsNot Nothing Then
+                    For Each scene In scenes
+                        ZWaveScenesSL(scene.SceneName) = scene
+                    Next
+                End If
+            End SyncLock
+        Catch ex As Exception
+        End Try
         result = True
         Return result
     End Function
@@ -371,6 +387,8 @@ Class JsonDatabase
                                     itemSaved = WriteCountersToFile
                                 Case DBDoWhat.SaveTimer, DBDoWhat.DeleteTimer
                                     itemSaved = WriteTimersToFile
+                                Case DBDoWhat.SaveZWScenes
+                                    itemSaved = WriteZWScenesToFile()
                                 Case DBDoWhat.SaveEverything
                                     itemSaved = SaveEverything()
                             End Select
@@ -468,8 +486,8 @@ Class JsonDatabase
     End Sub
 
     ''' <summary>
-    ''' Forgets the Z-Wave scene of that name (Global_Lists.ZWaveScenesSL); the JSON store keeps no
-    ''' scenes of its own.
+    ''' Forgets the Z-Wave scene of that name (Global_Lists.ZWaveScenesSL) and queues the scene file
+    ''' to be written.
     ''' </summary>
     Friend Sub DeleteZWScene(ByVal SceneName As String)
         If String.IsNullOrEmpty(SceneName) Then Exit Sub
@@ -478,6 +496,7 @@ Class JsonDatabase
                 If String.Equals(CStr(ZWaveScenesSL.GetKey(i)).Trim, SceneName.Trim, StringComparison.OrdinalIgnoreCase) Then ZWaveScenesSL.RemoveAt(i)
             Next
         End SyncLock
+        AddSaveToQueue(DBDoWhat.SaveZWScenes)
     End Sub
 
     Private Function CheckDatabaseIntegrity(ByVal dbPath As String) As Boolean
@@ -514,6 +533,7 @@ Class JsonDatabase
         WriteEventGroupsToFile(False)
         WriteCountersToFile()
         WriteTimersToFile()
+        WriteZWScenesToFile()
         Return True
     End Function
 
@@ -1040,6 +1060,70 @@ Class JsonDatabase
             Return Nothing
         End Try
 
+    End Function
+
+#End Region
+
+#Region "Z-Wave Scenes File"
+    Private Function GetZWSceneFile(Optional ByVal folderName As String = Nothing) As String
+        If folderName Is Nothing Then folderName = DbFolderPath
+        Return FixPath($"{folderName}\{ZWSceneFileName}")
+    End Function
+
+    ''' <summary>
+    ''' Writes the Z-Wave scenes (Global_Lists.ZWaveScenesSL), none as an empty list, so that a
+    ''' deleted scene stays deleted.
+    ''' </summary>
+    Private Function WriteZWScenesToFile() As Boolean
+        Dim scenes As New List(Of JsonZWScene)
+        SyncLock ZWaveScenesSL.SyncRoot
+            For i As Integer = 0 To ZWaveScenesSL.Count - 1
+                Dim scene As clsZWScene = TryCast(ZWaveScenesSL.GetByIndex(i), clsZWScene)
+                If scene IsNot Nothing Then scenes.Add(New JsonZWScene(scene))
+            Next
+        End SyncLock
+        Try
+            Dim output As String = Me.SerializeToJsonObject(scenes)
+            If Not output = "" Then
+                Dim sceneFile As String = GetZWSceneFile() & ".temp"
+                File.WriteAllText(sceneFile, output)
+                Dim testScenes = ReadZWScenesFromFile(False, sceneFile)
+                If testScenes IsNot Nothing AndAlso scenes.Count = testScenes.Count Then
+                    ' file contains correct number of records, move it.
+                    Dim sceneFileBak As String = GetZWSceneFile() & ".bak"
+                    Try
+                        File.Delete(sceneFileBak)
+                    Catch ex As Exception
+                    End Try
+                    Try
+                        File.Move(GetZWSceneFile(), sceneFileBak)
+                    Catch ex As Exception
+                    End Try
+                    File.Move(sceneFile, GetZWSceneFile())
+                End If
+            End If
+            Return True
+        Catch ex As Exception
+            WriteMon("Error", $"Error while writing zwscenes.json : {ex.Message}", "", 0, "HomeSeer", 0, True)
+            Return False
+        End Try
+    End Function
+
+    Private Function ReadZWScenesFromFile(ByVal UseBackup As Boolean, ByVal scenes_file As String) As List(Of clsZWScene)
+        Dim loadFile As String = If(UseBackup, scenes_file & ".bak", scenes_file)
+        If Not File.Exists(loadFile) Then Return Nothing
+        Try
+            Dim sceneList = Me.DeserializeFromJsonString(Of List(Of JsonZWScene))(File.ReadAllText(loadFile))
+            If sceneList Is Nothing Then Return Nothing
+            Dim scenes As New List(Of clsZWScene)
+            For Each item In sceneList
+                If item IsNot Nothing Then scenes.Add(item.GetScene)
+            Next
+            Return scenes
+        Catch ex As Exception
+            WriteMon("Error", $"Error while reading zwscenes.json : {ex.Message}", "", 0, "HomeSeer", 0, True)
+            Return Nothing
+        End Try
     End Function
 
 #End Region

@@ -1265,13 +1265,13 @@ Module Trigger
 
             ' dent still holds the matching entry, because the loop was left with Exit For.
             If foundit Then
-                scr = gExePath & "\Temp\" & dent.Key.ToString & ".vb"
+                scr = gExePath & "\temp\" & dent.Key.ToString & ".vb"
             End If
 
             ' When the text is new, or its file has gone, a file is written under the next index.
             ' A vanished file therefore adds a second table entry for the same text.
             If File.Exists(scr) = False Then
-                scr = gExePath & "\Temp\K" & immediate_script_index.ToString & ".vb"
+                scr = gExePath & "\temp\K" & immediate_script_index.ToString & ".vb"
                 Dim s As New StringBuilder
                 s.Append("Function Main(parm as object)" & vbCrLf)
                 s.Append("dim result as object" & vbCrLf)

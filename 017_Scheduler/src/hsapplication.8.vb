@@ -484,6 +484,15 @@ Partial Public Class hsapplication
 
     End Sub
 
+    ''' <summary>
+    ''' Sets the string of the device with this address (or code, or name), as DeviceString(sAddress)
+    ''' finds it; nothing when there is none.
+    ''' </summary>
+    Sub SetDeviceString(ByVal sAddress As String, st As String, reset As Boolean)
+        Dim ref As Integer = GetDeviceRef(sAddress)
+        If ref > 0 Then SetDeviceString(ref, st, reset)
+    End Sub
+
     Sub SetDeviceStringByName(ByVal devname As String, strval As String, reset_lastchange As Boolean) Implements HomeSeerAPI.IHSApplication.SetDeviceStringByName
 
         fDEBUG_PI_CALLS("Calling SetDeviceStringByName: Name: " & devname & " String: " & strval)

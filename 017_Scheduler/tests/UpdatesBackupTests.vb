@@ -173,7 +173,8 @@ Public Class UpdatesBackupTests
         Using server As New UpdateServer.UpdateServer(root, port)
             server.Start()
             Try
-                ' the update page's "check for updates" and its package list
+                ' the update page's "check for updates" (as its sync button leaves it: due now) and its package list
+                Global_UtilsHS4.functions.last_updater_download_time = DateTime.Now.Subtract(New TimeSpan(1, 0, 0))
                 Assert.True(Global_UtilsHS4.functions.download_updates())
                 Dim listed As List(Of UpdaterV2.clsUpdaterItem) = Global_UtilsHS4.functions.updater_get_packages(False, False)
                 Assert.Contains(listed, Function(p) p.ID = "housestatus" AndAlso p.PackageName = "House status script")

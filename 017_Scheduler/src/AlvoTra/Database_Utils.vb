@@ -71,9 +71,9 @@ Namespace AlvoTra
 
         ''' <summary>
         ''' Queues the store work for an item: a device (Item the DeviceClass, or Nothing for the
-        ''' whole device file), events and groups, counters, timers, or everything. The save thread
-        ''' writes the files. Categories and Vacuum need nothing in the JSON store. False when the
-        ''' request could not be queued.
+        ''' whole device file), events and groups, counters, timers, Z-Wave scenes, or everything. The
+        ''' save thread writes the files. Categories and Vacuum need nothing in the JSON store. False
+        ''' when the request could not be queued.
         ''' </summary>
         Friend Function DoDBConfigItem(ByVal DoWhat As DBDoWhat, ByVal Item As Object, Optional ByVal Ref As Integer = 0) As Boolean
             Dim db As JsonDatabase = Store()
@@ -92,7 +92,7 @@ Namespace AlvoTra
                         db.QueueCounterSave(DoWhat)
                     Case DBDoWhat.SaveTimer, DBDoWhat.DeleteTimer
                         db.QueueTimerSave(DoWhat)
-                    Case DBDoWhat.SaveEverything
+                    Case DBDoWhat.SaveEverything, DBDoWhat.SaveZWScenes
                         db.QueueTask(DoWhat)
                     Case DBDoWhat.SaveCategories, DBDoWhat.Vacuum
                     Case Else

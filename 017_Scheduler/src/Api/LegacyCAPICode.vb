@@ -147,7 +147,8 @@ Friend Module CAPICode
     ''' <summary>
     ''' Carries the control out on its device: a text box control sets the device string, every
     ''' control sets the device value (the control's value) and triggers what a value change
-    ''' triggers. All_Failed when there is no control or no such device.
+    ''' triggers; a Z-Wave device's control goes to its node. All_Failed when there is no control
+    ''' or no such device.
     ''' </summary>
     Friend Function CAPIControlHandler(ByVal CC As CAPI.CAPIControl) As CAPI.CAPIControlResponse
         If CC Is Nothing Then Return CAPI.CAPIControlResponse.All_Failed
@@ -156,6 +157,13 @@ Friend Module CAPICode
         Try
             If CC.ControlType = HomeSeerAPI.Enums.CAPIControlType.TextBox_String Then
                 SetDevString(dv, If(CC.ControlString, ""), True)
+            End If
+            ' A Z-Wave device that no interface serves goes to its node through the executive (off
+            ' for 0, on for 255 or an On control, else dim to the level); ExecWork sets its value.
+            If (dv.Misc And (4096UI Or 262144UI)) <> 0 AndAlso String.IsNullOrEmpty(dv.HSInterface) Then
+                Dim cmd As Short = If(CC.ControlValue = 0, 3S, If(CC.ControlValue = 255 OrElse CC.ControlUse = ePairControlUse._On, 2S, 4S))
+                ExecCommand.Exec(dv, dv.hc, dv.dc, cmd, If(cmd = 4S, CInt(CC.ControlValue), 0), 0, 0, False, True, 0)
+                Return CAPI.CAPIControlResponse.All_Success
             End If
             SetDevValue(dv, CC.ControlValue, True)
             Return CAPI.CAPIControlResponse.All_Success

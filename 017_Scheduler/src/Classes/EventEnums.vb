@@ -123,6 +123,7 @@ Namespace Classes
         DeleteTimer = 13
         SaveCategories = 14
         Vacuum = 15
+        SaveZWScenes = 16
     End Enum
 
     ''' <summary>

@@ -1,0 +1,347 @@
+Imports System.Diagnostics
+Imports System.Drawing
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports Xunit
+Imports Scheduler
+Imports Scheduler.Classes
+Imports HomeSeerAPI
+
+''' <summary>
+''' Speech as the program joins it: the core serves its speech API (clsSpeech.InitSpeechSystem,
+''' on 127.0.0.1 and a free port) and the speaker client (011_Speaker, Speaker.exe) runs as its
+''' own program against it. The speaker's sound device is an ALSA device that writes what is
+''' played to a file (its HOME holds the .asoundrc), and the espeak-ng it runs is a wrapper that
+''' notes the text it is given and then runs the real espeak-ng.
+''' </summary>
+Public Class SpeechTests
+    Implements IClassFixture(Of SpeechTests.SpeakerFixture)
+
+    Friend Const USER As String = "speakertest"
+    Friend Const PASSWORD As String = "speaker-pw"
+
+    Private ReadOnly fx As SpeakerFixture
+
+    Public Sub New(ByVal fixture As SpeakerFixture)
+        fx = fixture
+    End Sub
+
+    ''' <summary>The core's speech service and one speaker logged in with the right password.</summary>
+    Public Class SpeakerFixture
+        Implements IDisposable
+
+        Public ReadOnly Speaker As SpeakerProgram
+
+        Public Sub New()
+            StartCore()
+            Speaker = New SpeakerProgram("speechtest", PASSWORD)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Speaker.Dispose()
+        End Sub
+    End Class
+
+    Private Shared coreStarted As Boolean
+    Friend Shared SpeechPort As Integer
+
+    ''' <summary>
+    ''' The parts of the core that speech needs, started as SC_main starts them: the event engine,
+    ''' a user of the core's own user list, the host address (the configured 127.0.0.1), and the
+    ''' speech class with its remote speech service.
+    ''' </summary>
+    Friend Shared Sub StartCore()
+        EngineHarness.StartEngine()
+        If coreStarted Then Exit Sub
+        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
+        SyncLock Global_Lists.UserList.SyncRoot
+            If Not Global_Lists.UserList.ContainsKey(USER) Then
+                Global_Lists.UserList.Add(USER, New Users With {.username = USER, .password = PASSWORD, .Rights = Users.UserRights.vAdmin})
+            End If
+        End SyncLock
+        Global_Vars.gNoPW192 = False
+        Global_Vars.gServerAddressBind = "127.0.0.1"
+        Global_Vars2.gHostIP = ""
+        SpeechPort = FreePort()
+        Global_Vars.gSpeechPort = SpeechPort
+        Global_Vars2.gSpeech = New clsSpeech
+        Global_Vars2.gSpeech.InitSpeechSystem()
+        Assert.Equal("127.0.0.1", Global_Vars2.gHostIP)
+        coreStarted = True
+    End Sub
+
+    Friend Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return port
+    End Function
+
+    <Fact>
+    Public Sub SpeakerLogsInAndSpeaksAnEventsSpeakAction()
+        Dim sp As SpeakerProgram = fx.Speaker
+        Assert.True(sp.WaitConnected(60), "the speaker did not log in: " & sp.Output)
+        Assert.True(EngineHarness.WaitFor(Function() sp.ShowsConnected(), 20), "the speaker's window does not show it connected")
+
+        Dim say As New EvACT_SPEAK
+        say.speak_string = "The front door is open"
+        say.AddDestination(sp.HostInstance)
+        Dim ev = EngineHarness.AddEvent("Say the door is open", {New EvTrig_MANUAL}, {say})
+        Assert.True(Trigger.TriggerEvent_local(ev.evRef))
+        Assert.True(EngineHarness.WaitFor(Function() sp.SpokenText.Contains("The front door is open"), 30), "espeak-ng was not given the event's text: " & sp.SpokenText)
+        Assert.True(EngineHarness.WaitFor(Function() sp.AudioSeconds() > 0.5, 30), "no audio was played")
+
+        Global_Vars.hsiface.Speak("Good morning", False, sp.HostInstance)
+        Assert.True(EngineHarness.WaitFor(Function() sp.SpokenText.Contains("Good morning"), 30), "espeak-ng was not given the text of hs.Speak: " & sp.SpokenText)
+        Dim wav As String = sp.SaveAudio()
+        Assert.True(New FileInfo(wav).Length > 22050, "the WAV holds less than half a second")
+    End Sub
+
+    <Fact>
+    Public Sub RecognisedTurnOnPhraseTurnsTheDeviceOn()
+        Dim sp As SpeakerProgram = fx.Speaker
+        Assert.True(sp.WaitConnected(60), "the speaker did not log in: " & sp.Output)
+        Dim dv As DeviceClass = EngineHarness.AddDevice("Porch Light")
+        dv.dvMISC_Set(Enums.dvMISC.AUTO_VOICE_COMMAND)
+        Dim result As Object = sp.Client.Recognize("turn on porch light", sp.Instance)
+        Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100, 20), "the phrase did not turn the device on")
+    End Sub
+
+    <Fact>
+    Public Sub SpeakerWithAWrongPasswordIsRefused()
+        Using sp As New SpeakerProgram("wrongpw", "not-the-password")
+            Assert.True(EngineHarness.WaitFor(Function() sp.SawRefusal, 60), "the core did not refuse the speaker")
+            Thread.Sleep(2000)
+            Assert.False(Global_Vars2.gSpeech.REMSpeech.IsHostConnected(sp.HostName, sp.Instance))
+            Assert.True(sp.ShowsNotConnected(), "the speaker's window does not show it not connected")
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>
+''' The speaker client run as its own program (mono Speaker.exe instance) from a program folder of
+''' its own: links to its build output and a Speaker.ini that points it at the core's speech port
+''' with the user and password given, stored in the form the speaker stores them
+''' (hex of UTF-8 with its preamble, of the "CLIENT"-marked password).
+''' </summary>
+Public Class SpeakerProgram
+    Implements IDisposable
+
+    Public ReadOnly Instance As String
+    Public ReadOnly HostName As String = Dns.GetHostName()
+    Public ReadOnly Folder As String
+    Public ReadOnly Window As Rectangle
+    Private ReadOnly proc As Process
+    Private ReadOnly out As New StringBuilder
+    Private ReadOnly logMark As Integer
+    Private Shared nextLeft As Integer = 0
+
+    Public Sub New(ByVal instance As String, ByVal password As String)
+        Me.Instance = instance
+        Folder = Path.Combine(Path.GetTempPath(), "h28_speaker_" & Guid.NewGuid.ToString("N"))
+        Dim program As String = Path.Combine(Folder, "program")
+        Dim home As String = Path.Combine(Folder, "home")
+        Dim bin As String = Path.Combine(Folder, "bin")
+        Directory.CreateDirectory(program)
+        Directory.CreateDirectory(home)
+        Directory.CreateDirectory(bin)
+        For Each f As String In Directory.GetFiles(SpeakerBuild())
+            File.Copy(f, Path.Combine(program, Path.GetFileName(f)))
+        Next
+
+        ' The default sound device writes what is played to audio.raw (espeak-ng: 16-bit mono, 22050 Hz).
+        File.WriteAllText(Path.Combine(home, ".asoundrc"),
+            "pcm.!default {" & vbLf &
+            "  type file" & vbLf &
+            "  slave.pcm ""null""" & vbLf &
+            "  file ""|cat >> " & Path.Combine(Folder, "audio.raw") & """" & vbLf &
+            "  format ""raw""" & vbLf &
+            "}" & vbLf)
+        ' espeak-ng: note the text given on its standard input, then speak it with the real one.
+        Dim espeak As String = Path.Combine(bin, "espeak-ng")
+        File.WriteAllText(espeak,
+            "#!/bin/sh" & vbLf &
+            "case "" $* "" in" & vbLf &
+            "  *"" --stdin ""*) t=$(cat); printf '%s\n' ""$t"" >> '" & Path.Combine(Folder, "spoken.txt") & "'; printf '%s' ""$t"" | '" & RealEspeak() & "' ""$@"" ;;" & vbLf &
+            "  *) exec '" & RealEspeak() & "' ""$@"" ;;" & vbLf &
+            "esac" & vbLf)
+        Process.Start("chmod", "+x " & espeak).WaitForExit()
+
+        Window = New Rectangle(nextLeft, 0, 600, 407)
+        nextLeft = (nextLeft + 640) Mod 1280
+        Dim s As String = "[" & instance & "-Settings]" & vbLf &
+            "gFirstTime=False" & vbLf &
+            "gAutoConnect=True" & vbLf &
+            "gAutoConnectTimeout=2" & vbLf &
+            "gConnectLocal=True" & vbLf &
+            "gPortNumber=" & SpeechTests.SpeechPort & vbLf &
+            "gVREnabled=False" & vbLf &
+            "gSpeakBalloon=False" & vbLf &
+            "gStartMinimized=False" & vbLf &
+            "lMainLeft=" & Window.Left & vbLf &
+            "lMainTop=" & Window.Top & vbLf &
+            "lMainWidth=" & Window.Width & vbLf &
+            "lMainHeight=" & Window.Height & vbLf &
+            "gConnectionUser=" & SpeechTests.USER & vbLf &
+            "gConnectionPassword=" & StoredPassword(password) & vbLf
+        File.WriteAllText(Path.Combine(program, "Speaker.ini"), s)
+
+        logMark = If(Global_Vars2.gLogTempData, "").Length
+        Global_Vars.gLogEnabled = True
+        Dim psi As New ProcessStartInfo("mono", "Speaker.exe " & instance) With {
+            .WorkingDirectory = program, .UseShellExecute = False,
+            .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
+        psi.EnvironmentVariables("HOME") = home
+        psi.EnvironmentVariables("PATH") = bin & ":" & Environment.GetEnvironmentVariable("PATH")
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        proc = New Process With {.StartInfo = psi}
+        AddHandler proc.OutputDataReceived, Sub(o, e) Add(e.Data)
+        AddHandler proc.ErrorDataReceived, Sub(o, e) Add(e.Data)
+        proc.Start()
+        proc.BeginOutputReadLine()
+        proc.BeginErrorReadLine()
+        proc.StandardInput.Close()
+    End Sub
+
+    Private Sub Add(ByVal line As String)
+        If line Is Nothing Then Exit Sub
+        SyncLock out
+            out.AppendLine(line)
+        End SyncLock
+    End Sub
+
+    Public ReadOnly Property Output As String
+        Get
+            SyncLock out
+                Return out.ToString
+            End SyncLock
+        End Get
+    End Property
+
+    Public ReadOnly Property HostInstance As String
+        Get
+            Return HostName & ":" & Instance
+        End Get
+    End Property
+
+    ''' <summary>The stored form of a password in Speaker.ini: hex of the UTF-8 preamble and bytes of "CLIENT" &amp; password.</summary>
+    Private Shared Function StoredPassword(ByVal pw As String) As String
+        Dim sb As New StringBuilder
+        For Each b As Byte In Encoding.UTF8.GetPreamble.Concat(Encoding.UTF8.GetBytes("CLIENT" & pw))
+            sb.Append(b.ToString("X2"))
+        Next
+        Return sb.ToString
+    End Function
+
+    Private Shared Function SpeakerBuild() As String
+        Dim d As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do While d IsNot Nothing
+            Dim p As String = Path.Combine(d.FullName, "011_Speaker", "src", "bin", "Debug")
+            If File.Exists(Path.Combine(p, "Speaker.exe")) Then Return p
+            d = d.Parent
+        Loop
+        Throw New FileNotFoundException("Speaker.exe (011_Speaker's build output) was not found")
+    End Function
+
+    Private Shared Function RealEspeak() As String
+        For Each p As String In Environment.GetEnvironmentVariable("PATH").Split(":"c)
+            If p <> "" AndAlso File.Exists(Path.Combine(p, "espeak-ng")) Then Return Path.Combine(p, "espeak-ng")
+        Next
+        Throw New FileNotFoundException("espeak-ng is not installed (Debian package espeak-ng)")
+    End Function
+
+    ''' <summary>The core's side of this speaker: its entry in the host list once it has logged in.</summary>
+    Public ReadOnly Property Host As RemoteHost
+        Get
+            For Each rh As RemoteHost In clsREMSpeech.RemoteHostsList
+                If rh IsNot Nothing AndAlso rh.valid AndAlso rh.hostname = HostName.ToUpper AndAlso rh.instance = Instance.ToUpper Then Return rh
+            Next
+            Return Nothing
+        End Get
+    End Property
+
+    Public ReadOnly Property Client As IFromSpeaker
+        Get
+            Return Host.client
+        End Get
+    End Property
+
+    Public Function WaitConnected(ByVal seconds As Integer) As Boolean
+        Return EngineHarness.WaitFor(Function() Global_Vars2.gSpeech.REMSpeech.IsHostConnected(HostName, Instance), seconds)
+    End Function
+
+    ''' <summary>The core refused this speaker's login (its log since the speaker started).</summary>
+    Public ReadOnly Property SawRefusal As Boolean
+        Get
+            Dim s As String = If(Global_Vars2.gLogTempData, "")
+            s = If(s.Length > logMark, s.Substring(logMark), "")
+            Return s.Contains("Speaker host connection refused from 127.0.0.1 User: " & SpeechTests.USER)
+        End Get
+    End Property
+
+    Public ReadOnly Property SpokenText As String
+        Get
+            Dim f As String = Path.Combine(Folder, "spoken.txt")
+            Return If(File.Exists(f), File.ReadAllText(f), "")
+        End Get
+    End Property
+
+    ''' <summary>Seconds of sound written to the sound device so far.</summary>
+    Public Function AudioSeconds() As Double
+        Dim f As String = Path.Combine(Folder, "audio.raw")
+        Return If(File.Exists(f), New FileInfo(f).Length / (22050.0 * 2), 0)
+    End Function
+
+    ''' <summary>The sound played so far as a WAV file (sox), with at least one sample that is not silence.</summary>
+    Public Function SaveAudio() As String
+        Dim wav As String = Path.Combine(Folder, "spoken.wav")
+        Dim p As Process = Process.Start(New ProcessStartInfo("sox", "-t raw -r 22050 -e signed -b 16 -c 1 """ & Path.Combine(Folder, "audio.raw") & """ """ & wav & """ stat") With {
+            .UseShellExecute = False, .RedirectStandardError = True})
+        Dim stat As String = p.StandardError.ReadToEnd
+        p.WaitForExit()
+        Assert.Equal(0, p.ExitCode)
+        Dim max As String = stat.Split({vbLf}, StringSplitOptions.None).First(Function(l) l.StartsWith("Maximum amplitude:"))
+        Assert.True(Double.Parse(max.Split(":"c)(1).Trim, Globalization.CultureInfo.InvariantCulture) > 0.1, "the sound is silence: " & stat)
+        Return wav
+    End Function
+
+    ''' <summary>Pixels of the window of the given colour (the connection light is a 16x16 picture).</summary>
+    Private Function Count(ByVal c As Color) As Integer
+        Dim n As Integer
+        Using bmp As New Bitmap(Window.Width, Window.Height)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.CopyFromScreen(Window.Location, New System.Drawing.Point(0, 0), Window.Size)
+            End Using
+            For y As Integer = 0 To bmp.Height - 1
+                For x As Integer = 0 To bmp.Width - 1
+                    Dim p As Color = bmp.GetPixel(x, y)
+                    If p.R = c.R AndAlso p.G = c.G AndAlso p.B = c.B Then n += 1
+                Next
+            Next
+        End Using
+        Return n
+    End Function
+
+    ''' <summary>The connection light is green (red.gif shows no pixel; green.gif shows 88 of 48,200,48).</summary>
+    Public Function ShowsConnected() As Boolean
+        Return Count(Color.FromArgb(248, 0, 0)) = 0 AndAlso Count(Color.FromArgb(48, 200, 48)) >= 80
+    End Function
+
+    Public Function ShowsNotConnected() As Boolean
+        Return Count(Color.FromArgb(248, 0, 0)) >= 80
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            If Not proc.HasExited Then proc.Kill()
+            proc.WaitForExit(10000)
+        Catch ex As Exception
+        End Try
+    End Sub
+
+End Class
