@@ -103,8 +103,12 @@ Public Class Service1
         Do Until Now > StopTime Or gSC_main.gShutDownComplete = True
             System.Threading.Thread.Sleep(1000)
         Loop
-        ' The core's own threads would keep the process alive after the stop (under mono-service, too,
-        ' which does not run Main), so the process ends here, once the core has shut down.
+        ' The core's own threads would keep the process alive after the stop, so the process ends here,
+        ' once the core has shut down; first its remoting channels stop listening (under Mono the
+        ' process does not end while threads wait for connections on them).
+        For Each ch As System.Runtime.Remoting.Channels.IChannel In System.Runtime.Remoting.Channels.ChannelServices.RegisteredChannels
+            If TypeOf ch Is System.Runtime.Remoting.Channels.IChannelReceiver Then DirectCast(ch, System.Runtime.Remoting.Channels.IChannelReceiver).StopListening(Nothing)
+        Next
         End
 
     End Sub

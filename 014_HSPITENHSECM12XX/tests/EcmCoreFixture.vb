@@ -160,7 +160,18 @@ Public Class EcmCoreFixture
 
         Domain = AppDomain.CreateDomain("core", Nothing, New AppDomainSetup With {.ApplicationBase = Folder & Path.DirectorySeparatorChar})
         Host = CType(Domain.CreateInstanceAndUnwrap(GetType(EcmCoreHost).Assembly.FullName, GetType(EcmCoreHost).FullName), EcmCoreHost)
-        Host.Start(Folder)
+        ' On a thread of its own: the start-up names its thread, and a thread is named only once.
+        Dim failed As Exception = Nothing
+        Dim starter As New Threading.Thread(Sub()
+                                                Try
+                                                    Host.Start(Folder)
+                                                Catch ex As Exception
+                                                    failed = ex
+                                                End Try
+                                            End Sub)
+        starter.Start()
+        starter.Join()
+        If failed IsNot Nothing Then Throw New InvalidOperationException("The core did not start", failed)
         Dim sw As Stopwatch = Stopwatch.StartNew
         Do Until (Answers() AndAlso Host.PluginsRunning.Contains("tenHsEcm12xx:")) OrElse sw.Elapsed.TotalSeconds > 120
             Threading.Thread.Sleep(250)

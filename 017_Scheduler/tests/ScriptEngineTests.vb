@@ -24,7 +24,7 @@ Public Class ScriptFixture
         Directory.CreateDirectory(Path.Combine(exe, "Config"))
         Dim scripts As String = Path.Combine(exe, "scripts")
         Directory.CreateDirectory(scripts)
-        Directory.CreateDirectory(Path.Combine(exe, "Temp"))
+        Directory.CreateDirectory(Path.Combine(exe, "temp"))
         Dim repo As String = exe
         Do Until Directory.Exists(Path.Combine(repo, "012_VBscripts"))
             repo = Path.GetDirectoryName(repo)

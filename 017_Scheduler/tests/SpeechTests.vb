@@ -68,6 +68,7 @@ Public Class SpeechTests
         SpeechPort = FreePort()
         Global_Vars.gSpeechPort = SpeechPort
         Global_Vars2.gSpeech = New clsSpeech
+        If Global_Vars2.gLegacyVR Is Nothing Then Global_Vars2.gLegacyVR = New clsVR("Local")
         Global_Vars2.gSpeech.InitSpeechSystem()
         Assert.Equal("127.0.0.1", Global_Vars2.gHostIP)
         coreStarted = True
@@ -85,20 +86,22 @@ Public Class SpeechTests
     Public Sub SpeakerLogsInAndSpeaksAnEventsSpeakAction()
         Dim sp As SpeakerProgram = fx.Speaker
         Assert.True(sp.WaitConnected(60), "the speaker did not log in: " & sp.Output)
-        Assert.True(EngineHarness.WaitFor(Function() sp.ShowsConnected(), 20), "the speaker's window does not show it connected")
+        Assert.True(EngineHarness.WaitFor(Function() sp.ConnectionLight() = "green", 20), "the speaker's window does not show it connected")
 
         Dim say As New EvACT_SPEAK
         say.speak_string = "The front door is open"
         say.AddDestination(sp.HostInstance)
         Dim ev = EngineHarness.AddEvent("Say the door is open", {New EvTrig_MANUAL}, {say})
+        Dim before As Double = sp.AudioSeconds()
         Assert.True(Trigger.TriggerEvent_local(ev.evRef))
         Assert.True(EngineHarness.WaitFor(Function() sp.SpokenText.Contains("The front door is open"), 30), "espeak-ng was not given the event's text: " & sp.SpokenText)
-        Assert.True(EngineHarness.WaitFor(Function() sp.AudioSeconds() > 0.5, 30), "no audio was played")
+        Assert.True(EngineHarness.WaitFor(Function() sp.AudioSeconds() > before + 0.5, 30), "no audio was played")
 
         Global_Vars.hsiface.Speak("Good morning", False, sp.HostInstance)
         Assert.True(EngineHarness.WaitFor(Function() sp.SpokenText.Contains("Good morning"), 30), "espeak-ng was not given the text of hs.Speak: " & sp.SpokenText)
         Dim wav As String = sp.SaveAudio()
         Assert.True(New FileInfo(wav).Length > 22050, "the WAV holds less than half a second")
+        sp.ConnectionLight() ' the window with its log of what was spoken, kept as window.png
     End Sub
 
     <Fact>
@@ -107,8 +110,12 @@ Public Class SpeechTests
         Assert.True(sp.WaitConnected(60), "the speaker did not log in: " & sp.Output)
         Dim dv As DeviceClass = EngineHarness.AddDevice("Porch Light")
         dv.dvMISC_Set(Enums.dvMISC.AUTO_VOICE_COMMAND)
-        Dim result As Object = sp.Client.Recognize("turn on porch light", sp.Instance)
+        Global_Vars.gDeviceVREx = "OK, I will {phrase}" ' the setting's default (RestoreSettings)
+        ' The core asks the speaker to pass on a phrase heard there; the speaker hands it to the
+        ' core's recogniser as text (RecognizeRaw), as its recognition would.
+        sp.Client.Recognize("turn on porch light", sp.Instance)
         Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100, 20), "the phrase did not turn the device on")
+        Assert.True(EngineHarness.WaitFor(Function() sp.SpokenText.Contains("I will turn on porch light"), 30), "the speaker did not speak the reply: " & sp.SpokenText)
     End Sub
 
     <Fact>
@@ -117,7 +124,7 @@ Public Class SpeechTests
             Assert.True(EngineHarness.WaitFor(Function() sp.SawRefusal, 60), "the core did not refuse the speaker")
             Thread.Sleep(2000)
             Assert.False(Global_Vars2.gSpeech.REMSpeech.IsHostConnected(sp.HostName, sp.Instance))
-            Assert.True(sp.ShowsNotConnected(), "the speaker's window does not show it not connected")
+            Assert.True(sp.ConnectionLight() = "red", "the speaker's window does not show it not connected")
         End Using
     End Sub
 
@@ -310,36 +317,37 @@ Public Class SpeakerProgram
         Return wav
     End Function
 
-    ''' <summary>Pixels of the window of the given colour (the connection light is a 16x16 picture).</summary>
-    Private Function Count(ByVal c As Color) As Integer
-        Dim n As Integer
+    ''' <summary>
+    ''' The colour of the window's connection light, the uppermost of its status lights (red.gif
+    ''' and green.gif, 16x16 pictures mostly of 248,0,0 and 48,200,48): "green", "red" or "" when
+    ''' none is shown. The window as captured is kept as window.png.
+    ''' </summary>
+    Public Function ConnectionLight() As String
         Using bmp As New Bitmap(Window.Width, Window.Height)
             Using g As Graphics = Graphics.FromImage(bmp)
                 g.CopyFromScreen(Window.Location, New System.Drawing.Point(0, 0), Window.Size)
             End Using
+            bmp.Save(Path.Combine(Folder, "window.png"), Imaging.ImageFormat.Png)
             For y As Integer = 0 To bmp.Height - 1
+                Dim red, green As Integer
                 For x As Integer = 0 To bmp.Width - 1
                     Dim p As Color = bmp.GetPixel(x, y)
-                    If p.R = c.R AndAlso p.G = c.G AndAlso p.B = c.B Then n += 1
+                    If p.R = 248 AndAlso p.G = 0 AndAlso p.B = 0 Then red += 1
+                    If p.R = 48 AndAlso p.G = 200 AndAlso p.B = 48 Then green += 1
                 Next
+                If green >= 4 Then Return "green"
+                If red >= 4 Then Return "red"
             Next
         End Using
-        Return n
+        Return ""
     End Function
 
-    ''' <summary>The connection light is green (red.gif shows no pixel; green.gif shows 88 of 48,200,48).</summary>
-    Public Function ShowsConnected() As Boolean
-        Return Count(Color.FromArgb(248, 0, 0)) = 0 AndAlso Count(Color.FromArgb(48, 200, 48)) >= 80
-    End Function
-
-    Public Function ShowsNotConnected() As Boolean
-        Return Count(Color.FromArgb(248, 0, 0)) >= 80
-    End Function
-
+    ''' <summary>Ends the program and removes its program folder (the rest stays to be looked at).</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             If Not proc.HasExited Then proc.Kill()
             proc.WaitForExit(10000)
+            Directory.Delete(Path.Combine(Folder, "program"), True)
         Catch ex As Exception
         End Try
     End Sub

@@ -12,6 +12,11 @@ Imports Scheduler.Classes
 ''' </summary>
 Public Class StoreTests
 
+    ''' <summary>
+    ''' Names the files of this run apart from those an earlier run left in the program folder.
+    ''' </summary>
+    Private Shared ReadOnly RunId As String = Guid.NewGuid.ToString("N").Substring(0, 8)
+
     Public Sub New()
         EngineHarness.StartEngine()
     End Sub
@@ -45,7 +50,7 @@ Public Class StoreTests
 
     <Fact>
     Public Sub JsonFilesAreReadBackOnTheNextStart()
-        Dim folder As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\Data\roundtrip.json")
+        Dim folder As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\Data\roundtrip" & RunId & ".json")
         Dim db As New JsonDatabase
         Global_Vars2.HSDB = db
         Assert.True(db.LoadConfig(folder, True))
@@ -60,7 +65,7 @@ Public Class StoreTests
             eventNames.Add(e.Name)
         Next
 
-        Assert.True(AlvoTra.Database_Utils.SaveConfigDBReal("roundtrip.json", False, 0))
+        Assert.True(AlvoTra.Database_Utils.SaveConfigDBReal("roundtrip" & RunId & ".json", False, 0))
         For Each f As String In {"devices.json", "events.json", "eventgroups.json", "counters.json", "timers.json"}
             Assert.True(File.Exists(Path.Combine(folder, f)), f & " was not written")
         Next
@@ -98,6 +103,39 @@ Public Class StoreTests
         Assert.True(Global_Vars2.EventManager.TimerExists("Sprinkler"))
     End Sub
 
+    <Fact>
+    Public Sub ZWaveScenesAreReadBackOnTheNextStart()
+        Dim folder As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\Data\scenes" & RunId & ".json")
+        Dim db As New JsonDatabase
+        Global_Vars2.HSDB = db
+        Assert.True(db.LoadConfig(folder, True))
+        Dim evening As New clsZWScene
+        evening.SceneName = "Evening"
+        evening.HomeScene = 12
+        evening.AllSceneData_Set_String("3:1001:40,2:1002:255")
+        Dim night As New clsZWScene
+        night.SceneName = "Night"
+        night.HomeScene = 13
+        Global_Lists.ZWaveScenesSL(evening.SceneName) = evening
+        Global_Lists.ZWaveScenesSL(night.SceneName) = night
+        ' As the Z-Wave code saves a scene, and deletes one.
+        Assert.True(Global_Utils.SaveConfigDB("scenes" & RunId & ".json", DBSaveWhat.ZWScenes))
+        Assert.True(File.Exists(Path.Combine(folder, "zwscenes.json")), "zwscenes.json was not written")
+        Global_Utils.SaveConfigItem(DBSaveWhat.DeleteZWScene, night)
+        Assert.True(AlvoTra.Database_Utils.SaveConfigDBReal("scenes" & RunId & ".json", False, 0))
+
+        ' The next start.
+        Global_Lists.ZWaveScenesSL.Clear()
+        Dim db2 As New JsonDatabase
+        Global_Vars2.HSDB = db2
+        db2.LoadConfig(folder, True)
+        Dim back = Global_Utils.GetZWaveScene("Evening")
+        Assert.NotNull(back)
+        Assert.Equal(12, back.HomeScene)
+        Assert.Equal("3:1001:40,2:1002:255", back.AllSceneData_String)
+        Assert.Null(Global_Utils.GetZWaveScene("Night"))
+    End Sub
+
     Private Shared Sub CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object)
         Dim m As MethodInfo = target.GetType.GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
         Assert.True(CBool(m.Invoke(target, args)), name & " failed")
@@ -106,7 +144,7 @@ Public Class StoreTests
     <Fact>
     Public Sub HsdConfigurationIsImported()
         ' The tables the importer reads and writes, with its own record code filling them.
-        Dim file As String = Path.Combine(Global_Vars2.gExePath, "Data", "old.hsd")
+        Dim file As String = Path.Combine(Global_Vars2.gExePath, "Data", "old" & RunId & ".hsd")
         Using conn As New SQLiteConnection
             conn.ConnectionString = "Data Source=" & file & ";Version=3;"
             conn.Open()

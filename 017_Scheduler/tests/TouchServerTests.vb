@@ -101,7 +101,18 @@ Public Class TouchServerFixture
 
         Domain = AppDomain.CreateDomain("touch", Nothing, New AppDomainSetup With {.ApplicationBase = Folder & Path.DirectorySeparatorChar})
         Host = CType(Domain.CreateInstanceAndUnwrap(GetType(TouchCoreHost).Assembly.FullName, GetType(TouchCoreHost).FullName), TouchCoreHost)
-        Host.Start(Folder)
+        ' On a thread of its own: the start-up names its thread, and a thread is named only once.
+        Dim failed As Exception = Nothing
+        Dim starter As New Threading.Thread(Sub()
+                                                Try
+                                                    Host.Start(Folder)
+                                                Catch ex As Exception
+                                                    failed = ex
+                                                End Try
+                                            End Sub)
+        starter.Start()
+        starter.Join()
+        If failed IsNot Nothing Then Throw New InvalidOperationException("The core did not start", failed)
         Dim sw As Stopwatch = Stopwatch.StartNew
         Do Until (Host.Ready AndAlso Answers()) OrElse sw.Elapsed.TotalSeconds > 120
             Threading.Thread.Sleep(250)
