@@ -15,7 +15,7 @@ Public NotInheritable Class ProgramFolder
     Public Shared ReadOnly Dir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
 
     ''' <summary>A folder holding only the stand-in "reboot", which records its calls in RebootMarker.</summary>
-    Public Shared ReadOnly StandInDir As String = Path.Combine(Path.GetTempPath(), "lannonor_tests_" & Guid.NewGuid.ToString("N"))
+    Public Shared ReadOnly StandInDir As String = Path.Combine(Dir, "standin")
     Public Shared ReadOnly RebootMarker As String = Path.Combine(StandInDir, "reboot_was_called")
 
     Shared Sub New()

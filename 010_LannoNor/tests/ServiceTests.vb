@@ -41,7 +41,7 @@ Public Class ServiceTests
             ' Stopping the service (SIGTERM to mono-service) shuts the core down and ends the process.
             Process.Start("kill", servicePid.ToString).WaitForExit()
             Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ProgramLog().Contains("Successfully Shut Down"), 120), "the core did not shut down")
-            Assert.True(ProgramFolder.WaitFor(Function() Not ProgramFolder.IsRunning(servicePid), 150), "the service's process did not end")
+            Assert.True(ProgramFolder.WaitFor(Function() Not ProgramFolder.IsRunning(servicePid), 30), "the service's process did not end")
         Finally
             ProgramFolder.EndOwn(window)
         End Try

@@ -203,7 +203,8 @@ Module CryptoAPI
 		If AcquireContext(hProv, CRYPT_NEWKEYSET) = 0 Then
 			If AcquireContext(hProv, 0) = 0 Then
 				HandleError("Error during CryptAcquireContext for a new key container." & vbNewLine & "A container with this name probably already exists.")
-				EncryptDecrypt = ""
+				' No system crypto library (not Windows): the same key derivation and cipher in managed code.
+				EncryptDecrypt = DerivedKeyRC4(data, Password)
 				Exit Function
 			End If
 		End If
@@ -260,7 +261,7 @@ TidyUp:
 	
 	''' <summary>
 	''' CryptAcquireContext; where the system has no such library (not Windows), that counts as the
-	''' call failing (0), so the callers' own failure path runs.
+	''' call failing (0).
 	''' </summary>
 	Private Function AcquireContext(ByRef hProv As Integer, ByVal dwFlags As Integer) As Integer
 		Try
@@ -270,6 +271,37 @@ TidyUp:
 		Catch ex As EntryPointNotFoundException
 			Return 0
 		End Try
+	End Function
+
+	''' <summary>
+	''' What the base provider does with the calls above: the key is derived from the MD5 hash of the
+	''' password (40 bits, the rest of the 128-bit key zero), and RC4 encrypts or decrypts the text's
+	''' bytes (one byte a character, code page 1252, as the ANSI Declares pass them).
+	''' </summary>
+	Private Function DerivedKeyRC4(ByVal data As String, ByVal Password As String) As String
+		Dim ansi As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
+		Dim hash() As Byte = System.Security.Cryptography.MD5.Create().ComputeHash(ansi.GetBytes(Password))
+		Dim key(15) As Byte
+		Array.Copy(hash, key, 5)
+		Dim S(255) As Integer
+		Dim i, j, t As Integer
+		For i = 0 To 255
+			S(i) = i
+		Next
+		j = 0
+		For i = 0 To 255
+			j = (j + S(i) + key(i Mod 16)) And 255
+			t = S(i) : S(i) = S(j) : S(j) = t
+		Next
+		Dim buf() As Byte = ansi.GetBytes(data)
+		i = 0 : j = 0
+		For n As Integer = 0 To buf.Length - 1
+			i = (i + 1) And 255
+			j = (j + S(i)) And 255
+			t = S(i) : S(i) = S(j) : S(j) = t
+			buf(n) = CByte(buf(n) Xor S((S(i) + S(j)) And 255))
+		Next
+		Return ansi.GetString(buf)
 	End Function
 
 	Private Sub HandleError(ByVal Error_Renamed As String)

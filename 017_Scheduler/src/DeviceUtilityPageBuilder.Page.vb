@@ -69,10 +69,10 @@ Partial Public Class DeviceUtilityPageBuilder
 
         If parts("hidemarked") = "yes" Then
             gHideDevices = True
-            SaveConfigSetting("HomeSeer", "Settings", "gHideDevices", "True", False, "")
+            SaveConfigSetting("BravoBex", "Settings", "gHideDevices", "True", False, "")
         ElseIf parts("hidemarked") = "no" Then
             gHideDevices = False
-            SaveConfigSetting("HomeSeer", "Settings", "gHideDevices", "False", False, "")
+            SaveConfigSetting("BravoBex", "Settings", "gHideDevices", "False", False, "")
         End If
 
         If parts("polldevices") = "yes" Then

@@ -285,7 +285,7 @@ Partial Module Global_Utils
             Dim WebClient = New WebClient With {
                 .Proxy = Nothing
             }
-            Dim rawIp As String = WebClient.DownloadString("http://checkip.provider.example:8245")
+            Dim rawIp As String = WebClient.DownloadString(GetConfigSetting("AutoHome", "Settings", "gCheckIPServer", "http://checkip.provider.example:8245").Trim)
             ' This takes the first dotted-quad text in the response; octet values are not
             ' range-checked.
             Dim MyIP As Match = Regex.Match(rawIp, "[0-9]{1,3}\.[0-9]{1,3}\.[0-9]{1,3}\.[0-9]{1,3}", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -293,7 +293,7 @@ Partial Module Global_Utils
 
             ' The second service is asked only when the first answer holds no dotted quad. An
             ' exception from the first request returns "" without trying it.
-            rawIp = WebClient.DownloadString("http://checkip.dyndns.org:8245")
+            rawIp = WebClient.DownloadString(GetConfigSetting("AutoHome", "Settings", "gCheckIPServer2", "http://checkip.dyndns.org:8245").Trim)
             MyIP = Regex.Match(rawIp, "[0-9]{1,3}\.[0-9]{1,3}\.[0-9]{1,3}\.[0-9]{1,3}", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If MyIP.Success Then Return MyIP.Result("$0")
 

@@ -114,7 +114,7 @@ Partial Module Global_Utils
         WriteMon("Info", "Checking for updates...", "", 0, "HomeSeer", 0, True)
 
         Try
-            Dim update_url = "https://updatercontrol.example/updates4/" & update_control_filename & "?license=" & clsRegister.GetLicenseID("hs4").ToString() & "&ver=" & EXEVersion
+            Dim update_url = UpdaterUtils.UpdatesServerURL("https://updatercontrol.example/updates4/" & update_control_filename & "?license=" & clsRegister.GetLicenseID("hs4").ToString() & "&ver=" & EXEVersion)
             Dim wc2 As New WebClient
             res = wc2.DownloadString(update_url)
         Catch ex As Exception

@@ -284,7 +284,8 @@ Partial Friend Module Global_Utils
 
         If System.IO.File.Exists(fnameEX) Then
             Try
-
+                ' Without regsvr32 there is no COM registration: an .exe is not started to register it.
+                If Path = "" AndAlso Right(LCase(fname), 4) = ".exe" Then runRTN = 9999 : Exit Try
                 If unregister Then
                     WriteMon("System", "Un-registering " & fname & " with Windows", "", 0, "HomeSeer", 0, True)
                     Select Case Right(LCase(fname), 4)

@@ -116,7 +116,7 @@ Partial Module Global_Utils
                 Dim key As String = If(d.HSLocation, "") & "_" & If(d.HSLocation2, "") & "_" & If(d.HSName, "") & "_" & d.HSRef.ToString
                 If Not ret.ContainsKey(key) Then ret.Add(key, r)
             Catch ex As Exception
-                WriteMon("Error", "Exception searching device " & d.HSRef.ToString & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Exception searching device " & d.HSRef.ToString & ": " & ex.Message, "", 0, "BravoBex", 0, True)
             End Try
         Next
         Return ret
@@ -139,7 +139,7 @@ Partial Module Global_Utils
                 l.Add(New clsSpeakerClientInfo With {.Host = If(h.hostname, ""), .Instance = If(h.instance, ""), .IPAddress = If(h.ipaddr, "")})
             Next
         Catch ex As Exception
-            WriteMon("Error", "Listing the speaker clients: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Listing the speaker clients: " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
         Return l
     End Function

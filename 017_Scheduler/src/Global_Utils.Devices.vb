@@ -95,7 +95,7 @@ Partial Module Global_Utils
                     End Select
             End Select
         Catch ex As Exception
-            WriteMon("Error", "Updating the status of device " & hc & dc & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Updating the status of device " & hc & dc & ": " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
         If CommitNow Then CommitDeviceStatusNow()
     End Sub
@@ -287,8 +287,8 @@ Partial Module Global_Utils
 #Region "Saving"
     ''' <summary>
     ''' Queues the store work for an item (Database_Utils.DoDBConfigItem): a device (Item the
-    ''' device, or its Ref), events, timers, a deleted event or device, or everything. A deleted
-    ''' Z-Wave scene (Item its scene or name) is dropped from the scene list.
+    ''' device, or its Ref), events, timers, the Z-Wave scenes, a deleted event or device, or everything.
+    ''' A deleted Z-Wave scene (Item its scene or name) is dropped from the scene list.
     ''' </summary>
     Public Sub SaveConfigItem(ByVal SaveWhat As DBSaveWhat, Optional ByVal Item As Object = Nothing, Optional ByVal ShowProgress As Boolean = False, Optional ByVal Ref As Integer = 0)
         Try
@@ -316,10 +316,10 @@ Partial Module Global_Utils
                     End If
                     If HSDB IsNot Nothing Then HSDB.DeleteZWScene(name)
                 Case DBSaveWhat.ZWScenes
-                    ' The scenes are kept in Global_Lists.ZWaveScenesSL; the store has no scene file.
+                    AlvoTra.DoDBConfigItem(DBDoWhat.SaveZWScenes, Item, Ref)
             End Select
         Catch ex As Exception
-            WriteMon("Error", "Saving configuration item " & SaveWhat.ToString & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Saving configuration item " & SaveWhat.ToString & ": " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
     End Sub
 

@@ -75,7 +75,7 @@ Partial Module Global_Utils
     Public Sub WriteLog(ByVal txt As String)
         If String.IsNullOrEmpty(txt) Then Exit Sub
         Try
-            If String.IsNullOrEmpty(gLogName) Then gLogName = GetConfigSetting("HomeSeer", "Settings", "gLogName", "BravoBex.log").Trim
+            If String.IsNullOrEmpty(gLogName) Then gLogName = GetConfigSetting("BravoBex", "Settings", "gLogName", "BravoBex.log").Trim
             If gLogName = "" Then gLogName = "BravoBex.log"
             SyncLock LogFileLock
                 File.AppendAllText(FixPath(gExePath & "\Logs\" & gLogName), txt)
@@ -175,7 +175,7 @@ Partial Module Global_Utils
                     Return True
             End Select
         Catch ex As Exception
-            If gInShutDown = False Then WriteMon("Error", "EV_Request general error: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            If gInShutDown = False Then WriteMon("Error", "EV_Request general error: " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
         Return Nothing
     End Function
@@ -204,7 +204,7 @@ Partial Module Global_Utils
                 Next
             End SyncLock
         Catch ex As Exception
-            WriteMon("Error", "SetGroupsList error, " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "SetGroupsList error, " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
     End Sub
 
@@ -242,7 +242,7 @@ Partial Module Global_Utils
             If HSDB Is Nothing Then Exit Sub
             HSDB.QueueTask(DBDoWhat.SaveDeviceStates)
         Catch ex As Exception
-            WriteMon("Error", "Saving the device states: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Saving the device states: " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
     End Sub
 
@@ -252,9 +252,11 @@ Partial Module Global_Utils
 
     ''' <summary>
     ''' An update that finished downloading waits in the updates2 folder with its update list
-    ''' (selbelia.txt). The updater (selbelia.exe) installs it: it is put in place as selbelias.exe
-    ''' beside the update list it reads, and the start-up launches it and stops. With no update
-    ''' waiting, an updater left behind by an earlier install is removed, so the start goes on.
+    ''' (selbelia.txt). The updater (selbelia.exe) installs it: the package is moved into
+    ''' updates2\install, the folder the updater reads it from, the updater is put in place as
+    ''' selbelias.exe in the program folder (the folder it installs into), and the start-up launches
+    ''' it there and stops. With no update waiting, an updater left behind by an earlier install is
+    ''' removed, so the start goes on.
     ''' </summary>
     Public Sub InstallPendingUpdates()
         Dim pendingList As String = FixPath(gExePath & "\updates2\selbelia.txt")
@@ -263,14 +265,19 @@ Partial Module Global_Utils
         Try
             If File.Exists(pendingList) AndAlso File.Exists(updater) Then
                 WriteMon("Startup", "An update is waiting to be installed, starting the updater.")
-                File.Copy(pendingList, FixPath(gExePath & "\selbelia.txt"), True)
-                File.Delete(pendingList)
+                ' The package moves into updates2\install, the updater's working folder.
+                Dim install As String = FixPath(gExePath & "\updates2\install")
+                If Directory.Exists(install) Then Directory.Delete(install, True)
+                Directory.CreateDirectory(install)
+                For Each f As String In Directory.GetFiles(FixPath(gExePath & "\updates2"))
+                    File.Move(f, FixPath(install & "\" & Path.GetFileName(f)))
+                Next
                 File.Copy(updater, launched, True)
             ElseIf File.Exists(launched) Then
                 File.Delete(launched)
             End If
         Catch ex As Exception
-            WriteMon("Error", "Preparing the pending update: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Preparing the pending update: " & ex.Message, "", 0, "BravoBex", 0, True)
             Try
                 If File.Exists(launched) Then File.Delete(launched)
             Catch ex2 As Exception
@@ -289,7 +296,7 @@ Partial Module Global_Utils
     Public Sub InitHSP()
         If gPhoneApp Is Nothing OrElse ghsp Is Nothing Then Exit Sub
         gPhoneApp.ghsp = ghsp
-        WriteMon("Startup", "Phone interface ready.", "", 0, "HomeSeer", 0, True)
+        WriteMon("Startup", "Phone interface ready.", "", 0, "BravoBex", 0, True)
     End Sub
 
 #End Region

@@ -471,12 +471,12 @@ Module Global_Vars
         SyncLock WebHookList
             WebHookList.Clear()
             Dim count As Integer = 0
-            Integer.TryParse(GetConfigSetting("HomeSeer", "WebHooks", "Count", "0"), count)
+            Integer.TryParse(GetConfigSetting("BravoBex", "WebHooks", "Count", "0"), count)
             For i As Integer = 0 To count - 1
-                Dim url As String = GetConfigSetting("HomeSeer", "WebHooks", "Url" & i.ToString, "").Trim
+                Dim url As String = GetConfigSetting("BravoBex", "WebHooks", "Url" & i.ToString, "").Trim
                 If url = "" Then Continue For
                 Dim t As Integer = CInt(WebHookType.DeviceStatusValue)
-                Integer.TryParse(GetConfigSetting("HomeSeer", "WebHooks", "Type" & i.ToString, t.ToString), t)
+                Integer.TryParse(GetConfigSetting("BravoBex", "WebHooks", "Type" & i.ToString, t.ToString), t)
                 WebHookList.Add(New WebHook With {.HookType = CType(t, WebHookType), .url = url})
             Next
         End SyncLock
@@ -487,10 +487,10 @@ Module Global_Vars
     ''' </summary>
     Friend Sub WebHookSave()
         SyncLock WebHookList
-            SaveConfigSetting("HomeSeer", "WebHooks", "Count", WebHookList.Count.ToString)
+            SaveConfigSetting("BravoBex", "WebHooks", "Count", WebHookList.Count.ToString)
             For i As Integer = 0 To WebHookList.Count - 1
-                SaveConfigSetting("HomeSeer", "WebHooks", "Type" & i.ToString, CInt(WebHookList(i).HookType).ToString)
-                SaveConfigSetting("HomeSeer", "WebHooks", "Url" & i.ToString, WebHookList(i).url)
+                SaveConfigSetting("BravoBex", "WebHooks", "Type" & i.ToString, CInt(WebHookList(i).HookType).ToString)
+                SaveConfigSetting("BravoBex", "WebHooks", "Url" & i.ToString, WebHookList(i).url)
             Next
         End SyncLock
     End Sub

@@ -174,7 +174,7 @@ Class JsonDatabase
             ' Get the list of devices from memory, load, then move on to next step
             Dim devices = ReadDevicesFromFile(False, GetDeviceFile)
             If devices Is Nothing Then
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to load devices config file, trying backup")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "BravoBex", "Unable to load devices config file, trying backup")
                 devices = ReadDevicesFromFile(True, GetDeviceFile)
             End If
             If Not devices Is Nothing Then
@@ -185,7 +185,7 @@ Class JsonDatabase
                         End While
                     End Using
                 End SyncLock
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & DeviceListSL.Count.ToString & " Devices.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Loaded " & DeviceListSL.Count.ToString & " Devices.")
             End If
         Catch ex As Exception
         End Try
@@ -197,7 +197,7 @@ Class JsonDatabase
         Try
             Dim eventGroups = ReadEventGroupsFromFile(False, GetEventGroupFile)
             If eventGroups Is Nothing Then
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to load event groups config file, trying backup")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "BravoBex", "Unable to load event groups config file, trying backup")
                 eventGroups = ReadEventGroupsFromFile(True, GetEventGroupFile)
             End If
             If Not eventGroups Is Nothing Then EventManager.DBSetGroups(eventGroups.ToArray)
@@ -208,14 +208,14 @@ Class JsonDatabase
         Try
             Dim eventList = ReadEventsFromFile(False, GetEventFile)
             If eventList Is Nothing Then
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to load events config file, trying backup")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "BravoBex", "Unable to load events config file, trying backup")
                 eventList = ReadEventsFromFile(True, GetEventFile)
             End If
             If Not eventList Is Nothing Then
                 For Each evt In eventList
                     EventManager.AddEvent(evt)
                 Next
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & eventList.Count.ToString & " Events.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Loaded " & eventList.Count.ToString & " Events.")
             End If
         Catch ex As Exception
         End Try
@@ -228,7 +228,7 @@ Class JsonDatabase
             End If
             If Not counters Is Nothing Then
                 EventManager.DBSetCounters(counters.ToArray)
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & counters.Count.ToString & " Counters.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Loaded " & counters.Count.ToString & " Counters.")
             End If
         Catch ex As Exception
         End Try
@@ -241,7 +241,7 @@ Class JsonDatabase
             End If
             If Not timers Is Nothing Then
                 EventManager.DBSetTimers(timers.ToArray)
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Loaded " & timers.Count.ToString & " Timers.")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Loaded " & timers.Count.ToString & " Timers.")
             End If
         Catch ex As Exception
         End Try
@@ -601,7 +601,7 @@ Class JsonDatabase
                 Try
                     devicesJson.Add(CStr(kvp.Key), New JsonDevice(CType(kvp.Value, DeviceClass)))
                 Catch ex As Exception
-                    WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Unable to save device with ref: " & kvp.Key.ToString & " : " & ex.Message)
+                    WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "BravoBex", "Unable to save device with ref: " & kvp.Key.ToString & " : " & ex.Message)
                 End Try
             Next
         End SyncLock
@@ -612,7 +612,7 @@ Class JsonDatabase
         If devices Is Nothing OrElse devices.Count = 0 Then Return True
         Try
             If gInShutDown Then
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & devices.Count.ToString & " devices...")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Saving " & devices.Count.ToString & " devices...")
             End If
             Dim output As String = Me.SerializeToJsonObject(devices)
             If Not output = "" Then
@@ -712,7 +712,7 @@ Class JsonDatabase
         SyncLock EventWriteLock
             Try
                 If gInShutDown Then
-                    WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & eventList.Count.ToString & " events...")
+                    WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Saving " & eventList.Count.ToString & " events...")
                 End If
                 Dim eventFile As String = GetEventFile() & ".temp"
                 Me.SerializeToJsonObject(eventList, eventFile)
@@ -936,7 +936,7 @@ Class JsonDatabase
         If counters Is Nothing Then Return True
         Try
             If gInShutDown Then
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & counters.Count.ToString & " counters...")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Saving " & counters.Count.ToString & " counters...")
             End If
             Dim output As String = Me.SerializeToJsonObject(counters)
             If Not output = "" Then
@@ -1010,7 +1010,7 @@ Class JsonDatabase
         If timers Is Nothing Or timers.Count = 0 Then Return True
         Try
             If gInShutDown Then
-                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Saving " & timers.Count.ToString & " timers...")
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "BravoBex", "Saving " & timers.Count.ToString & " timers...")
             End If
             Dim output As String = Me.SerializeToJsonObject(timers)
             If Not output = "" Then
@@ -1104,7 +1104,7 @@ Class JsonDatabase
             End If
             Return True
         Catch ex As Exception
-            WriteMon("Error", $"Error while writing zwscenes.json : {ex.Message}", "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", $"Error while writing zwscenes.json : {ex.Message}", "", 0, "BravoBex", 0, True)
             Return False
         End Try
     End Function
@@ -1121,7 +1121,7 @@ Class JsonDatabase
             Next
             Return scenes
         Catch ex As Exception
-            WriteMon("Error", $"Error while reading zwscenes.json : {ex.Message}", "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", $"Error while reading zwscenes.json : {ex.Message}", "", 0, "BravoBex", 0, True)
             Return Nothing
         End Try
     End Function

@@ -28,7 +28,7 @@ Partial Public Class SC_main
             ini.INIFile = exeDir & "\Config\settings.ini"
             gSettingsINI = ini
             ' Logging follows its setting from the start, not only once all settings are restored.
-            gLogEnabled = CBool(GetConfigSetting("HomeSeer", "Settings", "gLogEnabled", "True"))
+            gLogEnabled = CBool(GetConfigSetting("BravoBex", "Settings", "gLogEnabled", "True"))
         Catch ex As Exception
             gLogEnabled = True
             WriteMon("Error", "Opening the settings file: " & ex.Message)

@@ -642,6 +642,7 @@ Imports Scheduler.Classes
             End If
 
 
+            BackupManager.ApplyRestore()
             StartUp_OpenSettings()
             StartUp_StartResourceManager()
             StartUp_StartLogging()
@@ -659,6 +660,7 @@ Imports Scheduler.Classes
             StartUp_Database()
             WriteMon("Startup", "BravoBex version is: " & EXEVersion)
             StartUp_ClientRemoting()
+            ASCIIControl.StartIfEnabled()
             StartUp_SpeakerClass()
             StartUp_HSPhone()
             InitScripting()
@@ -1095,7 +1097,7 @@ Imports Scheduler.Classes
         InstallPendingUpdates()
 
         If My.Computer.FileSystem.FileExists(gExePath & "\selbelias.exe") Then
-            LaunchApp(gExePath & "\selbelias.exe", "", "", ProcessPriorityClass.Normal)
+            LaunchApp(gExePath & "\selbelias.exe", "", gExePath & "\updates2\install", ProcessPriorityClass.Normal)
             gloading = False
             'Signal shutdown is ok to initiate....
             gWaitAppStartingComplete.Set()
@@ -1527,7 +1529,7 @@ Imports Scheduler.Classes
                         DYNDNSuser = "http://MYDDNS" & DYNDNSuser
                     End If
 
-                    DYNDNSResult = hsiface.GetURL(DYNDNSuser & ":" & DYNDNSPasswd & "@dnsupdate.example", "/nic/update?hostname=" & hname & "&myip=" & WANIP, True, 80, False)
+                    DYNDNSResult = hsiface.GetURL(DYNDNSuser & ":" & DYNDNSPasswd & "@" & GetConfigSetting("AutoHome", "Settings", "gDDNSServer", DYNDNS_SERVER).Trim, "/nic/update?hostname=" & hname & "&myip=" & WANIP, True, 80, False)
 
                     If (gSMTPTo <> "") And (Not DYNDNSResult.ToLower.Contains("nochg")) And (Not DYNDNSResult.ToLower.Contains("badauth")) Then
                         If gSMTPFrom <> "" Then
@@ -1897,6 +1899,7 @@ skip_z_wave:
 
         End Try
 
+        ASCIIControl.StopRunning()
         Try
             ' kill the web server
             WriteMon("Shutdown", "Shutting down web server ...")

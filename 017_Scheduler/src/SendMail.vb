@@ -394,10 +394,18 @@ Friend Class SendMail
             ' the worker, which drops the message without retry.
             Using mSmtpClient As Limilabs.Client.SMTP.Smtp = New Limilabs.Client.SMTP.Smtp
                 Try
+                    ' The setup page takes a port with the server as "server:port"; without one
+                    ' gSMTPPortNumber is used.
+                    Dim sServer As String = gSMTPServer.Trim
+                    Dim iPort As Integer = gSMTPPortNumber
+                    If sServer.IndexOf(":") > 0 AndAlso sServer.IndexOf(":") = sServer.LastIndexOf(":") AndAlso IsNumeric(Mid(sServer, InStr(sServer, ":") + 1)) Then
+                        iPort = CInt(Mid(sServer, InStr(sServer, ":") + 1))
+                        sServer = Left(sServer, InStr(sServer, ":") - 1)
+                    End If
                     If gSMTPUseSSL Then
-                        mSmtpClient.ConnectSSL(gSMTPServer, gSMTPPortNumber)
+                        mSmtpClient.ConnectSSL(sServer, iPort)
                     Else
-                        mSmtpClient.Connect(gSMTPServer, gSMTPPortNumber)
+                        mSmtpClient.Connect(sServer, iPort)
                     End If
                     ' A blank or Nothing user name means no login, so the mail is sent
                     ' unauthenticated.

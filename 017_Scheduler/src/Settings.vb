@@ -324,7 +324,7 @@ Module Settings
             gSMTPPortNumber = Convert.ToInt32(GetConfigSetting("HomeSeer", "Settings", "gSMTPPortNumber", 25))
             gWebPostOnly = CBool(GetConfigSetting("HomeSeer", "Settings", "gWebPostOnly", False))
             gWebSvrPort = CInt(GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "80"))
-            gServerAddressBind = GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim
+            gServerAddressBind = GetConfigSetting("BravoBex", "Settings", "gServerAddressBind", "(No Binding)").Trim
             gWebSvrSSLPort = CInt(GetConfigSetting("HomeSeer", "Settings", "gWebSvrSSLPort", "443"))
             gWebSvrSSLEnabled = CBool(GetConfigSetting("HomeSeer", "Settings", "gWebSvrSSLEnabled", "0"))
 

@@ -1270,7 +1270,7 @@ Module Trigger
 
             ' When the text is new, or its file has gone, a file is written under the next index.
             ' A vanished file therefore adds a second table entry for the same text.
-            If File.Exists(scr) = False Then
+            If File.Exists(FixPath(scr)) = False Then
                 scr = gExePath & "\temp\K" & immediate_script_index.ToString & ".vb"
                 Dim s As New StringBuilder
                 s.Append("Function Main(parm as object)" & vbCrLf)
@@ -1278,7 +1278,7 @@ Module Trigger
                 s.Append("result=" & thiscmd & vbCrLf)
                 s.Append("return(result)" & vbCrLf)
                 s.Append("End Function")
-                File.WriteAllText(scr, s.ToString)
+                File.WriteAllText(FixPath(scr), s.ToString)
 
                 SyncLock (immediate_script_table.SyncRoot)
                     immediate_script_table.Add("K" & immediate_script_index.ToString, thiscmd)

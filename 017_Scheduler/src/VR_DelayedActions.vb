@@ -32,7 +32,7 @@ Partial Module VR_Utilities
                         eventNum = 0
                     End Try
                     If eventNum < 1 Then
-                        WriteMon("Warning", "Did not find event reference in voice command """ & VCommand & """", "", 0, "HomeSeer", 0, True)
+                        WriteMon("Warning", "Did not find event reference in voice command """ & VCommand & """", "", 0, "BravoBex", 0, True)
                         Return Nothing
                     End If
                     Try
@@ -41,13 +41,13 @@ Partial Module VR_Utilities
                         ev = Nothing
                     End Try
                     If ev Is Nothing Then
-                        WriteMon("Warning", "Event reference " & eventNum.ToString & " did not find event in voice command """ & VCommand & """", "", 0, "HomeSeer", 0, True)
+                        WriteMon("Warning", "Event reference " & eventNum.ToString & " did not find event in voice command """ & VCommand & """", "", 0, "BravoBex", 0, True)
                     End If
                     Exit For
                 End If
             Next
         Catch ex As Exception
-            WriteMon("Error", "Processing event voice command event reference: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Processing event voice command event reference: " & ex.Message, "", 0, "BravoBex", 0, True)
             ev = Nothing
         End Try
         Return ev
@@ -80,7 +80,7 @@ Partial Module VR_Utilities
         Try
             If Not Regex.IsMatch(sPhrase, "^(?:" & sPattern & ")$") Then Return False
         Catch ex As Exception
-            WriteMon("Warning", "Voice command """ & VoiceCommand & """ cannot be matched: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "Voice command """ & VoiceCommand & """ cannot be matched: " & ex.Message, "", 0, "BravoBex", 0, True)
             Return False
         End Try
         phrase = phrase.Trim & " EVREF:" & evRef.ToString
@@ -165,7 +165,7 @@ Partial Module VR_Utilities
     Public Function CreateDelayedVoiceDeviceAction(ByVal dv As DeviceClass, ByVal atTime As Date, ByVal ControlLabel As String) As String
         If dv Is Nothing Then Return ""
         If ControlLabel Is Nothing OrElse ControlLabel.Trim = "" Then
-            WriteMon("Warning", "No control to schedule for " & DeviceName(dv, False) & " at " & atTime.ToString, "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "No control to schedule for " & DeviceName(dv, False) & " at " & atTime.ToString, "", 0, "BravoBex", 0, True)
             Return ""
         End If
         Try
@@ -180,7 +180,7 @@ Partial Module VR_Utilities
             ev.Actions.Add(act)
             Return AddDelayedVoiceEvent(ev, DeviceName(dv, False) & " " & ControlLabel & " (Delayed Voice Action)")
         Catch ex As Exception
-            WriteMon("Error", "Scheduling a voice command for " & DeviceName(dv, False) & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Scheduling a voice command for " & DeviceName(dv, False) & ": " & ex.Message, "", 0, "BravoBex", 0, True)
             Return ""
         End Try
     End Function
@@ -197,7 +197,7 @@ Partial Module VR_Utilities
             evToRun = Nothing
         End Try
         If evToRun Is Nothing Then
-            WriteMon("Warning", "Voice command: no event with reference " & evRef.ToString & " to schedule", "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "Voice command: no event with reference " & evRef.ToString & " to schedule", "", 0, "BravoBex", 0, True)
             Return ""
         End If
         Try
@@ -209,7 +209,7 @@ Partial Module VR_Utilities
             ev.Actions.Add(act)
             Return AddDelayedVoiceEvent(ev, evToRun.Name & " (Delayed Voice Action)")
         Catch ex As Exception
-            WriteMon("Error", "Scheduling event " & evToRun.Name & " by voice command: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Scheduling event " & evToRun.Name & " by voice command: " & ex.Message, "", 0, "BravoBex", 0, True)
             Return ""
         End Try
     End Function
@@ -251,7 +251,7 @@ Partial Module VR_Utilities
             End If
             Return AddDelayedVoiceEvent(ev, sName & " (Delayed Voice Action)")
         Catch ex As Exception
-            WriteMon("Error", "Scheduling a reminder by voice command: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Scheduling a reminder by voice command: " & ex.Message, "", 0, "BravoBex", 0, True)
             Return ""
         End Try
     End Function

@@ -156,7 +156,7 @@ Partial Friend Class Web_Server
             listener.Invoke()
         Catch ex As ThreadAbortException
         Catch ex As Exception
-            WriteMon("Error", what & " could not start: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", what & " could not start: " & ex.Message, "", 0, "BravoBex", 0, True)
             Web_UI_Util.RunStatus = run_status_values.RUN_STATUS_START_ERROR
         End Try
     End Sub
@@ -193,7 +193,7 @@ Partial Friend Class Web_Server
     ''' </summary>
     Public Sub CheckHTTPConnections()
         If Web_UI_Util.RunStatus <> run_status_values.RUN_STATUS_RUNNING Then
-            WriteMon("Warning", "The web server is not running (port " & gWebSvrPort.ToString & ")", "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "The web server is not running (port " & gWebSvrPort.ToString & ")", "", 0, "BravoBex", 0, True)
             Exit Sub
         End If
         Dim addr As IPAddress = gBindIP
@@ -203,13 +203,13 @@ Partial Friend Class Web_Server
                 Dim ar As IAsyncResult = c.BeginConnect(addr, gWebSvrPort, Nothing, Nothing)
                 If ar.AsyncWaitHandle.WaitOne(3000) AndAlso c.Connected Then
                     c.EndConnect(ar)
-                    WriteMon("Startup", "Web server answers on " & addr.ToString & ":" & gWebSvrPort.ToString, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Startup", "Web server answers on " & addr.ToString & ":" & gWebSvrPort.ToString, "", 0, "BravoBex", 0, True)
                 Else
-                    WriteMon("Warning", "The web server does not answer on " & addr.ToString & ":" & gWebSvrPort.ToString, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Warning", "The web server does not answer on " & addr.ToString & ":" & gWebSvrPort.ToString, "", 0, "BravoBex", 0, True)
                 End If
             End Using
         Catch ex As Exception
-            WriteMon("Warning", "The web server does not answer on " & addr.ToString & ":" & gWebSvrPort.ToString & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "The web server does not answer on " & addr.ToString & ":" & gWebSvrPort.ToString & ": " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
     End Sub
 
@@ -238,7 +238,7 @@ Partial Friend Class Web_Server
             Try
                 c.Invoke()
             Catch ex As Exception
-                WriteMon("Error", "Creating a web page: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Creating a web page: " & ex.Message, "", 0, "BravoBex", 0, True)
             End Try
         Next
         If confPage Is Nothing Then confPage = New confPageBuilder("")
@@ -456,13 +456,13 @@ Partial Friend Class Web_Server
         If Sender Is Nothing Then Exit Sub
         Sender.Block_Time = Stopwatch.StartNew
         WriteMon("Warning", "Web server: too many failed logins, blocking address " & Sender.IPAddress &
-                 If(Sender.IPBlock_Type = IPAddressTrack.BType.Permanent, "", " for " & IPBlock_BlockTime.TotalMinutes.ToString & " minute(s)"), "", 0, "HomeSeer", 0, True)
+                 If(Sender.IPBlock_Type = IPAddressTrack.BType.Permanent, "", " for " & IPBlock_BlockTime.TotalMinutes.ToString & " minute(s)"), "", 0, "BravoBex", 0, True)
     End Sub
 
     Private Sub IPBlock_UnBlocked(ByRef Sender As IPAddressTrack)
         If Sender Is Nothing Then Exit Sub
         Sender.Block_Time = Nothing
-        WriteMon("Web Server", "Web server: address " & Sender.IPAddress & " is no longer blocked", "", 0, "HomeSeer", 0, True)
+        WriteMon("Web Server", "Web server: address " & Sender.IPAddress & " is no longer blocked", "", 0, "BravoBex", 0, True)
     End Sub
 
 #End Region
@@ -675,7 +675,7 @@ Partial Friend Class Web_Server
             Try
                 html = LegacyPage(state, name, page.TrimStart("/"c))
             Catch ex As Exception
-                WriteMon("Error", "Web page " & name & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Web page " & name & ": " & ex.Message, "", 0, "BravoBex", 0, True)
                 html = PageError("Error", "#FF0000", HttpUtility.HtmlEncode(ex.Message))
             End Try
             If html IsNot Nothing Then
@@ -704,7 +704,7 @@ Partial Friend Class Web_Server
             Try
                 html = p.GetPage(state, If(query, ""))
             Catch ex As Exception
-                WriteMon("Error", "Building web page " & p.PageName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Building web page " & p.PageName & ": " & ex.Message, "", 0, "BravoBex", 0, True)
                 html = PageError("Error", "#FF0000", HttpUtility.HtmlEncode("Building page " & p.PageName & ": " & ex.Message))
             End Try
         End SyncLock

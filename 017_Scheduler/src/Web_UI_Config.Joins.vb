@@ -329,7 +329,7 @@ Partial Module Web_UI_Config
         For i As Integer = 0 To state.lPairs - 1
             If state.tPair(i).Name = "configfile" AndAlso state.tPair(i).Value.Trim <> "" Then
                 gConfigFilename = state.tPair(i).Value.Trim
-                SaveConfigSetting("HomeSeer", "Settings", "gConfigFilename", gConfigFilename)
+                SaveConfigSetting("BravoBex", "Settings", "gConfigFilename", gConfigFilename)
                 WriteMon("Setup", "Configuration file set to " & gConfigFilename & "; it is loaded at the next start.", "")
                 bRestartSystem = True
                 Exit For
@@ -381,16 +381,16 @@ Partial Module Web_UI_Config
                         gHSPI.ShutDownX10()
                         sX10List = RemoveFromList(sX10List, pname)
                         gSelectedX10Interface = sX10List
-                        SaveConfigSetting("HomeSeer", "Settings", "gSelectedX10Interface", sX10List)
+                        SaveConfigSetting("BravoBex", "Settings", "gSelectedX10Interface", sX10List)
                     Case "IR"
                         gHSPI.ShutDownIR()
                         sIRList = RemoveFromList(sIRList, pname)
                         gSelectedIRInterface = sIRList
-                        SaveConfigSetting("HomeSeer", "Settings", "gSelectedIRInterface", sIRList)
+                        SaveConfigSetting("BravoBex", "Settings", "gSelectedIRInterface", sIRList)
                     Case "IO"
                         gHSPI.ShutdownPluginAndDisable(pname)
                         sIOList = RemoveFromList(sIOList, pname)
-                        SaveConfigSetting("HomeSeer", "Settings", "io_interfaces", sIOList)
+                        SaveConfigSetting("BravoBex", "Settings", "io_interfaces", sIOList)
                 End Select
                 WriteMon("Setup", "Interface " & pname & " disabled.", "")
             Case "DENABLE"
@@ -398,16 +398,16 @@ Partial Module Web_UI_Config
                     Case "XT"
                         sX10List = pname
                         gSelectedX10Interface = pname
-                        SaveConfigSetting("HomeSeer", "Settings", "gSelectedX10Interface", sX10List)
+                        SaveConfigSetting("BravoBex", "Settings", "gSelectedX10Interface", sX10List)
                         gHSPI.InitX10Interface()
                     Case "IR"
                         sIRList = pname
                         gSelectedIRInterface = pname
-                        SaveConfigSetting("HomeSeer", "Settings", "gSelectedIRInterface", sIRList)
+                        SaveConfigSetting("BravoBex", "Settings", "gSelectedIRInterface", sIRList)
                         gHSPI.InitIRInterface()
                     Case "IO"
                         sIOList = AddToList(sIOList, pname)
-                        SaveConfigSetting("HomeSeer", "Settings", "io_interfaces", sIOList)
+                        SaveConfigSetting("BravoBex", "Settings", "io_interfaces", sIOList)
                         gHSPI.InitSingleIOPlugin(pname)
                 End Select
                 WriteMon("Setup", "Interface " & pname & " enabled.", "")
@@ -772,7 +772,7 @@ Partial Module Web_UI_Config
                     SaveVar("gSpeakCommands", TotSpeakCommands)
                     SaveVar("gVerifyAllCommands", TotVerifyAllCommands)
                     SaveVar("gVerifyDateTimeCommands", TotVerifyDateTimeCommands)
-                    SaveConfigSetting("HomeSeer", "Settings", "restore", If(TotGoDefault, 1, 0))
+                    SaveConfigSetting("BravoBex", "Settings", "restore", If(TotGoDefault, 1, 0))
                     SaveVar("gLogSpeech", TttsLogSpeech <> 0)
                     SaveVar("gSecurityMode", TsecMode)
                     SaveVar("gSWWatchdogEnabled", TSWWatchdogEnabled)
@@ -806,7 +806,7 @@ Partial Module Web_UI_Config
                     End If
 
                 Case CONF_LOCATION
-                    SaveConfigSetting("HomeSeer", "Settings", "location", If(TlocLocation = "(Manually enter Latitude and Longitude)", "", TlocLocation))
+                    SaveConfigSetting("BravoBex", "Settings", "location", If(TlocLocation = "(Manually enter Latitude and Longitude)", "", TlocLocation))
                     SaveVar("gLocationSelection", TlocLocation)
                     SaveVar("gLatitude", TlocLatitude)
                     SaveVar("gLongitude", TlocLongitude)
@@ -826,9 +826,9 @@ Partial Module Web_UI_Config
                     SaveVar("gUseOutlook", TemUseMAPI)
                     ' the passwords are kept encrypted in the settings file
                     gSMTPPassword = TemSPassword
-                    SaveConfigSetting("HomeSeer", "Settings", "gSMTPPassword", EncryptedSetting(TemSPassword, CRYPTO_PW))
+                    SaveConfigSetting("BravoBex", "Settings", "gSMTPPassword", EncryptedSetting(TemSPassword, CRYPTO_PW))
                     gPOPPassword = TemPPassword
-                    SaveConfigSetting("HomeSeer", "Settings", "gPOPPassword", EncryptedSetting(TemPPassword, CRYPTO_PW))
+                    SaveConfigSetting("BravoBex", "Settings", "gPOPPassword", EncryptedSetting(TemPPassword, CRYPTO_PW))
 
                 Case CONF_WEBSERVER
                     If TwsServerPort <> gWebSvrPort OrElse TwsSSLServerPort <> gWebSvrSSLPort OrElse TwsEnableSSLServer <> gWebSvrSSLEnabled OrElse
@@ -845,25 +845,25 @@ Partial Module Web_UI_Config
                     SaveVar("gGuestAccessEvents", TwsGuestEvents)
                     SaveVar("gWebVoiceEnabled", TwsVWEnabled)
                     SaveVar("gWebVoiceDisplayDevices", TwsVWDevices)
-                    SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", TwsServerPort)
-                    SaveConfigSetting("HomeSeer", "Settings", "gWebSvrSSLPort", TwsSSLServerPort)
-                    SaveConfigSetting("HomeSeer", "Settings", "gWebSvrSSLEnabled", TwsEnableSSLServer)
-                    SaveConfigSetting("HomeSeer", "Settings", "gServerAddressBind", TwsServerIPBind)
-                    SaveConfigSetting("HomeSeer", "Settings", "server_cert_file", TwsSSLCert)
-                    SaveConfigSetting("HomeSeer", "Settings", "gCertPW", TwsSSLCertPW)
+                    SaveConfigSetting("BravoBex", "Settings", "gWebSvrPort", TwsServerPort)
+                    SaveConfigSetting("BravoBex", "Settings", "gWebSvrSSLPort", TwsSSLServerPort)
+                    SaveConfigSetting("BravoBex", "Settings", "gWebSvrSSLEnabled", TwsEnableSSLServer)
+                    SaveConfigSetting("BravoBex", "Settings", "gServerAddressBind", TwsServerIPBind)
+                    SaveConfigSetting("BravoBex", "Settings", "server_cert_file", TwsSSLCert)
+                    SaveConfigSetting("BravoBex", "Settings", "gCertPW", TwsSSLCertPW)
                     IPBlock_Enabled = TwsIPBlockEnabled
                     IPBlock_BlockTimeMinutes = TwsIPBlockTime
                     IPBlock_Failures = TwsIPBlockFailCount
                     IPBlock_Fail_IntervalSeconds = TwsIPBlockInterval
-                    SaveConfigSetting("HomeSeer", "IPBlock", "IPBlock_Enabled", TwsIPBlockEnabled)
-                    SaveConfigSetting("HomeSeer", "IPBlock", "IPBlock_BlockTimeMinutes", TwsIPBlockTime)
-                    SaveConfigSetting("HomeSeer", "IPBlock", "IPBlock_Failures", TwsIPBlockFailCount)
-                    SaveConfigSetting("HomeSeer", "IPBlock", "IPBlock_Fail_IntervalSeconds", TwsIPBlockInterval)
-                    SaveConfigSetting("HomeSeer", "Settings", "wsDomainAccountUser", TwsDomainAccountUser)
-                    SaveConfigSetting("HomeSeer", "Settings", "wsDomainAccountPass", EncryptedSetting(TwsDomainAccountPass, TwsDomainAccountUser & "seed" & TwsDomainAccountUser))
-                    SaveConfigSetting("HomeSeer", "Settings", "DNSUpdateInterval", TwsDYDNSUpdateInterval)
-                    SaveConfigSetting("HomeSeer", "Settings", "wsDomainEmailTo", TwsDomainEmailTo)
-                    If TwsDomainName <> "" Then SaveConfigSetting("HomeSeer", "Settings", "wsDomainName", TwsDomainName & ".myconnect.example")
+                    SaveConfigSetting("BravoBex", "IPBlock", "IPBlock_Enabled", TwsIPBlockEnabled)
+                    SaveConfigSetting("BravoBex", "IPBlock", "IPBlock_BlockTimeMinutes", TwsIPBlockTime)
+                    SaveConfigSetting("BravoBex", "IPBlock", "IPBlock_Failures", TwsIPBlockFailCount)
+                    SaveConfigSetting("BravoBex", "IPBlock", "IPBlock_Fail_IntervalSeconds", TwsIPBlockInterval)
+                    SaveConfigSetting("BravoBex", "Settings", "wsDomainAccountUser", TwsDomainAccountUser)
+                    SaveConfigSetting("BravoBex", "Settings", "wsDomainAccountPass", EncryptedSetting(TwsDomainAccountPass, TwsDomainAccountUser & "seed" & TwsDomainAccountUser))
+                    SaveConfigSetting("BravoBex", "Settings", "DNSUpdateInterval", TwsDYDNSUpdateInterval)
+                    SaveConfigSetting("BravoBex", "Settings", "wsDomainEmailTo", TwsDomainEmailTo)
+                    If TwsDomainName <> "" Then SaveConfigSetting("BravoBex", "Settings", "wsDomainName", TwsDomainName & ".myconnect.example")
 
                 Case CONF_WEBSITE
                     SaveVar("gWebPageTitle", TwsPageTitle)
@@ -883,7 +883,7 @@ Partial Module Web_UI_Config
                     SaveVar("gColLastChange", TwsShowLastChange <> 0)
                     SaveVar("gColType", TwsShowType <> 0)
                     SaveVar("gColCode", TwsShowCode <> 0)
-                    SaveConfigSetting("HomeSeer", "Display", "DisplayEventLastRan", TwsShowEVLR.ToString)
+                    SaveConfigSetting("BravoBex", "Display", "DisplayEventLastRan", TwsShowEVLR.ToString)
                     SaveVar("gWebLinks", TwsShowLink)
                     SaveVar("gLocLabel", TgLocLabel)
                     SaveVar("gLocLabel2", TgLocLabel2)
@@ -906,11 +906,11 @@ Partial Module Web_UI_Config
 
                 Case CONF_INTERFACES
                     If TXComport >= 0 Then SaveVar("gComPort", TXComport)
-                    If TIComport >= 0 Then SaveConfigSetting("HomeSeer", "Settings", "ircomport", TIComport)
+                    If TIComport >= 0 Then SaveConfigSetting("BravoBex", "Settings", "ircomport", TIComport)
                     For Each de As DictionaryEntry In TOComport
-                        SaveConfigSetting("HomeSeer", "Settings", "COMPort_" & CStr(de.Key), CStr(de.Value))
+                        SaveConfigSetting("BravoBex", "Settings", "COMPort_" & CStr(de.Key), CStr(de.Value))
                     Next
-                    If TgSelectedZwaveInterface <> GetConfigSetting("HomeSeer", "Settings", "gSelectedZwaveInterface", "None").Trim OrElse
+                    If TgSelectedZwaveInterface <> GetConfigSetting("BravoBex", "Settings", "gSelectedZwaveInterface", "None").Trim OrElse
                        TgSelectedZwaveComPort <> gZwaveComPort OrElse TgZwaveEthernetPort <> gZwaveEthernetPort OrElse TgZwaveIPAddress <> gZwaveIPAddress Then
                         bRestartSystem = True
                     End If

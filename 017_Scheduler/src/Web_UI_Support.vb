@@ -65,7 +65,7 @@ Friend Module SettingsManager
         End If
         If save Then
             If String.IsNullOrEmpty(section) Then section = "Settings"
-            SaveConfigSetting("HomeSeer", section, name, v, False, If(inifile, ""))
+            SaveConfigSetting("BravoBex", section, name, v, False, If(inifile, ""))
         End If
         Return f IsNot Nothing
     End Function

@@ -47,7 +47,7 @@ Public Class clsCategoryManager
                 Dim f As String = CategoryFile()
                 If File.Exists(f) Then loaded = JsonConvert.DeserializeObject(Of List(Of category))(File.ReadAllText(f))
             Catch ex As Exception
-                WriteMon("Error", "Unable to read the categories file: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Unable to read the categories file: " & ex.Message, "", 0, "BravoBex", 0, True)
                 loaded = Nothing
             End Try
         End SyncLock
@@ -75,7 +75,7 @@ Public Class clsCategoryManager
                 If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
                 File.WriteAllText(f, JsonConvert.SerializeObject(New List(Of category)(AllCategories.Values), Formatting.Indented))
             Catch ex As Exception
-                WriteMon("Error", "Unable to save the categories file: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Unable to save the categories file: " & ex.Message, "", 0, "BravoBex", 0, True)
             End Try
         End SyncLock
     End Sub

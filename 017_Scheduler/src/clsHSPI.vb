@@ -961,7 +961,7 @@ Public Class clsHSPI
         Try
             CallOld(ph, "RegisterCallback", Me)
             Dim port As String = ""
-            If pi.HSCOMPort Then port = GetConfigSetting("HomeSeer", "Settings", "COMPort_" & pi.PluginName & ":" & pi.InstanceName, pi.PortName)
+            If pi.HSCOMPort Then port = GetConfigSetting("BravoBex", "Settings", "COMPort_" & pi.PluginName & ":" & pi.InstanceName, pi.PortName)
             SyncLock IOobjs
                 IOobjs(key) = ph
             End SyncLock
@@ -1106,7 +1106,7 @@ Public Class clsHSPI
             End SyncLock
             gPlugins(ph.PluginName) = ph.obj_ref
             Dim port As String = ""
-            If pi.HSCOMPort Then port = GetConfigSetting("HomeSeer", "Settings", "COMPort_" & pi.PluginName & ":" & pi.InstanceName, pi.PortName)
+            If pi.HSCOMPort Then port = GetConfigSetting("BravoBex", "Settings", "COMPort_" & pi.PluginName & ":" & pi.InstanceName, pi.PortName)
             Dim r As String = ph.InitIO(port)
             If r <> "" Then
                 pi.LastError = r

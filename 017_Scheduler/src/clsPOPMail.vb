@@ -31,11 +31,11 @@ Friend Class clsPOPMail
             ShutdownPOPClient()
 
             If gUseOutlook = 1 Then
-                WriteMon("Warning", "Reading e-mail through MAPI is not available, the POP settings are used.", "", 0, "HomeSeer", 0, True)
+                WriteMon("Warning", "Reading e-mail through MAPI is not available, the POP settings are used.", "", 0, "BravoBex", 0, True)
             End If
             If Not gPOPCheckForMail Then Exit Sub
             If gPOPServer Is Nothing OrElse gPOPServer.Trim = "" Then
-                WriteMon("Warning", "E-mail checking is enabled but no POP server is set.", "", 0, "HomeSeer", 0, True)
+                WriteMon("Warning", "E-mail checking is enabled but no POP server is set.", "", 0, "BravoBex", 0, True)
                 Exit Sub
             End If
 
@@ -46,7 +46,7 @@ Friend Class clsPOPMail
             PopThread.IsBackground = True
             PopThread.Start()
         Catch ex As Exception
-            WriteMon("Error", "Exception starting the e-mail receiver: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Exception starting the e-mail receiver: " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
     End Sub
 
@@ -98,7 +98,7 @@ Friend Class clsPOPMail
                 For i As Integer = 0 To client.Count - 1
                     Dim msg As MimeMessage = client.GetMessage(i)
                     Dim m1 As eMailEntry = MakeEntry(msg)
-                    WriteMon("email", "Received email from " & m1.FromAddress & " Subject: " & m1.Subject, "", 0, "HomeSeer", 0, True)
+                    WriteMon("email", "Received email from " & m1.FromAddress & " Subject: " & m1.Subject, "", 0, "BravoBex", 0, True)
                     Trigger.HandlePOP(m1)
                     client.DeleteMessage(i)
                     n += 1
@@ -107,7 +107,7 @@ Friend Class clsPOPMail
                 client.Disconnect(True)
             End Using
         Catch ex As Exception
-            WriteMon("Error", "Exception checking email on " & gPOPServer & ":" & gPOPPort.ToString & " = " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Exception checking email on " & gPOPServer & ":" & gPOPPort.ToString & " = " & ex.Message, "", 0, "BravoBex", 0, True)
             Return -1
         End Try
         Return n

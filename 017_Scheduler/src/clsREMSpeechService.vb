@@ -24,7 +24,9 @@ Class clsREMSpeechService
         Try
             'Initialize remote speech API
             If String.IsNullOrEmpty(gHostIP) Then SetHostAddress()
-            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(gHostIP, If(gSpeechPort > 0, gSpeechPort, SPEECH_PORT_DEFAULT)))
+            ' Without an address binding ("(No Binding)") the service takes every local address, as
+            ' the web server does: speakers on this machine connect to 127.0.0.1, others to gHostIP.
+            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(If(gServerAddressBind = "(No Binding)" Or gServerAddressBind = "", "", gHostIP), If(gSpeechPort > 0, gSpeechPort, SPEECH_PORT_DEFAULT)))
 
 
             ' The instance is kept in gSpeech.REMSpeech so other code works with the same object

@@ -350,7 +350,7 @@ Public Class clsRegister
     Private Shared Function ServerURL() As String
         Dim url As String = ""
         Try
-            url = GetConfigSetting("HomeSeer", "Settings", "gLicenseServer", DEFAULT_LICENSE_SERVER).Trim
+            url = GetConfigSetting("BravoBex", "Settings", "gLicenseServer", DEFAULT_LICENSE_SERVER).Trim
         Catch ex As Exception
         End Try
         If url = "" Then url = DEFAULT_LICENSE_SERVER

@@ -35,7 +35,7 @@ Partial Public Class clsVR
                 If Not RulesOnly Then mGrammarCommand = sRules
             End SyncLock
         Catch ex As Exception
-            WriteMon("Error", "Building voice commands for " & mHost & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Building voice commands for " & mHost & ": " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
         Return sRules
     End Function
@@ -256,7 +256,7 @@ Partial Public Class clsVR
                 Next
             End If
         Catch ex As Exception
-            WriteMon("Error", "Building event voice commands: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Building event voice commands: " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
 
         Dim sb As New StringBuilder
@@ -306,7 +306,7 @@ Partial Public Class clsVR
                 IO.File.WriteAllText(IO.Path.Combine(sDir, sName & ".xml"), sGrammar)
             End SyncLock
         Catch ex As Exception
-            WriteMon("Warning", "Saving the voice grammar of " & mHost & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "Saving the voice grammar of " & mHost & ": " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
     End Sub
 

@@ -54,17 +54,17 @@ Partial Friend Class eventsPageBuilder
         Try
             postBackProc_Selectors(parts, Data)
         Catch ex As Exception
-            WriteMon("Error", "Events page (selectors): " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Events page (selectors): " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
         Try
             postBackProc_Group(state, parts, Data)
         Catch ex As Exception
-            WriteMon("Error", "Events page (groups): " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Events page (groups): " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
         Try
             postBackProc_Event(state, parts, Data)
         Catch ex As Exception
-            WriteMon("Error", "Events page (events): " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Events page (events): " & ex.Message, "", 0, "BravoBex", 0, True)
         End Try
         Return MyBase.postBackProc(state, Data)
     End Function
@@ -350,7 +350,7 @@ Partial Friend Class eventsPageBuilder
                 Return c
             End Using
         Catch ex As Exception
-            WriteMon("Warning", "Copying event " & ev.Name & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "Copying event " & ev.Name & ": " & ex.Message, "", 0, "BravoBex", 0, True)
             Return Nothing
         End Try
     End Function

@@ -3,6 +3,7 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Threading
 Imports Xunit
@@ -102,6 +103,25 @@ Public Class SpeechTests
         Dim wav As String = sp.SaveAudio()
         Assert.True(New FileInfo(wav).Length > 22050, "the WAV holds less than half a second")
         sp.ConnectionLight() ' the window with its log of what was spoken, kept as window.png
+    End Sub
+
+    <Fact>
+    Public Sub PlayWavFileIsFetchedByTheSpeakerAndPlayed()
+        Dim sp As SpeakerProgram = fx.Speaker
+        Assert.True(sp.WaitConnected(60), "the speaker did not log in: " & sp.Output)
+        ' A wave file of the program's wave folder, named as scripts name it (found in wave\); a
+        ' second of a tone in espeak-ng's format.
+        Dim wave As String = Path.Combine(Global_Vars2.gExePath, "wave")
+        Directory.CreateDirectory(wave)
+        Dim doorbell As String = Path.Combine(wave, "doorbell.wav")
+        Process.Start(New ProcessStartInfo("sox", "-n -r 22050 -b 16 -c 1 """ & doorbell & """ synth 1 sine 660") With {.UseShellExecute = False}).WaitForExit()
+        Dim before As Double = sp.AudioSeconds()
+        Global_Vars.hsiface.PlayWavFile("doorbell.wav", sp.HostInstance)
+        ' The speaker fetches the file from the core into its cache (wave_files) and plays it.
+        Dim cached As String = Path.Combine(sp.Folder, "program", "wave_files", "doorbell.wav")
+        Assert.True(EngineHarness.WaitFor(Function() File.Exists(cached), 30), "the speaker did not fetch the wave file: " & sp.Output)
+        Assert.Equal(File.ReadAllBytes(doorbell), File.ReadAllBytes(cached))
+        Assert.True(EngineHarness.WaitFor(Function() sp.AudioSeconds() > before + 0.9, 30), "the wave file was not played")
     End Sub
 
     <Fact>
@@ -323,9 +343,12 @@ Public Class SpeakerProgram
     ''' none is shown. The window as captured is kept as window.png.
     ''' </summary>
     Public Function ConnectionLight() As String
+        ' Other programs' windows (tests run side by side) may lie over it: raise it first.
+        Dim at As System.Drawing.Point
+        If Not X11Window.Raise(" - Host: " & HostInstance, at) Then Return ""
         Using bmp As New Bitmap(Window.Width, Window.Height)
             Using g As Graphics = Graphics.FromImage(bmp)
-                g.CopyFromScreen(Window.Location, New System.Drawing.Point(0, 0), Window.Size)
+                g.CopyFromScreen(at, New System.Drawing.Point(0, 0), Window.Size)
             End Using
             bmp.Save(Path.Combine(Folder, "window.png"), Imaging.ImageFormat.Png)
             For y As Integer = 0 To bmp.Height - 1
@@ -351,5 +374,74 @@ Public Class SpeakerProgram
         Catch ex As Exception
         End Try
     End Sub
+
+End Class
+
+''' <summary>
+''' The top-level windows of the X server the tests run under (DISPLAY of xvfb-run), through
+''' libX11, which Mono's window toolkit needs anyway.
+''' </summary>
+Friend NotInheritable Class X11Window
+
+    Private Const LibX11 As String = "libX11.so.6"
+
+    <DllImport(LibX11)> Private Shared Function XOpenDisplay(ByVal name As IntPtr) As IntPtr
+    End Function
+    <DllImport(LibX11)> Private Shared Function XCloseDisplay(ByVal display As IntPtr) As Integer
+    End Function
+    <DllImport(LibX11)> Private Shared Function XDefaultRootWindow(ByVal display As IntPtr) As IntPtr
+    End Function
+    <DllImport(LibX11)> Private Shared Function XQueryTree(ByVal display As IntPtr, ByVal w As IntPtr, ByRef root As IntPtr, ByRef parent As IntPtr, ByRef children As IntPtr, ByRef count As UInteger) As Integer
+    End Function
+    <DllImport(LibX11)> Private Shared Function XFetchName(ByVal display As IntPtr, ByVal w As IntPtr, ByRef name As IntPtr) As Integer
+    End Function
+    <DllImport(LibX11)> Private Shared Function XFree(ByVal data As IntPtr) As Integer
+    End Function
+    <DllImport(LibX11)> Private Shared Function XRaiseWindow(ByVal display As IntPtr, ByVal w As IntPtr) As Integer
+    End Function
+    <DllImport(LibX11)> Private Shared Function XSync(ByVal display As IntPtr, ByVal discard As Integer) As Integer
+    End Function
+    <DllImport(LibX11)> Private Shared Function XTranslateCoordinates(ByVal display As IntPtr, ByVal src As IntPtr, ByVal dest As IntPtr, ByVal x As Integer, ByVal y As Integer, ByRef destX As Integer, ByRef destY As Integer, ByRef child As IntPtr) As Integer
+    End Function
+
+    ''' <summary>
+    ''' Raises the top-level window whose title ends with titleEnd above the others and gives its
+    ''' position on the screen; False when there is no such window.
+    ''' </summary>
+    Public Shared Function Raise(ByVal titleEnd As String, ByRef at As System.Drawing.Point) As Boolean
+        Dim d As IntPtr = XOpenDisplay(IntPtr.Zero)
+        If d = IntPtr.Zero Then Return False
+        Try
+            Dim root As IntPtr = XDefaultRootWindow(d)
+            Dim r, parent, children As IntPtr
+            Dim count As UInteger
+            If XQueryTree(d, root, r, parent, children, count) = 0 Then Return False
+            Dim found As IntPtr = IntPtr.Zero
+            Try
+                For i As Integer = 0 To CInt(count) - 1
+                    Dim w As IntPtr = Marshal.ReadIntPtr(children, i * IntPtr.Size)
+                    Dim p As IntPtr = IntPtr.Zero
+                    If XFetchName(d, w, p) <> 0 AndAlso p <> IntPtr.Zero Then
+                        Dim name As String = Marshal.PtrToStringAnsi(p)
+                        XFree(p)
+                        If name.EndsWith(titleEnd, StringComparison.OrdinalIgnoreCase) Then found = w
+                    End If
+                Next
+            Finally
+                If children <> IntPtr.Zero Then XFree(children)
+            End Try
+            If found = IntPtr.Zero Then Return False
+            XRaiseWindow(d, found)
+            XSync(d, 0)
+            Dim x, y As Integer
+            Dim child As IntPtr
+            XTranslateCoordinates(d, found, root, 0, 0, x, y, child)
+            at = New System.Drawing.Point(x, y)
+        Finally
+            XCloseDisplay(d)
+        End Try
+        Thread.Sleep(300) ' time to draw what was covered
+        Return True
+    End Function
 
 End Class

@@ -64,7 +64,7 @@ Namespace AlvoTra
             Try
                 Return Store().LoadConfig(ConfigFile, True)
             Catch ex As Exception
-                WriteMon("Error", "Loading the configuration " & ConfigFile & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Loading the configuration " & ConfigFile & ": " & ex.Message, "", 0, "BravoBex", 0, True)
                 Return False
             End Try
         End Function
@@ -100,7 +100,7 @@ Namespace AlvoTra
                 End Select
                 Return True
             Catch ex As Exception
-                WriteMon("Error", "Queueing database work (" & DoWhat.ToString & "): " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Queueing database work (" & DoWhat.ToString & "): " & ex.Message, "", 0, "BravoBex", 0, True)
                 Return False
             End Try
         End Function
@@ -120,12 +120,12 @@ Namespace AlvoTra
                     If Not Directory.Exists(full) Then Directory.CreateDirectory(full)
                     db.UpdateFolderName(folder)
                 End If
-                If ShowProgress Then WriteMon("Database", "Saving the configuration...", "", 0, "HomeSeer", 0, True)
+                If ShowProgress Then WriteMon("Database", "Saving the configuration...", "", 0, "BravoBex", 0, True)
                 Dim ok As Boolean = db.SaveNow()
                 If ok Then gLastSaveConfigTime = Now
                 Return ok
             Catch ex As Exception
-                WriteMon("Error", "Saving the configuration: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Saving the configuration: " & ex.Message, "", 0, "BravoBex", 0, True)
                 Return False
             End Try
         End Function

@@ -94,7 +94,7 @@ Namespace AlvoTra
                         End Using
                     End Using
                 Catch ex As Exception
-                    WriteMon("Error", "Failed to read the layers of energy graph " & GraphID.ToString & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Failed to read the layers of energy graph " & GraphID.ToString & ": " & ex.Message, "", 0, "BravoBex", 0, True)
                 Finally
                     conn.Close()
                     conn.Dispose()
@@ -122,7 +122,7 @@ Namespace AlvoTra
                         End Using
                     End Using
                 Catch ex As Exception
-                    WriteMon("Error", "Failed to read the energy graphs: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Failed to read the energy graphs: " & ex.Message, "", 0, "BravoBex", 0, True)
                 Finally
                     conn.Close()
                     conn.Dispose()
@@ -158,7 +158,7 @@ Namespace AlvoTra
                     Next
                     Return True
                 Catch ex As Exception
-                    WriteMon("Error", "Failed to change the energy graphs: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Failed to change the energy graphs: " & ex.Message, "", 0, "BravoBex", 0, True)
                     Return False
                 Finally
                     conn.Close()
@@ -186,7 +186,7 @@ Namespace AlvoTra
                     End Using
                 Next
             Catch ex As Exception
-                WriteMon("Error", "Failed to add the default energy graph: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Failed to add the default energy graph: " & ex.Message, "", 0, "BravoBex", 0, True)
             End Try
         End Sub
 

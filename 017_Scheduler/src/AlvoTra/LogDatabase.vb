@@ -55,7 +55,7 @@ Namespace AlvoTra
                     End Using
                 End Using
             Catch ex As Exception
-                WriteMon("Error", "Unable to open the log database " & DBFile & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Unable to open the log database " & DBFile & ": " & ex.Message, "", 0, "BravoBex", 0, True)
             End Try
         End Sub
 
@@ -123,7 +123,7 @@ Namespace AlvoTra
                     End Using
                     Return True
                 Catch ex As Exception
-                    WriteMon("Error", "Unable to delete from the log database: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Unable to delete from the log database: " & ex.Message, "", 0, "BravoBex", 0, True)
                     Return False
                 End Try
             End SyncLock
@@ -260,7 +260,7 @@ Namespace AlvoTra
                 End If
                 Return ds
             Catch ex As Exception
-                WriteMon("Error", "Exception reading the log database: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Exception reading the log database: " & ex.Message, "", 0, "BravoBex", 0, True)
                 Return Nothing
             End Try
         End Function

@@ -52,7 +52,7 @@ Namespace Global.Scheduler.Util.Devices
                     Return DataEncoding.FromBase64String(Of clsVGPairs)(cdi.LegacyClsVgPairBlob)
                 End If
             Catch ex As Exception
-                WriteMon(ELogType.Warning, "HomeSeer", $"Error while converting StatusGraphics to clsVGPairs for {cdi.Name} ({cdi.Ref}) - {ex.Message}")
+                WriteMon(ELogType.Warning, "BravoBex", $"Error while converting StatusGraphics to clsVGPairs for {cdi.Name} ({cdi.Ref}) - {ex.Message}")
             End Try
 
             Dim vgPairs As New clsVGPairs
@@ -62,7 +62,7 @@ Namespace Global.Scheduler.Util.Devices
                 Try
                     vgPairs.SetValue(HomeSeerUtil.Devices.Util.Graphics.ToLegacyVgPair(graphic))
                 Catch ex As Exception
-                    WriteMon(ELogType.Warning, "HomeSeer", $"Error while adding StatusGraphic - {graphic.Graphic} ({graphic.Value}) - to clsVGPairs for {cdi.Name} ({cdi.Ref}) - {ex.Message}")
+                    WriteMon(ELogType.Warning, "BravoBex", $"Error while adding StatusGraphic - {graphic.Graphic} ({graphic.Value}) - to clsVGPairs for {cdi.Name} ({cdi.Ref}) - {ex.Message}")
                 End Try
             Next
             Return vgPairs

@@ -386,7 +386,7 @@ Namespace Classes
                         Return CompareBy(CompareType, CountDays(d1.Value, d2.Value, kind), Amount)
                 End Select
             Catch ex As Exception
-                WriteMon("Error", "Exception evaluating DATE/DAY condition: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Exception evaluating DATE/DAY condition: " & ex.Message, "", 0, "BravoBex", 0, True)
             End Try
             Return False
         End Function

@@ -120,7 +120,7 @@ Namespace Classes
             Try
                 Return Regex.IsMatch(Text, Pattern, If(CaseSensitive, RegexOptions.None, RegexOptions.IgnoreCase))
             Catch ex As ArgumentException
-                WriteMon("Warning", "E-mail trigger regular expression is not valid: " & Pattern, "", 0, "HomeSeer", 0, True)
+                WriteMon("Warning", "E-mail trigger regular expression is not valid: " & Pattern, "", 0, "BravoBex", 0, True)
                 Return False
             End Try
         End Function

@@ -208,7 +208,7 @@ Namespace HSPI_HSTOUCH
                 Try
                     RaiseEvent LineReceived(Me, New Command_Data(msg, Me))
                 Catch ex As Exception
-                    WriteMon("HSTouch Server Error", "Handling a client request: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("HSTouch Server Error", "Handling a client request: " & ex.Message, "", 0, "BravoBex", 0, True)
                 End Try
             Next
 

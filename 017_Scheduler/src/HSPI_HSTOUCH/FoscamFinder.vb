@@ -82,7 +82,7 @@ Namespace HSPI_HSTOUCH
                         If Not p.WaitForExit(20000) Then p.Kill()
                     End Using
                 Catch ex As Exception
-                    WriteMon("HSTouch Server", "Cannot take a picture of camera " & CamName & " (ffmpeg): " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("HSTouch Server", "Cannot take a picture of camera " & CamName & " (ffmpeg): " & ex.Message, "", 0, "BravoBex", 0, True)
                 End Try
             End Sub
         End Class
@@ -351,7 +351,7 @@ Namespace HSPI_HSTOUCH
         Public Sub StartVideoCapture(ByVal mac As String, ByVal seconds As Integer, ByVal evname As String)
             Dim c As CamDesc = GetCamera(mac)
             If c Is Nothing Then
-                WriteMon("HSTouch Server", "Cannot record, no camera with address " & mac, "", 0, "HomeSeer", 0, True)
+                WriteMon("HSTouch Server", "Cannot record, no camera with address " & mac, "", 0, "BravoBex", 0, True)
                 Exit Sub
             End If
             If seconds < 1 Then seconds = 10
@@ -373,7 +373,7 @@ Namespace HSPI_HSTOUCH
                 Directory.CreateDirectory(work)
                 ctl = New IpCamController(BaseURL(c), User(c), Pass(c), c.CamModel)
                 If Not ctl.StartProcessing() Then
-                    WriteMon("HSTouch Server", "Cannot record camera " & c.CamName & ", the camera did not send its stream.", "", 0, "HomeSeer", 0, True)
+                    WriteMon("HSTouch Server", "Cannot record camera " & c.CamName & ", the camera did not send its stream.", "", 0, "BravoBex", 0, True)
                     Exit Sub
                 End If
                 Dim fps As Integer = gFrameRate
@@ -396,7 +396,7 @@ Namespace HSPI_HSTOUCH
                 End While
                 ctl.StopProcessing()
                 If frames = 0 Then
-                    WriteMon("HSTouch Server", "Recording of camera " & c.CamName & " got no pictures.", "", 0, "HomeSeer", 0, True)
+                    WriteMon("HSTouch Server", "Recording of camera " & c.CamName & " got no pictures.", "", 0, "BravoBex", 0, True)
                     Exit Sub
                 End If
                 Dim mp4 As String = Path.Combine(dir, baseName & ".mp4")
@@ -408,7 +408,7 @@ Namespace HSPI_HSTOUCH
                         If Not p.WaitForExit(300000) Then p.Kill()
                     End Using
                 Catch ex As Exception
-                    WriteMon("HSTouch Server", "Cannot make the video of camera " & c.CamName & " (ffmpeg): " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("HSTouch Server", "Cannot make the video of camera " & c.CamName & " (ffmpeg): " & ex.Message, "", 0, "BravoBex", 0, True)
                 End Try
                 If Not File.Exists(mp4) Then Exit Sub
                 Dim fd As New FileDesc
@@ -421,9 +421,9 @@ Namespace HSPI_HSTOUCH
                 fd.CameraMac = c.CamMAC
                 fd.EventName = If(evname, "")
                 File.WriteAllText(Path.Combine(dir, baseName & ".json"), JsonConvert.SerializeObject(fd))
-                WriteMon("HSTouch Server", "Recorded " & seconds.ToString & " seconds of camera " & c.CamName & " to " & fd.Filename, "", 0, "HomeSeer", 0, True)
+                WriteMon("HSTouch Server", "Recorded " & seconds.ToString & " seconds of camera " & c.CamName & " to " & fd.Filename, "", 0, "BravoBex", 0, True)
             Catch ex As Exception
-                WriteMon("HSTouch Server", "Error recording camera " & c.CamName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("HSTouch Server", "Error recording camera " & c.CamName & ": " & ex.Message, "", 0, "BravoBex", 0, True)
             Finally
                 Try
                     If ctl IsNot Nothing Then ctl.StopProcessing()

@@ -106,9 +106,9 @@ Namespace Util
             Catch ex As Exception
                 ObjOut = Nothing
                 If String.IsNullOrEmpty(context) Then
-                    WriteMon("Error", "Reading saved plug-in data: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Reading saved plug-in data: " & ex.Message, "", 0, "BravoBex", 0, True)
                 Else
-                    WriteMon("Error", "Reading saved plug-in data (" & context & "): " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Reading saved plug-in data (" & context & "): " & ex.Message, "", 0, "BravoBex", 0, True)
                 End If
                 Return False
             End Try
