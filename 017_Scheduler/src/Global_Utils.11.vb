@@ -88,8 +88,8 @@ Partial Module Global_Utils
     fname = FixPath(fname)
 
     ' A name containing ":\" or "\\", or starting with "/", is taken as a full path and is not
-    ' searched for.
-    If InStr(fname, ":\") <> 0 Or InStr(fname, "\\") <> 0 Or fname.StartsWith("/") Then
+    ' searched for. FixPath has already turned a leading "/" (and "\\") into "\".
+    If InStr(fname, ":\") <> 0 Or InStr(fname, "\\") <> 0 Or fname.StartsWith("\") Then
       ' full path exist ?
       full_path = fname
       If Not System.IO.File.Exists(fname) Then

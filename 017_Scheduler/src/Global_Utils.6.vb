@@ -83,8 +83,8 @@ Partial Friend Module Global_Utils
                                     ' number differs. A change to the string alone skips them.
                                     If OLDvalue <> NEWvalue Then
                                         SetValueChange(dv, NEWvalue, OLDvalue)
-                                        gPISC_Ref.MYHS_ReportDeviceChange(dv, NEWvalue, OLDvalue)
-                                        If gPISC_Ref.alink IsNot Nothing Then gPISC_Ref.alink.DeviceChange(dv, NEWvalue, OLDvalue)
+                                        If gPISC_Ref IsNot Nothing Then gPISC_Ref.MYHS_ReportDeviceChange(dv, NEWvalue, OLDvalue) ' Nothing where SC_main has not started (engine only)
+                                        If gPISC_Ref IsNot Nothing AndAlso gPISC_Ref.alink IsNot Nothing Then gPISC_Ref.alink.DeviceChange(dv, NEWvalue, OLDvalue)
                                     End If
                                     If OLDString <> newString Then
                                         SetStringChangeEvent(dv, newString)

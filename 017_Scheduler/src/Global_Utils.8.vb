@@ -253,7 +253,7 @@ Partial Module Global_Utils
             If byt.Length > 2 AndAlso byt(0) = Text.Encoding.UTF8.GetPreamble(0) AndAlso byt(1) = Text.Encoding.UTF8.GetPreamble(1) AndAlso byt(2) = Text.Encoding.UTF8.GetPreamble(2) Then
                 ret = Text.Encoding.UTF8.GetString(byt, 3, byt.Length - 3)
             Else
-                ret = Text.Encoding.Default.GetString(byt, 0, byt.Length)
+                ret = Text.Encoding.GetEncoding(28591).GetString(byt, 0, byt.Length) ' one character per byte, as EncodeHex writes them
             End If
 
             ' Restore original culture

@@ -15,7 +15,7 @@ Class PluginInit
 
         Try
             'Initialize remote Plugin API
-            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(gHostIP, PLUGINAPI_PORT))
+            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(If(gServerAddressBind = "(No Binding)" Or gServerAddressBind = "", "", gHostIP), PLUGINAPI_PORT)) ' every address unless a binding is set, as the speech service
 
             'post 2.0.9.9 - add a pluginDebug setting in your config file.
 

@@ -144,7 +144,7 @@ Partial Public Class hspLine
 
         ' Option Strict is off, so the "true"/"false" text from the INI file converts to Boolean
         ' here; if the conversion fails, On Error Resume Next leaves the flag False.
-        current_drop_detected = hsiface.GetINISetting("HSPhone", "allways_detect_current_drop", "false", "hsphone.ini")
+        current_drop_detected = hsiface.GetINISetting("HSPhone", "allways_detect_current_drop", "false", "HSPhone.ini")
 
         If gLineStatus = line_status_values.LINE_CONNECTED Then
             ' A connected line is dropped only once gLineDropDetected reaches 5 or more, unless

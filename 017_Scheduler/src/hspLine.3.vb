@@ -143,7 +143,7 @@ SearchAgain:
                             Dim cid_formated_num As String = FormatPhoneNumber(gCIDInfo.Number)
                             ' The INI value is read as a string and used as a Boolean; the default
                             ' "false" sends nothing to local caller ID devices.
-                            If hsiface.GetINISetting("HSPhone", "enable_cid_name_generation", "false", "hsphone.ini") Then
+                            If hsiface.GetINISetting("HSPhone", "enable_cid_name_generation", "false", "HSPhone.ini") Then
                                 If Len(adbContact.First) + Len(adbContact.Last) = 0 Then
                                     If Len(adbContact.company_name) = 0 Then
                                         .w2c.send_cid_info("", cid_formated_num)

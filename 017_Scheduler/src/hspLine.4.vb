@@ -254,14 +254,14 @@ errmsg:
         ' The INI file is read again on every first ring, so a change applies to the next call.
         ' Text that CBool cannot convert raises an error that is skipped, which leaves the
         ' previous setting in place.
-        gFakeCIDEnable = CBool(hsiface.GetINISetting("HSPhone", "fakecidenable", "false", "hsphone.ini"))
+        gFakeCIDEnable = CBool(hsiface.GetINISetting("HSPhone", "fakecidenable", "false", "HSPhone.ini"))
 
         gdriver.FakeCIDEnable = gFakeCIDEnable
 
         If gFakeCIDEnable = True Then
             ' The defaults are used when the INI keys are missing.
-            gdriver.FakeCIDName = hsiface.GetINISetting("HSPhone", "fakecidname", "Smith Bill", "hsphone.ini")
-            gdriver.FakeCIDNumber = hsiface.GetINISetting("HSPhone", "fakecidnumber", "5551212", "hsphone.ini")
+            gdriver.FakeCIDName = hsiface.GetINISetting("HSPhone", "fakecidname", "Smith Bill", "HSPhone.ini")
+            gdriver.FakeCIDNumber = hsiface.GetINISetting("HSPhone", "fakecidnumber", "5551212", "HSPhone.ini")
             WriteMon("Warning", "Fake CID information is enabled for testing and is set to Name=" & gdriver.FakeCIDName & " Number=" & gdriver.FakeCIDNumber)
         End If
         ' The first-ring event fires only after the CID state is cleared and the fake CID settings

@@ -16,7 +16,7 @@ Public Class DynamicDnsTests
 
     <Fact>
     Public Sub TheNameGetsTheCurrentAddressAndALicenceAccountIsRefused()
-        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
+        Dim folder As String = EngineHarness.RunFolder
         ' the program folder and settings file of the other tests are put back at the end
         Dim exePath As String = Global_Vars2.gExePath
         Dim settings As CiniFile = Global_Vars2.gSettingsINI

@@ -6,23 +6,82 @@ Imports HomeSeerAPI
 
 ''' <summary>
 ''' Brings up the parts of the core that the event engine and the store need, without the rest of
-''' the program: a program folder under the temp folder, the event manager, the trigger evaluator
+''' the program: a program folder of the run (RunFolder), the event manager, the trigger evaluator
 ''' and the clock (Trigger.StartEventThreads and InitScheduler, as SC_main starts them), and
-''' devices with On (100) and Off (0) status/control pairs.
+''' devices with On (100) and Off (0) status/control pairs. What the tests start in this domain is
+''' shut down when the run ends (ShutDownAtEnd).
 ''' </summary>
 Friend Module EngineHarness
 
     Private started As Boolean
+    Private registered, ending As Boolean
     Private ReadOnly startLock As New Object
     Private nextRef As Integer = 1000
+    Private mRunFolder As String
+
+    ''' <summary>
+    ''' The program folder of this run (Data and Config under the temp folder), so that no run reads
+    ''' what an earlier one left beside the tests; it is removed when the run ends.
+    ''' </summary>
+    Friend ReadOnly Property RunFolder As String
+        Get
+            SyncLock startLock
+                If mRunFolder Is Nothing Then
+                    Dim folder As String = Path.Combine(Path.GetTempPath(), "scheduler_tests_" & Guid.NewGuid.ToString("N"))
+                    Directory.CreateDirectory(Path.Combine(folder, "Data"))
+                    Directory.CreateDirectory(Path.Combine(folder, "Config"))
+                    mRunFolder = folder
+                    EndWithTheRun()
+                End If
+                Return mRunFolder
+            End SyncLock
+        End Get
+    End Property
+
+    ''' <summary>Has ShutDownAtEnd run at the end of the run (for the parts started in this domain).</summary>
+    Friend Sub EndWithTheRun()
+        SyncLock startLock
+            If registered Then Exit Sub
+            AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf ShutDownAtEnd
+            AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf ShutDownAtEnd
+            registered = True
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' The end of the run (the runner unloads the tests' domain, or the process ends), before the
+    ''' threads still running are aborted: as SC_main.ShutDownApp, the shutdown flag first (the
+    ''' evaluator, the clock and the mail sender end on it; the executive's thread, aborted outside
+    ''' a shutdown, starts itself again), then the mail checker; the threads are waited for.
+    ''' </summary>
+    Private Sub ShutDownAtEnd(ByVal sender As Object, ByVal e As EventArgs)
+        SyncLock startLock
+            If ending Then Exit Sub
+            ending = True
+        End SyncLock
+        Global_Vars2.gStartShutdown = True
+        Global_Vars2.gInShutDown = True
+        Dim threads As New List(Of Thread) From {Trigger.EventTriggerEvalThread, Trigger.SchedulerThread, ExecCommand.gExecThread}
+        Try
+            If Global_Vars2.gPOPMail IsNot Nothing Then Global_Vars2.gPOPMail.ShutdownPOPClient()
+            If Global_Vars2.gSendEmail IsNot Nothing Then threads.Add(Global_Vars2.gSendEmail.gSendMailThread)
+            ' the executive's loop has no end of its own (the program ends with it)
+            If ExecCommand.gExecThread IsNot Nothing Then ExecCommand.gExecThread.Abort()
+        Catch ex As Exception
+        End Try
+        For Each t As Thread In threads
+            If t IsNot Nothing AndAlso t IsNot Thread.CurrentThread Then t.Join(10000)
+        Next
+        Try
+            Directory.Delete(mRunFolder, True)
+        Catch ex As Exception
+        End Try
+    End Sub
 
     Friend Sub StartEngine()
         SyncLock startLock
             If started Then Exit Sub
-            Dim folder As String = Path.Combine(Path.GetTempPath(), "h15_engine_" & Guid.NewGuid.ToString("N"))
-            Directory.CreateDirectory(Path.Combine(folder, "Data"))
-            Directory.CreateDirectory(Path.Combine(folder, "Config"))
-            Global_Vars2.gExePath = folder
+            Global_Vars2.gExePath = RunFolder
             If Global_Lists.gInHomeSeer.Count = 0 Then Global_Lists.gInHomeSeer.Add("test")
             Global_Utils.LogToConsole = (Environment.GetEnvironmentVariable("SCHEDULER_TEST_LOG") = "1")
             Global_Vars.gEnableEventProcessing = True

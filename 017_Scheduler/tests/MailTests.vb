@@ -112,13 +112,10 @@ Public Class MailTests
     ''' <summary>
     ''' A mail password entered on the setup page is stored as the page stores it
     ''' (EncodeHex(CryptoAPI.EncryptData(password, CRYPTO_PW, "", ""))) and read back as
-    ''' RestoreSettings reads it (DecryptData(DecodeHex(stored), CRYPTO_PW, "", "")). Not yet on
-    ''' Mono: EncryptData and DecryptData round-trip, but DecodeHex reads the stored bytes as
-    ''' Encoding.Default (UTF-8 on Mono), which turns every character above 127 that EncodeHex
-    ''' wrote as one byte (the encrypted text and its counter prefix) into U+FFFD, so the
-    ''' password read back is other text.
+    ''' RestoreSettings reads it (DecryptData(DecodeHex(stored), CRYPTO_PW, "", "")): DecodeHex
+    ''' reads back one character per byte, as EncodeHex wrote them (also the ones above 127).
     ''' </summary>
-    <Fact(Skip:="Waits for DecodeHex to read the bytes that EncodeHex writes as one character each (Encoding.Default is UTF-8 on Mono)")>
+    <Fact>
     Public Sub MailPasswordFromTheSetupPageRoundTrips()
         Dim stored As String = EncodeHex(CryptoAPI.EncryptData(SMTP_PASSWORD, Global_Vars2.CRYPTO_PW, "", ""))
         Assert.DoesNotContain(EncodeHex(SMTP_PASSWORD), stored)
@@ -132,7 +129,8 @@ Public Class MailTests
         mail.From.Add(MailboxAddress.Parse("owner@home.test"))
         mail.To.Add(MailboxAddress.Parse(POP_USER))
         mail.Subject = "house command"
-        mail.Body = New TextPart("html") With {.Text = "<html><body>" & vbCrLf & "controldevicebyref:" & dv.HSRef & ":100<br>" & vbCrLf & "</body></html>" & vbCrLf}
+        ' Plain text with an HTML alternative, as mail programs send it: the mail checker hands on the plain text.
+        mail.Body = New BodyBuilder With {.TextBody = "controldevicebyref:" & dv.HSRef & ":100" & vbCrLf, .HtmlBody = "<html><body>" & vbCrLf & "controldevicebyref:" & dv.HSRef & ":100<br>" & vbCrLf & "</body></html>" & vbCrLf}.ToMessageBody
 
         Using server As New LoopbackPop3(POP_USER, POP_PASSWORD)
             server.Put(mail)

@@ -15,20 +15,18 @@ Public Class ScriptFixture
     Public ReadOnly Hs As hsapplication
 
     Public Sub New()
-        ' The event engine's threads (EngineHarness), then this folder as the program folder: the
-        ' engine compiles against <exe>/Scheduler.dll and <exe>/HSCF.dll.
+        ' The event engine's threads (EngineHarness) and the run's program folder: the engine
+        ' compiles against <exe>/Scheduler.dll and <exe>/HSCF.dll.
         EngineHarness.StartEngine()
-        Dim exe As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)
+        Dim exe As String = EngineHarness.RunFolder
         Global_Vars2.gExePath = exe
-        Directory.CreateDirectory(Path.Combine(exe, "Data"))
-        Directory.CreateDirectory(Path.Combine(exe, "Config"))
+        For Each dll As String In {"Scheduler.dll", "HSCF.dll"}
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, dll), Path.Combine(exe, dll), True)
+        Next
         Dim scripts As String = Path.Combine(exe, "scripts")
         Directory.CreateDirectory(scripts)
         Directory.CreateDirectory(Path.Combine(exe, "temp"))
-        Dim repo As String = exe
-        Do Until Directory.Exists(Path.Combine(repo, "012_VBscripts"))
-            repo = Path.GetDirectoryName(repo)
-        Loop
+        Dim repo As String = PhoneFixture.RepoRoot
         For Each f As String In Directory.GetFiles(Path.Combine(repo, "012_VBscripts", "src"), "*.vb")
             If Path.GetFileName(f) <> "ScriptGlobals.vb" Then File.Copy(f, Path.Combine(scripts, Path.GetFileName(f)), True)
         Next

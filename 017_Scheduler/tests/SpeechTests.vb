@@ -43,6 +43,8 @@ Public Class SpeechTests
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Speaker.Dispose()
+            Global_Vars2.gSpeech.ShutdownSpeechRemoting()
+            coreStarted = False
         End Sub
     End Class
 

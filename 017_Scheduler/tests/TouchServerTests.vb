@@ -12,30 +12,7 @@ Imports HomeSeerAPI
 ''' its web server on 127.0.0.1.
 ''' </summary>
 Public Class TouchCoreHost
-    Inherits MarshalByRefObject
-
-    Private sc As SC_main
-
-    Public Overrides Function InitializeLifetimeService() As Object
-        Return Nothing
-    End Function
-
-    Public Sub Start(ByVal exePath As String)
-        Global_Vars.gServerAddressBind = "127.0.0.1"
-        Global_Utils.LogToConsole = (Environment.GetEnvironmentVariable("SCHEDULER_TEST_LOG") = "1")
-        sc = New SC_main
-        sc.SetPath(exePath)
-        sc.SetEXEVersion("4.0.0.0")
-        sc.Init()
-    End Sub
-
-    Public Sub StopCore()
-        Try
-            If Global_Vars2.HST_Server IsNot Nothing Then Global_Vars2.HST_Server.Shutdown()
-        Catch ex As Exception
-        End Try
-        If sc IsNot Nothing Then sc.StopWebServer()
-    End Sub
+    Inherits CoreHost
 
     Public ReadOnly Property TouchServerRunning As Boolean
         Get
@@ -69,10 +46,6 @@ Public Class TouchCoreHost
         p.ControlUse = use
         Return p
     End Function
-
-    Public Function DeviceValue(ByVal ref As Integer) As Double
-        Return Global_Vars.hsiface.DeviceValueEx(ref)
-    End Function
 End Class
 
 Public Class TouchServerFixture
@@ -101,18 +74,7 @@ Public Class TouchServerFixture
 
         Domain = AppDomain.CreateDomain("touch", Nothing, New AppDomainSetup With {.ApplicationBase = Folder & Path.DirectorySeparatorChar})
         Host = CType(Domain.CreateInstanceAndUnwrap(GetType(TouchCoreHost).Assembly.FullName, GetType(TouchCoreHost).FullName), TouchCoreHost)
-        ' On a thread of its own: the start-up names its thread, and a thread is named only once.
-        Dim failed As Exception = Nothing
-        Dim starter As New Threading.Thread(Sub()
-                                                Try
-                                                    Host.Start(Folder)
-                                                Catch ex As Exception
-                                                    failed = ex
-                                                End Try
-                                            End Sub)
-        starter.Start()
-        starter.Join()
-        If failed IsNot Nothing Then Throw New InvalidOperationException("The core did not start", failed)
+        Host.Start(Folder)
         Dim sw As Stopwatch = Stopwatch.StartNew
         Do Until (Host.Ready AndAlso Answers()) OrElse sw.Elapsed.TotalSeconds > 120
             Threading.Thread.Sleep(250)
@@ -141,7 +103,7 @@ Public Class TouchServerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            Host.StopCore()
+            Host.ShutDown(120)
         Catch ex As Exception
         End Try
         Try

@@ -5,7 +5,7 @@ Imports Xunit
 Imports Scheduler
 
 ''' <summary>
-''' Updates and backups of the core, in the program folder of the tests (the test output folder),
+''' Updates and backups of the core, in the program folder of the run (EngineHarness.RunFolder),
 ''' against the update server stand-in (stubs/UpdateServer) on loopback, which the setting
 ''' updatesserver names. What the stand-in serves is made here from the project's own files: the
 ''' package list names a package whose zip holds one of the user scripts (012_VBscripts) with its
@@ -14,8 +14,8 @@ Imports Scheduler
 Public Class UpdatesBackupTests
     Implements IDisposable
 
-    Private Shared ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
-    Private Shared ReadOnly ScriptsSource As String = Path.GetFullPath(Path.Combine(ProgramFolder, "..", "..", "..", "..", "012_VBscripts", "src"))
+    Private Shared ReadOnly ProgramFolder As String = EngineHarness.RunFolder
+    Private Shared ReadOnly ScriptsSource As String = Path.Combine(PhoneFixture.RepoRoot, "012_VBscripts", "src")
 
     ' the program folder and settings file of the other tests, put back after each test
     Private ReadOnly mExePath As String = Global_Vars2.gExePath

@@ -19,17 +19,42 @@ Public Class CoreHost
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' SC_main.Init on a thread of its own, as the program calls it once on its main thread: Init
+    ''' names its thread "Main", and a thread (such as the runner's) is named only once.
+    ''' </summary>
     Public Sub Start(ByVal exePath As String)
         Global_Vars.gServerAddressBind = "127.0.0.1"
+        Global_Utils.LogToConsole = (Environment.GetEnvironmentVariable("SCHEDULER_TEST_LOG") = "1")
         sc = New SC_main
         sc.SetPath(exePath)
         sc.SetEXEVersion("4.0.0.0")
-        sc.Init()
+        Dim failed As String = Nothing
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              sc.Init()
+                                          Catch ex As Exception
+                                              failed = ex.ToString
+                                          End Try
+                                      End Sub)
+        t.Start()
+        t.Join()
+        If failed IsNot Nothing Then Throw New InvalidOperationException("The core did not start: " & failed)
     End Sub
 
-    Public Sub StopServer()
-        If sc IsNot Nothing Then sc.StopWebServer()
-    End Sub
+    ''' <summary>
+    ''' As the window's File, Exit: SC_main.ShutDown, then the wait until the core reports its
+    ''' shutdown complete (ShutDownApp has stopped its parts). False when it did not in time.
+    ''' </summary>
+    Public Function ShutDown(ByVal seconds As Integer) As Boolean
+        If sc Is Nothing Then Return True
+        sc.ShutDown()
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        Do Until sc.IsShutdown OrElse sw.Elapsed.TotalSeconds > seconds
+            Threading.Thread.Sleep(50)
+        Loop
+        Return sc.IsShutdown
+    End Function
 
     Public Function DeviceValue(ByVal ref As Integer) As Double
         Return Global_Vars.hsiface.DeviceValueEx(ref)
@@ -164,9 +189,10 @@ Public Class WebServerFixture
         End Using
     End Function
 
+    ''' <summary>The core shut down as the program shuts it down, then its domain (and the threads left in it) unloaded.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            Host.StopServer()
+            Host.ShutDown(120)
         Catch ex As Exception
         End Try
         Try

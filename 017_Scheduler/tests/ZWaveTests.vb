@@ -24,11 +24,9 @@ Public Class ZWaveFixture
         Global_Vars.gZwaveEthernetPort = port
         ' The classes the start-up creates before the Z-Wave interface (SC_main.StartUp_CreateClasses_1).
         ' (Other tests of this assembly may have made them already; they are shared.)
-        If String.IsNullOrEmpty(Global_Vars2.gExePath) Then
-            Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "zwave_tests_" & Guid.NewGuid.ToString("N"))
-            IO.Directory.CreateDirectory(IO.Path.Combine(folder, "Config"))
-            Global_Vars2.gExePath = folder
-        End If
+        If String.IsNullOrEmpty(Global_Vars2.gExePath) Then Global_Vars2.gExePath = EngineHarness.RunFolder
+        ' the executive's thread that ApiZWaveTests starts ends with the run
+        EngineHarness.EndWithTheRun()
         If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication()
         If Global_Vars2.gHSPI Is Nothing Then Global_Vars2.gHSPI = New clsHSPI
         Global_Vars.gZwave = New clsZwave
@@ -57,9 +55,16 @@ Public Class ZWaveFixture
         Return condition()
     End Function
 
+    ''' <summary>As SC_main.ShutDownApp shuts Z-Wave down: its polling and executive threads, then the interface.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        Dim zw As clsZwave = Global_Vars.gZwave
+        For Each t As Threading.Thread In {zw.PollThread, zw.ExecThread}
+            If t Is Nothing Then Continue For
+            t.Abort()
+            t.Join(10000)
+        Next
         Try
-            Global_Vars.gZwave.ShutDown_ZWave()
+            zw.ShutDown_ZWave()
         Catch ex As Exception
         End Try
         Controller.Stop()

@@ -317,6 +317,7 @@ Namespace Classes
                 End If
 
             End If
+            If sBody = "" Then sBody = TriggerEMAIL.TriggerTrue_Body ' no HTML body: the plain text
 
             sBody = sBody.Trim
 

@@ -1,0 +1,131 @@
+Imports System.IO
+Imports Xunit
+Imports Scheduler
+
+''' <summary>
+''' The update page (shop.html), the backup page (backup.html) and its list of backups
+''' (includes/restore_list.html), rendered and posted to through the core's own page code
+''' (Web_UI_BootstrapDefault.GetPage and postBackProc) in a program folder of their own, with an
+''' admin user of the core's user list.
+''' </summary>
+<Collection("Run alone")>
+Public Class WebTemplatesTests
+    Implements IDisposable
+
+    Private Const USER As String = "pagestest"
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "h31_pages_" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly keepExePath As String = Global_Vars2.gExePath
+    Private ReadOnly keepWebServer As Web_Server = Global_Vars.gWebServer
+    Private ReadOnly keepBackupFolder As String = Global_Vars.gAutoBackupFolder
+    Private ReadOnly keepDownloadTime As Date = Global_UtilsHS4.functions.last_updater_download_time
+    Private ReadOnly page As New Web_UI_BootstrapDefault(Web_UI_BootstrapDefault.PAGE_NAME)
+
+    Public Sub New()
+        EngineHarness.StartEngine()
+        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
+        If Global_Vars2.gHSPI Is Nothing Then Global_Vars2.gHSPI = New clsHSPI
+        SyncLock Global_Lists.UserList.SyncRoot
+            If Not Global_Lists.UserList.ContainsKey(USER) Then
+                Global_Lists.UserList.Add(USER, New Users With {.username = USER, .password = "pages-pw", .Rights = Users.UserRights.vAdmin})
+            End If
+        End SyncLock
+        CopyTree(HtmlTree(), Path.Combine(Folder, "html"))
+        Directory.CreateDirectory(Path.Combine(Folder, "html", "backups"))
+        Directory.CreateDirectory(Path.Combine(Folder, "Data"))
+        Global_Vars2.gExePath = Folder
+        Global_Vars.gAutoBackupFolder = "default"
+        If Global_Vars.gWebServer Is Nothing Then Global_Vars.gWebServer = New Web_Server
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Global_Vars2.gExePath = keepExePath
+        Global_Vars.gWebServer = keepWebServer
+        Global_Vars.gAutoBackupFolder = keepBackupFolder
+        Global_UtilsHS4.functions.last_updater_download_time = keepDownloadTime
+        Try
+            Directory.Delete(Folder, True)
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Shared Function HtmlTree() As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Do While d IsNot Nothing
+            If File.Exists(Path.Combine(d, "html", "devices.html")) Then Return Path.Combine(d, "html")
+            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Throw New DirectoryNotFoundException("html tree")
+    End Function
+
+    Private Shared Sub CopyTree(ByVal src As String, ByVal dst As String)
+        Directory.CreateDirectory(dst)
+        For Each f As String In Directory.GetFiles(src)
+            File.Copy(f, Path.Combine(dst, Path.GetFileName(f)))
+        Next
+        For Each d As String In Directory.GetDirectories(src)
+            CopyTree(d, Path.Combine(dst, Path.GetFileName(d)))
+        Next
+    End Sub
+
+    Private Function State(ByVal html As String) As StateObject
+        Return New StateObject With {.htmlpage = html, .UserName = USER}
+    End Function
+
+    Private Shared Sub Rendered(ByVal body As String, ByVal title As String)
+        Assert.Contains("<title>" & title & "</title>", body)
+        For Each fault As String In {"Template parse error", "Problem parsing", "Error processing", "{{"}
+            Assert.False(body.Contains(fault), body)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub TheUpdatePageListsThePackagesAndItsButtonsPost()
+        ' the package list as a download leaves it (read within the last 10 minutes: no new download)
+        Global_UtilsHS4.functions.last_updater_download_time = DateTime.Now
+        Dim pkg As New UpdaterV2.clsUpdaterItem With {.PackageName = "Porch light script", .ID = "porchscript", .Version = "1.2.0.0", .UC = 63,
+                                                     .Author = "the project", .ShortDescription = "Turns the porch light on at dusk"}
+        UpdaterV2.UpdaterPackages.Packages.Add(pkg)
+        Try
+            Dim body As String = page.GetPage(State("shop.html"), "")
+            Rendered(body, "Updates")
+            Assert.Contains("Porch light script", body)
+            Assert.Contains("Turns the porch light on at dusk", body)
+            Assert.Contains("data-plugid=""porchscript"" data-version=""1.2.0.0""", body)
+            Assert.Contains("action: 'plug_install'", body)
+            Assert.DoesNotContain("could not be reached", body)
+
+            ' the "Check for updates" button: the next page view downloads the list again
+            Dim answer As String = page.postBackProc(State("shop.html"), "action=sync_packages")
+            Assert.Contains("refresh", answer.ToLower)
+            Assert.True(DateTime.Now.Subtract(Global_UtilsHS4.functions.last_updater_download_time).TotalMinutes > 10)
+        Finally
+            UpdaterV2.UpdaterPackages.Packages.Remove(pkg)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheBackupPageShowsItsFormsAndListsTheBackupsOfADay()
+        ' a backup of the backup folder as the backup leaves it: the zip and its description
+        Dim backups As String = Path.Combine(Folder, "html", "backups")
+        Dim taken As New DateTime(2026, 3, 14, 9, 30, 0)
+        File.WriteAllText(Path.Combine(backups, "backup_20260314.zip"), "zip")
+        File.WriteAllText(Path.Combine(backups, "backup_20260314.json"), "{""Filename"":""backup_20260314.zip"",""BackupDate"":""2026-03-14T09:30:00""}")
+
+        Dim body As String = page.GetPage(State("backup.html"), "")
+        Rendered(body, "Backup and Restore")
+        Assert.Contains("<input type=""hidden"" name=""action"" value=""save_schedule"">", body)
+        Assert.Contains("id=""file_list""", body)
+        Assert.Contains("action: 'backup'", body)
+
+        ' the restore list of that day, as the page's "List" button gets it
+        Dim answer As String = page.postBackProc(State("backup.html"), "action=restore_date&date=2026-03-14")
+        Assert.Contains("file_list", answer)
+        Assert.Contains("backup_20260314.zip", answer)
+        Assert.Contains(taken.ToString("t"), answer)
+        Assert.Contains("restore_file", answer)
+        Dim none As String = page.postBackProc(State("backup.html"), "action=restore_date&date=2026-03-15")
+        Assert.Contains("No backups on this day.", none)
+        Assert.DoesNotContain("backup_20260314.zip", none)
+    End Sub
+
+End Class
