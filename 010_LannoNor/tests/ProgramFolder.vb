@@ -2,6 +2,7 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' The program folder beside the tests (LannoNor's output is copied here: LannoNor.exe,
@@ -116,21 +117,81 @@ Public NotInheritable Class ProgramFolder
     End Function
 
     ''' <summary>
-    ''' The processes running a program of this folder (by the program's path on their command line),
-    ''' i.e. the ones this folder's programs started, such as the Sentry the core starts.
+    ''' The processes that the process root started (and theirs in turn) running a program of this
+    ''' folder (by the program's path on their command line), such as the Sentry the core starts.
     ''' </summary>
-    Public Shared Function ProcessesOf(ByVal exe As String) As List(Of Integer)
+    Public Shared Function ProcessesOf(ByVal exe As String, ByVal root As Integer) As List(Of Integer)
         Dim full As String = Path.Combine(Dir, exe)
         Dim l As New List(Of Integer)
-        For Each d As String In Directory.GetDirectories("/proc")
-            Dim pid As Integer
-            If Not Integer.TryParse(Path.GetFileName(d), pid) Then Continue For
+        For Each pid As Integer In WithDescendants(root)
             Try
-                If File.ReadAllText(Path.Combine(d, "cmdline")).Split(ChrW(0)).Contains(full) Then l.Add(pid)
+                If File.ReadAllText("/proc/" & pid.ToString & "/cmdline").Split(ChrW(0)).Contains(full) Then l.Add(pid)
             Catch ex As Exception
             End Try
         Next
         Return l
+    End Function
+
+    ''' <summary>The process and the processes it started, and theirs in turn (the parent in /proc/pid/stat).</summary>
+    Public Shared Function WithDescendants(ByVal root As Integer) As List(Of Integer)
+        Dim parentOf As New Dictionary(Of Integer, Integer)
+        For Each d As String In Directory.GetDirectories("/proc")
+            Dim pid As Integer
+            If Not Integer.TryParse(Path.GetFileName(d), pid) Then Continue For
+            Try
+                Dim stat As String = File.ReadAllText(Path.Combine(d, "stat"))
+                parentOf(pid) = Integer.Parse(stat.Substring(stat.LastIndexOf(")"c) + 2).Split(" "c)(1))
+            Catch ex As Exception
+            End Try
+        Next
+        Dim l As New List(Of Integer) From {root}
+        Dim i As Integer = 0
+        Do While i < l.Count
+            l.AddRange(parentOf.Where(Function(kv) kv.Value = l(i) AndAlso Not l.Contains(kv.Key)).Select(Function(kv) kv.Key).ToList)
+            i += 1
+        Loop
+        Return l
+    End Function
+
+    <DllImport("libc", SetLastError:=True)>
+    Private Shared Function readlink(ByVal path As String, ByVal buf() As Byte, ByVal size As Integer) As Integer
+    End Function
+
+    ''' <summary>The TCP ports the processes listen on: their sockets (/proc/pid/fd) among the listening ones of /proc/net/tcp and tcp6.</summary>
+    Public Shared Function ListeningPorts(ByVal pids As IEnumerable(Of Integer)) As List(Of Integer)
+        Dim sockets As New HashSet(Of String)
+        Dim buf(255) As Byte
+        For Each pid As Integer In pids
+            Try
+                For Each fd As String In Directory.GetFiles("/proc/" & pid.ToString & "/fd")
+                    Dim n As Integer = readlink(fd, buf, buf.Length)
+                    Dim link As String = If(n > 0, System.Text.Encoding.ASCII.GetString(buf, 0, n), "")
+                    If link.StartsWith("socket:[") Then sockets.Add(link.Substring(8).TrimEnd("]"c))
+                Next
+            Catch ex As Exception
+            End Try
+        Next
+        Dim ports As New List(Of Integer)
+        For Each table As String In {"/proc/net/tcp", "/proc/net/tcp6"}
+            If Not File.Exists(table) Then Continue For
+            For Each line As String In File.ReadAllLines(table).Skip(1)
+                ' sl, local address:port (hex), remote address, state (0A: listening), ..., inode (10th field)
+                Dim f() As String = line.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                If f.Length > 9 AndAlso f(3) = "0A" AndAlso sockets.Contains(f(9)) Then ports.Add(Convert.ToInt32(f(1).Split(":"c)(1), 16))
+            Next
+        Next
+        Return ports
+    End Function
+
+    Public Shared Function PortIsFree(ByVal port As Integer) As Boolean
+        Try
+            Dim l As New TcpListener(IPAddress.Any, port)
+            l.Start()
+            l.Stop()
+            Return True
+        Catch ex As SocketException
+            Return False
+        End Try
     End Function
 
     Public Shared Function IsRunning(ByVal pid As Integer) As Boolean
@@ -141,20 +202,25 @@ Public NotInheritable Class ProgramFolder
         End Try
     End Function
 
-    ''' <summary>Ends the given process and the programs of this folder that are still running (the tests' own).</summary>
-    Public Shared Sub EndOwn(ByVal p As Process)
-        Try
-            If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill()
-        Catch ex As Exception
-        End Try
-        For Each exe As String In {"LannoNor.exe", "HS2Sentry.exe", "TalteLix.exe"}
-            For Each pid As Integer In ProcessesOf(exe)
-                Try
-                    Process.GetProcessById(pid).Kill()
-                Catch ex As Exception
-                End Try
-            Next
+    ''' <summary>
+    ''' Ends the processes the test started (by PID; 0 for none) with the programs they started in
+    ''' turn (such as the Sentry), and waits until they are gone and the ports they listened on are
+    ''' free again, so that the next test starts on a clean machine.
+    ''' </summary>
+    Public Shared Sub EndStarted(ParamArray roots() As Integer)
+        Dim pids As New List(Of Integer)
+        For Each root As Integer In roots
+            If root > 0 Then pids.AddRange(WithDescendants(root))
         Next
+        Dim ports As List(Of Integer) = ListeningPorts(pids)
+        For Each pid As Integer In pids
+            Try
+                Process.GetProcessById(pid).Kill()
+            Catch ex As Exception
+            End Try
+        Next
+        WaitFor(Function() Not pids.Any(AddressOf IsRunning), 30)
+        WaitFor(Function() ports.All(AddressOf PortIsFree), 30)
     End Sub
 
     ''' <summary>A picture of the whole screen, saved in the folder under the given name; returns its path.</summary>
@@ -170,9 +236,17 @@ Public NotInheritable Class ProgramFolder
         Return file
     End Function
 
-    ''' <summary>File, Exit of the main window (the menu's last item).</summary>
-    Public Shared Function ChooseFileExit() As Boolean
-        Return X11.ChooseMenuItem("BravoBex - ", New Point(25, 13), 1)
+    ''' <summary>
+    ''' File, Exit of the main window (the menu's last item), chosen again (three times at most)
+    ''' until done holds within 20 s: the window enables its menus only once it has handled the end
+    ''' of start-up, and takes a click only when it is not busy.
+    ''' </summary>
+    Public Shared Function ChooseFileExit(ByVal done As Func(Of Boolean)) As Boolean
+        For attempt As Integer = 1 To 3
+            If X11.ChooseMenuItem("BravoBex - ", New Point(25, 13), 1) AndAlso WaitFor(done, 20) Then Return True
+            If done() Then Return True
+        Next
+        Return False
     End Function
 
 End Class

@@ -19,19 +19,21 @@ Public Class SentryTests
             Assert.Contains("Starting the HS2 Sentry EXE", ProgramFolder.ProgramLog())
             Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.SentryLog().Contains("Sentry Service Started, using IP: 127.0.0.1"), 30),
                         "the Sentry did not start")
-            Assert.Single(ProgramFolder.ProcessesOf("HS2Sentry.exe"))
+            Dim sentry As List(Of Integer) = ProgramFolder.ProcessesOf("HS2Sentry.exe", window.Id)
+            Assert.Single(sentry)
 
             ' Several checks (every 2 s) pass: nothing but the start is logged.
             Threading.Thread.Sleep(10000)
             Assert.DoesNotContain("Error accessing web server", ProgramFolder.SentryLog())
 
             ' File, Exit ends the Sentry with the program.
-            Assert.True(ProgramFolder.ChooseFileExit(), "File, Exit could not be chosen")
+            Assert.True(ProgramFolder.ChooseFileExit(Function() window.HasExited OrElse ProgramFolder.ProgramLog().Contains("Application shutdown at")),
+                        "File, Exit could not be chosen")
             Assert.True(window.WaitForExit(120000), "the program did not end after File, Exit")
-            Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ProcessesOf("HS2Sentry.exe").Count = 0, 10), "the Sentry still runs")
+            Assert.True(ProgramFolder.WaitFor(Function() Not ProgramFolder.IsRunning(sentry(0)), 10), "the Sentry still runs")
             Assert.False(File.Exists(ProgramFolder.RebootMarker), "the Sentry asked for a restart")
         Finally
-            ProgramFolder.EndOwn(window)
+            ProgramFolder.EndStarted(window.Id)
         End Try
     End Sub
 

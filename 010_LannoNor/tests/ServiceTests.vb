@@ -14,7 +14,8 @@ Public Class ServiceTests
         Dim port As Integer = ProgramFolder.WriteSettings()
         Dim lockFile As String = Path.Combine(ProgramFolder.Dir, "TalteLix.lock")
         If File.Exists(lockFile) Then File.Delete(lockFile)
-        ProgramFolder.Run("TalteLix.exe", "mono-service", "-l:" & lockFile & " -d:" & ProgramFolder.Dir).WaitForExit(30000)
+        Dim launcher As Process = ProgramFolder.Run("TalteLix.exe", "mono-service", "-l:" & lockFile & " -d:" & ProgramFolder.Dir)
+        launcher.WaitForExit(30000)
         Dim servicePid As Integer = 0
         Dim window As Process = Nothing
         Try
@@ -34,7 +35,7 @@ Public Class ServiceTests
 
             ' File, Exit ends the window; the service goes on.
             Threading.Thread.Sleep(2000)
-            Assert.True(ProgramFolder.ChooseFileExit(), "File, Exit could not be chosen")
+            Assert.True(ProgramFolder.ChooseFileExit(Function() window.HasExited), "File, Exit could not be chosen")
             Assert.True(window.WaitForExit(60000), "the window did not end")
             Assert.True(ProgramFolder.WebServerAnswers(port), "the service stopped with the window")
 
@@ -43,7 +44,9 @@ Public Class ServiceTests
             Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ProgramLog().Contains("Successfully Shut Down"), 120), "the core did not shut down")
             Assert.True(ProgramFolder.WaitFor(Function() Not ProgramFolder.IsRunning(servicePid), 30), "the service's process did not end")
         Finally
-            ProgramFolder.EndOwn(window)
+            ' the service of this test's lock file, also when the test stopped before reading it
+            If servicePid = 0 AndAlso File.Exists(lockFile) Then Integer.TryParse(File.ReadAllText(lockFile).Trim, servicePid)
+            ProgramFolder.EndStarted(launcher.Id, servicePid, If(window Is Nothing, 0, window.Id))
         End Try
     End Sub
 

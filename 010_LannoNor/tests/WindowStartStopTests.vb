@@ -33,12 +33,13 @@ Public Class WindowStartStopTests
             End Using
 
             ' File, Exit: the window shuts the core down and the program ends.
-            Assert.True(ProgramFolder.ChooseFileExit(), "File, Exit could not be chosen")
+            Assert.True(ProgramFolder.ChooseFileExit(Function() window.HasExited OrElse ProgramFolder.ProgramLog().Contains("Application shutdown at")),
+                        "File, Exit could not be chosen")
             Assert.True(window.WaitForExit(120000), "the program did not end after File, Exit")
             Assert.Contains("Successfully Shut Down", ProgramFolder.ProgramLog())
             Assert.False(ProgramFolder.WebServerAnswers(port), "the web server still answers")
         Finally
-            ProgramFolder.EndOwn(window)
+            ProgramFolder.EndStarted(window.Id)
         End Try
     End Sub
 

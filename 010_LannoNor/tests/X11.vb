@@ -71,10 +71,12 @@ Friend NotInheritable Class X11
             Dim main As IntPtr = TopLevel(d, root, titleStart)
             If main = IntPtr.Zero Then Return False
             Dim origin As Point = ScreenPosition(d, root, main)
-            Click(d, root, origin.X + menuAt.X, origin.Y + menuAt.Y)
-
-            ' The drop-down opens below the menu title, over the window: a top-level window of its own.
+            ' The drop-down opens below the menu title, over the window: a top-level window of its own
+            ' (still open when an earlier click on its item was missed).
             Dim below As New Point(origin.X + menuAt.X + 10, origin.Y + menuAt.Y + 25)
+            Dim open As IntPtr = TopAt(d, root, below.X, below.Y)
+            If open = IntPtr.Zero OrElse open = main Then Click(d, root, origin.X + menuAt.X, origin.Y + menuAt.Y)
+
             Dim sw As Stopwatch = Stopwatch.StartNew
             Dim dropDown As IntPtr = IntPtr.Zero
             Do
@@ -83,6 +85,7 @@ Friend NotInheritable Class X11
                 If top <> IntPtr.Zero AndAlso top <> main Then dropDown = top
             Loop While dropDown = IntPtr.Zero AndAlso sw.Elapsed.TotalSeconds < 10
             If dropDown = IntPtr.Zero Then Return False
+            Threading.Thread.Sleep(300) ' its items laid out
 
             Dim at As Point = ScreenPosition(d, root, dropDown)
             Dim r As IntPtr, x, y As Integer, w, h, b, depth As UInteger

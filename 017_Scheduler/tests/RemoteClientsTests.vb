@@ -63,7 +63,10 @@ Public Class RemoteClientsTests
                 writer.WriteLine("AU," & USER & "," & PASSWORD)
                 Assert.Equal("ok", reader.ReadLine)
                 writer.WriteLine("CV," & dv.HSRef & ",100")
-                Assert.Equal("ok", reader.ReadLine)
+                ' the port may tell of the device's change (DC,ref,value,old) before its answer
+                Dim answer As String = reader.ReadLine
+                If answer.StartsWith("DC,") Then answer = reader.ReadLine
+                Assert.Equal("ok", answer)
                 Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100, 10), "the device was not set")
             End Using
         Finally

@@ -102,8 +102,9 @@ Public Class TouchServerFixture
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Dim done As Boolean = False
         Try
-            Host.ShutDown(120)
+            done = Host.ShutDown(120)
         Catch ex As Exception
         End Try
         Try
@@ -114,6 +115,7 @@ Public Class TouchServerFixture
             Directory.Delete(Folder, True)
         Catch ex As Exception
         End Try
+        If Not done Then Throw New InvalidOperationException("The core did not report its shutdown complete within 120 s")
     End Sub
 End Class
 

@@ -191,8 +191,9 @@ Public Class WebServerFixture
 
     ''' <summary>The core shut down as the program shuts it down, then its domain (and the threads left in it) unloaded.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        Dim done As Boolean = False
         Try
-            Host.ShutDown(120)
+            done = Host.ShutDown(120)
         Catch ex As Exception
         End Try
         Try
@@ -203,6 +204,7 @@ Public Class WebServerFixture
             Directory.Delete(Folder, True)
         Catch ex As Exception
         End Try
+        If Not done Then Throw New InvalidOperationException("The core did not report its shutdown complete within 120 s")
     End Sub
 End Class
 
