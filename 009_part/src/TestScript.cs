@@ -16,9 +16,7 @@ public class TestScript {
     /// The parameter is ignored; device reference 174 is fixed in code.
     /// </summary>
     public void Main(Object parm){
-    // The unboxing cast requires the returned object to be a boxed double; any other type, or
-    // null, throws.
-    double a = (double)hs4.GetPropertyByRef((int)174 , EProperty.LastChange);
+    DateTime a = (DateTime)hs4.GetPropertyByRef((int)174 , EProperty.LastChange);
 
     // log an item to the HomeSeer log
     hs.WriteLog("test", a.ToString());

@@ -130,14 +130,18 @@ Public Class ScriptEngineTests
         F.Hs.RunScriptFunc("testit.cs", "Main", "hello", True, False)
         Assert.Contains("myParm=hello", ScriptFixture.LogSince(mark))
 
-        ' TestScript.cs compiles, is made and its Main runs: it stops at its own cast of device 174's
-        ' last change to double (no such device here, and the API gives that property as a Date),
-        ' which the engine logs as a run error of the script.
+        ' TestScript.cs logs the last change of device 174, fixed in its code.
+        Dim dv As DeviceClass = EngineHarness.AddDevice("Script 174")
+        SyncLock Global_Lists.DeviceListSL.SyncRoot
+            Global_Lists.DeviceListSL.Remove("K" & dv.HSRef.ToString)
+            dv.HSRef = 174
+            Global_Lists.DeviceListSL("K174") = dv
+        End SyncLock
         mark = ScriptFixture.LogMark()
         F.Hs.RunScript("TestScript.cs", True, False)
         Dim log As String = ScriptFixture.LogSince(mark)
-        Assert.DoesNotContain("Compiling script", log)
-        Assert.Contains("Running script TestScript.cs :Exception has been thrown by the target of an invocation", log)
+        Assert.DoesNotContain("Running script TestScript.cs", log)
+        Assert.Contains(dv.HSLast_Change.ToString, log)
     End Sub
 
     <Fact>
