@@ -4,7 +4,7 @@ Imports Scheduler
 
 ''' <summary>
 ''' The update page (shop.html), the backup page (backup.html) and its list of backups
-''' (includes/restore_list.html), rendered and posted to through the core's own page code
+''' (includes/restore_list.html), the log, timers/counters and energy pages and the file browser, rendered and posted to through the core's own page code
 ''' (Web_UI_BootstrapDefault.GetPage and postBackProc) in a program folder of their own, with an
 ''' admin user of the core's user list.
 ''' </summary>
@@ -126,6 +126,21 @@ Public Class WebTemplatesTests
         Dim none As String = page.postBackProc(State("backup.html"), "action=restore_date&date=2026-03-15")
         Assert.Contains("No backups on this day.", none)
         Assert.DoesNotContain("backup_20260314.zip", none)
+    End Sub
+
+    <Fact>
+    Public Sub TheLogTimersCountersEnergyAndFilePagesOpen()
+        Dim log As String = page.GetPage(State("log.html"), "")
+        Rendered(log, "Log")
+        Dim timers As String = page.GetPage(State("timerscounters.html"), "")
+        Rendered(timers, "Timers and Counters")
+        Dim energy As String = page.GetPage(State("energy.html"), "")
+        Rendered(energy, "Energy")
+        ' the file browser of the setup pages lists a folder of the program
+        Dim files As New filesPageBuilder("files test")
+        Dim list As String = files.postBackProc(State("files"), "dir=" & Uri.EscapeDataString(Folder & "/html/") & "&ext=*.html")
+        Assert.Contains(">log.html</a>", list)
+        Assert.Contains(">includes</a>", list)
     End Sub
 
 End Class
