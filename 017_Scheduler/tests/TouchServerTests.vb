@@ -107,6 +107,9 @@ Public Class TouchServerFixture
             done = Host.ShutDown(120)
         Catch ex As Exception
         End Try
+        ' The threads that the shutdown aborted end first: under Mono an abort that meets a thread
+        ' as it starts or ends (its culture being restored) ends the whole test process.
+        Threading.Thread.Sleep(2000)
         Try
             AppDomain.Unload(Domain)
         Catch ex As Exception
