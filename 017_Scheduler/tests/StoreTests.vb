@@ -138,7 +138,9 @@ Public Class StoreTests
 
     Private Shared Sub CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object)
         Dim m As MethodInfo = target.GetType.GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
-        Assert.True(CBool(m.Invoke(target, args)), name & " failed")
+        Dim ok As Boolean = CBool(m.Invoke(target, args))
+        Dim log As String = If(Global_Vars2.gLogTempData, "")
+        Assert.True(ok, name & " failed: " & log.Substring(Math.Max(0, log.Length - 1500)))
     End Sub
 
     <Fact>
