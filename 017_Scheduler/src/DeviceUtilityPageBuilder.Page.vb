@@ -103,17 +103,6 @@ Partial Public Class DeviceUtilityPageBuilder
         Return BuildPage()
     End Function
 
-    Private Shared Function AllDevices() As List(Of DeviceClass)
-        Dim l As New List(Of DeviceClass)
-        SyncLock DeviceListSync.SyncRoot
-            For Each de As DictionaryEntry In DeviceListSync
-                Dim dv As DeviceClass = TryCast(de.Value, DeviceClass)
-                If dv IsNot Nothing Then l.Add(dv)
-            Next
-        End SyncLock
-        Return l
-    End Function
-
     ''' <summary>
     ''' The device list: a header row (the column names link to a sort) and one row per device
     ''' that the user's selectors match, sorted as the view says. Devices marked hidden are left

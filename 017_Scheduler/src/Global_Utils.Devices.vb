@@ -177,6 +177,18 @@ Partial Module Global_Utils
         UpdateX10Table(dv)
     End Sub
 
+    ''' <summary>A copy of the device list, taken under its lock.</summary>
+    Friend Function AllDevices() As List(Of DeviceClass)
+        Dim l As New List(Of DeviceClass)
+        SyncLock DeviceListSync.SyncRoot
+            For Each de As DictionaryEntry In DeviceListSync
+                Dim dv As DeviceClass = TryCast(de.Value, DeviceClass)
+                If dv IsNot Nothing Then l.Add(dv)
+            Next
+        End SyncLock
+        Return l
+    End Function
+
     ''' <summary>
     ''' The devices whose code starts with the house code (case ignored).
     ''' </summary>

@@ -143,13 +143,7 @@ Friend Module Labs
     ''' gone becomes a standalone device. Changed devices are saved.
     ''' </summary>
     Public Sub FixParentChild()
-        Dim devs As New List(Of DeviceClass)
-        SyncLock DeviceListSync.SyncRoot
-            For Each de As DictionaryEntry In DeviceListSync
-                Dim dv As DeviceClass = TryCast(de.Value, DeviceClass)
-                If dv IsNot Nothing Then devs.Add(dv)
-            Next
-        End SyncLock
+        Dim devs As List(Of DeviceClass) = AllDevices()
         Dim byRef1 As New Dictionary(Of Integer, DeviceClass)
         For Each d As DeviceClass In devs
             byRef1(d.HSRef) = d
