@@ -71,21 +71,21 @@ Public Class ApiZWaveTests
         cc.Ref = dm.HSRef
         cc.ControlValue = 30
         Assert.Equal(CAPI.CAPIControlResponse.All_Success, hs.CAPIControlHandler(cc))
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(3).Level = 30, 30), "the dimmer was not dimmed: " & String.Join(" | ", F.Controller.SentToNodes))
-        Assert.True(ZWaveFixture.WaitFor(Function() dm.HSdevValue = 30, 30), "the dimmer device value is " & dm.HSdevValue.ToString)
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(3).Level = 30, 30), "the dimmer was not dimmed: " & String.Join(" | ", F.Controller.SentToNodes))
+        Assert.True(EngineHarness.WaitFor(Function() dm.HSdevValue = 30, 30), "the dimmer device value is " & dm.HSdevValue.ToString)
         cc.ControlValue = 0
         hs.CAPIControlHandler(cc)
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(3).Level = 0, 30), "the dimmer was not turned off")
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(3).Level = 0, 30), "the dimmer was not turned off")
         ' 255 is on.
         Dim sw As DeviceClass = ZWaveFixture.DeviceOfNode(2)
         Dim swc As New CAPI.CAPIControl
         swc.Ref = sw.HSRef
         swc.ControlValue = 255
         hs.CAPIControlHandler(swc)
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(2).Level = 255, 30), "the switch was not turned on")
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(2).Level = 255, 30), "the switch was not turned on")
         swc.ControlValue = 0
         hs.CAPIControlHandler(swc)
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(2).Level = 0, 30), "the switch was not turned off")
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(2).Level = 0, 30), "the switch was not turned off")
     End Sub
 
 End Class

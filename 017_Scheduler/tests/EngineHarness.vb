@@ -159,10 +159,17 @@ Friend Module EngineHarness
         Return a
     End Function
 
+    ''' <summary>
+    ''' Waits until the test holds, for the given seconds at most; a test that throws meanwhile is
+    ''' tried again, and the last try's exception is the caller's.
+    ''' </summary>
     Friend Function WaitFor(ByVal test As Func(Of Boolean), ByVal seconds As Integer) As Boolean
         Dim until As Date = Now.AddSeconds(seconds)
         Do
-            If test() Then Return True
+            Try
+                If test() Then Return True
+            Catch ex As Exception
+            End Try
             Thread.Sleep(100)
         Loop While Now < until
         Return test()

@@ -87,13 +87,13 @@ Public Class PhoneCallerIdTests
             az.BeginOutputReadLine()
 
             ' a call comes in once the program listens
-            Dim sent As Boolean = PhoneFixture.WaitFor(Function()
+            Dim sent As Boolean = EngineHarness.WaitFor(Function()
                                                            monitor.StandardInput.WriteLine("RING 0301234")
                                                            monitor.StandardInput.Flush()
                                                            Return monitor.StandardOutput.ReadLine().EndsWith(" 1 client(s)")
                                                        End Function, 30)
             Assert.True(sent, "AZCallerID did not connect to the call monitor: " & azOut.ToString)
-            Assert.True(PhoneFixture.WaitFor(Function() dv.devString(hs) = "Alice Example" AndAlso dv.devValue(hs) = 301234, 10),
+            Assert.True(EngineHarness.WaitFor(Function() dv.devString(hs) = "Alice Example" AndAlso dv.devValue(hs) = 301234, 10),
                         "the caller-id device was not set: " & dv.devString(hs) & " / " & dv.devValue(hs).ToString & vbCrLf & azOut.ToString)
         Finally
             If az IsNot Nothing AndAlso Not az.HasExited Then az.Kill()

@@ -138,22 +138,10 @@ Public Class PhoneFixture
         End SyncLock
     End Function
 
-    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        Do
-            Try
-                If condition() Then Return True
-            Catch ex As Exception
-            End Try
-            Threading.Thread.Sleep(50)
-        Loop While sw.Elapsed.TotalSeconds < seconds
-        Return condition()
-    End Function
-
     ''' <summary>Ends any call and waits until the line waits for the next one.</summary>
     Public Sub Reset()
         If Line.gLineStatus <> hspLine.line_status_values.LINE_IDLE AndAlso Line.gLineStatus <> hspLine.line_status_values.LINE_NOT_CONNECTED Then Line.LineReset()
-        WaitFor(Function() Line.gLineStatus = hspLine.line_status_values.LINE_IDLE OrElse Line.gLineStatus = hspLine.line_status_values.LINE_NOT_CONNECTED, 5)
+        EngineHarness.WaitFor(Function() Line.gLineStatus = hspLine.line_status_values.LINE_IDLE OrElse Line.gLineStatus = hspLine.line_status_values.LINE_NOT_CONNECTED, 5)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -186,7 +174,7 @@ Public Class PhoneTests
         Dim start As Date = Now
         F.Send("RING")
         F.Send("CID SMITH BOB|5551234567")
-        Assert.True(PhoneFixture.WaitFor(Function() F.CidEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the caller id trigger did not fire")
+        Assert.True(EngineHarness.WaitFor(Function() F.CidEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the caller id trigger did not fire")
         Assert.Equal(hspLine.line_status_values.LINE_RINGING, F.Line.gLineStatus)
         Assert.Equal("5551234567", F.Line.gCIDInfo.Number)
         Dim log As String = File.ReadAllText(Path.Combine(F.ProgramFolder, "Data", "HSPhone", "Callers.log"))
@@ -204,19 +192,19 @@ Public Class PhoneTests
         F.Send("RING")
         F.Send("CID SMITH BOB|5551234567")
         F.Send("RING")
-        Assert.True(PhoneFixture.WaitFor(Function() F.Reported("ANSWER"), 5), "the call was not answered")
+        Assert.True(EngineHarness.WaitFor(Function() F.Reported("ANSWER"), 5), "the call was not answered")
         ' no digits: after the greeting and the wait for a key the message is recorded
-        Assert.True(PhoneFixture.WaitFor(Function() F.Reported("RECORD "), 15), "no recording started")
-        PhoneFixture.WaitFor(Function() False, 3)
+        Assert.True(EngineHarness.WaitFor(Function() F.Reported("RECORD "), 15), "no recording started")
+        EngineHarness.WaitFor(Function() False, 3)
         F.Send("HANGUP")
-        Assert.True(PhoneFixture.WaitFor(Function() mb.total_messages = before + 1, 5), "the message is not in the mailbox")
+        Assert.True(EngineHarness.WaitFor(Function() mb.total_messages = before + 1, 5), "the message is not in the mailbox")
         Dim msg As clsMessageFile = CType(mb.messages(mb.messages.Count), clsMessageFile)
         Assert.Equal("5551234567", msg.CIDNumber)
         Assert.False(msg.HasBeenRead)
         Assert.True(File.Exists(F.App.gMessagesPath & msg.FileName))
         ' the saved mailboxes list it (as the phone pages and the next start read them)
         Assert.Contains(msg.FileName, File.ReadAllText(Path.Combine(F.ProgramFolder, "Config", "messages.xml")))
-        Assert.True(PhoneFixture.WaitFor(Function() F.MessageEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the message trigger did not fire")
+        Assert.True(EngineHarness.WaitFor(Function() F.MessageEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the message trigger did not fire")
     End Sub
 
     <Fact>
@@ -224,11 +212,11 @@ Public Class PhoneTests
         Dim start As Date = Now
         F.Send("RING")
         F.Send("RING")
-        Assert.True(PhoneFixture.WaitFor(Function() F.Line.gLineStatus = hspLine.line_status_values.LINE_CONNECTED, 5), "the call was not answered")
+        Assert.True(EngineHarness.WaitFor(Function() F.Line.gLineStatus = hspLine.line_status_values.LINE_CONNECTED, 5), "the call was not answered")
         F.Send("DTMF 5#")
-        Assert.True(PhoneFixture.WaitFor(Function() F.DtmfEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the event of the digits did not run")
+        Assert.True(EngineHarness.WaitFor(Function() F.DtmfEvent.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the event of the digits did not run")
         ' the answer script says good bye and hangs up
-        Assert.True(PhoneFixture.WaitFor(Function() F.Line.gLineStatus = hspLine.line_status_values.LINE_IDLE, 5))
+        Assert.True(EngineHarness.WaitFor(Function() F.Line.gLineStatus = hspLine.line_status_values.LINE_IDLE, 5))
     End Sub
 
 End Class

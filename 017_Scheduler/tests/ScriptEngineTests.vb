@@ -66,18 +66,6 @@ Public Class ScriptFixture
         Return If(Global_Vars2.gLogTempData, "").Length
     End Function
 
-    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        Do
-            Try
-                If condition() Then Return True
-            Catch ex As Exception
-            End Try
-            Threading.Thread.Sleep(100)
-        Loop While sw.Elapsed.TotalSeconds < seconds
-        Return condition()
-    End Function
-
 End Class
 
 <CollectionDefinition("Scripts")>
@@ -110,9 +98,9 @@ Public Class ScriptEngineTests
         F.Hs.AddActionRunScript(evRef, "ToggleDevice.vb", "Main", "Script Test Lamp")
 
         F.Hs.TriggerEvent("Toggle the test lamp")
-        Assert.True(ScriptFixture.WaitFor(Function() F.Hs.DeviceValueEx(dvRef) = 100, 120), "the lamp did not go on: " & ScriptFixture.LogSince(0))
+        Assert.True(EngineHarness.WaitFor(Function() F.Hs.DeviceValueEx(dvRef) = 100, 120), "the lamp did not go on: " & ScriptFixture.LogSince(0))
         F.Hs.TriggerEvent("Toggle the test lamp")
-        Assert.True(ScriptFixture.WaitFor(Function() F.Hs.DeviceValueEx(dvRef) = 0, 60), "the lamp did not go off: " & ScriptFixture.LogSince(0))
+        Assert.True(EngineHarness.WaitFor(Function() F.Hs.DeviceValueEx(dvRef) = 0, 60), "the lamp did not go off: " & ScriptFixture.LogSince(0))
     End Sub
 
     <Fact>

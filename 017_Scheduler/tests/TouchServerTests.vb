@@ -102,23 +102,7 @@ Public Class TouchServerFixture
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim done As Boolean = False
-        Try
-            done = Host.ShutDown(120)
-        Catch ex As Exception
-        End Try
-        ' The threads that the shutdown aborted end first: under Mono an abort that meets a thread
-        ' as it starts or ends (its culture being restored) ends the whole test process.
-        Threading.Thread.Sleep(2000)
-        Try
-            AppDomain.Unload(Domain)
-        Catch ex As Exception
-        End Try
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As Exception
-        End Try
-        If Not done Then Throw New InvalidOperationException("The core did not report its shutdown complete within 120 s")
+        CoreHost.EndIn(Host, Domain, Folder)
     End Sub
 End Class
 

@@ -54,15 +54,6 @@ Public Class UpdatesBackupTests
         Return port
     End Function
 
-    Private Shared Function WaitFor(ByVal done As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        While Not done()
-            If sw.Elapsed.TotalSeconds > seconds Then Return False
-            Threading.Thread.Sleep(100)
-        End While
-        Return True
-    End Function
-
     Private Shared Function Backups() As List(Of String)
         Return New List(Of String)(Directory.GetFiles(Path.Combine(ProgramFolder, "html", "backups"), "*.zip"))
     End Function
@@ -79,11 +70,11 @@ Public Class UpdatesBackupTests
 
     ''' <summary>Waits for the backup just started: True when it made a new zip, False when it ended without one.</summary>
     Private Shared Function BackupMade(ByVal before As List(Of String)) As Boolean
-        WaitFor(Function() (NewBackup(before) IsNot Nothing AndAlso Not BackupManager.backup_is_running) OrElse
+        EngineHarness.WaitFor(Function() (NewBackup(before) IsNot Nothing AndAlso Not BackupManager.backup_is_running) OrElse
                            BackupManager.backup_status.StartsWith("Cannot") OrElse BackupManager.backup_status.StartsWith("Failed"), 120)
         If NewBackup(before) Is Nothing OrElse BackupManager.backup_status <> "Completed OK" Then Return False
         ' the older backups beyond the number to keep (one) are pruned after it
-        WaitFor(Function() Backups().Count <= 1, 10)
+        EngineHarness.WaitFor(Function() Backups().Count <= 1, 10)
         Return True
     End Function
 
@@ -139,7 +130,7 @@ Public Class UpdatesBackupTests
 
         ' the restore of the backup page: prepared now, put in place when the program starts again
         BackupManager.RestorePrep(Path.GetFileName(zip))
-        Assert.True(WaitFor(Function() BackupManager.restore_prep_progress = 100, 60), "the restore was not prepared: " & BackupManager.restore_error)
+        Assert.True(EngineHarness.WaitFor(Function() BackupManager.restore_prep_progress = 100, 60), "the restore was not prepared: " & BackupManager.restore_error)
         Assert.Equal("", BackupManager.restore_error)
         Threading.Thread.Sleep(1100)
         ' the next start: the restore is put in place before the settings file is opened

@@ -43,6 +43,31 @@ Public Class CoreHost
     End Sub
 
     ''' <summary>
+    ''' Ends a core started in its own domain, as the fixtures end it: the core shut down as the
+    ''' program shuts it down, then its domain (and the threads left in it) unloaded and its folder
+    ''' removed; throws when the core did not report its shutdown complete.
+    ''' </summary>
+    Public Shared Sub EndIn(ByVal host As CoreHost, ByVal domain As AppDomain, ByVal folder As String)
+        Dim done As Boolean = False
+        Try
+            done = host.ShutDown(120)
+        Catch ex As Exception
+        End Try
+        ' The threads that the shutdown aborted end first: under Mono an abort that meets a thread
+        ' as it starts or ends (its culture being restored) ends the whole test process.
+        Threading.Thread.Sleep(2000)
+        Try
+            AppDomain.Unload(domain)
+        Catch ex As Exception
+        End Try
+        Try
+            Directory.Delete(folder, True)
+        Catch ex As Exception
+        End Try
+        If Not done Then Throw New InvalidOperationException("The core did not report its shutdown complete within 120 s")
+    End Sub
+
+    ''' <summary>
     ''' As the window's File, Exit: SC_main.ShutDown, then the wait until the core reports its
     ''' shutdown complete (ShutDownApp has stopped its parts). False when it did not in time.
     ''' </summary>
@@ -191,23 +216,7 @@ Public Class WebServerFixture
 
     ''' <summary>The core shut down as the program shuts it down, then its domain (and the threads left in it) unloaded.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim done As Boolean = False
-        Try
-            done = Host.ShutDown(120)
-        Catch ex As Exception
-        End Try
-        ' The threads that the shutdown aborted end first: under Mono an abort that meets a thread
-        ' as it starts or ends (its culture being restored) ends the whole test process.
-        Threading.Thread.Sleep(2000)
-        Try
-            AppDomain.Unload(Domain)
-        Catch ex As Exception
-        End Try
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As Exception
-        End Try
-        If Not done Then Throw New InvalidOperationException("The core did not report its shutdown complete within 120 s")
+        CoreHost.EndIn(Host, Domain, Folder)
     End Sub
 End Class
 

@@ -32,7 +32,7 @@ Public Class ZWaveFixture
         Global_Vars.gZwave = New clsZwave
         InitResult = Global_Vars.gZwave.Init(False)
         ' The node sync runs on its own thread; the devices of nodes 2 to 5 appear when it is done.
-        WaitFor(Function() DeviceOfNode(2) IsNot Nothing AndAlso DeviceOfNode(3) IsNot Nothing AndAlso
+        EngineHarness.WaitFor(Function() DeviceOfNode(2) IsNot Nothing AndAlso DeviceOfNode(3) IsNot Nothing AndAlso
                            DeviceOfNode(4) IsNot Nothing AndAlso DeviceOfNode(5) IsNot Nothing AndAlso
                            Not Global_Vars.gZwave.SyncingNodes, 120)
         ' The levels the sync read are applied once it is done (Set_New_Level_Proc holds them).
@@ -41,18 +41,6 @@ Public Class ZWaveFixture
 
     Public Shared Function DeviceOfNode(ByVal node As Integer) As DeviceClass
         Return ZWave_Utils.Find_First_Device_Using_ZWave_NodeID(node)
-    End Function
-
-    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        Do
-            Try
-                If condition() Then Return True
-            Catch ex As Exception
-            End Try
-            Threading.Thread.Sleep(100)
-        Loop While sw.Elapsed.TotalSeconds < seconds
-        Return condition()
     End Function
 
     ''' <summary>As SC_main.ShutDownApp shuts Z-Wave down: its polling and executive threads, then the interface.</summary>
@@ -118,20 +106,20 @@ Public Class ZWaveTests
         Dim before As Integer = F.Controller.SentToNodes.Length
         ' Dim to 40 %, as the device page and the events send it through the executive.
         ExecCommand.ExecWait(dv, dv.hc, dv.dc, 4, 40)
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.SentToNodes.Skip(before).Any(Function(s) s.StartsWith("3: 26 01 28") OrElse s.StartsWith("3: 20 01 28")), 30),
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.SentToNodes.Skip(before).Any(Function(s) s.StartsWith("3: 26 01 28") OrElse s.StartsWith("3: 20 01 28")), 30),
                     "no SEND_DATA with the level went to node 3: " & String.Join(" | ", F.Controller.SentToNodes))
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(3).Level = 40, 10), "the node did not take the level")
-        Assert.True(ZWaveFixture.WaitFor(Function() dv.HSdevValue = 40, 30), "the device value is " & dv.HSdevValue.ToString)
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(3).Level = 40, 10), "the node did not take the level")
+        Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 40, 30), "the device value is " & dv.HSdevValue.ToString)
         Assert.Equal(4, Global_Utils.GetDeviceStatus(dv.hc, dv.dc))
         ' On and off of the switch: SWITCH_BINARY_SET FF / 00, the device at 100 (on) and 0 (off).
         Dim sw As DeviceClass = ZWaveFixture.DeviceOfNode(2)
         ExecCommand.ExecWait(sw, sw.hc, sw.dc, 2)
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(2).Level = 255, 30), "the switch was not turned on: " & String.Join(" | ", F.Controller.SentToNodes))
-        Assert.True(ZWaveFixture.WaitFor(Function() sw.HSdevValue = 100, 30), "the switch device value is " & sw.HSdevValue.ToString)
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(2).Level = 255, 30), "the switch was not turned on: " & String.Join(" | ", F.Controller.SentToNodes))
+        Assert.True(EngineHarness.WaitFor(Function() sw.HSdevValue = 100, 30), "the switch device value is " & sw.HSdevValue.ToString)
         Assert.Equal(2, Global_Utils.GetDeviceStatus(sw.hc, sw.dc))
         ExecCommand.ExecWait(sw, sw.hc, sw.dc, 3)
-        Assert.True(ZWaveFixture.WaitFor(Function() F.Controller.Nodes(2).Level = 0, 30), "the switch was not turned off")
-        Assert.True(ZWaveFixture.WaitFor(Function() sw.HSdevValue = 0, 30), "the switch device value is " & sw.HSdevValue.ToString)
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(2).Level = 0, 30), "the switch was not turned off")
+        Assert.True(EngineHarness.WaitFor(Function() sw.HSdevValue = 0, 30), "the switch device value is " & sw.HSdevValue.ToString)
         Assert.Equal(3, Global_Utils.GetDeviceStatus(sw.hc, sw.dc))
     End Sub
 
@@ -141,21 +129,21 @@ Public Class ZWaveTests
         Assert.NotNull(dv)
         ' The switch is turned on at the wall: it reports 255.
         Assert.True(F.Controller.ReportLevel(2, 255))
-        Assert.True(ZWaveFixture.WaitFor(Function() dv.HSdevValue <> 0, 30), "the device value stayed " & dv.HSdevValue.ToString)
+        Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue <> 0, 30), "the device value stayed " & dv.HSdevValue.ToString)
         Assert.Equal(2, Global_Utils.GetDeviceStatus(dv.hc, dv.dc))
         Assert.True(F.Controller.ReportLevel(2, 0))
-        Assert.True(ZWaveFixture.WaitFor(Function() dv.HSdevValue = 0, 30), "the device value stayed " & dv.HSdevValue.ToString)
+        Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 0, 30), "the device value stayed " & dv.HSdevValue.ToString)
         Assert.Equal(3, Global_Utils.GetDeviceStatus(dv.hc, dv.dc))
         ' The dimmer is dimmed at the wall to 70 %.
         Dim dm As DeviceClass = ZWaveFixture.DeviceOfNode(3)
         Assert.True(F.Controller.ReportLevel(3, 70))
-        Assert.True(ZWaveFixture.WaitFor(Function() dm.HSdevValue = 70, 30), "the dimmer device value is " & dm.HSdevValue.ToString)
+        Assert.True(EngineHarness.WaitFor(Function() dm.HSdevValue = 70, 30), "the dimmer device value is " & dm.HSdevValue.ToString)
         Assert.Equal(4, Global_Utils.GetDeviceStatus(dm.hc, dm.dc))
         ' The sensor reports 72.5 F; the device shows it in the program's scale.
         Dim sn As DeviceClass = ZWaveFixture.DeviceOfNode(5)
         Dim expected As String = If(Global_Vars.gGlobalTempScaleF, "72.5", "22.5")
         Assert.True(F.Controller.ReportLevel(5, 725))
-        Assert.True(ZWaveFixture.WaitFor(Function() If(sn.HSdevString, "").Contains(expected), 30), "the sensor device shows " & sn.HSdevString)
+        Assert.True(EngineHarness.WaitFor(Function() If(sn.HSdevString, "").Contains(expected), 30), "the sensor device shows " & sn.HSdevString)
     End Sub
 
     <Fact>
@@ -201,9 +189,9 @@ Public Class ZWaveTests
 
     <Fact>
     Public Sub TheThermostatFunctionsListTheThermostatNode()
-        Assert.True(ZWaveFixture.WaitFor(Function() Global_Vars.ThermPlug IsNot Nothing, 60), "the thermostat functions were not started")
+        Assert.True(EngineHarness.WaitFor(Function() Global_Vars.ThermPlug IsNot Nothing, 60), "the thermostat functions were not started")
         Dim tp As HSPI_ZWAVETHERM.HSPI = Global_Vars.ThermPlug
-        Assert.True(ZWaveFixture.WaitFor(Function() tp.NThermostats >= 1, 60), "no thermostat in the thermostat functions")
+        Assert.True(EngineHarness.WaitFor(Function() tp.NThermostats >= 1, 60), "no thermostat in the thermostat functions")
         Dim n As Integer = tp.GetThermByAddress(4)
         Assert.True(n >= 1, "node 4 is not among the thermostats")
         Assert.Equal("4", tp.ThermAddress(n))
