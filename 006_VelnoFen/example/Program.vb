@@ -51,6 +51,7 @@ Module Program
         Console.WriteLine("Connected to " & host & " as " & user)
 
         Dim sink As New EventSink
+        If dvRef > 0 AndAlso newValue <> "" Then sink.WantedRef = dvRef
         ' The library hands every event that the core sends to each registered object.
         client.RegisterEventCB(0, sink)
 
@@ -63,7 +64,6 @@ Module Program
             Dim value As Double = hs.DeviceValueEx(dvRef)
             Console.WriteLine("Device " & dvRef.ToString & " value " & value.ToString & " (" & hs.DeviceVSP_GetStatus(dvRef, value, HomeSeerAPI.ePairStatusControl.Status) & ")")
             If newValue <> "" Then
-                sink.WantedRef = dvRef
                 hs.SetDeviceValueByRef(dvRef, Val(newValue), True)
                 Console.WriteLine("Device " & dvRef.ToString & " set to " & newValue)
             End If

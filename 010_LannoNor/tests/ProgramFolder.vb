@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The program folder beside the tests (LannoNor's output is copied here: LannoNor.exe,
+''' The program folder beside the tests (LannoNor's output is copied here: BravoBex.exe,
 ''' Scheduler.dll, HS2Sentry.exe, TalteLix.exe, html/, scripts/ ...): its settings, its logs, and the
 ''' programs run from it. Every program is started with a stand-in "reboot" first on its PATH, so
 ''' the Sentry can never restart the machine; the tests end only the processes they started.

@@ -26,7 +26,7 @@ Public Class ServiceTests
             Assert.True(ProgramFolder.WebServerAnswers(port), "the service's web server does not answer")
 
             ' The window finds the running service and connects to its admin link.
-            window = ProgramFolder.Run("LannoNor.exe")
+            window = ProgramFolder.Run("BravoBex.exe")
             Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ProgramLog().Contains("Remote Admin client connected"), 60),
                         "the window did not connect to the service")
             Assert.False(window.HasExited, "the window ended")

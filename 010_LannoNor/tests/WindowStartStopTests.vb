@@ -12,7 +12,7 @@ Public Class WindowStartStopTests
     <Fact>
     Public Sub TheWindowStartsTheCoreAndExitShutsItDown()
         Dim port As Integer = ProgramFolder.WriteSettings()
-        Dim window As Process = ProgramFolder.Run("LannoNor.exe")
+        Dim window As Process = ProgramFolder.Run("BravoBex.exe")
         Try
             Assert.True(ProgramFolder.WaitFor(Function() ProgramFolder.ProgramLog().Contains("Start up complete."), 180),
                         "no end of start-up in the log:" & vbLf & ProgramFolder.ProgramLog())

@@ -204,7 +204,7 @@ Module CryptoAPI
 			If AcquireContext(hProv, 0) = 0 Then
 				HandleError("Error during CryptAcquireContext for a new key container." & vbNewLine & "A container with this name probably already exists.")
 				' No system crypto library (not Windows): the same key derivation and cipher in managed code.
-				EncryptDecrypt = DerivedKeyRC4(data, Password)
+				EncryptDecrypt = DerivedKeyRC4(data, Password, Encrypt)
 				Exit Function
 			End If
 		End If
@@ -276,9 +276,10 @@ TidyUp:
 	''' <summary>
 	''' What the base provider does with the calls above: the key is derived from the MD5 hash of the
 	''' password (40 bits, the rest of the 128-bit key zero), and RC4 encrypts or decrypts the text's
-	''' bytes (one byte a character, code page 1252, as the ANSI Declares pass them).
+	''' bytes (one byte a character, code page 1252, as the ANSI Declares pass them; a character up to 255
+	''' is its own byte, and the encrypted text is one character a byte, which EncodeHex and DecodeHex keep).
 	''' </summary>
-	Private Function DerivedKeyRC4(ByVal data As String, ByVal Password As String) As String
+	Private Function DerivedKeyRC4(ByVal data As String, ByVal Password As String, ByVal Encrypt As Boolean) As String
 		Dim ansi As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
 		Dim hash() As Byte = System.Security.Cryptography.MD5.Create().ComputeHash(ansi.GetBytes(Password))
 		Dim key(15) As Byte
@@ -293,7 +294,7 @@ TidyUp:
 			j = (j + S(i) + key(i Mod 16)) And 255
 			t = S(i) : S(i) = S(j) : S(j) = t
 		Next
-		Dim buf() As Byte = ansi.GetBytes(data)
+		Dim buf() As Byte = Array.ConvertAll(data.ToCharArray, Function(c) If(AscW(c) < 256, CByte(AscW(c)), ansi.GetBytes(c.ToString)(0)))
 		i = 0 : j = 0
 		For n As Integer = 0 To buf.Length - 1
 			i = (i + 1) And 255
@@ -301,7 +302,7 @@ TidyUp:
 			t = S(i) : S(i) = S(j) : S(j) = t
 			buf(n) = CByte(buf(n) Xor S((S(i) + S(j)) And 255))
 		Next
-		Return ansi.GetString(buf)
+		Return If(Encrypt, System.Text.Encoding.GetEncoding(28591), ansi).GetString(buf)
 	End Function
 
 	Private Sub HandleError(ByVal Error_Renamed As String)

@@ -147,7 +147,7 @@ Public Class Form1
         End If
 
         ' "/q" anywhere on the command line selects unattended mode. It hides Next, skips the
-        ' license dialog and relaunches bravobex.exe at the end.
+        ' license dialog and relaunches BravoBex.exe at the end.
         If InStr(Command(), "/q") <> 0 Then
             InterActive = False
             ButtonNext.Visible = False
@@ -212,9 +212,9 @@ Public Class Form1
         cp = Split(UpdateControlFile, vbCrLf)
 
         If Not BackUpControlFile Then  'if not restore, then check to see if speaker is being updated or HS2
-            ' Without bravobex.exe, the presence of speaker.exe turns this into a Speaker update.
+            ' Without BravoBex.exe, the presence of speaker.exe turns this into a Speaker update.
             ' Finding neither ends the program.
-            If Not File.Exists(HSPath & "\bravobex.exe") Then
+            If Not File.Exists(HSPath & "\BravoBex.exe") Then
                 If Not File.Exists(HSPath & "\speaker.exe") Then
                     Label1.Text = "Cannot find BravoBex.exe or Speaker.exe, is either installed?"
                     Me.Refresh()
@@ -243,7 +243,7 @@ Public Class Form1
             s = "BravoBex"
         End If
 
-        UpdateVersion = HsUtilities.GetFileVersion(Environment.CurrentDirectory & "\bravobex.exe")
+        UpdateVersion = HsUtilities.GetFileVersion(Environment.CurrentDirectory & "\BravoBex.exe")
 
         If InterActive Then
             If BackUpControlFile Then
@@ -261,7 +261,7 @@ Public Class Form1
         If Not Directory.Exists(HSPath & "\docs") Then Directory.CreateDirectory(HSPath & "\docs")
         ' No backup is made in restore mode or on an embedded OS.
         If Not BackUpControlFile And Not IsEmbeddedOS() Then
-            hsnew = HsUtilities.GetFileVersion(HSPath & "\bravobex.exe")
+            hsnew = HsUtilities.GetFileVersion(HSPath & "\BravoBex.exe")
             If hsnew = "" Then hsnew = HsUtilities.GetFileVersion(HSPath & "\speaker.exe")
 
             backupdir = HSPath & "\backup" & hsnew
@@ -546,10 +546,10 @@ Public Class Form1
                 sfn = """" & temp & "\ngen"" install """ & HSPath & "\hs2util.dll"""
                 Shell(sfn, AppWinStyle.Hide, True)
             End If
-            If File.Exists(Environment.CurrentDirectory & "\bravobex.exe") Then
-                Dim sfn = """" & temp & "\ngen"" uninstall """ & HSPath & "\bravobex.exe"""
+            If File.Exists(Environment.CurrentDirectory & "\BravoBex.exe") Then
+                Dim sfn = """" & temp & "\ngen"" uninstall """ & HSPath & "\BravoBex.exe"""
                 Shell(sfn, AppWinStyle.Hide, True)
-                sfn = """" & temp & "\ngen"" install """ & HSPath & "\bravobex.exe"""
+                sfn = """" & temp & "\ngen"" install """ & HSPath & "\BravoBex.exe"""
                 Shell(sfn, AppWinStyle.Hide, True)
             End If
             If File.Exists(Environment.CurrentDirectory & "\speaker.exe") Then
@@ -594,11 +594,11 @@ Public Class Form1
         Catch ex As Exception
         End Try
 
-        ' Only unattended runs restart bravobex.exe, with the install directory as its working
+        ' Only unattended runs restart BravoBex.exe, with the install directory as its working
         ' directory.
         If InterActive = False Then
             Dim p As New Diagnostics.ProcessStartInfo
-            p.FileName = Path.GetFullPath(HSPath & "\bravobex.exe")
+            p.FileName = Path.GetFullPath(HSPath & "\BravoBex.exe")
             p.WorkingDirectory = Path.GetFullPath(HSPath & "\")
             Process.Start(p)
         End If

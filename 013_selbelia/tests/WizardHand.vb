@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 
 ''' <summary>
 ''' Sub Main of the test exe, which the tests start in two parts:
-''' - copied as bravobex.exe into a program folder it is the program that the wizard restarts after
+''' - copied as BravoBex.exe into a program folder it is the program that the wizard restarts after
 '''   an unattended update: it notes that it was started (bravobex.started beside it) and ends;
 ''' - started as "selbelia.Tests.exe &lt;wizard exe&gt;" it runs the wizard (interactive: no /q) in this process with
 '''   a hand at its windows: a message box is answered with its default button, and the licence

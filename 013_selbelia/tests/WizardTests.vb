@@ -13,7 +13,7 @@ Public Class WizardTests
     Private Shared ReadOnly TestBin As String = AppDomain.CurrentDomain.BaseDirectory
     Private Shared ReadOnly Scripts As String = Path.GetFullPath(Path.Combine(TestBin, "..", "..", "..", "..", "012_VBscripts", "src"))
 
-    ''' <summary>A program folder: the wizard with the libraries it loads, and the program (this exe as bravobex.exe) with an older copy of a script.</summary>
+    ''' <summary>A program folder: the wizard with the libraries it loads, and the program (this exe as BravoBex.exe) with an older copy of a script.</summary>
     Private Shared Function MakeProgramFolder() As String
         Dim prog As String = Path.Combine(Path.GetTempPath(), "selbelia_prog_" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Path.Combine(prog, "scripts"))
@@ -23,7 +23,7 @@ Public Class WizardTests
         For Each f As String In Directory.GetFiles(TestBin, "*.dll")
             File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
         Next
-        File.Copy(Path.Combine(TestBin, "selbelia.Tests.exe"), Path.Combine(prog, "bravobex.exe"))
+        File.Copy(Path.Combine(TestBin, "selbelia.Tests.exe"), Path.Combine(prog, "BravoBex.exe"))
         File.WriteAllText(Path.Combine(prog, "scripts", "HouseStatus.vb"), "' the installed, older copy" & vbCrLf)
         Return prog
     End Function

@@ -9,7 +9,8 @@ Imports Xunit
 ''' The core, started as the program starts it (SC_main.Init), in an application domain of its own
 ''' over a program folder of its own: the core and the plug-in dll beside it, the html tree with
 ''' the plug-in's pages (html/tenHsEcm12xx) and their dll (html/bin), settings that enable the
-''' plug-in, a web server on 127.0.0.1 and the plug-in's UDP port on 127.0.0.1.
+''' plug-in, a web server on 127.0.0.1, the plug-in's UDP port on 127.0.0.1 and the Z-Wave interface on
+''' the controller stand-in.
 ''' </summary>
 Public Class EcmCoreHost
     Inherits MarshalByRefObject
@@ -29,12 +30,17 @@ Public Class EcmCoreHost
         sc.Init()
     End Sub
 
+    ''' <summary>
+    ''' As the window's File, Exit: the core shut down (plug-ins, Z-Wave, web server, its threads), so
+    ''' that none of its threads starts itself again while the domain unloads.
+    ''' </summary>
     Public Sub StopCore()
-        Try
-            If Global_Vars2.gHSPI IsNot Nothing Then Global_Vars2.gHSPI.ShutdownIO()
-        Catch ex As Exception
-        End Try
-        If sc IsNot Nothing Then sc.StopWebServer()
+        If sc Is Nothing Then Exit Sub
+        sc.ShutDown()
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        Do Until sc.IsShutdown OrElse sw.Elapsed.TotalSeconds > 120
+            Threading.Thread.Sleep(50)
+        Loop
     End Sub
 
     ''' <summary>The plug-ins the plug-in manager found in the program folder (names).</summary>
@@ -122,6 +128,8 @@ Public Class EcmCoreFixture
     ''' <summary>The energy monitor stand-in sending to the plug-in's port (one for all tests: its
     ''' counters must keep rising for the plug-in to take its packets).</summary>
     Public ReadOnly Sender As EnergyMonitor.EcmSender
+    ''' <summary>The Z-Wave controller stand-in (with a thermostat node) that the core's Z-Wave interface reaches.</summary>
+    Public ReadOnly Controller As New ZWaveController.SerialApiController
     Private ReadOnly Domain As AppDomain
 
     Public Sub New()
@@ -147,8 +155,10 @@ Public Class EcmCoreFixture
 
         Port = FreeTcpPort()
         UdpPort = FreeUdpPort()
+        Dim zwPort As Integer = Controller.Start(IPAddress.Loopback, 0)
         File.WriteAllText(Path.Combine(Folder, "Config", "settings.ini"),
                           "[Settings]" & vbCrLf & "gWebSvrPort=" & Port.ToString & vbCrLf & "gServerAddressBind=127.0.0.1" & vbCrLf &
+                          "gSelectedZwaveInterface=Ethernet" & vbCrLf & "gZwaveIPAddress=127.0.0.1" & vbCrLf & "gZwaveEthernetPort=" & zwPort.ToString & vbCrLf &
                           "gNoPW192=False" & vbCrLf & "gLaunchWebStartup=False" & vbCrLf & "DisableSplash=True" & vbCrLf &
                           "[Plugins]" & vbCrLf & "tenHsEcm12xx:=True" & vbCrLf)
         File.WriteAllText(Path.Combine(Folder, "Config", "tenHsEcm12xx.ini"),
@@ -261,10 +271,13 @@ Public Class EcmCoreFixture
             Host.StopCore()
         Catch ex As Exception
         End Try
+        ' the threads that the shutdown aborted end first
+        Threading.Thread.Sleep(2000)
         Try
             AppDomain.Unload(Domain)
         Catch ex As Exception
         End Try
+        Controller.Stop()
         Try
             Directory.Delete(Folder, True)
         Catch ex As Exception

@@ -62,6 +62,12 @@ Public Class BackupManager
             gAutoBackupMaxToKeep = CInt(Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gAutoBackupMaxToKeep", "1").Trim)
         Catch ex As Exception
         End Try
+
+        ' the default backup folder (html\backups\) is not shipped: it is made here at the start
+        Try
+            Directory.CreateDirectory(BackupFolder(True))
+        Catch ex As Exception
+        End Try
     End Sub
 
     Public Shared Function BackupFolder(Optional ByVal force_default As Boolean = False) As String
@@ -424,15 +430,15 @@ Public Class BackupManager
             ' extract these
             ' ignore the json
 
-            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\" & System.IO.Path.GetFileName(f)), FixPath(gExePath & "\RestoreConfig\"))
+            Zip.Updater_UnZipFile(FixPath(gExePath & "\RestoreConfig\" & System.IO.Path.GetFileName(f)), FixPath(gExePath & "\RestoreConfig\"), False, True)
             restore_prep_progress = 30
-            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\Data.zip"), FixPath(gExePath & "\RestoreConfig\Data"))
+            Zip.Updater_UnZipFile(FixPath(gExePath & "\RestoreConfig\Data.zip"), FixPath(gExePath & "\RestoreConfig\Data"), False, True)
             restore_prep_progress = 50
-            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\Config.zip"), FixPath(gExePath & "\RestoreConfig\Config"))
+            Zip.Updater_UnZipFile(FixPath(gExePath & "\RestoreConfig\Config.zip"), FixPath(gExePath & "\RestoreConfig\Config"), False, True)
             restore_prep_progress = 70
-            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\scripts.zip"), FixPath(gExePath & "\RestoreConfig\scripts"))
+            Zip.Updater_UnZipFile(FixPath(gExePath & "\RestoreConfig\scripts.zip"), FixPath(gExePath & "\RestoreConfig\scripts"), False, True)
             restore_prep_progress = 80
-            Compression.ZipFile.ExtractToDirectory(FixPath(gExePath & "\RestoreConfig\html.zip"), FixPath(gExePath & "\RestoreConfig\html"))
+            Zip.Updater_UnZipFile(FixPath(gExePath & "\RestoreConfig\html.zip"), FixPath(gExePath & "\RestoreConfig\html"), False, True)
 
             ' chances are we just deleted all of our html folder, we need to look at the extracted
             ' directory as it may not contain a full html dir if its just user dashes, so we need to

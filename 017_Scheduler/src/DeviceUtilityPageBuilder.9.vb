@@ -105,7 +105,7 @@ Partial Public Class DeviceUtilityPageBuilder
                         ' string order would put "10_B" before "9_B".
                         Dim sorted As List(Of String) = so.Keys.ToList
                         Dim ns As NumericComparer = New NumericComparer()
-                        sorted.Sort(ns)
+                        sorted.Sort(AddressOf ns.Compare)
 
                         ' Reset per render. It is incremented once per pair row below.
                         Me.rowindex = 0

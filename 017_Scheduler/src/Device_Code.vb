@@ -5,16 +5,29 @@ Imports HomeSeerAPI
 Imports Scheduler.Classes
 
 ''' <summary>
-''' The default value/status and value/graphic pairs of a device the user creates, and the
-''' adding of a pair to a device's pairs that keeps ranges from overlapping.
+''' The default value/status and value/graphic pairs of a device the user creates (and of the
+''' switches and dimmers the Z-Wave node sync creates), and the adding of a pair to a device's
+''' pairs that keeps ranges from overlapping.
 ''' </summary>
 Friend Module Device_Code
 
     ''' <summary>
-    ''' A new device: Off (0) and On (100) as status and control buttons, with their graphics.
+    ''' A new device: Off (0) and On (100) as status and control buttons, with their graphics; a
+    ''' dimmable one also Dim (1 to 99) as a slider.
     ''' </summary>
-    Public Sub Default_VSVG_Pairs(ByRef dv As DeviceClass)
+    Public Sub Default_VSVG_Pairs(ByRef dv As DeviceClass, Optional ByVal dimmable As Boolean = False)
         If dv Is Nothing Then Exit Sub
+        If dimmable Then
+            Dim dimp As New VSVGPairs.VSPair(ePairStatusControl.Both)
+            dimp.PairType = VSVGPairs.VSVGPairType.Range
+            dimp.RangeStart = 1
+            dimp.RangeEnd = 99
+            dimp.RangeStatusPrefix = "Dim "
+            dimp.RangeStatusSuffix = "%"
+            dimp.Render = Enums.CAPIControlType.ValuesRangeSlider
+            dimp.ControlUse = ePairControlUse._Dim
+            Default_VS_Pairs_AddUpdateUtil(dv.VSPairs, dimp)
+        End If
         Dim off As New VSVGPairs.VSPair(ePairStatusControl.Both)
         off.PairType = VSVGPairs.VSVGPairType.SingleValue
         off.Value = 0

@@ -561,7 +561,7 @@ Partial Module Global_Utils
 
     Public Class Application
         Public Shared Sub DoEvents()
-            System.Windows.Forms.Application.DoEvents()
+            If System.Windows.Forms.Application.MessageLoop Then System.Windows.Forms.Application.DoEvents()
         End Sub
     End Class
 

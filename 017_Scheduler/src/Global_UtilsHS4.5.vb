@@ -169,6 +169,8 @@ Partial Module Global_UtilsHS4
                 Dim LocationList2 As New SortedList
                 Dim zonelist As SortedList = New SortedList
                 SetLocationsList(LocationsList, LocationList2, zonelist, "any", False)
+                ' Without location2 the list stays empty: one pass whose blank location2 matches every device.
+                If Not bUseLocation2 Then LocationList2.Add("", "")
 
                 ' Every device is tested once for each pair of location2 and location, so the work
                 ' grows with the product of the two list sizes and the device count. Results come
@@ -185,7 +187,7 @@ Partial Module Global_UtilsHS4
                             de = de1.Value
                             ' Keeps only root, standalone or unset devices. A blank location or
                             ' location2 matches the entry named "Unknown" for that level.
-                            If (((de.HSLocation.Trim = loc) Or (de.HSLocation.Trim = "" And loc = "Unknown")) And ((de.HSLocation2.Trim = loc2) Or (de.HSLocation2.Trim = "" And loc2 = "Unknown")) And (de.HSRelationship = HomeSeerAPI.Enums.eRelationship.Parent_Root Or de.HSRelationship = HomeSeerAPI.Enums.eRelationship.Standalone Or de.HSRelationship = HomeSeerAPI.Enums.eRelationship.Not_Set)) Then
+                            If (((de.HSLocation.Trim = loc) Or (de.HSLocation.Trim = "" And loc = "Unknown")) And (loc2 = "" Or (de.HSLocation2.Trim = loc2) Or (de.HSLocation2.Trim = "" And loc2 = "Unknown")) And (de.HSRelationship = HomeSeerAPI.Enums.eRelationship.Parent_Root Or de.HSRelationship = HomeSeerAPI.Enums.eRelationship.Standalone Or de.HSRelationship = HomeSeerAPI.Enums.eRelationship.Not_Set)) Then
                                 Dim d As New devicedesc
                                 Dim devpairs As VSVGPairs.VSPair() = CType(de, DeviceClass).VSPairs.GetControlPairs()
                                 d.location = loc

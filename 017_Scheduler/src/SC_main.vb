@@ -658,6 +658,7 @@ Imports Scheduler.Classes
             SetHostAddress()
             StartUp_CreateClasses_2()
             StartUp_Database()
+            StartUp_StartEnergy_Real()
             WriteMon("Startup", "BravoBex version is: " & EXEVersion)
             StartUp_ClientRemoting()
             ASCIIControl.StartIfEnabled()

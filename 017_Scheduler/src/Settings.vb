@@ -217,6 +217,12 @@ Module Settings
         End If
 
         Try
+            bUseLocation2 = CBool(GetConfigSetting("HomeSeer", "Settings", "bUseLocation2", "False").Trim)
+        Catch ex As Exception
+
+        End Try
+
+        Try
             bUseLocDrillDown = CBool(GetConfigSetting("HomeSeer", "Settings", "bUseLocDrillDown", "True").Trim)
         Catch ex As Exception
 

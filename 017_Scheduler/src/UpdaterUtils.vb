@@ -1254,8 +1254,8 @@ EndLoop:
                         End If
                         'this section exists to properly ignore failures of files that are opened by HomeSeer and not open
                     Case "[CHECKVERSION]"
-                        'Check the version of the HS4 executable to make sure it is greater than specified version
-                        sdata = GetVersionInfo(FixPath(gExePath & "\hs4.exe"))
+                        'Check the version of the program's executable (BravoBex.exe) to make sure it is greater than specified version
+                        sdata = GetVersionInfo(FixPath(gExePath & "\BravoBex.exe"))
                         If InStr(sdata, ".") = 0 Then
                             WriteMon(Logging.ELogType.Error, "HomeSeer Updater", "HomeSeer version is invalid - cannot proceed: " & sdata)
                             AddStatusText("HomeSeer version is invalid - cannot proceed: " & sdata, "#FF0000")

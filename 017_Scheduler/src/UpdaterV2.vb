@@ -255,7 +255,7 @@ Class UpdaterV2
                 json_settings.TypeNameHandling = TypeNameHandling.Auto
                 Dim s As String
                 u.config_version = "3"
-                u.plugin_name = ci.PluginName
+                If ci IsNot Nothing Then u.plugin_name = ci.PluginName
                 s = JsonConvert.SerializeObject(u, json_settings)
                 System.IO.File.WriteAllText(FixPath(gExePath & "\" & u.EXEFile & ".json"), s)
                 WriteMon(ELogType.Info, "Plugin Updater", "Plugin " & u.PackageName & " installed successfully.")

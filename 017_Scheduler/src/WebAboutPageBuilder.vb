@@ -672,9 +672,7 @@ Public Class WebAboutPageBuilder
 
                 Dim myAssembly As Assembly = Assembly.GetExecutingAssembly()
                 Dim myAssemblyName As String = myAssembly.GetName().Name
-                ' The licence text must be embedded as "<assembly name>.license.txt". If that
-                ' resource is absent the stream is Nothing, so the StreamReader constructor throws
-                ' and the outer Catch replaces the entire report with the error text.
+                ' The licence text is embedded as "<assembly name>.license.txt" (Scheduler.vbproj).
                 Dim myStream As Stream = myAssembly.GetManifestResourceStream(myAssemblyName & ".license.txt")
                 Dim mysr As New StreamReader(myStream)
                 Dim mystring As String = mysr.ReadToEnd

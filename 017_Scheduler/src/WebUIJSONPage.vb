@@ -19,7 +19,7 @@ Friend Class WebUIJSONPage
         If gLegacyVR Is Nothing Then Throw New InvalidOperationException("voice recognition is not running")
         SyncLock SpeakLock
             SpeakPhrase = ""
-            gLegacyVR.RecognizeRaw(If(phrase, ""), "json:", "", If(user, ""), "", "json")
+            gLegacyVR.RecognizeRaw(If(phrase, ""), "json", "", If(user, ""), "", "json") ' host & ":" & instance is "json:"
             Return If(SpeakPhrase, "")
         End SyncLock
     End Function

@@ -333,8 +333,8 @@ Partial Class Web_Server
                    If link.Contains("?") Then
                        link = link.Substring(0, link.IndexOf("?"))
                    End If
-                   If link.Contains("/") Then
-                       link = link.Substring(link.LastIndexOf("/") + 1)
+                   If link.StartsWith("/") Then
+                       link = link.Substring(1)
                    End If
 
 
@@ -356,7 +356,7 @@ Partial Class Web_Server
                                tcpsend_data(state, gHSPI.GenJUIPage(rl.wpdObj, state, lnk), "text/html")
                            Else
                                Try
-                                   pageIn = gHSPI.GenPage(rl.wpdObj.plugInName, lnk) 'this time used for plug in config links
+                                   pageIn = gHSPI.GenPage(rl.wpdObj.plugInName, lnk, rl.obj_ref) 'this time used for plug in config links
                                Catch ex As Exception
                                    WriteMon("Error", "Calling GenPage for plugin, link: " & lnk & " Error: " & ex.Message, "", 0, "HomeSeer", 0, True)
                                End Try
@@ -438,7 +438,7 @@ Partial Class Web_Server
                                    End If
 
                                    Try
-                                       pageIn = gHSPI.GenPage(rl.wpdObj.plugInName, lnk) 'this time used for plug in config links
+                                       pageIn = gHSPI.GenPage(rl.wpdObj.plugInName, lnk, rl.obj_ref) 'this time used for plug in config links
                                    Catch ex As Exception
                                        WriteMon("Error", "Calling GenPage for plugin, link: " & lnk & " Error: " & ex.Message, "", 0, "HomeSeer", 0, True)
                                    End Try

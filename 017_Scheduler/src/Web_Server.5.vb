@@ -296,7 +296,7 @@ ContinueByProcessingDataFromPost:
                 page_handled = True
                 result = ""
                 If Not CheckUserAccess(1) Then
-                    result = gHSPI.PagePut(wpg.wpdObj.plugInName, data)
+                    result = gHSPI.PagePut(wpg.wpdObj.plugInName, data, wpg.obj_ref)
                 End If
                 If result Is Nothing Then result = ""
                 If result.ToUpper.Contains("HTTP/1.0") Or result.ToUpper.Contains("HTTP/1.1") Then
@@ -312,7 +312,7 @@ ContinueByProcessingDataFromPost:
                     tcpsend_data(state, p.BuildPage)
                     Exit Sub
                 End If
-                sGen = gHSPI.GenPage(wpg.wpdObj.plugInName, gLastPage)
+                sGen = gHSPI.GenPage(wpg.wpdObj.plugInName, gLastPage, wpg.obj_ref)
                 If sGen Is Nothing Then sGen = ""
                 If sGen.ToUpper.Contains("HTTP/1.0") Or sGen.ToUpper.Contains("HTTP/1.1") Then
                     If (gDebug And 512) = 512 Then fDEBUG_SERVER("tcp_post->(ConfLinks)Empty PagePut Return, Returning plug-in GenPage data RAW: " & tLink_pg)
@@ -355,7 +355,7 @@ ContinueByProcessingDataFromPost:
                 If (gDebug And 512) = 512 Then fDEBUG_SERVER("tcp_post->Calling plug-in PagePut with data: " & tLink_pg)
                 result = ""
                 If Not CheckUserAccess(1) Then
-                    result = gHSPI.PagePut(wpg.wpdObj.plugInName, data)
+                    result = gHSPI.PagePut(wpg.wpdObj.plugInName, data, wpg.obj_ref)
                 End If
                 If result Is Nothing Then result = ""
                 If result.ToUpper.Contains("HTTP/1.0") Or result.ToUpper.Contains("HTTP/1.1") Then
@@ -371,7 +371,7 @@ ContinueByProcessingDataFromPost:
                     tcpsend_data(state, p.BuildPage)
                     Exit Sub
                 End If
-                sGen = gHSPI.GenPage(wpg.wpdObj.plugInName, gLastPage)
+                sGen = gHSPI.GenPage(wpg.wpdObj.plugInName, gLastPage, wpg.obj_ref)
                 If sGen Is Nothing Then sGen = ""
                 If sGen.ToUpper.Contains("HTTP/1.0") Or sGen.ToUpper.Contains("HTTP/1.1") Then
                     If (gDebug And 512) = 512 Then fDEBUG_SERVER("tcp_post->Empty PagePut Return, Returning plug-in GenPage data RAW: " & tLink_pg)
@@ -401,6 +401,23 @@ ContinueByProcessingDataFromPost:
                 Case "repl"
                     Dim tReplStr As String = HandleReplaceDevicePost(state)
                     tcpsend_data(state, Replace_Device(state, tReplStr))
+                Case "hspw"
+                    confPage.AddBody(PhoneWebPostHandle(confPage, state))
+                    tcpsend_data(state, confPage.BuildPage)
+                Case "stif"
+                    ' the status page's control form (GetStatusPage_Control): on, off or dim the
+                    ' device through the executive, then the device's row for the page's frame
+                    Dim dv As Classes.DeviceClass = Nothing, cmd As Short = 0, level As Integer = 0
+                    For i As Integer = 0 To state.lPairs - 1
+                        Select Case state.tPair(i).Name
+                            Case "control_device" : dv = GetDeviceByRef(CInt(Val(state.tPair(i).Value)))
+                            Case "action_on" : cmd = 2
+                            Case "action_off" : cmd = 3
+                            Case "selectdim" : cmd = 4 : level = CInt(Val(state.tPair(i).Value))
+                        End Select
+                    Next
+                    If dv IsNot Nothing AndAlso cmd <> 0 Then ExecCommand.Exec(dv, dv.hc, dv.dc, cmd, level, 0, 0, False, True, 0)
+                    tcpsend_data(state, GetStatusPage(state, True))
                 Case Else
                     page_handled = False
             End Select

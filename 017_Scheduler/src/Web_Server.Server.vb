@@ -484,13 +484,13 @@ Partial Friend Class Web_Server
 
     ''' <summary>
     ''' Adds a plug-in page to the links the server answers (a page with the same link of the same
-    ''' plug-in is replaced).
+    ''' plug-in is replaced); obj is the object whose page it is, when a plug-in registered one.
     ''' </summary>
-    Public Sub RegisterLinkEx(ByVal wpd As WebPageDesc)
+    Public Sub RegisterLinkEx(ByVal wpd As WebPageDesc, Optional ByVal obj As Object = Nothing)
         If wpd Is Nothing Then Exit Sub
         Dim rl As New RegLinks
         rl.wpdObj = wpd
-        rl.obj_ref = wpd
+        rl.obj_ref = If(obj, wpd)
         rl.plugin_name = If(wpd.plugInName, "")
         SyncLock gRegLinks
             For i As Integer = gRegLinks.Count - 1 To 0 Step -1
@@ -756,6 +756,9 @@ Partial Friend Class Web_Server
                 Return ""
             Case "conf"
                 Return ModConfigSettings(state, lnk)
+            Case "hspw"
+                confPage.reset()
+                Return BuildPhoneWebPage(confPage, state)
         End Select
         Return Nothing
     End Function

@@ -179,6 +179,8 @@ Partial Public Class Web_UI_BootstrapDefault
                         gLocationSelection = "(Manually enter Latitude and Longitude)"
                         SettingsManager.setVar("Settings", "gLocationSelection", gLocationSelection, True, "")
                     End If
+                    ' in memory the longitude keeps its sign inverted, as the start reads it (Settings.vb)
+                    If parts("gLongitude") IsNot Nothing AndAlso gLongitude <> "" Then gLongitude = If(gLongitude.StartsWith("-"), gLongitude.Substring(1), "-" & gLongitude)
                     Me.pageCommands.Add("REFRESH", "TRUE")
                 Case "remove_log_color"
                     Dim sKeyword As String = parts.Item("key")

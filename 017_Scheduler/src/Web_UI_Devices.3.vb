@@ -80,8 +80,8 @@ Partial Module Web_UI_Devices
                 sb.Append(FormButton("action_fanauto", "Fan Auto", "Set the fan mode to Auto", "", "formstatusbuttonfixed", True, -1) & vbCrLf)
             ElseIf (dv.misc And Enums.DeviceMisc.Status_Only) = 0 Then
                 ' Status-only devices fall through with no controls, and devices with named values
-                ' use the dropdown below.
-                If dv.values = "" Then
+                ' use the dropdown below when it is shown (SortByValue).
+                If dv.values = "" OrElse (dv.misc And Enums.DeviceMisc.SortByValue) = 0 Then
                     sb.Append(AddHidden("control_device", dv.ref.ToString) & vbCrLf)
                     sb.Append(FormButton("action_on", "On", "Turn on " & dv.Name, "", "formstatusbuttonfixed", True, -1) & vbCrLf)
                     sb.Append(FormButton("action_off", "Off", "Turn off " & dv.Name, "", "formstatusbuttonfixed", True, -1) & vbCrLf)

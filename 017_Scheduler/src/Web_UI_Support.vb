@@ -65,6 +65,8 @@ Friend Module SettingsManager
         End If
         If save Then
             If String.IsNullOrEmpty(section) Then section = "Settings"
+            ' the mail passwords are kept encrypted in the settings file, as the start reads them
+            If {"gsmtppassword", "gpoppassword"}.Contains(name.Trim.ToLower) AndAlso CStr(v) <> "" Then v = EncodeHex(CryptoAPI.EncryptData(CStr(v), CRYPTO_PW, "", ""))
             SaveConfigSetting("BravoBex", section, name, v, False, If(inifile, ""))
         End If
         Return f IsNot Nothing

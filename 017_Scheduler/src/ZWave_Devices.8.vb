@@ -1292,6 +1292,7 @@ Partial Module ZWave_Devices
                         DV2.misc = DV2.misc And Not 16
                         DV2.misc = DV2.misc Or 256
                         DV2.values = ""
+                        Device_Code.Default_VSVG_Pairs(DV2)
                         DV2.status_support = True
                     Else
                         If Standalone = True Then
@@ -1302,6 +1303,7 @@ Partial Module ZWave_Devices
                             dv.misc = dv.misc And Not 16
                             dv.misc = dv.misc Or 256
                             dv.values = ""
+                            Device_Code.Default_VSVG_Pairs(dv)
                             dv.status_support = True
                         End If
                     End If
@@ -1334,6 +1336,7 @@ Partial Module ZWave_Devices
                         DV2.misc = DV2.misc And Not 16
                         DV2.Name = dName
                         DV2.can_dim = True
+                        Device_Code.Default_VSVG_Pairs(DV2, True)
                         DV2.status_support = True
                     Else
                         If Standalone = True Then
@@ -1342,6 +1345,7 @@ Partial Module ZWave_Devices
                                 dv.Name = dName
                             End If
                             dv.can_dim = True
+                            Device_Code.Default_VSVG_Pairs(dv, True)
                             dv.status_support = True
                         End If
                     End If

@@ -661,8 +661,8 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                 Case Types.SWITCH_TOGGLE_BINARY  '0x28-0x20
                 Case Types.SWITCH_TOGGLE_MULTILEVEL  '0x29-0x20
                 Case Types.THERMOSTAT_FAN_MODE, Types.THERMOSTAT_FAN_STATE, Types.THERMOSTAT_HEATING,
-                     Types.THERMOSTAT_MODE, Types.THERMOSTAT_OPERATING_STATE, Types.THERMOSTAT_SETBACK
-                Case Types.THERMOSTAT_SETPOINT  '0x43-0x20
+                     Types.THERMOSTAT_OPERATING_STATE, Types.THERMOSTAT_SETBACK
+                Case Types.THERMOSTAT_SETPOINT, Types.THERMOSTAT_MODE  '0x43-0x20, 0x40 (its REPORT is 3 too)
                     If frame(7) = Zensys.ZWave.CommandClasses.ThermostatSetpointCommands.THERMOSTAT_SETPOINT_REPORT Then
                         Try
                             ' The setpoint is not reduced to a level. The receiver reads it from
@@ -672,7 +672,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                             If (gDebug And 64) = 64 Then
                                 fDEBUG_ZW("NodeChangeEvent being called from CLASS_THERMOSTAT_SETPOINT:THERMOSTAT_SETPOINT_REPORT of ApplicationCommandHandler")
                             End If
-                            gZwave.NodeChangeEvent(NodeNo, ReportLevel, 3, Zensys.ZWave.CommandClasses.Types.THERMOSTAT_SETPOINT, NodeID, databuf)
+                            gZwave.NodeChangeEvent(NodeNo, ReportLevel, 3, CommandClass, NodeID, databuf)
                         Catch ex As Exception
                             WriteMon("Error", "In ApplicationCommandHandler Sensor Binary: " & ex.Message)
                         End Try

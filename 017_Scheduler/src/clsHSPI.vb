@@ -1419,11 +1419,12 @@ Public Class clsHSPI
         End SyncLock
     End Function
 
-    ''' <summary>A page of a plug-in (its GenPage).</summary>
-    Public Function GenPage(ByVal name As String, ByVal lnk As String) As String
+    ''' <summary>A page of a plug-in (its GenPage, or that of the object that registered the link).</summary>
+    Public Function GenPage(ByVal name As String, ByVal lnk As String, Optional ByVal page As Object = Nothing) As String
         Dim h As AbstractPluginHolder = FindHolder(name, "")
         Dim ph As PluginHolder = TryCast(h, PluginHolder)
         If ph Is Nothing OrElse ph.obj_ref Is Nothing Then Return ""
+        If page IsNot Nothing AndAlso Not TypeOf page Is WebPageDesc Then ph = New PluginHolder With {.obj_ref = page}
         Dim pp As proxyPage = ProxyPageOf(ph)
         If pp IsNot Nothing Then
             Dim st As New StateObject
@@ -1437,11 +1438,12 @@ Public Class clsHSPI
         Return Str(CallOld(ph, "GenPage", If(lnk, "")))
     End Function
 
-    ''' <summary>Hands posted page data to a plug-in (its PagePut).</summary>
-    Public Function PagePut(ByVal name As String, ByVal data As String) As String
+    ''' <summary>Hands posted page data to a plug-in (its PagePut, or that of the object that registered the link).</summary>
+    Public Function PagePut(ByVal name As String, ByVal data As String, Optional ByVal page As Object = Nothing) As String
         Dim h As AbstractPluginHolder = FindHolder(name, "")
         Dim ph As PluginHolder = TryCast(h, PluginHolder)
         If ph Is Nothing OrElse ph.obj_ref Is Nothing Then Return ""
+        If page IsNot Nothing AndAlso Not TypeOf page Is WebPageDesc Then ph = New PluginHolder With {.obj_ref = page}
         Dim pp As proxyPage = ProxyPageOf(ph)
         If pp IsNot Nothing Then Return pp.postBackProc(New StateObject, If(data, ""))
         If TypeOf ph.obj_ref Is IPlugInAPI Then Return CType(ph.obj_ref, IPlugInAPI).PagePut(data)

@@ -7,8 +7,9 @@ Imports HomeSeerAPI
 ''' work. A control posts back to "/" &amp; page (the page's postBackProc) when it is used:
 ''' "id=&lt;id&gt;&amp;&lt;name&gt;=&lt;value&gt;" (a button sends the value "Submit", a check box
 ''' "checked" or "unchecked"). A control made with submitForm True also sends every field of
-''' the form it sits in. The answer (see clsPageBuilder.RenderUpdates) is applied by the script
-''' of HelperScript, which each control carries (it defines itself once per page).
+''' the form it sits in, in the form's order (the control's own field in its place). The answer
+''' (see clsPageBuilder.RenderUpdates) is applied by the script of HelperScript, which each
+''' control carries (it defines itself once per page).
 ''' The client side uses jQuery and, where present, jQuery UI and its plug-ins (dialog, tabs,
 ''' slider, progressbar, multiselect, blockUI); without them the controls fall back to plain html.
 ''' </summary>
@@ -29,7 +30,7 @@ Public Class clsJQuery
 
     ''' <summary>
     ''' Client code that posts id and name=value (valueExpr is a client expression) to the page;
-    ''' with submitForm the fields of the enclosing form of "this" are sent too.
+    ''' with submitForm the fields of the enclosing form of "this" are sent too, in the form's order.
     ''' </summary>
     Friend Shared Function PostJs(ByVal page As String, ByVal id As String, ByVal name As String, ByVal valueExpr As String, ByVal submitForm As Boolean,
                                   Optional ByVal fromExpr As String = "this") As String
@@ -45,10 +46,11 @@ Public Class clsJQuery
         "handlers:[],timer:null,interval:0,data:''," &
         "el:function(id){return $(document.getElementById(id));}," &
         "ser:function(f,skip){var a=[];skip=skip||{};f.find(':input[name]').each(function(){var e=this,n=e.name,t=(e.type||'').toLowerCase();" &
-        "if(!n||skip[n]||e.disabled||t=='button'||t=='submit'||t=='reset'||t=='file'||t=='image'){return;}" &
+        "if(!n||e.disabled||t=='button'||t=='submit'||t=='reset'||t=='file'||t=='image'){return;}if(skip[n]){if(skip[n]!==1){a.push(skip[n]);skip[n]=1;}return;}" &
         "if(t=='checkbox'){a.push(encodeURIComponent(n)+'='+(e.checked?'checked':'unchecked'));return;}if(t=='radio'){if(e.checked){a.push(encodeURIComponent(n)+'='+encodeURIComponent(e.value));}return;}" &
         "var v=$(e).val();if($.isArray(v)){for(var i=0;i<v.length;i++){a.push(encodeURIComponent(n)+'='+encodeURIComponent(v[i]));}}else{a.push(encodeURIComponent(n)+'='+encodeURIComponent(v==null?'':v));}});return a.join('&');}," &
-        "post:function(page,data,from){var d=data||'';if(from){var f=$(from).closest('form');if(f.length){var k={};$.each(String(d).split('&'),function(i,p){if(p){k[decodeURIComponent(p.split('=')[0])]=1;}});var s=hsPB.ser(f,k);if(s){d=d?d+'&'+s:s;}}}" &
+        "post:function(page,data,from){var d=data||'';if(from){var f=$(from).closest('form');if(f.length){var k={},o=[],r=[];$.each(String(d).split('&'),function(i,p){if(p){var n=decodeURIComponent(p.split('=')[0]);k[n]=p;o.push(n);}});" &
+        "var s=hsPB.ser(f,k);$.each(o,function(i,n){if(k[n]!==1){r.push(k[n]);}});if(s){r.push(s);}d=r.join('&');}}" &
         "var u=String(page||'');if(u.charAt(0)!='/'&&u.indexOf('://')<0){u='/'+u;}" &
         "return $.ajax({type:'POST',url:u,data:d,cache:false,dataType:'text',success:function(r){hsPB.process(r);}});}," &
         "process:function(r){if(!r){return;}var a=null;try{a=JSON.parse(r);}catch(e){return;}if(!$.isArray(a)){return;}" &

@@ -115,7 +115,7 @@ Friend Class clsPOPMail
 
     ''' <summary>
     ''' The received message as the event engine takes it. The body is the plain-text part, or the
-    ''' HTML part when the message has no text part.
+    ''' HTML part when the message has no text part, its lines ended by CR LF as the e-mail command splits them.
     ''' </summary>
     Private Function MakeEntry(ByVal msg As MimeMessage) As eMailEntry
         Dim m1 As New eMailEntry
@@ -136,6 +136,7 @@ Friend Class clsPOPMail
         ElseIf msg.HtmlBody IsNot Nothing Then
             m1.Body = msg.HtmlBody
         End If
+        m1.Body = m1.Body.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
         If msg.Date = DateTimeOffset.MinValue Then
             m1.Received = Now
         Else

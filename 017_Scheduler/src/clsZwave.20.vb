@@ -38,10 +38,10 @@ Partial Public Class clsZwave
             Case Zensys.ZWave.CommandClasses.Types.BASIC, Zensys.ZWave.CommandClasses.Types.SWITCH_BINARY
 
             Case Zensys.ZWave.CommandClasses.Types.SENSOR_MULTILEVEL, Zensys.ZWave.CommandClasses.Types.THERMOSTAT_MODE, Zensys.ZWave.CommandClasses.Types.THERMOSTAT_SETPOINT, Zensys.ZWave.CommandClasses.Types.THERMOSTAT_SETBACK
-                ' For these two thermostat types, the thermostat object for the node gets the raw
-                ' frame before any child device is updated. The header devices are refreshed
-                ' afterwards from its state.
-                If gZwave.IsDanfossRETBZ(SLD.dv) = True Or IsHorstmann_HRT4ZW_Transmitter(SLD.dv) = True Then
+                ' The thermostat object for the node gets the raw frame of a mode, setpoint or
+                ' setback report (of these two thermostat types also of a sensor report) before any
+                ' child device is updated. The header devices are refreshed afterwards from its state.
+                If gZwave.IsDanfossRETBZ(SLD.dv) = True Or IsHorstmann_HRT4ZW_Transmitter(SLD.dv) = True Or SLD.ccType <> Zensys.ZWave.CommandClasses.Types.SENSOR_MULTILEVEL Then
                     Dim ZWParentID As Integer = SLD.dv.zwave_nodeid
                     ' A node ID of 0 marks a child device, so the parent supplies the node used to
                     ' match the thermostat.
@@ -93,7 +93,7 @@ Partial Public Class clsZwave
                                 End If
                             Next
                         End If
-                        ' For these devices, only SENSOR_MULTILEVEL continues to normal
+                        ' Only SENSOR_MULTILEVEL continues to normal
                         ' processing. The other thermostat classes end here once the plugin has
                         ' them. This Exit Sub sits inside a Try, which has no effect on it.
                         If SLD.ccType <> Zensys.ZWave.CommandClasses.Types.SENSOR_MULTILEVEL Then
@@ -1706,14 +1706,14 @@ ParseSensor:
                             LevelChanged = True
 
                         ElseIf SLD.level > 0 And SLD.level < SWITCHED_ON_FULL Then
-                            ' A dim level clears the string and values list. LevelChanged is set
-                            ' only when the status or level really changed, so repeated identical
-                            ' dim reports are committed only if the caller asks.
+                            ' A dim level clears the string (the pairs, the device's controls,
+                            ' stay). LevelChanged is set only when the status or level really
+                            ' changed, so repeated identical dim reports are committed only if the
+                            ' caller asks.
                             If Status <> 4 OrElse Val <> SLD.level Then
                                 If OKToLog(DeviceToSet) Then WriteMon("Device Update", "Device: " & DeviceName(DeviceToSet) & " Status set to DIM " & SLD.level.ToString & "%", "")
                             End If
                             SetDevString(DeviceToSet.hc, DeviceToSet.dc, "", False)
-                            DeviceToSet.values = ""
                             UpdateValueStatusArray(DeviceToSet.hc, DeviceToSet.dc, 4, SLD.level, 0, GetStatusNow, False)
                             UpdateValueStatusArray(DeviceToSet.hc, DeviceToSet.dc, 19, SLD.level, 0, GetStatusNow, False)
                             If Status <> 4 OrElse Val <> SLD.level Then

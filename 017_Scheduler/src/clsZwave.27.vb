@@ -136,17 +136,13 @@ Partial Public Class clsZwave
                 ' Now go set appropriately
                 Select Case Command_Class
 
-                    ' Setpoint reports only update those two thermostat models; all others are
-                    ' ignored.
-                    Case CommandClasses.Types.THERMOSTAT_SETPOINT
+                    ' Setpoint and mode reports go to the node's thermostat object (Set_New_Level_Real).
+                    Case CommandClasses.Types.THERMOSTAT_SETPOINT, CommandClasses.Types.THERMOSTAT_MODE
                         'Thermostat Setpoint Class
-                        If gZwave.IsDanfossRETBZ(d) Or IsHorstmann_HRT4ZW_Transmitter(d) Then
-
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
-                                fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: THERMOSTAT SETPOINT for DANFOSS RET BZ")
-                            End If
-                            Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
+                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: " & Command_Class.ToString)
                         End If
+                        Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
 
 
                     Case CommandClasses.Types.ALARM

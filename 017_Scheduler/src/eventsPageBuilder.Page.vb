@@ -91,6 +91,7 @@ Partial Friend Class eventsPageBuilder
         Dim changed As New Dictionary(Of Integer, EventClass)
         Dim refreshAllNeeded As Boolean = False
         Dim trigPosted As New Dictionary(Of String, Boolean)
+        Dim newTrigs As New List(Of EvTrig_BASE)
 
         ' the note dialog answer
         If parts("action") = "editnote" AndAlso parts("ref") IsNot Nothing Then
@@ -197,9 +198,18 @@ Partial Friend Class eventsPageBuilder
                                     ev.Triggers.RemoveAt(Math.Max(ci.TriggerORActionID, 0), grp)
                                 End If
                                 ev.Triggers.Add(nt, Math.Max(ci.TriggerORActionID, 0))
+                                newTrigs.Add(nt)
                                 changed(ev.evRef) = ev
                             End If
                         End If
+                    End If
+                Case "SubTrig"
+                    ' the kind of the trigger (1 to SubTriggerCount; below 1 none); the kind posted
+                    ' with a change of the trigger's type belongs to the trigger it replaced
+                    Dim t As EvTrig_BASE = ev.Triggers.GetOne(Math.Max(ci.TriggerORActionID, 0), CShort(Math.Max(ci.EventTriggerGroupID, 0)))
+                    If t IsNot Nothing AndAlso Not newTrigs.Contains(t) Then
+                        t.TriggerSubType = If(CInt(Val(value)) < 1, -1, CInt(Val(value)))
+                        changed(ev.evRef) = ev
                     End If
                 Case "EditTrig", "SaveTrig"
                     Dim t As EvTrig_BASE = ev.Triggers.GetOne(Math.Max(ci.TriggerORActionID, 0), CShort(Math.Max(ci.EventTriggerGroupID, 0)))
@@ -217,7 +227,7 @@ Partial Friend Class eventsPageBuilder
                     If isSubmit Then
                         Dim a As New EvACT_DEVICE
                         a.Misc_Set(evActMISC.NEW_ACTION)
-                        a.Action_Order = Math.Max(ci.TriggerORActionID, 0) + 1
+                        a.Action_Order = Math.Min(Math.Max(ci.TriggerORActionID, 0) + 1, ev.Actions.Count)
                         ev.Actions.Add(a)
                         changed(ev.evRef) = ev
                     End If
@@ -309,14 +319,14 @@ Partial Friend Class eventsPageBuilder
                         Dim t As EvTrig_BASE = ev.Triggers.GetOne(ci.TriggerORActionID, CShort(Math.Max(ci.EventTriggerGroupID, 0)))
                         If t IsNot Nothing Then
                             Dim msg As String = t.ProcessPostUI(Data, ci.TriggerORActionID)
-                            If Not String.IsNullOrEmpty(msg) Then t.UIMessage = msg
+                            t.UIMessage = msg
                             changed(ev.evRef) = ev
                         End If
                     ElseIf ci.TrigActGroup = enumTAG.Action AndAlso ci.TriggerORActionID >= 0 Then
                         Dim a As EvAct_BASE = ev.Actions.GetOne(ci.TriggerORActionID)
                         If a IsNot Nothing Then
                             Dim msg As String = a.ProcessPostUI(Data, ci.TriggerORActionID)
-                            If Not String.IsNullOrEmpty(msg) Then a.UIMessage = msg
+                            a.UIMessage = msg
                             changed(ev.evRef) = ev
                         End If
                     End If

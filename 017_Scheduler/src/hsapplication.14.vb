@@ -641,7 +641,7 @@ Partial Public Class hsapplication
         SyncLock plugin_coll
             If Not plugin_coll.ContainsKey(plugin_name) Then plugin_coll.Add(plugin_name, obj)
         End SyncLock
-        RegisterLinkEx(wpd)
+        gWebServer.RegisterLinkEx(wpd, obj)
     End Sub
 
     ''' <summary>
@@ -653,7 +653,7 @@ Partial Public Class hsapplication
         SyncLock plugin_coll
             If Not plugin_coll.ContainsKey(plugin_name) Then plugin_coll.Add(plugin_name, obj)
         End SyncLock
-        RegisterLinkEx(wpd)
+        gWebServer.RegisterLinkEx(wpd, obj)
     End Sub
 
     ''' <summary>

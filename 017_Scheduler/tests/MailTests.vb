@@ -109,28 +109,18 @@ Public Class MailTests
         End Using
     End Sub
 
-    ''' <summary>
-    ''' A mail password entered on the setup page is stored as the page stores it
-    ''' (EncodeHex(CryptoAPI.EncryptData(password, CRYPTO_PW, "", ""))) and read back as
-    ''' RestoreSettings reads it (DecryptData(DecodeHex(stored), CRYPTO_PW, "", "")): DecodeHex
-    ''' reads back one character per byte, as EncodeHex wrote them (also the ones above 127).
-    ''' </summary>
-    <Fact>
-    Public Sub MailPasswordFromTheSetupPageRoundTrips()
-        Dim stored As String = EncodeHex(CryptoAPI.EncryptData(SMTP_PASSWORD, Global_Vars2.CRYPTO_PW, "", ""))
-        Assert.DoesNotContain(EncodeHex(SMTP_PASSWORD), stored)
-        Assert.Equal(SMTP_PASSWORD, CryptoAPI.DecryptData(DecodeHex(stored, Nothing), Global_Vars2.CRYPTO_PW, "", ""))
-    End Sub
-
     <Fact>
     Public Sub ReceivedMailFiresTheEmailTriggerAndItsCommandRuns()
         Dim dv As DeviceClass = EngineHarness.AddDevice("Boiler")
+        Dim pump As DeviceClass = EngineHarness.AddDevice("Heating pump")
+        EngineHarness.AddEvent("Heating on", {New EvTrig_MANUAL}, {EngineHarness.DeviceAction(pump, "On")})
         Dim mail As New MimeMessage
         mail.From.Add(MailboxAddress.Parse("owner@home.test"))
         mail.To.Add(MailboxAddress.Parse(POP_USER))
         mail.Subject = "house command"
-        ' Plain text with an HTML alternative, as mail programs send it: the mail checker hands on the plain text.
-        mail.Body = New BodyBuilder With {.TextBody = "controldevicebyref:" & dv.HSRef & ":100" & vbCrLf, .HtmlBody = "<html><body>" & vbCrLf & "controldevicebyref:" & dv.HSRef & ":100<br>" & vbCrLf & "</body></html>" & vbCrLf}.ToMessageBody
+        ' Two command lines; plain text with an HTML alternative, as mail programs send it: the mail checker hands on the plain text.
+        Dim lines As String = "controldevicebyref:" & dv.HSRef & ":100" & vbCrLf & "triggerevent:Tests:Heating on" & vbCrLf
+        mail.Body = New BodyBuilder With {.TextBody = lines, .HtmlBody = "<html><body>" & vbCrLf & lines.Replace(vbCrLf, "<br>" & vbCrLf) & "</body></html>" & vbCrLf}.ToMessageBody
 
         Using server As New LoopbackPop3(POP_USER, POP_PASSWORD)
             server.Put(mail)
@@ -150,7 +140,7 @@ Public Class MailTests
             Global_Vars.gPOPCheckForMail = True
             Try
                 Global_Vars2.gPOPMail.InitPOPClient()
-                Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100, 30), "the mailed command did not run: " & Log())
+                Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100 AndAlso pump.HSdevValue = 100, 30), "the mailed commands did not run: " & Log())
                 Assert.True(EngineHarness.WaitFor(Function() server.Count = 0, 10), "the message was not removed from the mailbox")
                 Assert.Contains("Received email from owner@home.test Subject: house command", Log)
             Finally

@@ -44,6 +44,8 @@ Public Class PhoneFixture
         Global_Vars2.gStartingUp = False
         If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
 
+        ' the Config folder, as the program makes it at start (SC_main.StartUp_OpenSettings) before any setting is written
+        Directory.CreateDirectory(Path.Combine(ProgramFolder, "Config"))
         SaveSettingWithFile("HSPhone", "Line1", "Test Line", PhoneApp.PHONE_INI)
         SaveSettingWithFile("HSPhone", "gMinRecordTime", "1", PhoneApp.PHONE_INI)
         SaveSettingWithFile("Test Line", "gModemName", "hspci", PhoneApp.PHONE_INI)

@@ -150,6 +150,29 @@ Public Class SpeechTests
         End Using
     End Sub
 
+    ''' <summary>The JSON interface's voice request (/json?request=voicecommand) for two events and an unknown phrase.</summary>
+    <Fact>
+    Public Sub JsonVoiceCommandRunsOnlyItsEventAndReturnsTheAnswer()
+        Dim door As DeviceClass = EngineHarness.AddDevice("Garage door")
+        Dim gate As DeviceClass = EngineHarness.AddDevice("Garden gate")
+        Dim evDoor = EngineHarness.AddEvent("Open the door", {New EvTrig_MANUAL}, {EngineHarness.DeviceAction(door, "On")})
+        Dim evGate = EngineHarness.AddEvent("Open the gate", {New EvTrig_MANUAL}, {EngineHarness.DeviceAction(gate, "On")})
+        Assert.True(Global_Vars.hsiface.EventSetVRTrigger(evDoor.evRef, "open the garage door", Enums.enumVCMDType.Equals))
+        Assert.True(Global_Vars.hsiface.EventSetVRTrigger(evGate.evRef, "open the garden gate", Enums.enumVCMDType.Equals))
+        Global_Vars.gEventVREx = "OK, running the event {event}" ' the setting's default (RestoreSettings)
+
+        Dim mark As Integer = If(Global_Vars2.gLogTempData, "").Length
+        Assert.Contains("running the event Open the door", WebUIJSONPage.RunVoiceCommand("open the garage door", USER))
+        Assert.True(EngineHarness.WaitFor(Function() door.HSdevValue = 100, 20), "the phrase did not run its event")
+        Assert.Contains("running the event Open the gate", WebUIJSONPage.RunVoiceCommand("open the garden gate", USER))
+        Assert.True(EngineHarness.WaitFor(Function() gate.HSdevValue = 100, 20), "the phrase did not run its event")
+        WebUIJSONPage.RunVoiceCommand("what is the weather", USER)
+        Thread.Sleep(2000)
+        ' each event ran once: the first phrase ran only its own, the unknown one none
+        Dim ran = RegularExpressions.Regex.Matches(Global_Vars2.gLogTempData.Substring(mark), "Event Trigger ""Tests Open the (door|gate)""")
+        Assert.Equal({"door", "gate"}, ran.Cast(Of RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray)
+    End Sub
+
 End Class
 
 ''' <summary>

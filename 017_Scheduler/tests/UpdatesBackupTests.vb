@@ -25,10 +25,14 @@ Public Class UpdatesBackupTests
         Global_Vars2.gExePath = ProgramFolder
         If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
         If Global_Vars2.gHSPI Is Nothing Then Global_Vars2.gHSPI = New clsHSPI
-        For Each d As String In New String() {"Config", "Data", "scripts", "html", Path.Combine("html", "backups")}
+        For Each d As String In New String() {"Config", "Data", "scripts"}
             Directory.CreateDirectory(Path.Combine(ProgramFolder, d))
         Next
-        If Not File.Exists(Path.Combine(ProgramFolder, "html", "index.html")) Then File.WriteAllText(Path.Combine(ProgramFolder, "html", "index.html"), "<html></html>")
+        ' the html folder as shipped, copied by cp: under MONO_IOMAP=all the test's own file calls would
+        ' merge its folders whose names differ only in case (images/BravoBex, images/bravobex)
+        If Not File.Exists(Path.Combine(ProgramFolder, "html", "devices.html")) Then Process.Start("cp", "-r """ & Path.Combine(PhoneFixture.RepoRoot, "017_Scheduler", "html") & """ """ & ProgramFolder & """").WaitForExit()
+        ' a new program folder: no backup folder (none is shipped; the start-up makes it)
+        If Directory.Exists(Path.Combine(ProgramFolder, "html", "backups")) Then Directory.Delete(Path.Combine(ProgramFolder, "html", "backups"), True)
         ' the settings file, opened as the start-up opens it, and the backup settings as the settings
         ' page leaves them (default folder, keep one backup)
         OpenSettings()
@@ -170,9 +174,13 @@ Public Class UpdatesBackupTests
                 Dim listed As List(Of UpdaterV2.clsUpdaterItem) = Global_UtilsHS4.functions.updater_get_packages(False, False)
                 Assert.Contains(listed, Function(p) p.ID = "housestatus" AndAlso p.PackageName = "House status script")
 
-                ' the page's install button
+                ' the page's install button: the script is in scripts\, the package's record beside the exe, the log tells it
+                Global_Vars.gLogEnabled = True
+                Dim mark As Integer = ScriptFixture.LogMark()
                 Assert.Equal("", UpdaterV2.DownloadAndInstall("housestatus", "1.0.0.0"))
                 Assert.Equal(File.ReadAllText(Path.Combine(ScriptsSource, "HouseStatus.vb")), File.ReadAllText(installed))
+                Assert.Contains("""ID"":""housestatus""", File.ReadAllText(Path.Combine(ProgramFolder, "HouseStatus.vb.json")))
+                Assert.Contains("Plugin House status script installed successfully.", ScriptFixture.LogSince(mark))
                 Assert.Contains(server.Requests, Function(r) r.StartsWith("GET /updates4/updaterv2.json"))
                 Assert.Contains("GET /packages/housestatus.zip", server.Requests)
             Finally

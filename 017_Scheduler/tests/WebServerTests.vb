@@ -10,7 +10,7 @@ Imports Scheduler
 ''' (its own globals and its own Config\settings.ini), with its web server on 127.0.0.1 and a free
 ''' port and a program folder of its own (the html pages beside it, the default user).
 ''' </summary>
-Public Class CoreHost
+Partial Public Class CoreHost
     Inherits MarshalByRefObject
 
     Private sc As SC_main

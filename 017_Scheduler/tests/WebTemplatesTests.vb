@@ -48,7 +48,7 @@ Public Class WebTemplatesTests
         End Try
     End Sub
 
-    Private Shared Function HtmlTree() As String
+    Friend Shared Function HtmlTree() As String
         Dim d As String = AppDomain.CurrentDomain.BaseDirectory
         Do While d IsNot Nothing
             If File.Exists(Path.Combine(d, "html", "devices.html")) Then Return Path.Combine(d, "html")
@@ -57,7 +57,7 @@ Public Class WebTemplatesTests
         Throw New DirectoryNotFoundException("html tree")
     End Function
 
-    Private Shared Sub CopyTree(ByVal src As String, ByVal dst As String)
+    Friend Shared Sub CopyTree(ByVal src As String, ByVal dst As String)
         Directory.CreateDirectory(dst)
         For Each f As String In Directory.GetFiles(src)
             File.Copy(f, Path.Combine(dst, Path.GetFileName(f)))

@@ -25,6 +25,10 @@ var hsPage = {
       }
     });
   },
+  // a form's fields; an unchecked checkbox posts False (a checked one posts on)
+  form: function (f) {
+    return $(f).serialize() + $(f).find('input:checkbox:not(:checked)').map(function () { return '&' + encodeURIComponent(this.name) + '=False'; }).get().join('');
+  },
   // a control of a device: the page answers and the list is shown again
   control: function (ref, value) {
     hsPage.post({ action: 'control', ref: ref, value: value }, '/devices.html', function () { setTimeout(function () { location.reload(); }, 300); });

@@ -27,13 +27,17 @@ Namespace Classes
         ''' Stays -1 until TriggerSubType is set. The IsDefined checks in TriggerConfigured and
         ''' BuildUI reject it unless hspLine.event_values defines -1.
         ''' </summary>
+        <Newtonsoft.Json.JsonProperty>
         Friend phone_event As hspLine.event_values = -1
+        <Newtonsoft.Json.JsonProperty>
         Friend dtmf As String = ""
+        <Newtonsoft.Json.JsonProperty>
         Friend dialed_number As String = ""
         ''' <summary>
         ''' -1 and -2 are the placeholder values from the line drop list, and -9 is "Any Line".
         ''' TriggerConfigured accepts only -9 or values of 1 and up.
         ''' </summary>
+        <Newtonsoft.Json.JsonProperty>
         Private phone_line As Int32
 
 #End Region

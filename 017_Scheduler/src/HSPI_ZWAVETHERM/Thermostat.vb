@@ -976,9 +976,12 @@ Namespace HSPI_ZWAVETHERM
             ' If the Select block above threw, TQI.Command is Nothing and this line throws, so the
             ' function returns its default, False.
             TQI.Count = TQI.Command.Length
-            ' Only gets wait for a reply frame; sets are sent without waiting.
+            ' Only gets wait for a reply frame; sets are sent without waiting. A set sent shows on
+            ' the devices at once (the setters cached its value), not at the next poll.
             TQI.wait = GetIsTrueSetIsFalse
-            Return TransmitCMD(TQI, NoQueue)
+            If Not TransmitCMD(TQI, NoQueue) Then Return False
+            If Not GetIsTrueSetIsFalse Then UpdateDevices()
+            Return True
 
         Catch tabEx As System.Threading.ThreadAbortException
         Catch ex As Exception

@@ -1,0 +1,102 @@
+Imports Xunit
+Imports Scheduler
+Imports Scheduler.Classes
+
+''' <summary>
+''' The event editor (/Events, eventsPageBuilder) as the page's own script posts to it: the kind of
+''' a trigger, the first action of an event, a device action's command, the message of a wrong
+''' value, and a phone trigger kept by the store.
+''' </summary>
+Public Class EventsPageTests
+
+    Private Shared ReadOnly RunId As String = Guid.NewGuid.ToString("N").Substring(0, 8)
+
+    Public Sub New()
+        EngineHarness.StartEngine()
+    End Sub
+
+    ''' <summary>A post of the page's script to the events page; the page's answer.</summary>
+    Private Shared Function Post(ByVal data As String) As String
+        Return New eventsPageBuilder("Events").postBackProc(New StateObject With {.UserName = "default"}, data)
+    End Function
+
+    ''' <summary>An event as the page makes one: a new time trigger, not yet set.</summary>
+    Private Shared Function NewEvent(ByVal name As String, ByVal actions() As EvAct_BASE) As EventClass
+        Dim t As New EvTrig_TIME
+        t.Misc_Set(evTrigMISC.NEW_TRIGGER)
+        Return EngineHarness.AddEvent(name, {t}, actions)
+    End Function
+
+    <Fact>
+    Public Sub ATimeTriggerChosenOnThePageFires()
+        Dim dv = EngineHarness.AddDevice("Hall lamp")
+        Dim r As String = NewEvent("Hall lamp at time", {EngineHarness.DeviceAction(dv, "On")}).evRef.ToString & "_G0_T0"
+        Post("id=ID_SubTrig_" & r & "&Trig_" & r & "=1&SubTrig_" & r & "=1")
+        Post("id=evTime_" & r & "&Trig_" & r & "=1&SubTrig_" & r & "=1&evTime_" & r & "=" & Uri.EscapeDataString(Now.AddSeconds(3).ToLongTimeString))
+        Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100, 10), "the time trigger set on the page did not fire")
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstActionAddedToAnEventIsKept()
+        Dim ev = NewEvent("No action yet", {})
+        Post("id=AddAction_" & ev.evRef.ToString & "_A0&AddAction_" & ev.evRef.ToString & "_A0=Submit")
+        Assert.Single(ev.Actions.GetAll)
+        Assert.IsType(Of EvACT_DEVICE)(ev.Actions.GetOne(0))
+    End Sub
+
+    <Fact>
+    Public Sub TheScriptPostsADeviceActionsCommandSoThatItIsKept()
+        Dim dv = EngineHarness.AddDevice("Porch fan")
+        Dim ev = EngineHarness.AddEvent("Porch fan on", {New EvTrig_MANUAL}, {EngineHarness.DeviceAction(dv, "")})
+        Dim a As String = ev.evRef.ToString & "_A0"
+        Dim d As String = dv.HSRef.ToString
+        ' the action's form as the page shows it once the device is chosen, and its command list
+        ' set to On: the page's script (hsPB) posts it
+        Dim js As New Jint.Engine
+        js.Execute("var window={},sent=null,F=[{name:'Act_" & a & "',value:'1'},{name:'ActionDeviceList_" & a & "_xxx1_dvRef" & d & "',value:'" & d & "'}," &
+                   "{name:'ActionCommandList_" & a & "_ccc1_dvRef" & d & "',value:'On'},{name:'ActionStringSet_" & a & "_ccc1_dvRef" & d & "',value:''},{name:'DeviceActionDelay_" & a & "',value:'00:00:00'}];" &
+                   "function W(l){return {length:l.length,closest:function(){return W(F);},find:function(){return W(F);},val:function(){return l[0].value;}," &
+                   "each:function(fn){for(var i=0;i<l.length;i++){fn.call(l[i],i,l[i]);}}};}" &
+                   "var $=function(x){return W([x]);};$.each=function(a,fn){for(var i=0;i<a.length;i++){fn(i,a[i]);}};$.isArray=Array.isArray;$.ajax=function(o){sent=o.data;};")
+        js.Execute(clsJQuery.HelperScript().Replace("<script type='text/javascript'>", "").Replace("</script>", ""))
+        js.Execute("var hsPB=window.hsPB;(function(){" & clsJQuery.PostJs("Events", "ActionCommandList_" & a & "_ccc1_dvRef" & d, "ActionCommandList_" & a & "_ccc1_dvRef" & d, "this.value", True) & "}).call(F[2]);")
+        Post(js.Evaluate("sent").ToString)
+        Assert.True(Trigger.TriggerEvent_local(ev.evRef))
+        Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100, 10), "the device action's On command was not kept")
+    End Sub
+
+    <Fact>
+    Public Sub AWrongDelayShowsItsMessageOnceAndAGoodOneClearsIt()
+        Dim ev = EngineHarness.AddEvent("Run later", {New EvTrig_MANUAL}, {New EvACT_RUN_EVENT})
+        Dim a As String = ev.evRef.ToString & "_A0"
+        Const msg As String = "Time value of abc is not formatted properly."
+        Dim bad As String = Post("id=RunEventDelay_" & a & "&Act_" & a & "=2&RunEventRef_" & a & "=&RunEventDelay_" & a & "=abc")
+        Assert.Equal(1, bad.Split({msg}, StringSplitOptions.None).Length - 1)
+        Dim good As String = Post("id=RunEventDelay_" & a & "&Act_" & a & "=2&RunEventRef_" & a & "=&RunEventDelay_" & a & "=00%3A00%3A06")
+        Assert.Contains("EntireEvent_" & ev.evRef.ToString, good)
+        Assert.DoesNotContain(msg, good)
+    End Sub
+
+    <Fact>
+    Public Sub APhoneTriggerMadeOnThePageIsKeptByTheStore()
+        Dim folder As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\Data\phonepage" & RunId & ".json")
+        Dim db As New JsonDatabase
+        Global_Vars2.HSDB = db
+        Assert.True(db.LoadConfig(folder, True))
+        Dim r As String = NewEvent("Caller id on the page", {}).evRef.ToString & "_G0_T0"
+        Post("id=ID_Trig_" & r & "&Trig_" & r & "=6&SubTrig_" & r & "=-1")
+        Post("id=ID_SubTrig_" & r & "&Trig_" & r & "=6&SubTrig_" & r & "=3")
+        Post("id=PhoneSelect_" & r & "&Trig_" & r & "=6&SubTrig_" & r & "=3&PhoneSelect_" & r & "=1")
+        Assert.True(AlvoTra.Database_Utils.SaveConfigDBReal("phonepage" & RunId & ".json", False, 0))
+
+        ' the next start
+        Global_Vars2.EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
+        Dim db2 As New JsonDatabase
+        Global_Vars2.HSDB = db2
+        db2.LoadConfig(folder, True)
+        Dim t = Assert.IsType(Of EvTrig_PHONE)(Global_Vars2.EventManager.GetEvent("Caller id on the page").Triggers.GetAll(0))
+        Assert.True(t.TriggerConfigured, "the phone trigger read back is not configured")
+        Assert.True(t.EventCheck_From_hspLine(1, hspLine.event_values.EV_CID_AVAILABLE, ""), "the phone trigger read back does not match caller id on its line")
+    End Sub
+
+End Class
