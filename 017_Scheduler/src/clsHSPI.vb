@@ -1419,12 +1419,21 @@ Public Class clsHSPI
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' The loaded plug-in's holder, or, where another object of the plug-in registered the link
+    ''' (not its WebPageDesc), a holder of that object; Nothing when the plug-in is not loaded.
+    ''' </summary>
+    Private Function PageHolder(ByVal name As String, ByVal page As Object) As PluginHolder
+        Dim ph As PluginHolder = TryCast(FindHolder(name, ""), PluginHolder)
+        If ph Is Nothing OrElse ph.obj_ref Is Nothing Then Return Nothing
+        If page IsNot Nothing AndAlso Not TypeOf page Is WebPageDesc Then Return New PluginHolder With {.obj_ref = page}
+        Return ph
+    End Function
+
     ''' <summary>A page of a plug-in (its GenPage, or that of the object that registered the link).</summary>
     Public Function GenPage(ByVal name As String, ByVal lnk As String, Optional ByVal page As Object = Nothing) As String
-        Dim h As AbstractPluginHolder = FindHolder(name, "")
-        Dim ph As PluginHolder = TryCast(h, PluginHolder)
-        If ph Is Nothing OrElse ph.obj_ref Is Nothing Then Return ""
-        If page IsNot Nothing AndAlso Not TypeOf page Is WebPageDesc Then ph = New PluginHolder With {.obj_ref = page}
+        Dim ph As PluginHolder = PageHolder(name, page)
+        If ph Is Nothing Then Return ""
         Dim pp As proxyPage = ProxyPageOf(ph)
         If pp IsNot Nothing Then
             Dim st As New StateObject
@@ -1440,10 +1449,8 @@ Public Class clsHSPI
 
     ''' <summary>Hands posted page data to a plug-in (its PagePut, or that of the object that registered the link).</summary>
     Public Function PagePut(ByVal name As String, ByVal data As String, Optional ByVal page As Object = Nothing) As String
-        Dim h As AbstractPluginHolder = FindHolder(name, "")
-        Dim ph As PluginHolder = TryCast(h, PluginHolder)
-        If ph Is Nothing OrElse ph.obj_ref Is Nothing Then Return ""
-        If page IsNot Nothing AndAlso Not TypeOf page Is WebPageDesc Then ph = New PluginHolder With {.obj_ref = page}
+        Dim ph As PluginHolder = PageHolder(name, page)
+        If ph Is Nothing Then Return ""
         Dim pp As proxyPage = ProxyPageOf(ph)
         If pp IsNot Nothing Then Return pp.postBackProc(New StateObject, If(data, ""))
         If TypeOf ph.obj_ref Is IPlugInAPI Then Return CType(ph.obj_ref, IPlugInAPI).PagePut(data)

@@ -56,11 +56,7 @@ Public Class ApiZWaveTests
 
     Public Sub New(ByVal fixture As ZWaveFixture)
         F = fixture
-        ' The executive's thread, as SC_main starts it.
-        If ExecCommand.ExecQ Is Nothing Then
-            ExecCommand.InitExecThread()
-            ExecCommand.gExecThread.IsBackground = True
-        End If
+        EngineHarness.StartExecutive()
     End Sub
 
     <Fact>

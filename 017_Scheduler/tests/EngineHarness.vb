@@ -95,6 +95,15 @@ Friend Module EngineHarness
         End SyncLock
     End Sub
 
+    ''' <summary>The executive's thread (device commands), as SC_main starts it.</summary>
+    Friend Sub StartExecutive()
+        SyncLock startLock
+            If ExecCommand.ExecQ IsNot Nothing Then Exit Sub
+            ExecCommand.InitExecThread()
+            ExecCommand.gExecThread.IsBackground = True
+        End SyncLock
+    End Sub
+
     Friend Function NewRef() As Integer
         Return Interlocked.Increment(nextRef)
     End Function
