@@ -212,10 +212,10 @@ Public Class Form1
         cp = Split(UpdateControlFile, vbCrLf)
 
         If Not BackUpControlFile Then  'if not restore, then check to see if speaker is being updated or HS2
-            ' Without BravoBex.exe, the presence of speaker.exe turns this into a Speaker update.
+            ' Without BravoBex.exe, the presence of Speaker.exe turns this into a Speaker update.
             ' Finding neither ends the program.
             If Not File.Exists(HSPath & "\BravoBex.exe") Then
-                If Not File.Exists(HSPath & "\speaker.exe") Then
+                If Not File.Exists(HSPath & "\Speaker.exe") Then
                     Label1.Text = "Cannot find BravoBex.exe or Speaker.exe, is either installed?"
                     Me.Refresh()
                     If InterActive Then
@@ -262,7 +262,7 @@ Public Class Form1
         ' No backup is made in restore mode or on an embedded OS.
         If Not BackUpControlFile And Not IsEmbeddedOS() Then
             hsnew = HsUtilities.GetFileVersion(HSPath & "\BravoBex.exe")
-            If hsnew = "" Then hsnew = HsUtilities.GetFileVersion(HSPath & "\speaker.exe")
+            If hsnew = "" Then hsnew = HsUtilities.GetFileVersion(HSPath & "\Speaker.exe")
 
             backupdir = HSPath & "\backup" & hsnew
             Try
@@ -552,10 +552,10 @@ Public Class Form1
                 sfn = """" & temp & "\ngen"" install """ & HSPath & "\BravoBex.exe"""
                 Shell(sfn, AppWinStyle.Hide, True)
             End If
-            If File.Exists(Environment.CurrentDirectory & "\speaker.exe") Then
-                Dim sfn = """" & temp & "\ngen"" uninstall """ & HSPath & "\speaker.exe"""
+            If File.Exists(Environment.CurrentDirectory & "\Speaker.exe") Then
+                Dim sfn = """" & temp & "\ngen"" uninstall """ & HSPath & "\Speaker.exe"""
                 Shell(sfn, AppWinStyle.Hide, True)
-                sfn = """" & temp & "\ngen"" install """ & HSPath & "\speaker.exe"""
+                sfn = """" & temp & "\ngen"" install """ & HSPath & "\Speaker.exe"""
                 Shell(sfn, AppWinStyle.Hide, True)
             End If
 

@@ -12,6 +12,7 @@ Public Class WizardTests
 
     Private Shared ReadOnly TestBin As String = AppDomain.CurrentDomain.BaseDirectory
     Private Shared ReadOnly Scripts As String = Path.GetFullPath(Path.Combine(TestBin, "..", "..", "..", "..", "012_VBscripts", "src"))
+    Private Shared ReadOnly Speaker As String = Path.GetFullPath(Path.Combine(TestBin, "..", "..", "..", "..", "011_Speaker", "src", "bin", "Debug", "Speaker.exe"))
 
     ''' <summary>A program folder: the wizard with the libraries it loads, and the program (this exe as BravoBex.exe) with an older copy of a script.</summary>
     Private Shared Function MakeProgramFolder() As String
@@ -95,6 +96,28 @@ Public Class WizardTests
                 waited += 200
             End While
             Assert.True(File.Exists(started), "the program was not started again")
+        Finally
+            Directory.Delete(prog, True)
+            Directory.Delete(pkg, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ASpeakerUpdateWithoutTheProgramCopiesTheFilesAndKeepsABackup()
+        ' the folder of the speaker client (011's output) and no main program
+        Dim prog As String = MakeProgramFolder()
+        File.Delete(Path.Combine(prog, "BravoBex.exe"))
+        File.Copy(Speaker, Path.Combine(prog, "Speaker.exe"))
+        Dim pkg As String = MakePackage()
+        File.WriteAllText(Path.Combine(pkg, "installing_version"), "speaker")
+        Try
+            Dim code As Integer = -1
+            Assert.NotNull(Run(Path.Combine(prog, "selbelia.exe"), "/q", pkg, code))
+            Assert.Equal(File.ReadAllText(Path.Combine(Scripts, "MyScript.vb")), File.ReadAllText(Path.Combine(prog, "scripts", "MyScript.vb")))
+            Dim backup As String = BackupFolderOf(prog)
+            Assert.NotNull(backup)
+            Assert.Equal("' the installed, older copy" & vbCrLf, File.ReadAllText(Path.Combine(backup, "HouseStatus.vb")))
+            Assert.Contains("Updates complete", File.ReadAllText(Path.Combine(prog, "updater.log")))
         Finally
             Directory.Delete(prog, True)
             Directory.Delete(pkg, True)

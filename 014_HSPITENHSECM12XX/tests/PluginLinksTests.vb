@@ -55,8 +55,9 @@ End Class
 ''' <summary>
 ''' The plug-in's links in the core's web server (behind the licence gate): a page is matched on its
 ''' whole path and a link opens the page of the object that registered it (the plug-in's pages and
-''' the thermostat status page of the Z-Wave thermostat functions); the plug-in keeps its devices
-''' when it starts again; the ASP.NET host is made without running window messages off a message loop.
+''' the thermostat status page of the Z-Wave thermostat functions); /interfaces links the plug-in's name
+''' to its config page; the plug-in keeps its devices when it starts again; the ASP.NET host is made
+''' without running window messages off a message loop.
 ''' </summary>
 <Collection("ecm core")>
 Public Class PluginLinksTests
@@ -86,6 +87,11 @@ Public Class PluginLinksTests
     <Fact>
     Public Sub ALinkOpensThePageOfTheObjectThatRegisteredIt()
         Assert.Contains("url=tenHsEcm12xx/Chart01.aspx", GetPage("/Chart01.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub TheInterfacesPageLinksThePluginsNameToItsConfigPage()
+        Assert.Contains("<a href=""Options.aspx"" target='_blank'>tenHsEcm12xx</a>", GetPage("/interfaces"))
     End Sub
 
     <Fact>

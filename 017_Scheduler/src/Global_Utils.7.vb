@@ -291,10 +291,10 @@ Partial Module Global_Utils
         sndtime = Now
         Do
             System.Threading.Thread.Sleep(1)
-            ' DoEvents keeps the form responsive during the wait. Other events, including ones
-            ' that call wait again, can run before this returns. Sleep(1) keeps the loop from
-            ' spinning the CPU.
-            System.Windows.Forms.Application.DoEvents()
+            ' On the window's thread DoEvents keeps the form responsive during the wait. Other
+            ' events, including ones that call wait again, can run before this returns. Sleep(1)
+            ' keeps the loop from spinning the CPU.
+            Application.DoEvents()
         Loop Until DateDiff(DateInterval.Second, sndtime, Now) >= secs
 
     End Sub
@@ -308,7 +308,7 @@ Partial Module Global_Utils
         sndtime = Now.AddMilliseconds(secs * 1000)
         Do
             System.Threading.Thread.Sleep(1)
-            System.Windows.Forms.Application.DoEvents()
+            Application.DoEvents()
         Loop Until Now >= sndtime
 
     End Sub
@@ -322,7 +322,7 @@ Partial Module Global_Utils
         sndtime = Now.AddMilliseconds(ms)
         Do
             System.Threading.Thread.Sleep(1)
-            System.Windows.Forms.Application.DoEvents()
+            Application.DoEvents()
         Loop Until Now >= sndtime
 
     End Sub
@@ -336,7 +336,7 @@ Partial Module Global_Utils
         sndtime = Now.AddMilliseconds(ms)
         Do
             System.Threading.Thread.Sleep(1)
-            System.Windows.Forms.Application.DoEvents()
+            Application.DoEvents()
         Loop Until Now >= sndtime
 
     End Sub

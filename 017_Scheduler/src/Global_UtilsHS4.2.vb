@@ -12,7 +12,7 @@ Partial Module Global_UtilsHS4
 		''' case. An unknown key, or a null key (ToLower throws and the Catch swallows it), yields
 		''' "".
 		''' </summary>
-		Public Function gethsurl(page As String) As String
+		Public Shared Function gethsurl(page As String) As String
 			Try
 				Select Case page.ToLower
 					Case "devices"
@@ -42,9 +42,7 @@ Partial Module Global_UtilsHS4
 					Case "cameras_live"
 						Return "cameras.html"
 					Case "cameras_recordings"
-						Return "recordings.html"
-					Case "tools_help"
-						Return "help.html"
+						Return "cameras.html?tab=recordings"
 					Case "tools_timerscounters"
 						Return "timerscounters.html"
 					Case "tools_runscript"
@@ -54,12 +52,12 @@ Partial Module Global_UtilsHS4
 					Case "tools_log"
 						Return "log.html"
 					Case "tools_about"
-						Return "about.html"
+						Return "About"
 					Case "plugins_add"
 						Return "shop.html"
 					Case "plugins_installed"
-						Return "plugins.html"
-					' These three keys go to linuxtools with no .html, and the query string picks
+						Return "interfaces"
+					' These four keys go to linuxtools with no .html, and the query string picks
 					' which panel it shows.
 					Case "shutdown"
 						Return "linuxtools?show_shutdown_system=yes"
@@ -68,7 +66,7 @@ Partial Module Global_UtilsHS4
 					Case "linuxtools"
 						Return "linuxtools?show_tools=yes"
 					Case "linuxchangepw"
-						Return "newpass.html"
+						Return "linuxtools?change_password=yes"
 				End Select
 			Catch ex As Exception
 			End Try

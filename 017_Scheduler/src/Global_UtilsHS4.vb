@@ -232,6 +232,7 @@ Partial Module Global_UtilsHS4
         End Function
 
         Public Shared Function platform() As String
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Return "linux"
             Return "windows"
         End Function
 

@@ -225,7 +225,7 @@ Module Global_Vars
     Friend gFrameRate As Integer
     Friend gKeepRecordings As Boolean
     Friend gUploadRecordings As Boolean
-    Friend gMaxDaysToKeepRecordings As Integer
+    Friend gMaxDaysToKeepRecordings As Integer = 7
 #End Region
 
 #Region "Engine and configuration state"

@@ -587,6 +587,8 @@ Imports Scheduler.Classes
         Dim last_z_wave_warning As Stopwatch = Nothing
         Dim show_z_wave_warning As Boolean = False
         HE2 = New HSCompWebTable
+        ' this process holds the devices: DeviceClass reads and writes its own fields (Local)
+        If gInHomeSeer.Count = 0 Then gInHomeSeer.Add("Scheduler")
 
         Dim Local As String = ""
         Try

@@ -407,17 +407,19 @@ ContinueByProcessingDataFromPost:
                 Case "stif"
                     ' the status page's control form (GetStatusPage_Control): on, off or dim the
                     ' device through the executive, then the device's row for the page's frame
-                    Dim dv As Classes.DeviceClass = Nothing, cmd As Short = 0, level As Integer = 0
+                    Dim dv As Classes.DeviceClass = Nothing, cmd As Short = 0, level As Integer = 0, framed As Boolean = False
                     For i As Integer = 0 To state.lPairs - 1
                         Select Case state.tPair(i).Name
                             Case "control_device" : dv = GetDeviceByRef(CInt(Val(state.tPair(i).Value)))
                             Case "action_on" : cmd = 2
                             Case "action_off" : cmd = 3
                             Case "selectdim" : cmd = 4 : level = CInt(Val(state.tPair(i).Value))
+                            Case "IFrameRef" : framed = state.tPair(i).Value.Trim <> ""
                         End Select
                     Next
                     If dv IsNot Nothing AndAlso cmd <> 0 Then ExecCommand.Exec(dv, dv.hc, dv.dc, cmd, level, 0, 0, False, True, 0)
-                    tcpsend_data(state, GetStatusPage(state, True))
+                    ' without devices to update (no IFrameRef) the page sends its header and head itself: its tail ends the answer
+                    If framed Then tcpsend_data(state, GetStatusPage(state, True)) Else tcp_start_send(state, GetStatusPage(state, True), True)
                 Case Else
                     page_handled = False
             End Select

@@ -682,6 +682,9 @@ Partial Friend Class Web_Server
                 handled = True
                 If state.redirect <> "" Then
                     TCPSendRedirect(state, state.redirect)
+                ElseIf Left(name, 4).ToLower = "stat" OrElse Left(name, 4).ToLower = "stah" Then
+                    ' the status page sends its header and rows itself (GetStatusPage): its tail ends the answer
+                    tcp_start_send(state, html, True)
                 Else
                     tcpsend_data(state, html, "text/html")
                 End If

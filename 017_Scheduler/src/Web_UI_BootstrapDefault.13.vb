@@ -64,7 +64,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 pollth.Start()
 
 
-                pageCommands.Add("newpage", "/poll.html")
+                pageCommands.Add("newpage", "/deviceutility")
 
             Case "select_sort"
                 Try

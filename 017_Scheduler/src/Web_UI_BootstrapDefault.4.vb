@@ -90,7 +90,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             gHSPI.InitSingleIOPlugin(pi.PluginName, pi.InstanceName)
                         End If
                         pageCommands.Add("popsuccessmessage", "Plugin installed successfully")
-                        pageCommands.Add("newpage", "plugins.html")
+                        pageCommands.Add("newpage", "/interfaces")
                     End If
                     Exit Sub
                 End If
@@ -136,7 +136,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                     gHSPI.FindInterfaces(True)
 
                                     pageCommands.Add("popsuccessmessage", "Plugin installed successfully")
-                                    pageCommands.Add("newpage", "plugins.html")
+                                    pageCommands.Add("newpage", "/interfaces")
 
                                     Dim jsset As New JsonSerializerSettings()
                                     jsset.TypeNameHandling = TypeNameHandling.Auto

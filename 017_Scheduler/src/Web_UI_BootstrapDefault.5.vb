@@ -257,12 +257,12 @@ Partial Public Class Web_UI_BootstrapDefault
         Select Case action
             Case "show_group_conditions"
                 Try
-                    pageCommands.Add("newpage", "group_conditions.html?ref=" & parts("groupid"))
+                    pageCommands.Add("newpage", "/Events")
                 Catch ex As Exception
                 End Try
             Case "show_group_actions"
                 Try
-                    pageCommands.Add("newpage", "group_actions.html?ref=" & parts("groupid"))
+                    pageCommands.Add("newpage", "/Events")
                 Catch ex As Exception
                 End Try
             Case "copy_event"

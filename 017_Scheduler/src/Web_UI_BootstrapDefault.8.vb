@@ -422,6 +422,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim camfilename As String = ""
 
                 SyncLock camlock
+                    Directory.CreateDirectory(FixPath(gExePath & "\html\snapshots"))
 
                     Dim fbytes() As Byte
 
@@ -491,14 +492,14 @@ Partial Public Class Web_UI_BootstrapDefault
                         End Try
                     End If
 
-                    Dim camfile As String = FixPath(gExePath & "\html\snapshots\" & camfilename)
+                    Dim camfile As String = FixPath(gExePath & "\html\snapshots\" & camfilename).Replace("\"c, Path.DirectorySeparatorChar)
 
                     If System.IO.File.Exists(camfile) Then
                         Try
                             If width <> 0 Or height <> 0 Then
 
 
-                                Dim img As New System.Drawing.Bitmap(FixPath(gExePath & "\html\snapshots\" & camfilename))
+                                Dim img As New System.Drawing.Bitmap(camfile)
                                 Dim imgw As Integer = img.Width
                                 Dim imgh As Integer = img.Height
                                 If height <> 0 Then

@@ -193,10 +193,10 @@ Friend NotInheritable Class Web_UI_Util
         Return s & ">"
     End Function
 
-    ''' <summary>Content in a span with the id (hidden: not shown; nowrap: kept on one line).</summary>
-    Public Shared Function HTML_WrapSpan(ByVal id As String, ByVal content As String, Optional ByVal hidden As Boolean = False, Optional ByVal nowrap As Boolean = False) As String
+    ''' <summary>Content in a span with the id (shown: False hides it; nowrap: kept on one line).</summary>
+    Public Shared Function HTML_WrapSpan(ByVal id As String, ByVal content As String, Optional ByVal shown As Boolean = True, Optional ByVal nowrap As Boolean = False) As String
         Dim st As String = ""
-        If hidden Then st &= "display:none;"
+        If Not shown Then st &= "display:none;"
         If nowrap Then st &= "white-space:nowrap;"
         Return "<span id='" & HttpUtility.HtmlAttributeEncode(id) & "'" & If(st = "", "", " style='" & st & "'") & ">" & content & "</span>"
     End Function

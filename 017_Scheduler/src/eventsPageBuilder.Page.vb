@@ -192,7 +192,7 @@ Partial Friend Class eventsPageBuilder
                             If nt IsNot Nothing Then
                                 nt.TriggerGroupID = grp
                                 nt.evRef = ev.evRef
-                                nt.Misc_Set(evTrigMISC.EDIT_TRIGGER)
+                                nt.Misc_Set(evTrigMISC.NEW_TRIGGER)
                                 If old IsNot Nothing Then
                                     nt.Condition = old.Condition
                                     ev.Triggers.RemoveAt(Math.Max(ci.TriggerORActionID, 0), grp)
@@ -234,6 +234,7 @@ Partial Friend Class eventsPageBuilder
                 Case "DeleteAct"
                     If isSubmit Then
                         ev.Actions.Remove(ci.TriggerORActionID)
+                        ev.Actions.RenumberActions(-1)
                         changed(ev.evRef) = ev
                     End If
                 Case "Act"

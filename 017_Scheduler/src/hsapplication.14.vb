@@ -645,7 +645,8 @@ Partial Public Class hsapplication
     End Sub
 
     ''' <summary>
-    ''' Registers the plug-in's configuration page (an object with link, linktext and page_title).
+    ''' Registers the plug-in's configuration page (an object with link, linktext and page_title)
+    ''' in the configuration links, one a plug-in, with the object that registered it.
     ''' </summary>
     Public Sub RegisterConfigLink(ByVal obj As Object, ByVal plugin_name As String) Implements IHSApplication.RegisterConfigLink
         Dim wpd As WebPageDesc = LinkFromObject(obj, plugin_name)
@@ -653,7 +654,9 @@ Partial Public Class hsapplication
         SyncLock plugin_coll
             If Not plugin_coll.ContainsKey(plugin_name) Then plugin_coll.Add(plugin_name, obj)
         End SyncLock
-        gWebServer.RegisterLinkEx(wpd, obj)
+        SyncLock gRegConfLinks.SyncRoot
+            gRegConfLinks(wpd.plugInName) = New Web_Server.RegLinks With {.wpdObj = wpd, .obj_ref = obj, .plugin_name = wpd.plugInName}
+        End SyncLock
     End Sub
 
     ''' <summary>

@@ -5,7 +5,7 @@ Imports Scheduler.Classes
 ''' <summary>
 ''' The event editor (/Events, eventsPageBuilder) as the page's own script posts to it: the kind of
 ''' a trigger, the first action of an event, a device action's command, the message of a wrong
-''' value, and a phone trigger kept by the store.
+''' value, a phone trigger kept by the store, a deleted action, and a trigger's type changed twice.
 ''' </summary>
 Public Class EventsPageTests
 
@@ -97,6 +97,37 @@ Public Class EventsPageTests
         Dim t = Assert.IsType(Of EvTrig_PHONE)(Global_Vars2.EventManager.GetEvent("Caller id on the page").Triggers.GetAll(0))
         Assert.True(t.TriggerConfigured, "the phone trigger read back is not configured")
         Assert.True(t.EventCheck_From_hspLine(1, hspLine.event_values.EV_CID_AVAILABLE, ""), "the phone trigger read back does not match caller id on its line")
+    End Sub
+
+    <Fact>
+    Public Sub TheActionsLeftAfterADeleteOnThePageRunAfterTheNextStart()
+        Dim folder As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\Data\deleteact" & RunId & ".json")
+        Dim db As New JsonDatabase
+        Global_Vars2.HSDB = db
+        Assert.True(db.LoadConfig(folder, True))
+        Dim dvs() As DeviceClass = {EngineHarness.AddDevice("First lamp"), EngineHarness.AddDevice("Second lamp"), EngineHarness.AddDevice("Third lamp")}
+        Dim ev = EngineHarness.AddEvent("Three lamps", {New EvTrig_MANUAL}, dvs.Select(Function(d) CType(EngineHarness.DeviceAction(d, "On"), EvAct_BASE)).ToArray)
+        Post("id=DeleteAct_" & ev.evRef.ToString & "_A1&DeleteAct_" & ev.evRef.ToString & "_A1=Submit")
+        Assert.True(AlvoTra.Database_Utils.SaveConfigDBReal("deleteact" & RunId & ".json", False, 0))
+
+        ' the next start
+        Global_Vars2.EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
+        Dim db2 As New JsonDatabase
+        Global_Vars2.HSDB = db2
+        db2.LoadConfig(folder, True)
+        Dim value As Func(Of Integer, Double) = Function(i) CType(Global_Lists.DeviceListSL("K" & dvs(i).HSRef.ToString), DeviceClass).HSdevValue
+        Assert.True(Trigger.TriggerEvent_local(Global_Vars2.EventManager.GetEvent("Three lamps").evRef))
+        Assert.True(EngineHarness.WaitFor(Function() value(0) = 100 AndAlso value(2) = 100, 10), "the actions left were not read back and run")
+        Assert.Equal(0, value(1))
+    End Sub
+
+    <Fact>
+    Public Sub ATriggerWhoseTypeWasChangedShowsItsTypeListToChangeItAgain()
+        Dim ev = NewEvent("Type changed twice", {})
+        Dim r As String = ev.evRef.ToString & "_G0_T0"
+        Assert.Contains("name='Trig_" & r & "'", Post("id=ID_Trig_" & r & "&Trig_" & r & "=2"))
+        Post("id=ID_Trig_" & r & "&Trig_" & r & "=4")
+        Assert.Equal(TRIGGER_TYPE.TYPE_VALUE_CHANGE, ev.Triggers.GetAll(0).TriggerType)
     End Sub
 
 End Class

@@ -27,11 +27,29 @@ Public Class MailSetupTests
     <Fact>
     Public Sub SmtpPasswordSetOnTheSetupPageLogsInAfterARestart()
         ' a password whose encrypted form holds bytes 80-9F (stored as hex in settings.ini)
-        Using server As New LoopbackSmtp("core@home.test", "Smtp-Secret-7")
+        LogsInAfterARestart("Smtp-Secret-7", Function(port, html) "action=save_settings&gSMTPServer=127.0.0.1%3A" & port &
+                                "&gSMTPUserName=core%40home.test&gSMTPPassword=Smtp-Secret-7&gSMTPFrom=core%40home.test")
+    End Sub
+
+    <Fact>
+    Public Sub APasswordWithPlusAndPercentPostedByThePageScriptIsKeptAsTyped()
+        ' the e-mail form as the page's script posts it: hsPage.form (site.js) over the fields as jQuery serializes them
+        LogsInAfterARestart("Gate+Key%41", Function(port, html)
+                                               Dim js As New Jint.Engine
+                                               js.Execute("var sent=null,location={pathname:'/setup.html'},$=function(){return {serialize:function(){return 'action=save_settings&gSMTPServer=127.0.0.1%3A" & port &
+                                                          "&gSMTPUserName=core%40home.test&gSMTPPassword=Gate%2BKey%2541&gSMTPFrom=core%40home.test';},find:function(){return {map:function(){return {get:function(){return [];}};}};}};};$.ajax=function(o){sent=o.data;};")
+                                               js.Execute(File.ReadAllText(Path.Combine(html, "js", "site.js")))
+                                               Return js.Evaluate("hsPage.post(hsPage.form({})), sent").ToString
+                                           End Function)
+    End Sub
+
+    ''' <summary>The form (of the SMTP port and the html folder) posted on the e-mail tab; then the core
+    ''' starts again and logs in to the SMTP server with the password.</summary>
+    Private Shared Sub LogsInAfterARestart(ByVal password As String, ByVal form As Func(Of Integer, String, String))
+        Using server As New LoopbackSmtp("core@home.test", password)
             Using web As New WebServerFixture
                 Assert.Equal(200, web.Request("POST", "/setup.html", form:="action=change_tab&id=email").Status)
-                Assert.Equal(200, web.Request("POST", "/setup.html", form:="action=save_settings&gSMTPServer=127.0.0.1%3A" & server.Port &
-                                              "&gSMTPUserName=core%40home.test&gSMTPPassword=Smtp-Secret-7&gSMTPFrom=core%40home.test").Status)
+                Assert.Equal(200, web.Request("POST", "/setup.html", form:=form(server.Port, Path.Combine(web.Folder, "html"))).Status)
                 Assert.True(web.Host.ShutDown(120), "the core did not shut down")
 
                 ' the restart: a new core over the same program folder

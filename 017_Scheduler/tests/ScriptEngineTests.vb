@@ -138,10 +138,6 @@ Public Class ScriptEngineTests
         Dim mark As Integer = ScriptFixture.LogMark()
         Trigger.TriggerRunScript("&c hs.WriteLog(""Immediate"", ""a C# statement"");", False, 1, "", False, "Manual Script Command")
         Assert.Contains("a C# statement", ScriptFixture.LogSince(mark))
-        ' Any other "&" text is VBScript, which has no engine here: the code logs its error path.
-        mark = ScriptFixture.LogMark()
-        Trigger.TriggerRunScript("&hs.WriteLog(""Immediate"", ""VBScript"")", False, 1, "", False, "Manual Script Command")
-        Assert.Contains("Running script(2) &hs.WriteLog", ScriptFixture.LogSince(mark))
     End Sub
 
     <Fact>

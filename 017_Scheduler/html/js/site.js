@@ -25,9 +25,10 @@ var hsPage = {
       }
     });
   },
-  // a form's fields; an unchecked checkbox posts False (a checked one posts on)
+  // a form's fields; an unchecked checkbox posts False (a checked one posts on); the setup handlers that
+  // save them decode each value twice (ParseQueryString, then UrlDecode), so a value's "%" is encoded once more
   form: function (f) {
-    return $(f).serialize() + $(f).find('input:checkbox:not(:checked)').map(function () { return '&' + encodeURIComponent(this.name) + '=False'; }).get().join('');
+    return $(f).serialize().replace(/=[^&]*/g, function (v) { return v.replace(/%/g, '%25'); }) + $(f).find('input:checkbox:not(:checked)').map(function () { return '&' + encodeURIComponent(this.name) + '=False'; }).get().join('');
   },
   // a control of a device: the page answers and the list is shown again
   control: function (ref, value) {
