@@ -11,58 +11,18 @@ Imports Scheduler
 ''' </summary>
 <Collection("Run alone")>
 Public Class WebControlsTests
-    Implements IDisposable
+    Inherits PagesFolder
 
-    Private Const USER As String = "controlstest"
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "h8_controls_" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly keepExePath As String = Global_Vars2.gExePath
     Private ReadOnly keepDownloadTime As Date = Global_UtilsHS4.functions.last_updater_download_time
-    Private ReadOnly page As New Web_UI_BootstrapDefault(Web_UI_BootstrapDefault.PAGE_NAME)
 
     Public Sub New()
-        EngineHarness.StartEngine()
-        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
-        If Global_Vars2.gHSPI Is Nothing Then Global_Vars2.gHSPI = New clsHSPI
-        SyncLock Global_Lists.UserList.SyncRoot
-            If Not Global_Lists.UserList.ContainsKey(USER) Then
-                Global_Lists.UserList.Add(USER, New Users With {.username = USER, .password = "controls-pw", .Rights = Users.UserRights.vAdmin})
-            End If
-        End SyncLock
-        WebTemplatesTests.CopyTree(WebTemplatesTests.HtmlTree(), Path.Combine(Folder, "html"))
-        Directory.CreateDirectory(Path.Combine(Folder, "Data"))
-        Global_Vars2.gExePath = Folder
-        If Global_Vars.gWebServer Is Nothing Then Global_Vars.gWebServer = New Web_Server
+        MyBase.New("controlstest")
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Global_Vars2.gExePath = keepExePath
+    Public Overrides Sub Dispose()
         Global_UtilsHS4.functions.last_updater_download_time = keepDownloadTime
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As Exception
-        End Try
+        MyBase.Dispose()
     End Sub
-
-    Private Function State(ByVal html As String, ByVal cookie As String) As StateObject
-        Dim s As New StateObject With {.htmlpage = html, .UserName = USER}
-        If cookie IsNot Nothing Then s.hdrs.Add("Cookie: session=" & cookie)
-        Return s
-    End Function
-
-    Private Function Render(ByVal html As String, Optional ByVal cookie As String = Nothing) As String
-        Return page.GetPage(State(html, cookie), "")
-    End Function
-
-    Private Function Post(ByVal html As String, ByVal data As String, Optional ByVal cookie As String = Nothing) As String
-        Return page.postBackProc(State(html, cookie), data)
-    End Function
-
-    ''' <summary>The hidden fields of a form of the view (its action ...), as the form posts them.</summary>
-    Private Shared Function HiddenFields(ByVal body As String, ByVal formId As String) As String
-        Dim f As Match = Regex.Match(body, "<form id=""" & formId & """.*?</form>", RegexOptions.Singleline)
-        Assert.True(f.Success, "no form " & formId & ": " & body)
-        Return String.Join("&", From m As Match In Regex.Matches(f.Value, "<input type=""hidden"" name=""(\w+)"" value=""(\w+)"">") Select m.Groups(1).Value & "=" & m.Groups(2).Value)
-    End Function
 
     <Fact>
     Public Sub TheLogDateFilterShowsOnlyThatRange()
@@ -139,7 +99,7 @@ Public Class WebControlsTests
 
         ' the browser's session opens the page; the lamp is then switched on (from another page)
         Dim session As String = "4729"
-        Dim body As String = Render("devices.html", session)
+        Dim body As String = Render("devices.html", cookie:=session)
         Assert.Contains("<tbody id=""card_update_" & root.ToString & """>", body)
         Assert.Contains("id=""status_" & feature.ToString & """>Off</td>", body)
         Dim count As String = Regex.Match(body, "device_count: (\d+)").Groups(1).Value

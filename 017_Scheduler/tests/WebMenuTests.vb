@@ -10,12 +10,7 @@ Imports Scheduler
 ''' </summary>
 <Collection("Run alone")>
 Public Class WebMenuTests
-    Implements IDisposable
-
-    Private Const USER As String = "menutest"
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "h5_menu_" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly keepExePath As String = Global_Vars2.gExePath
-    Private ReadOnly page As New Web_UI_BootstrapDefault(Web_UI_BootstrapDefault.PAGE_NAME)
+    Inherits PagesFolder
 
     ''' <summary>A plug-in's page object, as a plug-in registers it (link, linktext, page_title).</summary>
     Public Class PorchPage
@@ -25,32 +20,8 @@ Public Class WebMenuTests
     End Class
 
     Public Sub New()
-        EngineHarness.StartEngine()
-        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
-        If Global_Vars2.gHSPI Is Nothing Then Global_Vars2.gHSPI = New clsHSPI
-        SyncLock Global_Lists.UserList.SyncRoot
-            If Not Global_Lists.UserList.ContainsKey(USER) Then
-                Global_Lists.UserList.Add(USER, New Users With {.username = USER, .password = "menu-pw", .Rights = Users.UserRights.vAdmin})
-            End If
-        End SyncLock
-        WebTemplatesTests.CopyTree(WebTemplatesTests.HtmlTree(), Path.Combine(Folder, "html"))
-        Directory.CreateDirectory(Path.Combine(Folder, "Data"))
-        Directory.CreateDirectory(Path.Combine(Folder, "scripts"))
-        Global_Vars2.gExePath = Folder
-        If Global_Vars.gWebServer Is Nothing Then Global_Vars.gWebServer = New Web_Server
+        MyBase.New("menutest", "scripts")
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Global_Vars2.gExePath = keepExePath
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As Exception
-        End Try
-    End Sub
-
-    Private Function State(ByVal html As String) As StateObject
-        Return New StateObject With {.htmlpage = html, .UserName = USER}
-    End Function
 
     <Fact>
     Public Sub TheNavbarListsTheMenuKeysAndAPluginsRegisteredPages()

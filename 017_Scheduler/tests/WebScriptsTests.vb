@@ -11,60 +11,16 @@ Imports Scheduler.Classes
 ''' </summary>
 <Collection("Run alone")>
 Public Class WebScriptsTests
-    Implements IDisposable
-
-    Private Const USER As String = "scriptstest"
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "h7_scripts_" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly keepExePath As String = Global_Vars2.gExePath
-    Private ReadOnly page As New Web_UI_BootstrapDefault(Web_UI_BootstrapDefault.PAGE_NAME)
+    Inherits PagesFolder
 
     Public Sub New()
-        EngineHarness.StartEngine()
-        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
-        SyncLock Global_Lists.UserList.SyncRoot
-            If Not Global_Lists.UserList.ContainsKey(USER) Then
-                Global_Lists.UserList.Add(USER, New Users With {.username = USER, .password = "scripts-pw", .Rights = Users.UserRights.vAdmin})
-            End If
-        End SyncLock
-        WebTemplatesTests.CopyTree(WebTemplatesTests.HtmlTree(), Path.Combine(Folder, "html"))
-        For Each d As String In {"Data", "Config", "scripts", "temp"}
-            Directory.CreateDirectory(Path.Combine(Folder, d))
-        Next
+        MyBase.New("scriptstest", "Config", "scripts", "temp")
         ' an immediate "&n" command is compiled against <exe>/Scheduler.dll and <exe>/HSCF.dll
         For Each dll As String In {"Scheduler.dll", "HSCF.dll"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, dll), Path.Combine(Folder, dll))
         Next
-        Global_Vars2.gExePath = Folder
         Global_Vars.gLogEnabled = True
-        If Global_Vars.gWebServer Is Nothing Then Global_Vars.gWebServer = New Web_Server
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Global_Vars2.gExePath = keepExePath
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As Exception
-        End Try
-    End Sub
-
-    Private Function Render(ByVal html As String, Optional ByVal query As String = "") As String
-        Return page.GetPage(New StateObject With {.htmlpage = html, .UserName = USER}, query)
-    End Function
-
-    Private Function Post(ByVal html As String, ByVal data As String) As String
-        Return page.postBackProc(New StateObject With {.htmlpage = html, .UserName = USER}, data)
-    End Function
-
-    ''' <summary>The hidden fields of a form of the view (its action), as the form posts them.</summary>
-    Private Shared Function HiddenFields(ByVal body As String, ByVal formId As String) As String
-        Dim f As Match = Regex.Match(body, "<form id=""" & formId & """.*?</form>", RegexOptions.Singleline)
-        Assert.True(f.Success, "no form " & formId & ": " & body)
-        Dim fields As New List(Of String)
-        For Each m As Match In Regex.Matches(f.Value, "<input type=""hidden"" name=""(\w+)"" value=""(\w+)"">")
-            fields.Add(m.Groups(1).Value & "=" & m.Groups(2).Value)
-        Next
-        Return String.Join("&", fields)
-    End Function
 
     <Fact>
     Public Sub TheRunScriptPageRunsACommandAndShowsItsAnswer()

@@ -117,7 +117,7 @@ Public Class WebServerFixture
                 File.Copy(f, Path.Combine(bin, Path.GetFileName(f)))
             End If
         Next
-        CopyTree(HtmlTree(), Path.Combine(Folder, "html"))
+        PagesFolder.CopyTree(PagesFolder.HtmlTree(), Path.Combine(Folder, "html"))
         ' a file of the program folder that requests for the html folder must not reach
         File.WriteAllText(Path.Combine(Folder, "outside.css"), "not-for-the-web")
 
@@ -136,26 +136,6 @@ Public Class WebServerFixture
         Do Until Answers() OrElse sw.Elapsed.TotalSeconds > 120
             Threading.Thread.Sleep(250)
         Loop
-    End Sub
-
-    ''' <summary>The html tree of the program (beside the tests' output, or 017_Scheduler/html).</summary>
-    Private Shared Function HtmlTree() As String
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        Do While d IsNot Nothing
-            If File.Exists(Path.Combine(d, "html", "devices.html")) Then Return Path.Combine(d, "html")
-            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Throw New DirectoryNotFoundException("html tree")
-    End Function
-
-    Private Shared Sub CopyTree(ByVal src As String, ByVal dst As String)
-        Directory.CreateDirectory(dst)
-        For Each f As String In Directory.GetFiles(src)
-            File.Copy(f, Path.Combine(dst, Path.GetFileName(f)))
-        Next
-        For Each d As String In Directory.GetDirectories(src)
-            CopyTree(d, Path.Combine(dst, Path.GetFileName(d)))
-        Next
     End Sub
 
     Private Function Answers() As Boolean

@@ -10,66 +10,22 @@ Imports Scheduler
 ''' </summary>
 <Collection("Run alone")>
 Public Class WebTemplatesTests
-    Implements IDisposable
+    Inherits PagesFolder
 
-    Private Const USER As String = "pagestest"
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "h31_pages_" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly keepExePath As String = Global_Vars2.gExePath
-    Private ReadOnly keepWebServer As Web_Server = Global_Vars.gWebServer
     Private ReadOnly keepBackupFolder As String = Global_Vars.gAutoBackupFolder
     Private ReadOnly keepDownloadTime As Date = Global_UtilsHS4.functions.last_updater_download_time
-    Private ReadOnly page As New Web_UI_BootstrapDefault(Web_UI_BootstrapDefault.PAGE_NAME)
 
     Public Sub New()
-        EngineHarness.StartEngine()
-        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
-        If Global_Vars2.gHSPI Is Nothing Then Global_Vars2.gHSPI = New clsHSPI
-        SyncLock Global_Lists.UserList.SyncRoot
-            If Not Global_Lists.UserList.ContainsKey(USER) Then
-                Global_Lists.UserList.Add(USER, New Users With {.username = USER, .password = "pages-pw", .Rights = Users.UserRights.vAdmin})
-            End If
-        End SyncLock
-        CopyTree(HtmlTree(), Path.Combine(Folder, "html"))
-        Directory.CreateDirectory(Path.Combine(Folder, "html", "backups"))
-        Directory.CreateDirectory(Path.Combine(Folder, "Data"))
-        Global_Vars2.gExePath = Folder
+        MyBase.New("pagestest", Path.Combine("html", "backups"))
         Global_Vars.gAutoBackupFolder = "default"
-        If Global_Vars.gWebServer Is Nothing Then Global_Vars.gWebServer = New Web_Server
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Global_Vars2.gExePath = keepExePath
+    Public Overrides Sub Dispose()
         Global_Vars.gWebServer = keepWebServer
         Global_Vars.gAutoBackupFolder = keepBackupFolder
         Global_UtilsHS4.functions.last_updater_download_time = keepDownloadTime
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As Exception
-        End Try
+        MyBase.Dispose()
     End Sub
-
-    Friend Shared Function HtmlTree() As String
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        Do While d IsNot Nothing
-            If File.Exists(Path.Combine(d, "html", "devices.html")) Then Return Path.Combine(d, "html")
-            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Throw New DirectoryNotFoundException("html tree")
-    End Function
-
-    Friend Shared Sub CopyTree(ByVal src As String, ByVal dst As String)
-        Directory.CreateDirectory(dst)
-        For Each f As String In Directory.GetFiles(src)
-            File.Copy(f, Path.Combine(dst, Path.GetFileName(f)))
-        Next
-        For Each d As String In Directory.GetDirectories(src)
-            CopyTree(d, Path.Combine(dst, Path.GetFileName(d)))
-        Next
-    End Sub
-
-    Private Function State(ByVal html As String) As StateObject
-        Return New StateObject With {.htmlpage = html, .UserName = USER}
-    End Function
 
     Private Shared Sub Rendered(ByVal body As String, ByVal title As String)
         Assert.Contains("<title>" & title & "</title>", body)

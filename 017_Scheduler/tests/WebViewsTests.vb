@@ -14,59 +14,21 @@ Imports Scheduler
 ''' </summary>
 <Collection("Run alone")>
 Public Class WebViewsTests
-    Implements IDisposable
+    Inherits PagesFolder
 
-    Private Const USER As String = "viewstest"
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "i19_views_" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly keepExePath As String = Global_Vars2.gExePath
     Private ReadOnly keepSettings As CiniFile = Global_Vars2.gSettingsINI
-    Private ReadOnly page As New Web_UI_BootstrapDefault(Web_UI_BootstrapDefault.PAGE_NAME)
 
     Public Sub New()
-        EngineHarness.StartEngine()
-        If Global_Vars.hsiface Is Nothing Then Global_Vars.hsiface = New hsapplication
-        SyncLock Global_Lists.UserList.SyncRoot
-            If Not Global_Lists.UserList.ContainsKey(USER) Then
-                Global_Lists.UserList.Add(USER, New Users With {.username = USER, .password = "views-pw", .Rights = Users.UserRights.vAdmin})
-            End If
-        End SyncLock
-        WebTemplatesTests.CopyTree(WebTemplatesTests.HtmlTree(), Path.Combine(Folder, "html"))
-        Directory.CreateDirectory(Path.Combine(Folder, "Data"))
-        Directory.CreateDirectory(Path.Combine(Folder, "Config"))
-        Global_Vars2.gExePath = Folder
+        MyBase.New("viewstest", "Config")
         ' the settings file, opened as the start opens it
         Global_Vars2.gSettingsINI = New CiniFile With {.INIFile = Path.Combine(Folder, "Config", "settings.ini")}
-        If Global_Vars.gWebServer Is Nothing Then Global_Vars.gWebServer = New Web_Server
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Global_Vars2.gExePath = keepExePath
+    Public Overrides Sub Dispose()
         Global_Vars2.gSettingsINI = keepSettings
         Global_UtilsHS4.functions.setup_tab_selected_id = ""
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As Exception
-        End Try
+        MyBase.Dispose()
     End Sub
-
-    Private Function Render(ByVal html As String) As String
-        Return page.GetPage(New StateObject With {.htmlpage = html, .UserName = USER}, "")
-    End Function
-
-    Private Function Post(ByVal html As String, ByVal data As String) As String
-        Return page.postBackProc(New StateObject With {.htmlpage = html, .UserName = USER}, data)
-    End Function
-
-    ''' <summary>The hidden fields of a form of the view (its action ...), as the form posts them.</summary>
-    Private Shared Function HiddenFields(ByVal body As String, ByVal formId As String) As String
-        Dim f As Match = Regex.Match(body, "<form id=""" & formId & """.*?</form>", RegexOptions.Singleline)
-        Assert.True(f.Success, "no form " & formId & ": " & body)
-        Dim fields As New List(Of String)
-        For Each m As Match In Regex.Matches(f.Value, "<input type=""hidden"" name=""(\w+)"" value=""(\w+)"">")
-            fields.Add(m.Groups(1).Value & "=" & m.Groups(2).Value)
-        Next
-        Return String.Join("&", fields)
-    End Function
 
     ''' <summary>A setting as the next start finds it: in Config\settings.ini on disk.</summary>
     Private Function Saved(ByVal name As String) As String
