@@ -192,7 +192,7 @@ Partial Friend Class eventsPageBuilder
                             If nt IsNot Nothing Then
                                 nt.TriggerGroupID = grp
                                 nt.evRef = ev.evRef
-                                nt.Misc_Set(evTrigMISC.NEW_TRIGGER)
+                                nt.Misc_Set(evTrigMISC.NEW_TRIGGER Or evTrigMISC.EDIT_TRIGGER)
                                 If old IsNot Nothing Then
                                     nt.Condition = old.Condition
                                     ev.Triggers.RemoveAt(Math.Max(ci.TriggerORActionID, 0), grp)

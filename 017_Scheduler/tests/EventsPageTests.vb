@@ -5,7 +5,8 @@ Imports Scheduler.Classes
 ''' <summary>
 ''' The event editor (/Events, eventsPageBuilder) as the page's own script posts to it: the kind of
 ''' a trigger, the first action of an event, a device action's command, the message of a wrong
-''' value, a phone trigger kept by the store, a deleted action, and a trigger's type changed twice.
+''' value, a phone trigger kept by the store, a deleted action, a trigger's type changed twice, and
+''' a device trigger's value set after its device.
 ''' </summary>
 Public Class EventsPageTests
 
@@ -128,6 +129,18 @@ Public Class EventsPageTests
         Assert.Contains("name='Trig_" & r & "'", Post("id=ID_Trig_" & r & "&Trig_" & r & "=2"))
         Post("id=ID_Trig_" & r & "&Trig_" & r & "=4")
         Assert.Equal(TRIGGER_TYPE.TYPE_VALUE_CHANGE, ev.Triggers.GetAll(0).TriggerType)
+    End Sub
+
+    <Fact>
+    Public Sub ADeviceTriggerKeepsItsValueListOnceItsDeviceIsChosen()
+        Dim d As String = EngineHarness.AddDevice("Switch").HSRef.ToString
+        Dim ev = NewEvent("Switch becomes On", {})
+        Dim r As String = ev.evRef.ToString & "_G0_T0"
+        Post("id=ID_Trig_" & r & "&Trig_" & r & "=4&SubTrig_" & r & "=-1")
+        Post("id=ID_SubTrig_" & r & "&Trig_" & r & "=4&SubTrig_" & r & "=1")
+        Assert.Contains("name='DeviceValue_" & r & "'", Post("id=DeviceRef_" & r & "&DeviceRef_" & r & "=" & d))
+        Post("id=DeviceValue_" & r & "&DeviceValue_" & r & "=100")
+        Assert.Equal(100.0, CType(ev.Triggers.GetAll(0), EvTrig_DEVICE_VALUE).Value)
     End Sub
 
 End Class
