@@ -70,10 +70,14 @@ Imports microsoft.Win32
         key = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\TalteLix", True)
         If key Is Nothing Then Exit Sub
 
+        Try
         If key.GetValue("Type") = Nothing Then Exit Sub
         ' ORing in &H100 (SERVICE_INTERACTIVE_PROCESS) keeps the other type bits, e.g. 16 becomes
         ' 272.
         key.SetValue("Type", key.GetValue("Type") Or &H100)
+        Finally
+            key.Close()
+        End Try
 
     End Sub
 
