@@ -96,6 +96,9 @@ Public Class Service1
 
         ' Errors from ShutDown or the wait are not passed back to the service controller.
         On Error Resume Next
+        If gSC_main Is Nothing Then
+            Exit Sub
+        End If
         Dim StopTime As Date
         StopTime = Now.AddMinutes(2)
         gSC_main.ShutDown()
