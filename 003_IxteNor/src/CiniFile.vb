@@ -46,6 +46,7 @@ Public Class CiniFile
         iniFilePath = strInI
         ' The cache is reused only while the file exists and its last write time equals the
         ' recorded one.
+        SyncLock SettingsLock
         If INIFileDates.ContainsKey(INIFile) Then
             If Not IO.File.Exists(INIFile) Then
                 INIFileDates.Remove(INIFile)
@@ -60,6 +61,7 @@ Public Class CiniFile
                 End If
             End If
         End If
+        End SyncLock
         ' A missing file leaves this instance empty and caches nothing.
         AllSectionsKeyPairs = New Specialized.OrderedDictionary
         AllSections = New Specialized.OrderedDictionary
@@ -92,11 +94,11 @@ Public Class CiniFile
                     For i = 0 To arrLine.Count - 1
                         'For each thing in file if its a section put it in section array;
                         sLine = arrLine(i)
-                        ' A repeated section header makes Add throw. The outer Catch then ends the
-                        ' read with the entries parsed so far, and the cache is not updated.
+                        ' A repeated section header continues the section already seen, and its
+                        ' entries are added to that section's key map.
                         If sLine.StartsWith("[") And sLine.EndsWith("]") Then
                             CurrentSection = sLine.Substring(1, sLine.IndexOf("]") - 1).Trim
-                            AllSections.Add(CurrentSection.ToLower, CurrentSection)
+                            If Not AllSections.Contains(CurrentSection.ToLower) Then AllSections.Add(CurrentSection.ToLower, CurrentSection)
                             'section closed (or up to a comment)
                         ElseIf sLine.StartsWith(";") Or sLine.StartsWith("'") Or sLine.StartsWith("#") Then
                         ElseIf CurrentSection = "" Then
@@ -245,12 +247,12 @@ Public Class CiniFile
         ' A new section's map is attached only when a value is actually added, so an empty write
         ' creates no section.
         sectionKeys = New Specialized.OrderedDictionary
-        If AllSectionsKeyPairs.Contains(sectionName.ToLower) Then
-            sectionKeys = DirectCast(AllSectionsKeyPairs(sectionName.ToLower), Specialized.OrderedDictionary)
+        If AllSectionsKeyPairs.Contains(sectionName.ToLower.Trim) Then
+            sectionKeys = DirectCast(AllSectionsKeyPairs(sectionName.ToLower.Trim), Specialized.OrderedDictionary)
         End If
         Try
             SyncLock SettingsLock
-                Dim sVal As String = CType(sectionKeys(settingName.ToLower), String)
+                Dim sVal As String = CType(sectionKeys(settingName.ToLower.Trim), String)
                 If Not sVal Is Nothing Then
                     'item existed in dictionary
                     If settingValue = "" Then
@@ -313,9 +315,9 @@ Public Class CiniFile
             SyncLock SettingsLock
                 If AllSectionsKeyPairs.Contains(sectionName.ToLower) Then
                     AllSectionsKeyPairs.Remove(sectionName.ToLower)
-                    If AllSections.Contains(sectionName.ToLower) Then
-                        AllSections.Remove(sectionName.ToLower)
-                    End If
+                End If
+                If AllSections.Contains(sectionName.ToLower) Then
+                    AllSections.Remove(sectionName.ToLower)
                 End If
             End SyncLock
             SaveSettings()
