@@ -31,8 +31,8 @@ Public Class LinuxCommand
                 StandardError = errRead.Result
                 pr.WaitForExit()
                 Execute = pr.ExitCode
-                pr.Close()
             End If
+            pr.Close()
         Catch ex As Exception
             ' On failure the message goes to StandardOutput and Execute returns 0.
             StandardOutput = ex.Message
