@@ -20,8 +20,11 @@ Module Module1
     Private Sub CheckTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles CheckTimer.Elapsed
         ' Stopped while a check runs so that a slow check cannot overlap the next Elapsed.
         CheckTimer.Enabled = False
-        sn.CheckFromTimer()
-        CheckTimer.Enabled = True
+        Try
+            sn.CheckFromTimer()
+        Finally
+            CheckTimer.Enabled = True
+        End Try
     End Sub
 
     Function FixPath(path As String) As String
