@@ -104,10 +104,14 @@ Imports Microsoft.VisualBasic
             Dim errd As String = Err.Description
             txt = "Error in connect: " & errd
             WriteTrace(txt)
+            Runtime.Remoting.RemotingServices.Disconnect(Me)
+            Disconnect()
             Return "Cannot connect to BravoBex: " & errd
         End If
         If rs <> "" Then
             rs = "Cannot connect to BravoBex(2): " & rs
+            Runtime.Remoting.RemotingServices.Disconnect(Me)
+            Disconnect()
             Return rs
         End If
         Err.Clear()
@@ -184,7 +188,9 @@ Imports Microsoft.VisualBasic
 
     Function RegisterEventCB(ByVal evtype As Integer, ByVal obj As Object) As String
         Try
-            Callbacks.Add(obj)
+            SyncLock LockObj
+                Callbacks.Add(obj)
+            End SyncLock
         Catch ex As Exception
             Dim t As String = "Error in RegisterEventCB: " & ex.Message
             WriteTrace(t)
