@@ -165,6 +165,7 @@ Public Module Module1
         data = Space(FSize)
 
         FileGet(FN, data)
+        If Err.Number <> 0 Then data = ""
         FileClose(FN)
 
         Return data
@@ -277,12 +278,14 @@ Public Module Module1
             FN = FreeFile()
             If File.Exists(fname) Then
                 File.SetAttributes(fname, FileAttributes.Normal)
+                File.Delete(fname)
             End If
             FileOpen(FN, fname, OpenMode.Binary, OpenAccess.Write)
             FilePut(FN, data)
             FileClose(FN)
 
         Catch ex As Exception
+            FileClose(FN)
             Return ex.Message
         End Try
 
@@ -463,6 +466,7 @@ Public Module Module1
                             Try
                                 bufferSize = zipFile.Read(buffer, 0, buffer.Length)
                             Catch ex As Exception
+                                writer.Close()
                                 zipFile.Close()
                                 UnZipFile = "Zip Read exception: " & ex.Message
                                 Exit Function
@@ -477,6 +481,8 @@ Public Module Module1
                         writer.Close()
 
                     Catch ex As Exception
+                        zipFile.Close()
+                        writer.Close()
                         UnZipFile = "Error processing file " & entry.Name & ", size is " & bufferSize.ToString & ", and error is " & ex.Message
                         Exit Function
                     End Try
@@ -486,6 +492,7 @@ Public Module Module1
                         NewFileInfo.LastWriteTime = entry.DateTime
                         NewFileInfo.CreationTime = entry.DateTime
                     Catch ex As Exception
+                        zipFile.Close()
                         UnZipFile = "Error setting creation date for file '" & entry.Name & "', error is " & ex.Message
                         Exit Function
                     End Try
@@ -497,6 +504,7 @@ NextEntry:
                 Try
                     entry = zipFile.GetNextEntry()
                 Catch ex As Exception
+                    zipFile.Close()
                     UnZipFile = "Error in UnZipFile: " & ex.Message
                     Exit Function
                 End Try
@@ -504,6 +512,7 @@ NextEntry:
             Loop
 
         Catch ex As Exception
+            zipFile.Close()
             UnZipFile = "Error unzipping " & filename & ", " & ex.Message & " on line " & Erl.ToString
             Exit Function
         End Try
@@ -542,7 +551,7 @@ NextEntry:
             File.Delete(localfile)
         End If
 
-        SaveToFile(localfile, mFile.ToString)
+        If SaveToFile(localfile, mFile.ToString) <> "" Then Return ""
 
         Return "temp_" & name & "_.htm"
 
@@ -573,6 +582,7 @@ NextEntry:
             Else
                 Dim tmp As String = (fhost.Trim & fpath.Trim & fname.Trim)
                 tmp = Replace(tmp, "//", "/")
+                tmp = Replace(tmp, ":/", "://", 1, 1)
                 tmp = Replace(tmp, "\\", "\")
                 tmp = Replace(tmp, "\/", "\")
                 tmp = Replace(tmp, "/\", "\")
