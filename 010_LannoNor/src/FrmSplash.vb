@@ -23,6 +23,7 @@ Public Class FrmSplash
     End Sub
 
     Private Sub CloseTimer_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles CloseTimer.Tick
+        Me.CloseTimer.Enabled = False
         Me.Close()
     End Sub
 
