@@ -139,9 +139,8 @@ Partial Public Class HS_main1
         Try
             configFile = GetINISetting("Settings", "configfile", "", "")
 
-            ' Only Nothing gives the bare title. An empty setting gives "BravoBex - " with nothing
-            ' after it.
-            If configFile Is Nothing Then
+            ' Nothing or an empty setting gives the bare title.
+            If String.IsNullOrEmpty(configFile) Then
                 Me.Text = "BravoBex"
             Else
                 Me.Text = "BravoBex - " & configFile
