@@ -152,6 +152,7 @@ Partial Class HS_main1
             Form.ActiveForm.Text = "BravoBex - " & GetINISetting("Settings", "configfile", "", "")
 
         Catch ex As Exception
+            MsgBox("Error saving configuration: " & ex.Message, MsgBoxStyle.Exclamation, "Save Configuration")
         End Try
 
     End Sub
@@ -226,7 +227,7 @@ Partial Class HS_main1
     End Sub
 
     Private Sub SubMenuInfraredSignals_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SubMenuInfraredSignals.Click
-        LaunchBrowser("\irsg")
+        LaunchBrowser("/irsg")
     End Sub
 
     Private Sub LaunchBrowser(ByVal url As String)
@@ -265,7 +266,7 @@ Partial Class HS_main1
 
             If config_BindIPAddress = "0.0.0.0" Then
                 'ip bind all.  Use the host address from the webserver settings.
-                If String.IsNullOrEmpty(config_IPHost) Or Not config_IPHost.Contains(".") Then
+                If String.IsNullOrEmpty(config_IPHost) OrElse Not config_IPHost.Contains(".") Then
                     'no static IP set, default to the loopback IP
                     BuildBaseURL = "http://localhost" & portnum
                 Else
@@ -644,6 +645,10 @@ asdf:
 
     Private Sub SubMenuStartService_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SubMenuStartService.Click
         GetServiceRef()
+        If myService Is Nothing Then
+            MsgBox("Error starting service, is it installed?")
+            Exit Sub
+        End If
         If myService.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
             Try
                 myService.Start()
@@ -656,6 +661,10 @@ asdf:
 
     Private Sub SubMenuStopService_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SubMenuStopService.Click
         GetServiceRef()
+        If myService Is Nothing Then
+            MsgBox("Error stopping the service, is it installed?")
+            Exit Sub
+        End If
         If myService.Status = ServiceProcess.ServiceControllerStatus.Running Then
             Try
                 myService.Stop()
@@ -669,6 +678,10 @@ asdf:
     Private Sub SubMenuRestartService_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SubMenuRestartService.Click
         Dim t1 As DateTime = Now
         GetServiceRef()
+        If myService Is Nothing Then
+            MsgBox("Error restarting the service, is it installed?")
+            Exit Sub
+        End If
         If myService.Status = ServiceProcess.ServiceControllerStatus.Running Then
             Try
                 SubMenuStopService_Click(sender, e)
@@ -676,6 +689,7 @@ asdf:
                 ' measured from t1, for the Stopped status.
                 While (myService.Status <> ServiceProcess.ServiceControllerStatus.Stopped) And (Now < t1.AddSeconds(60))
                     Application.DoEvents()
+                    myService.Refresh()
                 End While
                 ' Start is attempted only if the service reached Stopped before the deadline.
                 If myService.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
