@@ -444,7 +444,7 @@ Partial Public NotInheritable Class HS_main1
     End Function
 
     ''' <summary>
-    ''' Same rule as IsBravoBexRunning: one matching service process is not enough to return True.
+    ''' Unlike IsBravoBexRunning, one matching service process is enough to return True.
     ''' </summary>
     Public Function IsBravoBexRunningAsAService() As Boolean
         Dim myProcesses() As Process
@@ -461,7 +461,7 @@ Partial Public NotInheritable Class HS_main1
                 Try
                     If myProcesses(i).ProcessName.Trim.ToUpper = "TALTELIX" Then
                         total = total + 1
-                        If total = 2 Then Return True
+                        If total >= 1 Then Return True
                     End If
                 Catch ex As Exception
 
