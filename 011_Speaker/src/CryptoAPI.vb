@@ -50,6 +50,7 @@ Module CryptoAPI
 	' API Functions needed.
 	Private Declare Function CryptAcquireContext Lib "advapi32.dll" Alias "CryptAcquireContextA" (ByRef phProv As Integer, ByVal pszContainer As String, ByVal pszProvider As String, ByVal dwProvType As Integer, ByVal dwFlags As Integer) As Integer
 	Private Declare Function CryptGetProvParam Lib "advapi32.dll" (ByVal hProv As Integer, ByVal dwParam As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef pbData As String, ByRef pdwDataLen As Integer, ByVal dwFlags As Integer) As Integer
+	Private Declare Function CryptGetProvParamBytes Lib "advapi32.dll" Alias "CryptGetProvParam" (ByVal hProv As Integer, ByVal dwParam As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPArray)> ByVal pbData() As Byte, ByRef pdwDataLen As Integer, ByVal dwFlags As Integer) As Integer
 	Private Declare Function CryptCreateHash Lib "advapi32.dll" (ByVal hProv As Integer, ByVal Algid As Integer, ByVal hKey As Integer, ByVal dwFlags As Integer, ByRef phHash As Integer) As Integer
 	Private Declare Function CryptHashData Lib "advapi32.dll" (ByVal hHash As Integer, ByVal pbData As String, ByVal dwDataLen As Integer, ByVal dwFlags As Integer) As Integer
 	Private Declare Function CryptDeriveKey Lib "advapi32.dll" (ByVal hProv As Integer, ByVal Algid As Integer, ByVal hBaseData As Integer, ByVal dwFlags As Integer, ByRef phKey As Integer) As Integer
@@ -146,6 +147,9 @@ Module CryptoAPI
 		'* First, establish a cryptographic context.
 		'*******************************************************************/
 		lRetVal = CryptAcquireContext(hProv, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, CRYPT_NEWKEYSET)
+		If lRetVal = 0 Then
+			lRetVal = CryptAcquireContext(hProv, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, 0)
+		End If
 		If lRetVal = 0 Then '/* error encountered in acquiring context */
 			HandleError("Error during CryptAcquireContext for a new key container." & vbNewLine & "A container with this name probably already exists.")
 			GetCSPDetails = "CryptAcquireContext Error"
@@ -157,7 +161,7 @@ Module CryptoAPI
 		'*******************************************************************/
 		pdwDataLen = 1000
 		ReDim pbData(pdwDataLen)
-		lRetVal = CryptGetProvParam(hProv, PP_NAME, pbData(0), pdwDataLen, 0)
+		lRetVal = CryptGetProvParamBytes(hProv, PP_NAME, pbData, pdwDataLen, 0)
 		If lRetVal Then
 			sBuff = "Cryptographic Service Provider name: " & ByteToStr((pbData), pdwDataLen)
 		End If
@@ -167,7 +171,7 @@ Module CryptoAPI
 		'*******************************************************************/
 		pdwDataLen = 1000
 		ReDim pbData(pdwDataLen)
-		lRetVal = CryptGetProvParam(hProv, PP_CONTAINER, pbData(0), pdwDataLen, 0)
+		lRetVal = CryptGetProvParamBytes(hProv, PP_CONTAINER, pbData, pdwDataLen, 0)
 		If lRetVal Then
 			sBuff = sBuff & vbNewLine & "Key Container name: " & ByteToStr((pbData), pdwDataLen)
 		End If
@@ -313,7 +317,7 @@ TidyUp:
 		Dim iCount As Integer
 		Dim strTemp As String
 		strTemp = ""
-		For iCount = LBound(ByteArray) To LBound(ByteArray) + lLength
+		For iCount = LBound(ByteArray) To LBound(ByteArray) + lLength - 1
 			strTemp = strTemp & Chr(ByteArray(iCount))
 		Next 
 		ByteToStr = strTemp
