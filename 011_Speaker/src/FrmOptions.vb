@@ -246,7 +246,7 @@ Public Class FrmOptions
                 If gAllPlugins(i).name <> "" Then
                     PluginAlreadySelected = False
                     If ListBoxPlugins.Items.Count > 0 Then
-                        For j = 0 To ListBoxPlugins.Items.Count
+                        For j = 0 To ListBoxPlugins.Items.Count - 1
                             If gAllPlugins(i).name = ListBoxPlugins.Items(j) Then PluginAlreadySelected = True
                         Next
                     End If
