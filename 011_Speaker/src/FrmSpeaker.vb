@@ -19,7 +19,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
     Private WithEvents client As IScsServiceClient(Of ISpeechAPI)
 
     Public Shared MREV_Notify As New ManualResetEvent(False)
-    Private NotifyQ As New Queue
+    Private NotifyQ As Queue = Queue.Synchronized(New Queue)
 
     Private NotifyThread As System.Threading.Thread
     Private Const CHANNEL_BUFFER_SIZE As Integer = 100000
@@ -486,7 +486,9 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
                     Thread.Sleep(2000)
                 Else
                     MREV_Notify.Reset()
-                    MREV_Notify.WaitOne()
+                    If NotifyQ.Count = 0 Then
+                        MREV_Notify.WaitOne()
+                    End If
                 End If
             Loop
 
@@ -607,7 +609,9 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
         Try
             assem = System.Reflection.Assembly.GetExecutingAssembly
             imgStream = assem.GetManifestResourceStream(strName)
-            _icon = Image.FromStream(imgStream)
+            Using srcImg As Image = Image.FromStream(imgStream)
+                _icon = New Bitmap(srcImg)
+            End Using
             imgStream.Close()
 
             Return _icon
@@ -1155,7 +1159,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 
                 Catch ex As Exception
                     Try
-                        fname_full = Replace(fname_full, ".", "1.")
+                        fname_full = Path.Combine(Path.GetDirectoryName(fname_full), Path.GetFileNameWithoutExtension(fname_full) & "1" & Path.GetExtension(fname_full))
                         System.IO.File.WriteAllBytes(fname_full, System.Text.Encoding.GetEncoding(1252).GetBytes(sChunk))
 
                     Catch ex2 As Exception
@@ -1220,7 +1224,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
         If Me.InvokeRequired Then
             Me.Invoke(New SpeakTextDelegate(AddressOf SpeakTextLocal), New Object() {message, False})
         Else
-            gsapi.Speak(message, False)
+            SpeakTextLocal(message, False)
         End If
 
     End Sub
@@ -1410,7 +1414,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
     Public Sub SpeakToFile(txt As String, fname As String, Optional voice As String = "") Implements IFromSpeaker.SpeakToFile
         Try
 
-            If spTemp.TTSInitialized Then
+            If Not spTemp.TTSInitialized Then
                 spTemp.InitTTS()
             End If
 
@@ -1445,6 +1449,10 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
             WriteLog("The file has been closed.")
 
         Catch ex As Exception
+            Try
+                spFile.Close()
+            Catch
+            End Try
             WriteLog("Error speaking to file: " & ex.Message)
         End Try
 
