@@ -120,13 +120,14 @@ Public Class clsMP
                     Application.DoEvents()
                     System.Threading.Thread.Sleep(10)
                     count += 10
-                Loop While mp1.playState = WMPLib.WMPPlayState.wmppsPlaying And count < 5000
+                Loop While (mp1.playState = WMPLib.WMPPlayState.wmppsPlaying Or mp1.playState = WMPLib.WMPPlayState.wmppsTransitioning Or mp1.playState = WMPLib.WMPPlayState.wmppsBuffering Or mp1.playState = WMPLib.WMPPlayState.wmppsWaiting) And count < 5000
 
             End If
-            ' Runs after the startup sound, so that sound goes to the chosen card.
-            RestoreSoundCard()
         Catch ex As Exception
             gMainForm.WriteLog("Error initializing Windows Media Player: " & ex.Message)
+        Finally
+            ' Runs after the startup sound, so that sound goes to the chosen card.
+            RestoreSoundCard()
         End Try
     End Sub
 
@@ -145,7 +146,7 @@ Public Class clsMP
             mp1.Ctlcontrols.play()
         Catch ex As Exception
             gMainForm.WriteLog("Error playing media with Media Player: " & ex.Message)
-            gMainForm.WriteLog("File was set to " & mp1.URL)
+            If mp1 IsNot Nothing Then gMainForm.WriteLog("File was set to " & mp1.URL)
         End Try
     End Sub
 

@@ -6,6 +6,9 @@ Namespace WMPLib
         wmppsStopped = 1
         wmppsPaused = 2
         wmppsPlaying = 3
+        wmppsBuffering = 6
+        wmppsWaiting = 7
+        wmppsTransitioning = 9
     End Enum
 
     ''' <summary>The player object type; the callers only declare fields of it.</summary>
