@@ -153,7 +153,7 @@ Module globals
                     ' Device IDs run from 0 to count - 1 and each gets an entry in order, so item
                     ' n + 1 of the 1-based Collection holds device n. The return code is not
                     ' looked at, so a device whose caps call fails is still listed.
-                    cError = waveOutGetDevCaps(c, info, 56)
+                    cError = waveOutGetDevCaps(c, info, Marshal.SizeOf(info))
 
                     m = New wave_info
                     m.DeviceID = c
@@ -196,6 +196,7 @@ Module globals
 
             For Each wi As wave_info In gWaveDevices
 
+                If wi.DeviceName Is Nothing Then Continue For
                 ssDeviceName = wi.DeviceName.Trim.ToLower
                 If ssDeviceName Is Nothing Then Continue For
                 If Len(ssDeviceName) < 1 Then Continue For
@@ -450,6 +451,7 @@ Module globals
         On Error Resume Next
 
         Dim file As Short = FreeFile()
+        System.IO.File.WriteAllBytes(fname, New Byte() {})
         FileOpen(file, fname, OpenMode.Binary, OpenAccess.Write)
         FilePut(file, data)
         FileClose(file)
