@@ -372,6 +372,7 @@ Public Class sapi
                 ' gives 10000 ms, after which attention mode returns.
                 TmrCommands.Enabled = False
                 TmrCommands.Interval = gCommandTimeout * 1000
+                TmrCommands.SynchronizingObject = gMainForm
                 TmrCommands.Enabled = True
         End Select
 
@@ -453,6 +454,7 @@ Public Class sapi
         End If
 
         TmrListen.AutoReset = True
+        TmrListen.SynchronizingObject = gMainForm
         ' The timer polls every 200 ms. System.Timers.Timer raises Elapsed on a thread pool thread
         ' unless a SynchronizingObject is set.
         TmrListen.Interval = 200
