@@ -79,6 +79,7 @@ Class AlexaKitchenTV
             ' A spoken number of only one character is not dialed.
             If aChNumber.Length > 1 Then
                 RetVal = ChangeChannel(aChNumber)
+                Return "Channel Number " & aChNumber & " , another request?"
             End If
             Return "did not understand. say no to quit?"
         End If
