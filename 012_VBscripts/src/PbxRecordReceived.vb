@@ -120,18 +120,21 @@ Public Class PbxRecordReceived
 
         cmd = New SQLiteCommand("PRAGMA legacy_file_format = OFF", connection)
         cmd.ExecuteNonQuery()
+        cmd.Dispose()
 
         ssql.Clear()
         ssql = ssql.Append("CREATE TABLE IF NOT EXISTS PhoneLog (")
         ssql = ssql.Append("DateTime Text,Number Text,Name Text,Type Text)")
         cmd = New SQLiteCommand(ssql.ToString, connection)
         cmd.ExecuteNonQuery()
+        cmd.Dispose()
         '
         ssql.Clear()
         ' Despite its name, this index is on DateTime descending, not on Number.
         ssql = ssql.Append("CREATE INDEX IF NOT EXISTS NumberIndex ON PhoneLog (DateTime DESC)")
         cmd = New SQLiteCommand(ssql.ToString, connection)
         cmd.ExecuteNonQuery()
+        cmd.Dispose()
         '
         ssql.Clear()
         ssql = ssql.Append("INSERT INTO PhoneLog (DateTime,Number,Name,Type) VALUES (")
@@ -147,6 +150,9 @@ Public Class PbxRecordReceived
         cmd.Parameters.AddWithValue("@Name", pCallerName & "")
         cmd.Parameters.AddWithValue("@Type", pCallerType & "")
         cmd.ExecuteNonQuery()
+        cmd.Dispose()
+        connection.Close()
+        connection.Dispose()
     End Sub
 
     ''' <summary>
@@ -270,7 +276,7 @@ Public Class PbxRecordReceived
     End Function
 
     ''' <summary>
-    ''' RawNumber must be non-empty, because Substring(0, 1) throws on an empty string. A leading 0
+    ''' An empty RawNumber has no prefix and gives two spaces. A leading 0
     ''' or 1 becomes a prefix such as "1.". Digits are cut at the first "*". Examples: "15555550123"
     ''' gives "1.555.555.0123"; "5550123" gives "555.0123". With 8 or 9 digits, only the first 7 are
     ''' shown, plus a trailing space. With more than 10, only the first 10 are shown, plus a space.
@@ -283,7 +289,7 @@ Public Class PbxRecordReceived
         Dim PhoneNumber As String
         Dim CountryCode As String
         '
-        If RawNumber.Substring(0, 1) = "0" Or RawNumber.Substring(0, 1) = "1" Then
+        If RawNumber.StartsWith("0") Or RawNumber.StartsWith("1") Then
             PhoneNumber = RawNumber.Substring(1)
             CountryCode = RawNumber.Substring(0, 1) & "."
         Else
