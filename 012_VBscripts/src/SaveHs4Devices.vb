@@ -44,6 +44,7 @@ Public Class SaveHs4Devices
 		Dim DevSortedDList As New SortedDictionary(Of Integer, String)
 		Dim LineToAdd As String
 		Dim aryLine(6) As String
+		Dim DevEntryByRef As New Dictionary(Of Integer, DeviceEntry)
 		Dim DevCount As Integer
 		DevCount = 0
 
@@ -76,6 +77,7 @@ Public Class SaveHs4Devices
 
 		' False means an existing file of that name is overwritten, not appended to.
 		Dim writer As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(FileToSave, False)
+		Try
 		' The column order must match LineToAdd, because the duplicate fix rewrites field index 4
 		' (IsDuplicate).
 		writer.WriteLine("DevRef" & "," & "IsFeature" & "," & "DeviceName" & "," & "FeatureName" & "," & "IsDuplicate" & "," & "Address" & "," & "Interface")
@@ -104,9 +106,10 @@ Public Class SaveHs4Devices
 				'Fix original item in dictionary (sorteddictionary)
 				Dim i As Integer = DevEntrylist(DuplicateKey)
 				' Rebuilds the first entry's line with IsDuplicate set to "1", so the original and
-				' every later copy are all marked. This assumes no field contains a comma, so the
-				' line splits back into exactly seven fields.
-				aryLine = DevSortedDList(i).Split(Convert.ToChar(","))
+				' every later copy are all marked. The fields are taken from the stored entry, so a
+				' comma inside a field does not shift them.
+				Dim OrigEntry As DeviceEntry = DevEntryByRef(i)
+				aryLine = New String() {Format(OrigEntry.DevRef, "00000"), OrigEntry.IsFeature.ToString(), OrigEntry.DeviceName.ToString, OrigEntry.FeatureName.ToString(), "0", OrigEntry.Address, OrigEntry.PluginInterface}
 				DevSortedDList.Remove(i)
 				aryLine(4) = "1"
 				Dim UpdateLine As String = ""
@@ -133,6 +136,7 @@ Public Class SaveHs4Devices
 			' Keying by ref makes the output come out in ascending ref order, whatever order
 			' GetAllRefs returns.
 			DevSortedDList.Add(item, LineToAdd)
+			DevEntryByRef(item) = DevEntries
 
 		Next
 
@@ -141,7 +145,9 @@ Public Class SaveHs4Devices
 			writer.WriteLine(kvp.Value)
 		Next
 
-		writer.Close()
+		Finally
+			writer.Close()
+		End Try
 		hs4.WriteLog(Logging.ELogType.Info, "Processed " & DevCount.ToString & " Devices/Features and saved to file " & FileToSave, "SaveHs4Devices")
 
 		hs4.WriteLog(Logging.ELogType.Info, "Script Ended", "SaveHs4Devices")
