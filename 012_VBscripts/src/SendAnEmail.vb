@@ -42,7 +42,11 @@ Public Class SendAnEmail
         ' From
         MailMsg.From = New MailAddress("homeseer@home.example", "HS")
         ' To
-        MailMsg.To.Add(EmailTo)
+        Try
+            MailMsg.To.Add(EmailTo)
+        Catch Ex As Exception
+            Return ("Invalid Recipient: " & Ex.Message & ".  EmailSubject: " & EmailSubject)
+        End Try
         ' Subject and Body
         MailMsg.Subject = EmailSubject
         MailMsg.Body = EmailBody
