@@ -15,7 +15,7 @@ Public Class SendToAlexa
         Dim AccessCode As String = "YOUR_NOTIFYME_ACCESS_CODE"
         Dim NotifyText As String = aString(0)
         Dim notifyMEDomain As String = "https://api.notifymyecho.com"
-        Dim notifyMEURL As String = "/v1/NotifyMe?notification=" & NotifyText & "&accessCode=" & AccessCode
+        Dim notifyMEURL As String = "/v1/NotifyMe?notification=" & System.Uri.EscapeDataString(NotifyText) & "&accessCode=" & AccessCode
         Dim notifyMEResult As String = hs.GetURL(notifyMEDomain, notifyMEURL, True, 443, False)
         ' The service's reply is logged so each delivery attempt can be checked.
         hs.WriteLog("SendToAlexa", notifyMEResult)
