@@ -24,7 +24,7 @@ Class SendToTablet
         '
         Dim message As String = Parms.ToString
         hs.WriteLog("SendToTablet", message)
-        Dim rc As String = SendPush(BaseURL & message)
+        Dim rc As String = SendPush(BaseURL & Uri.EscapeDataString(message))
         ' Success means a body of exactly "OK". The key is masked in the logged URL.
         If rc <> "OK" Then
             hs.WriteLog("SendToTablet", "Bad RC from SendPush: " & rc)
@@ -47,15 +47,18 @@ Class SendToTablet
             Dim objResponse As HttpWebResponse = CType(objRequest.GetResponse(),
                     HttpWebResponse)
 
-            Dim RemoteReturnCode As Integer = objResponse.StatusCode
+            Try
+                Dim RemoteReturnCode As Integer = objResponse.StatusCode
 
-            If RemoteReturnCode = 200 Then ' Successful Download, get the data
-                rc = New StreamReader(objResponse.GetResponseStream).ReadToEnd
-            Else ' Failure
-                Return "Grab Error"
-            End If
-            '
-            objResponse.Close()
+                If RemoteReturnCode = 200 Then ' Successful Download, get the data
+                    rc = New StreamReader(objResponse.GetResponseStream).ReadToEnd
+                Else ' Failure
+                    Return "Grab Error"
+                End If
+                '
+            Finally
+                objResponse.Close()
+            End Try
             ' complete
 
 
