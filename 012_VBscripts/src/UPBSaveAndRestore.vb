@@ -183,7 +183,7 @@ Public Class UPBSaveAndRestore
         Dim ccResp1 As CAPI.CAPIControlResponse
 
         ' appends to end of existing preUpbStatusList and save in hs variable with links turned off
-        upbStatusList = UpbRetrieveStatus("JandJ Roomba Link")
+        upbStatusList = UpbRetrieveStatus("JandJ ALL Link")
         AddLightsToStatusList(upbStatusList)
         ccResp1 = hs.CAPIControlHandler(hs.CAPIGetSingleControl(hs.GetDeviceRefByName("JandJ ALL Link"), True, "Snap On", False, False))
     End Sub
@@ -453,15 +453,15 @@ Public Class UPBSaveAndRestore
                     Case "4"  ' get current value for each device id matching target link
 
                         If CInt(Words(4)) = TargetId Then
-                            ' Devices registered twice are named with " - Ch 1" appended. Other
-                            ' devices use the plain name from fields 11 and 12.
+                            ' Devices registered twice are named with " - Ch 1" and " - Ch 2"
+                            ' appended. Other devices use the plain name from fields 11 and 12.
                             If ControlList.ContainsKey(CInt(Words(3)) + 10000) Then
                                 CurrentValue = ControlList(CInt(Words(3))) + " - Ch 1"
                                 If Not LightList.ContainsKey(CurrentValue) Then
                                     LightList.Add(CurrentValue, CInt(Words(4)))
                                 End If
                                 ' device has a dimming value
-                                CurrentValue = ControlList(CInt(Words(3))) + " - Ch 1"
+                                CurrentValue = ControlList(CInt(Words(3)) + 10000) + " - Ch 2"
                                 If Not LightList.ContainsKey(CurrentValue) Then
                                     LightList.Add(CurrentValue, CInt(Words(4)))
                                 End If
