@@ -101,7 +101,7 @@ Public Class Weathertest
 					ForecastHour.WindDirection = hs.CAPIGetStatus(DevR).Status
 				Case "CHANCE OF RAIN"
 					' The value is multiplied by 100 and stored as text, so 0.5 becomes "50".
-					ForecastHour.Rain = (hs.CAPIGetStatus(1280).Value * 100).ToString
+					ForecastHour.Rain = (hs.CAPIGetStatus(DevR).Value * 100).ToString
 
 				Case Else
 
