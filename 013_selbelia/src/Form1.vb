@@ -392,6 +392,8 @@ Public Class Form1
                                 HsUtilities.SetNotReadonly(HSPath & "\" & f)
                                 FileCopy(Environment.CurrentDirectory & "\" & s, HSPath & "\" & f)
                             Catch ex As Exception
+                                MsgBox("Update failed and BravoBex may not run properly. Please re-run the update")
+                                End
                             End Try
                         End If
                     End If
@@ -596,7 +598,7 @@ Public Class Form1
 
         ' Only unattended runs restart BravoBex.exe, with the install directory as its working
         ' directory.
-        If InterActive = False Then
+        If InterActive = False AndAlso File.Exists(HSPath & "\BravoBex.exe") Then
             Dim p As New Diagnostics.ProcessStartInfo
             p.FileName = Path.GetFullPath(HSPath & "\BravoBex.exe")
             p.WorkingDirectory = Path.GetFullPath(HSPath & "\")
