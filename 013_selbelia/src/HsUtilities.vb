@@ -42,6 +42,10 @@ Module HsUtilities
         ' it to the file length reads the whole file.
         d = Space(flen)
         FileGet(f, d)
+        If Err.Number <> 0 Then
+            FileClose(f)
+            Exit Function
+        End If
 
         FileClose(f)
 
@@ -76,11 +80,13 @@ Module HsUtilities
                 Return ""
             Else
                 GetHSInstallPath = regkey.GetValue("installdir", "")
+                regkey.Close()
                 Return GetHSInstallPath
             End If
         End If
 
         GetHSInstallPath = regkey.GetValue("installdir", "")
+        regkey.Close()
         Return GetHSInstallPath
     End Function
 
