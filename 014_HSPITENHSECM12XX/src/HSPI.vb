@@ -317,7 +317,7 @@ Imports System.Net
                         hs.SetDeviceValueByName(IFACE_NAME & " Dropped Packets", SequenceErrors)
                         hs.SetDeviceStringByName(IFACE_NAME & " Dropped Packets", SequenceErrors.ToString, True)
                         hs.WriteLog(IFACE_NAME, "Dropped " & (SequenceNumber - LastSequenceNumber - 1).ToString & " Packets")
-                        PacketStats(4) += SequenceErrors
+                        PacketStats(4) += SequenceNumber - LastSequenceNumber - 1
                     Else
                         hs.WriteLog(IFACE_NAME, "Received Sequence Number smaller than expected")
                         hs.WriteLog(IFACE_NAME, "  Last:" & LastSequenceNumber.ToString & "  This:" & SequenceNumber.ToString)
@@ -1333,7 +1333,13 @@ Imports System.Net
     End Sub
 
     Public Sub ShutdownIO()
-        EcmReceiver.ShutDown()
+        If Qtimer IsNot Nothing Then
+            Qtimer.Stop()
+            RemoveHandler Qtimer.Elapsed, AddressOf CheckQueueForPackets
+        End If
+        If EcmReceiver IsNot Nothing Then
+            EcmReceiver.ShutDown()
+        End If
         Try
             hs.UnRegisterHelpLinks(IFACE_NAME, "")
             hs.RegisterHelpLink("http://www.ecm-plugin.example/help/tenHsEcm12xx", "tenHsEcm12xx Help", IFACE_NAME, 0)
