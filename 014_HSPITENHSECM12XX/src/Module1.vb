@@ -382,6 +382,21 @@ Module Module1
             Count = 1
         End If
 
+        ' The 74 devices below take consecutive unit numbers, so the whole run must be free. When
+        ' a unit in the run is in use, the search resumes after that unit.
+        Dim i As Short = 0
+        While i < 74
+            If hs.DeviceExists(gBaseCode & (Count + i).ToString) <> -1 Then
+                s = GetDeviceCode(gBaseCode & (Count + i + 1).ToString)
+                If s = "" Then Exit Sub
+                gBaseCode = Left(s, 1)
+                Count = Val(Mid(s, 2))
+                i = 0
+            Else
+                i = i + 1
+            End If
+        End While
+
 
         ' HS2 uses address/class
         ' CYNOREL uses ref
@@ -389,8 +404,8 @@ Module Module1
         NewDevice = CreateADevice(Ch1)
         ' Each block takes the next unit number in the order written, so that order fixes every
         ' reading's code. Starting at A1, Ch1 is A1, Ch2 is A2, Aux1 is A3, and Dropped Packets is
-        ' A74. Inserting, removing or reordering a block renumbers every later device. Only the
-        ' first code was checked by GetDeviceCode; the following ones are assigned in sequence. hc
+        ' A74. Inserting, removing or reordering a block renumbers every later device. The whole
+        ' run was checked above; the codes are assigned in sequence. hc
         ' and dc are set before SetDeviceString because that call finds the device by the code hc
         ' & dc.
         NewDevice.hc = gBaseCode
