@@ -153,6 +153,9 @@ Public Class tenEcmReceive
                 ' Waits 3 s before retrying the bind so that a persistent failure does not spin.
                 Threading.Thread.Sleep(3000)
             Catch ex As Exception
+                If Me._ShuttingDown Then Exit Do
+                PacketRx = "UDP Listener Exception= " & ex.Message
+                Me.AsynOp.Post(New Threading.SendOrPostCallback(AddressOf Me.ErrorCallback), PacketRx)
                 Try
                     aUdpClient.Close()
                 Catch exxx As Exception
