@@ -24,14 +24,14 @@ Public Class frmDevicesGrid
             Exit Sub            'not on an actual row
         End If
         'set each selction based on coresponding cell in the row
-        s = grdDevices.Rows(r).Cells(0).Value       'column 0
+        s = Convert.ToString(grdDevices.Rows(r).Cells(0).Value)       'column 0
         ' FindStringExact returns -1 when there is no match, which clears that combo's selection.
         MainForm.cboLocation2.SelectedIndex = MainForm.cboLocation2.FindStringExact(s.Trim)
-        s = grdDevices.Rows(r).Cells(1).Value       'column 1
+        s = Convert.ToString(grdDevices.Rows(r).Cells(1).Value)       'column 1
         System.Threading.Thread.Sleep(100)
         MainForm.cboLocation1.SelectedIndex = MainForm.cboLocation1.FindStringExact(s.Trim)
         System.Threading.Thread.Sleep(100)
-        s = grdDevices.Rows(r).Cells(2).Value       'column 2
+        s = Convert.ToString(grdDevices.Rows(r).Cells(2).Value)       'column 2
         MainForm.cboName.SelectedIndex = MainForm.cboName.FindStringExact(s.Trim)
 
     End Sub
@@ -53,7 +53,7 @@ Public Class frmDevicesGrid
         'save list of all devices to file, using long form name for column headers
         Dim sBuff As String
         Dim sFolder As String
-        Dim fwNewCsv As System.IO.StreamWriter
+        Dim fwNewCsv As System.IO.StreamWriter = Nothing
         Dim col As DataGridViewColumn
         Dim row As DataGridViewRow
         Dim cell As DataGridViewCell
@@ -82,7 +82,7 @@ Public Class frmDevicesGrid
                 'dump a line to buffer
                 sBuff = ""
                 For Each cell In row.Cells
-                    sBuff = sBuff & Chr(34) & cell.Value & Chr(34) & ","
+                    sBuff = sBuff & Chr(34) & Convert.ToString(cell.Value).Replace("""", """""") & Chr(34) & ","
                 Next
                 'trim last comma
                 sBuff = sBuff.Substring(0, sBuff.Length - 1)
@@ -91,6 +91,12 @@ Public Class frmDevicesGrid
             Next row
             fwNewCsv.Close()
         Catch ex As Exception
+            If fwNewCsv IsNot Nothing Then
+                Try
+                    fwNewCsv.Close()
+                Catch
+                End Try
+            End If
             MsgBox("Exception writing CSV file." & vbCrLf & vbCrLf & ex.Message, , "galteRel")
         End Try
 
