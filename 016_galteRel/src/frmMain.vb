@@ -619,6 +619,7 @@ Public Class frmMain
                         Items(1) = childref.ToString
                         Items(2) = "Error"
                         Items(3) = "Error"
+                        grdRelationships.Rows.Add(Items)
                     End If
                 Next
                 ' Finds the row of the device being displayed, selects it and scrolls so that the
@@ -803,10 +804,13 @@ Public Class frmMain
         End If
         ' Keeps the text on the clipboard after this program exits. When another process holds the
         ' clipboard, the write is retried up to 3 times, 250 ms apart.
-        Clipboard.SetDataObject(s, True, 3, 250)
-        lblClipBoard.Text = s
-        Log("Clipboard set to: " & s)
-        Util.WritingToClipBoard = False
+        Try
+            Clipboard.SetDataObject(s, True, 3, 250)
+            lblClipBoard.Text = s
+            Log("Clipboard set to: " & s)
+        Finally
+            Util.WritingToClipBoard = False
+        End Try
     End Sub
 
     Private Sub picDevRef_Click(sender As Object, e As EventArgs) Handles picDevRef.Click
@@ -836,8 +840,8 @@ Public Class frmMain
     Private Sub picDeviceLastChange_Click(sender As Object, e As EventArgs) Handles picDeviceLastChange.Click
         Dim DevName As String = (cboLocation2.Text & " " & cboLocation1.Text & " " & cboName.Text).Trim
         Dim DevRef As Integer = hs.GetDeviceRefByName(DevName)
-        ClipName = "@@.DeviceLastChangeByRef(@@.GetDeviceRefByName(" & Chr(34) & DevName & Chr(34) & "))"
-        ClipDevRef = "@@.DeviceLastChangeByRef(" & DevRef.ToString & ")"
+        ClipName = "@@.DeviceLastChangeRef(@@.GetDeviceRefByName(" & Chr(34) & DevName & Chr(34) & "))"
+        ClipDevRef = "@@.DeviceLastChangeRef(" & DevRef.ToString & ")"
         UpdateClipboard()
     End Sub
 
@@ -1000,7 +1004,7 @@ Public Class frmMain
     Private Sub grdRelationships_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles grdRelationships.CellContentClick
         If e.ColumnIndex = 3 Then
             ChangeToDevice = hs.GetDeviceByRef(CInt(grdRelationships.Rows(e.RowIndex).Cells(1).Value))
-            tmrChangeDevice.Start()
+            If ChangeToDevice IsNot Nothing Then tmrChangeDevice.Start()
         End If
     End Sub
 
