@@ -8,8 +8,6 @@ Public Class ASCIIControl
     Public ASCIIPortNumber As Integer
     Protected ListenerThread As System.Threading.Thread
     Protected Listener As System.Net.Sockets.TcpListener
-    Private _Buffer(4095) As Byte
-    Protected sReceivedCommand As String = ""
     Private AuthorizedIPS As New SortedList
     Private clients As New ArrayList   ' collection of tcpclients
 
@@ -21,6 +19,15 @@ Public Class ASCIIControl
     End Function
 
     Public Sub Shutdown()
+        Try
+            SyncLock clients
+                For Each c As System.Net.Sockets.TcpClient In clients.ToArray()
+                    If c IsNot Nothing Then c.Close()
+                Next
+                clients.Clear()
+            End SyncLock
+        Catch ex As Exception
+        End Try
         Try
             Me.ListenerThread.Abort()
             Me.Listener.Stop()
@@ -56,7 +63,9 @@ Public Class ASCIIControl
 
         Try
             client = Me.Listener.EndAcceptTcpClient(result)
-            clients.Add(client)
+            SyncLock clients
+                clients.Add(client)
+            End SyncLock
         Catch ex As Exception
             Exit Sub
         End Try
@@ -66,7 +75,9 @@ Public Class ASCIIControl
         End Try
 
         Try
-            client.GetStream.BeginRead(_Buffer, 0, _Buffer.Length, New AsyncCallback(AddressOf Me.DoReadData), client)
+            Dim state As New ClientState
+            state.Client = client
+            client.GetStream.BeginRead(state.Buffer, 0, state.Buffer.Length, New AsyncCallback(AddressOf Me.DoReadData), state)
         Catch ex As Exception
 
         End Try
@@ -74,35 +85,46 @@ Public Class ASCIIControl
 
     Private Sub DoReadData(ByVal result As IAsyncResult)
 
-        Dim client As System.Net.Sockets.TcpClient
+        Dim client As System.Net.Sockets.TcpClient = Nothing
+        Dim state As ClientState
         Dim bytesread As Integer
         Try
-            client = CType(result.AsyncState, System.Net.Sockets.TcpClient)
+            state = CType(result.AsyncState, ClientState)
+            client = state.Client
             If Not client.Connected Then
                 Exit Sub
             End If
             bytesread = client.GetStream.EndRead(result)
 
             If bytesread > 0 Then
-                sReceivedCommand += System.Text.Encoding.Default.GetString(_Buffer, 0, bytesread)
-                System.Console.WriteLine("Received: " & sReceivedCommand)
-                sReceivedCommand = sReceivedCommand.Replace(Convert.ToChar(10), "")
+                state.Command += System.Text.Encoding.Default.GetString(state.Buffer, 0, bytesread)
+                System.Console.WriteLine("Received: " & state.Command)
+                state.Command = state.Command.Replace(Convert.ToChar(10), "")
 
-                If sReceivedCommand.EndsWith(Convert.ToChar(13)) Then
-                    ProcessCommand(sReceivedCommand, client)
-                    sReceivedCommand = ""
+                If state.Command.EndsWith(Convert.ToChar(13)) Then
+                    ProcessCommand(state.Command, client)
+                    state.Command = ""
                 End If
             Else
                 System.Console.WriteLine(client.Client.RemoteEndPoint.ToString + " Disconnected")
                 RemoveAuthorization(client)
                 client.Close()
+                SyncLock clients
+                    clients.Remove(client)
+                End SyncLock
                 Exit Sub
             End If
 
 
-            client.GetStream.BeginRead(_Buffer, 0, _Buffer.Length, New AsyncCallback(AddressOf Me.DoReadData), client)
+            client.GetStream.BeginRead(state.Buffer, 0, state.Buffer.Length, New AsyncCallback(AddressOf Me.DoReadData), state)
         Catch ex As Exception
-            If client IsNot Nothing Then RemoveAuthorization(client)
+            If client IsNot Nothing Then
+                RemoveAuthorization(client)
+                client.Close()
+                SyncLock clients
+                    clients.Remove(client)
+                End SyncLock
+            End If
         End Try
     End Sub
 
@@ -167,23 +189,25 @@ Public Class ASCIIControl
     Public Sub DeviceChange(ByRef dv As DeviceClass, newval As Double, oldval As Double)
         ' broadcast device changes to all clients
         Dim c As System.Net.Sockets.TcpClient
-        For Each c In clients
-            If Not c Is Nothing Then
-                If c.Connected Then
-                    SendToClient("DC," & dv.HSRef.ToString & "," & newval.ToString & "," & oldval.ToString, c)
-                End If
-            End If
-        Next
-        Try
-            Dim i As Integer
+        SyncLock clients
             For Each c In clients
-                If c Is Nothing OrElse Not c.Connected Then
-                    clients.RemoveAt(i)
+                If Not c Is Nothing Then
+                    If c.Connected Then
+                        SendToClient("DC," & dv.HSRef.ToString & "," & newval.ToString & "," & oldval.ToString, c)
+                    End If
                 End If
-                i += 1
             Next
-        Catch ex As Exception
-        End Try
+            Try
+                Dim i As Integer
+                For i = clients.Count - 1 To 0 Step -1
+                    c = CType(clients(i), System.Net.Sockets.TcpClient)
+                    If c Is Nothing OrElse Not c.Connected Then
+                        clients.RemoveAt(i)
+                    End If
+                Next
+            Catch ex As Exception
+            End Try
+        End SyncLock
 
     End Sub
 
@@ -245,7 +269,7 @@ Public Class ASCIIControl
                             SendToClient("error, format error", client)
                         End If
                     Catch ex As Exception
-
+                        SendToClient("error, format error", client)
                     End Try
                 Case "GC" 'get device control[s]
                     If sCommand.Contains(",") Then
@@ -306,10 +330,16 @@ Public Class ASCIIControl
                     Dim refstr As String = parts(1)
                     Dim ctrlval As Double = Convert.ToDouble(parts(2))
                     dv = DeviceListSync.Item("K" & refstr)
-                    If dv Is Nothing Then Exit Sub
+                    If dv Is Nothing Then
+                        SendToClient("error", client)
+                        Exit Sub
+                    End If
                     c = GetDeviceCAPIControlMatch(dv, ctrlval)
 
-                    If c Is Nothing Then Exit Sub
+                    If c Is Nothing Then
+                        SendToClient("error", client)
+                        Exit Sub
+                    End If
                     c.ControlValue = ctrlval
 
                     If Not CAPICode.CAPIControlHandler(c) = CAPI.CAPIControlResponse.All_Success Then
@@ -350,4 +380,10 @@ Public Class ASCIIControl
     Private Function StringToBytes(inString As String) As Byte()
         Return If(String.IsNullOrEmpty(inString), Nothing, System.Text.Encoding.UTF8.GetBytes(inString))
     End Function
+
+    Private Class ClientState
+        Public Client As System.Net.Sockets.TcpClient
+        Public Buffer(4095) As Byte
+        Public Command As String = ""
+    End Class
 End Class
