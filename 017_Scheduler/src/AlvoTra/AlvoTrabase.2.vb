@@ -28,7 +28,10 @@ Namespace AlvoTra
                     If DataBaseQ.Count > 0 Then
                         Try
                             Dim Theitem As SaveDBItem = DataBaseQ.Item(0)
-                            If (Theitem Is Nothing) Then Continue While
+                            If (Theitem Is Nothing) Then
+                                DataBaseQ.RemoveAt(0)
+                                Continue While
+                            End If
 
                             If (Theitem.CancelIgnore) Then
                                 DataBaseQ.RemoveAt(0)
@@ -152,7 +155,7 @@ Namespace AlvoTra
                                         End If
                                     End If
                                 Catch ex As Exception
-
+                                    fDEBUG_DATABASE("Exception processing changed device settings in SaveItemThreadProc: " & ex.Message)
                                 End Try
                             Loop
                         End If
@@ -186,11 +189,11 @@ Namespace AlvoTra
             Dim sSQLc As SQLiteCommand = Nothing
             Dim dbRead As SQLiteDataReader = Nothing
 
-            ' If no connection can be opened, the database is reported as lacking integrity. The
-            ' caller then deletes the file and recreates it.
+            ' If no connection can be opened, no integrity problem is reported, so the caller
+            ' keeps the file.
             dbMain = GetConnectionADODB(DBOpenMode.Read, sFile)
             If dbMain Is Nothing Then
-                Return False
+                Return True
             End If
 
             Try
@@ -274,7 +277,7 @@ Namespace AlvoTra
                             Return False
                         End If
                         WriteMon("Database", "Creating new database, result is " & sReturn)
-                        HSDB.SetDB(sFile)
+                        HSDB.SetDB(Left(sFile, Len(sFile) - 4) & ".hsd")
                         fDEBUG_DATABASE("SaveConfigDB-Created new DB")
                     Else
                         fDEBUG_DATABASE("SaveConfigDB-DBLoaded(1)=" & DBLoaded.ToString)
