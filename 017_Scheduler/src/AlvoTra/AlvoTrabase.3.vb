@@ -153,6 +153,7 @@ Namespace AlvoTra
                                                 ' any groups. An exception from the delete is
                                                 ' ignored, and the group is still dropped from the
                                                 ' list.
+                                                Result = False
                                                 Exit Select 'exit here if there is a DB problem
                                             End If
                                         Catch ex As Exception
@@ -264,7 +265,7 @@ Namespace AlvoTra
             If (HSDB Is Nothing) Then HSDB = New AlvoTrabase
             Dim DBPath As String = gConfigFilename.Trim
             If Check_Create_DB(DBPath, False) = False Then
-                Return False
+                Return "Error creating configuration database for file " & gConfigFilename & " - please use SAVE AS now to save your configuration."
             End If
 
             If SaveData = True Then
