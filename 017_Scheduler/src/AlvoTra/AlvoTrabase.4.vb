@@ -73,12 +73,13 @@ Namespace AlvoTra
                                 Continue Do
                             End If
                             ' Only reached once the retries are used up. The "-journal" file
-                            ' beside the database is SQLite's rollback journal. It is deleted and
-                            ' the open is tried again. A failed delete is ignored, and
-                            ' bTriedJournalDelete is set either way, so this happens only once.
+                            ' beside the database is SQLite's rollback journal. It is left in place
+                            ' so SQLite can roll back an interrupted transaction. After one more
+                            ' pause the open is tried again, and bTriedJournalDelete is set so this
+                            ' happens only once.
                             If Not bTriedJournalDelete Then
                                 Try
-                                    File.Delete(connStr & "-journal")
+                                    Thread.Sleep(5000)
                                 Catch exi As Exception
                                 End Try
                                 bTriedJournalDelete = True
