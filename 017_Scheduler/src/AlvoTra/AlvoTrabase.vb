@@ -27,10 +27,11 @@ Partial Friend Class AlvoTrabase
         ' The engine is paused only for the duration of the load and is released whatever
         ' LoadConfig_HSD returns.
         gAutomationEnginePaused = True
-
-        bRet = LoadConfig_HSD(FileName)
-
-        gAutomationEnginePaused = False
+        Try
+            bRet = LoadConfig_HSD(FileName)
+        Finally
+            gAutomationEnginePaused = False
+        End Try
         Return bRet
     End Function
     Private Function LoadConfig_HSD(ByVal filename As String) As Boolean
