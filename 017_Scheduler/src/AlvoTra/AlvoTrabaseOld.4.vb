@@ -463,13 +463,13 @@ Namespace AlvoTra
             Dim cnt As Long
             Try
                 SQLcommand = tSQLConn.CreateCommand
-                SQLcommand.CommandText = "SELECT ref from Devices"
-                ' ExecuteScalar returns the first ref, or Nothing on an empty table. In that case
-                ' cnt stays 0 and an empty list is returned without a second query.
+                SQLcommand.CommandText = "SELECT COUNT(*) from Devices"
+                ' ExecuteScalar returns the row count. On an empty table cnt stays 0 and an
+                ' empty list is returned without a second query.
                 Dim ov As Object = SQLcommand.ExecuteScalar
                 SQLcommand.Dispose()
 
-                If TypeOf ov Is Long Then cnt = CType(ov, Long)
+                If ov IsNot Nothing AndAlso Not IsDBNull(ov) Then cnt = Convert.ToInt64(ov)
                 If cnt > 0 Then
                     SQLcommand = tSQLConn.CreateCommand
                     SQLcommand.CommandText = "SELECT ref from Devices"
