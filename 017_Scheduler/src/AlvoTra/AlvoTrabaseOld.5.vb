@@ -559,6 +559,7 @@ Partial Friend Class AlvoTrabaseOld
                                     Catch ex As Exception
                                         fDEBUG_DATABASE("Exception deserializing Counter from the database: " & ex.Message)
                                         WriteMon("Error", "Exception deserializing Counter from the database: " & ex.Message)
+                                        CT = Nothing
                                     End Try
                                 End If
                             Case Else
