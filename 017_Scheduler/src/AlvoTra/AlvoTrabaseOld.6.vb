@@ -250,14 +250,12 @@ Partial Friend Class AlvoTrabaseOld
                         End Select
                     Next
 
-                    ' One nameless row ends the whole load with Nothing, and timers already read
-                    ' from earlier rows are dropped. This differs from the other row problems,
-                    ' which only skip their own row.
+                    ' A nameless row is skipped, like the other row problems, and timers already
+                    ' read from earlier rows are kept.
                     If StringIsNullOrEmpty(sName) Then
                         fDEBUG_DATABASE("A timer was read from the database that does not have a name - it cannot be used.")
                         WriteMon("Error", "A timer was read from the database that does not have a name - it cannot be used.", "#FF0000", 0, "GetCounterTriggers", 0, True)
-                        rADODB.Close()
-                        Return Nothing
+                        Continue While
                     End If
 
                     tmpTimer = New clsTIMER(sName.Trim)
@@ -286,6 +284,7 @@ Partial Friend Class AlvoTrabaseOld
                                     Catch ex As Exception
                                         fDEBUG_DATABASE("Exception deserializing Timer from the database: " & ex.Message)
                                         WriteMon("Error", "Exception deserializing Timer from the database: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                                        tmpTimer = Nothing
                                     End Try
                                 End If
 
