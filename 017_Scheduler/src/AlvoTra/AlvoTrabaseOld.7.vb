@@ -22,11 +22,14 @@ Partial Class AlvoTrabaseOld
         CheckCreateCategoriesTable()
 
         ' Add or update each of the categories in the database to the categories list
+        Dim allSaved As Boolean = True
         For Each cat As KeyValuePair(Of String, clsCategoryManager.category) In gCategories.AllCategories
-            ' The result of each add or update is not checked, so a category that fails to save
-            ' does not stop the others from being saved.
-            CategoryAddUpdate(cat.Value)
+            ' A category that fails to save does not stop the others from being saved, but the
+            ' overall result becomes False.
+            If Not CategoryAddUpdate(cat.Value) Then allSaved = False
         Next
+
+        Return allSaved
 
     End Function
 
@@ -234,8 +237,12 @@ Partial Class AlvoTrabaseOld
         Catch ex As Exception
 
         Finally
-            rs.Close()
-            cmd.Dispose()
+            If rs IsNot Nothing Then rs.Close()
+            If cmd IsNot Nothing Then cmd.Dispose()
+            If dbConn IsNot Nothing Then
+                dbConn.Close()
+                dbConn.Dispose()
+            End If
         End Try
 
         If createTable = False Then Exit Sub
@@ -267,10 +274,14 @@ Partial Class AlvoTrabaseOld
             cmd.ExecuteNonQuery()
 
         Catch ex As Exception
-
+            WriteMon("Error", "Exception creating Categories table in the database: " & ex.Message, "", 0, "HomeSeer", 0, True)
         Finally
-            rs.Close()
-            cmd.Dispose()
+            If rs IsNot Nothing Then rs.Close()
+            If cmd IsNot Nothing Then cmd.Dispose()
+            If dbConn IsNot Nothing Then
+                dbConn.Close()
+                dbConn.Dispose()
+            End If
         End Try
 
     End Sub
