@@ -110,7 +110,7 @@ Namespace AlvoTra
 				WriteMon("Error", "Exception updating event group record in the database: " & ex.Message, "", 0, "HomeSeer", 0, True)
 				Return False
 			Finally
-				dbTrans.Dispose()
+				If Not dbTrans Is Nothing Then dbTrans.Dispose()
 				command.Dispose()
 				connection.Close()
 				connection.Dispose()
