@@ -35,15 +35,14 @@ Partial Friend Class AlvoTrabaseOld
         sSection = "Load Config"
 
         ' This runs before the extension and existence checks below. GetConnectionADODB creates a
-        ' missing file, so a path that did not exist can leave here as a new empty database.
-        If Has_DB_Integrity(filename) = False Then
+        ' missing file, so the integrity check only runs when the file already exists.
+        If FileExists(filename) AndAlso Has_DB_Integrity(filename) = False Then
             'bad file, try to fix
             WriteMon("Error", "Configuration file is corrupt, attempting to restore from backup", "", 0, "HomeSeer", 0, True)
 
-            ' Replace is case-sensitive and changes every ".hsd" in the path, so "house.hsd"
-            ' becomes "house.last.hsd". An upper-case ".HSD" is left unchanged, which makes the
-            ' backup name equal the file itself.
-            Dim sFileBackup = filename.Replace(".hsd", ".last.hsd")
+            ' The backup name inserts ".last" before the extension, so "house.hsd"
+            ' becomes "house.last.hsd" and "house.HSD" becomes "house.last.HSD".
+            Dim sFileBackup = Path.ChangeExtension(filename, ".last" & Path.GetExtension(filename))
 
             If File.Exists(sFileBackup) Then
                 ' File.Copy without overwrite throws if a ".bad" copy already exists. That is
@@ -54,8 +53,8 @@ Partial Friend Class AlvoTrabaseOld
                 Catch ex As Exception
                     'do nothing
                 End Try
-                ' The restore copy below also does not overwrite. If this delete fails, the copy
-                ' throws, and since it sits outside any Try the exception leaves this function.
+                ' The restore copy below overwrites. If this delete fails and the copy also
+                ' fails, the error is logged and loading continues.
                 Try
                     File.Delete(filename)
                 Catch ex As Exception
@@ -63,7 +62,11 @@ Partial Friend Class AlvoTrabaseOld
                 End Try
 
                 'restore last known config
-                File.Copy(sFileBackup, filename)
+                Try
+                    File.Copy(sFileBackup, filename, True)
+                Catch ex As Exception
+                    WriteMon("Error", "Failed to restore configuration file from backup: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                End Try
 
             End If
 
@@ -424,9 +427,9 @@ Partial Friend Class AlvoTrabaseOld
                 'we should have one row returned that says OK
                 While sqlite_datareader.Read()
                     sMessage = sqlite_datareader.GetString(0)
-                    ' bIntegrityTest is always True, so this passes when the first row contains
-                    ' the lower-case text "ok".
-                    If bIntegrityTest = sMessage.Contains("ok") Then
+                    ' bIntegrityTest is always True, so this passes only when the first row is
+                    ' exactly "ok", which SQLite returns as the single row for a healthy file.
+                    If bIntegrityTest = String.Equals(sMessage, "ok", StringComparison.OrdinalIgnoreCase) Then
                         'integrity passed
                         bIsOK = True
                     Else
@@ -554,6 +557,7 @@ Partial Friend Class AlvoTrabaseOld
                         testConn.Open()
                     Catch ex As Exception
                         'file failed to open
+                        testConn.Dispose()
 
                         If tries < 4 Then
                             WriteMon("Warning", "Database failed to open, waiting then retrying..." & ex.Message, "", 0, "HomeSeer", 0, True)
