@@ -377,11 +377,14 @@ CompactDone:
             Dim sfsize As String
             Dim b_proceed As Boolean = False
             Dim strLineEnding As String = ""
+            Dim b_gap As Boolean = False
+            Dim prevRows As Integer = 0
             ' Dates are rewritten to yyyy-MM-dd HH:mm:ss once, before the loop. The string
             ' comparisons on Amount_Start below depend on that format.
             Call ReProcessEnergyDates()
 
 CEDUStart:
+            prevRows = CountEnergyDetail()
             'DB size in MB
             Call VacuumEnergyDB()
 
@@ -426,7 +429,7 @@ CEDUStart:
             SQL = "SELECT COUNT(ID) as Total, SUM(Duration) as TimeTotal FROM [EnergyData]" &
                 " WHERE [Amount_Start] >= '" & fullDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             dt = ProcessSQL(SQL)
-            If dt.Rows.Count > 0 Then
+            If dt.Rows.Count > 0 AndAlso CLng(dt.Rows.Item(0)("Total")) > 0 Then
                 ' iDuration is about twice the average stored duration, in whole seconds, since
                 ' the Ceiling is taken after multiplying back by 60. For example, an average of
                 ' 100.4 s gives 200.8, rounded up to 201 s. Merged rows are longer than the ones
@@ -459,7 +462,7 @@ CEDUStart:
 
                     'Get all the records
                     SQL = "SELECT * FROM [EnergyData] WHERE dvRef =" & dvRef & " AND [Amount_Start] >= '" & fullDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) &
-                        "' AND [Direction] = 1 AND [Duration] < " & iDuration & " AND [Duration] >= 0"
+                        "' AND [Direction] = 1 AND [Duration] < " & iDuration & " AND [Duration] >= 0 ORDER BY [Amount_Start]"
                     eDataList = GetEnergyDataUtil(SQL)
 
                     'Only process if there are records
@@ -493,21 +496,29 @@ CEDUStart:
                             ' A block closes when its summed duration reaches iDuration, or when a
                             ' reading starts more than iDuration seconds after the block began, so
                             ' a gap in the data never gets merged into one block.
-                            If tempDur >= iDuration Or dt_Now > DateAdd(DateInterval.Second, iDuration, StartTime) Then
+                            b_gap = dt_Now > DateAdd(DateInterval.Second, iDuration, StartTime)
+                            If tempDur >= iDuration Or b_gap Then
                                 'the block is full, carry the overflow into the next block
                                 tmAdd = tempDur - iDuration
-                                tempRate /= tCount
+                                If b_gap Then
+                                    ' The reading after the gap is moved whole into the next block.
+                                    tmAdd = eData.Duration
+                                    tempRate -= eData.Rate
+                                    tCount -= 1
+                                End If
+                                If tCount > 0 Then tempRate /= tCount
 
 
                                 If tmAdd > 0 Then
                                     tempAmount_added = eData.Amount * (tmAdd / eData.Duration)
                                 Else
-                                    ' When the block closed because of a time gap, tmAdd can be
+                                    ' When nothing overflows the block, tmAdd can be
                                     ' zero or negative. Setting it to Nothing makes it 0, so
                                     ' nothing is carried over.
                                     tmAdd = Nothing
                                     tempAmount_added = 0
                                 End If
+                                If b_gap Then tempAmount_added = eData.Amount
 
                                 tempAmount -= tempAmount_added
                                 tempDur -= tmAdd
@@ -547,6 +558,12 @@ CEDUStart:
                                 ' tCount.
                                 tempRate = 0
                                 tCount = 0
+                                If b_gap Then
+                                    ' After a gap the moved reading opens the new block.
+                                    StartTime = dt_Now
+                                    tempRate = eData.Rate
+                                    tCount = 1
+                                End If
                             End If
 
                         Next
@@ -623,6 +640,8 @@ CEDUStart:
             Call WriteMon("Energy DB", "Compaction of remaining data completed, rechecking database size...", "", 0, "HomeSeer", 0, True)
 
             'Check if the database is larger then it needs to be and if so condense the data again.
+            ' A pass that removed no rows cannot make the file any smaller.
+            If CountEnergyDetail() >= prevRows Then Exit Function
             GoTo CEDUStart
 
         End Function
@@ -674,7 +693,7 @@ CEDUStart:
                             ' CDate reads the stored text using the current culture's date
                             ' settings. The new row is written with InvariantCulture numbers and
                             ' dates.
-                            SQLB.Append("(" & ref("dvRef") & ",1," & Convert.ToString(ref("Amount"), System.Globalization.CultureInfo.InvariantCulture) & ",'" & CDate(ref("Amount_Start")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & CDate(ref("Amount_End")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & Convert.ToString(ref("Duration"), System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(ref("Rate"), System.Globalization.CultureInfo.InvariantCulture) & ",0)")
+                            SQLB.Append("(" & ref("dvRef") & "," & Convert.ToString(ref("Direction"), System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(ref("Amount"), System.Globalization.CultureInfo.InvariantCulture) & ",'" & CDate(ref("Amount_Start")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & CDate(ref("Amount_End")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & Convert.ToString(ref("Duration"), System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(ref("Rate"), System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(ref("UserCode"), System.Globalization.CultureInfo.InvariantCulture) & ")")
                         End If
                         tcount += 1
 
@@ -707,6 +726,7 @@ CEDUStart:
                                 dbcommand.ExecuteNonQuery()
                             Catch ex As Exception
                                 Call WriteMon("Error", "Exception editing record(s) in the ENERGY database(" & Erl.ToString & "): " & ex.Message, "", 0, "HomeSeer", 0, True)
+                                Exit Sub
                             Finally
                                 dbcommand.Dispose()
                                 dbconnect.Close()
