@@ -12,7 +12,7 @@ Partial Class EnergyDatabase
 	'*******************************************************************************************************************
 	''' <summary>
 	''' Walks the detail records and folds each run of matching device, direction and rate into one
-	''' summary per Interval. Each summary is written when the next one begins.
+	''' summary per Interval. Each summary is written when the next one begins, and the last when the walk ends.
 	''' </summary>
 	Private Function Compact_Energy_Data_Util(ByRef col As List(Of HomeSeerAPI.EnergyAPIModule.EnergyData), Interval As TimeSpan) As Boolean
 		'******************************************************************************************************************
@@ -59,8 +59,8 @@ Partial Class EnergyDatabase
 						'* then this energy comes at or before the end of the compaction (new) field...thus we should add it
 						AddIt = True
 					ElseIf ED.Amount_End.Subtract(NewRec.Amount_End).Ticks >= 0 Then
-						'* then this energy ends beyond the end of the compaction field...so we should add it
-						AddIt = True
+						'* then this energy starts beyond the end of the compaction field...so it starts a new summary
+						AddIt = False
 					End If
 				End If
 				If AddIt = True Then
@@ -80,6 +80,8 @@ Partial Class EnergyDatabase
 				' summary and starts a new one.
 				Compact_Energy_Data_Util_StartNew(NewRec, ED, Interval, ToDelete)
 			Next ED
+			'* write the last summary being built
+			If NewRec IsNot Nothing Then Compact_Energy_Data_Util_StartNew(NewRec, Nothing, Interval, ToDelete)
 
 			Return True
 
@@ -370,7 +372,7 @@ Partial Class EnergyDatabase
 			Finally
 				m_Command.Dispose()
 				conn.Close()
-				conn.Close()
+				conn.Dispose()
 			End Try
 		End SyncLock
 	End Function
@@ -416,7 +418,7 @@ Partial Class EnergyDatabase
 			Finally
 				command.Dispose()
 				connection.Close()
-				connection.Close()
+				connection.Dispose()
 			End Try
 		End SyncLock
 	End Function
