@@ -246,6 +246,7 @@ Namespace AlvoTra
                         sbParent.Append(CommandEnd)
 
 
+                        myCmd.Dispose()
                         myCmd = connectionSource.CreateCommand
                         sQuery = sbParent.ToString
                         myCmd.CommandText = sQuery
