@@ -43,7 +43,8 @@ Friend Partial Class EnergyDatabase
             s_where += "[Amount_End] <= '" & EndDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
         End If
 
-        If dvRef > -1 Then
+        Dim d_Ref As Double
+        If Not Double.TryParse(dvRef, d_Ref) OrElse d_Ref > -1 Then
             If Global_Utils.StringIsNullOrEmpty(s_where) Then
                 s_where = " WHERE "
             Else
