@@ -134,7 +134,7 @@ Partial Class EnergyDatabase
                         ToDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Day, 1, FromDate))
 
                     Case eGraphStat.Yesterday
-                        FromDate = DateAdd(DateInterval.Day, -1, FromDate)
+                        FromDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Hour, FromDate.Hour * -1, FromDate))
                         ToDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Day, 1, FromDate))
 
                     Case eGraphStat.ThisMonth, eGraphStat.ProjectedMonth
@@ -327,9 +327,9 @@ Partial Class EnergyDatabase
 
                     Case eGraphStat.ThisYear
                         Dim Now As Date = System.DateTime.Now
-                        FromDate = Now
-                        FromDate = DateAdd(DateInterval.Month, FromDate.Month * -1, FromDate)
-                        FromDate = DateAdd(DateInterval.Day, FromDate.Day * -1, FromDate)
+                        FromDate = Now.Date
+                        FromDate = DateAdd(DateInterval.Month, (FromDate.Month - 1) * -1, FromDate)
+                        FromDate = DateAdd(DateInterval.Day, (FromDate.Day - 1) * -1, FromDate)
                         ToDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Year, 1, FromDate))
 
                 End Select
@@ -478,9 +478,9 @@ Partial Class EnergyDatabase
                 dbConn = GetConnectionADODB(DBOpenMode.ReadWrite)
                 If dbConn Is Nothing Then Return Nothing
                 cmd = dbConn.CreateCommand
-                ' InStr compares binary by default, so only uppercase "SELECT" returns rows. Any
+                ' The comparison ignores case, so "SELECT" in any case returns rows. Any
                 ' statement containing it, even inside another statement, goes through the reader.
-                If InStr(SQL, "SELECT") > 0 Then
+                If InStr(1, SQL, "SELECT", CompareMethod.Text) > 0 Then
                     cmd.CommandText = SQL
                     r1 = cmd.ExecuteReader()
                     dTable.Load(r1)
@@ -522,6 +522,7 @@ Partial Class EnergyDatabase
                 cmd.ExecuteNonQuery()
 
                 SQL = "DELETE FROM EnergyData"
+                cmd.Dispose()
                 cmd = dbconn.CreateCommand
                 cmd.CommandText = SQL
                 cmd.ExecuteNonQuery()
