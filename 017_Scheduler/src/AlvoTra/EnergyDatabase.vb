@@ -413,6 +413,9 @@ Namespace AlvoTra
 
             SyncLock DBLock
                 conn = GetConnectionADODB(DBOpenMode.ReadWrite)
+                If conn Is Nothing Then
+                    Return strReturn & "|Error|"
+                End If
                 Try
 
                     'Check Energy DB
@@ -422,9 +425,11 @@ Namespace AlvoTra
                         SQL = "SELECT * FROM Energy LIMIT 1"
                         cmd.CommandText = SQL
                         dr = cmd.ExecuteReader()
+                        Dim iEnergyFields As Integer = dr.FieldCount
+                        dr.Close()
 
                         'Add the ParentRef column if the table still has its original 6 columns
-                        If dr.FieldCount = 6 Then
+                        If iEnergyFields = 6 Then
                             Try
                                 SQL = "ALTER TABLE Energy ADD COLUMN ParentRef integer;"
                                 cmdAlter = conn.CreateCommand()
@@ -449,9 +454,11 @@ Namespace AlvoTra
                         SQL = "SELECT * FROM control LIMIT 1"
                         cmd.CommandText = SQL
                         dr = cmd.ExecuteReader()
+                        Dim iControlFields As Integer = dr.FieldCount
+                        dr.Close()
 
                         'Add the CCUpdated column if the table still has its original 2 columns
-                        If dr.FieldCount = 2 Then
+                        If iControlFields = 2 Then
                             Try
                                 SQL = "ALTER TABLE control ADD COLUMN CCUpdated integer;"
                                 cmdAlter = conn.CreateCommand()
@@ -479,7 +486,7 @@ Namespace AlvoTra
                             cmd = conn.CreateCommand
                             ' Rows with Rate 0 or 1 are treated as having no rate and take the
                             ' stored default, e.g. 0.13.
-                            SQL = "UPDATE EnergyData SET Rate = " & dOldRate & " WHERE Rate = 1 OR Rate = 0"
+                            SQL = "UPDATE EnergyData SET Rate = " & dOldRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE Rate = 1 OR Rate = 0"
                             cmd.CommandText = SQL
                             cmd.ExecuteNonQuery()
 
