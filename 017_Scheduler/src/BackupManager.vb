@@ -225,6 +225,7 @@ Public Class BackupManager
                 Return "A back up is already in progress"
             Else
 
+                backup_is_running = True
                 Dim BackupConfigThread As New Thread(AddressOf BackupConfigProc)
 
                 Dim tth As New thread_parms
@@ -329,7 +330,7 @@ Public Class BackupManager
 
             End If
 
-            If auto_backup And gMyHomeSeerEnabled Then
+            If auto_backup And (switch Or gMyHomeSeerEnabled) Then
                 WriteMon(ELogType.Info, "HomeSeer", "Scheduled cloud backup has started.")
                 If BackupConfigStart(switch) <> "" Then
                     WriteMon(ELogType.Warning, "HomeSeer", "Scheduled backup did not run, see log for errors")
@@ -344,6 +345,7 @@ Public Class BackupManager
     Public Shared Sub RestorePrepCloud(ByVal BackupFile As String)
         restore_error = ""
         restore_File = BackupFile
+        restore_prep_progress = 10
         Dim restoreprep_thread As New Thread(AddressOf RestorePrepCloudProc)
         restoreprep_thread.Start()
     End Sub
@@ -354,17 +356,21 @@ Public Class BackupManager
                 ' all good we will now download the file
                 DownloadProcess = New WebDownloadFileWithProgress
                 If myhs.MyHSConnection.SubscriptionReturn Is Nothing Then
+                    restore_error = "Unable to download backup file, subscription info not available"
                     WriteMon(ELogType.Error, "HomeSeer", "Unable to download backup file, subscription info not available.")
                     Exit Sub
                 End If
                 Dim srv As String = myhs.MyHSConnection.SubscriptionReturn.TunnelServer
-                DownloadProcess.DownloadData("https://" & srv & "/files/" & restore_File & "?backupfilerequest=" & restore_File, "", "", gExePath & "\html\backups\" & restore_File)
+                DownloadProcess.DownloadData("https://" & srv & "/files/" & restore_File & "?backupfilerequest=" & restore_File, "", "", BackupFolder() & restore_File)
                 Do
                     Thread.Sleep(10)
                 Loop Until DownloadProcess.busy = False
 
                 RestorePrepProc()
 
+            Else
+                restore_error = "Backup file could not be prepared for download"
+                WriteMon(ELogType.Error, "HomeSeer", "Backup file could not be prepared for download.")
             End If
         Catch ex As Exception
             restore_error = "Error downloading backup file: " & ex.Message
@@ -571,6 +577,7 @@ Public Class BackupManager
             If free_space < 1000000000 And free_space <> -1 Then
                 WriteMon(ELogType.Warning, "HomeSeer", "Cannot backup, not enough free space on drive")
                 backup_status = "Cannot run, not enough drive space"
+                backup_is_running = False
                 Exit Sub
             End If
 
