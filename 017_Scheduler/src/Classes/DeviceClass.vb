@@ -221,7 +221,7 @@ Namespace Classes
                         Return mvarLinkedDevice
                     End If
                     Try
-                        LinkedDevice = GetDev(mvarLinkedDevice, hs).LinkedDevice(Nothing)
+                        LinkedDevice = GetDev(mvarref, hs).LinkedDevice(Nothing)
                     Catch ex As Exception
                         'Exception accessing HomeSeer
                         LinkedDevice = mvarLinkedDevice
@@ -235,7 +235,7 @@ Namespace Classes
                     If hs Is Nothing Then
                         Return
                     End If
-                    hs.DeviceProperty_Int(mvarLinkedDevice, Enums.eDeviceProperty.LinkedDevice, Value)
+                    hs.DeviceProperty_Int(mvarref, Enums.eDeviceProperty.LinkedDevice, Value)
                 End If
             End Set
         End Property
@@ -781,7 +781,7 @@ Namespace Classes
                         If tReference > 0 Then
                             ' has a valid device reference
                             Dim tParent = GetDeviceByRef(tReference)
-                            If Not tParent.HSAssociatedDevices Is Nothing AndAlso tParent.HSAssociatedDevices.Count > 0 Then
+                            If Not tParent Is Nothing AndAlso Not tParent.HSAssociatedDevices Is Nothing AndAlso tParent.HSAssociatedDevices.Count > 0 Then
                                 Dim bFound As Boolean
                                 For Each vVal As Integer In tParent.HSAssociatedDevices
                                     If vVal = Me.HSRef Then
