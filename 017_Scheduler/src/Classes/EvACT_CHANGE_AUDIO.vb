@@ -175,7 +175,7 @@ Public Class EvACT_CHANGE_AUDIO
     ''' </summary>
     ReadOnly Property ActionConfigured As Boolean Implements EvAct_BASE.ActionConfigured
         Get
-            Dim ok As Boolean = True
+            Dim ok As Boolean = False
 
             '// Action Configured for one of the accepted values
             If (Me.mvarAudioEvent >= CHANGE_AUDIO_EVENT.PAUSE_AUDIO And Me.mvarAudioEvent <= CHANGE_AUDIO_EVENT.UNMUTE_AUDIO) Then
