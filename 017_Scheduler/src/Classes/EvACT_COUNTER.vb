@@ -371,9 +371,9 @@ Namespace Classes
 											Case COUNTER_ACTION_TYPE.IncrementByValue, COUNTER_ACTION_TYPE.DecrementByValue
 												' Keeps the amount non-negative, because the action
 												' type gives the direction. For example, -5 becomes
-												' 5. Going through the property also marks the value
-												' as set.
-												Me.CounterActionValue = Math.Abs(Me.CounterActionValue)
+												' 5. The field is set directly, so the value is not
+												' marked as set.
+												Me.mvarValue = Math.Abs(Me.mvarValue)
 										End Select
 
 									Case "CounterValue"
