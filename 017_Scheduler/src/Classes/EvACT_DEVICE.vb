@@ -265,7 +265,7 @@ Namespace Classes
                                         ' is shown as six hex digits; for example, 255 becomes
                                         ' "0000FF".
                                         If FirstControl.ControlType = CAPIControlType.Color_Picker Then
-                                            Dim intColorValue As Integer = Convert.ToInt32(DA.ControlValue)
+                                            Dim intColorValue As Integer = If(DA.ControlValue >= 0, Convert.ToInt32(DA.ControlValue), &H303030)
                                             Dim editor As New clsJQuery.jqColorPicker("ActionCommandList" & sUnique & "_ccp" & count.ToString & "_dvRef" & tempdev.HSRef.ToString, "Events", 8, intColorValue.ToString("X6"))
                                             editor.submitForm = True
                                             sb.Append(editor.Build)
@@ -1228,8 +1228,8 @@ Namespace Classes
                     EventManager.EvGroupChangeCheck(EvNew, "")
                 End If
                 ' The follow-up event is named after dev, which holds the device looked up last in
-                ' the loop above.
-                EvNew.Name = EventManager.MakeNameUnique(dev.HSName & " (Delayed Action)")
+                ' the loop above, or after this event when that device was not found.
+                EvNew.Name = EventManager.MakeNameUnique(If(dev IsNot Nothing, dev.HSName, csEvent.Name) & " (Delayed Action)")
 
                 'Add the event to the list
                 EventManager.AddEvent(EvNew)
@@ -1265,7 +1265,7 @@ Namespace Classes
                             controls = CAPICode.CAPIGetAllControls(dev, True)
                             Dim bColorChooser = False
                             bControlColor = False
-                            If controls IsNot Nothing Then
+                            If controls IsNot Nothing AndAlso controls.Count > 0 Then
                                 ' Only the first control in the list fetched with True decides
                                 ' colour handling. For any other device, the list is fetched again
                                 ' with False and matched below. controls(0) requires that list to
