@@ -507,6 +507,7 @@ Namespace Classes
         Friend Sub AddDestination(sClient As clsSpeakerClientInfo)
             Try
                 Try
+                    If SCList Is Nothing Then SCList = New List(Of clsSpeakerClientInfo)
                     SCList.Add(sClient)
                 Catch ex As Exception
 
