@@ -320,6 +320,15 @@ Namespace Classes
                                             ' removal path below for the device named in the key.
                                             If dvRef > 0 Then
                                                 If Devices Is Nothing Then Devices = New List(Of Integer)
+                                                If key.Contains("_dvRef") Then
+                                                    Dim oldRef As Integer = -1
+                                                    Try
+                                                        oldRef = CInt(Val(key.Substring(key.IndexOf("_dvRef") + 6).Trim))
+                                                    Catch ex As Exception
+                                                        oldRef = -1
+                                                    End Try
+                                                    If oldRef > 0 AndAlso oldRef <> dvRef Then Devices.Remove(oldRef)
+                                                End If
                                                 If Not (Devices.Contains(dvRef)) Then
                                                     Devices.Add(dvRef)
                                                 End If
@@ -605,7 +614,7 @@ Namespace Classes
                                                             'this event contains a device action, see if it is for this device (by ref)
                                                             If DirectCast(a, EvACT_DEVICE).DVRefsContain(dv.HSRef) Then
                                                                 'yes it is for this device
-                                                                tmpEvents.Add(EV)
+                                                                If Not tmpEvents.Contains(EV) Then tmpEvents.Add(EV)
                                                                 use_this_device = True
                                                                 ' Stops at the first matching action, so each event
                                                                 ' is added at most once for this device.
@@ -629,7 +638,7 @@ Namespace Classes
                                                                         'this event contains a device action, see if it is for this device (by ref)
                                                                         If DirectCast(a, EvACT_DEVICE).DVRefsContain(dv.HSRef) Then
                                                                             'yes it is for this device
-                                                                            tmpEvents.Add(EV)
+                                                                            If Not tmpEvents.Contains(EV) Then tmpEvents.Add(EV)
                                                                             Exit For
                                                                         End If 'device is in this action (dvRefsContain)
                                                                     End If 'action type is device
