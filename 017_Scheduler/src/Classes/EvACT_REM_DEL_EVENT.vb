@@ -501,11 +501,11 @@ Namespace Classes
                             ' The chosen event itself is never removed, even if its own name holds
                             ' the delayed marker.
                             If trig_event.evRef = evRef_Remove Then Continue For
-                            ' A copy matches when its name contains the chosen event's name and
-                            ' also "(delayed event)", ignoring case. For example, target "Porch
-                            ' Light" matches "Porch Light (Delayed Event)". Any other event whose
-                            ' name contains "Porch Light" and that marker also matches.
-                            If trig_event.Name.ToLower.Contains(s.ToLower) = False Then Continue For
+                            ' A copy matches when its name starts with the chosen event's name and
+                            ' " (delayed event)", ignoring case. For example, target "Porch Light"
+                            ' matches "Porch Light (Delayed Event)" and "Porch Light (Delayed
+                            ' Event) (1)", the name MakeNameUnique gives a second pending copy.
+                            If trig_event.Name.ToLower.StartsWith(s.ToLower & " (delayed event)") = False Then Continue For
                             If trig_event.Name.ToLower.Contains("(delayed event)") = False Then Continue For
                             del_events.Add(trig_event)
                         Next
