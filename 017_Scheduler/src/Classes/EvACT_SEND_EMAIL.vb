@@ -151,9 +151,9 @@ Namespace Classes
                 If email_body Is Nothing Then email_body = ""
                 If gSMTPDefMess Is Nothing Then gSMTPDefMess = ""
                 If email_attachment Is Nothing Then email_attachment = ""
-                ' The attachment path is tested exactly as stored, trimmed, with no gExePath
-                ' prefix. An empty attachment is allowed, and the body is never required.
-                If Not (String.IsNullOrEmpty(email_attachment.Trim)) AndAlso Not IO.File.Exists(email_attachment.Trim) Then bResult = False
+                ' The attachment path is tested trimmed, as stored and with gExePath prepended, as
+                ' the sender tries it. An empty attachment is allowed, and the body is never required.
+                If Not (String.IsNullOrEmpty(email_attachment.Trim)) AndAlso Not IO.File.Exists(email_attachment.Trim) AndAlso Not IO.File.Exists(gExePath & "\" & email_attachment.Trim) Then bResult = False
                 If bResult Then
                     Misc_Set(evActMISC.ACTION_CONFIGURED)
                 Else
@@ -593,7 +593,9 @@ Namespace Classes
                                         Case "EmailAttach"
                                             ' A leading "/" is forced before FixPath. For example,
                                             ' "a.txt" becomes "/a.txt", while "/a.txt" is kept as
-                                            ' is.
+                                            ' is. An empty selection, or the selector's start path
+                                            ' "/", keeps the current attachment.
+                                            If String.IsNullOrEmpty(mValue.Trim) OrElse mValue.Trim = "/" Then Continue For
                                             If mValue.Trim.StartsWith("/") Then
                                                 email_attachment = mValue.Trim
                                             Else
