@@ -20,7 +20,7 @@ Namespace Classes
             mvarTName = ""
 
             mvarTASet = False
-            mvarTimeSpanSet = False
+            mvarTimeSpanSet = True
         End Sub
 #End Region
 
@@ -143,8 +143,7 @@ Namespace Classes
                 ' The ACTION_CONFIGURED bit is set or cleared only for ResetTo. For other actions
                 ' it keeps whatever value it had before.
                 If mvarTASet And mvarTA = TIMER_ACTION_TYPE.ResetTo Then
-                    Dim valueTS As TimeSpan
-                    If TimeSpan.TryParse(TimerActionResetTo.ToString, valueTS) = False Then bReturn = False
+                    If Not mvarTimeSpanSet Then bReturn = False
 
                     If bReturn Then
                         Misc_Set(evActMISC.ACTION_CONFIGURED)
