@@ -300,6 +300,7 @@ Namespace Classes
             If String.IsNullOrEmpty(TriggerEMAIL.TriggerTrue_Body.Trim) AndAlso String.IsNullOrEmpty(TriggerEMAIL.TriggerTrue_BodyHTML.Trim) Then Return True
 
             Dim sBody As String
+            Dim bOK As Boolean = True
 
             sBody = ""
 
@@ -334,6 +335,7 @@ Namespace Classes
                 s = ""
 
                 For Each s In sPart
+                  Try
                     s = s.Trim
                     If s = "" Then Continue For
                     Dim sp() As String
@@ -427,15 +429,20 @@ Namespace Classes
                         End Select
 
                     End If
+                  Catch exLine As Exception
+                    bOK = False
+                    WriteMon("eMail Command Error", exLine.Message, "", 0, "HomeSeer", 0, True)
+                  End Try
                 Next
 
             Catch ex As Exception
+                bOK = False
                 WriteMon("eMail Command Error", ex.Message, "", 0, "HomeSeer", 0, True)
             End Try
 
 
 
-            Return True
+            Return bOK
         End Function
 
         Private Function PutInCMD(ByRef M As List(Of String), ByRef CMD As Email_Command) As Boolean
