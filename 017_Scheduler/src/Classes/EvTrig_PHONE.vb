@@ -542,6 +542,7 @@ Namespace Classes
                 'DTMF entries do not come here.
                 If Me.phone_event = evType _
                     And (Me.phone_line = MatchingLineIdentifier Or
+                         Me.phone_line = -9 Or
                          MatchingLineIdentifier = 0) Then
 
                     'It's both the right event for this trigger, and the right line, so it's True.
@@ -566,7 +567,7 @@ Namespace Classes
                 For Each m_Line As hspLine In gPhoneApp.gModems  'each line in the modem collection....
                     If m_Line Is Nothing Then Continue For
 
-                    If m_Line.gLineNumber = Me.phone_line Then ' do we have a match?
+                    If m_Line.gLineNumber = Me.phone_line Or Me.phone_line = -9 Then ' do we have a match?
 
 
                         'Line matches for sure from here on
@@ -587,32 +588,32 @@ Namespace Classes
 
                             Case hspLine.event_values.EV_CID_AVAILABLE 'trigger 3
 
-                                Return m_Line.gCallerIDAvailable
+                                If m_Line.gCallerIDAvailable Then Return True
 
                             Case hspLine.event_values.EV_ON_CONNECTION_EXTERNAL  'trigger 4
 
-                                Return Not m_Line.gInternalCall
+                                If Not m_Line.gInternalCall Then Return True
 
                             Case hspLine.event_values.EV_ON_CONNECTION_INTERNAL   'trigger 5
 
-                                Return m_Line.gInternalCall
+                                If m_Line.gInternalCall Then Return True
 
                             Case hspLine.event_values.EV_ON_ANY_MESSAGE_LEFT   '6
 
-                                Return m_Line.gAnyMessageHasBeenLeft
+                                If m_Line.gAnyMessageHasBeenLeft Then Return True
 
                             Case hspLine.event_values.EV_OFF_HOOK  '8
 
-                                Return m_Line.gHandsetOffHook
+                                If m_Line.gHandsetOffHook Then Return True
 
                             Case hspLine.event_values.EV_ON_HOOK  '9
 
                                 ' On-hook is taken as simply not off-hook.
-                                Return Not m_Line.gHandsetOffHook
+                                If Not m_Line.gHandsetOffHook Then Return True
 
                             Case hspLine.event_values.EV_DIALED_NUMBER '12
 
-                                Return m_Line.gDialiedDTMFCondition
+                                If m_Line.gDialiedDTMFCondition Then Return True
 
                         End Select
 
