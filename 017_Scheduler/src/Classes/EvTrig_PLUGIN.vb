@@ -133,7 +133,7 @@ Namespace Classes
                     Return p.HasTriggers()
                 Catch ex As Exception
                 End Try
-                Return True
+                Return False
             End Get
         End Property
         ''' <summary>
