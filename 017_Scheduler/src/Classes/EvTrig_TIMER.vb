@@ -413,7 +413,7 @@ Namespace Classes
                                                                 End If
                                                             End If
                                                         Catch ex As Exception
-
+                                                            sb.Append("Exception processing new timer: " & ex.Message)
                                                         End Try
                                                     End If
                                                 End If
