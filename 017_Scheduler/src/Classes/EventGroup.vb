@@ -383,13 +383,14 @@ Namespace Classes
       Dim tmpList As New SortedList(New Classes.TrigComparer)
       Dim tmpTrig As List(Of EvTrig_BASE) = Nothing
 
+      SyncLock TrigGroups.SyncRoot
       For I = 0 To TrigGroups.Count - 1
         tmpTrig = CType(TrigGroups.GetByIndex(I), List(Of EvTrig_BASE))
         If Not tmpTrig Is Nothing Then
           tmpList.Add(key:=TrigGroups.GetKey(I), value:=tmpTrig)
         End If
       Next
-      TrigGroups = New SortedList(New Classes.TrigComparer)
+      TrigGroups.Clear()
       Dim MappedGroup As Integer = (-1)
       SyncLock TrigGroups
         For I = 0 To tmpList.Count - 1
@@ -419,6 +420,7 @@ Namespace Classes
 
           End If
         Next
+      End SyncLock
       End SyncLock
     Catch ex As Exception
       WriteMon("Error", "Triggers.RemoveAt Exception: " & ex.Message, "", 0, "HomeSeer", 0, True)
