@@ -101,14 +101,10 @@ Namespace Classes
                     value = 4
                 End If
                 ' The new value is compared after 2/3 are folded to 1 and 5 is folded to 4, so a
-                ' change between folded equivalents does not rebuild. gSpeech may be Nothing, and
-                ' any failure in the rebuild is ignored.
-                If value <> mvarTriggerSubType Then
-                    Try
-                        gSpeech?.CreateVoiceCommands()
-                    Catch ex2 As Exception
-                    End Try
-                End If
+                ' change between folded equivalents does not rebuild. The rebuild runs once the new
+                ' subtype and phrase are stored. gSpeech may be Nothing, and any failure in the
+                ' rebuild is ignored.
+                Dim bRebuild As Boolean = (value <> mvarTriggerSubType)
                 mvarTriggerSubType = value
                 Select Case value
                     Case ScheduleClass.evSubVOICE.VOICE_COMMAND, ScheduleClass.evSubVOICE.VOICE_PHRASE_FROM_ANY_SC, ScheduleClass.evSubVOICE.VOICE_PHRASE_PARTIAL
@@ -118,6 +114,12 @@ Namespace Classes
                         Me.VoiceCommandType = Enums.enumVCMDType.Equals
                         Me.VoiceCommand = ""
                 End Select
+                If bRebuild Then
+                    Try
+                        gSpeech?.CreateVoiceCommands()
+                    Catch ex2 As Exception
+                    End Try
+                End If
             End Set
         End Property
 
