@@ -24,6 +24,7 @@ Namespace Classes
 
 
         Public Sub New()
+            mvarActions = New Specialized.OrderedDictionary()
         End Sub
 
         Public Sub New(ByVal evRef As Integer)
@@ -137,6 +138,7 @@ Namespace Classes
                 End If
 
                 ' A negative order means append after the current highest order.
+                SyncLock actionLock
                 If (Act.Action_Order < 0) Then
                     Dim i As Integer = GenerateActionOrder()
                     Act.Action_Order = i
@@ -151,6 +153,7 @@ Namespace Classes
                     ' throw, which is logged below and adds nothing.
                     mvarActions.Insert(Act.Action_Order, "K" & Act.Action_Order.ToString, Act)
                 End If
+                End SyncLock
 
                 SetConfigChangeEvent(ConfigChangeType.change_event, 0, mvarevRef, Delete_Add_Change.Change, "Event Action Added")
 
