@@ -219,6 +219,7 @@ Partial Public Class DeviceUtilityPageBuilder
             End If
 
             'transfer the action submitted as name value pairs
+            SyncLock UserSort.SyncRoot
             If Not state.tPair Is Nothing Then
                 For i = 0 To state.lPairs - 1
                     If state.tPair(i).Name = "sortby" Then
@@ -253,15 +254,17 @@ Partial Public Class DeviceUtilityPageBuilder
                     End If
                 Next
             End If
+            End SyncLock
 
-            ' "turnoff" clears this view's sort and also replaces the whole UserSort table, so
-            ' every user's saved sort is dropped and the emptied table is written to disk, not
-            ' only this user's entry.
+            ' "turnoff" clears this view's sort and removes only this user's saved sort, then
+            ' writes the table to disk.
             If sSortName = "turnoff" Then
                 VD.DeviceSort.Name = ""
                 VD.DeviceSort.Value = ""
-                UserSort = New Hashtable
-                SaveUserSort()
+                SyncLock UserSort.SyncRoot
+                    UserSort.Remove(state.UserName.ToLower)
+                    SaveUserSort()
+                End SyncLock
             ElseIf VD.DeviceSort.Name = sSortName And VD.DeviceSort.Name <> "" Then
                 If sSortValue <> "" Then
                     VD.DeviceSort.Value = sSortValue
@@ -293,9 +296,10 @@ Partial Public Class DeviceUtilityPageBuilder
                 If VD.DeviceSort.Value = "" Then
                     VD.bSortASC = True
                 Else
-                    ' Any value starting with "dec" sorts descending, for example "desc" or
-                    ' "descending"; "asc", "up" or any other text sorts ascending.
-                    VD.bSortASC = CBool(IIf(Left(VD.DeviceSort.Value.ToLower, 3) = "dec", False, True))
+                    ' Any value starting with "dec" (the header's own link) or "des" sorts
+                    ' descending, for example "desc" or "descending"; "asc", "up" or any other
+                    ' text sorts ascending.
+                    VD.bSortASC = CBool(IIf(Left(VD.DeviceSort.Value.ToLower, 3) = "dec" Or Left(VD.DeviceSort.Value.ToLower, 3) = "des", False, True))
                 End If
                 Select Case VD.DeviceSort.Name.ToLower
                     Case "status"
@@ -426,8 +430,8 @@ Partial Public Class DeviceUtilityPageBuilder
             stb.Append(AddNBSP(2))
         Else
             stb.Append(VD.SortNameDisplay)
-            ' The link sends sortby=turnoff, which GetStatusPage treats as clearing all saved
-            ' sorts.
+            ' The link sends sortby=turnoff, which GetStatusPage treats as clearing this user's
+            ' saved sort.
             stb.Append(AddNBSP(2) & AddLink("deviceutility?sortby=turnoff", "Turn Off Sorting", Nothing, 0, 0, "TurnOffSort", "_self"))
         End If
 
@@ -470,7 +474,7 @@ Partial Public Class DeviceUtilityPageBuilder
         stb.Append(clsPageBuilder.FormEnd)
         stb.Append("</td>")
 
-        stb.Append(HTML_StartCell("tablecell", VD.NumCols, HTML_Align.RIGHT, False, 0, "", Nothing, 0, "") & vbCrLf) ' HStack 
+        stb.Append(HTML_StartCell("tablecell", VD.NumCols - 3, HTML_Align.RIGHT, False, 0, "", Nothing, 0, "") & vbCrLf) ' HStack 
 
         ' Add, page-width and hide/show buttons need CheckUserAccess(2); the poll and grouping
         ' buttons below are shown to every user.
