@@ -412,7 +412,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
         ' A status that already carries an image (any "img" text, case ignored) is written out
         ' unchanged. Both the attention tooltip and the device image file are skipped for it.
-        If cv.StatusHTML.ToLower.Contains("img") Then
+        If Not Global_Utils.StringIsNullOrEmpty(cv.StatusHTML) AndAlso cv.StatusHTML.ToLower.Contains("img") Then
             st_Status.Append(cv.StatusHTML)
         Else
             If dv.HSAttention <> "" Then
@@ -434,7 +434,7 @@ Partial Public Class DeviceUtilityPageBuilder
                 Dim si As String = Global_Vars2.gStatusImageSize
                 Dim i As String = Global_Vars2.gExePath & "/HTML"
                 If cv.ImageFile.Trim.StartsWith("/") Or cv.ImageFile.Trim.StartsWith("\") Then
-                    i = i & cv.ImageFile
+                    i = i & cv.ImageFile.Trim
                 Else
                     i = i & "/" & cv.ImageFile.Trim
                 End If
