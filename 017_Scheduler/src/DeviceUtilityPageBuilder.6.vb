@@ -140,7 +140,7 @@ Partial Public Class DeviceUtilityPageBuilder
             'Details
             aTab = New clsJQuery.Tab
             aTab.tabTitle = "Advanced"
-            aTab.tabDIVID = "Device InformationID"
+            aTab.tabDIVID = "Device_InformationID"
             aTab.tabContent = DeviceInfo(devc)
             DeviceTabs.tabs.Add(aTab)
 
