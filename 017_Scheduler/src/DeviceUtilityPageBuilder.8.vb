@@ -287,7 +287,6 @@ Partial Public Class DeviceUtilityPageBuilder
                         dev.VSPairs.GetAllPairs(index).Status = getValue("setstring", parts)
                         dev.VSPairs.GetAllPairs(index).ControlUse = getValue("controluse", parts)
                     Case "SetControlUse"
-                        dev.VSPairs.GetAllPairs(index).Status = getValue("controluse", parts)
                         dev.VSPairs.GetAllPairs(index).ControlUse = getValue("controluse", parts)
                     Case "setrangestart"
                         Dim psp As VSVGPairs.VSPair = dev.VSPairs.GetAllPairs(index)
