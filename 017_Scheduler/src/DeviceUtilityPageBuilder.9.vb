@@ -392,9 +392,8 @@ Partial Public Class DeviceUtilityPageBuilder
 
             Dim vgp() As HomeSeerAPI.VSVGPairs.VGPair = dv.VGPairs.GetAllPairs
             If Not vgp Is Nothing Then
-                ' Unlike the status pairs, duplicates get no adjusted key here. Two graphic pairs
-                ' with the same value or range start make Add throw, and the Catch replaces the
-                ' whole page with the error text.
+                ' Each key pairs the value or range start with the array position, so graphic
+                ' pairs that share a value or range start each get their own row.
                 Dim ht As New SortedList
 
                 For Each v As HomeSeerAPI.VSVGPairs.VGPair In vgp
@@ -405,9 +404,9 @@ Partial Public Class DeviceUtilityPageBuilder
 
                     If v.PairType = VSVGPairs.VSVGPairType.Range Then
                         'Range Pair
-                        ht.Add(v.RangeStart, item)
+                        ht.Add(Tuple.Create(v.RangeStart, index), item)
                     Else
-                        ht.Add(v.Value, item)
+                        ht.Add(Tuple.Create(v.Value, index), item)
                     End If
 
                     index += 1
