@@ -30,6 +30,7 @@ Module EventAction
     ''' starts a new one whenever this is Nothing or no longer alive.
     ''' </summary>
     Private ZWEA_Thread As Thread
+    Private ZWEA_ThreadLock As New Object
 
 #End Region
 
@@ -795,7 +796,11 @@ Optional ByRef CalledFrom As String = "", Optional ByRef UName As String = "", O
         Dim evenum As clsEventEnumeration = Nothing
         If eva.device_refs <> "" Then
             If InStr(eva.device_refs, ",") = 0 Then 'single device
-                dd = DeviceListSL("K" & Trim(eva.device_refs))
+                Try
+                    dd = DeviceListSL("K" & Trim(eva.device_refs))
+                Catch ex As Exception
+                    dd = Nothing
+                End Try
             End If
         End If
         If eva.device_refs <> "" Then                     'it has a delayed on/off id associated with it
@@ -889,6 +894,7 @@ Optional ByRef CalledFrom As String = "", Optional ByRef UName As String = "", O
 
         ' A worker that was never started or has died is replaced. A live one picks up the item on
         ' its next pass.
+        SyncLock ZWEA_ThreadLock
         Dim bCreateTheThread As Boolean = False
         If ZWEA_Thread Is Nothing Then bCreateTheThread = True
         If bCreateTheThread = False Then
@@ -899,6 +905,7 @@ Optional ByRef CalledFrom As String = "", Optional ByRef UName As String = "", O
             ZWEA_Thread.Name = "EventActionExec_ZWave_" & GTS()
             ZWEA_Thread.Start()
         End If
+        End SyncLock
 
     End Sub
 
@@ -1039,6 +1046,7 @@ Optional ByRef CalledFrom As String = "", Optional ByRef UName As String = "", O
                             End If
 
                             Dim associated_has_status_support As Boolean = False
+                            If ada IsNot Nothing Then
                             For Each dx As Scheduler.Classes.DeviceClass In ada
                                 If dx IsNot Nothing Then
                                     If dx.status_support Then
@@ -1047,7 +1055,8 @@ Optional ByRef CalledFrom As String = "", Optional ByRef UName As String = "", O
                                     End If
                                 End If
                             Next
-                            If associated_has_status_support = False Then
+                            End If
+                            If associated_has_status_support = False And Not associated_device_error Then
                                 fDEBUG_ZW("ERROR: Cannot execute POLL NODE event action in event " & evname & " because the specified device's children do not support status updates.")
                                 WriteMon("Event Action", "Error: Event " & evname & " cannot POLL NODE because the specified device's children do not support status updates.")
                                 Exit Sub
