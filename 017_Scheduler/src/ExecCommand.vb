@@ -70,7 +70,10 @@ Public Module ExecCommand
             Q.voice_command = voice_command
             Q.host = host
             If ExecQ IsNot Nothing Then
-                ExecQ.Enqueue(Q)
+                SyncLock lockobj
+                    ExecQ.Enqueue(Q)
+                    MREV_ExecDone_EV.Reset()
+                End SyncLock
                 AREV_EXEC_EV.Set()
             End If
         Catch ex As Exception
@@ -106,7 +109,9 @@ Public Module ExecCommand
                 If AREV_EXEC_EV Is Nothing Then AREV_EXEC_EV = New AutoResetEvent(False)
                 If MREV_CommitBusy_EV Is Nothing Then MREV_CommitBusy_EV = New ManualResetEvent(True)
                 If ExecQ.Count = 0 Then
-                    MREV_ExecDone_EV.Set()
+                    SyncLock lockobj
+                        If ExecQ.Count = 0 Then MREV_ExecDone_EV.Set()
+                    End SyncLock
                     ' Wakes when Exec signals, or after 200 ms at most, so the queue is checked
                     ' again even if a signal is missed.
                     AREV_EXEC_EV.WaitOne(200, False)
@@ -215,7 +220,7 @@ Public Module ExecCommand
         If DeviceIsVirtual(housecode, devicecode) Then
             Exit Function
         End If
-        gHSPI.ExecX10Wait(dv, housecode, devicecode, command, brightness, data1, data2)
+        gHSPI.ExecX10Wait(loc_dv, housecode, devicecode, command, brightness, data1, data2)
     End Function
 
     Private Sub ExecWork(ByRef dv As Classes.DeviceClass, ByVal housecode As String, ByVal devicecode As String, ByVal command As Short, ByVal brightness As Integer, ByVal data1 As Short, ByVal data2 As Short, ByVal send_raw As Boolean, ByVal do_update As Boolean, ByVal out_interface As Integer, ByVal voice_command As String, ByVal host As String)
