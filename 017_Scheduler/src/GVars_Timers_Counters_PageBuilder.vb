@@ -417,11 +417,13 @@ Friend Class GVars_Timers_Counters_PageBuilder
                 Dim v As clsTIMER = Nothing
                 Try
                     v = EventManager.TimerGet(Reset_Timer2.Trim)
-                    If v Is Nothing = False Then
+                    If v Is Nothing = False AndAlso TimerResets.ContainsKey(Reset_Timer2) = False Then
+                        err = "The time entered for Timer " & Reset_Timer2 & " could not be read."
+                    ElseIf v Is Nothing = False Then
                         v.T_ResetTo(TimerResets(Reset_Timer2), Now)
                         'Note we don't update the time right away, it will be done in the updatetime routine
                     Else
-                        err = "Timer " & TimerName & " was not found."
+                        err = "Timer " & Reset_Timer2 & " was not found."
                     End If
                 Catch ex As Exception
                     err = "Exception with RESET TO on Timer (" & Reset_Timer2 & "): " & ex.Message
@@ -1004,7 +1006,7 @@ Friend Class GVars_Timers_Counters_PageBuilder
                         If TimerName Is Nothing = False AndAlso String.IsNullOrEmpty(TimerName.Trim) = False Then
                             instance.Append(HTML_StartRow)
                             instance.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, True))
-                            instance.Append(TMR.TimerName)
+                            instance.Append(HttpUtility.HtmlEncode(TMR.TimerName))
                             instance.Append("</td>")
                             instance.Append(HTML_StartCell("tablecell", 2, , False))
                             If TMR.Running = True Then instance.Append(clsJQuery.DivStart("RunStatus_" & EncodeHex(TimerName.Trim), "", False, False, "", "", PageName)) : instance.Append("Running") : instance.Append(DivEnd)
@@ -1130,7 +1132,7 @@ Friend Class GVars_Timers_Counters_PageBuilder
 
                             instance.Append(HTML_StartRow)
                             instance.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, True))
-                            instance.Append(CNT.CounterName)
+                            instance.Append(HttpUtility.HtmlEncode(CNT.CounterName))
                             instance.Append("</td>")
                             instance.Append(HTML_StartCell("tablecell", 2, HTML_Align.CENTER, False))
                             instance.Append(clsJQuery.DivStart("CurrentCounter_" & EncodeHex(CounterName.Trim), "", False, False, "", "", PageName))
@@ -1316,7 +1318,7 @@ Friend Class GVars_Timers_Counters_PageBuilder
 
                         instance.Append(HTML_StartRow)
                         instance.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, True))
-                        instance.Append(varName)
+                        instance.Append(HttpUtility.HtmlEncode(varName))
                         instance.Append("</td>")
                         instance.Append(HTML_StartCell("tablecell", 4, HTML_Align.CENTER, True))
 
@@ -1424,7 +1426,7 @@ Friend Class GVars_Timers_Counters_PageBuilder
             instance.Append(HTML_StartCell("tablecell", 10, , False))
 
             Dim NewVV As New clsJQuery.jqTextBox("NewVar_Value", "text", "", Me.PageName, 30, False)
-            NewV.dialogCaption = "Variable Name"
+            NewVV.dialogCaption = "Initial Value"
             NewVV.editable = False
             instance.Append("Initial Value: " & NewVV.Build)
 
