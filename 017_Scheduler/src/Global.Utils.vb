@@ -50,9 +50,11 @@ Partial Module Global_Utils
         Else
             tst = dv.HSLocation & " " & AssociatedDevice & " " & dv.HSName
         End If
-        ' Empty parts leave doubled spaces that one Replace pass collapses, e.g. "Kitchen" & " " &
+        ' Empty parts leave runs of spaces that are collapsed until none are doubled, e.g. "Kitchen" & " " &
         ' "" & " " & "Lamp" gives "Kitchen Lamp".
-        tst = Replace(tst, "  ", " ")
+        Do While InStr(tst, "  ") > 0
+            tst = Replace(tst, "  ", " ")
+        Loop
         Return tst
     End Function
 
@@ -279,6 +281,7 @@ Partial Module Global_Utils
 
         Dim evs As List(Of EventClass)
         Dim ex As Exception
+        Dim retried As Boolean = False
 
         Try
             dv = DeviceListSync("K" & dvRef.ToString)
@@ -337,9 +340,10 @@ Partial Module Global_Utils
                     Next
                 Catch ex2 As Exception
                     ' Any exception during the scan throws away the partial list and restarts the
-                    ' whole scan; the loop leaves only after a scan completes without an
-                    ' exception.
+                    ' whole scan once; a second exception leaves the loop with an empty list.
                     evcol = New Collection
+                    If retried Then Exit Do
+                    retried = True
                     Continue Do
                 End Try
                 Exit Do
