@@ -319,15 +319,24 @@ Partial Module Global_Utils
         Catch ex As Exception
             s9 = "Creating resource file stream for " & resname & ", Error returned is " & ex.Message
             GetResourceToFile = s9
+            br.Close()
             Exit Function
         End Try
+        If ResStream Is Nothing Then
+            s9 = "Creating resource file stream for " & resname & ", resource not found"
+            GetResourceToFile = s9
+            br.Close()
+            Exit Function
+        End If
 
-        ReDim buffer(ResStream.Length)
+        ReDim buffer(ResStream.Length - 1)
         Try
             ResStream.Read(buffer, 0, ResStream.Length)
         Catch ex As Exception
             s9 = "Reading resource stream from " & resname & ", Error returned is " & ex.Message
             GetResourceToFile = s9
+            ResStream.Close()
+            br.Close()
             Exit Function
         End Try
 
@@ -336,9 +345,12 @@ Partial Module Global_Utils
         Catch ex As Exception
             s9 = "Writing file from stream resource " & resname & ", Error returned is " & ex.Message
             GetResourceToFile = s9
+            ResStream.Close()
+            br.Close()
             Exit Function
         End Try
 
+        ResStream.Close()
         br.Close()
         ff.Close()
 
@@ -360,7 +372,7 @@ Partial Module Global_Utils
             Return False
         End Try
 
-        Dim buffer(ResStream.Length) As Byte
+        Dim buffer(ResStream.Length - 1) As Byte
 
         Try
             ResStream.Read(buffer, 0, ResStream.Length)
@@ -404,7 +416,7 @@ Partial Module Global_Utils
             Return False
         End Try
 
-        ReDim Data(ResStream.Length)
+        ReDim Data(ResStream.Length - 1)
 
         Try
             ResStream.Read(Data, 0, ResStream.Length)
@@ -596,7 +608,8 @@ L0:
                 name = FindReplace(name, Chr(34), "", 1)
                 i = Len(fname)
                 ' This walks back to the last backslash in the including file's path. The included
-                ' name is then resolved against that folder and prefixed with base again. For
+                ' name is then resolved against that folder and prefixed with base again unless
+                ' the including path already begins with base. For
                 ' example, fname "scripts\a.vb" with an include of b.vb reads base &
                 ' "scripts\b.vb". With no backslash, i ends at 0 and the name is used alone.
                 Do
@@ -605,6 +618,7 @@ L0:
                 Loop While i > 0
                 name = Mid(fname, 1, i) & name
                 Dim lstr As String = base & name
+                If Not String.IsNullOrEmpty(base) AndAlso fname.StartsWith(base, StringComparison.OrdinalIgnoreCase) Then lstr = name
                 Return ReadScript(lstr, base)
             Else
                 Return ""
