@@ -40,6 +40,7 @@ Partial Module Global_Utils
     ' every event type for the name.
     PIorScriptName = PIorScriptName.Replace(":", "")
     Try
+      SyncLock CBObjList.SyncRoot
 
       If CBObjList IsNot Nothing Then
         If CBObjList.Count > 0 Then
@@ -74,6 +75,7 @@ Partial Module Global_Utils
           WriteMon("Error", "In Remove callbacks, could not remove callback " & de.Key.ToString & ", error: " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
       Next
+      End SyncLock
     Catch
       Exit Sub
     End Try
@@ -272,7 +274,7 @@ Partial Module Global_Utils
     Dim sFV1 As String() = Split(strFileVersion1, ".")
     Dim sFV2 As String() = Split(strFileVersion2, ".")
 
-    For iFv1 = 0 To CShort(UBound(sFV1))
+    For iFv1 = 0 To CShort(Math.Min(UBound(sFV1), UBound(sFV2)))
       ' Val turns a non-numeric part into 0, so "1.x" compares like "1.0".
       If (Val(sFV1(iFv1))) > (Val(sFV2(iFv1))) Then
         iRetVal = 1
@@ -283,8 +285,10 @@ Partial Module Global_Utils
       If iRetVal <> 0 Then Exit For
     Next iFv1
 
-    If UBound(sFV2) > UBound(sFV1) And Val(sFV2(UBound(sFV2))) <> 0 Then
+    If iRetVal = 0 And UBound(sFV2) > UBound(sFV1) And Val(sFV2(UBound(sFV2))) <> 0 Then
       iRetVal = -1
+    ElseIf iRetVal = 0 And UBound(sFV1) > UBound(sFV2) And Val(sFV1(UBound(sFV1))) <> 0 Then
+      iRetVal = 1
     End If
 
     CompareFileVersion = CShort(iRetVal)
