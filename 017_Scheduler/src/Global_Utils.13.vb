@@ -62,7 +62,7 @@ Partial Module Global_Utils
             WriteMon("Error", "A device failed to be removed from the database.(D)  Device=" & DevName & " (It is not being removed from the system.)", "", 0, "HomeSeer", 0, True)
             Return False
         End Try
-        Return False
+        Return True
     End Function
     'Returns true if a Device  with loc, loc2, and nam already exists in
     'the devices database
@@ -270,7 +270,7 @@ Partial Module Global_Utils
                                     ' Close the gap in the display order of the remaining slaves
                                     Dim keepLooking As Boolean = True
                                     Dim nextIndex As Integer = 1
-                                    Dim lastIndex As Integer = 1
+                                    Dim lastIndex As Integer = 0
                                     ' Finds the unbroken run of display indices 1, 2, 3... among
                                     ' the master's remaining slaves. Continue Do restarts the scan
                                     ' for the next index, and lastIndex ends on the last index of
@@ -292,7 +292,7 @@ Partial Module Global_Utils
                                     ' longer holds Param here because it was removed above.
                                     For Each slaveRef As Integer In masterdev.HSAssociatedDevices
                                         Dim slavedev As DeviceClass = GetDeviceByRef(slaveRef)
-                                        If slavedev.DisplayIndex > lastIndex + 1 Then
+                                        If slavedev IsNot Nothing AndAlso slavedev.DisplayIndex > lastIndex + 1 Then
                                             slavedev.DisplayIndex -= 1
                                         End If
                                     Next
@@ -397,6 +397,7 @@ Partial Module Global_Utils
         ' Blank or whitespace-only text produces no file.
         If ttStr = "" Then Return False
         Dim VoiceExists As Boolean = False
+        Dim fs1 As SpeechLib.SpFileStream = Nothing
         Try
             ttStr = ModifySpeak(ttStr)
 
@@ -426,7 +427,6 @@ Partial Module Global_Utils
                     End If
                 Next
             End If
-            Dim fs1 As SpeechLib.SpFileStream = Nothing
             fs1 = New SpeechLib.SpFileStream
             fs1.Open(FileName, SpeechLib.SpeechStreamFileMode.SSFMCreateForWrite, False)
             ' This must be set before AudioOutputStream is assigned, because it only applies to
@@ -446,6 +446,12 @@ Partial Module Global_Utils
             fs1 = Nothing
             sv = Nothing
         Catch ex As Exception
+            If fs1 IsNot Nothing Then
+                Try
+                    fs1.Close()
+                Catch
+                End Try
+            End If
             WriteMon("Error", "In SpeakToFile: " & ex.Message, "", 0, "HomeSeer", 0, True)
             Return False
         End Try
