@@ -28,7 +28,7 @@ Partial Module Global_Utils
             ' The cap of 50 passes bounds the loop if a replacement value itself contains the
             ' token. Replace swaps every copy of the same expression in one pass.
             While sOut.ToUpper.Contains("$$GLOBALVAR:") And jj < 50
-                Dim idx As Integer = sOut.IndexOf("$$GLOBALVAR:")
+                Dim idx As Integer = sOut.IndexOf("$$GLOBALVAR:", System.StringComparison.OrdinalIgnoreCase)
                 ' The search for the closing colon starts past the 12-character "$$GLOBALVAR:"
                 ' prefix. For "$$GLOBALVAR:x:", varexp is the whole token and varname is "x": 12
                 ' characters are cut from the front and 1 from the back.
@@ -46,7 +46,7 @@ Partial Module Global_Utils
 
             Dim jj As Integer = 0
             While sOut.ToUpper.Contains("$$COUNTER:") And jj < 50
-                Dim idx As Integer = sOut.IndexOf("$$COUNTER:")
+                Dim idx As Integer = sOut.IndexOf("$$COUNTER:", System.StringComparison.OrdinalIgnoreCase)
                 ' "$$COUNTER:" is 10 characters long, so the name is the token minus 10 in front
                 ' and the closing colon.
                 Dim counterexp As String = sOut.Substring(idx, (sOut.IndexOf(":", idx + 10) - idx) + 1)
@@ -63,7 +63,7 @@ Partial Module Global_Utils
 
             Dim jj As Integer = 0
             While sOut.ToUpper.Contains("$$TIMER:") And jj < 50
-                Dim idx As Integer = sOut.IndexOf("$$TIMER:")
+                Dim idx As Integer = sOut.IndexOf("$$TIMER:", System.StringComparison.OrdinalIgnoreCase)
                 ' "$$TIMER:" is 8 characters long.
                 Dim timerexp As String = sOut.Substring(idx, (sOut.IndexOf(":", idx + 8) - idx) + 1)
                 Dim timername As String = timerexp.Substring(8, timerexp.Length - 9)
