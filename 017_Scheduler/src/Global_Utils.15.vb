@@ -121,6 +121,7 @@ Partial Module Global_Utils
                                     End If
                             End Select
                         Next
+                    End If
                         ' End <-- Search Event Trigger
 
 
@@ -370,7 +371,6 @@ Partial Module Global_Utils
                             Catch ex As Exception
                             End Try
                         End If
-                    End If
                 End If
             Next
         Catch ex As Exception
