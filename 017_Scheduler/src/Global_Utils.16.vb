@@ -37,12 +37,13 @@ Partial Module Global_Utils
                     If AddrFamily = AddressFamily.InterNetwork Then
                         If Not IPV4AppearsValid(ipHostInfo.AddressList(i).ToString) Then Continue For
                         foundAddress = ipHostInfo.AddressList(i)
-                        ' NoExternalIPV4 True means an IPv4 address passed IPV4AppearsValid, and
+                        ' NoExternalIPV4 True means an address was accepted, and
                         ' the check after the loop depends on it.
                         NoExternalIPV4 = True
                         Exit For
                     Else
                         foundAddress = ipHostInfo.AddressList(i)
+                        NoExternalIPV4 = True
                         Exit For
                     End If
                 Else
@@ -55,11 +56,13 @@ Partial Module Global_Utils
 
         Next ' i
 
-        ' For IPv4, when no address passed the check, loopback is returned instead of
-        ' AddressList(0). For any other family with no match, foundAddress is still
-        ' AddressList(0), whatever its family.
+        ' For IPv4 and IPv6, when no address was accepted, the loopback of that family is
+        ' returned instead of AddressList(0). For any other family with no match, foundAddress
+        ' is still AddressList(0), whatever its family.
         If AddrFamily = AddressFamily.InterNetwork And Not NoExternalIPV4 Then
             rv = System.Net.IPAddress.Loopback
+        ElseIf AddrFamily = AddressFamily.InterNetworkV6 And Not NoExternalIPV4 Then
+            rv = System.Net.IPAddress.IPv6Loopback
         Else
             rv = foundAddress
         End If
@@ -322,7 +325,7 @@ Partial Module Global_Utils
         Try
             Mem = myCurrentProcess.WorkingSet64
 
-            VMem = myCurrentProcess.VirtualMemorySize
+            VMem = myCurrentProcess.VirtualMemorySize64
 
             VMemAlloc = myCurrentProcess.VirtualMemorySize64
 
@@ -436,9 +439,11 @@ Partial Module Global_Utils
     Function FixPath(ByVal fpath As String) As String
         fpath = fpath.Replace("/", "\")
         ' Replace runs once and does not overlap, so "\\\\" becomes "\\" and "\\\" also becomes
-        ' "\\". A UNC path's leading "\\" is collapsed to a single "\". A null path throws at the
+        ' "\\". A UNC path keeps its leading "\\". A null path throws at the
         ' first Replace.
+        Dim isUnc As Boolean = fpath.StartsWith("\\")
         fpath = fpath.Replace("\\", "\")
+        If isUnc Then fpath = "\" & fpath
         fpath = fpath.Replace("\/", "\")
         fpath = fpath.Replace("/\", "\")
         Return fpath
@@ -475,8 +480,6 @@ Partial Module Global_Utils
             Dim ms As MemoryStream = New MemoryStream(image_data, 0, image_data.Length)
             Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms, True)
 
-            ms.Close()
-
             ' create smaller image 
             Dim small_bm As System.Drawing.Bitmap = New System.Drawing.Bitmap(img, new_width, new_height)
 
@@ -494,6 +497,11 @@ Partial Module Global_Utils
             End If
 
             File.WriteAllBytes(pathToSaveFile, ms2.ToArray)
+
+            ms2.Close()
+            small_bm.Dispose()
+            img.Dispose()
+            ms.Close()
 
             Return True
         Catch ex As Exception
@@ -638,7 +646,7 @@ Partial Module Global_Utils
                     ' if it is a web address, then try to download it
                     If dv.HSImage.ToLower.StartsWith("http") And download Then
 
-                        DownloadDeviceImage(dv, small_image_path, localSmall, False)
+                        DownloadDeviceImage(dv, dv.HSImage, localSmall, False)
 
                     Else
 
@@ -916,7 +924,7 @@ Partial Module Global_Utils
 
         Dim UnZipThread As System.Threading.Thread = myUnZipper.ThreadObject
         Dim UnZipStartTime As Date = Date.Now
-        ' The loop is left only when the thread is missing, has ended, or Finished is set.
+        ' The loop is left when the thread is missing, has ended, Finished is set, or about ten minutes pass.
         While (True)
             If UnZipThread Is Nothing Then Exit While
             If UnZipThread.IsAlive = False Then Exit While
@@ -924,11 +932,12 @@ Partial Module Global_Utils
 
             If (UnZipThread.ThreadState = System.Threading.ThreadState.Running Or
                 UnZipThread.ThreadState = System.Threading.ThreadState.WaitSleepJoin Or
-                myUnZipper.Finished = False Or
-                System.Math.Abs(DateDiff(DateInterval.Minute, UnZipStartTime, Now)) > 10) = True Then
+                myUnZipper.Finished = False) And
+                System.Math.Abs(DateDiff(DateInterval.Minute, UnZipStartTime, Now)) <= 10 Then
                 ' DoEvents keeps the Windows Forms message queue running while waiting, and the
-                ' loop does not sleep between checks.
+                ' loop sleeps briefly between checks.
                 Application.DoEvents()
+                System.Threading.Thread.Sleep(1)
             Else
                 Exit While
             End If
