@@ -186,10 +186,15 @@ Partial Module Global_Utils
         If aString = Nothing Then Return result
 
         sepChar = ci.NumberFormat.NumberDecimalSeparator
-        For Each aChar As Char In aString.ToCharArray
-            If Char.IsNumber(aChar) Then
+        Dim lastSep As Integer = -1
+        For i As Integer = 0 To aString.Length - 1
+            If Not Char.IsNumber(aString(i)) AndAlso aString(i) <> "-"c Then lastSep = i
+        Next
+        For i As Integer = 0 To aString.Length - 1
+            Dim aChar As Char = aString(i)
+            If Char.IsNumber(aChar) OrElse aChar = "-"c Then
                 result = result & aChar
-            Else
+            ElseIf i = lastSep Then
                 result = result & sepChar
             End If
         Next
@@ -452,12 +457,13 @@ Partial Module Global_Utils
 
     Public Sub SetWindowsUpdates(enable As Boolean)
         Try
-            Dim key As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\Policies\Microsoft\Windows\WindowsUpdate\AU", True)
-            If enable Then
-                key.SetValue("NoAutoUpdate", 1, Microsoft.Win32.RegistryValueKind.DWord)
-            Else
-                key.SetValue("NoAutoUpdate", 0, Microsoft.Win32.RegistryValueKind.DWord)
-            End If
+            Using key As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Microsoft\Windows\WindowsUpdate\AU")
+                If enable Then
+                    key.SetValue("NoAutoUpdate", 0, Microsoft.Win32.RegistryValueKind.DWord)
+                Else
+                    key.SetValue("NoAutoUpdate", 1, Microsoft.Win32.RegistryValueKind.DWord)
+                End If
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -602,8 +608,7 @@ Partial Module Global_Utils
                     sAuthUser = MidString(sTemp, 1, ":")
                     sAuthPass = MidString(sTemp, 2, ":")
                     i = InStr(FileNameAttr, "@")
-                    FileNameAttr = Mid(FileNameAttr, i + 1)
-                    FileNameAttr = "HTTP://" & FileNameAttr
+                    FileNameAttr = Mid(FileNameAttr, 1, InStr(FileNameAttr, "//") + 1) & Mid(FileNameAttr, i + 1)
                 End If
 
                 If bAuth = True Then
