@@ -79,6 +79,7 @@ Partial Module Global_Utils
         result = GetWindowThreadProcessId(hwnd, PI)
         ProcessHandle = OpenProcess(PROCESS_ALL_ACCESS, False, PI)
         TerminateProcess(ProcessHandle, 0)
+        Call New Microsoft.Win32.SafeHandles.SafeWaitHandle(New IntPtr(ProcessHandle), True).Dispose()
         WriteMon("System", "Killed HomeSeer Phone process", "", 0, "HomeSeer", 0, True)
     End Sub
     Public Function BytesToDebugString(bte() As Byte) As String
@@ -310,6 +311,7 @@ Partial Module Global_Utils
             K = Registry.LocalMachine.OpenSubKey(s, False)
             ' A missing key leaves K as Nothing, so GetValue throws and the Catch returns "".
             IEPath = CStr(K.GetValue(""))
+            K.Close()
         Catch ex As Exception
             IEPath = ""
         End Try
