@@ -471,6 +471,8 @@ Partial Module Global_Utils
             Return return_info
         Catch ex As Exception
             Return return_info
+        Finally
+            If tI IsNot Nothing Then tI.Dispose()
         End Try
     End Function
 
