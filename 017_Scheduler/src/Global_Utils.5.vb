@@ -165,7 +165,7 @@ Partial Module Global_Utils
             ' A string that matches a status pair also updates the value. A nonzero ResultVal
             ' marks the change; zero writes HSdevValue directly.
             If dv.VSPairs.MatchString(str, ResultVal, dv.HSScaleText, dv.HSAdditionalDisplayData) Then
-                UpdateValueMarkChange(dv, 19, (ResultVal <> 0))
+                UpdateValueMarkChange(dv, ResultVal, (ResultVal <> 0))
                 matched = True
             End If
         End If
@@ -340,7 +340,7 @@ Partial Module Global_Utils
         If (Not alternateLabel Is Nothing) And (alternateLabel <> "") Then
             For Each c In clist
                 If c IsNot Nothing Then
-                    If (c.Label.Trim.ToLower = alternateLabel.Trim.ToLower) Then Return c
+                    If Not StringIsNullOrEmpty(c.Label) AndAlso (c.Label.Trim.ToLower = alternateLabel.Trim.ToLower) Then Return c
                 End If
             Next
         End If
