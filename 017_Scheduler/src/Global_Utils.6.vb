@@ -341,7 +341,7 @@ Partial Friend Module Global_Utils
                 If System.IO.File.Exists(systemPath & "\sysWOW64\msscript.ocx") Then
                     RegisterActiveX(systemPath & "\sysWOW64\msscript.ocx", False)
                 End If
-                Return New MSScriptControl.ScriptControl()
+                Return New MSScriptControl.ScriptControl() With {.Language = "vbscript"}
             Catch ex As Exception
                 WriteMon("Error", "Running script '" & name & "', cannot access the scripting engine 'msscript.ocx', scripting will not function: " & ex.Message, "", 0, "HomeSeer", 0, True)
                 ' Callers must handle Nothing when the engine cannot be created even after
@@ -702,9 +702,9 @@ Partial Friend Module Global_Utils
     Public Sub SaveToFileBinary(ByVal fname As String, ByRef data() As Byte)
         'this will save binary data in general to disk. 
         Try
-            ' OpenWrite does not truncate an existing file. Bytes beyond data.Length left over
-            ' from a longer earlier file remain.
-            Dim fs As System.IO.FileStream = System.IO.File.OpenWrite(FixPath(fname))
+            ' Create truncates an existing file, so no bytes from a longer earlier file
+            ' remain.
+            Dim fs As System.IO.FileStream = System.IO.File.Create(FixPath(fname))
 
             Call fs.Write(data, 0, data.Length)
 
