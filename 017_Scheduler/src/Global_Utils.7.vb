@@ -116,6 +116,7 @@ Partial Module Global_Utils
         Dim t1 As Integer = InStr(1, tagstr, "<")
         If t1 Then
             Dim t2 As Integer = InStr(t1, tagstr, ">")
+            If t2 = 0 Then Return ""
             ' Returns the first tag including its brackets. For example, "a<b>c" gives "<b>".
             ExtractTag = Mid(tagstr, t1, t2 - t1 + 1)
         Else
@@ -687,6 +688,20 @@ GetNextAvail:
         ' Same rounding for minutes: 10 minutes 31 seconds shows as 11 minutes in formats without
         ' seconds.
         roundMinutes = minutes - CShort(sec > 30)
+        ' A rounded-up 60 minutes carries into the hour, and 24 hours into the day.
+        Dim rHours As Integer = hours
+        Dim rTotalHours As Integer = totalHours
+        Dim rDays As Integer = totalDays
+        If roundMinutes = 60 Then
+            roundMinutes = 0
+            rHours += 1
+            rTotalHours += 1
+            If rHours = 24 Then
+                rHours = 0
+                rDays += 1
+            End If
+        End If
+        Dim rDayPart As String = If(rDays = 1, "Day", "Days")
         dayPart = "Days"
         hourPart = "Hours"
         minPart = "Minutes"
@@ -700,9 +715,9 @@ GetNextAvail:
                 result = totalDays & " " & dayPart & " " & roundHours & " " & hourPart
 
             Case "D H M"
-                If hours = 1 Then hourPart = "Hour"
+                If rHours = 1 Then hourPart = "Hour"
                 If roundMinutes = 1 Then minPart = "Minute"
-                result = totalDays & " " & dayPart & " " & hours & " " & hourPart & " " & roundMinutes & " " & minPart
+                result = rDays & " " & rDayPart & " " & rHours & " " & hourPart & " " & roundMinutes & " " & minPart
 
             Case "D H M S"
                 If hours = 1 Then hourPart = "Hour"
@@ -711,21 +726,21 @@ GetNextAvail:
                 result = totalDays & " " & dayPart & " " & hours & " " & hourPart & " " & minutes & " " & minPart & " " & sec & " " & secPart
 
             Case "D H:MM"
-                result = totalDays & " " & dayPart & " " & hours & timeSeparator & Format(roundMinutes, "00")
+                result = rDays & " " & rDayPart & " " & rHours & timeSeparator & Format(roundMinutes, "00")
 
             Case "D HH:MM"
-                result = totalDays & " " & dayPart & " " & Format(hours, "00") & timeSeparator & Format(roundMinutes, "00")
+                result = rDays & " " & rDayPart & " " & Format(rHours, "00") & timeSeparator & Format(roundMinutes, "00")
 
             Case "D HH:MM:SS"
                 result = totalDays & " " & dayPart & " " & Format(hours, "00") & timeSeparator & Format(minutes, "00") & timeSeparator & Format(sec, "00")
 
             Case "H M"
-                If totalHours = 1 Then hourPart = "Hour"
+                If rTotalHours = 1 Then hourPart = "Hour"
                 If roundMinutes = 1 Then minPart = "Minute"
-                result = totalHours & " " & hourPart & " " & roundMinutes & " " & minPart
+                result = rTotalHours & " " & hourPart & " " & roundMinutes & " " & minPart
 
             Case "H:MM"
-                result = totalHours & timeSeparator & Format(roundMinutes, "00")
+                result = rTotalHours & timeSeparator & Format(roundMinutes, "00")
 
             Case "H:MM:SS"
                 result = totalHours & timeSeparator & Format(minutes, "00") & timeSeparator & Format(sec, "00")
@@ -756,8 +771,8 @@ GetNextAvail:
         End If
         Dim ts As New TimeSpan(0, 0, System.Math.Abs(secs)) 'Converts secs to a TimeSpan value
         ' 3725 seconds gives "1:02:05", and 125 seconds gives "2:05".
-        If ts.Hours > 0 Then  'Always convert to hh:mm:ss format
-            sTimeString = ts.Hours.ToString & ":"
+        If ts.TotalHours >= 1 Then  'Always convert to hh:mm:ss format
+            sTimeString = (ts.Days * 24 + ts.Hours).ToString & ":"
             sTimeString = sTimeString & IIf(Len(ts.Minutes.ToString) = 1, "0" & ts.Minutes.ToString, ts.Minutes.ToString) & ":"
             sTimeString = sTimeString & IIf(Len(ts.Seconds.ToString) = 1, "0" & ts.Seconds.ToString, ts.Seconds.ToString)
 
