@@ -225,7 +225,7 @@ Partial Module Global_Utils
         Dim ret As String = ""
         Dim byt() As Byte
         Dim num As Integer
-        Dim prevCulture As CultureInfo
+        Dim prevCulture As CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
 
         Try
             If String.IsNullOrEmpty(txt) Then Return ""
@@ -259,6 +259,8 @@ Partial Module Global_Utils
             ' Restore original culture
             System.Threading.Thread.CurrentThread.CurrentCulture = prevCulture
         Catch ex As Exception
+        Finally
+            If prevCulture IsNot Nothing Then System.Threading.Thread.CurrentThread.CurrentCulture = prevCulture
         End Try
 
         Return ret
@@ -326,11 +328,11 @@ Partial Module Global_Utils
         Else
             min = Convert.ToString(mi)
         End If
-        If hr < 13 Then
+        If hr < 12 Then
             If hr = 0 Then hr = 12
             Return Convert.ToString(hr) & ":" & min & " AM"
         Else
-            hr = hr - 12
+            If hr > 12 Then hr = hr - 12
             Return Convert.ToString(hr) & ":" & min & " PM"
         End If
     End Function
@@ -606,7 +608,7 @@ Partial Module Global_Utils
                 For Each de In UserList
                     usr = CType(de.Value, Users)
                     ' The password is encrypted before it is hex-encoded.
-                    sLine = EncodeHex(usr.username) & "," & EncodeHex(CryptoAPI.EncryptData(usr.password, "", "", "")) & "," & EncodeHex(usr.Rights.ToString) & "," & EncodeHex(usr.page_access.ToString)
+                    sLine = If(usr.username.Any(Function(c) AscW(c) > 255), EncodeHexUTF8(usr.username), EncodeHex(usr.username)) & "," & EncodeHex(CryptoAPI.EncryptData(usr.password, "", "", "")) & "," & EncodeHex(usr.Rights.ToString) & "," & EncodeHex(usr.page_access.ToString)
                     userWriter.WriteLine(sLine)
                 Next
                 Try
