@@ -49,7 +49,6 @@ Partial Module Global_Utils
             Do While Not fs.EndOfStream
                 Err.Clear()
                 linein = fs.ReadLine
-                te += 1
                 If linein = "" Then Continue Do
                 delim = Split(linein, ",")
                 If UBound(delim) > 1 Then
@@ -68,6 +67,7 @@ Partial Module Global_Utils
                         tU.Rights = Convert.ToInt32(trights)
                         tU.page_access = topage_access
                         UserList.Add(tU.username, tU)
+                        te += 1
                     End If
                 End If
             Loop
@@ -99,7 +99,7 @@ Partial Module Global_Utils
 
         CheckUser = False
 
-        If UserList.Count = 0 Then Return True
+        If UserList.Count = 0 Then Return False
         For Each de In UserList
             tU = de.Value
             If (username.ToUpper = "GUEST" And tU.username.ToUpper = "GUEST" And tU.password.ToUpper = password.ToUpper) Then
@@ -542,7 +542,7 @@ trap:
         'removes all html tags from a block of text
         Const procName As String = "StripTags"
         Dim tt As String = ""
-        Dim tStart, tEnd As Short
+        Dim tStart, tEnd As Integer
         Dim s As String = ""
 
         If String.IsNullOrEmpty(strContent) Then Return ""
@@ -597,7 +597,9 @@ altstrip:
             If tt = "<PRE>" Then
                 nextpos = InStr(nextpos, strContent, "</PRE>")
             End If
+            If nextpos = 0 Then Exit Do
             tStart = InStr(nextpos, strContent, "<")
+            If tStart = 0 Then Exit Do
             tEnd = InStr(tStart, strContent, ">")
             nextpos = tEnd + 1
         Loop
