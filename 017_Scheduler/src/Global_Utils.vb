@@ -117,8 +117,12 @@ Partial Module Global_Utils
 		If Name.Contains("___") Then Name = Replace(Name, "___", "_")
 
 		If GlobalSysVariables Is Nothing Then
-			GlobalSysVariables_Sync = New SortedList
-			GlobalSysVariables = SortedList.Synchronized(GlobalSysVariables_Sync)
+			SyncLock GlobalVarsInitLock
+				If GlobalSysVariables Is Nothing Then
+					GlobalSysVariables_Sync = New SortedList
+					GlobalSysVariables = SortedList.Synchronized(GlobalSysVariables_Sync)
+				End If
+			End SyncLock
 		End If
 
 		If GlobalSysVariables.Count > 0 Then
@@ -268,7 +272,7 @@ Partial Module Global_Utils
 		Dim PreviousValueWasGreaterThanZero As Boolean = False
 
 		If TS.Days > 0 Then
-			Dim years As Integer = Convert.ToInt32(TS.Days / 365.25)
+			Dim years As Integer = Convert.ToInt32(Math.Floor(TS.Days / 365.25))
 			Dim days As Integer
 			If years > 0 Then
 				PreviousValueWasGreaterThanZero = True
@@ -559,6 +563,8 @@ Partial Module Global_Utils
 	Private GenRefLock As New Object
 
 	Private SaveUsersLock As New Object
+
+	Private GlobalVarsInitLock As New Object
 
 	Public Function trigger_type_name(trigger_type As Scheduler.Classes.TRIGGER_TYPE) As String
 		Select Case trigger_type
