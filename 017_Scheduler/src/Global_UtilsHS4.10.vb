@@ -3,6 +3,7 @@ Imports System.Data.SQLite
 Imports Scheduler.clsJSONScheduleEngine
 Imports Scheduler.Classes
 Imports HomeSeerAPI
+Imports System.Text.RegularExpressions
 #End Region
 
 
@@ -20,9 +21,10 @@ Partial Module Global_UtilsHS4
             Dim p_info As Classes.clsPlugInfo
             Try
                 p_info = Nothing
-                ' An exception on any plugin ends the loop. The plugins already added are still
+                ' An exception on one plugin skips only that plugin. The other plugins are still
                 ' sorted and returned.
                 For i_count As Integer = 0 To gHSPI.TifList.Count - 1
+                    Try
                     'get info
                     p_info = gHSPI.TifList.GetByIndex(i_count)
                     ' This can be Nothing, in which case is_beta stays False.
@@ -151,6 +153,8 @@ Partial Module Global_UtilsHS4
                     End If
 
                     return_list.Add(item)
+                    Catch
+                    End Try
                 Next
             Catch ex As Exception
 
@@ -356,11 +360,9 @@ Partial Module Global_UtilsHS4
                             ui.StoreURL = ""
                         End If
                         If ui.Price.Contains("$") Then
-                            ' Takes exactly five characters after the first "$", so "$149.00"
-                            ' gives "149.0" and "$9.99 each" gives "9.99 ". Fewer than five
-                            ' characters after the "$" throws, and the outer handler then returns
-                            ' an empty list for the whole call.
-                            ui.Price = (ui.Price.Substring(ui.Price.IndexOf("$") + 1, 5))
+                            ' Takes the digits, dots and commas after the first "$", so "$149.00"
+                            ' gives "149.00" and "$9.99 each" gives "9.99".
+                            ui.Price = Regex.Match(ui.Price.Substring(ui.Price.IndexOf("$") + 1), "^\s*[0-9.,]*").Value.Trim()
                         Else
                             ui.Price = "Free"
                         End If
