@@ -504,11 +504,17 @@ Partial Module Global_UtilsHS4
                 If sx.Contains("_") Then sx = sx.Substring(0, sx.IndexOf("_"))
                 If sy.Contains("_") Then sy = sy.Substring(0, sy.IndexOf("_"))
 
-                ' After the underscore is stripped, "12_3" compares as 12. Both inputs must be
-                ' non-null and convertible to Double, or the comparison throws instead of ordering
-                ' them.
-                Dim dx As Double = CType(sx, Double)
-                Dim dy As Double = CType(sy, Double)
+                ' After the underscore is stripped, "12_3" compares as 12. Keys that cannot be
+                ' converted to Double sort after numeric keys and are ordered as text.
+                Dim dx As Double
+                Dim dy As Double
+                Dim xNum As Boolean = TryToDouble(sx, dx)
+                Dim yNum As Boolean = TryToDouble(sy, dy)
+                If Not (xNum AndAlso yNum) Then
+                    If xNum Then Return -1
+                    If yNum Then Return 1
+                    Return String.Compare(sx, sy, StringComparison.Ordinal)
+                End If
 
                 ' If neither value compares less, equal or greater (NaN), none of the cases match
                 ' and rtn stays 0, so the pair is treated as equal.
@@ -522,6 +528,15 @@ Partial Module Global_UtilsHS4
                 End Select
 
                 Return rtn
+            End Function
+
+            Private Shared Function TryToDouble(ByVal s As String, ByRef d As Double) As Boolean
+                Try
+                    d = CType(s, Double)
+                    Return True
+                Catch ex As Exception
+                    Return False
+                End Try
             End Function
         End Class
 
