@@ -461,7 +461,7 @@ Partial Module Global_UtilsHS4
           ' ranks "B" before "BB".
           equalstring = "B"
           If (tempvspair.PairType = VSVGPairType.Range) Then
-            While sortedlist.ContainsKey(tempvspair.RangeStart.ToString & "_" & equalstring & "R")
+            While sortedlist.ContainsKey(tempvspair.RangeEnd.ToString & "_" & equalstring & "R")
               equalstring &= equalstring
             End While
             Try
