@@ -105,6 +105,7 @@ Partial Module Global_UtilsHS4
                 Return BuildControls(cDev.HSRef.ToString, 1, True, True)
             Catch ex As Exception
             End Try
+            Return ""
         End Function
 
         Public Shared Function therm_fan_controls(ByVal ref As String) As String
@@ -115,6 +116,7 @@ Partial Module Global_UtilsHS4
                 Return BuildControls(cDev.HSRef.ToString, 1, True, False)
             Catch ex As Exception
             End Try
+            Return ""
         End Function
 #End Region
 
