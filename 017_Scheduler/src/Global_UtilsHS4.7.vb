@@ -333,7 +333,7 @@ Partial Module Global_UtilsHS4
                 Else
                     dv = GetDeviceByRef(Convert.ToInt32(ref))
                 End If
-                Dim dev_iface As String = dv.HSInterface
+                Dim dev_iface As String = If(dv IsNot Nothing, dv.HSInterface, "")
 
                 ' handle Plugin Tabs
                 ' first add V5 plugins if they have the device ref in the config pages
