@@ -52,6 +52,7 @@ Partial Module Global_UtilsHS4
                                     File.Delete(video_file.Replace(".mp4", ".jpg"))
                                 Catch ex As Exception
                                 End Try
+                                Continue For
                             End If
                             If sday Is Nothing Then
                                 ' Return everything
@@ -427,7 +428,9 @@ Partial Module Global_UtilsHS4
                 If hspi IsNot Nothing Then
                     ' The plug-in's result is converted with CStr, so the template always receives
                     ' a string.
-                    Return CStr(hspi.PluginPropertyGet(prop, Nothing))
+                    Dim parms() As Object = Nothing
+                    If scrparms IsNot Nothing AndAlso scrparms.Count > 0 Then parms = scrparms.ToArray()
+                    Return CStr(hspi.PluginPropertyGet(prop, parms))
                 End If
                 Return ""
             Catch ex As Exception
