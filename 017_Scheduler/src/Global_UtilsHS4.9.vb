@@ -386,7 +386,7 @@ Partial Module Global_UtilsHS4
                         l.ltext = le.LogText
                     Else
                         l.ltext = StripHTMLScript(le.LogText, False)
-                        l.ltext = StripHTML(le.LogText, False)
+                        l.ltext = StripHTML(l.ltext, False)
                     End If
                     l.lfrom = le.LogFrom
 
