@@ -70,7 +70,9 @@ Public Class Graph
             Case Else
                 format = Drawing.Imaging.ImageFormat.Jpeg
         End Select
-        _masterPane.GetImage(_masterPane.IsAntiAlias).Save(FileName, format)
+        Using img As Drawing.Image = _masterPane.GetImage(_masterPane.IsAntiAlias)
+            img.Save(FileName, format)
+        End Using
     End Sub
 
     Public Enum ImageTypes As Integer
