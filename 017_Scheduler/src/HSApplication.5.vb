@@ -471,10 +471,10 @@ Partial Public Class hsapplication
 		Catch ex As Exception
 			' The error is logged under the plugin ID before it is rethrown, so it reaches the
 			' log even if the caller swallows the exception.
-			WriteMon(ELogType.Error, plugId, $"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}")
+			WriteMon(ELogType.Error, plugId, $"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}")
 			' Every failure, including a missing plugin, is rethrown as AggregateException
 			' with the original kept as InnerException.
-			Throw New AggregateException($"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}", ex)
+			Throw New AggregateException($"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}", ex)
 		End Try
 
 		Return toReturn
@@ -506,8 +506,8 @@ Partial Public Class hsapplication
 			toReturn = Me.PluginFunction(plugName, plugInstance, procName, params)
 		Catch ex As Exception
 			' The error is logged under the plugin name, since no ID is known here.
-			WriteMon(ELogType.Error, plugName, $"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}")
-			Throw New AggregateException($"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}", ex)
+			WriteMon(ELogType.Error, plugName, $"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}")
+			Throw New AggregateException($"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}", ex)
 		End Try
 
 		Return toReturn
@@ -868,7 +868,9 @@ Partial Public Class hsapplication
 	End Function
 
 	Public Function GetAllCategories() As Dictionary(Of String, String) Implements IHsController.GetAllCategories, _hsapplication.GetAllCategories
-		' The dictionary is exactly what gCategories.GetAllCategoriesByID returns.
+		' When categories are not loaded, an empty dictionary is returned. Otherwise the
+		' dictionary is exactly what gCategories.GetAllCategoriesByID returns.
+		If gCategories Is Nothing Then Return New Dictionary(Of String, String)
 		Return gCategories.GetAllCategoriesByID
 	End Function
 
