@@ -165,6 +165,7 @@ Partial Friend Class HSTServer
                         If hsiface.CAPIControlHandler(tcc) <> CAPI.CAPIControlResponse.All_Success Then
                             WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
                         End If
+                        handled = True
                     Else
                         ' tcc.ControlValue here is dimval, set by the _Dim lookup. At or below the
                         ' minimum the Off control is sent instead, and at or above the maximum the
@@ -195,10 +196,11 @@ Partial Friend Class HSTServer
                         Next
                         ' Fallback sends the control whose value or range covers the highest level
                         ' from GetMaxDimValue.
-                        If tcc Is Nothing Then
+                        If Not handled Then
                             Dim mxdim As Integer = GetMaxDimValue(dvRef)
                             tcc = GetTheOneIWant(dvRef, CDbl(mxdim))
                             If tcc IsNot Nothing Then
+                                handled = True
                                 If hsiface.CAPIControlHandler(tcc) <> CAPI.CAPIControlResponse.All_Success Then
                                     WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
                                 End If
@@ -220,12 +222,13 @@ Partial Friend Class HSTServer
                             End If
                         Next
                     End If
-                    If tcc Is Nothing Then
+                    If Not handled Then
                         Dim mindim As Integer = GetMinDimValue(dvRef)
                         ' Fallback sends the control covering the lowest level from
                         ' GetMinDimValue.
                         tcc = GetTheOneIWant(dvRef, CDbl(mindim))
                         If tcc IsNot Nothing Then
+                            handled = True
                             If hsiface.CAPIControlHandler(tcc) <> CAPI.CAPIControlResponse.All_Success Then
                                 WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
                             End If
@@ -479,7 +482,7 @@ Partial Friend Class HSTServer
 
         Try
 
-            Dim objimage As System.Drawing.Image = hsiface.Energy_GetGraph(dvref, reftype, startdate, enddate, colorspec)  'returns image
+            Using objimage As System.Drawing.Image = hsiface.Energy_GetGraph(dvref, reftype, startdate, enddate, colorspec)  'returns image
             If objimage IsNot Nothing Then
 
                 Dim myimageconverter As New ImageConverter
@@ -492,6 +495,7 @@ Partial Friend Class HSTServer
                 Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
 
             End If
+            End Using
 
         Catch ex As Exception
             Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
@@ -571,7 +575,8 @@ Partial Friend Class HSTServer
         If dvE Is Nothing Then
 
             WriteMon("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.")
-            ' This path returns without sending any reply to the client.
+            ' This path returns an empty reply to the client.
+            Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
             Exit Sub
         End If
 
