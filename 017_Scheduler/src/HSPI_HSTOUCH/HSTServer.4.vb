@@ -23,6 +23,7 @@ Namespace HSPI_HSTOUCH
                 Dim de As clsDeviceEnumeration = GetDeviceEnumerator(Command_Args.sender.user)
                 If de Is Nothing Then
                     WriteMon("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.", "", 0, "HomeSeer", 0, True)
+                    Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
                     Exit Sub
                 End If
 
@@ -130,6 +131,7 @@ Namespace HSPI_HSTOUCH
                 Dim de As clsDeviceEnumeration = GetDeviceEnumerator(Command_Args.sender.user)
                 If de Is Nothing Then
                     WriteMon("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.", "", 0, "HomeSeer", 0, True)
+                    Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
                     Exit Sub
                 End If
 
@@ -212,8 +214,8 @@ Namespace HSPI_HSTOUCH
                     Dim s As String = ""
                     For Each cCCobj As CAPI.CAPIControl In Control
                         If Not (cCCobj Is Nothing) Then
-                            If Command_Args.sRet.Trim <> "" Then
-                                Command_Args.sRet &= Chr(6)
+                            If s.Trim <> "" Then
+                                s &= Chr(6)
                             End If
                             ' A missing label is sent as a single space, so every record keeps the
                             ' same field count.
@@ -281,6 +283,7 @@ Namespace HSPI_HSTOUCH
             Dim de As clsDeviceEnumeration = GetDeviceEnumerator(Command_Args.sender.user)
             If de Is Nothing Then
                 WriteMon("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.", "", 0, "HomeSeer", 0, True)
+                Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
                 Exit Sub
             End If
             Command_Args.sRet = ""
@@ -307,7 +310,7 @@ Namespace HSPI_HSTOUCH
                         s.Append(ref.ToString)
                         For Each c As CAPI.CAPIControl In Control
                             If Not c Is Nothing Then
-                                If Not isFirst Then
+                                If s.Length > 0 Then
                                     s.Append(Chr(6))
                                     isFirst = False
                                 End If
@@ -361,6 +364,7 @@ Namespace HSPI_HSTOUCH
             Dim de As clsDeviceEnumeration = GetDeviceEnumerator(Command_Args.sender.user)
             If de Is Nothing Then
                 WriteMon("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.", "", 0, "HomeSeer", 0, True)
+                Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
                 Exit Sub
             End If
             Command_Args.sRet = ""
