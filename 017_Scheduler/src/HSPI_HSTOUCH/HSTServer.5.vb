@@ -62,6 +62,8 @@ Namespace HSPI_HSTOUCH
 					ref = Convert.ToInt32(Command_Args.parms.Trim())
 				Catch ex As Exception
 					WriteMon("HSTouch Server", "Error in GetDeviceValue (Bad parameter):" & ex.Message, "", 0, "HomeSeer", 0, True)
+					Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
+					Exit Sub
 				End Try
 				Command_Args.sRet = ""
 				Dim theValue As Double = hsiface.DeviceValueEx(ref)
