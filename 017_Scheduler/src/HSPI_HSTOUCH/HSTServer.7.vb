@@ -316,7 +316,6 @@ Partial Friend Class HSTServer
             ' Bars are replaced so the comment stays one field.
             s = Replace(s, "|", "/")
         End If
-        Command_Args.sRet &= s & "|"
 
         If s.Trim <> "" Then
             s = Replace(s, "|", "/")
@@ -476,6 +475,7 @@ Partial Friend Class HSTServer
             Dim ClientConn As ClientConnection
             Dim s As String
             Dim found As Boolean
+            Dim failed As Boolean
             SyncLock ClientTable.SyncRoot
                 For Each Entry In ClientTable
                     ClientConn = Entry.Value
@@ -493,8 +493,10 @@ Partial Friend Class HSTServer
                     WriteDebug("Sending message to client...")
                     If Not ClientConn.SendData(s & STX) Then '-- Send the command to the client
                         Command_Args.sender.SendData(Command_Args.id + "|error" + Command_Args.id + STX)
+                        failed = True
                         Exit For
                     End If
+                    If Command_Args.dataArray(5) = "BROADCAST" Then Continue For
                     WriteDebug("Sending ok to client.")
                     Command_Args.sender.SendData(Command_Args.id + "|ok" + Command_Args.id + STX)
                     Exit For
@@ -502,6 +504,9 @@ Partial Friend Class HSTServer
             End SyncLock
             If Not found Then
                 Command_Args.sender.SendData(Command_Args.id + "|error" + Command_Args.id + STX)
+            ElseIf Not failed AndAlso Command_Args.dataArray(5) = "BROADCAST" Then
+                WriteDebug("Sending ok to client.")
+                Command_Args.sender.SendData(Command_Args.id + "|ok" + Command_Args.id + STX)
             End If
 
         Catch ex As Exception
