@@ -119,9 +119,12 @@ Partial Friend Class HSTServer
                 If EventQueue.Count > 0 Then
                     Dim o As Object()
                     o = EventQueue.Dequeue
-                    ' Any exception leaves the loop below and ends this thread, so events queued
-                    ' afterwards are not handled.
-                    HSEventReal(o)
+                    ' An exception from one event is logged and the loop goes on with the next.
+                    Try
+                        HSEventReal(o)
+                    Catch ex As Exception
+                        WriteDebug("Error processing Event: " & ex.Message)
+                    End Try
                 Else
                     ' The timeout lets the loop see gStartShutdown without a Set. A Set made
                     ' before this wait leaves the event signaled, so the new item is not missed.
@@ -179,6 +182,12 @@ Partial Friend Class HSTServer
             End If
             ClientSock = Listener.EndAcceptTcpClient(result)
         Catch ex As Exception
+            Try
+                If Listener IsNot Nothing Then
+                    Listener.BeginAcceptTcpClient(AddressOf DoAcceptClient, Nothing)
+                End If
+            Catch ex2 As Exception
+            End Try
         End Try
 
         If ClientSock Is Nothing Then
