@@ -508,6 +508,7 @@ Namespace HSPI_HSTOUCH
 
             Catch ex As Exception
                 Console.WriteLine("HSTouch error connecting speaker client: " + ex.Message)
+                Return False
             End Try
 
             Return True
