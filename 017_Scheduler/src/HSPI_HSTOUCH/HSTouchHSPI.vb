@@ -155,17 +155,17 @@ Namespace HSPI_HSTOUCH
             If ActInfo.DataIn IsNot Nothing Then
                 Try
                     Util.DeSerializeObjectHST(ActInfo.DataIn, tmp, "")
+                    If tmp IsNot Nothing Then
+                        For Each key As String In tmp.Keys
+                            action.Add(tmp(key), key)
+                        Next
+                    End If
                 Catch ex As Exception
                     WriteDebug("Error in ActionBuildUI: " & ex.Message)
                     ' On a read failure, the form is built from an empty action so the page can
                     ' still be shown.
                     action = New Util.action
                 End Try
-                If tmp IsNot Nothing Then
-                    For Each key As String In tmp.Keys
-                        action.Add(tmp(key), key)
-                    Next
-                End If
             Else
                 action = New Util.action
             End If
@@ -447,15 +447,15 @@ Namespace HSPI_HSTOUCH
             If ActInfo.DataIn IsNot Nothing Then
                 Try
                     Util.DeSerializeObjectHST(ActInfo.DataIn, tmp, "")
+                    If tmp IsNot Nothing Then
+                        For Each key In tmp.Keys
+                            action.Add(tmp(key), key)
+                        Next
+                    End If
                 Catch ex As Exception
                     action = New Util.action
                     WriteDebug("Error in ActionFormatUI:" & ex.Message)
                 End Try
-                If tmp IsNot Nothing Then
-                    For Each key In tmp.Keys
-                        action.Add(tmp(key), key)
-                    Next
-                End If
             End If
             Try
 
@@ -552,14 +552,14 @@ Namespace HSPI_HSTOUCH
             If ActInfo.DataIn IsNot Nothing Then
                 Try
                     Util.DeSerializeObjectHST(ActInfo.DataIn, tmp, "")
+                    If tmp IsNot Nothing Then
+                        For Each key In tmp.Keys
+                            action.Add(tmp(key), key)
+                        Next
+                    End If
                 Catch ex As Exception
                     action = New Util.action
                 End Try
-                If tmp IsNot Nothing Then
-                    For Each key In tmp.Keys
-                        action.Add(tmp(key), key)
-                    Next
-                End If
             End If
 
 
@@ -571,8 +571,9 @@ Namespace HSPI_HSTOUCH
                     ' client_Kitchen-5_x gives the id 5_x and the name Kitchen. The client key
                     ' written below is then client-5_x, which the readers find by looking for
                     ' "client-" & UID.
-                    client_id = key.Split("-"c)(1)
-                    Dim client_name As String = key.Split("-"c)(0).Split("_"c)(1)
+                    Dim dashPos As Integer = key.LastIndexOf("-"c)
+                    client_id = key.Substring(dashPos + 1)
+                    Dim client_name As String = key.Substring(7, dashPos - 7)
                     ' The All box is named client_all-..., so its name part is "all". It stores
                     ' the "All Clients" marker and stops collecting names, so individual names
                     ' that come after it are not gathered.
