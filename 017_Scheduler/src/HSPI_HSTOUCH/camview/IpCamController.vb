@@ -12,6 +12,7 @@ Namespace HSPI_HSTOUCH.camview
     Dim _camtype As camtype
     Dim _panning As Boolean
     Dim _panningRelativeUri As String = ""
+    Dim _panSent As Boolean
     Dim _client As HttpWebRequest
     Dim _resp As WebResponse
     Dim _reader As AutomaticMultiPartReader
@@ -83,12 +84,12 @@ Namespace HSPI_HSTOUCH.camview
         _camtype = CamType
         Select Case CamType
           Case camtype.FOSCAM_LOWDEF
-            _videoRelative = "videostream.cgi?resolution=32&rate=0&user=" + _user + "&pwd=" + _pass
+            _videoRelative = "videostream.cgi?resolution=32&rate=0&user=" + Uri.EscapeDataString(_user) + "&pwd=" + Uri.EscapeDataString(_pass)
             ' {0} is filled with the pan command by SendPanCommand.
-            _panningRelativeUri = "decoder_control.cgi?command={0}&user=" + _user + "&pwd=" + _pass
+            _panningRelativeUri = "decoder_control.cgi?command={0}&user=" + Uri.EscapeDataString(_user) + "&pwd=" + Uri.EscapeDataString(_pass)
           Case camtype.FOSCAM_HIDEF
-            _videoRelative = "cgi-bin/CGIStream.cgi?cmd=GetMJStream&usr=" + _user + "&pwd=" + _pass
-            _panningRelativeUri = "cgi-bin/CGIProxy.fcgi?cmd={0}&usr=" + _user + "&pwd=" + _pass
+            _videoRelative = "cgi-bin/CGIStream.cgi?cmd=GetMJStream&usr=" + Uri.EscapeDataString(_user) + "&pwd=" + Uri.EscapeDataString(_pass)
+            _panningRelativeUri = "cgi-bin/CGIProxy.fcgi?cmd={0}&usr=" + Uri.EscapeDataString(_user) + "&pwd=" + Uri.EscapeDataString(_pass)
           Case camtype.MANUAL
 
         End Select
@@ -105,7 +106,7 @@ Namespace HSPI_HSTOUCH.camview
       Try
         ' Switches the camera to format 1 before streaming. A failure is only logged, and
         ' StartProcessing goes on with the stream request anyway.
-        Dim request As HttpWebRequest = WebRequest.Create(_url + "cgi-bin/CGIProxy.fcgi?cmd=setSubStreamFormat&format=1" + "&usr=" + _user + "&pwd=" + _pass)
+        Dim request As HttpWebRequest = WebRequest.Create(_url + "cgi-bin/CGIProxy.fcgi?cmd=setSubStreamFormat&format=1" + "&usr=" + Uri.EscapeDataString(_user) + "&pwd=" + Uri.EscapeDataString(_pass))
         Dim response = request.GetResponse()
         response.Close()
         Return True
@@ -117,9 +118,11 @@ Namespace HSPI_HSTOUCH.camview
 
     Private Sub SendPanCommand(command As String)
       Try
-        Dim request As HttpWebRequest = WebRequest.Create(String.Format(_url + _panningRelativeUri, command))
+        _panSent = False
+        Dim request As HttpWebRequest = WebRequest.Create(_url + _panningRelativeUri.Replace("{0}", command))
         Dim response = request.GetResponse()
         response.Close()
+        _panSent = True
       Catch ex As Exception
 
       End Try
@@ -173,7 +176,7 @@ Namespace HSPI_HSTOUCH.camview
           com = If(_panning, "ptzStopRun", "ptzMoveRight")
       End Select
       SendPanCommand(com)
-      _panning = Not _panning
+      If _panSent Then _panning = Not _panning
     End Sub
 
     Public Sub PanLeft()
@@ -185,7 +188,7 @@ Namespace HSPI_HSTOUCH.camview
           com = If(_panning, "ptzStopRun", "ptzMoveLeft")
       End Select
       SendPanCommand(com)
-      _panning = Not _panning
+      If _panSent Then _panning = Not _panning
     End Sub
 
     Public Sub PanDown()
@@ -197,7 +200,7 @@ Namespace HSPI_HSTOUCH.camview
           com = If(_panning, "ptzStopRun", "ptzMoveDown")
       End Select
       SendPanCommand(com)
-      _panning = Not _panning
+      If _panSent Then _panning = Not _panning
     End Sub
 
     Public Sub PanUp()
@@ -210,7 +213,7 @@ Namespace HSPI_HSTOUCH.camview
       End Select
       SendPanCommand(com)
       SendPanCommand(com)
-      _panning = Not _panning
+      If _panSent Then _panning = Not _panning
     End Sub
 
     Public Function StartProcessing() As Boolean
