@@ -137,7 +137,7 @@ Namespace HSPI_ZWAVETHERM
                             If St.FanModeSupported(2) Then
                                 sReturn = sReturn & vbTab & GetFanModeString(Thermostat.TMF.AutoHigh)
                             End If
-                            If St.FanModeSupported(2) Then
+                            If St.FanModeSupported(3) Then
                                 sReturn = sReturn & vbTab & GetFanModeString(Thermostat.TMF.OnHigh)
                             End If
                             sReturn = sReturn & vbCrLf & vbTab & vbTab
