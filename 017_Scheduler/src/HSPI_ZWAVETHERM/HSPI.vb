@@ -35,6 +35,7 @@ Namespace HSPI_ZWAVETHERM
     Dim ForcePollNow As Boolean
     Dim DeviceAddedDeletedColl As New Queue
     Dim HDAD_Thread As Thread
+    Private ReadOnly StatLock As New Object
 
     Dim HSTouch As Object = Nothing
     ''' <summary>
@@ -210,6 +211,7 @@ Namespace HSPI_ZWAVETHERM
                         End Try
                         If (DevRef > 0) Then
                             Try
+                                SyncLock StatLock
                                 DeviceAddedDeletedColl.Enqueue(DevRef)
                                 ' False means an exception stopped processing and the queue was
                                 ' not cleared. The single retry after wait(2) handles what is
@@ -218,6 +220,7 @@ Namespace HSPI_ZWAVETHERM
                                     wait(2)
                                     HandleDeviceAddedDeleted()
                                 End If
+                                End SyncLock
                             Catch ex As Exception
                             End Try
                         End If
@@ -233,8 +236,10 @@ Namespace HSPI_ZWAVETHERM
 
     Public Sub CheckThermExists(ByVal dvRef As Integer)
 
-
-        HandleDeviceAddedDeleted()
+        SyncLock StatLock
+            DeviceAddedDeletedColl.Enqueue(dvRef)
+            HandleDeviceAddedDeleted()
+        End SyncLock
     End Sub
 
     Private Sub HandleDeviceAddedDeleted_Proc()
@@ -245,6 +250,7 @@ Namespace HSPI_ZWAVETHERM
     End Sub
     Private Function HandleDeviceAddedDeleted() As Boolean
         Dim dv As DeviceClass = Nothing
+        SyncLock StatLock
         Try
 
             ' ShutdownIO sets gStatColl to Nothing, so both are recreated if an event arrives
@@ -330,6 +336,7 @@ Namespace HSPI_ZWAVETHERM
                                         s.dv = Nothing
                                         Log("Removing Thermostat because device was deleted from HomeSeer: Node " & s.NodeNumber.ToString, LT.Normal)
                                         RemoveThermostat(s.Number)
+                                        Continue While
                                     End If
                                     ' A device that still exists here belongs to a known
                                     ' thermostat, so there is nothing to add for this ref.
@@ -419,6 +426,7 @@ Namespace HSPI_ZWAVETHERM
             ' The queue is not cleared on failure, so leftover refs are handled by the next call.
             Return False
         End Try
+        End SyncLock
     End Function
 
     'Called when this device is controlled by the local web interface
@@ -1471,6 +1479,7 @@ Namespace HSPI_ZWAVETHERM
         If gZwave Is Nothing Then Log("Exiting ConvertDevices", LT.Debug) : Exit Sub
         If gZwave.zwave1 Is Nothing Then Log("Exiting ConvertDevices", LT.Debug) : Exit Sub
         If gZwave.zwave1.ZWNodes Is Nothing Then Log("Exiting ConvertDevices", LT.Debug) : Exit Sub
+        SyncLock StatLock
         Dim ct As Integer
         Try
             ct = HSThermCount()
@@ -1550,6 +1559,7 @@ Namespace HSPI_ZWAVETHERM
         Catch ex As Exception
             Log("Error in ConvertDevices, " & ex.Message, LT.Normal)
         End Try
+        End SyncLock
 
     End Sub
 
