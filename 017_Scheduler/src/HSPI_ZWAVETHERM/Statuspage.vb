@@ -149,7 +149,7 @@ Public Class Statuspage
             Next
 
         Catch ex As Exception
-
+            Log("Error, Exception in Z-Wave Thermostats: Polling: " & ex.Message, lt.Normal)
         End Try
 
         'let's set that setpoint
@@ -334,7 +334,7 @@ done:
             ' The temperature cell spans six rows: heat setpoint, cool setpoint, fan mode, fan
             ' state, mode and mode state.
             stb.Append("<td rowspan=""6"" style=""border-top-width: thin; border-left-width: thin; vertical-align: middle; " & _
-                                "border-top-color: black; background-color:  #00ccff;"" text-align: center; border-right-width: thin; " & _
+                                "border-top-color: black; background-color:  #00ccff; text-align: center; border-right-width: thin; " & _
                                 "border-right-color: black; border-bottom-width: thin; border-bottom-color: black;"" >")
             stb.Append("<font Bold=""True"" Size=""22pt"" Italic=""False"">")
 
