@@ -1288,7 +1288,7 @@ Namespace HSPI_ZWAVETHERM
                                     Value = CInt(Command(4)) << 8
                                     Value = Value + Command(5)
                                 Case 3
-                                    Value = Command(4) << 0
+                                    Value = CInt(Command(4)) << 24
                                     Value = Value + (CInt(Command(5)) << 16)
                                     Value = Value + (CInt(Command(6)) << 8)
                                     Value = Value + Command(7)
@@ -1303,7 +1303,7 @@ Namespace HSPI_ZWAVETHERM
 
                     If Not Global_Vars.gGlobalTempScaleF And Me.Scale = TS.F Then
                         Dim msg As String = ""
-                        Value = Math.Round(Convert_F_to_C(Value, msg), 0)
+                        Value = Math.Round(Convert_F_to_C(Value, msg), 1)
                     ElseIf Global_Vars.gGlobalTempScaleF And Me.Scale = TS.C Then
                         Dim msg As String = ""
                         Value = Math.Round(Convert_C_to_F(Value, msg), 1)
@@ -1929,7 +1929,7 @@ Namespace HSPI_ZWAVETHERM
             Case TM.EnergySaveHeat
                 Return EnergySaverHeatSet
             Case TM.Furnace
-                If Not SetSupported(7) And ModeSupported(7) Then Return 1
+                If Not SetSupported(7) And ModeSupported(7) Then Return HeatSet
                 Return GasSet
             Case TM.Heat
                 Return HeatSet
