@@ -318,8 +318,14 @@ Module ZWTherm_Util
             fs = assy.GetManifestResourceStream(resname)
         Catch ex As Exception
             errmsg = "Creating resource file stream for " & resname & ", Error returned is " & ex.Message
+            bw.Close()
             Return errmsg ' exit now
         End Try
+        If fs Is Nothing Then
+            errmsg = "Creating resource file stream for " & resname & ", resource not found"
+            bw.Close()
+            Return errmsg ' exit now
+        End If
 
         ' CInt limits the resource to sizes that fit in an Integer.
         ReDim bytearray(CInt(fs.Length) - 1) 'create byte array
@@ -327,16 +333,21 @@ Module ZWTherm_Util
             temp = fs.Read(bytearray, 0, CInt(fs.Length)) 'read into byte array
         Catch ex As Exception
             errmsg = "Reading resource stream from " & resname & ", Error returned is " & ex.Message
+            fs.Close()
+            bw.Close()
             Return errmsg ' exit now
         End Try
         Try
             fst.Write(bytearray, 0, bytearray.Length)
         Catch ex As Exception
             errmsg = "Writing file from stream resource " & resname & ", Error returned is " & ex.Message
+            fs.Close()
+            bw.Close()
             Return errmsg ' exit now
         End Try
 
         ' Closing the BinaryWriter also closes fst, so the second Close has nothing left to do.
+        fs.Close()
         bw.Close()
         fst.Close()
         Return errmsg
@@ -638,8 +649,9 @@ Module ZWTherm_Util
             lPtr = InStr(lPtr, sEncoded, "%")
             If lPtr = 0 Then Exit Do
             ' Each %xx becomes one character through Chr. Multi-byte sequences are not combined.
+            Err.Clear()
             Mid(sEncoded, lPtr, 1) = Chr(CInt("&H" & Mid(sEncoded, lPtr + 1, 2)))
-            sEncoded = Left(sEncoded, lPtr) & Mid(sEncoded, lPtr + 3)
+            If Err.Number = 0 Then sEncoded = Left(sEncoded, lPtr) & Mid(sEncoded, lPtr + 3)
             ' Steps past the decoded character, so "%25" gives "%" and is not decoded again.
             lPtr += 1
         Loop
