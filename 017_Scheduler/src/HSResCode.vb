@@ -28,7 +28,7 @@ Class HSResCode
 
         Try
             'try to find a resource with this name using cult, ie based on current language
-            Return mvarRM.GetString(TagName, mvarCult)
+            Return If(mvarRM.GetString(TagName, mvarCult), TagName)
 
         Catch ex As System.Resources.MissingManifestResourceException
             Return TagName  'return the TagName as the last resort
