@@ -184,7 +184,6 @@ Public Class LinuxNetwork
             settings.WriteFile("ipv4", "method", "manual")
 
             'ipv4
-            settings.WriteFile("ipv4", "psk", gWIFISSID)
 
             Dim newfullip As String = gWIFIIPAddress
             Select Case gWIFIIPSubnetMask
@@ -196,6 +195,8 @@ Public Class LinuxNetwork
                     newfullip &= "/16"
                 Case "255.0.0.0"
                     newfullip &= "/8"
+                Case Else
+                    newfullip &= ConverMask(gWIFIIPSubnetMask)
             End Select
 
             newfullip &= "," & gWIFIIPGateway
@@ -417,8 +418,8 @@ Public Class LinuxNetwork
 
                 gWIFIIPSubnetMask = gWIFIIPAddress.Substring(gWIFIIPAddress.IndexOf("/") + 1)
 
-                ' Only prefixes 8, 16, 24 and 32 are turned into dotted masks. Any other prefix,
-                ' such as "23", stays as the bare number.
+                ' Prefixes 8, 16, 24 and 32 are turned into dotted masks here. Any other prefix,
+                ' such as "23", is turned into a dotted mask by ConverMaskFromSlash.
                 Select Case gWIFIIPSubnetMask
                     Case "8"
                         gWIFIIPSubnetMask = "255.0.0.0"
@@ -428,12 +429,14 @@ Public Class LinuxNetwork
                         gWIFIIPSubnetMask = "255.255.255.0"
                     Case "32"
                         gWIFIIPSubnetMask = "255.255.255.255"
+                    Case Else
+                        gWIFIIPSubnetMask = ConverMaskFromSlash("/" & gWIFIIPSubnetMask)
                 End Select
 
-                ' With no "/" this Substring throws, and with no "," the gateway index throws. In
-                ' both cases the catch keeps whatever fields were already assigned above.
+                ' With no "/" this Substring throws, and the catch keeps whatever fields were
+                ' already assigned above. With no "," the gateway is left empty.
                 gWIFIIPAddress = gWIFIIPAddress.Substring(0, gWIFIIPAddress.IndexOf("/"))
-                gWIFIIPGateway = tempfull.Split(",")(1)
+                gWIFIIPGateway = If(tempfull.Contains(","), tempfull.Split(",")(1), "")
 
                 gWIFIIPDNS = settings.GetFile("ipv4", "dns").Replace(";", "")
             Else
@@ -478,10 +481,12 @@ Public Class LinuxNetwork
                         gIPSubnetMask = "255.255.255.0"
                     Case "32"
                         gIPSubnetMask = "255.255.255.255"
+                    Case Else
+                        gIPSubnetMask = ConverMaskFromSlash("/" & gIPSubnetMask)
                 End Select
 
                 gIPAddress = gIPAddress.Substring(0, gIPAddress.IndexOf("/"))
-                gIPGateway = tempfull.Split(",")(1)
+                gIPGateway = If(tempfull.Contains(","), tempfull.Split(",")(1), "")
 
                 gIPDNS = settings.GetFile("ipv4", "dns").Replace(";", "")
             Else
