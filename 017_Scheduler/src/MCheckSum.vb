@@ -36,8 +36,9 @@ Module MCheckSum
             i += 1
             size -= 1
         End While
-        sum.w32 = CShort(CShort(sum.msw.w16 + sum.lsw.w16) + sum.msw.w16)
-        Calculate = Convert.ToUInt16(sum.lsw.w16 Xor &HFFFF)
+        sum.w32 = (sum.w32 >> 16) + (sum.w32 And &HFFFF)
+        sum.w32 += sum.w32 >> 16
+        Calculate = Convert.ToUInt16((sum.lsw.w16 And &HFFFF) Xor &HFFFF)
 
     End Function
 End Module
