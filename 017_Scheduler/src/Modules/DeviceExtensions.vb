@@ -39,7 +39,7 @@ Public Module DeviceExtensions
                 value = device.HSmvarAddress
 
             Case EProperty.IsEnabled
-                value = device.MISC_Check(Nothing, Enums.dvMISC.DISABLE)
+                value = Not device.MISC_Check(Nothing, Enums.dvMISC.DISABLE)
 
             Case EProperty.TypeInfo
                 value = PluginLegacyTypeUtil.ToModernType(device.HSDeviceType)
@@ -162,9 +162,9 @@ Public Module DeviceExtensions
             Case EProperty.IsEnabled
                 If Not TypeOf value Is Boolean Then Throw New ArgumentException($"Invalid type for property {EProperty.IsEnabled}")
                 If Convert.ToBoolean(value) Then
-                    device.MISC_Set(Nothing, Enums.dvMISC.DISABLE)
-                Else
                     device.MISC_Clear(Nothing, Enums.dvMISC.DISABLE)
+                Else
+                    device.MISC_Set(Nothing, Enums.dvMISC.DISABLE)
                 End If
                 Exit Select
 
