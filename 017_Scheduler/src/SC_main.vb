@@ -1028,7 +1028,7 @@ Imports Scheduler.Classes
             Loop While RunStatus = Web_Server.run_status_values.RUN_STATUS_NOT_STARTED
 
         Catch ex As Exception
-
+            WriteMon("Error", "Exception starting the web server: " & ex.Message)
         End Try
 
         'Loading email popper stuff (used in the event processing....)	
