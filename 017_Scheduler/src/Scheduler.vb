@@ -613,14 +613,14 @@ End Module
 
 Module GMT_Time
     <StructLayout(LayoutKind.Sequential)> Private Structure SYSTEMTIME
-        <VBFixedArray(2)> Dim wYear As Byte()
-        <VBFixedArray(2)> Dim wMonth As Byte()
-        <VBFixedArray(2)> Dim wDayOfWeek As Byte()
-        <VBFixedArray(2)> Dim wDay As Byte()
-        <VBFixedArray(2)> Dim wHour As Byte()
-        <VBFixedArray(2)> Dim wMinute As Byte()
-        <VBFixedArray(2)> Dim wSecond As Byte()
-        <VBFixedArray(2)> Dim wMilliseconds As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wYear As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wMonth As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wDayOfWeek As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wDay As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wHour As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wMinute As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wSecond As Byte()
+        <VBFixedArray(2), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Dim wMilliseconds As Byte()
 
         Sub Initialize()
             ReDim wYear(2)
@@ -638,10 +638,10 @@ Module GMT_Time
         ''' Bias is in minutes, with UTC = local time + bias.
         ''' </summary>
         Dim bias As Integer
-        <VBFixedArray(64)> Dim StandardName As Byte()
+        <VBFixedArray(64), MarshalAs(UnmanagedType.ByValArray, SizeConst:=64)> Dim StandardName As Byte()
         Dim StandardDate As SYSTEMTIME
         Dim StandardBias As Integer
-        <VBFixedArray(64)> Dim DaylightName As Byte() 'As String '[ 64 ];
+        <VBFixedArray(64), MarshalAs(UnmanagedType.ByValArray, SizeConst:=64)> Dim DaylightName As Byte() 'As String '[ 64 ];
         Dim DaylightDate As SYSTEMTIME
         Dim DaylightBias As Integer
 
@@ -663,6 +663,7 @@ Module GMT_Time
         Dim tempDate As Date
         Dim ReturnVal As Integer
         Dim tz As TIME_ZONE_INFORMATION = New TIME_ZONE_INFORMATION
+        tz.Initialize()
         Dim tzname As String
         ' find position in DaylightName 
         Dim loc As Integer
@@ -683,10 +684,10 @@ Module GMT_Time
         End If
         tempDate = Date.Now
         tempDate = tempDate.AddDays(1)
-        ' One day is added to local time first, then the Win32 bias less 60 minutes. For example,
-        ' bias 300 (UTC-5) shifts the time by 240 minutes, so 10:00 local today formats as
-        ' 14:00:00 tomorrow, labelled GMT.
-        Dim GMTDateTime As Date = tempDate.AddMinutes(tz.bias - 60)
+        ' One day is added to local time first, then the Win32 bias plus the daylight or standard
+        ' bias in effect. For example, bias 300 (UTC-5) with daylight bias -60 shifts the time by
+        ' 240 minutes, so 10:00 local today formats as 14:00:00 tomorrow, labelled GMT.
+        Dim GMTDateTime As Date = tempDate.AddMinutes(tz.bias + If(ReturnVal = TIME_ZONE_ID_DAYLIGHT, tz.DaylightBias, tz.StandardBias))
         GetGMTTime = GMTDateTime.ToString("ddd, dd-MMM-yyyy HH:mm:ss ") & "GMT"
 
     End Function
