@@ -223,6 +223,7 @@ Public Class VsaScriptHost
         For i As Integer = 0 To UBound(temp_assemblies)
             Try
                 If temp_assemblies(i) <> "" Then
+                    last_reference = temp_assemblies(i)
                     temp_instance = Split(temp_assemblies(i), ";")
                     last_reference = temp_instance(1)
                     AddReference(temp_instance(0), temp_instance(1))
@@ -244,6 +245,7 @@ Public Class VsaScriptHost
     ''' </summary>
     Public Overrides Sub AddCode(ByVal Code As String)
         Dim lineEnd As Integer
+        Dim lineStart As Integer
         Dim importStatement As String
         Dim x As Integer = 1
         Dim y As Integer
@@ -251,9 +253,9 @@ Public Class VsaScriptHost
         importStatement = ""
         While True
             y = x
-            ' Lowercase "imports" is searched first, and the mixed-case form only when no
-            ' lowercase one remains.
-            y = InStr(y, Code, "imports")
+            ' "imports" is searched without regard to case; the mixed-case search below only
+            ' runs when none remains.
+            y = InStr(y, Code, "imports", CompareMethod.Text)
             If y = 0 Then
                 y = x
                 x = InStr(y, Code, "Imports")
@@ -261,13 +263,23 @@ Public Class VsaScriptHost
                 x = y
             End If
             If x > 0 Then
-                lineEnd = InStr(x, Code, vbNewLine)
-                If lineEnd <> 0 Then
-                    ' The length includes the two-character vbNewLine. For "Imports X" + CRLF at
-                    ' position 1, lineEnd is 10 and 11 characters are taken.
-                    importStatement = importStatement & Mid(Code, x, lineEnd - x + 2)
+                lineStart = InStrRev(Code, vbLf, x) + 1
+                If Mid(Code, lineStart, x - lineStart).Trim() <> "" OrElse (Mid(Code, x + 7, 1) <> " " AndAlso Mid(Code, x + 7, 1) <> vbTab) Then
+                    ' Not an import statement at the start of a line; search on after it.
+                    x = x + 1
+                Else
+                    lineEnd = InStr(x, Code, vbNewLine)
+                    If lineEnd = 0 Then
+                        Code = Code & vbNewLine
+                        lineEnd = InStr(x, Code, vbNewLine)
+                    End If
+                    If lineEnd <> 0 Then
+                        ' The length includes the two-character vbNewLine. For "Imports X" + CRLF at
+                        ' position 1, lineEnd is 10 and 11 characters are taken.
+                        importStatement = importStatement & Mid(Code, x, lineEnd - x + 2)
+                    End If
+                    x = lineEnd + 2
                 End If
-                x = lineEnd + 2
             Else
                 Exit While
             End If
@@ -283,8 +295,8 @@ Public Class VsaScriptHost
 
         tempSrc = importStatement & tempSrc
 
-        ' This line is prepended on every call.
-        tempSrc = "Option Strict Off" & vbNewLine & tempSrc
+        ' This line is moved to the front on every call.
+        tempSrc = "Option Strict Off" & vbNewLine & tempSrc.Replace("Option Strict Off" & vbNewLine, "")
 
         'add in the source code 
         If Language <> "JScript.NET" Then
@@ -340,6 +352,7 @@ Public Class VsaScriptHost
                 Run()
             End If
         Catch ex As Microsoft.Vsa.VsaException
+            mySite.compile_error = ex.Message
         End Try
 
     End Sub
@@ -416,8 +429,8 @@ Public Class VsaScriptHost
 
     Private Sub setupImports(ByVal Type As String)
 
-        ' The keyword is "imports" only when Language is exactly "VB".
-        If Language = "VB" Then
+        ' The keyword is "imports" only for the VB language strings.
+        If Language = "VB" OrElse Language = "Visual Basic" Then
             ImportsScript = "imports"
         Else
             ImportsScript = "import"
@@ -427,7 +440,11 @@ Public Class VsaScriptHost
 
         'If insert doesn't exist then add it
         If InStr(scriptSrc.ToLower, ImportsScript.ToLower) = 0 Then
-            scriptSrc = ImportsScript & scriptSrc
+            If scriptSrc.StartsWith("Option Strict Off" & vbNewLine) Then
+                scriptSrc = scriptSrc.Insert(("Option Strict Off" & vbNewLine).Length, ImportsScript)
+            Else
+                scriptSrc = ImportsScript & scriptSrc
+            End If
         End If
     End Sub
     Private Sub setupDebug(ByVal state As Boolean)
