@@ -13,7 +13,7 @@ Friend Class SendMail
 
 
     Public gSendMailThread As Thread
-    Public jobs As ConcurrentQueue(Of emailinfo)
+    Public jobs As New ConcurrentQueue(Of emailinfo)
     Public Shared MREV_Send As New ManualResetEvent(False)
 
     Public Sub aq(ByVal smtp_to As String, ByVal smtp_from As String, ByVal smtp_subj As String, ByVal smtp_body As String,
