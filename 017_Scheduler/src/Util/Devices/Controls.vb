@@ -15,7 +15,7 @@ Namespace Util.Devices
 Public Module Controls
     <Runtime.CompilerServices.Extension> Friend Function HasLegacyControlPairs(dv As DeviceClass) As Boolean
         Dim vs = dv.VSPairs
-        Return vs?.CountControl > 0
+        Return If(vs?.CountControl, 0) > 0
     End Function
 
     <Runtime.CompilerServices.Extension> Friend Function HasControls(dv As DeviceClass) As Boolean
@@ -47,7 +47,7 @@ Public Module Controls
 
         Dim vsPairs = cdi.StatusControls?.ToLegacyVsPairs()
         Dim statusOnly = cdi.StatusGraphics?.ToStatusOnlyVsPairs
-        If statusOnly?.Count <= 0 Then Return vsPairs
+        If If(statusOnly?.Count, 0) <= 0 Then Return vsPairs
         ' Each status-only pair is added on its own, so one bad pair is logged and skipped without
         ' losing the others.
         For Each vsPair In statusOnly
