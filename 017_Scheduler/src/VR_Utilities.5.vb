@@ -117,9 +117,9 @@ Partial Module VR_Utilities
                     CommandWords(i) = "mnth:" & CInt(DirectCast([Enum].Parse(GetType(eMonth), CommandWords(i)), eMonth))
                     ' Handles "june the twenty first" (two number words after "the") and "june the
                     ' fifth". Used words are blanked so they are not parsed again.
-                    If CommandWords(i + 1) = "the" Then
-                        If IsANumber(CommandWords(i + 3), True) Then
-                            CommandWords(i + 1) = "day:" & WordToNumber(CommandWords(i + 2), True) & " " & WordToNumber(CommandWords(i + 3), True)
+                    If i + 2 <= NoOfElements AndAlso CommandWords(i + 1) = "the" Then
+                        If i + 3 <= NoOfElements AndAlso IsANumber(CommandWords(i + 3), True) Then
+                            CommandWords(i + 1) = "day:" & (WordToNumber(CommandWords(i + 2), False) + WordToNumber(CommandWords(i + 3), True))
                             CommandWords(i + 2) = ""
                             CommandWords(i + 3) = ""
                         Else
@@ -128,10 +128,10 @@ Partial Module VR_Utilities
                         End If
                     Else
                         ' Handles "june twenty first" and "june 21" without "the".
-                        If IsANumber(CommandWords(i + 2), True) Then
-                            CommandWords(i + 1) = "day:" & WordToNumber(CommandWords(i + 1), False) & " " & WordToNumber(CommandWords(i + 2), True)
+                        If i + 2 <= NoOfElements AndAlso IsANumber(CommandWords(i + 2), True) Then
+                            CommandWords(i + 1) = "day:" & (WordToNumber(CommandWords(i + 1), False) + WordToNumber(CommandWords(i + 2), True))
                             CommandWords(i + 2) = ""
-                        Else
+                        ElseIf i + 1 <= NoOfElements Then
                             CommandWords(i + 1) = "day:" & WordToNumber(CommandWords(i + 1), True)
                         End If
                     End If
@@ -197,6 +197,7 @@ Partial Module VR_Utilities
             End If
             ' Rejects dates such as February 30 before New Date is built, which would otherwise
             ' throw.
+            If VR_ReminderMonth = -1 Or VR_ReminderDayOfMonth = -1 Then Exit Try
             If Date.DaysInMonth(VR_ReminderYear, VR_ReminderMonth) < VR_ReminderDayOfMonth Then
                 WriteMon("Warning", "There is no day " & VR_ReminderDayOfMonth.ToString() & " in the month of " & MonthName(VR_ReminderMonth) & " of " & VR_ReminderYear.ToString(), "", 0, "HomeSeer", 0, True)
                 Exit Try
@@ -275,9 +276,9 @@ Partial Module VR_Utilities
                 Case Weekdays(0), Weekdays(1), Weekdays(2), Weekdays(3), Weekdays(4), Weekdays(5), Weekdays(6)
                     VR_ReminderDay = VR_WordArray(i).Trim.ToLower
                     If i > 0 AndAlso VR_WordArray(i - 1).Trim.ToLower = "next" Then VR_NextWeekdayFound = True
-                ' Only the bare spellings "am" and "pm" in the original words are recorded here.
-                Case "am", "pm"
-                    VR_AMPM = VR_WordArray(i).Trim.ToLower
+                ' The spellings "am"/"pm" and "a.m."/"p.m." in the original words are recorded here.
+                Case "am", "pm", "a.m.", "p.m."
+                    VR_AMPM = VR_WordArray(i).Trim.ToLower.Replace(".", "")
             End Select
         Next
 
