@@ -188,7 +188,7 @@ Partial Class HS_main1
                 End If
             End If
             configfile = GetINISetting("Settings", "configfile", "", "")
-            If configfile Is Nothing Then
+            If String.IsNullOrEmpty(configfile) Then
                 Me.Text = "BravoBex"
             Else
                 Me.Text = "BravoBex - " & configfile
