@@ -74,6 +74,8 @@ Public Class ClientTests
 
             Assert.Contains("Not Authorized", client.Connect(USER, "wrong"))
             Assert.Null(client.GetHSRef)
+            ' a refused login leaves nothing registered, so a retry with the right password connects
+            Assert.Equal("", client.Connect(USER, PASSWORD))
         Finally
             client.Disconnect()
             RemotingServices.Disconnect(Global_Vars.hsiface)
