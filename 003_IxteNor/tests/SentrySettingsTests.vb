@@ -17,6 +17,18 @@ Public Class SentrySettingsTests
     End Sub
 
     <Fact>
+    Public Sub ARepeatedSectionHeaderKeepsTheSectionsAfterIt()
+        Dim iniPath As String = Path.Combine(Path.GetTempPath(), "cini_" & Guid.NewGuid.ToString("N") & ".ini")
+        File.WriteAllText(iniPath, "[Settings]" & vbCrLf & "a=1" & vbCrLf & "[Settings]" & vbCrLf & "b=2" & vbCrLf & "[Other]" & vbCrLf & "c=3" & vbCrLf)
+        Dim ini As New CiniFile With {.INIFile = iniPath}
+        ini.WriteFile("Settings", "d", "4")
+        Dim text As String = File.ReadAllText(iniPath)
+        Assert.Contains("b=2", text)
+        Assert.Contains("[Other]" & vbCrLf & "c=3", text)
+        File.Delete(iniPath)
+    End Sub
+
+    <Fact>
     Public Sub SentryReadsItsIntervalOrTheDefault()
         Directory.CreateDirectory(ConfigDir)
         Dim settingsPath As String = Path.Combine(ConfigDir, "settings.ini")
