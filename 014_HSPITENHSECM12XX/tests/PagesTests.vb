@@ -84,6 +84,27 @@ Public Class PagesTests
         Assert.True(CInt(total.Groups(1).Value) > 0, page)
     End Sub
 
+    <Fact>
+    Public Sub ThePacketsPageCountsTheDroppedPacketsOfEachGap()
+        Dim total As Long = PacketStat(0)
+        F.Sender.Send(1)
+        Assert.True(PluginTests.WaitFor(Function() PacketStat(0) > total, 30))
+        Dim dropped As Long = PacketStat(4)
+        ' two gaps of one packet each: readings that never arrive
+        For i As Integer = 1 To 2
+            F.Sender.NextPacket(1)
+            F.Sender.Send(1)
+        Next
+        Assert.True(PluginTests.WaitFor(Function() PacketStat(0) >= total + 3, 30))
+        Assert.True(PluginTests.WaitFor(Function() PacketStat(4) >= dropped + 2, 30))
+        Assert.Equal(dropped + 2, PacketStat(4))
+    End Sub
+
+    Private Function PacketStat(ByVal i As Integer) As Long
+        Dim page As String = F.Host.AspPage("GET", "tenHsEcm12xx/tenEcmPackets.aspx", "", Nothing)
+        Return CLng(Regex.Match(page, "<td id=""stat" & i.ToString & """>(\d+)</td>").Groups(1).Value)
+    End Function
+
     ''' <summary>The fields a browser would post from the page's form (no buttons).</summary>
     Friend Shared Function FormOf(ByVal page As String) As Dictionary(Of String, String)
         Dim f As New Dictionary(Of String, String)
