@@ -79,15 +79,18 @@ Class GetCallerId
             objRequest.AllowAutoRedirect = True
             '
             objResponse = CType(objRequest.GetResponse(), HttpWebResponse)
-            RemoteReturnCode = objResponse.StatusCode
-            '
-            If RemoteReturnCode = 200 Then ' Successful Download, get the data
-                ' The raw response body is returned unparsed.
-                data = New StreamReader(objResponse.GetResponseStream).ReadToEnd
-            Else
-                Return "" ' just return failure
-            End If
-            objResponse.Close()
+            Try
+                RemoteReturnCode = objResponse.StatusCode
+                '
+                If RemoteReturnCode = 200 Then ' Successful Download, get the data
+                    ' The raw response body is returned unparsed.
+                    data = New StreamReader(objResponse.GetResponseStream).ReadToEnd
+                Else
+                    Return "" ' just return failure
+                End If
+            Finally
+                objResponse.Close()
+            End Try
             '
         Catch ex As Net.WebException
 
