@@ -238,16 +238,19 @@ Public Class PbxRecordReceived
             objRequest.AllowAutoRedirect = True
             '
             objResponse = CType(objRequest.GetResponse(), HttpWebResponse)
-            RemoteReturnCode = objResponse.StatusCode
-            '
-            If RemoteReturnCode = 200 Then ' Successful Download, get the data
-                data = New StreamReader(objResponse.GetResponseStream).ReadToEnd
+            Try
+                RemoteReturnCode = objResponse.StatusCode
                 '
-                HS.WriteLog("SendOpenCNAM", "Web Returned: " & data)
-            Else
-                Return "" ' just return failure
-            End If
-            objResponse.Close()
+                If RemoteReturnCode = 200 Then ' Successful Download, get the data
+                    data = New StreamReader(objResponse.GetResponseStream).ReadToEnd
+                    '
+                    HS.WriteLog("SendOpenCNAM", "Web Returned: " & data)
+                Else
+                    Return "" ' just return failure
+                End If
+            Finally
+                objResponse.Close()
+            End Try
             '
         Catch ex As Net.WebException
 
