@@ -75,6 +75,34 @@ Public Class RemoteClientsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AsciiPortKeepsTheCommandsOfTwoClientsApart()
+        If Global_Vars2.gSettingsINI Is Nothing Then
+            Global_Vars2.gSettingsINI = New CiniFile With {.INIFile = Path.Combine(Global_Vars2.gExePath, "Config", "settings.ini")}
+        End If
+        SaveSettingWithFile("Settings", "gASCIIPort", FreePort.ToString, "")
+        Global_Vars.gServerAddressBind = "127.0.0.1"
+        Global_Vars.gEnableASCIIPort = True
+        ASCIIControl.StartIfEnabled()
+        Try
+            Using a As TcpClient = Connect(ASCIIControl.Running), b As TcpClient = Connect(ASCIIControl.Running)
+                Dim readA As New StreamReader(a.GetStream), readB As New StreamReader(b.GetStream)
+                Dim writeA As New StreamWriter(a.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                Dim writeB As New StreamWriter(b.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                ' one client's command arrives in two parts, another's whole command comes between them
+                writeA.Write("AU," & USER)
+                Thread.Sleep(300)
+                writeB.WriteLine("AU," & USER & "," & PASSWORD)
+                Assert.Equal("ok", readB.ReadLine)
+                writeA.WriteLine("," & PASSWORD)
+                Assert.Equal("ok", readA.ReadLine)
+            End Using
+        Finally
+            ASCIIControl.StopRunning()
+            Global_Vars.gEnableASCIIPort = False
+        End Try
+    End Sub
+
     ''' <summary>
     ''' A client of the port that was started; the listener is started on its own thread.
     ''' </summary>
