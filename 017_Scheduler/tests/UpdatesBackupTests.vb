@@ -119,6 +119,25 @@ Public Class UpdatesBackupTests
     End Sub
 
     <Fact>
+    Public Sub AScheduledLocalBackupRunsWithoutTheCloudAccount()
+        Dim at As New Date(2030, 1, 8, 3, 0, 0)   ' a Tuesday, 3:00
+        Global_Vars.gAutoBackup = True
+        Global_Vars.gAutoBackupDays = &H7F
+        Global_Vars.gAutoBackupStartTime = at
+        Global_Vars.gMyHomeSeerEnabled = False
+        Global_Vars.gAutoCloudBackup = False
+        Threading.Thread.Sleep(1100)
+        Dim before As List(Of String) = Backups()
+        BackupManager.backup_status = "Ready"
+        Try
+            BackupManager.CheckTimeToBackup(at)
+            Assert.True(BackupMade(before), "no backup was made: " & BackupManager.backup_status)
+        Finally
+            Global_Vars.gAutoBackup = False
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ARestoreBringsAChangedSettingBack()
         SaveConfigSetting("", "Settings", "gBackupTestSetting", "as backed up")
         Threading.Thread.Sleep(1100)
