@@ -91,7 +91,7 @@ Namespace AlvoTra
                 Return False
             Finally
                 If ConnOpened Then
-                    tSQLTrans.Dispose()
+                    If tSQLTrans IsNot Nothing Then tSQLTrans.Dispose()
                     SQLcommand.Dispose()
                     tSQLConn.Close()
                     tSQLConn.Dispose()
@@ -167,7 +167,7 @@ Namespace AlvoTra
                 Return False
             Finally
                 If ConnOpened Then
-                    tSQLTrans.Dispose()
+                    If tSQLTrans IsNot Nothing Then tSQLTrans.Dispose()
                     SQLcommand.Dispose()
                     tSQLConn.Close()
                     tSQLConn.Dispose()
