@@ -75,7 +75,7 @@ Partial Friend Class AlvoTrabaseOld
             WriteMon("Error", "Exception adding event record to the database: " & ex.Message)
             Return False
         Finally
-            dBTrans.Dispose()
+            If dBTrans IsNot Nothing Then dBTrans.Dispose()
             dbCom.Dispose()
             dbCon.Close()
             dbCon.Dispose()
@@ -146,7 +146,7 @@ Partial Friend Class AlvoTrabaseOld
             WriteMon("Error", "Exception updating event record in the database: " & ex.Message)
             Return False
         Finally
-            dBTrans.Dispose()
+            If dBTrans IsNot Nothing Then dBTrans.Dispose()
             dbCom.Dispose()
             dbCon.Close()
             dbCon.Dispose()
@@ -535,7 +535,7 @@ Partial Friend Class AlvoTrabaseOld
                     If StringIsNullOrEmpty(s) Then
                         fDEBUG_DATABASE("A counter was read from the database that does not have a name - it cannot be used.")
                         WriteMon("Error", "A counter was read from the database that does not have a name - it cannot be used.", "#FF0000", 0, "GetCounterTriggers", 0, True)
-                        Return Nothing
+                        GoTo Continue_Next_Record
                     End If
 
                     ' The trimmed row name only seeds the object. Deserialization replaces CT, so
