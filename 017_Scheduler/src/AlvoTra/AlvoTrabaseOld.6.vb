@@ -84,7 +84,7 @@ Partial Friend Class AlvoTrabaseOld
             Return False
         Finally
             ' Disposal runs in reverse order of creation: transaction, command, then connection.
-            transADODB.Dispose()
+            If transADODB IsNot Nothing Then transADODB.Dispose()
             cmdADODB.Dispose()
             dbconADODB.Close()
             dbconADODB.Dispose()
@@ -164,7 +164,7 @@ Partial Friend Class AlvoTrabaseOld
             WriteMon("Error", "Exception updating counter record in the database: " & ex.Message, "", 0, "HomeSeer", 0, True)
             Return False
         Finally
-            transADODB.Dispose()
+            If transADODB IsNot Nothing Then transADODB.Dispose()
             cmdADODB.Dispose()
             dbconADODB.Close()
             dbconADODB.Dispose()
@@ -464,7 +464,7 @@ Partial Friend Class AlvoTrabaseOld
             WriteMon("Error", "Exception adding Timer record to the database: " & ex.Message, "", 0, "HomeSeer", 0, True)
             Return False
         Finally
-            transADODB.Dispose()
+            If transADODB IsNot Nothing Then transADODB.Dispose()
             cmdADODB.Dispose()
             dbconADODB.Close()
             dbconADODB.Dispose()
@@ -543,7 +543,7 @@ Partial Friend Class AlvoTrabaseOld
             WriteMon("Error", "Exception updating Timer record in the database: " & ex.Message, "", 0, "HomeSeer", 0, True)
             Return False
         Finally
-            transADODB.Dispose()
+            If transADODB IsNot Nothing Then transADODB.Dispose()
             cmdADODB.Dispose()
             dbconADODB.Close()
         End Try
