@@ -403,7 +403,7 @@ Namespace AlvoTra
                     Return False
 
                 Finally
-                    myTrans.Dispose()
+                    If myTrans IsNot Nothing Then myTrans.Dispose()
                     myCmd.Dispose()
                     connectionSource.Close()
                     connectionSource.Dispose()
@@ -469,7 +469,7 @@ Namespace AlvoTra
                     Return False
 
                 Finally
-                    myTrans.Dispose()
+                    If myTrans IsNot Nothing Then myTrans.Dispose()
                     myCmd.Dispose()
                     connectionSource.Close()
                     connectionSource.Dispose()
