@@ -770,6 +770,7 @@ TryAgain:
                         conn.ConnectionString = GetConnectString(DBFile, ReadOnly_Renamed)
                         conn.Open()
                     Catch ex As Exception
+                        conn.Dispose()
 
                         If DBOpenAttempts < 1 Then
                             WriteMon("Warning", "Energy Database failed to open, waiting then retrying..." + ex.Message, "", 0, "BravoBex", 0, True)
