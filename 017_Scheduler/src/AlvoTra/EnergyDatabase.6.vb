@@ -147,7 +147,7 @@ Partial Class EnergyDatabase
                         ToDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Month, 1, FromDate))
 
                     Case eGraphStat.ThisYear
-                        FromDate = DateAdd(DateInterval.Month, FromDate.Month * -1, FromDate)
+                        FromDate = New Date(FromDate.Year, 1, 1)
                         ToDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Year, 1, FromDate))
 
                 End Select
