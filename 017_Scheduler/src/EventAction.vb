@@ -754,10 +754,10 @@ Optional ByRef CalledFrom As String = "", Optional ByRef UName As String = "", O
                 If Not evout Is Nothing Then
                     If evout.evref <> eva.run_event_ref Then    'go through the list and delete all delayed instances
                         ' An event matches when it is not the target itself and its name, ignoring
-                        ' case, contains both the target's name and "(delayed event)". This is a
-                        ' substring test, so cancelling "Lights" also removes "Porch Lights
-                        ' (delayed event)".
-                        If InStr(evout.Name.ToLower, evname.ToLower) > 0 And InStr(evout.Name.ToLower, "(delayed event)") > 0 Then
+                        ' case, starts with the target's name and " (delayed event)", so cancelling
+                        ' "Lights" removes "Lights (delayed event)" and "Lights (delayed event) (1)"
+                        ' but not "Porch Lights (delayed event)".
+                        If evout.Name.ToLower.StartsWith(evname.ToLower & " (delayed event)") Then
                             cc.Add(evout)
                         End If
                     End If
