@@ -524,8 +524,8 @@ Public Class EvACT_CHANGE_AUDIO
     Friend Sub AddDestination(sClient As clsSpeakerClientInfo)
         Try
 
-            ' This overload does not create SCList. When it is Nothing, the exception is swallowed
-            ' and nothing is added.
+            ' SCList is created on first use.
+            If SCList Is Nothing Then SCList = New List(Of clsSpeakerClientInfo)
             SCList.Add(sClient)
 
         Catch ex As Exception
