@@ -76,6 +76,27 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub RemoveDelayedEventActionRemovesOnlyThatEventsCopies()
+        Dim light = EngineHarness.AddEvent("Cellar Light", {New EvTrig_MANUAL}, {})
+        Dim other = EngineHarness.AddEvent("Back Cellar Light", {New EvTrig_MANUAL}, {})
+        Trigger.DelayTriggerLocal(600, light)
+        Trigger.DelayTriggerLocal(600, light)
+        Trigger.DelayTriggerLocal(600, other)
+        Dim kept As EventClass = Global_Vars2.EventManager.GetEvent("Back Cellar Light (Delayed Event)")
+        Try
+            Dim cancel As New EvACT_REM_DEL_EVENT
+            cancel.evRef_Remove = light.evRef
+            Dim ev = EngineHarness.AddEvent("Cancel the cellar light", {New EvTrig_MANUAL}, {cancel})
+            Assert.True(Trigger.TriggerEvent_local(ev.evRef))
+            Assert.True(EngineHarness.WaitFor(Function() Global_Vars2.EventManager.GetEvent("Cellar Light (Delayed Event)") Is Nothing AndAlso
+                                                          Global_Vars2.EventManager.GetEvent("Cellar Light (Delayed Event) (1)") Is Nothing, 10), "the event's delayed copies were not removed")
+            Assert.Same(kept, Global_Vars2.EventManager.GetEvent(kept.evRef))
+        Finally
+            Global_Vars2.EventManager.RemoveEvent(kept.evRef)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DeviceValueTriggerFiresOnChange()
         Dim watched = EngineHarness.AddDevice("Door")
         Dim dv = EngineHarness.AddDevice("Hall light")
