@@ -104,7 +104,7 @@ Public Class PhoneFixture
         End Get
     End Property
 
-    Private Shared Function AddPhoneEvent(ByVal name As String, ByVal subType As Integer, ByVal digits As String) As EventClass
+    Friend Shared Function AddPhoneEvent(ByVal name As String, ByVal subType As Integer, ByVal digits As String, Optional ByVal line As Integer = 1) As EventClass
         Dim g As EventGroup = Global_Vars2.EventManager.GetEvGroup("Phone tests")
         If g Is Nothing Then
             g = New EventGroup
@@ -117,7 +117,7 @@ Public Class PhoneFixture
         Dim trig As New EvTrig_PHONE
         trig.TriggerSubType = subType
         trig.dtmf = digits
-        GetType(EvTrig_PHONE).GetField("phone_line", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(trig, 1)
+        GetType(EvTrig_PHONE).GetField("phone_line", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(trig, line)
         ev.Triggers.Add(trig)
         Dim act As New EvACT_COUNTER
         act.CounterName = name
@@ -183,6 +183,16 @@ Public Class PhoneTests
         Assert.Contains("~!~Caller ID~!~Line 1 Number: 5551234567 Name: Smith Bob", log)
         ' the address book's name is the last caller's name
         Assert.Equal("Bob Smith", Uri.UnescapeDataString(GetSettingWithFile("", "LastCaller-1", "CIDName", "", PhoneApp.PHONE_INI).Replace("+", " ")))
+        F.Line.LineReset()
+    End Sub
+
+    <Fact>
+    Public Sub A_call_fires_a_caller_id_trigger_set_to_any_line()
+        Dim anyLine As EventClass = PhoneFixture.AddPhoneEvent("Phone test caller id on any line", 3, "", -9)
+        Dim start As Date = Now
+        F.Send("RING")
+        F.Send("CID SMITH BOB|5551234567")
+        Assert.True(EngineHarness.WaitFor(Function() anyLine.Last_Trigger_Time >= start.AddSeconds(-1), 5), "the any line caller id trigger did not fire")
         F.Line.LineReset()
     End Sub
 
