@@ -104,7 +104,9 @@ Partial Module Global_Utils
         Else
             tst = dv.HSLocation & " " & AssociatedDevice & " " & dv.HSName
         End If
-        tst = Replace(tst, "  ", " ")
+        Do While InStr(tst, "  ") > 0
+            tst = Replace(tst, "  ", " ")
+        Loop
         Return tst
     End Function
 
