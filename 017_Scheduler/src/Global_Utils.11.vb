@@ -18,6 +18,7 @@ Partial Module Global_Utils
     On Error Resume Next
     ' A missing or empty list is left as it is.
     If CBObjList Is Nothing Then Exit Sub
+    SyncLock CBObjList.SyncRoot
     If CBObjList.Count > 0 Then
       Dim de As DictionaryEntry
       For Each de In CBObjList
@@ -25,6 +26,7 @@ Partial Module Global_Utils
       Next
       CBObjList.Clear()
     End If
+    End SyncLock
   End Sub
 
   ''' <summary>
