@@ -359,12 +359,13 @@ Partial Public Class hsapplication
             If c.Finished Then Exit While ' catch case where thread has finished and reset the flag
             If Not (t.ThreadState = Threading.ThreadState.Running Or _
                     t.ThreadState = Threading.ThreadState.WaitSleepJoin Or _
-                    c.Finished = False Or Math.Abs(DateDiff(DateInterval.Minute, start, Now)) > 10) Then
+                    c.Finished = False) Or Math.Abs(DateDiff(DateInterval.Minute, start, Now)) > 10 Then
                 Exit While
             End If
-            ' Keeps the Windows Forms message loop running while the unzip thread works, with no
-            ' sleep between checks.
+            ' Keeps the Windows Forms message loop running while the unzip thread works, with a
+            ' short sleep between checks.
             Application.DoEvents()
+            Threading.Thread.Sleep(1)
         End While
         UnZipEx = c.ZipError
         If UnZipEx Is Nothing Then UnZipEx = ""
