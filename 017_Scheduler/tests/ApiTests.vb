@@ -42,6 +42,14 @@ Public Class ApiTests
         Assert.Equal("0 Watts", hs.DeviceString(meter.HSRef))
     End Sub
 
+    <Fact>
+    Public Sub ADeviceDeletedThroughTheApiIsReportedDeleted()
+        Dim dv = EngineHarness.AddDevice("Api deleted lamp")
+        Dim hs4 As HomeSeer.PluginSdk.IHsController = New hsapplication
+        Assert.True(hs4.DeleteDevice(dv.HSRef))
+        Assert.Null(Global_Utils.GetDeviceByRef(dv.HSRef))
+    End Sub
+
 End Class
 
 ''' <summary>
