@@ -195,4 +195,24 @@ Public Class TouchServerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheControlsOfADeviceComeAsSeparateRecords()
+        Using c As New TouchClient(F.TouchPort)
+            Assert.Equal("ok", c.Ask("CONNECT", "connect", "Den:Panel"))
+            Assert.Equal("OK", c.Ask("COMMAND", "authenticate", "default|default"))
+            Dim labels = c.Ask("COMMAND", "getdevicecontrol", F.LampRef.ToString).Split(Chr(6)).Select(Function(r) r.Split(Chr(3))(0))
+            Assert.Equal({"Off", "On", "Toggle On/Off"}, labels.ToArray)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALevelSetsASwitchWithoutADimControl()
+        Using c As New TouchClient(F.TouchPort)
+            Assert.Equal("ok", c.Ask("CONNECT", "connect", "Porch:Panel"))
+            Assert.Equal("OK", c.Ask("COMMAND", "authenticate", "default|default"))
+            Assert.Equal("OK", c.Ask("COMMAND", "capihandlestatus", F.LampRef.ToString & "|dimab|100"))
+            Assert.Equal(100.0, F.Host.DeviceValue(F.LampRef))
+        End Using
+    End Sub
+
 End Class
