@@ -108,9 +108,9 @@ Partial Module VR_Utilities
                     ' Handles both "march the twenty first" and "march twenty first"; a
                     ' two-word day number is kept as one "day:" value and the words it used
                     ' are blanked.
-                    If tokens(a + 1) = "the" Then
-                        If IsANumber(tokens(a + 3), True) Then
-                            tokens(a + 1) = "day:" & WordToNumber(tokens(a + 2), True) & " " & WordToNumber(tokens(a + 3), True)
+                    If a + 2 < tokens.Count AndAlso tokens(a + 1) = "the" Then
+                        If a + 3 < tokens.Count AndAlso IsANumber(tokens(a + 3), True) Then
+                            tokens(a + 1) = "day:" & (WordToNumber(tokens(a + 2), False) + WordToNumber(tokens(a + 3), True))
                             tokens(a + 2) = ""
                             tokens(a + 3) = ""
                         Else
@@ -118,10 +118,10 @@ Partial Module VR_Utilities
                             tokens(a + 2) = ""
                         End If
                     Else
-                        If IsANumber(tokens(a + 2), True) Then
-                            tokens(a + 1) = "day:" & WordToNumber(tokens(a + 1), False) & " " & WordToNumber(tokens(a + 2), True)
+                        If a + 2 < tokens.Count AndAlso IsANumber(tokens(a + 2), True) Then
+                            tokens(a + 1) = "day:" & (WordToNumber(tokens(a + 1), False) + WordToNumber(tokens(a + 2), True))
                             tokens(a + 2) = ""
-                        Else
+                        ElseIf a + 1 < tokens.Count Then
                             tokens(a + 1) = "day:" & WordToNumber(tokens(a + 1), True)
                         End If
                     End If
@@ -278,9 +278,9 @@ e0:
                     TodayTomorrowDate = varWords(a).Trim.ToLower
                     ' "next friday" sets NextDay.
                     If a > 0 AndAlso varWords(a - 1).Trim.ToLower = "next" Then NextDay = True
-                Case "am"
+                Case "am", "a.m."
                     Meridian = "AM"
-                Case "pm"
+                Case "pm", "p.m."
                     Meridian = "PM"
             End Select
 
