@@ -50,6 +50,16 @@ Public Class ApiTests
         Assert.Null(Global_Utils.GetDeviceByRef(dv.HSRef))
     End Sub
 
+    <Fact>
+    Public Sub APluginDisablesADeviceThroughTheApi()
+        Dim dv = EngineHarness.AddDevice("Api heater")
+        Dim hs As New hsapplication
+        Assert.True(CBool(hs.GetPropertyByRef(dv.HSRef, HomeSeer.PluginSdk.Devices.EProperty.IsEnabled)))
+        hs.UpdateDeviceByRef(dv.HSRef, New Dictionary(Of HomeSeer.PluginSdk.Devices.EProperty, Object) From {{HomeSeer.PluginSdk.Devices.EProperty.IsEnabled, False}})
+        Assert.True(dv.MISC_Check(Nothing, Enums.dvMISC.DISABLE))
+        Assert.False(CBool(hs.GetPropertyByRef(dv.HSRef, HomeSeer.PluginSdk.Devices.EProperty.IsEnabled)))
+    End Sub
+
 End Class
 
 ''' <summary>
