@@ -261,7 +261,6 @@ LoadNextParens:
             vrr.Rule &= "<P>" & cmd & "</P>" & vbCrLf
         Else
             cmd = cmd.Replace(")", "")
-            cmd = cmd.Replace("]", "")
             '
             'no list is in this vcmd
             temps2 = cmd.Split(CChar(" "))
@@ -458,16 +457,16 @@ RExit:
                 s = FindReplace(s, "th", "", 1)
             End If
             If s1.EndsWith("*") Then
-                s = Mid(s1, 1, Len(s1) - 1)
+                s = Mid(s, 1, Len(s) - 1)
             End If
             If s1.EndsWith("+") Then
-                s = Mid(s1, 1, Len(s1) - 1)
+                s = Mid(s, 1, Len(s) - 1)
             End If
             ' The "]" is put back after the XML, so an option opened in an earlier token still
             ' closes here. Worked: "10]" gives <P PROPNAME="TYPE_STRING" VALSTR="10">  ten</P>].
             If s1.EndsWith("]") Then
                 endbrace = True
-                s = Mid(s1, 1, Len(s1) - 1)
+                s = Mid(s, 1, Len(s) - 1)
             End If
             For k = 1 To CShort(Len(s))
                 c = Mid(s, k, 1)
