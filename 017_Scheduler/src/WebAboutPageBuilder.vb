@@ -239,13 +239,18 @@ Public Class WebAboutPageBuilder
                         stb.Append(HTML_StartCell("tablecell", 1) & vbCrLf)
                         Try
                             stb.Append(myWANIP & " (" & ipinfo.HostName & ")")
-                            ' This note is added only when both MyHS and the Find service are
-                            ' disabled.
-                            If gMyHomeSeerEnabled = False And gUseFindService = False Then
-                                stb.Append(" Unable to get WAN IP, MyHS and Find service disabled in setup")
-                            End If
                         Catch ex As Exception
                         End Try
+                        stb.Append("</td>" & vbCrLf)
+                        stb.Append("</tr>" & vbCrLf)
+                        iRowCount = iRowCount Xor 1
+                        ' This note is added only when no WAN IP was found and both MyHS and the
+                        ' Find service are disabled.
+                    ElseIf gMyHomeSeerEnabled = False And gUseFindService = False Then
+                        stb.Append(HTML_StartRow)
+                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.RIGHT) & "External IP Address:" & "</td>" & vbCrLf)
+                        stb.Append(HTML_StartCell("tablecell", 1) & vbCrLf)
+                        stb.Append("Unable to get WAN IP, MyHS and Find service disabled in setup")
                         stb.Append("</td>" & vbCrLf)
                         stb.Append("</tr>" & vbCrLf)
                         iRowCount = iRowCount Xor 1
