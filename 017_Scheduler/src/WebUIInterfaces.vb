@@ -25,6 +25,7 @@ Friend Class WebUIInterfaces
     Private Shared StatusText_New As Boolean = True 'when true, at least one new status text is available
     Private Shared Control_Download_Thread As System.Threading.Thread
     Public Shared UpdaterFetchInProgress As Boolean
+    Private Shared ReadOnly UpdaterFetchLock As New Object
     Private Shared LoadedUpdaterSlidingTab As Boolean
     Private Shared relid As Integer
     Public Enum UpdaterPageMode
@@ -552,7 +553,7 @@ Friend Class WebUIInterfaces
             UsesjqCheckBox = True
             Me.UsesjqBlockUI = True
             Me.UsesjqDynSpinner = True
-            If (Not parts Is Nothing AndAlso parts("backto") <> "") Then
+            If (Not parts Is Nothing AndAlso parts("backto") <> "" AndAlso IsLocalUrl(parts("backto"))) Then
                 Dim cynorel As String = Web_UI_Util.JustHS3Header("CYNOREL Plugins")
                 cynorel &= "<div class='BackButton'>"
                 Dim back As New jqButton("back", "Back", "interfaces", False)
@@ -628,6 +629,12 @@ Friend Class WebUIInterfaces
             Return "error"
         End Try
 
+    End Function
+
+    Private Shared Function IsLocalUrl(url As String) As Boolean
+        If String.IsNullOrEmpty(url) Then Return False
+        If url.StartsWith("//") OrElse url.StartsWith("/\") OrElse url.StartsWith("\") Then Return False
+        Return Uri.IsWellFormedUriString(url, UriKind.Relative)
     End Function
 
     Private Sub UpdatePluginStatusDiv()
@@ -1347,11 +1354,14 @@ Friend Class WebUIInterfaces
     Public Shared Sub StartUpdaterProcess()
         InitUpdater()
         'check for updater to download information file
-        If Not UpdaterFetchInProgress Then
-            Control_Download_Thread = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf Check_Updater_Lines_Status_and_Download_Proc))
-            Control_Download_Thread.Name = "Updater_Control_File_Downloader_" & Now.ToShortTimeString
-            Control_Download_Thread.Start()
-        End If
+        SyncLock UpdaterFetchLock
+            If Not UpdaterFetchInProgress Then
+                UpdaterFetchInProgress = True
+                Control_Download_Thread = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf Check_Updater_Lines_Status_and_Download_Proc))
+                Control_Download_Thread.Name = "Updater_Control_File_Downloader_" & Now.ToShortTimeString
+                Control_Download_Thread.Start()
+            End If
+        End SyncLock
     End Sub
 
     Private Shared Sub Check_Updater_Lines_Status_and_Download_Proc()
@@ -1390,7 +1400,7 @@ Friend Class WebUIInterfaces
                 Control_Last_Downloaded = Now
                 UpdaterPrepForUpdates()
             End If
-            Updater_Control_Download_Last_Status = ""
+            If StringIsNullOrEmpty(loc_status) Then Updater_Control_Download_Last_Status = ""
 
             If colUpdaterLines Is Nothing Then
                 colUpdaterLines = New SortedList
@@ -1405,6 +1415,9 @@ Friend Class WebUIInterfaces
             StatusText.Add("Done processing update information.")
 
         Catch ex As Exception
+            WriteMon("Error", "Processing update information: " & ex.Message)
+            Updater_Control_Download_Last_Status = ex.Message
+            AddStatusText("Error processing update information: " & ex.Message, "#FF0000")
         End Try
 
         UpdaterFetchInProgress = False
