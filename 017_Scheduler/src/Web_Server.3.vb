@@ -209,7 +209,7 @@ Partial Class Web_Server
                            fDEBUG_SERVER("Read_Authorization: Found BASIC Authorization, Checking User and Pass")
                        End If
                        Dim decode() As Byte = Convert.FromBase64String(Mid(s, i + 6).Trim()) '2. username:password Base64 encoded
-                       UpArr = Split(System.Text.Encoding.Default.GetString(decode, 0, decode.Length), ":") '3. username:password
+                       UpArr = Split(System.Text.Encoding.Default.GetString(decode, 0, decode.Length), ":", 2) '3. username:password
                        If (CheckUser(UpArr(0), UpArr(1))) Then
                            If (gDebug And 512) = 512 Then
                                fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Checking Timeout")
