@@ -56,7 +56,7 @@ Partial Friend Class Web_Server
         If InStr(UCase(post_line), ".ASPX") <> 0 Or InStr(UCase(post_line), ".AXD") <> 0 Or InStr(UCase(post_line), ".ASMX") <> 0 Then 'only use AspNet if necessary
             'For HTTP post requests need to check and see if there are url variables that need to be inserted
             '   before the post data.  This is to support ASP.NET web pages in addition to webmatrix
-            If String.IsNullOrEmpty(state.boundary) Then
+            If String.IsNullOrEmpty(state.boundary) AndAlso hdr_location = "" Then
                 i = InStr(1, post, "?")
                 If i <> 0 Then
                     tPtr = InStr(i, post, " ")
