@@ -288,9 +288,12 @@ Partial Friend Class Web_Server
                     Dim testitime, nfiletime As Date
                     testitime = Now
                     Try
-                        testitime = Date.Parse(hdr_line.Substring(hdr_line.IndexOf(":") + 1))
+                        Dim imsValue As String = hdr_line.Substring(hdr_line.IndexOf(":") + 1)
+                        If imsValue.Contains(";") Then imsValue = imsValue.Substring(0, imsValue.IndexOf(";"))
+                        testitime = Date.Parse(imsValue)
                     Catch ex As Exception
-
+                        'unreadable date, send the file
+                        Continue For
                     End Try
 
                     nfiletime = New Date(testitime.Year, testitime.Month, testitime.Day, testitime.Hour, testitime.Minute, testitime.Second)
@@ -366,11 +369,12 @@ returnBadRequest:
                     content_type.Append("Server: HomeSeer" + vbCrLf + vbCrLf)
                     content_type.Append("<HTML><h2>404 Bad Request: Internal server error</h2></HTML>" & vbCrLf)
                     tcp_start_send(state, content_type.ToString(), True)
+                    Exit Sub
                 End If
             End If
             content_type.Append("HTTP/1.0 404 OK" & vbCrLf)
             content_type.Append("Server: HomeSeer" + vbCrLf + vbCrLf)
-            content_type.Append("<HTML><h2>404 Bad Request: " & fname & "</h2></HTML>" & vbCrLf)
+            content_type.Append("<HTML><h2>404 Bad Request: " & HttpUtility.HtmlEncode(fname) & "</h2></HTML>" & vbCrLf)
             content_type.Append(TextFileToString(sOEM & "tail.htm", False, tail_result, False))
             tcp_start_send(state, content_type.ToString(), True)
             fDEBUG_TRACE("Exit TCPSendFile->BAD REQUEST " & fname)
@@ -387,6 +391,7 @@ sendContents:
                 Dim byrange_end As Integer
                 If rng(1) <> "" Then
                     byrange_end = Convert.ToInt32(rng(1))
+                    If byrange_end > contents.Length - 1 Then byrange_end = contents.Length - 1
                     Partial_Bytes_To_Send = byrange_end - byrange_start + 1
                     If Partial_Bytes_To_Send < 0 Then
                         Partial_Bytes_To_Send = 0
@@ -488,7 +493,7 @@ sendContents:
             Do
 
                 If returntext.Contains("{{includefileraw") Then
-                    Dim startpart As String = returntext.Substring(0, returntext.IndexOf("{{includefileraw") - 1)
+                    Dim startpart As String = returntext.Substring(0, returntext.IndexOf("{{includefileraw"))
                     Dim endpart As String = returntext.Substring(returntext.IndexOf("{{includefileraw"))
                     Dim mainpart As String = endpart
                     endpart = endpart.Substring(endpart.IndexOf("}}") + 2)
