@@ -18,6 +18,7 @@ Partial Friend Class Web_Server
 
 
     Private Shared serverCertificate As X509Certificate
+    Private Shared ReadOnly intMaxLock As New Object
     Public Sub GetFormData(ByVal sFormData As String, ByRef state As StateObject)
         Dim iStart As Integer
         Dim iEqual As Integer
@@ -61,13 +62,13 @@ Partial Friend Class Web_Server
                 sTemp = line
                 sTemp = sTemp.ToLower
                 ' The header line is lowercased before the search. For example, "Content-Type:
-                ' multipart/form-data; boundary=----Ab1" yields the boundary "----ab1", which is
-                ' everything after the first "=".
+                ' multipart/form-data; boundary=----Ab1" yields the boundary "----Ab1", which is
+                ' everything after the first "=" in the original line.
                 i = InStr(sTemp, "multipart/form-data")
                 If i <> 0 Then
                     iSemiColon = InStr(sTemp, "=")
                     If iSemiColon Then
-                        boundary = Mid(sTemp, iSemiColon + 1)
+                        boundary = Mid(line, iSemiColon + 1)
                         Exit For
                     End If
 
@@ -90,7 +91,7 @@ Partial Friend Class Web_Server
             'if we don't find the boundary here, it may cross receive boundaries
             'adjust the state data by this amount
             If iBoundary = 0 Then
-                Lines = sFormData.Split(boundary)
+                Lines = sFormData.Split(New String() {boundary}, StringSplitOptions.None)
             Else
                 'adjust string
                 sPayload = Mid(sPayload, iBoundary)
@@ -105,6 +106,7 @@ Partial Friend Class Web_Server
 
                 'split string on return-newline-newline to separate header from data
                 iAPersand = InStr(Lines(i), vbCrLf & vbCrLf)
+                If iAPersand = 0 Then Continue For
 
                 'everything before is the header section, which contains filename and 'name' value
                 sTemp = Mid(Lines(i), 1, iAPersand - 1)
@@ -179,7 +181,7 @@ Partial Friend Class Web_Server
                 If (gDebug And 512) = 512 Then
                     fDEBUG_SERVER(
                         "GetFormData(1): Item # " & i.ToString & " Name=[" & sPair.Name & "] Value(<50)=[" &
-                        IIf(sPair.Value.Length < 50, sPair.Value, sPair.Value.Substring(0, 50)) & "]")
+                        If(sPair.Value.Length < 50, sPair.Value, sPair.Value.Substring(0, 50)) & "]")
                 End If
 
             Next i
@@ -337,6 +339,7 @@ Partial Friend Class Web_Server
             ' SocketException has to be caught before the general Exception handler, or it would
             ' never reach this more specific branch.
             Web_UI_Util.ServerErrorCode = the_exception.ErrorCode
+            If client IsNot Nothing Then client.Close()
             WriteMon("Warning", "Error starting web server, port in use? Are you running a web server on the designated port? Edit settings.ini in the Config folder and change gWebSvrPort=## to a different port #. " & the_exception.Message, "", 0, "HomeSeer", 0, True)
         Catch the_exception As Exception
             WriteMon("Error", "Web Server could not start: " & the_exception.Message, "", 0, "HomeSeer", 0, True)
@@ -492,9 +495,11 @@ Partial Friend Class Web_Server
         state.workSocket = handler
         ' Connection indexes cycle from 0 to 399. For example, 399 is used and the counter then
         ' goes to 400, which wraps to 0.
-        state.index = intMax
-        intMax += 1
-        If intMax = 400 Then intMax = 0
+        SyncLock intMaxLock
+            state.index = intMax
+            intMax += 1
+            If intMax = 400 Then intMax = 0
+        End SyncLock
         Try
             ' state.buffer must hold at least BufferSize bytes for this receive.
             If state.workSocket.Connected Then handler.BeginReceive(state.buffer, 0, BufferSize, SocketFlags.None, New AsyncCallback(AddressOf ReadCallback), state)
@@ -515,17 +520,20 @@ cleanup:
             WriteMon("Error", "AcceptCallback: " & ex.Message, "", 0, "HomeSeer", 0, True)
             GoTo cleanup
         End Try
+        allDoneSSL.Set()
         state._tcpclientssl = handler
         state.workSocket = handler.Client
-        state.index = intMax
-        ' With leaveInnerStreamOpen set to False, closing the SslStream also closes the client's
-        ' network stream.
-        state._SSLStream = New SslStream(handler.GetStream(), False)
-        intMax += 1
-        If intMax = 400 Then intMax = 0
+        SyncLock intMaxLock
+            state.index = intMax
+            ' With leaveInnerStreamOpen set to False, closing the SslStream also closes the client's
+            ' network stream.
+            state._SSLStream = New SslStream(handler.GetStream(), False)
+            intMax += 1
+            If intMax = 400 Then intMax = 0
+        End SyncLock
         Try
-            ' The handshake runs synchronously before allDoneSSL is set, so the next accept waits
-            ' until this handshake finishes. Only TLS 1.2 is offered, no client certificate is
+            ' The handshake runs synchronously after allDoneSSL is set, so the next accept does
+            ' not wait for this handshake. Only TLS 1.2 is offered, no client certificate is
             ' requested, and revocation is not checked.
             state._SSLStream.AuthenticateAsServer(serverCertificate, False, SslProtocols.Tls12, False)
         Catch ex As Exception
@@ -533,7 +541,9 @@ cleanup:
             If ex.InnerException IsNot Nothing Then
                 WriteMon("Error", "Authenticating SSL stream inner exception: " & ex.InnerException.Message, "", 0, "HomeSeer", 0, True)
             End If
-            GoTo cleanup
+            state._SSLStream.Close()
+            handler.Close()
+            Exit Sub
         End Try
 
         Try
@@ -542,6 +552,7 @@ cleanup:
             WriteMon("Warning", "Webserver accept callback: " & ex.Message, "", 0, "HomeSeer", 0, True)
 
         End Try
+        Exit Sub
 cleanup:
         allDoneSSL.Set()
     End Sub
@@ -629,6 +640,11 @@ cleanup:
         Catch ex As Exception
             Console.WriteLine("Webserver read (socket): " & ex.ToString)
             fDEBUG_SERVER("Web Server ex0 Exception: " & ex.Message)
+            Try
+                state._SSLStream.Close()
+                tcp.Close()
+            Catch
+            End Try
 
         End Try
 
