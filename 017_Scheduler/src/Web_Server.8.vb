@@ -171,6 +171,9 @@ Partial Friend Class Web_Server
         Public key As String = ""
     End Class
 
+    ' One decoder per connection keeps the bytes of a character that ends one chunk for the next.
+    Private Shared ReadOnly utf8Decoders As New System.Runtime.CompilerServices.ConditionalWeakTable(Of StateObject, Decoder)
+
     ''' <summary>
     ''' Handles one completed receive, hands the text to ServerRead, then queues the next receive on
     ''' the same state, so one chain of callbacks serves a connection until the peer closes it.
@@ -200,9 +203,11 @@ Partial Friend Class Web_Server
             Dim bytesRead As Integer = handler.EndReceive(ar)
 
             If bytesRead > 0 Then
-                ' Each chunk is decoded and passed on by itself; nothing is carried over to the
-                ' next chunk here.
-                content = System.Text.Encoding.UTF8.GetString(state.buffer, 0, bytesRead)
+                ' Each chunk is decoded and passed on by itself; a character cut at the end of the
+                ' chunk is held by the connection's decoder and completed by the next chunk.
+                Dim dec As Decoder = utf8Decoders.GetValue(state, Function(s As StateObject) System.Text.Encoding.UTF8.GetDecoder())
+                Dim chars(dec.GetCharCount(state.buffer, 0, bytesRead) - 1) As Char
+                content = New String(chars, 0, dec.GetChars(state.buffer, 0, bytesRead, chars, 0))
                 state.bytesRead = bytesRead
 
                 ' all data has been read, so do something with it!
