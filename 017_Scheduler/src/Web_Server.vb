@@ -210,7 +210,7 @@ End Class
             ba = CType(data, [Byte]())
 
         Catch ex As Exception
-            ba = CType(data, [Byte]())
+            ba = Nothing
 
         End Try
 
@@ -354,15 +354,15 @@ End Class
 
         Try
             If Not cached_host Then
-                ' This test sees _name before ExtractParms strips any "(...)" suffix. A name
+                ' This test sees _name after ExtractParms strips any "(...)" suffix. A name
                 ' not found as given is read from the scripts folder under gExePath.
+                ExtractParms()
                 If System.IO.File.Exists(Global_Utils.FixPath(_name)) = True Then
                     dir_add = ""
                 Else
                     dir_add = Global_Vars2.gExePath
                     dir_add = dir_add & "\scripts\"
                 End If
-                ExtractParms()
                 fpath = Global_Utils.FixPath(dir_add & _name)
                 fpath = ScriptShapes.ScriptFileOnDisk(fpath)
                 Try
@@ -460,10 +460,10 @@ End Class
                 tmp = scr.Split(vbLf)
 
                 For i = 0 To tmp.Count - 1
-                    ' VB requires Imports before any Namespace, so every line containing
-                    ' "imports" anywhere, in any case, is moved above the wrapper. The line is
+                    ' VB requires Imports before any Namespace, so every line starting with
+                    ' the Imports keyword, in any case, is moved above the wrapper. The line is
                     ' blanked rather than removed, so the remaining lines keep their order.
-                    If tmp(i).ToLower.Contains("imports") Then
+                    If tmp(i).TrimStart.ToLower.StartsWith("imports ") OrElse tmp(i).TrimStart.ToLower.StartsWith("imports" & vbTab) Then
                         stbScript.Append(tmp(i) & vbCrLf)
                         tmp(i) = ""
                     End If
