@@ -129,7 +129,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     ' Every posted key is visited, including "action". Only names SettingsManager
                     ' recognises are stored.
                     For i = 0 To (parts.Count - 1)
-                        Dim skey As String = UrlDecode(parts.GetKey(i))
+                        Dim skey As String = parts.GetKey(i)
                         Dim sValue As String = HttpUtility.UrlDecode(parts.Item(skey).Trim)
 
                         If SettingsManager.checkIsVar(skey) Then
@@ -237,8 +237,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim newconfigfilename As String = parts("newconfigname")
                     If newconfigfilename Is Nothing Then Exit Sub
                     newconfigfilename = newconfigfilename.Replace("(Import)", "").Trim
-                    If Not newconfigfilename.EndsWith(".json") Then newconfigfilename = newconfigfilename & ".json"
                     If newconfigfilename.ToLower.EndsWith(".hsd") Then newconfigfilename = Path.GetFileNameWithoutExtension(newconfigfilename) & ".json"
+                    If Not newconfigfilename.EndsWith(".json") Then newconfigfilename = newconfigfilename & ".json"
                     Dim newconfigfile As String = FixPath(Path.GetDirectoryName(Global_Vars.gConfigFilename) & "\" & newconfigfilename)
                     ' Rejects names that resolve outside the current configuration folder, e.g.
                     ' "..\x".
@@ -252,7 +252,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                         ' The stored setting keeps only the file name, not the full path.
                         SettingsManager.setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
-                        gConfigFilename = FixPath(gExePath & "\Data\" & gConfigFilename)
+                        gConfigFilename = FixPath(gExePath & "\Data\" & Path.GetFileName(gConfigFilename))
                         Me.pageCommands.Add("popsuccessmessage", "New configuration has been created")
                         Me.pageCommands.Add("REFRESH", "TRUE")
                     End If
@@ -295,7 +295,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     gConfigFilename = newconfigfile
                     HSDB.LoadConfig(gConfigFilename, False)
                     SettingsManager.setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
-                    gConfigFilename = FixPath(gExePath & "\Data\" & gConfigFilename)
+                    gConfigFilename = FixPath(gExePath & "\Data\" & Path.GetFileName(gConfigFilename))
                     Me.pageCommands.Add("popsuccessmessage", "Configuration has been changed")
                     Me.pageCommands.Add("REFRESH", "TRUE")
                 Case "cancel"
