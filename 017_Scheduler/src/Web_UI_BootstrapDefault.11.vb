@@ -27,7 +27,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     'need to check all checkbox settings
                     For k As Integer = 0 To parts.Count - 1
-                        Dim name As String = UrlDecode(parts.GetKey(k))
+                        Dim name As String = parts.GetKey(k)
                         Dim val As String = UrlDecode(parts(name).Trim)
                         ' Only keys that SettingsManager recognises are written. A setting
                         ' missing from the querystring keeps its stored value.
@@ -285,7 +285,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
             End Select
         Catch ex As Exception
-
+            pageCommands.Add("popwarningmessage", "Action failed: " & ex.Message)
         End Try
 
     End Sub
@@ -377,7 +377,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         pageCommands.Add("popwarningmessage", "Events have been imported.")
 
                     Catch ex As Exception
-
+                        pageCommands.Add("popwarningmessage", "Event import failed: " & ex.Message)
                     End Try
 
                 Case "fix_parent_child"
@@ -395,7 +395,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     'need to check all checkbox settings
                     For k As Integer = 0 To parts.Count - 1
-                        Dim name As String = UrlDecode(parts.GetKey(k))
+                        Dim name As String = parts.GetKey(k)
                         Dim val As String = UrlDecode(parts(name).Trim)
 
                         Select Case name
@@ -520,7 +520,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
             End Select
         Catch ex As Exception
-
+            pageCommands.Add("popwarningmessage", "Action failed: " & ex.Message)
         End Try
 
     End Sub
