@@ -34,7 +34,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         Exit Select
                     End If
 
-                    SaveSettingWithFile("Manual Cameras", "url_" & camera_name, "http//", "hspi_HSTouch.ini")
+                    SaveSettingWithFile("Manual Cameras", "url_" & camera_name, "http://", "hspi_HSTouch.ini")
                     Dim newguid As Guid = Guid.NewGuid()
                     SaveSettingWithFile("Manual Cameras", "guid_" & camera_name, newguid.ToString, "hspi_HSTouch.ini")
                     HST_Server.ManualCameraAccess.LoadCameras()
@@ -69,7 +69,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
 
                     For i = 0 To parts.Count - 1
-                        item = HttpUtility.UrlDecode(parts.GetKey(i))
+                        item = parts.GetKey(i)
                         value = HttpUtility.UrlDecode(parts.Item(item).Trim)
 
                         If item.StartsWith("user") Or item.StartsWith("pass") Then
@@ -140,7 +140,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     pageCommands.Add("REFRESH", "True")
             End Select
         Catch ex As Exception
-
+            pageCommands.Add("popwarningmessage", "Error saving camera settings: " & ex.Message)
         End Try
 
     End Sub
@@ -263,7 +263,8 @@ Partial Public Class Web_UI_BootstrapDefault
             Next
             PollHTML &= "<div class='poll-text'><b>Done</b></div>"
         Catch ex As Exception
-
+            PollHTML &= "<div class='poll-text'><b>Error: " & HttpUtility.HtmlEncode(ex.Message) & "</b></div>"
+            PollHTML &= "<div class='poll-text'><b>Done</b></div>"
         End Try
 
     End Sub
