@@ -284,7 +284,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim sFilter As String = Parts("filter")
 
                 ' See if user has input a new filter item
-                If sFilter IsNot Nothing AndAlso sFilter <> "\" Then
+                If sFilter IsNot Nothing AndAlso sFilter <> "" Then
                     If sFilter.ToLower.StartsWith("refnum=") Then
                         ' use of this requires an extension to www_device
                         ' delanotes a list of individual reference numbers
