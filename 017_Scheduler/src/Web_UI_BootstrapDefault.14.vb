@@ -210,8 +210,6 @@ Partial Public Class Web_UI_BootstrapDefault
                                 For Each feat As Classes.Model.Devices.FeatureDisplayPriorityCard In dev.DisplayPriorityTemp
                                     Dim featdev = Global_Utils.GetDeviceByRef(feat.Ref)
                                     If featdev IsNot Nothing Then
-                                        featdev.DisplayIndex = vis
-                                        featdev.DisplayType = feat.DisplayType
                                         If feat.DisplayType = Classes.Model.Devices.PriorityDisplayType.DISPLAY_IMPORTANT Then
                                             'Check to ensure no more than 5 'single value' important features
                                             If CAPICode.CAPIGetAllControls(featdev, True).Count > 0 Then
@@ -224,6 +222,13 @@ Partial Public Class Web_UI_BootstrapDefault
                                                 Exit Sub
                                             End If
                                         End If
+                                    End If
+                                Next
+                                For Each feat As Classes.Model.Devices.FeatureDisplayPriorityCard In dev.DisplayPriorityTemp
+                                    Dim featdev = Global_Utils.GetDeviceByRef(feat.Ref)
+                                    If featdev IsNot Nothing Then
+                                        featdev.DisplayIndex = vis
+                                        featdev.DisplayType = feat.DisplayType
                                     End If
                                     vis += 1
                                 Next
@@ -649,6 +654,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim dev As Classes.DeviceClass = GetDeviceByRef(pair_ref)
                     Dim vgp_val As Double
                     Dim fnd As Boolean
+                    If dev Is Nothing Then Exit Try
 
                     ' Graphic statusses need to refrence the pair differently depending on the device version
                     If dev.Version >= 4 Then
@@ -668,7 +674,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 'If it failed and the target pair is a range... let's find the range pair with the same start value and TRY AGAIN
                                 Dim all_pairs = dev.VGPairs.GetAllPairs()
                                 For Each p In all_pairs
-                                    If p.Range.RangeStart = vgp_val Then
+                                    If p.Range IsNot Nothing AndAlso p.Range.RangeStart = vgp_val Then
                                         dev.VGPairs.ClearValue(p.RangeStart)
                                         Exit For
                                     End If
@@ -753,7 +759,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                                 dev.VGPairs.ClearValue(initial_value)
                                             End If
                                         Else
-                                            If p.Range.RangeStart = initial_range_min And sg_pair.IsRange Then
+                                            If sg_pair.IsRange AndAlso p.Range IsNot Nothing AndAlso p.Range.RangeStart = initial_range_min Then
                                                 dev.VGPairs.ClearValue(initial_range_min)
                                                 Exit For
                                             End If
@@ -955,10 +961,10 @@ Partial Public Class Web_UI_BootstrapDefault
                             For Each d_ref As Integer In dev.HSAssociatedDevices
                                 Dim feature = GetDeviceByRef(d_ref)
                                 If (feature IsNot Nothing) Then
-                                    If (feature.HSLocation = dev_prev_loc AndAlso feature.HSLocation <> location) Then
+                                    If (location IsNot Nothing AndAlso feature.HSLocation = dev_prev_loc AndAlso feature.HSLocation <> location) Then
                                         feature.HSLocation = location
                                     End If
-                                    If (feature.HSLocation2 = dev_prev_loc2 AndAlso feature.HSLocation2 <> location2) Then
+                                    If (location2 IsNot Nothing AndAlso feature.HSLocation2 = dev_prev_loc2 AndAlso feature.HSLocation2 <> location2) Then
                                         feature.HSLocation2 = location2
                                     End If
                                 End If
