@@ -27,7 +27,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     S = parts("search_data")
                     If Not Global_Utils.StringIsNullOrEmpty(S) Then
                         DoGlobalSearch(S)
-                        Me.pageCommands.Add("newpage", "search.html?search_data=" & S)
+                        Me.pageCommands.Add("newpage", "search.html?search_data=" & HttpUtility.UrlEncode(S))
                         postBackProc = MyBase.postBackProc(state, QueryString)
                         Exit Function
                     End If
@@ -151,6 +151,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
                 End If
             Catch ex As Exception
+                state.returnErrorCode = "404"
             End Try
             ' End of plugin processing check
 
