@@ -114,7 +114,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             divToUpdate.Add("download-status", "<div id='download_progress_bar' class='progress md-progress'><div class='progress-bar' role='progressbar' style='width: " & BackupManager.DownloadProcess.percent.ToString & "%;' aria-valuenow='" & BackupManager.DownloadProcess.percent.ToString & "' aria-valuemin='0' aria-valuemax='100'></div></div>")
                             divToUpdate.Add("file_list_cloud", "Preparing restore: Downloading from cloud...")
                             Dim progress_status As String = "Restore Prep Status: Downloading file " & BackupManager.DownloadProcess.percent.ToString & "%"
-                            If progress_status <> last_backup_status Then
+                            If progress_status <> last_restore_status Then
                                 last_restore_status = progress_status
                                 divToUpdate.Add("restore_status", progress_status)
                             End If
@@ -122,7 +122,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         ElseIf BackupManager.DownloadProcess IsNot Nothing AndAlso BackupManager.DownloadProcess.done Then
                             Dim progress_status As String = "Restore Prep Status: File downloaded"
                             If progress_status <> last_restore_status Then
-                                last_backup_status = progress_status
+                                last_restore_status = progress_status
                                 divToUpdate.Add("restore_status", progress_status)
                             End If
                             divToUpdate.Add("download-link", "<a href='backups/" & BackupManager.restore_File & "'>Download</a>")
@@ -181,7 +181,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
 
                     Catch ex As Exception
-
+                        pageCommands.Add("popwarningmessage", "Restore error: " & ex.Message)
                     End Try
 
                 Case "restore"
@@ -197,7 +197,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         End If
 
                     Catch ex As Exception
-
+                        pageCommands.Add("popwarningmessage", "Restore error: " & ex.Message)
                     End Try
 
                 Case "restore_date"
@@ -240,7 +240,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If Global_Vars.gAutoBackupFolder = "" Then Global_Vars.gAutoBackupFolder = PAGE_NAME
 
                         If Global_Vars.gAutoBackupFolder.EndsWith("\") Or Global_Vars.gAutoBackupFolder.EndsWith("/") Then
-                            Global_Vars.gAutoBackupFolder = Global_Vars.gAutoBackupFolder.TrimEnd("\"c)
+                            Global_Vars.gAutoBackupFolder = Global_Vars.gAutoBackupFolder.TrimEnd("\"c, "/"c)
                         End If
 
 
@@ -274,6 +274,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If parts("AutoCloudBackup") = "on" Then
                             Global_Vars.gAutoCloudBackup = True
                         End If
+                        SettingsManager.setVar("Settings", "gAutoCloudBackup", Global_Vars.gAutoCloudBackup)
 
                         pageCommands.Add("popsuccessmessage", "Settings saved.")
                         pageCommands.Add("newpage", "backup.html")
