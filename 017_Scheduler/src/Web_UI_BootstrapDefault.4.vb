@@ -83,6 +83,10 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim err = UpdaterV2.DownloadAndInstall(plugid, version)
                     If err <> "" Then
                         pageCommands.Add("popmessage", err)
+                        If to_enable Then
+                            WriteMon(ELogType.Info, "HomeSeer Updater", "Re-initializing plugin after update.")
+                            gHSPI.InitSingleIOPlugin(pi.PluginName, pi.InstanceName)
+                        End If
                         pageCommands.Add(clsPageBuilder.CommandString.REFRESH.ToString, "TRUE")
                     Else
                         If to_enable Then
@@ -161,6 +165,10 @@ Partial Public Class Web_UI_BootstrapDefault
                             Else
                                 'errors downloading!
                                 pageCommands.Add("popwarningmessage", "Error downloading, plugin check log for messages")
+                                If changestate = True Then
+                                    WriteMon(ELogType.Info, "HomeSeer Updater", "Re-initializing plugin after update.")
+                                    gHSPI.InitSingleIOPlugin(shutdown_plugname)
+                                End If
                                 pageCommands.Add(clsPageBuilder.CommandString.REFRESH.ToString, "TRUE")
 
                             End If
@@ -169,6 +177,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Catch ex As Exception
                         pageCommands.Add("popwarningmessage", "Error installing plugin: " & ex.Message)
+                        If changestate = True Then
+                            WriteMon(ELogType.Info, "HomeSeer Updater", "Re-initializing plugin after update.")
+                            gHSPI.InitSingleIOPlugin(shutdown_plugname)
+                        End If
                         gHSPI.InitializingPlugins = False
                     End Try
 
