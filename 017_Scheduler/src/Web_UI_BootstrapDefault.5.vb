@@ -66,6 +66,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Else
                     pageCommands.Add("popwarningmessage", "Username or Password formatted incorrectly")
                     pageCommands.Add("data", "step4")
+                    Return
                 End If
                 pageCommands.Add("data", "step5")
                 Return
@@ -156,7 +157,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 divToUpdate.Add("step5-summary-txt", "Token transfer successful")
                             Else
                                 pageCommands.Add("data", "step4")
-                                divToUpdate.Add("step5-summary-txt", "Error with the token transfer: " & clsRegister.LastErrorString)
+                                divToUpdate.Add("step4-summary-txt", "Error with the token transfer: " & clsRegister.LastErrorString)
                             End If
                         Else
                             If clsRegister.DoRegisterInternet(eHSJSON_Action.check_lic, "hs4", sysLicenseid, sysPass, "", "", "", regoems, hs3pass, "", 0) = clsRegister.ProcessRegResponse.success Then
@@ -192,7 +193,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                         pageCommands.Add("data", "step3")
                                         divToUpdate.Add("systempwdiv", "")
                                     Else
-                                        divToUpdate.Add("step4-summary.txt", "Registration Successful")
+                                        divToUpdate.Add("step4-summary-txt", "Registration Successful")
                                         pageCommands.Add("data", "step4")
                                     End If
                                 ElseIf hs4status = REGISTRATION_MODES.REG_TRIAL Then
@@ -219,7 +220,6 @@ Partial Public Class Web_UI_BootstrapDefault
                                     pageCommands.Add("data", "step2")
                                 End If
                             Else
-                                pageCommands.Add("data", "step3")
                                 If gMyHomeSeerEnabled Then
                                     'Slight delay here otherwise MyHS will chuck a sad
                                     gPISC_Ref.MyHSStartStop(False)
