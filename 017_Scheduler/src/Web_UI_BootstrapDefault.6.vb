@@ -1126,7 +1126,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     If select_val = TRIGGER_TYPE.TYPE_PLUGIN Then
                         With CType(pt, EvTrig_PLUGIN)
-                            .mvarTI.evRef = evevt.evRef
+                            .mvarTI.evRef = If(eventTrig, refid, evevt.evRef)
                             .mvarTI.TANumber = selectval
                             .mvarPIName = plugname
                             .mvarPIInstance = confignowtext
