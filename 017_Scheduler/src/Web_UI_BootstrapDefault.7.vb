@@ -200,9 +200,12 @@ Partial Public Class Web_UI_BootstrapDefault
                                                         src_dv2.HSAssociatedDevice_Add(src_dv.HSRef)
                                                         src_dv.HSAssociatedDevice_Add(src_dv2.HSRef)
                                                         DV_Request(DeviceList_Request.Add_Device, src_dv2)
+                                                        DoDBConfigItem(DBDoWhat.SaveDevice, src_dv2, 0)
+                                                        SetConfigChangeEvent(ConfigChangeType.change_device, 0, src_dv2.HSRef, Delete_Add_Change.Add, "Device Added")
                                                     End If
                                                 End If
                                             Next
+                                            DoDBConfigItem(DBDoWhat.SaveDevice, src_dv, 0)
                                         End If
                                     ElseIf dv.HSRelationship = HomeSeerAPI.Enums.eRelationship.Child = True Then
                                         ' A lone child is skipped only when it has exactly one
@@ -365,6 +368,8 @@ Partial Public Class Web_UI_BootstrapDefault
                                 dv = DeviceListSync.Item("K" & dvstring)
                                 If dv IsNot Nothing Then
                                     dv.HSUserAccess = user_access
+                                    DoDBConfigItem(DBDoWhat.SaveDevice, dv, 0)
+                                    SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.HSRef, Delete_Add_Change.Change, "Device User Access Changed")
                                 End If
                             Next
                         End If
