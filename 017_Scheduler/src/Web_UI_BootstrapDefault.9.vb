@@ -46,7 +46,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             End Using
                             pageCommands.Add("newpage", "log.html?show_download=true")
                         Catch ex As Exception
-
+                            pageCommands.Add("popwarningmessage", "Failed to export log: " & ex.Message)
                         End Try
 
                     Case "set_autolog"
@@ -129,11 +129,13 @@ Partial Public Class Web_UI_BootstrapDefault
                     Case "apply_filter"
                         Dim d_start As String = parts("start_date")
                         If d_start <> "" Then
-                            DateTime.TryParse(d_start, Log_Date_Start)
+                            Dim parsed_start As DateTime
+                            If DateTime.TryParse(d_start, parsed_start) Then Log_Date_Start = parsed_start
                         End If
                         Dim d_end As String = parts("end_date")
                         If d_end <> "" Then
-                            DateTime.TryParse(d_end, Log_Date_End)
+                            Dim parsed_end As DateTime
+                            If DateTime.TryParse(d_end, parsed_end) Then Log_Date_End = parsed_end
                         End If
                         Dim t_start As String = parts("start_time")
                         If t_start <> "" Then
