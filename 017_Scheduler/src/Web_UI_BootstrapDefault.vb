@@ -48,6 +48,14 @@ Partial Public Class Web_UI_BootstrapDefault
 
         'First, See if they have sufficient access rights, if not, make sure the requested page default to an error page.
         Dim page_requires_admin_rights As Integer = 2
+        If html_page = "backup.html" AndAlso query_parms("action") = "downloadfile" AndAlso CheckUserAccess(page_requires_admin_rights, state.UserName) Then
+            Dim file_name As String = query_parms("file")
+            Dim backup_file As String = ResolveBackupFile(BackupManager.BackupFolder(False), file_name)
+            If backup_file IsNot Nothing AndAlso File.Exists(backup_file) Then
+                gWebServer.TCPSendFile(state, backup_file, False, True)
+                Return ""
+            End If
+        End If
         If Not CheckUserAccess(page_requires_admin_rights, state.UserName) Then
             'This users can not access this page, default to error
             Select Case html_page
@@ -94,14 +102,6 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
                 Case "setup.html", "backup.html", "shop.html", "runscript.html"
                     'Setup page, no sub pages
-                    If html_page = "backup.html" AndAlso query_parms("action") = "downloadfile" Then
-                        Dim file_name As String = query_parms("file")
-                        Dim backup_file As String = ResolveBackupFile(BackupManager.BackupFolder(False), file_name)
-                        If backup_file IsNot Nothing AndAlso File.Exists(backup_file) Then
-                            gWebServer.TCPSendFile(state, backup_file, False, True)
-                            Return ""
-                        End If
-                    End If
                     page_requires_admin_rights = 2
                     If Not CheckUserAccess(page_requires_admin_rights, state.UserName) Then
                         'This users can not access this page, default to error
@@ -152,7 +152,10 @@ Partial Public Class Web_UI_BootstrapDefault
         If Not query_parms("subpage") Is Nothing Then
             'This page is requesting a specific internal heirachy html sub page be loaded
             'html_page may have a path within it currently, make sure it is maintained if it is there
-            If html_page.Contains("/") Then
+            If query_parms("subpage").Contains("..") Then
+                functions.error_page_message = "Access Denied"
+                html_page = "error.html"
+            ElseIf html_page.Contains("/") Then
                 'Find the last directory seperator, and truncated to it
                 html_page = html_page.Substring(0, html_page.LastIndexOf("/"))
                 html_page &= "/" & query_parms("subpage")
@@ -185,7 +188,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 Case "name"
                                     FiltersList(user).SortDevices = sort_mode.sort_on_device_asc
                                 Case "namedec"
-                                    FiltersList(user).SortDevices = sort_mode.sort_on_device_asc
+                                    FiltersList(user).SortDevices = sort_mode.name_descending
                                 Case "location2"
                                     FiltersList(user).SortDevices = sort_mode.sort_on_location2_asc
                                 Case "location2dec"
@@ -421,7 +424,11 @@ Partial Public Class Web_UI_BootstrapDefault
                                             Next
                                         End If
                                     ElseIf act_item.Action_Type = ACTION_TYPE.ACTION_SPEAK Then
-                                        If CType(act_item, Scheduler.Classes.EvACT_SPEAK).speak_string.ToLower.Contains(phrase.ToLower) Then
+                                        Dim already_listed As Boolean = False
+                                        For Each listed As search_result_item In search_results
+                                            If listed.result_type = search_result_type.events AndAlso listed.result_sub_type = search_result_sub_type.event_reference_action AndAlso listed.ref = event_item.evRef Then already_listed = True
+                                        Next
+                                        If Not already_listed AndAlso CType(act_item, Scheduler.Classes.EvACT_SPEAK).speak_string.ToLower.Contains(phrase.ToLower) Then
                                             search = New search_result_item
                                             search.result_type = search_result_type.events
                                             search.result_sub_type = search_result_sub_type.event_reference_action
