@@ -105,7 +105,7 @@ Public Class Web_UI_CategoriesDisplay
             stb.Append(Web_UI_Util.HTML_StartCell("tablecell"))
             If cat IsNot Nothing Then
                 ' Name
-                stb.Append(cat.Name)
+                stb.Append(HttpUtility.HtmlEncode(cat.Name))
             End If
             stb.Append("</td>")
 
@@ -240,11 +240,19 @@ Public Class Web_UI_CategoriesDisplay
             Dim di As DirectoryInfo = Nothing
             Try
                 di = New DirectoryInfo(FixPath(dir))
+                Dim root As String = New DirectoryInfo(FixPath("html/images/Categories/")).FullName
+                If Not root.EndsWith(System.IO.Path.DirectorySeparatorChar) Then root &= System.IO.Path.DirectorySeparatorChar
+                Dim full As String = di.FullName
+                If Not full.EndsWith(System.IO.Path.DirectorySeparatorChar) Then full &= System.IO.Path.DirectorySeparatorChar
+                If Not full.StartsWith(root, StringComparison.Ordinal) Then
+                    Return "<ul class=""jqueryFileTree"" style=""display: none;""></ul>" & vbCrLf
+                End If
                 sb.Append("<ul class=""jqueryFileTree"" style=""display: none;"">" & vbLf)
                 For Each subdir As DirectoryInfo In di.GetDirectories()
-                    sb.Append(vbTab & "<li class=""directory collapsed""><a href=""#"" rel=""" & dir & subdir.Name & "/"">" & subdir.Name & "</a></li>" & vbLf)
+                    sb.Append(vbTab & "<li class=""directory collapsed""><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(dir & subdir.Name & "/") & """>" & HttpUtility.HtmlEncode(subdir.Name) & "</a></li>" & vbLf)
                 Next
             Catch ex As Exception
+                Return "<ul class=""jqueryFileTree"" style=""display: none;""></ul>" & vbCrLf
             End Try
             For Each filter As String In Split(ext, ",")
                 For Each fi As FileInfo In di.GetFiles(filter)
@@ -257,7 +265,7 @@ Public Class Web_UI_CategoriesDisplay
                     End If
                     Dim rel As String = dir
                     If Not fi.Name.Contains("_64_64") Then
-                        sb.Append(vbTab & "<li class=""file ext_" & fileext & """><a href=""#"" rel=""" & rel & fi.Name & """>" & fi.Name & "</a></li>" & vbLf)
+                        sb.Append(vbTab & "<li class=""file ext_" & HttpUtility.HtmlAttributeEncode(fileext) & """><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(rel & fi.Name) & """>" & HttpUtility.HtmlEncode(fi.Name) & "</a></li>" & vbLf)
                     End If
                 Next
             Next
