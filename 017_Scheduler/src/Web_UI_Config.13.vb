@@ -103,9 +103,9 @@ Partial Module Web_UI_Config
                 TwsVWDevices = gWebVoiceDisplayDevices
                 TwsServerPort = gWebSvrPort
                 TwsServerIPBind = gServerAddressBind
-                TwsIPBlockTime = IPBlock_BlockTime.Minutes
+                TwsIPBlockTime = CInt(IPBlock_BlockTime.TotalMinutes)
                 TwsIPBlockFailCount = IPBlock_Failures
-                TwsIPBlockInterval = IPBlock_Fail_Interval.Seconds
+                TwsIPBlockInterval = CInt(IPBlock_Fail_Interval.TotalSeconds)
                 TwsIPBlockEnabled = IPBlock_Enabled
                 TwsDomainAccountUser = GetConfigSetting("AutoHome", "Settings", "wsDomainAccountUser", "")
                 Dim tmppw As String
