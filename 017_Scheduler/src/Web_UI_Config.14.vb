@@ -292,7 +292,7 @@ Partial Module Web_UI_Config
 		Body.Add(" if(o.id==id || o.name==id) return o; if(o.childNodes) c=o.childNodes; if(c)" & vbCrLf)
 		Body.Add(" for(n=0; n<c.length; n++) { el=getObjectByID(id,c[n]); if(el) return el; }" & vbCrLf)
 		Body.Add(" f=o.forms; if(f) for(n=0; n<f.length; n++) { els=f[n].elements;" & vbCrLf)
-		Body.Add(" for(m=0; m<els.length; m++){ el=getObjectByID(id,els[n]); if(el) return el; } }")
+		Body.Add(" for(m=0; m<els.length; m++){ el=getObjectByID(id,els[m]); if(el) return el; } }")
 		Body.Add(" return null;" & vbCrLf)
 		Body.Add("}" & vbCrLf)
 		Body.Add("// -->" & vbCrLf)
