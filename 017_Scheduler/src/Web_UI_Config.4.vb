@@ -205,7 +205,7 @@ Partial Module Web_UI_Config
             sString.Add("<B><br>Select a configuration file" & vbTab & "and" & vbTab & "click OK to" & vbTab & "change the current configuration file. <br><br></B>" & vbNewLine)
             ' Each option shows the bare file name and posts the full path under config as its
             ' value.
-            sString.Add(FormDropDown("", "configfile", cf, idx, xidx, False, False))
+            sString.Add(FormDropDown("", "configfile", cf, idx + 1, xidx, False, False))
             sString.Add(FormGraphicInputButton("LoadConfig", "/images/BravoBex/button_OK-n.gif", "loadconfig", "Load" & vbTab & "the" & vbTab & "selected configuration", ""))
         End If
         sString.Add("</td>")
