@@ -165,7 +165,7 @@ Partial Module Web_UI_Config
             ' Only plug-ins selected as the X10 or IR interface, or named in sIOList, count as
             ' found. Only found plug-ins get registered links, a version reread from disk and a
             ' live status.
-            If PluginInfo.PluginName.Trim = gSelectedX10Interface Or PluginInfo.PluginName.Trim = gSelectedIRInterface Or InStr(sIOList, PluginInfo.PluginName.Trim) > 0 Then 'configured plug-ins (X10, IR, IO)
+            If PluginInfo.PluginName.Trim = gSelectedX10Interface Or PluginInfo.PluginName.Trim = gSelectedIRInterface Or SearchList(sIOList.Trim, PluginInfo.PluginName.Trim) > 0 Then 'configured plug-ins (X10, IR, IO)
                 found = True
             End If
 
