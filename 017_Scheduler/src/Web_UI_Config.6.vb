@@ -198,6 +198,7 @@ Partial Module Web_UI_Config
 
                     ' Same lookup as for the main interface, here against this remote entry's
                     ' interface name.
+                    iSelected = 0
                     For iIFace As Integer = 0 To UBound(ZWInterfaceList)
                         If ZWInterfaceList(iIFace).Value = TgZWInterfaceRemote(iFace) Then
                             iSelected = iIFace
