@@ -319,7 +319,7 @@ Partial Module Web_UI_Config
         s.Add("</td>")
         s.Add(HTML_StartCell(trclass(ColorRow Mod 2), CONF_POWERFAIL, 2, False, 0))
 
-        s.Add(FormDropDown("", "ModemSelected", omodem, j, lDD_Line, True, False))
+        s.Add(FormDropDown("", "ModemSelected", omodem, j + 1, lDD_Line, True, False))
         s.Add(AddHidden("stay_on_phone", "stay_on_phone"))
         s.Add("</td>")
         s.Add("</tr>" & vbCrLf)
@@ -662,7 +662,7 @@ Partial Module Web_UI_Config
                 If iPhoneActionCount = 0 Then
                     s.Add("There are no IVR scripts found in the IVR directory.")
                 Else
-                    s.Add(FormDropDown("", "gAnswerScript", opts, iPhoneActionCount + 1, iSel, False, False))
+                    s.Add(FormDropDown("", "gAnswerScript", opts, UBound(opts) + 1, iSel, False, False))
                 End If
                 s.Add("</td>")
 
@@ -719,7 +719,7 @@ Partial Module Web_UI_Config
                         End If
                     Next
 
-                    s.Add(FormDropDown("", "gInternalScript", opts, iPhoneActionCount + 1, iSel, False, False))
+                    s.Add(FormDropDown("", "gInternalScript", opts, UBound(opts) + 1, iSel, False, False))
                 End If
 
                 s.Add("</td>")
