@@ -425,7 +425,7 @@ Partial Module Web_UI_Devices
 
                             inc = DV.ZWave_WakeUp_Supported.Interval_Time
                             If MaxIterations < 2 Then
-                                If inc < 1 Then inc = inc2
+                                If inc < 1 Then inc = 60
                             Else
                                 inc = inc2
                             End If
@@ -483,7 +483,12 @@ Partial Module Web_UI_Devices
 
                     Next
 
-                    If DV.ZWave_WakeUp_Supported.Interval_Time < 1 Then inc = inc2
+                    inc = DV.ZWave_WakeUp_Supported.Interval_Time
+                    If MaxIterations < 2 Then
+                        If inc < 1 Then inc = 60
+                    Else
+                        inc = inc2
+                    End If
 
 
                     For i = DV.ZWave_WakeUp_Supported.Minimum_Time + 60 To DV.ZWave_WakeUp_Supported.Maximum_Time Step inc
