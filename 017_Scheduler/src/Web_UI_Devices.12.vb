@@ -209,16 +209,18 @@ skip_loop:
                             yy = 1
                         End If
                         For zz = 0 To scene_free_list.Length - 1
-                            If scene_number > 0 And scene_number = set_scene_num Then
+                            If set_scene_num > 0 And scene_free_list(zz) = set_scene_num Then
                                 i(zz + yy).Name = scene_free_list(zz).ToString & " (Current)"
+                                scene_number = zz + yy
                             Else
                                 i(zz + yy).Name = scene_free_list(zz).ToString
                             End If
 
                             i(zz + yy).Value = scene_free_list(zz).ToString
                         Next
-                        ' scene_number is still 0 here, so the first entry is selected. That is
-                        ' the current number when one was prepended.
+                        ' scene_number is the index of the current number when it is in the free
+                        ' list, else 0, so the first entry is selected. That is the current
+                        ' number when one was prepended.
                         st.Append(FormDropDown("", "saved_scene_number", i, i.Length, scene_number))
 
                     End If
@@ -270,6 +272,7 @@ skip_loop:
                         i(snum - 1).Value = snum
                     Next
                     scene_number = 0
+                    If ssn >= 1 And ssn <= 255 Then scene_number = ssn - 1
                 Else
                     ' ssn is the number saved in the manual string. Val gives 0 for an empty or
                     ' non-numeric field, and then the device table below is not built.
