@@ -50,6 +50,8 @@ Partial Module Web_UI_Devices
                             iTemp = Asc(Mid(sNum, ii, 1))
                             If iTemp > 47 And iTemp < 58 Then
                                 tStr = tStr & Chr(iTemp)
+                            ElseIf tStr <> "" Then
+                                Exit Do
                             End If
                             ii = ii + 1
                             If ii > Len(sNum) Then Exit Do
@@ -194,7 +196,7 @@ Partial Module Web_UI_Devices
 
             ReDim pairs(tCodeCount)
             pairs(0).Name = ""
-            pairs(1).Value = ""
+            pairs(0).Value = ""
 
             For index = 1 To tCodeCount
                 pairs(index).Name = index.ToString()
