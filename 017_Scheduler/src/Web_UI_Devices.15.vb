@@ -50,7 +50,7 @@ Partial Module Web_UI_Devices
                 gFirst = False
             Else
                 ' Parameter 5 backs the light level threshold box below.
-                gFirst = gZwave.Get_Configuration_Value(dv.zwave_nodeid, 5, current_parm_val, False)
+                gFirst = gZwave.Get_Configuration_Value(dv.zwave_nodeid, 5, current_parm_val, False) AndAlso gFirst
             End If
             st.Append("<tr>")
             st.Append(HTML_StartCell(trclass(iTR), 4))
@@ -73,7 +73,7 @@ Partial Module Web_UI_Devices
                 gFirst = False
             Else
                 ' Parameter 3 backs the sensitivity box below.
-                gFirst = gZwave.Get_Configuration_Value(dv.zwave_nodeid, 3, current_parm_val, False)
+                gFirst = gZwave.Get_Configuration_Value(dv.zwave_nodeid, 3, current_parm_val, False) AndAlso gFirst
             End If
 
             st.Append("<tr>")
