@@ -525,6 +525,7 @@ Partial Module Web_UI_Devices
         Dim vc_options(255) As Global_Enums.pair
 
         Dim idx As Integer = 0
+        Dim pi As Integer = 0
 
         Dim n As Integer
         Dim temp_string As String
@@ -547,13 +548,14 @@ Partial Module Web_UI_Devices
             ElseIf (temp_string = "Unknown - Error") Then
                 Continue For
             Else
+                If n = current_parm_val Then pi = idx
                 idx += 1
             End If
         Next
 
-        ReDim Preserve vc_options(idx)
+        ReDim Preserve vc_options(idx - 1)
 
-        st.Append(FormDropDown("Setback Setting (When Activated):", "set_cc_value", vc_options, vc_options.Length, current_parm_val, False, False))
+        st.Append(FormDropDown("Setback Setting (When Activated):", "set_cc_value", vc_options, vc_options.Length, pi, False, False))
         st.Append("</td>")
 
         st.Append("</tr>" & vbCrLf)
