@@ -34,6 +34,7 @@ Partial Module Web_UI_Devices
       st.Append("</td>")
       st.Append("</tr>" & vbCrLf)
 
+      st.Append("<tr>")
       st.Append(Global_Utils.HTML_StartCell(Web_UI.trclass(iTR), 1, 0))
       st.Append(Global_Utils.FormButton("set_off_delay", "Set"))
       st.Append("</td>")
@@ -123,7 +124,7 @@ Partial Module Web_UI_Devices
         End If
         st.Append("<tr>")
 
-        st.Append(Global_Utils.HTML_StartCell("tablereven", 1, 0))
+        st.Append(Global_Utils.HTML_StartCell("tableroweven", 1, 0))
         st.Append(Global_Utils.FormButton("set_switch_reverse", "Set"))
         st.Append("</td>")
         st.Append(Global_Utils.HTML_StartCell(Web_UI.trclass(iTR), 3, 0))
@@ -227,8 +228,10 @@ Partial Module Web_UI_Devices
         Else
           reproc = gZwave.Get_Configuration_Value(dv.zwave_nodeid, 7, current_parm_val, False)       ' Ramp Rate for On Off commands - step
         End If
-        current_parm_val = Global_Utils.CITB(current_parm_val)
-        st.Append(Global_Utils.FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", current_parm_val, 3))
+        If reproc Then
+          current_parm_val = Global_Utils.CITB(current_parm_val)
+          st.Append(Global_Utils.FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", current_parm_val, 3))
+        End If
         st.Append("<br>")
         If Rube Then
           reproc = False
@@ -291,7 +294,11 @@ Partial Module Web_UI_Devices
         st.Append("</td>")
         st.Append(Global_Utils.HTML_StartCell(Web_UI.trclass(iTR), 3, 0))
 
-        reproc = gZwave.Get_Configuration_Value(dv.zwave_nodeid, 11, current_parm_val, False) '  Ramp Rate for All On/Off commands - Step
+        If Rube Then
+          reproc = False
+        Else
+          reproc = gZwave.Get_Configuration_Value(dv.zwave_nodeid, 11, current_parm_val, False) '  Ramp Rate for All On/Off commands - Step
+        End If
         If reproc Then
           current_parm_val = Global_Utils.CITB(current_parm_val)
           st.Append(Global_Utils.FormTextBox("&nbsp;Ramp Rate for All On/Off commands<br>Step (1-99):", "allonoff_step", current_parm_val, 3))
