@@ -242,7 +242,7 @@ Partial Module Web_UI_Devices
             st.Append("</td>")
             st.Append(HTML_StartCell(trclass(iTR), 3, 0, False, 0))
             Dim ts As TimeSpan
-            ReDim item_list(251)
+            ReDim item_list(250)
             ' Entries start at 5 seconds, so entry i holds i + 5. For example, 90 lands at index
             ' 85 and is shown as "1 Minutes, 30 Seconds", while 255 is shown as "4 Minutes, 15
             ' Seconds". TimeSpan(0, 0, x) takes hours, minutes and seconds.
@@ -259,7 +259,7 @@ Partial Module Web_UI_Devices
             ' Readings below 5, or past the end of the list, select the first entry, 5 Seconds.
             idx = current_parm_val - 5
             If idx < 0 Then idx = 0
-            If idx > 251 Then idx = 0
+            If idx > 250 Then idx = 0
             If pv Then
                 current_parm_val = CITB(current_parm_val)
                 st.Append(FormDropDown("Mode:", "yale_autolocktime", item_list, item_list.Length, idx, False, False))
@@ -341,7 +341,7 @@ Partial Module Web_UI_Devices
         st.Append("</td>")
         st.Append(HTML_StartCell(trclass(iTR), 3, 0, False, 0))
         Dim ts2 As TimeSpan
-        ReDim item_list(255)
+        ReDim item_list(254)
         ' Entry i holds i + 1 seconds. For example, 120 lands at index 119 and is shown as "2
         ' Minutes, 0 Seconds".
         For x As Integer = 1 To 255
@@ -357,7 +357,7 @@ Partial Module Web_UI_Devices
         ' A reading of 0 or less selects the first entry, 1 Seconds.
         idx = current_parm_val - 1
         If idx < 0 Then idx = 0
-        If idx > 255 Then idx = 0
+        If idx > 254 Then idx = 0
         If pv Then
             current_parm_val = CITB(current_parm_val)
             st.Append(FormDropDown("Mode:", "yale_shutdowntime", item_list, item_list.Length, idx, False, False))
