@@ -376,9 +376,9 @@ Partial Module Web_UI_Devices
 
             For i = 0 To UBound(NewLinklist)
                 If i = LocationIndex Then
-                    stb.Append("<OPTION SELECTED value=""" & NewLinklist(i).Value & """>" & NewLinklist(i).Name & ControlChars.CrLf)
+                    stb.Append("<OPTION SELECTED value=""" & NewLinklist(i).Value & """>" & HttpUtility.HtmlEncode(NewLinklist(i).Name) & ControlChars.CrLf)
                 Else
-                    stb.Append("<OPTION value=""" & NewLinklist(i).Value & """>" & NewLinklist(i).Name & ControlChars.CrLf)
+                    stb.Append("<OPTION value=""" & NewLinklist(i).Value & """>" & HttpUtility.HtmlEncode(NewLinklist(i).Name) & ControlChars.CrLf)
                 End If
             Next
 
@@ -392,9 +392,9 @@ Partial Module Web_UI_Devices
                 stb.Append("<SELECT class=""formdropdown"" name=""guidelinks2"" onChange=""window.location=document.guideform2.guidelinks2.options[document.guideform2.guidelinks2.selectedIndex].value"">" & vbNewLine)
                 For i = 0 To UBound(LinkList2)
                     If i = Location2Index Then
-                        stb.Append("<OPTION SELECTED value=""" & LinkList2(i).Value & """>" & LinkList2(i).Name & ControlChars.CrLf)
+                        stb.Append("<OPTION SELECTED value=""" & LinkList2(i).Value & """>" & HttpUtility.HtmlEncode(LinkList2(i).Name) & ControlChars.CrLf)
                     Else
-                        stb.Append("<OPTION value=""" & LinkList2(i).Value & """>" & LinkList2(i).Name & ControlChars.CrLf)
+                        stb.Append("<OPTION value=""" & LinkList2(i).Value & """>" & HttpUtility.HtmlEncode(LinkList2(i).Name) & ControlChars.CrLf)
                     End If
                 Next
                 stb.Append("</select>" & vbNewLine)
@@ -413,9 +413,9 @@ Partial Module Web_UI_Devices
                 stb.Append("<SELECT class=""formdropdown"" name=""guidelinks2"" onChange=""window.location=document.guideform2.guidelinks2.options[document.guideform2.guidelinks2.selectedIndex].value"">" & vbNewLine)
                 For i = 0 To UBound(LinkList2)
                     If i = Location2Index Then
-                        stb.Append("<OPTION SELECTED value=""" & LinkList2(i).Value & """>" & LinkList2(i).Name & ControlChars.CrLf)
+                        stb.Append("<OPTION SELECTED value=""" & LinkList2(i).Value & """>" & HttpUtility.HtmlEncode(LinkList2(i).Name) & ControlChars.CrLf)
                     Else
-                        stb.Append("<OPTION value=""" & LinkList2(i).Value & """>" & LinkList2(i).Name & ControlChars.CrLf)
+                        stb.Append("<OPTION value=""" & LinkList2(i).Value & """>" & HttpUtility.HtmlEncode(LinkList2(i).Name) & ControlChars.CrLf)
                     End If
                 Next
                 stb.Append("</select>" & vbNewLine)
@@ -428,9 +428,9 @@ Partial Module Web_UI_Devices
             stb.Append("<SELECT class=""formdropdown"" name=""guidelinks"" onChange=""window.location=document.guideform.guidelinks.options[document.guideform.guidelinks.selectedIndex].value"">" & vbNewLine)
             For i = 0 To UBound(NewLinklist)
                 If i = LocationIndex Then
-                    stb.Append("<OPTION SELECTED value=""" & NewLinklist(i).Value & """>" & NewLinklist(i).Name & ControlChars.CrLf)
+                    stb.Append("<OPTION SELECTED value=""" & NewLinklist(i).Value & """>" & HttpUtility.HtmlEncode(NewLinklist(i).Name) & ControlChars.CrLf)
                 Else
-                    stb.Append("<OPTION value=""" & NewLinklist(i).Value & """>" & NewLinklist(i).Name & ControlChars.CrLf)
+                    stb.Append("<OPTION value=""" & NewLinklist(i).Value & """>" & HttpUtility.HtmlEncode(NewLinklist(i).Name) & ControlChars.CrLf)
                 End If
             Next
             stb.Append("</select>" & vbNewLine)
@@ -834,21 +834,21 @@ PostProcessing:
 
             If bLocationFirst Then
                 stb.Append(HTML_StartCell(trclass(toggle), 1, 0, False, 0))
-                stb.Append(dv.location)
+                stb.Append(HttpUtility.HtmlEncode(dv.location))
                 stb.Append("</td>" & vbCrLf)
                 If bUseLocation2 Then
                     stb.Append(HTML_StartCell(trclass(toggle), 1, 0, False, 0))
-                    stb.Append(dv.location2)
+                    stb.Append(HttpUtility.HtmlEncode(dv.location2))
                     stb.Append("</td>" & vbCrLf)
                 End If
             Else
                 If bUseLocation2 Then
                     stb.Append(HTML_StartCell(trclass(toggle), 1, 0, False, 0))
-                    stb.Append(dv.location2)
+                    stb.Append(HttpUtility.HtmlEncode(dv.location2))
                     stb.Append("</td>" & vbCrLf)
                 End If
                 stb.Append(HTML_StartCell(trclass(toggle), 1, 0, False, 0))
-                stb.Append(dv.location)
+                stb.Append(HttpUtility.HtmlEncode(dv.location))
                 stb.Append("</td>" & vbCrLf)
             End If
 
@@ -1089,10 +1089,10 @@ PostProcessing:
         stb.Append("<SELECT class=""formdropdown"" name=""moveloc"">")
         For ZoneCtr = 0 To UBound(LinkList3)
             If LinkList3(ZoneCtr).Name <> "All" Then
-                If ZoneCtr = LocationIndex - 1 Then
-                    stb.Append("<OPTION SELECTED value=""" & LinkList3(ZoneCtr).Name & """>" & LinkList3(ZoneCtr).Name)
+                If ZoneCtr = LocationIndex Then
+                    stb.Append("<OPTION SELECTED value=""" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name) & """>" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name))
                 Else
-                    stb.Append("<OPTION value=""" & LinkList3(ZoneCtr).Name & """>" & LinkList3(ZoneCtr).Name)
+                    stb.Append("<OPTION value=""" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name) & """>" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name))
                 End If
             End If
         Next
@@ -1130,10 +1130,10 @@ PostProcessing:
             stb.Append("<SELECT class=""formdropdown"" name=""moveloc2"">")
             For ZoneCtr = 0 To UBound(LinkList2)
                 If LinkList2(ZoneCtr).Name <> "All" Then
-                    If ZoneCtr = Location2Index - 1 Then
-                        stb.Append("<OPTION SELECTED value=""" & LinkList2(ZoneCtr).Name & """>" & LinkList2(ZoneCtr).Name)
+                    If ZoneCtr = Location2Index Then
+                        stb.Append("<OPTION SELECTED value=""" & HttpUtility.HtmlEncode(LinkList2(ZoneCtr).Name) & """>" & HttpUtility.HtmlEncode(LinkList2(ZoneCtr).Name))
                     Else
-                        stb.Append("<OPTION value=""" & LinkList2(ZoneCtr).Name & """>" & LinkList2(ZoneCtr).Name)
+                        stb.Append("<OPTION value=""" & HttpUtility.HtmlEncode(LinkList2(ZoneCtr).Name) & """>" & HttpUtility.HtmlEncode(LinkList2(ZoneCtr).Name))
                     End If
                 End If
             Next
@@ -1230,10 +1230,10 @@ PostProcessing:
         stb.Append("<SELECT class=""formdropdown"" name=""copyloc"">")
         For ZoneCtr = 0 To UBound(LinkList3)
             If LinkList3(ZoneCtr).Name <> "All" Then
-                If ZoneCtr = LocationIndex - 1 Then
-                    stb.Append("<OPTION SELECTED value=""" & LinkList3(ZoneCtr).Name & """>" & LinkList3(ZoneCtr).Name)
+                If ZoneCtr = LocationIndex Then
+                    stb.Append("<OPTION SELECTED value=""" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name) & """>" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name))
                 Else
-                    stb.Append("<OPTION value=""" & LinkList3(ZoneCtr).Name & """>" & LinkList3(ZoneCtr).Name)
+                    stb.Append("<OPTION value=""" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name) & """>" & HttpUtility.HtmlEncode(LinkList3(ZoneCtr).Name))
                 End If
             End If
         Next
