@@ -156,8 +156,8 @@ Partial Module Web_UI_Devices
             Next i
         End If
         'show status....
-        If dv.values <> "" And (dv.misc And Enums.DeviceMisc.SortByValue) Then
-            ' Runs only when the device has named values and the SortByValue flag is set.
+        If dv.values <> "" And (dv.misc And Enums.DeviceMisc.Status_Only) = 0 Then
+            ' Runs whenever a device that is not status-only has named values.
             Dim s, svalue, hvalue, lvalue As String
             Dim sRangeMult As Boolean = False
 
@@ -259,19 +259,16 @@ Partial Module Web_UI_Devices
         st.Append("	        document.dvopdvref.dvRef.value=strAddValue;" & vbCrLf)
         st.Append("        }" & vbCrLf)
         st.Append("    } else {" & vbCrLf)
-        ' Unchecking removes the first occurrence of the ref together with the comma before it.
+        ' Unchecking removes the first list entry equal to the ref, together with its comma.
         ' For example, removing "12" from "3,12,7" leaves "3,7".
         st.Append("        strRemValue = strItem.value;" & vbCrLf)
         st.Append("        intRemLen = strRemValue.length" & vbCrLf)
         st.Append("        strValue = document.statform.devoplinklist.value;" & vbCrLf)
-        st.Append("        intLoc1 = strValue.indexOf(strRemValue);" & vbCrLf)
-        st.Append("        if (intLoc1 != 0) {" & vbCrLf)
-        st.Append("	        strPart1 = strValue.substring(0,intLoc1-1);" & vbCrLf)
-        st.Append("        } else {" & vbCrLf)
-        st.Append("	        strPart1 = strValue.substring(0,intLoc1);" & vbCrLf)
+        st.Append("        arrList = strValue.split(',');" & vbCrLf)
+        st.Append("        for (intLoc1 = 0; intLoc1 < arrList.length; intLoc1++) {" & vbCrLf)
+        st.Append("	        if (arrList[intLoc1] == strRemValue) { arrList.splice(intLoc1,1); break; }" & vbCrLf)
         st.Append("        }" & vbCrLf)
-        st.Append("        strPart2 = strValue.substring(intLoc1+intRemLen,strValue.length);" & vbCrLf)
-        st.Append("        strNewValue = strPart1 + strPart2;" & vbCrLf)
+        st.Append("        strNewValue = arrList.join(',');" & vbCrLf)
         st.Append("        document.statform.devoplinklist.value = strNewValue" & vbCrLf)
         st.Append("    }" & vbCrLf)
         st.Append("}" & vbCrLf)
