@@ -331,6 +331,10 @@ Partial Module Web_UI_Devices
                     If Mid(expfile, iIndex, 1) = "." Then
                         Exit Do
                     End If
+                    If Mid(expfile, iIndex, 1) = "\" Or Mid(expfile, iIndex, 1) = "/" Then
+                        iIndex = 0
+                        Exit Do
+                    End If
                     iIndex -= 1
                 Loop
                 If iIndex < 2 Then
