@@ -144,6 +144,7 @@ Partial Module Web_UI_Devices
                         Try
                             lDictValues.Add(sKey, forval)
                         Catch ex As Exception
+                            errStr &= " Error saving value " & forval.Value & " - make sure each value is unique and a whole value."
                         End Try
                     End If
                 End If
