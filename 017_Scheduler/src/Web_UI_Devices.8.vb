@@ -231,9 +231,10 @@ Module Web_UI_Devices
             ' if no room2 is selected but it is defined, re-create the array with the additional value
             If sel_loc2 = 0 And Not DIDF.location2 = "" Then
                 ReDim Preserve DevLoc2(max_locs2 + 2)
-                DevLoc2(max_locs2).Name = DIDF.location2
-                DevLoc2(max_locs2).Value = DIDF.location2
-                sel_loc2 = max_locs2
+                DevLoc2(i).Name = DIDF.location2
+                DevLoc2(i).Value = DIDF.location2
+                sel_loc2 = i
+                max_locs2 = i
             End If
         End If
 
