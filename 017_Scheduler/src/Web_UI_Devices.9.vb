@@ -308,10 +308,10 @@ endit:
 
         Next
 
-        ' Both lists hold Count+2 slots: slot 0 is the blank "0" choice and slots 1..Count come
-        ' from the sorted devices. The loop never fills the final slot.
-        ReDim Delete(0 To Devices.Count + 1)
-        ReDim KeepPair(0 To Devices.Count + 1)
+        ' Both lists hold Count+1 slots: slot 0 is the blank "0" choice and slots 1..Count come
+        ' from the sorted devices.
+        ReDim Delete(0 To Devices.Count)
+        ReDim KeepPair(0 To Devices.Count)
 
         Delete(0).Name = ""
         Delete(0).Value = "0"
