@@ -32,7 +32,7 @@ Partial Module Web_UI_Events
 
                                 gSelectedGroupWeb = Name
                                 SaveConfigSetting("AutoHome", "Display", "gSelectedGroupWeb", gSelectedGroupWeb, False)
-                                state.DevBookmark = 0
+                                state.EvBookmark = 0
                         End Select
                     Next
                 Case "bookmark"
@@ -125,7 +125,7 @@ Partial Module Web_UI_Events
                         ev.group = tempstr
                         SaveConfigItem(DBSaveWhat.Events, ev, False, 0)
                         SetConfigChangeEvent(ConfigChangeType.change_event, 0, ev.evref, Delete_Add_Change.Change)
-                        all_completed = True
+                        If Err.Number = 0 Then all_completed = True
                         If (ev.misc2 And 1) + (ev.misc And 8) > 0 Then
                             doit2 = True
                         End If
@@ -178,7 +178,7 @@ Partial Module Web_UI_Events
                                 EV_Request(EventList_Request.Add_Event, NewList)
                                 SaveConfigItem(DBSaveWhat.Events, NewList, False, 0)
                                 SetConfigChangeEvent(ConfigChangeType.change_event, 0, NewList.evref, Delete_Add_Change.Add)
-                                all_completed = True
+                                If Err.Number = 0 Then all_completed = True
                                 If (NewList.misc2 And 1) + (NewList.misc And 8) > 0 Then
                                     doit2 = True
                                 End If
@@ -208,7 +208,7 @@ Partial Module Web_UI_Events
                         If (ev.misc2 And 1) + (ev.misc And 8) > 0 Then doit2 = True
                         SaveConfigItem(DBSaveWhat.DeleteEvent, Nothing, False, evrefno)
                         EV_Request(EventList_Request.Delete_Event_ByRef, evlist(p))
-                        all_completed = True
+                        If Err.Number = 0 Then all_completed = True
                     End If
                 Next
 
@@ -237,7 +237,7 @@ Partial Module Web_UI_Events
                         If (ev.misc2 And 1) + (ev.misc And 8) > 0 Then
                             doit2 = True
                         End If
-                        all_completed = True
+                        If Err.Number = 0 Then all_completed = True
                     End If
                 Next
 
@@ -260,7 +260,7 @@ Partial Module Web_UI_Events
                             ev.misc = ev.misc And &HFFFFFFDF
                             SaveConfigItem(DBSaveWhat.Events, ev, False, 0)
                             SetConfigChangeEvent(ConfigChangeType.change_event, 0, ev.evref, Delete_Add_Change.Change)
-                            all_completed = True
+                            If Err.Number = 0 Then all_completed = True
                             If (ev.misc2 And 1) + (ev.misc And 8) > 0 Then
                                 doit2 = True
                             End If
@@ -290,6 +290,7 @@ Partial Module Web_UI_Events
 
                 exportto = Trim(exportto)
                 If Trim(exportto.ToUpper) = gConfigFilename.ToUpper Then Exit Sub
+                Err.Clear()
                 If My.Computer.FileSystem.FileExists(exportto) And exportover = True Then File.Delete(exportto)
 
                 WriteMon("Multi-Device Export", "Exporting devices to " & exportto, "")
@@ -297,6 +298,10 @@ Partial Module Web_UI_Events
                 If My.Computer.FileSystem.FileExists(exportto) = False Then HSDB_IE.CreateDB(exportto)
 
                 HSDB_IE.SetDB(exportto)
+                If Err.Number <> 0 Then
+                    WriteMon("Multi-Device Export", "Export failed: " & Err.Description, "")
+                    Exit Sub
+                End If
 
                 evlist = Split(Trim(redo_list), ",")
                 Err.Clear()
