@@ -386,6 +386,11 @@ pend:
                         ' reflects only the plugin call.
                         Err.Clear()
                         condition.Save_String = gHSPI.ConditionUIHTMLProc(pluginname, rpair)
+                        If Err.Number <> 0 Then
+                            gConditionAdd = group_num
+                            gConditionAddGroup = dnum
+                            Exit Sub
+                        End If
                     Else
                         condition.plugin = pluginname & Chr(2) & pluginselect & Chr(2) & pluginaction & Chr(2) & pluginsubactiontext
                     End If
