@@ -156,9 +156,10 @@ Partial Module Web_UI_Events
 
         ' ValidateTriggerUI returns an empty string when the trigger is accepted. Any text means
         ' rejected, and the caller keeps the user on this page.
+        Err.Clear()
         tname = gHSPI.ValidateTriggerUI(pname, s)
 
-        If tname <> "" Then
+        If tname <> "" Or Err.Number <> 0 Then
             ' something broke
             HandleTriggerPlugin = False
         Else
@@ -541,7 +542,7 @@ Partial Module Web_UI_Events
                     ' posted back is never accepted as a date.
                     If (EV.ev_date.ToLower.Contains("shorten")) Then
                         r = False
-                    ElseIf (Len(EV.ev_date) > 253) Then
+                    ElseIf (Len(EV.ev_date) > 255) Then
                         r = False
                         EV.ev_date = "Shorten to 255 chars or less: " & EV.ev_date
                     End If
