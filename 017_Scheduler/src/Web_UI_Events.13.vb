@@ -126,14 +126,14 @@ Partial Module Web_UI_Events
         Dim actionset As String
         If actionstr Is Nothing Then Return ""
         If actionstr.Trim = "" And plugin_name Is Nothing Then Return ""
-        If actionstr.Trim = "" And plugin_name.Trim = "" Then Return ""
+        If actionstr.Trim = "" AndAlso plugin_name.Trim = "" Then Return ""
         If InStr(actionstr, Chr(4)) <> 0 Then
             tmp = Split(actionstr, Chr(9))
             tmp2 = Split(tmp(0), Chr(4))
             If tmp2(1) Is Nothing Then tmp2(1) = ""
             Return Chr(4) & tmp2(1).Trim
         Else
-            If plugin_name.Trim <> "" Then
+            If plugin_name IsNot Nothing AndAlso plugin_name.Trim <> "" Then
                 actionset = gHSPI.GetPluginActions(plugin_name)
                 tmp = Split(actionset, Chr(9))
                 If tmp(0) Is Nothing Then tmp(0) = ""
@@ -251,6 +251,7 @@ Partial Module Web_UI_Events
                         End If
                     End If
 
+                    bParmSet = False
                     If slEvents(0).Contains(Chr(4)) Then
                         slEvents(0) = MidString(slEvents(0), 1, Chr(4))
                         bParmSet = True
@@ -287,14 +288,10 @@ Partial Module Web_UI_Events
 
         On Error Resume Next
 
-        If Len(all_plugin_action_control_parameters(3)) > 1 Then
+        If Len(all_plugin_action_control_parameters(3)) > 1 AndAlso InStr(all_plugin_action_control_parameters(3), "\") <> 0 Then
             'First, parse the attributes for the control
-            If InStr(all_plugin_action_control_parameters(3), "\") <> 0 Then
-                ctrlAttributes = Val(Left(all_plugin_action_control_parameters(3), InStr(all_plugin_action_control_parameters(3), "\") - 1))
-                cParams = ParseAttributes(all_plugin_action_control_parameters(3))
-            Else
-                ctrlAttributes = Val(all_plugin_action_control_parameters(3))
-            End If
+            ctrlAttributes = Val(Left(all_plugin_action_control_parameters(3), InStr(all_plugin_action_control_parameters(3), "\") - 1))
+            cParams = ParseAttributes(all_plugin_action_control_parameters(3))
         Else
             ctrlAttributes = Val(all_plugin_action_control_parameters(3))
             cParams.caption = ""
@@ -386,7 +383,7 @@ Partial Module Web_UI_Events
 
             Case 3 'Checkbox
                 If pivalues(pivalues_index) = Nothing Then 'if no values, we're on the first display
-                    If InStr(LCase(all_plugin_action_control_parameters(5)), "on") > 1 Then
+                    If InStr(LCase(all_plugin_action_control_parameters(5)), "on") > 0 Then
                         found = True
                     Else
                         found = False
