@@ -430,7 +430,7 @@ Partial Module Web_UI_Events
                             dropList(0).Name = ""
                             dropList(0).Value = ""
                             enu_event = CType(EV_Request(EventList_Request.Get_Enumerator, 0), clsEventEnumeration)
-                            sel_index = 0
+                            sel_index = 1
                             Dim trigger_type As trigger_type_values = trigger_type_values.TYPE_MANUAL
                             Do While enu_event.Finished = False
 
@@ -516,7 +516,7 @@ Partial Module Web_UI_Events
                             enu_event = CType(EV_Request(EventList_Request.Get_Enumerator, 0), clsEventEnumeration)
 
 
-                            sel_index = 0
+                            sel_index = 1
 
                             Do While enu_event.Finished = False
                                 ev = enu_event.GetNext
@@ -558,7 +558,7 @@ Partial Module Web_UI_Events
                             enu_event = CType(EV_Request(EventList_Request.Get_Enumerator, 0), clsEventEnumeration)
 
 
-                            sel_index = 0
+                            sel_index = 1
 
                             Do While enu_event.Finished = False
                                 ev = enu_event.GetNext
@@ -753,7 +753,7 @@ Partial Module Web_UI_Events
 
                                     If dropList(pos).Name.Trim.ToLower = scriptname.Trim.ToLower Then
                                         sel_index = pos
-                                        pos = UBound(dropList) - 1
+                                        pos = UBound(dropList)
                                         Exit For
                                     End If
                                 Next
@@ -1021,7 +1021,7 @@ Partial Module Web_UI_Events
                                     checked = False
                                 End If
                                 sb.Append(ActionAddCheckbox("Wait for speech to finish:", "audio_wait", checked))
-                                If gPhoneApp.NumLines > 0 Then
+                                If gPhoneApp IsNot Nothing AndAlso gPhoneApp.NumLines > 0 Then
                                     If ev_action.speak_to_phone = True Then
                                         checked = True
                                     Else
@@ -1815,16 +1815,16 @@ Partial Module Web_UI_Events
 
                                             zstr = StripHTML(zstr, False)
 
-                                            int_value = CType(MidString(scripts(m), 2, Chr(2)), Integer)
+                                            sTemp = MidString(scripts(m), 2, Chr(2))
 
                                             If Left(zstr, 1) <> "~" And zstr.Trim.ToLower <> "any value" Then
                                                 dropList(sel_index).Name = zstr
-                                                dropList(sel_index).Value = CStr(int_value)
+                                                dropList(sel_index).Value = sTemp
                                                 precise_match = False
 
-                                                If InStr(CStr(int_value), "...") > 0 Then
-                                                    range_low = CInt(Val(Trim(Left(CStr(int_value), InStr(CStr(int_value), "...") - 1))))
-                                                    range_high = CInt(Val(Trim(Mid(CStr(int_value), InStr(CStr(int_value), "...") + 3))))
+                                                If InStr(sTemp, "...") > 0 Then
+                                                    range_low = CInt(Val(Trim(Left(sTemp, InStr(sTemp, "...") - 1))))
+                                                    range_high = CInt(Val(Trim(Mid(sTemp, InStr(sTemp, "...") + 3))))
                                                     If range_low < range_high Then
                                                         precise_match = True
                                                     Else
@@ -1833,7 +1833,7 @@ Partial Module Web_UI_Events
                                                 End If
 
                                                 If precise_match = False Then
-                                                    If Val(int_value) = ev_action.device_value Then
+                                                    If Val(sTemp) = ev_action.device_value Then
                                                         value_sel = sel_index
                                                     End If
                                                 Else
@@ -2071,6 +2071,7 @@ Partial Module Web_UI_Events
                         script_name = ""
 
                         script_name = Trim(thisEvent.script)
+                        Err.Clear()
                         If script_name <> "" And Not (Left(script_name, 1) = "&") And ((Left(script_name, 1) <> "." And ScriptPathInFolder(script_name)) Or gWebAllowFileAccess) Then
 
                             On Error GoTo nofile
@@ -2109,6 +2110,10 @@ Partial Module Web_UI_Events
                             sb.Append("</form>" & vbCrLf)
                         End If
 nofile:
+                        If Err.Number <> 0 Then
+                            sb.Append("<p>Unable to open script file: " & script_name & " (" & Err.Description & ")</p>" & vbCrLf)
+                            sb.Append("</form>" & vbCrLf)
+                        End If
                     End If
                 End If
             End If
