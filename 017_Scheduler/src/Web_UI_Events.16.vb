@@ -74,6 +74,10 @@ Partial Module Web_UI_Events
                 lnk = Replace(lnk, "&edit=1", "")
             Else
                 EV = gTempEV
+                If EV Is Nothing Then
+                    ModEditEventName = "<html><body><br><i>BravoBex internal error</i><br>Bad Event reference, please refresh event list</body></html>" & vbCrLf
+                    Exit Function
+                End If
             End If
         Else
             ' Events are keyed as "K" plus the number, e.g. "K12".
