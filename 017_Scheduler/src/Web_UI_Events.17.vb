@@ -398,7 +398,7 @@ Partial Module Web_UI_Events
                         For Each ecd As EventConditionClass In condList
                             ' This is the same rule as on the page: a type 9 condition means all
                             ' days (127).
-                            If ecd.cond_type = 9 Then
+                            If ecd IsNot Nothing AndAlso ecd.cond_type = 9 Then
                                 EV.ev_days = 127 'All days when doing conditions
 
                                 Exit For
