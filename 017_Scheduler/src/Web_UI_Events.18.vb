@@ -69,7 +69,7 @@ Partial Module Web_UI_Events
                         ' The flag is cleared on the first pass that sees it, so only one
                         ' condition becomes the edit target. AddGroupNext then replaces the add
                         ' form with that condition's edit form.
-                        If evc.Temp_Flag Then
+                        If evc.Temp_Flag And evc.orindex = grad Then
                             evc.Temp_Flag = False
                             AddGroupNext = True
                             EV_Edit_Current = evc
@@ -158,7 +158,7 @@ Partial Module Web_UI_Events
             For g = 0 To UBound(sAllConditions)
                 parts = Split(sAllConditions(g), vbCr)
                 parts2 = Split(parts(0), vbTab)
-                If parts2(1) <> "" Then
+                If UBound(parts2) >= 1 AndAlso parts2(1) <> "" Then
                     DispCondition = New clsConditionWork
                     DispCondition.PlugName = parts2(0)
                     DispCondition.CondName = parts2(1)
