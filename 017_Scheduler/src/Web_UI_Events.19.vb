@@ -87,15 +87,11 @@ Partial Module Web_UI_Events
                     End If
                     If last_trigger = selected_trigger Then 'process if item is for currently selected trigger
                         'figure out option sets and controls in those option sets, and add more vbTabs
-                        If Len(temps(3)) > 1 Then
-                            If InStr(temps(3), "\") Then
-                                ' The number before the backslash holds the flags. ParseAttributes
-                                ' gets the whole field.
-                                devparm = Val(Left(temps(3), InStr(temps(3), "\") - 1))
-                                parms = ParseAttributes(temps(3))
-                            Else
-                                devparm = Val(temps(3))
-                            End If
+                        If Len(temps(3)) > 1 AndAlso InStr(temps(3), "\") > 0 Then
+                            ' The number before the backslash holds the flags. ParseAttributes
+                            ' gets the whole field.
+                            devparm = Val(Left(temps(3), InStr(temps(3), "\") - 1))
+                            parms = ParseAttributes(temps(3))
                         Else
                             ' Without attributes the display options go back to defaults.
                             devparm = Val(temps(3))
@@ -178,7 +174,7 @@ Partial Module Web_UI_Events
                                 If parms.Visible = True Then
                                     sb.Append(FormCheckBoxEx(temps(4), "param=" & Trim(Str(t - 2)), "1", def_checked, no_new_line, parms.NoNewLine, parms.ExpandColumns))
                                 Else
-                                    sb.Append(AddHidden("param=" & Trim(Str(t - 2)), "1")) 'pass value down we are not to be seen/changed
+                                    sb.Append(AddHidden("param=" & Trim(Str(t - 2)), If(def_checked, "1", "0"))) 'pass value down we are not to be seen/changed
                                 End If
                                 If parms.NoNewLine = True Then
                                     no_new_line = True
