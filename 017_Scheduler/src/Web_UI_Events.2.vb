@@ -180,13 +180,13 @@ Partial Module Web_UI_Events
                 End If
                 If ix > 0 Then ReDim Preserve items(0 To item_count - ix)
                 s.Append(HTML_StartCell(trclass(row), 3, 0, False, 0))
-                ' row is ByRef, so this toggle between 0 and 1 is seen by the end buttons below
-                ' and by the caller.
-                row = row Xor 1
                 s.Append(FormDropDown(work(4), "pi_condition2", items, UBound(items) + 1, 0, False, False))
                 s.Append("</td>")
             End If
             s.Append(TriggerFormCondition_EndButtons(row, False))
+            ' row is ByRef, so this toggle between 0 and 1 for the two-line case is seen by the
+            ' caller.
+            If UBound(item_row) > 0 Then row = row Xor 1
         Catch ex
             WriteMon("Error", "Exception building Plug-In conditions(" & Erl.ToString & "): " & ex.Message, "")
         End Try
