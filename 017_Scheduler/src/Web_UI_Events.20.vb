@@ -200,7 +200,7 @@ Partial Module Web_UI_Events
                 End If
             Next
         Else
-            For counter = 1 To UBound(drop_values)
+            For counter = 0 To UBound(drop_values)
                 If ev.ev_trig_hc = drop_values(counter).Value Then
                     selected_value = counter
                     d_id = ev.ev_trig_hc
