@@ -536,7 +536,7 @@ MSTriggerConditionalLoopEnd:
                     Trigger = Trigger & TriggerWhen
                 Else
                     ' Without a phone interface no conditions or schedule are shown.
-                    Trigger = Trigger & "<tr>" & HTML_StartCell("tablecelltrigger", 1, 0, False, 0) & "(Phone Interface is Disabled)"
+                    Trigger = Trigger & "<tr>" & HTML_StartCell("tablecelltrigger", 1, 0, False, 0) & TriggerLeft & "(Phone Interface is Disabled)"
                     Trigger = Trigger & TriggerRight & "</td></tr>" & vbCrLf
                 End If
 
