@@ -113,6 +113,7 @@ Partial Module Web_UI_Events
       Dim DropArray() As pair
       Dim DropArray2() As pair
       Dim dta, dtb As Date
+      Dim sda, sdb As String
 
       Try
 
@@ -150,8 +151,8 @@ Partial Module Web_UI_Events
                ' Nothing becomes "" so that Date.Parse throws and falls into the reset below.
                If cd.cond_value1 Is Nothing Then cd.cond_value1 = ""
                If cd.cond_value2 Is Nothing Then cd.cond_value2 = ""
-               dta = Date.Parse(cd.cond_value1)
-               dtb = Date.Parse(cd.cond_value2)
+               If cd.cond_value1 <> "" AndAlso Not Date.TryParse(cd.cond_value1, dta) Then sda = cd.cond_value1 Else dta = Date.Parse(cd.cond_value1)
+               If cd.cond_value2 <> "" AndAlso Not Date.TryParse(cd.cond_value2, dtb) Then sdb = cd.cond_value2 Else dtb = Date.Parse(cd.cond_value2)
 
             Catch ex As Exception
                t = CD_DAYS_BETWEEN.WEEKDAYS_BETWEEN
@@ -181,9 +182,9 @@ Partial Module Web_UI_Events
          ' The list values start at 1 but the index is 0-based, so Weekend Days (2) is index 1.
          sb.Append(FormDropDown("", "w_between_cond", DropArray, 2, t - 1, False, False))
          sb.Append(" between (" & CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern & ") ")
-         sb.Append(FormTextBox("", "w_between_dateA", dta.ToShortDateString, 10))
+         sb.Append(FormTextBox("", "w_between_dateA", If(sda, dta.ToShortDateString), 10))
          sb.Append(" and ")
-         sb.Append(FormTextBox("", "w_between_dateB", dtb.ToShortDateString, 10))
+         sb.Append(FormTextBox("", "w_between_dateB", If(sdb, dtb.ToShortDateString), 10))
          sb.Append(" (Starting date is not included.)")
 
          sb.Append("</td>")
