@@ -309,7 +309,7 @@ Partial Module Web_UI_Events
         page_data.Append(" if(o.id==id || o.name==id) return o; if(o.childNodes) c=o.childNodes; if(c)" & vbCrLf)
         page_data.Append(" for(n=0; n<c.length; n++) { el=FP_getObjectByID(id,c[n]); if(el) return el; }" & vbCrLf)
         page_data.Append(" f=o.forms; if(f) for(n=0; n<f.length; n++) { els=f[n].elements;" & vbCrLf)
-        page_data.Append(" for(m=0; m<els.length; m++){ el=FP_getObjectByID(id,els[n]); if(el) return el; } }" & vbCrLf)
+        page_data.Append(" for(m=0; m<els.length; m++){ el=FP_getObjectByID(id,els[m]); if(el) return el; } }" & vbCrLf)
         page_data.Append(" return null;" & vbCrLf)
         page_data.Append("}" & vbCrLf)
         page_data.Append("</script>" & vbCrLf)
