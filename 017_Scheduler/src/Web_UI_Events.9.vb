@@ -114,7 +114,7 @@ Partial Module Web_UI_Events
                                 If Mid(temp_split(j), st_is_event + 9, 2) <> Chr(34) + Chr(34) Then
                                     sStore = Mid(temp_split(j), st_is_event + 9)
                                     'remove the path B.S.
-                                    st_is_event = InStrRev(sStore, "\")
+                                    st_is_event = Math.Max(InStrRev(sStore, "\"), InStrRev(sStore, "/"))
                                     sStore = Mid(sStore, st_is_event + 1)
                                     SaveTextToFile(gExePath & "\wave\" & sStore, state.tPair(i).Value)
                                     a.wave_file = sStore
@@ -353,7 +353,14 @@ Partial Module Web_UI_Events
                                 End If
                             Next
                         Else
-                            ea.actions.Remove(i)
+                            m = 1
+                            For Each newv In ea.actions
+                                If newv Is a Then
+                                    ea.actions.Remove(m)
+                                    Exit For
+                                End If
+                                m = m + 1
+                            Next
                             ea.action_index = 0
                             ' go through the plugin actions and refresh the array
                             For k = 1 To ea.actions.Count
