@@ -325,7 +325,7 @@ Partial Module Web_UI_Events
                 End While
                 ' Slot 0 is reserved for "None" and the sorted devices start at slot 1. Example:
                 ' "Fan 3" and "Lamp 5" land in slots 1 and 2.
-                ReDim myRedPair(devPairs.Count + 1)
+                ReDim myRedPair(devPairs.Count)
 
                 ' copy sorted list to name/value pairs
                 For k = 0 To devPairs.Count - 1
