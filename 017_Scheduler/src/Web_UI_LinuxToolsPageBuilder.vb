@@ -34,7 +34,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
         If parts("id") = "toolslogin" Then
             Dim pwd As String = parts("toolspassword")
             Dim cmd As New LinuxCommand
-            Dim ret As Integer = cmd.Execute("./check_passwd", QuoteArgument(toolsuser) & " " & QuoteArgument(toolspassword), True)
+            Dim ret As Integer = cmd.Execute("./check_passwd", QuoteArgument(toolsuser) & " " & QuoteArgument(pwd), True)
             If ret = 0 Then 'Good to go
                 last_authorized = Now
                 pageCommands.Add("newpage", "LinuxTools?show_tools=yes")
@@ -127,7 +127,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
             If last_authorized.AddMinutes(10) > Now Then
                 Dim cmd2 As String = ""
                 cmd2 = parts("commandtext")
-                cmd2 = "'" & cmd2 & "'"
+                cmd2 = QuoteArgument(cmd2)
                 Dim cmd As New LinuxCommand
                 Dim ret As Integer = cmd.Execute("./run_command.sh", cmd2, True)
                 divToUpdate.Add("output", cmd.StandardOutput)
