@@ -37,17 +37,26 @@ Partial Module Web_UI_Phone
 
         If Not System.IO.File.Exists(gPhoneApp.gMessagesPath & outstr) Then outstr = Replace(outstr.ToLower, ".wav", ".mp3")
         If Not IsInMessagesFolder(gPhoneApp.gMessagesPath & outstr) Then Return ""
+        Err.Clear()
         fnum = FreeFile()
         FileOpen(fnum, gPhoneApp.gMessagesPath & outstr, OpenMode.Binary, OpenAccess.Read, OpenShare.Default, -1)
         flen = LOF(fnum)
         wavstring = Space(flen)
         FileGet(fnum, wavstring, -1, False)
         FileClose(fnum)
+        If Err.Number Then
+            WriteMon("ERROR", "Could not read message file " & outstr & ": " & Err.Description, "", 0, "", 0, True)
+            Return ""
+        End If
 
         Response.Append("HTTP/1.0 200 OK" & vbCrLf)
         Response.Append("Server: HomeSeer" & vbCrLf)
         Response.Append("Expires: Tue, 7 Sep 1993 16:18:35 GMT" & vbCrLf)
-        Response.Append("Content-Type: audio/x-wav" & vbCrLf)
+        If outstr.ToLower.EndsWith(".mp3") Then
+            Response.Append("Content-Type: audio/mp3" & vbCrLf)
+        Else
+            Response.Append("Content-Type: audio/x-wav" & vbCrLf)
+        End If
         Response.Append("Accept-Ranges: bytes" & vbCrLf)
         Response.Append("Content-Length: " & flen.ToString & vbCrLf & vbCrLf)
         Response.Append(wavstring)
@@ -123,8 +132,8 @@ Partial Module Web_UI_Phone
 BADFILE:
             Try
                 Response.Append("HTTP/1.0 404 OK" & vbCrLf)
-                Response.Append("Server: HomeSeer" & vbCrLf)
-                Response.Append("<HTML><h2>Bad Request: " & fname & "</h2></HTML>" & vbCrLf)
+                Response.Append("Server: HomeSeer" & vbCrLf & vbCrLf)
+                Response.Append("<HTML><h2>Bad Request: " & HttpUtility.HtmlEncode(fname) & "</h2></HTML>" & vbCrLf)
                 Response.Append(TextFileToString(sOEM & "tail.htm", False, Err_Number, False))
                 gWebServer.tcp_start_send(state, Response.ToString, True)
 
