@@ -288,6 +288,7 @@ Partial Module Web_UI_Phone
                         End If
                         fs.Append("Last Called: ")
                         fs.Append(FormatLastCalled(pb.LastCalled))
+                        fs.Append("<br/>")
                         If (pb.email_address <> "" Or pb.email_address_2 <> "" Or pb.email_address_3 <> "") Then
                             fs.Append("EMail: ")
                             If pb.email_address <> "" Then
@@ -361,6 +362,8 @@ Partial Module Web_UI_Phone
                             If pb.business_postal_code <> "" And (pb.business_city <> "" Or pb.business_state_province <> "") Then fs.Append(" ")
                             If pb.business_postal_code <> "" Then
                                 fs.Append(WebUtility.HtmlEncode(pb.business_postal_code))
+                                fs.Append("<br/>")
+                            ElseIf pb.business_city <> "" Or pb.business_state_province <> "" Then
                                 fs.Append("<br/>")
                             End If
                             If pb.business_country <> "" Then
