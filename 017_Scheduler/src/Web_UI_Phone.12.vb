@@ -83,9 +83,9 @@ Partial Module Web_UI_Phone
                         ' This holds the field number used as the option value, not a running
                         ' count.
                         intSortCount = SF.FieldNumber         'Fields should be stored starting with 1 like (sort1, sort2, etc)
-                        ' SortColumn must hold a number, because CShort throws on any other string
-                        ' and the rest of the page output is then skipped by the Catch.
-                        If CShort(SortColumn) = intSortCount Then     'currently selected column should appear first (as default)
+                        ' Val reads a blank or non-numeric SortColumn as 0, the number of the first
+                        ' field, instead of throwing.
+                        If Val(SortColumn) = intSortCount Then     'currently selected column should appear first (as default)
                             fs.Append("selected ")
                         End If
                         fs.Append("value=""" & intSortCount.ToString & """>")
@@ -154,7 +154,7 @@ Partial Module Web_UI_Phone
                     If intMarked = 1 Then
                         fs.Append("<option ")
                         intSortCount = SF.FieldNumber                 'Fields should be stored starting with 1 like (sort1, sort2, etc)
-                        If CShort(SortColumn) = intSortCount Then     'currently selected column should appear first (as default)
+                        If Val(SortColumn) = intSortCount Then     'currently selected column should appear first (as default)
                             fs.Append("selected ")
                         End If
                         fs.Append("value=""" & intSortCount.ToString & """>")
