@@ -67,7 +67,7 @@ Partial Module Web_UI_Phone
             ' must be followed immediately by its hidden detail row.
             fs.Append("<script language=""JavaScript"">" & _
                 "function togglemessage(source) { " & _
-                "target = source.parentElement.nextSibling.style; " & _
+                "target = source.parentElement.nextElementSibling.style; " & _
                 "if (target.display == 'none') " & _
                 "{ " & _
                 "target.display = ''; " & _
