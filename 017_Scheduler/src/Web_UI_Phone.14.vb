@@ -146,6 +146,17 @@ Partial Module Web_UI_Phone
                             Case "cid_group_category"
                                 strSearchValue = objPhoneBook.cid_group_category
                         End Select
+                        ' Guests search the same placeholder text the page shows them in these fields.
+                        If gCurrentUserObj.username = "guest" Then
+                            Select Case SF.FieldName.ToLower
+                                Case "home_phone"
+                                    strSearchValue = "Phone numbers hidden"
+                                Case "email_address"
+                                    strSearchValue = "E-mail address hidden"
+                                Case "business_phone", "business_phone_2", "cell_phone", "cell_phone_2", "home_phone_2", "email_address_2", "email_address_3", "fax_home", "fax_work"
+                                    strSearchValue = ""
+                            End Select
+                        End If
                         If InStr(UCase(strSearchValue), UCase(strSearchFor)) > 0 Then
                             blnIncludeinList = 1
                             Exit For
