@@ -80,9 +80,9 @@ Partial Module Web_UI_Phone
             If editid < 1 Then
                 WriteMon("Error", "Invalid edit ID passed to EditAddressBook: " & editid.ToString)
             Else
-                ' This lookup is by position, like ADRGet in the loop above. The form body fetches
-                ' the contact again at 106 by its ref.
-                cEdit = gHSP.ADRGet(editid)
+                ' This lookup is by ref, the same one the form body makes again at 106 when it
+                ' fetches the contact.
+                cEdit = gHSP.ADRGetByRef(editid)
             End If
             ' editid is written only in this top block. deleteid and Name are written here and
             ' again in the bottom block of the same form, so a post carries each of them twice.
