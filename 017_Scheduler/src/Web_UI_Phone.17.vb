@@ -40,9 +40,9 @@ Partial Module Web_UI_Phone
             iPtr = Len(arr(0))
             If Len(SearchName) > iPtr Then
                 If bReverse Then
-                    objNewContact.Last = Mid(SearchName, iPtr + 1)
+                    objNewContact.Last = Trim(Mid(SearchName, iPtr + 1))
                 Else
-                    objNewContact.First = Mid(SearchName, iPtr + 1)
+                    objNewContact.First = Trim(Mid(SearchName, iPtr + 1))
                 End If
             End If
         End If
