@@ -30,6 +30,15 @@ Partial Module Web_UI_Phone
             mbox = ghsp.MBGetByName(strVBox)
             ' we tried to get it by name, which failed. So may have called it by number?
             If mbox Is Nothing Then
+                Dim mb As clsMailbox
+                For Each mb In PhoneApp.MailBoxes
+                    If mb.Number.ToString = strVBox Then
+                        mbox = mb
+                        Exit For
+                    End If
+                Next
+            End If
+            If mbox Is Nothing Then
                 For Each mbox In PhoneApp.MailBoxes
                     If ((mbox.attributes And 8) = 8) Then Exit For
                 Next
@@ -284,7 +293,7 @@ Partial Module Web_UI_Phone
             stb.Append("</form>" & vbCrLf)
 
             stb.Append("<form method=""post"" action=""/hspw")
-            If intHeadStyle = 1 Then stb.Append("&headstyle=1")
+            If intHeadStyle = 1 Then stb.Append("?headstyle=1")
             ' The delete form is separate and asks for browser confirmation before posting.
             stb.Append(""" onsubmit=""return confirm('Click OK to confirm deleting this mailbox.')"">")
             stb.Append("<td>")
@@ -470,6 +479,7 @@ Partial Module Web_UI_Phone
                 s.Add(vbCrLf)
             End If
         Next
+        If j > 0 Then s.Add("</tr>" & vbCrLf)
         s.Add("</table>")
         s.Add(vbCrLf)
 
