@@ -228,7 +228,8 @@ Partial Module Web_UI_Phone
         If counter > 0 Then
             For Each mFile In mbox.messages
                 If Not mFile.HasBeenRead Then
-                    tempstring = Format(Skipper, "yyyyMMddHHmmssff")
+                    Skipper = mFile.mdate
+                    tempstring = Format(Skipper, "yyyyMMddHHmmssff") & mFile.FileName
                     MSort.Add(tempstring, mFile)
                 End If
             Next
