@@ -357,6 +357,7 @@ Partial Module Web_UI_Phone
                     msg = "Edit Entry"
                     SaveSettingWithFile("Settings", strUserName & "lastpage", "phonebook", PluginINI)
                 Case "editphonebook"
+                    PhoneBookId = CInt(Val(k))
                     If PhoneBookId > 0 Then
                         q = EditAddressBook("edit", PhoneBookId, "", "")
                     Else
