@@ -375,6 +375,8 @@ Partial Module Web_UI_Phone
 						gFirstEmptyMailbox = CBool(state.tPair(intcount).Value.Trim)
 						SaveSettingWithFile("", "HSPhone", "gFirstEmptyMailbox", gFirstEmptyMailbox.ToString, PluginINI) ' For future launches
 					End If
+				Case "misc1"
+					contact1.Misc1 = state.tPair(intcount).Value
 				Case "misc2"
 					contact1.Misc2 = state.tPair(intcount).Value
 				Case "misc3"
