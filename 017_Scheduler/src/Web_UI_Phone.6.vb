@@ -274,7 +274,7 @@ Partial Module Web_UI_Phone
             objStringBuilder.Append(vbCrLf)
 
             objStringBuilder.Append(HTML_StartRow())
-            objStringBuilder.Append("<td class=""tablecell"" colspan=""3"" class=""tableheader"">Last Voice Mail Message</td>")
+            objStringBuilder.Append("<td colspan=""3"" class=""tableheader"">Last Voice Mail Message</td>")
             objStringBuilder.Append("</tr>" & vbCrLf)
             objStringBuilder.Append(vbCrLf)
             ' The voicemail template goes through UrlDecode with UTF-8, while the last-caller
