@@ -275,7 +275,7 @@ Partial Module Web_UI_Phone
         Dim Temp() As String
         Dim TempName() As String
         Dim BookEntry() As String
-        Dim iLocalCallLength As Int16
+        Dim iLocalCallLength As Integer
         Dim objCallLog As clsCallLog
         Dim arrCalls As New MySortedCallLogWDupes
         On Error Resume Next
@@ -328,7 +328,7 @@ Partial Module Web_UI_Phone
             'cant add spaces because it will mess up the file names used by the program to
             'generate the buttons on the page.
             Temp = Split(sCalls, vbCrLf)
-            iLocalCallLength = CShort(UBound(Temp))
+            iLocalCallLength = UBound(Temp)
 
             ' Takes lines from the end of the file first. Each line is split into a date, a kind
             ' ("Caller ID" or "Info") and the call text.
@@ -336,7 +336,7 @@ Partial Module Web_UI_Phone
 
                 If Not (iLocalCallLength < 0) Then
                     sCall = Temp(iLocalCallLength)
-                    iLocalCallLength = CShort(iLocalCallLength - 1)
+                    iLocalCallLength = iLocalCallLength - 1
                     sb = Split(sCall, "~!~")
 
                     If UBound(sb) > 0 Then
@@ -441,10 +441,10 @@ Partial Module Web_UI_Phone
                         ElseIf sb(1) = "Info" Then
                             'Outgoing call...
                             If iOut = 1 Then
-                                ' Only Info lines containing this phrase are outgoing calls. The
+                                ' Only Info lines containing one of these phrases are outgoing calls. The
                                 ' test is case-insensitive, and other Info lines neither add an
                                 ' entry nor use up iMax.
-                                If InStr(LCase(sb(2)), "outgoing call, number:") > 0 Then
+                                If InStr(LCase(sb(2)), "outgoing call, number:") > 0 OrElse (InStr(LCase(sb(2)), "outgoing call:") > 0 AndAlso InStr(sb(2), "(") > 0) Then
                                     'Possible a+ outgoing call...
                                     Dim bIsValidType As Short = 0
 
@@ -505,6 +505,7 @@ Partial Module Web_UI_Phone
                                         ' the prefix are removed.
                                         sTel = Replace(sTel, "Outgoing Call: ", "")
                                         sTel = Replace(sTel, "Outgoing call: ", "")
+                                        sTel = Replace(sTel, "Outgoing call, Number: ", "", 1, -1, CompareMethod.Text)
                                         sTel = Trim(sTel)
                                         objCallLog.CallFrom = sTel
                                         objCallLog.CallFromFull = sTel
