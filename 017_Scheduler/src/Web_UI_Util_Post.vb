@@ -141,21 +141,32 @@ Module Web_UI_Util_Post
         End If
 
         Try
+            ' Records are taken by their index as shown on the form, before any rename re-sorts the list.
+            Dim shown(gReminders.Count - 1) As Global_Vars2.Reminder_People
+            For ID = 0 To gReminders.Count - 1
+                shown(ID) = gReminders.GetByIndex(ID)
+            Next
             For I = 0 To state.lPairs - 1
                 If state.tPair(I).Name.StartsWith("Label_") Then ' change in the label
                     ' "Label_" is 6 characters, so the index starts at 7.
                     ID = Val(Mid(state.tPair(I).Name, 7).Trim)
                     Try
-                        RReminder = gReminders.GetByIndex(ID)
+                        RReminder = shown(ID)
                     Catch ex As Exception
                         RReminder = Nothing
                     End Try
                     If Not RReminder Is Nothing Then
-                        RReminder.Label = CleanText(state.tPair(I).Value.Trim)
+                        Dim newLabel As String = CleanText(state.tPair(I).Value.Trim)
+                        Dim pos As Integer = gReminders.IndexOfValue(RReminder)
+                        Dim other As Integer = gReminders.IndexOfKey(newLabel.Trim.ToLower)
+                        If other >= 0 And other <> pos Then
+                            Return "The name or label " & newLabel & " is already in use.  Please try again."
+                        End If
+                        RReminder.Label = newLabel
                         Try
                             ' The list key comes from the label, so a renamed record is removed
                             ' and re-added under its new key.
-                            gReminders.RemoveAt(ID)
+                            gReminders.RemoveAt(pos)
                             gReminders.Add(RReminder.Label.Trim.ToLower, RReminder)
                         Catch ex As Exception
                         End Try
@@ -165,7 +176,7 @@ Module Web_UI_Util_Post
                     ' "Type_", "Dest_" and "Line_" are 5 characters, so the index starts at 6.
                     ID = Val(Mid(state.tPair(I).Name, 6).Trim)
                     Try
-                        RReminder = gReminders.GetByIndex(ID)
+                        RReminder = shown(ID)
                     Catch ex As Exception
                         RReminder = Nothing
                     End Try
@@ -176,7 +187,7 @@ Module Web_UI_Util_Post
                 If state.tPair(I).Name.StartsWith("Dest_") Then ' change dest
                     ID = Val(Mid(state.tPair(I).Name, 6).Trim)
                     Try
-                        RReminder = gReminders.GetByIndex(ID)
+                        RReminder = shown(ID)
                     Catch ex As Exception
                         RReminder = Nothing
                     End Try
@@ -187,7 +198,7 @@ Module Web_UI_Util_Post
                 If state.tPair(I).Name.StartsWith("Line_") Then ' change phone line
                     ID = Val(Mid(state.tPair(I).Name, 6).Trim)
                     Try
-                        RReminder = gReminders.GetByIndex(ID)
+                        RReminder = shown(ID)
                     Catch ex As Exception
                         RReminder = Nothing
                     End Try
