@@ -147,7 +147,13 @@ Public Class DataPacket
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return MyBase.GetHashCode()
+        ' Built from the filled bytes only, matching the equality test.
+        Dim h As Long = idx
+        Dim i As Integer
+        For i = 0 To idx - 1
+            h = ((h * 31) + buffer(i)) And &H7FFFFFFFL
+        Next
+        Return CInt(h)
     End Function
 End Class
 
