@@ -180,7 +180,6 @@ Namespace ZWSecurity
             queue_Timer.Interval = (2 * 1000)
             queue_Timer.Enabled = True
             queue_Timer.Start()
-            queue_Timer.Enabled = False
 
         End Sub
 #End Region
@@ -708,6 +707,7 @@ Namespace ZWSecurity
                                                 Else
                                                     ' Sequence = 0, Logic = 0, Set = 1 for sequence in decryptdata(0)
                                                     Global_Utils.fDEBUG_ZW("Received sequenced frame, out of sequence. Current is: " & securitySequence & "Frame claims: " & CType(decryptData(0) And &HF, Byte).ToString)
+                                                    Exit Sub
 
                                                 End If
 
@@ -1131,6 +1131,9 @@ Namespace ZWSecurity
                 Global_Utils.fDEBUG_ZW("ZW_SendDataSecure: NONCE REQUESTED AND RECEIVED - SENDING ENCRYPTED PAYLOAD to Node " & nodeId.ToString)
                 rv = Global_Vars.gZwave.SendRawBytesLocal_ZW(nodeId, frame2)
                 Global_Utils.WriteZWSecureLog("ZW_SendDataSecure: Result=" & rv.ToString & " for sending " & DisplayAsBytes(frame2))
+                If data.Length >= 21 AndAlso rv <> Communication.TXStatus.CompleteFail Then
+                    rv = ZW_SendDataSecure(nodeId, header, CType(header.Length, Byte), requestNonce, 0, True, ZWInterface)
+                End If
                 Return rv
 
             Catch ex As Exception
