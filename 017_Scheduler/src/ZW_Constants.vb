@@ -1122,11 +1122,11 @@ Public Module ZW_Constants
                     Exit Property
                 End If
                 Try
-                    ' A two-byte array is kept as the caller's own array, not a copy. Longer
+                    ' A two-byte array is copied in whole. Longer
                     ' arrays have bytes 2 and 3 copied in, so a three-byte array makes Array.Copy
                     ' throw; the Catch logs it and no field below is touched.
                     If value.Length = 2 Then
-                        _frame2 = value
+                        Array.Copy(value, 0, _frame2, 0, 2)
                     Else
                         'This is likely component of Version 3 frame
                         Array.Copy(value, 2, _frame2, 0, 2)
