@@ -347,6 +347,7 @@ Partial Public Class ZwaveAPI
 
             Dim GetAfter As DateTime
             Dim TimeSpan As TimeSpan
+            RemoveFailedNodeStatus = Enum_RemoveFailedNodeResult.ZW_FAILED_NODE_NOT_REMOVED
             If Not SendToZWInterface(RequestBuf, 4, True, nodeid, True) Then
                 Return Enum_RemoveFailedNodeResult.ZW_FAILED_NODE_NOT_REMOVED
             End If
@@ -360,7 +361,8 @@ Partial Public Class ZwaveAPI
             Loop While TimeSpan.TotalMilliseconds < 6500 And Not Me.ResponseReceived
 
             ' The result is whatever RemoveFailedNodeStatus holds when the wait ends; this method
-            ' never writes it, so after a timeout the caller gets the last stored value.
+            ' clears it before sending, so after a timeout with no reply the caller gets
+            ' ZW_FAILED_NODE_NOT_REMOVED.
             Return RemoveFailedNodeStatus
         Catch ex As Exception
             Return Enum_RemoveFailedNodeResult.ZW_FAILED_NODE_NOT_REMOVED
