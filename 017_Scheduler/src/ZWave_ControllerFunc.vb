@@ -1095,7 +1095,7 @@ Module ZWave_ControllerFunc
                                 End If
 
                                 num_events += 1
-                                If num_events > 32 Then
+                                If num_events >= 32 Then
                                     Exit Sub
                                 End If
 
@@ -1724,7 +1724,7 @@ Module ZWave_ControllerFunc
                 End If
 
                 num_devices += 1
-                If num_devices > 231 Then
+                If num_devices >= 231 Then
                     Exit For
                 End If
             Next
@@ -2262,9 +2262,10 @@ Module ZWave_ControllerFunc
         If Cooper_Send_Ack_Queue Is Nothing Then Cooper_Send_Ack_Queue = New Queue
         If Cooper_Send_Ack_MRE Is Nothing Then Cooper_Send_Ack_MRE = New Threading.ManualResetEvent(False)
 
-        If Cooper_Send_Ack_Queue IsNot Nothing Then Cooper_Send_Ack_Queue.Clear()
-
-        Cooper_Send_Ack_Queue.Enqueue(CByte(2))
+        SyncLock Cooper_Send_Ack_Queue
+            Cooper_Send_Ack_Queue.Clear()
+            Cooper_Send_Ack_Queue.Enqueue(CByte(2))
+        End SyncLock
         Cooper_Send_Ack_MRE.Set()
 
         Dim ThreadCreate As Boolean = False
@@ -2305,15 +2306,23 @@ Module ZWave_ControllerFunc
     ''' </summary>
     Private Sub Cooper_Remote_Send_Ack_Proc()
         Dim qval As Byte
+        Dim HaveItem As Boolean
         Dim mt As Threading.ThreadAbortException
         Try
             Do
-                If Cooper_Send_Ack_Queue.Count > 0 Then
-                    qval = CByte(Cooper_Send_Ack_Queue.Dequeue)
-                    Call Cooper_Remote_Send_Ack()
-                End If
-                If Cooper_Send_Ack_Queue.Count = 0 Then
-                    Cooper_Send_Ack_MRE.Reset()
+                HaveItem = False
+                SyncLock Cooper_Send_Ack_Queue
+                    If Cooper_Send_Ack_Queue.Count > 0 Then
+                        qval = CByte(Cooper_Send_Ack_Queue.Dequeue)
+                        HaveItem = True
+                    End If
+                End SyncLock
+                If HaveItem Then Call Cooper_Remote_Send_Ack()
+                Cooper_Send_Ack_MRE.Reset()
+                SyncLock Cooper_Send_Ack_Queue
+                    HaveItem = (Cooper_Send_Ack_Queue.Count = 0)
+                End SyncLock
+                If HaveItem Then
                     Cooper_Send_Ack_MRE.WaitOne()
                 End If
             Loop
