@@ -134,10 +134,6 @@ Partial Module ZWave_Devices
                     If Child.CustomStatus.ItemStatus Is Nothing Then Child.CustomStatus.ItemStatus = New Collection
                 End If
 
-                If Not Standalone Then
-                    Associate_Devices(dv, Child)
-                End If
-
                 If Standalone Then
                     dv.ZWave_CommandClass = ccType
                     If dv.zwave_nodetype = ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_THERMOSTAT Then
@@ -183,6 +179,10 @@ Partial Module ZWave_Devices
                     WriteMon("Error", "Exception creating Sensor Multilevel child device of " & Global_Utils.DeviceName(dv) & ": " & ex.Message, "")
                     Exit Sub
                 End Try
+
+                If Not Standalone Then
+                    Associate_Devices(dv, Child)
+                End If
 
                 Dim Scale As Double
                 Dim SenseType As Integer
@@ -439,10 +439,6 @@ Partial Module ZWave_Devices
                 If Child.CustomStatus.ItemStatus Is Nothing Then Child.CustomStatus.ItemStatus = New Collection
             End If
 
-            ' Linked before any device request is sent, so the child stays associated with the
-            ' parent even if a later read fails and the routine exits early.
-            Associate_Devices(dvParent, Child)
-
             If Not Child Is Nothing Then
                 Child.dev_type_string = "Z-Wave " & clsZwave.Get_Multilevel_Sensor_Type_String(SensorType)
                 Child.ZWave_CommandClass = Zensys.ZWave.CommandClasses.Types.SensorMultilevel
@@ -489,8 +485,13 @@ Partial Module ZWave_Devices
                 Exit Sub
             End If
 
-            ' Keeps only the low four bits of byte 3. For example, &H23 gives scale 3.
-            Dim Scale As Byte = CByte(resp(3) And 15)
+            ' The low four bits of byte 3 are a bitmask of supported scales. The lowest set bit is
+            ' used. For example, &H23 gives scale 0.
+            Dim ScaleMask As Byte = CByte(resp(3) And 15)
+            Dim Scale As Byte = 0
+            For b As Byte = 0 To 3
+                If (ScaleMask And (1 << b)) <> 0 Then Scale = b : Exit For
+            Next
             If Not Child Is Nothing Then Child.ZWave_SensorScale = Scale
 
             Try
@@ -499,6 +500,11 @@ Partial Module ZWave_Devices
                 WriteMon("Error", "Exception creating Sensor Multilevel child device of " & Global_Utils.DeviceName(dvParent) & ": " & ex.Message, "")
                 Exit Sub
             End Try
+
+            ' Linked once both reads have been sent, so an early exit above leaves no link to a
+            ' child that was never added.
+            Associate_Devices(dvParent, Child)
+
             Dim Scale2 As Double = 0
             Dim SenseType As Integer = -1
             Dim Units As String = ""
