@@ -137,7 +137,7 @@ Partial Module ZWave_Devices
                 If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then fDEBUG_ZW("Error, expected command class MULTI_CHANNEL_V2/CAPABILITY_REPORT from node " & dv.zwave_nodeid.ToString & ", but got " & cmd(1).ToString & " instead.")
                 Continue For
             End If
-            If (Not (cmd(2)) And (CType((EP = 127), Integer))) <> 0 Then
+            If (CInt(cmd(2)) And 127) <> CInt(EP) Then
                 If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then fDEBUG_ZW("Error, expected command class MULTI_CHANNEL_V2/CAPABILITY_REPORT number " & EP.ToString & " from node " & dv.zwave_nodeid.ToString & ", but got " & (cmd(2) And 127).ToString & " instead.")
                 Continue For
             End If
@@ -227,6 +227,7 @@ Partial Module ZWave_Devices
                             End If
                         End If
                     Catch ex As Exception
+                        If ReSave AndAlso Not String.IsNullOrEmpty(NamePre2) Then dv.Name = NamePre2 'restore it to what it was
                         WriteMon("Warning", "Exception getting multi-CHANNEL information for " & DeviceName(dv) & ":=" & ex.Message, "")
                     End Try
                 Next
@@ -406,6 +407,7 @@ Partial Module ZWave_Devices
             SetLocationsList()
         Catch ex As Exception
             If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then fDEBUG_ZW("Exception-B in SyncSingleNode: " & ex.Message)
+            gZwave.SyncingNodes = False
             Return False
         End Try
 
