@@ -34,8 +34,8 @@ Partial Module ZWave_Devices
     ''' the settings go on a child device (DV2) associated with dv. When Standalone is True, no
     ''' child is made and the settings go on dv itself. Because dv is ByRef, the ALARM, SENSOR_ALARM
     ''' and SCENE_CONTROLLER_CONF cases can replace it with the node's Z-Wave parent, and the
-    ''' caller's variable then points at that parent. Any exception not caught inside a case ends
-    ''' the routine silently, so the saves at the end and SetLocationsList are then skipped.
+    ''' caller's variable then points at that parent. Any exception not caught inside a case is
+    ''' logged and ends the routine, so the saves at the end and SetLocationsList are then skipped.
     ''' </summary>
     Friend Sub SyncNodes_Step2_ClassSubDevices_UtilChild(ByRef dv As Classes.DeviceClass, ByVal ccType As ccTypes, ByVal NoQueue As Boolean, Optional ByVal Instance As Integer = -1, Optional ByVal Standalone As Boolean = False)
         Dim ret As Byte
@@ -1478,6 +1478,7 @@ Partial Module ZWave_Devices
             SetLocationsList()
 
         Catch ex1 As Exception
+            WriteMon("Error", "Exception creating Z-Wave child device, Type=" & ccType.ToString & ", Inst=" & Instance.ToString & ": " & ex1.Message, "")
         End Try
 
     End Sub
