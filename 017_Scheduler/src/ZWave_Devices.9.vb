@@ -20,7 +20,7 @@ Partial Module ZWave_Devices
     ''' <summary>
     ''' Creates or updates one METER child per supported scale of the node's meter type. Instance
     ''' &gt; 0 selects a multi-instance endpoint; -1 means the root node. Any exception after the
-    ''' type check is swallowed, so callers get no failure signal.
+    ''' type check is logged and not rethrown, so callers get no failure signal.
     ''' </summary>
     Friend Sub SyncNodes_Step2_ClassSubDevices_UtilChild_Meter(ByRef dv As Classes.DeviceClass, ByVal ccType As Zensys.ZWave.CommandClasses.Types, ByVal NoQueue As Boolean, Optional ByVal Instance As Integer = -1, Optional ByVal Standalone As Boolean = False)
         Dim _METSupp As Scheduler.ZW_Constants.ZW_CLASS_METER_SUPPORTED = Nothing
@@ -132,6 +132,7 @@ Partial Module ZWave_Devices
             End Select
 
         Catch ex As Exception
+            Call WriteMon("Error", "Exception creating or rebuilding METER children, Type=" & ccType.ToString & ", Inst=" & Instance.ToString & ": " & ex.Message, "")
         End Try
     End Sub
 
@@ -321,6 +322,7 @@ Partial Module ZWave_Devices
             ' ones.
             Call Global_Utils.SetLocationsList()
         Catch ex As Exception
+            Call WriteMon("Error", "Exception creating or updating METER child of " & Global_Utils.DeviceName(dvParent) & ", SubType=" & MeterScaleType.ToString & ", Inst=" & Instance.ToString & ": " & ex.Message, "")
         End Try
     End Sub
 End Module
