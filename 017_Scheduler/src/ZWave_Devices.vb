@@ -189,6 +189,7 @@ AS2:
             ' after the loop never runs. The sync flags must be reset here.
             gSaveConfigPending = True
             gZwave.SyncingNodes = False
+            gZwave.PollingSuspended = False
             gZwave.SyncNodesStatus = "Aborted"
         Catch ex As Exception
             ' Other exceptions stop the node loop but fall through to the thermostat check and the
@@ -263,9 +264,9 @@ AS2:
                 ' The product code is four bytes: the high and low bytes of zwave_MFG_Prod_Type,
                 ' then those of zwave_MFG_Prod_ID, read as ASCII. A value above 255 in any byte
                 ' overflows CByte and lands in the Catch, which returns Nothing.
-                bytes(0) = CByte(dv.zwave_MFG_Prod_Type / 256)
+                bytes(0) = CByte(dv.zwave_MFG_Prod_Type \ 256)
                 bytes(1) = CByte(dv.zwave_MFG_Prod_Type And &HFF)
-                bytes(2) = CByte(dv.zwave_MFG_Prod_ID / 256)
+                bytes(2) = CByte(dv.zwave_MFG_Prod_ID \ 256)
                 bytes(3) = CByte(dv.zwave_MFG_Prod_ID And &HFF)
 
                 Dim strProduct As String = ""
@@ -390,6 +391,8 @@ AS2:
                     WriteMon("Error", "Exception in SyncNodes(NewDevice) setting DeviceType: " & ex.Message, "")
                     Return False
                 End Try
+            Else
+                Return False
             End If
         Else
             WriteMon("Z-Wave Warning", "The new node (" & NodeNum.ToString & ") is not a listening device, or it is currently not responding.  If this is a listening type device and it is not a generic controller, please make sure it is awake before trying Import/Rescan again.", "")
