@@ -147,7 +147,7 @@ Module ZWave_Utils
 
             If Activate Then
 
-                Global_Utils.fDEBUG_ZW("Activating SAVED scene " & SceneNum.ToString & " on nodes " & Dev_NodesSB & " to Level " & sceneData.Level.ToString & " at Ramp Rate " & Scene.RampRate.ToString)
+                Global_Utils.fDEBUG_ZW("Activating SAVED scene " & SceneNum.ToString & " on nodes " & Dev_NodesSB & " to Level " & If(sceneData Is Nothing, "?", sceneData.Level.ToString) & " at Ramp Rate " & Scene.RampRate.ToString)
                 ' Dev_NodesSB is a comma-separated node list, e.g. "5,9,12".
                 dstat += gZwave.Set_Scene_Activate(Dev_NodesSB, SceneNum, Scene.RampRate, No_Queue)
 
@@ -652,7 +652,7 @@ Manual_Scene:
                         ' replaced here, not added to.
                         If Z_Level_Nodes.Count > 0 Then
                             If Activate Then
-                                Global_Utils.fDEBUG_ZW("Activating CONTROLLER SAVED scene " & SceneNum.ToString & " on nodes " & Z_NodesSB & " to Level " & sceneD.Level.ToString & " at Ramp Rate " & sceneR.RampRate.ToString)
+                                Global_Utils.fDEBUG_ZW("Activating CONTROLLER SAVED scene " & SceneNum.ToString & " on nodes " & Z_NodesSB & " to Level " & If(sceneD Is Nothing, "?", sceneD.Level.ToString) & " at Ramp Rate " & sceneR.RampRate.ToString)
                                 dstat = gZwave.Set_Scene_Activate(Z_NodesSB, SceneNum, sceneR.RampRate, No_Queue)
                                 ExecutedSavedScene = True
                             End If
@@ -1212,7 +1212,10 @@ Manual_Scene:
                         If gZwave.NodeSupportsClass(dvT, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_ACTUATOR_CONF) Then
                             Try
                                 Dim Level As Integer = Val(SceneDevice(1))
-                                Set_ZWave_Scene_to_Device(dvT, SceneID, Duration, Level)
+                                Dim SetResult As String = Set_ZWave_Scene_to_Device(dvT, SceneID, Duration, Level)
+                                If Not String.IsNullOrEmpty(SetResult) AndAlso SetResult.Trim.StartsWith("ERROR") Then
+                                    WriteMon("Warning", "Error manual Z-Wave scene - adding " & DeviceName(dvT) & " to scene for " & DeviceName(dv) & " returned: " & SetResult, "")
+                                End If
                             Catch ex As Exception
                                 WriteMon("Warning", "Error manual Z-Wave scene - adding " & DeviceName(dvT) & " to scene for " & DeviceName(dv) & " caused: " & ex.Message, "")
                             End Try
@@ -1232,6 +1235,7 @@ Manual_Scene:
                 ' handled by the delayed events created when the scene runs.
                 For I = 0 To UBound(SceneDevices)
                     Dim SceneDevice() As String = Split(SceneDevices(I), "-")
+                    If SceneDevice.Length < 3 Then Continue For
                     If SceneDevice(2) = "0" Then
                         Dim dvT As Classes.DeviceClass = Nothing
                         Try
