@@ -519,25 +519,29 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
             Return False
         End If
 
+        ' Set your HomeID
+        Try
+            data(0) = 8
+            ' data(0) always equals the number of bytes handed to SendToZWInterface: 8 here, 10 for
+            ' each node frame.
+            data(1) = 0
+            data(2) = &H84
+            data(3) = CByte(HexToDec(Mid(lines(0), 1, 2)))            ' Set your HomeID byte 1
+            data(4) = CByte(HexToDec(Mid(lines(0), 3, 2)))            ' Set your HomeID byte 2
+            data(5) = CByte(HexToDec(Mid(lines(0), 5, 2)))            ' Set your HomeID byte 3
+            data(6) = CByte(HexToDec(Mid(lines(0), 7, 2)))            ' Set your HomeID byte 4
+            data(7) = CByte(Val(lines(1)))          ' Set your controller nodeID
+        Catch ex As Exception
+            RestoreNodeInfoError = "Error reading controller information from file - the file does not appear to be valid."
+            Return False
+        End Try
+
         ' RESET MAIN CONTROLLER
         EraseController(gFriendlyName)
         ' The controller is already erased here. Any later failure leaves it erased or partly
-        ' restored, including an exception from the Home ID conversions below, which sit outside
-        ' any Try and reach the caller. Before the erase, the file is only checked for at least
-        ' two non-empty lines.
+        ' restored. Before the erase, the file is only checked for at least two non-empty lines
+        ' and a Home ID and controller node ID that convert.
         wait(10)
-
-        ' Set your HomeID
-        data(0) = 8
-        ' data(0) always equals the number of bytes handed to SendToZWInterface: 8 here, 10 for
-        ' each node frame.
-        data(1) = 0
-        data(2) = &H84
-        data(3) = CByte(HexToDec(Mid(lines(0), 1, 2)))            ' Set your HomeID byte 1
-        data(4) = CByte(HexToDec(Mid(lines(0), 3, 2)))            ' Set your HomeID byte 2
-        data(5) = CByte(HexToDec(Mid(lines(0), 5, 2)))            ' Set your HomeID byte 3
-        data(6) = CByte(HexToDec(Mid(lines(0), 7, 2)))            ' Set your HomeID byte 4
-        data(7) = CByte(Val(lines(1)))          ' Set your controller nodeID
 
         If Not SendToZWInterface(data, 8, False, 0, True) Then
             RestoreNodeInfoError = "Error sending controller information to interface"
