@@ -332,11 +332,8 @@ Partial Public Class ZwaveAPI
         Dim CapClearByte As Byte = (writebuf(4) And &HC7)
         'Set bit 3 (&H8)
         CapClearByte = CapClearByte Or &H8
-        'Write that back to the main array & the writebuf
+        'Write that to the writebuf; the main array is updated once the send succeeds
         writebuf(4) = CapClearByte
-        ' The local record is changed before the send, so it keeps the new value even if the send
-        ' fails.
-        ZWNodes(NodeID).Capability = CapClearByte
 
         writebuf(5) = ZWNodes(NodeID).Security
         writebuf(6) = ZWNodes(NodeID).Reserved
@@ -351,6 +348,7 @@ Partial Public Class ZwaveAPI
             End If
             Return False
         End If
+        ZWNodes(NodeID).Capability = CapClearByte
         Return True
     End Function
     Public Function IsListening(ByVal node_id As Integer) As Boolean
@@ -445,7 +443,7 @@ Partial Public Class ZwaveAPI
                     m_ControllerMode = controller_mode_values.CONTROLLER_PRIMARY
                 End If
 
-                If rbuf.Length > 35 Then
+                If rbuf.Length > 36 Then
                     m_ChipType = rbuf(35)
                     m_ChipVersion = rbuf(36)
                 End If
