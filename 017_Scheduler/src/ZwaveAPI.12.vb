@@ -135,9 +135,13 @@ SendData_Wait_For_Ack:
                 Return ZW_Constants.ZW_TRANSMIT_STATUS.TRANSMIT_COMPLETE_FAIL
             End If
             ' The loop also ends when PortInitStatus stops being "ok", so the method does not spin
-            ' for an ack that can no longer arrive. In that case neither flag is set and execution
-            ' falls through to the code below.
+            ' for an ack that can no longer arrive. In that case neither flag is set and the send
+            ' ends as TRANSMIT_COMPLETE_FAIL.
             If GotAck = False And GotNak = False And PortInitStatus = "ok" Then GoTo SendData_Wait_For_Ack
+            If GotAck = False And GotNak = False Then
+                sendBusy = False
+                Return ZW_Constants.ZW_TRANSMIT_STATUS.TRANSMIT_COMPLETE_FAIL
+            End If
             ' Any ack or NAK clears the flag raised by an earlier timeout.
             NotGettingAcks = False                              ' Turn off flag
 
