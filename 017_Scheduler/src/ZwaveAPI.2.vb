@@ -100,7 +100,7 @@ Partial Public Class ZwaveAPI
                                         ' With Larger_MatchCount set, position 2 of MoreMatch is
                                         ' ignored, so any byte there in the report matches.
                                         If Not (MatchBufCounter = 2 And Larger_MatchCount) Then
-                                            If MatchBufCounter <= RepItem.ReportBuffer.Length - 1 Then
+                                            If MatchBufCounter + 1 <= RepItem.ReportBuffer.Length - 1 Then
                                                 '*** A very specific condition is applied for multi-channel 
                                                 '*** matching of ALL ENDPOINTS.
                                                 If MoreMatch(MatchBufCounter) <> RepItem.ReportBuffer(MatchBufCounter + 1) Then
@@ -151,7 +151,7 @@ Partial Public Class ZwaveAPI
                                     End If
                                     For MatchBufCounter = 0 To MoreMatch.Length - 1
                                         If Not (MatchBufCounter = 2 And Larger_MatchCount) Then
-                                            If MatchBufCounter <= RepItem.ReportBuffer.Length - 1 Then
+                                            If MatchBufCounter + 1 <= RepItem.ReportBuffer.Length - 1 Then
                                                 '*** A very specific condition is applied for multi-channel 
                                                 '*** matching of ALL ENDPOINTS.
                                                 If MoreMatch(MatchBufCounter) <> RepItem.ReportBuffer(MatchBufCounter + 1) Then
@@ -493,8 +493,10 @@ tLoop_future:
                     If Not client Is Nothing Then
                         Try
                             client.Client.Disconnect(False)
-                            client = Nothing
                         Catch ex As Exception
+                        Finally
+                            client.Close()
+                            client = Nothing
                         End Try
                     End If
                     client = New TcpClient(gIPAddress, gEthernetPort)
