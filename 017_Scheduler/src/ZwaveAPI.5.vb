@@ -50,10 +50,10 @@ Partial Public Class ZwaveAPI
             Exit Sub
         End If
 
-        ' The node ID is checked before the Select, so a 129 frame also needs a valid node
-        ' byte at index 4.
+        ' The node ID is checked before the Select only for a 132 frame; a 129 frame may
+        ' carry node ID zero.
         Dim nodeid As Integer = frame(4)
-        If ZW_Constants.InvalidNode(nodeid) Then
+        If frame(3) = 132 AndAlso ZW_Constants.InvalidNode(nodeid) Then
             If (gDebug And 64) = 64 Then fDEBUG_ZW("Z-Wave Process Controller Update called with a bad Node ID:=" & nodeid.ToString)
             Exit Sub
         End If
@@ -62,7 +62,7 @@ Partial Public Class ZwaveAPI
             Case 132
 
                 Try
-                    If (gDebug And 64) = 64 Then fDEBUG_ZW("Processing controller update from interface " & NodeID.ToString & " (" & IIf(String.IsNullOrEmpty(gFriendlyName), "(No Name)", gFriendlyName) & ") for node " & nodeid.ToString & ", CurrentNode=" & CurrentNode.ToString)
+                    If (gDebug And 64) = 64 Then fDEBUG_ZW("Processing controller update from interface " & Me.NodeID.ToString & " (" & IIf(String.IsNullOrEmpty(gFriendlyName), "(No Name)", gFriendlyName) & ") for node " & nodeid.ToString & ", CurrentNode=" & CurrentNode.ToString)
                     Me.ZWNodes(nodeid).BasicType = frame(6)    'Basic Device Class Command Class Type (not to be confused with Command Classes)
                     Me.ZWNodes(nodeid).GenericType = frame(7)  'Generic Device Class Command Class Type
                     Me.ZWNodes(nodeid).SpecificType = frame(8) 'Specific Device Class Command Class Type
@@ -87,14 +87,12 @@ Partial Public Class ZwaveAPI
                             Else
                                 If (gDebug And 64) = 64 Then fDEBUG_ZW("Node " & nodeid.ToString & " supports class: " & CCType.ToString)
                             End If
-                            ' CCDone is set before the add below, so the 0xEF mark itself goes
-                            ' into the controlled list.
+                            ' The 0xEF mark itself sets CCDone and is added to neither list.
                             If CCType = CType(&HEF, Zensys.ZWave.CommandClasses.Types) Then
                                 ' This is the separator between the NIF command classes which I SUPPORT and those which I CONTROL
                                 If (gDebug And 64) = 64 Then fDEBUG_ZW("Node " & nodeid.ToString & " MARK command class encountered - NO MORE COMMAND CLASSES WILL BE LOADED")
                                 CCDone = True
-                            End If
-                            If CCDone = True Then
+                            ElseIf CCDone = True Then
                                 TempControllerList.Add(CCType)
                             Else
                                 TempList.Add(CCType)
