@@ -414,8 +414,8 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                     Dim iNumCmds As Integer = frame(8)
                     ' Each embedded command is copied to index 6 of this 101-byte buffer, so the
                     ' recursive call finds its class at index 6 and its command at index 7, as in
-                    ' a top-level frame. Index 5 is never set and stays zero. The recursive call
-                    ' therefore skips step 1, and embedded commands are never added to ReportQ.
+                    ' a top-level frame. Index 5 is set to each command's length, so the recursive
+                    ' call runs step 1 and adds the embedded command to ReportQ.
                     ' Its databuf is 95 bytes, with zeros after the command.
                     Dim frameSub(0 To 100) As Byte
                     Dim iLoc As Integer = 9
@@ -441,6 +441,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                         ' one.
                         Array.Clear(frameSub, 6, frameSub.Length - 6)
                         Array.Copy(frame, iLoc + 1, frameSub, 6, iCmdLen)
+                        frameSub(5) = CByte(iCmdLen)
                         ' Skip the length byte and the command bytes to reach the next entry.
                         iLoc = iLoc + (iCmdLen + 1)
                         If (gDebug And 64) = 64 Then
