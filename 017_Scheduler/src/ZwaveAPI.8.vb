@@ -82,7 +82,7 @@ Partial Public Class ZwaveAPI
                         CooperReplication_Awake = True
                         CooperReplication_ProtocolVer = CooperReplication_VersionEnum.z_1_1_2_or_Less
 
-                        If privateFrame.Length >= 14 Then
+                        If privateFrame.Length >= 15 Then
 
                             If (gDebug And 64) = 64 Then fDEBUG_ZW("^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^")
                             If (gDebug And 64) = 64 Then fDEBUG_ZW("Received START (Old Protocol) message from Cooper application data.")
@@ -175,7 +175,7 @@ Partial Public Class ZwaveAPI
                             If (gDebug And 64) = 64 Then fDEBUG_ZW("CooperReplication: === ACK === received.")
                             gZwave.zwave1.CooperReplication_Ack_Count = gZwave.zwave1.CooperReplication_Ack_Count + 1
 
-                        ElseIf privateFrame.Length >= 14 Then
+                        ElseIf privateFrame.Length >= 15 Then
 
 
                             If (gDebug And 64) = 64 Then fDEBUG_ZW("^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^^")
@@ -387,11 +387,12 @@ Partial Public Class ZwaveAPI
                         CSceneInfo.Scene_Flags = privateFrame(12)
                         Zero = False
 
-                        ' The name is bytes 13 to 28. Control characters and everything from the
-                        ' first 0 onward become spaces, so Trim below strips the padding.
+                        ' The name is bytes 13 to 28. Control characters, bytes past the frame end
+                        ' and everything from the first 0 onward become spaces, so Trim below
+                        ' strips the padding.
                         For IndexName = 0 To 15
 
-                            If Zero = True Then
+                            If Zero = True OrElse 13 + IndexName >= privateFrame.Length Then
                                 CSceneInfo.Name(IndexName) = &H20
                             ElseIf privateFrame(13 + IndexName) < &H20 Then
                                 If privateFrame(13 + IndexName) = 0 Then
@@ -644,7 +645,7 @@ Partial Public Class ZwaveAPI
 
                         If CooperReplication_ProtocolVer = CooperReplication_VersionEnum.z_1_1_3_or_More Then
 
-                            If privateFrame.Length < 18 Then
+                            If privateFrame.Length < 19 Then
                                 WriteMon("Error", "Cooper THERMOSTAT message was too short: " & privateFrame.Length.ToString & ", " & ApplicationCommandHandler_Cooper_String(privateFrame), "")
                                 Exit Sub
                             End If
@@ -657,15 +658,15 @@ Partial Public Class ZwaveAPI
                             CThermInfo.Flags = privateFrame(12)
 
                             CThermInfo.ThermModeSupport = privateFrame(14)
-                            privateTemp = CByte(privateFrame(13) << 0)
+                            privateTemp = CInt(privateFrame(13)) << 8
                             CThermInfo.ThermModeSupport += privateTemp
 
                             CThermInfo.SetpointModeSupport = privateFrame(16)
-                            privateTemp = CByte(privateFrame(15) << 0)
+                            privateTemp = CInt(privateFrame(15)) << 8
                             CThermInfo.SetpointModeSupport += privateTemp
 
                             CThermInfo.FanModeSupport = privateFrame(18)
-                            privateTemp = CByte(privateFrame(17) << 0)
+                            privateTemp = CInt(privateFrame(17)) << 8
                             CThermInfo.FanModeSupport += privateTemp
 
                             CTherms.Add(CThermInfo)
