@@ -332,7 +332,7 @@ Imports System.Collections
 									End If
 									For iii As Integer = 0 To MoreMatch.Length - 1
 										If iii = 2 And Found1Six = True Then Continue For
-										If iii <= RptData.ReportBuffer.Length - 1 Then
+										If iii + 1 <= RptData.ReportBuffer.Length - 1 Then
 											If MoreMatch(iii) <> RptData.ReportBuffer(iii + 1) Then 'added +1 to skip over the length that is at the start of the received buffer
 												' At the first match position, 6 and 13 count as
 												' equal to each other.
@@ -391,7 +391,7 @@ Imports System.Collections
 									End If
 									For iii As Integer = 0 To MoreMatch.Length - 1
 										If iii = 2 And Found1Six = True Then Continue For
-										If iii <= RptData.ReportBuffer.Length - 1 Then
+										If iii + 1 <= RptData.ReportBuffer.Length - 1 Then
 											If MoreMatch(iii) <> RptData.ReportBuffer(iii + 1) Then 'added +1 to skip over the length that is at the start of the received buffer
 												If iii = 0 And OneOfThem(MoreMatch(iii)) And OneOfThem(RptData.ReportBuffer(iii + 1)) Then Continue For
 												match = False
