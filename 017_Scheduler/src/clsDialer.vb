@@ -18,8 +18,8 @@ Public Class clsDialer
     End Structure
 
     ''' <summary>
-    ''' Keyed by connection name. Dialing a name that is already stored keeps the first record,
-    ''' because the duplicate-key error from Add is swallowed.
+    ''' Keyed by connection name. Dialing a name that is already stored replaces the stored record
+    ''' with the newly dialed connection.
     ''' </summary>
     Dim connections As New Collection()
     Private Enum Flags
@@ -126,6 +126,7 @@ Public Class clsDialer
                 cnrec.cn_name = connection_name
                 cnrec.cn_num = cnnumber
                 Try
+                    If connections.Contains(connection_name) Then connections.Remove(connection_name)
                     connections.Add(cnrec, connection_name)
                 Catch ex As Exception
 
