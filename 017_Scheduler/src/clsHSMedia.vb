@@ -538,7 +538,7 @@ Public Class clsHSMedia
     Public Function Playlist_Add_Matched_Tracks(ByVal Playlist As Playlist_Entry, ByVal MatchInfo As Play_Match_Info) As Boolean Implements IMediaAPI_HS.Playlist_Add_Matched_Tracks
 
         Try
-            DirectCast(MediaPlugins.Item(CInt(Me.CurrentClient.ClientId)), IMediaAPI_3).Playlist_Add_Matched_Tracks(Playlist, MatchInfo)
+            Return DirectCast(MediaPlugins.Item(CInt(Me.CurrentClient.ClientId)), IMediaAPI_3).Playlist_Add_Matched_Tracks(Playlist, MatchInfo)
         Catch ex As Exception
 
         End Try
