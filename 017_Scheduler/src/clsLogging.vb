@@ -22,6 +22,7 @@ Class clsLogging
     End Class
 
     Private CheckLenThread As Threading.Thread
+    Private ReadOnly WorkLock As New Object
     Friend ShuttingDown As Boolean = False
 
     Private row As Integer = 0
@@ -141,7 +142,9 @@ Class clsLogging
             ShuttingDown = True
 
             'flush the buffer by calling checklen
-            CheckLen_Work()
+            SyncLock WorkLock
+                CheckLen_Work()
+            End SyncLock
 
         Catch ex As Exception
 
@@ -331,7 +334,7 @@ Class clsLogging
             colLogAdd.Enqueue(le) 'enqueue already synchronized
             ' Pending entries count toward the cap as soon as they are queued, before they reach
             ' colLog.
-            mvarCurLen += le.LogLength
+            Threading.Interlocked.Add(mvarCurLen, le.LogLength)
 
         Catch ex As Exception
             WriteMon("Error", "Exception adding log entry (" & Erl().ToString & ") : " & ex.Message, "", 0, "HomeSeer", 0, True)
@@ -705,7 +708,7 @@ Class clsLogging
             LDEnd = #12/31/2999# And _
             PriorityLo = -1 And PriorityHi = -1 And _
             StringIsNullOrEmpty(Log_Type) And _
-            LErrorCode < 0 And _
+            StringIsNullOrEmpty(Log_From) And LErrorCode < 0 And _
             StringIsNullOrEmpty(Log_Entry_Text) Then
             bAllFiltersReset = True
         End If
@@ -1044,6 +1047,7 @@ Class clsLogging
         If bStartThread = True Then 'launch the log length checking perhaps?
             CheckLenThread = New Threading.Thread(AddressOf CheckLen_Proc)
             CheckLenThread.Name = "Logging Class CheckLen"
+            CheckLenThread.IsBackground = True
             CheckLenThread.Start()
         End If
     End Sub
@@ -1068,7 +1072,11 @@ Class clsLogging
                     If (colLog IsNot Nothing AndAlso colLog.Count > 4) OrElse colLogAdd.Count > 4 OrElse ShuttingDown = True Then
                         ' While gPauseSystem is set nothing is flushed, and colLogAdd keeps
                         ' growing.
-                        If Not gPauseSystem Then CheckLen_Work()
+                        If Not gPauseSystem Then
+                            SyncLock WorkLock
+                                CheckLen_Work()
+                            End SyncLock
+                        End If
                     End If
 
                 Catch ex As Exception
@@ -1228,7 +1236,7 @@ Class clsLogging
                 End Try
 
                 iLogLen = LE.LogLength
-                mvarCurLen -= iLogLen
+                Threading.Interlocked.Add(mvarCurLen, -iLogLen)
                 ' A negative total means the running sum has drifted. The value 99 forces the full
                 ' recount below.
                 If mvarCurLen < 0 Then
@@ -1257,7 +1265,7 @@ Class clsLogging
                 For x = 0 To arrLE.Length - 1
                     Try
                         LE = CType(arrLE(x), LogEntry)
-                        mvarCurLen += LE.LogLength
+                        Threading.Interlocked.Add(mvarCurLen, LE.LogLength)
                     Catch ex As Exception
                     End Try
                 Next
