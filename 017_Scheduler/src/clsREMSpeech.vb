@@ -163,7 +163,7 @@ Public Class clsREMSpeech
                 'if we dont have any free entries add some  REDIM! 
                 i = UBound(RemoteHostsList)
                 ReDim Preserve RemoteHostsList(i + 1)
-                RemoteHostsList(i) = New RemoteHost
+                RemoteHostsList(i + 1) = New RemoteHost
 
             Loop
 
@@ -304,7 +304,7 @@ Public Class clsREMSpeech
                 'if we dont have any free entries add some  REDIM! 
                 i = UBound(RemoteHostsList)
                 ReDim Preserve RemoteHostsList(i + 1)
-                RemoteHostsList(i) = New RemoteHost
+                RemoteHostsList(i + 1) = New RemoteHost
 
             Loop
 
@@ -767,6 +767,7 @@ Public Class clsREMSpeech
                                 End If
 
                         End Select
+                        Speak = speak_error_values.SPEAK_SPEAK_OK
                     Catch ex As Exception
                         WriteMon("Error", "In REMSpeech Speak: " & ex.Message)
                         If mtype = speak_type_values.SPEAK_TYPE_TTS Then
@@ -778,7 +779,6 @@ Public Class clsREMSpeech
                         End If
                         Speak = speak_error_values.SPEAK_SPEAK_FAILED
                     End Try
-                    Speak = speak_error_values.SPEAK_SPEAK_OK
                 Next
             Next
 
@@ -829,13 +829,15 @@ Public Class clsREMSpeech
                 p = RemoteHostsList(i)
                 If p.valid Then
                     If p.hostname.ToLower = host.ToLower And p.instance.ToLower = instance.ToLower Then
-                        If p.SpeakingCount > 0 Then
-                            ' need to account for the last phrase in the speaking count
-                            Do
-                                SetAudioEvent(False, 0, p.hostname, p.instance)
-                                If p.SpeakingCount > 0 Then p.SpeakingCount -= 1
-                            Loop Until p.SpeakingCount <= 0
-                        End If
+                        SyncLock p.Lock
+                            If p.SpeakingCount > 0 Then
+                                ' need to account for the last phrase in the speaking count
+                                Do
+                                    SetAudioEvent(False, 0, p.hostname, p.instance)
+                                    If p.SpeakingCount > 0 Then p.SpeakingCount -= 1
+                                Loop Until p.SpeakingCount <= 0
+                            End If
+                        End SyncLock
 
                         Exit For
                     End If
@@ -1655,6 +1657,7 @@ Public Class clsREMSpeech
 
                         If cqi.i_rh.client Is Nothing Then
                             RemoveHostByClientID(cqi.i_rh.clientID)
+                            cqi.MREV_CommandCompleted.Set()
 
                         Else
                             Try
@@ -1776,9 +1779,11 @@ Public Class clsREMSpeech
 
         End Try
 
+        If ClientSpeechQ.Count > 0 Then ClientSpeechTimer.Enabled = True
+
     End Sub
 
-    Private ClientSpeechQ As New Queue
+    Private ClientSpeechQ As Queue = Queue.Synchronized(New Queue)
 
 
 
