@@ -126,7 +126,6 @@ Class clsRunScript
                             ' Try to execute a command
                             ovs.ExecuteStatement(Mid(name, 2))
                             _result = ""
-                            _result = ovs.Eval(Mid(name, 2))
                         Catch ex As Exception
                             Try
                                 ' if that failed, see if it was an expression
@@ -143,7 +142,6 @@ Class clsRunScript
                 End Try ' code executption
                 If Not failed Then
                     ovs.Reset()
-                    Exit Try ' skip everything and exit
                 End If
             Else
                 SyncLock gScrActiveLock
@@ -290,7 +288,7 @@ Class clsRunScript
 
                 End If
                 If state IsNot Nothing Then
-                    If resp IsNot Nothing Then
+                    If resp IsNot Nothing AndAlso err_msg <> "" Then
                         resp.send("<p><i><b>Script Error:</b></i><br>" & err_msg & "</p>")
                     End If
                 End If
