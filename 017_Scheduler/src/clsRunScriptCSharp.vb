@@ -11,8 +11,6 @@ Class clsRunScriptCSharp
 
   Public Shared gScriptNetEngines() As ScriptNetItems
   Public Shared gScriptNetEnginesLock As Object = New Object
-  Private Shared ScrActiveLock As New Object
-  Private Shared ScrActive(40) As String
   Public _name As String '.Name
   Public _parm1 As Object = ""
   Public _func As String = ""
@@ -118,6 +116,7 @@ Class clsRunScriptCSharp
       If cached_host Then Exit Sub
       ' A name that is an existing path is used as it stands. Otherwise it is looked up in the
       ' scripts folder under gExePath.
+      ExtractParms()
       If System.IO.File.Exists(FixPath(_name)) Then
         dir = ""
       Else
@@ -125,7 +124,6 @@ Class clsRunScriptCSharp
         dir &= "\scripts\"
       End If
       ' The "(...)" suffix must be stripped before the file path is built.
-      ExtractParms()
       fpath = FixPath(dir & _name)
       fpath = ScriptShapes.ScriptFileOnDisk(fpath)
 
@@ -147,9 +145,10 @@ Class clsRunScriptCSharp
       'we need to seperate the using statements from the rest of the script
       Dim ascr() As String = scr.Split(vbLf)
       For d As Integer = 0 To ascr.Count - 1
-        ' Every line containing "using" in any case, wherever it stands, is moved ahead of the
+        ' Every line that starts with a "using" directive is moved ahead of the
         ' class. The line is blanked rather than removed, so the body keeps its line count.
-        If ascr(d).ToLower.Contains("using") Then
+        Dim usingLine As String = ascr(d).Trim
+        If usingLine.StartsWith("using ", StringComparison.Ordinal) AndAlso Not usingLine.Contains("(") Then
           sb.Append(ascr(d) & vbCrLf)
           ascr(d) = ""
         End If
@@ -259,7 +258,7 @@ Class clsRunScriptCSharp
         End Try
         Dim found_space As Boolean = False
         Dim n As Integer
-        SyncLock ScrActiveLock
+        SyncLock gScrActiveLock
           'Alright, we will now find an open slot in the array
           'and insert our script name in it, to say that our
           'script is running.
@@ -273,13 +272,13 @@ Class clsRunScriptCSharp
             WriteMon("Error", "Too many scripts running, cannot run script: " & _name)
             WriteMon("Warning", "The following scripts are running: ")
             For t1 As Integer = 0 To 40
-              WriteMon("Script", ScrActive(t1))
+              WriteMon("Script", gScrActive(t1))
             Next
             running = False
             ' No slot was taken, so the slot release is skipped.
             GoTo skip_script 'Can't run script. Full array
           End If
-          ScrActive(n) = _name
+          gScrActive(n) = _name
         End SyncLock
         If _script IsNot Nothing Then 'script compiled ok
           ' The single parameter is passed as a one-element object array to Main or to the named
