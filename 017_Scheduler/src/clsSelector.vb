@@ -55,10 +55,9 @@ Imports Scheduler.Classes
             Do
                 Try
                     ' DateAndTime.Timer is seconds since midnight, rounded here to a whole number;
-                    ' e.g. 3600.7 gives 3601. Calls in the same second get the same value, so the
-                    ' loop can end after 50 tries on a key already in use. The SDRemove below then
-                    ' replaces that entry.
-                    VD.DataKey = Convert.ToInt32(DateAndTime.Timer)
+                    ' e.g. 3600.7 gives 3601. Calls in the same second get the same value, so each
+                    ' retry adds the try count to move on to the next key until a free one is found.
+                    VD.DataKey = Convert.ToInt32(DateAndTime.Timer) + Count
                 Catch ex As Exception
 
                 End Try
@@ -66,7 +65,7 @@ Imports Scheduler.Classes
                 If colSelectorData.ContainsKey("K" & VD.DataKey.ToString) = False Then
                     Exit Do
                 End If
-            Loop Until Count >= 50
+            Loop
         End If
 
         Try
@@ -398,7 +397,11 @@ ResetFor:
                     Try
                         Dim SyncObject As Object = UsersD.SyncRoot
                         SyncLock SyncObject
-                            UsersD.Add(User.Trim.ToLower, SelectorCrap)
+                            If UsersD.ContainsKey(User.Trim.ToLower) Then
+                                SelectorCrap = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
+                            Else
+                                UsersD.Add(User.Trim.ToLower, SelectorCrap)
+                            End If
                         End SyncLock
                     Catch ex As Exception
                     End Try
@@ -446,7 +449,11 @@ ResetFor:
                     Try
                         Dim SyncObject As Object = UsersE.SyncRoot
                         SyncLock SyncObject
-                            UsersE.Add(User.Trim.ToLower, SelectorCrap)
+                            If UsersE.ContainsKey(User.Trim.ToLower) Then
+                                SelectorCrap = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
+                            Else
+                                UsersE.Add(User.Trim.ToLower, SelectorCrap)
+                            End If
                         End SyncLock
                     Catch ex As Exception
                     End Try
