@@ -173,7 +173,7 @@ Class clsSpeech
 
     Public Function SetListenMode(ByVal mode As Integer, ByVal host As String) As Integer
 
-        REMSpeech.SetListenMode(mode, host)
+        Return REMSpeech.SetListenMode(mode, host)
 
     End Function
 
@@ -227,10 +227,10 @@ Class clsSpeech
                         WriteMon("TTS", "SpeakToFile Host:Instance is " & hst.hostname & ":" & hst.instance)
                         Try
                             hst.client.SpeakToFile(txt, fname, voice)
+                            hostsaydone.Add(hst.hostname, hst.hostname)
                         Catch ex As Exception
-
+                            WriteMon("Error", "In SpeakToFile (" & hst.hostname & ":" & hst.instance & "): " & ex.Message)
                         End Try
-                        hostsaydone.Add(hst.hostname, hst.hostname)
                     End If
                 End If
 
@@ -258,7 +258,7 @@ Class clsSpeech
     End Sub
 
     Public Function SendMessage(ByVal message As String, ByVal host As String, ByVal showballoon As Boolean) As HomeSeerAPI.speak_error_values
-        Call REMSpeech.Speak(message, False, host, speak_type_values.type_message, showballoon)
+        Return REMSpeech.Speak(message, False, host, speak_type_values.type_message, showballoon)
     End Function
 
     Private Function EditOutgoingText(ByVal CurrentText As String) As String
@@ -288,9 +288,9 @@ Class clsSpeech
             Return CurrentText
         End If
 
-        sPhrase = CurrentText.Split(" "c)
         If Not CurrentText.Contains("I will") Then
-            CurrentText.Replace("I have ", "")
+            CurrentText = CurrentText.Replace("I have ", "")
+            sPhrase = CurrentText.Split(" "c)
             '1st See if first word is a verb.  If so, adjust the verb or the verb tense
             Select Case sPhrase(0).ToLower
                 Case "set", "cet", "shut"
