@@ -152,9 +152,9 @@ Partial Public Class clsVR
             If IsANumber(words(i)) Then
                 If (i + 2 < words.Count) Then
                     ' When the word between the two numbers is "at", the words are not merged, so
-                    ' "five at six" stays two separate numbers. The middle word is not itself
-                    ' tested as a number.
-                    If IsANumber(words(i + 2)) And words(i + 1) <> "at" Then
+                    ' "five at six" stays two separate numbers. The middle word must itself be a
+                    ' number.
+                    If IsANumber(words(i + 2)) And IsANumber(words(i + 1)) And words(i + 1) <> "at" Then
                         words(i) = WordToNumber(words(i)) & ":" & WordToNumber(words(i + 1) & " " & words(i + 2))
                         words(i + 1) = ""
                         words(i + 2) = ""
@@ -226,7 +226,7 @@ Partial Public Class clsVR
                                 cmd = 93001
                             Case "turn", "shut", "lock", "unlock", "open", "close"
                                 cmd = 90000
-                                If newphrase.Contains("for") Then
+                                If words.Contains("for") Then
                                     cmd = 90021
                                 End If
                             Case "set", "cet", "dim", "bright", "brighten", "increase", "decrease", "raise", "lower"
@@ -280,7 +280,7 @@ Partial Public Class clsVR
                                     Case "percent", "degrees"
                                         cmd = 90001
                                     Case Else
-                                        If words.Contains("the status ") Then
+                                        If newphrase.Contains("the status ") Then
                                             cmd = 90061
                                             gSpeech.ResponseObject.StatusOnly = True
                                         Else
