@@ -217,6 +217,7 @@ Partial Public Class clsVR
                             qualified = False
                             sro.ResponseType = eResponseType.MULTIPLE_CANCELLED_DEVICE_NAMES
                         Else
+                            qualified = False
                             sro.ResponseType = eResponseType.CANCELLED_DEVICE_NOT_FOUND
                         End If
                 End Select
@@ -297,7 +298,7 @@ Partial Public Class clsVR
             For Each evc In Events
                 ' Both operands are always evaluated, since And does not short-circuit.
                 If (evc.MiscCheck(evMISC.VOICE_COMMAND) And evc.VoiceCommand <> "") Then
-                    StrVariation = evc.VoiceCommand
+                    StrVariation = evc.VoiceCommand.ToLower
                 Else
                     StrVariation = evc.Name.ToLower
                 End If
@@ -361,7 +362,7 @@ Partial Public Class clsVR
                 If vrd.EventCount = 1 Then 'Prevent multiple trigerring of different Events that has the same phrasing for EventName
                     sro.ResponseType = eResponseType.EVENT_TRIGGER_SUCCESS
                     'Replace each unique event name with the EVREF:XXXX so that semantic processing can begin
-                    parsed_phrase = parsed_phrase.Replace(vrd.Name, "EVREF:" & vrd.Ref.ToString)
+                    parsed_phrase = Regex.Replace(parsed_phrase, Regex.Escape(vrd.Name), "EVREF:" & vrd.Ref.ToString, RegexOptions.IgnoreCase)
                     ' Classified by the first word of parts as passed in, before parts is rebuilt
                     ' below.
                     Select Case parts(0)
