@@ -101,7 +101,7 @@ Partial Public Class clsVR
                                     dvMatch.ComboIndex = k
                                 Else
                                     'same length, pick first match
-                                    If k > dvMatch.ComboIndex Then
+                                    If k < dvMatch.ComboIndex Then
                                         dvMatch.Name = remaining_phrase
                                         dvMatch.Ref = vdnames.ref
                                         dvMatch.DeviceCount = 1
@@ -196,7 +196,7 @@ Partial Public Class clsVR
                             End If
                         Else 'need to check the match in case single word verbs were matched incorrectly
                             If dvMatch.DeviceCount > 1 Then
-                                match_this = Qualify_The_Match(devices, parsed_phrase, dvMatch)
+                                match_this = Qualify_The_Match(devices, low_orig, dvMatch)
                             Else
                                 match_this = True
                             End If
@@ -204,9 +204,9 @@ Partial Public Class clsVR
                         'move on to commands and events
                     Case Else 'no better match available
                         ' The return value is ignored here and DeviceCount decides.
-                        ' Qualify_The_Match reset the count to 0 before counting, so 0 means no
-                        ' location form was found.
-                        Qualify_The_Match(devices, parsed_phrase, dvMatch)
+                        ' Qualify_The_Match keeps the earlier count when no location form is
+                        ' found.
+                        Qualify_The_Match(devices, low_orig, dvMatch)
                         If dvMatch.DeviceCount = 1 Then
                             'want to get the original spelling here
                             match_this = True
@@ -225,7 +225,7 @@ Partial Public Class clsVR
                 match = True
                 ' Replaces every occurrence of the matched text, e.g. "turn on kitchen light" with
                 ' ref 42 becomes "turn on DVREF:42".
-                parsed_phrase = parsed_phrase.Replace(dvMatch.Name, "DVREF:" & dvMatch.Ref.ToString)
+                parsed_phrase = Replace(parsed_phrase, dvMatch.Name, "DVREF:" & dvMatch.Ref.ToString, 1, -1, CompareMethod.Text)
                 ' A form such as "light on in the kitchen" swallows the "on" or "off" in the
                 ' replacement, so it is put back at the end: "turn the DVREF:42 on".
                 If dvMatch.Command <> "" Then
@@ -255,6 +255,8 @@ Partial Public Class clsVR
         ' Only devices whose bare name equals the matched text are tried.
         lDevName = lDevName.Replace(" ", "") 'remove all spaces from name, drop down to substring matching
         ' Reset so the count reflects only devices whose location forms appear in the phrase.
+        ' The earlier count is kept when no longer form is found.
+        Dim prior_count As Integer = MatchedDevice.DeviceCount
         MatchedDevice.DeviceCount = 0
 
         Do
@@ -360,6 +362,7 @@ Partial Public Class clsVR
             j += 1
         Loop Until (Found = True) Or (j > 3)
 
+        If Not Found Then MatchedDevice.DeviceCount = prior_count
         Return Found
 
     End Function
