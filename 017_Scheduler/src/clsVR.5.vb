@@ -127,8 +127,8 @@ Partial Public Class clsVR
                                                             End If
 
                                                             ' The first matching configured trigger wins. Exit
-                                                            ' Function returns before the DupeQueue drain and
-                                                            ' before SetVRState, and leaves mDoIt as it was.
+                                                            ' Function returns before the DupeQueue drain; an
+                                                            ' answered confirmation is cleared and its VR state set first.
                                                             If evTrigger.TriggerTrue(WhenPhrase, Saystring, 0, vData.Host, clsEventTriggerEval_VOICEREC.enumFrom.Microphone, 0) Then
                                                                 'We found an event that is completely configured
                                                                 If Not mDoIt And evTrigger.Misc(evTrigMISC.VOICE_CONFIRM) = True Then
@@ -149,6 +149,12 @@ Partial Public Class clsVR
                                                                     Else
                                                                         gSpeech.speakdev(100, "cancelled", True, vData.Host, True, True)
                                                                     End If
+                                                                End If
+                                                                If mDoIt Then
+                                                                    mDoIt = False
+                                                                    If mIgnoreString = "" Then strResults = "ATTENTION" Else strResults = "COMMAND"
+                                                                    gSpeech.REMSpeech.SetVRState(strResults, vData.Host)
+                                                                    Recognize_Microphone = strResults
                                                                 End If
                                                                 Exit Function
                                                             End If
@@ -307,9 +313,9 @@ Partial Public Class clsVR
                             'events
                             gSpeech.speakdev(100, Replace(gEventVREx, "{event}", mLastEventName), True, vData.Host, True, True)
                             Try
-                                ' .Phrase is mLastVRPhrase, which at this point holds the spoken
-                                ' answer, not the original command.
-                                Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_VOICEREC() With {.TimeVal = Now, .Voice_CMD = mLastCommand, .Host = vData.Host, .Phrase = mLastVRPhrase, .RecID = mLastCommandID, .VRFrom = clsEventTriggerEval_VOICEREC.enumFrom.Microphone}, False)
+                                ' .Phrase is mLastCommand, the stored command, because mLastVRPhrase
+                                ' at this point holds the spoken answer.
+                                Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_VOICEREC() With {.TimeVal = Now, .Voice_CMD = mLastCommand, .Host = vData.Host, .Phrase = mLastCommand, .RecID = mLastCommandID, .VRFrom = clsEventTriggerEval_VOICEREC.enumFrom.Microphone}, False)
                             Catch ex As Exception
 
                             End Try
@@ -537,7 +543,7 @@ Confirm_Command:
                             'events
                             fDEBUG_VR("Recognize_Microphone: Executing: Event")
                             Try
-                                Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_VOICEREC() With {.TimeVal = Now, .Voice_CMD = mLastCommand, .Host = vData.Host, .Phrase = mLastVRPhrase, .RecID = vData.Phrase_ID, .VRFrom = clsEventTriggerEval_VOICEREC.enumFrom.Microphone}, False)
+                                Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_VOICEREC() With {.TimeVal = Now, .Voice_CMD = strParsedPhrase, .Host = vData.Host, .Phrase = mLastVRPhrase, .RecID = vData.Phrase_ID, .VRFrom = clsEventTriggerEval_VOICEREC.enumFrom.Microphone}, False)
                             Catch ex As Exception
 
                             End Try
