@@ -169,7 +169,7 @@ Partial Public Class clsVR
 
                                     'use only the spoken val for the syth rule!
                                     Try
-                                        If locationSLCombo.ContainsKey(RuleLocationVal.Trim.ToLower) = False Then locationSLCombo.Add(RuleLocationVal.Trim.ToLower, RuleLocationVal)
+                                        locationSLCombo.Add(RuleLocationVal.Trim.ToLower, RuleLocationVal)
                                     Catch ex As Exception
                                         'an error usually means there is a dup rule.
                                         bDupRule = True
@@ -349,13 +349,14 @@ Partial Public Class clsVR
 
         If gGotVRDimDevices Then
             ' A dim entry is only added when the same device got an on/off entry, so
-            ' gGotVRDimDevices implies gGotVRDevices. That keeps this reference to DeviceRootName
-            ' pointing at a rule that was written out.
+            ' gGotVRDimDevices implies gGotVRDevices. The dim list rule is written just before
+            ' the rule that refers to DeviceDimRootName.
+            GrammarString.Append(DeviceDimList.ToString)
             GrammarString.Append("<RULE ID=""" & 90001.ToString & """ TOPLEVEL=""ACTIVE"">" & vbCrLf)
             GrammarString.Append("<P>" & vbCrLf)
             taskStr2 = "<OPT>" & VR_Utilities.RuleRef("DimBrightList") & " </OPT> " & vbCrLf
             taskStr2 &= "<OPT>the </OPT> " & vbCrLf
-            taskStr2 &= VR_Utilities.RuleRef(DeviceRootName) & " " & vbCrLf
+            taskStr2 &= VR_Utilities.RuleRef(DeviceDimRootName) & " " & vbCrLf
             taskStr2 &= "<OPT>" & VR_Utilities.RuleRef("ByToList") & " </OPT> " & vbCrLf
             taskStr2 &= "<OPT>" & VR_Utilities.RuleRef("PlusMinusList") & " </OPT> " & vbCrLf
             ' MAX="2" allows the Num190List reference to be spoken up to twice in a row.
@@ -451,7 +452,7 @@ Partial Public Class clsVR
                 ' further down reuse taskStr2 as set here.
                 taskStr2 = VR_Utilities.RuleRef("DimBrightList") & vbCrLf
                 taskStr2 &= "<OPT>the </OPT> " & vbCrLf
-                taskStr2 &= VR_Utilities.RuleRef(DeviceRootName) & " " & vbCrLf
+                taskStr2 &= VR_Utilities.RuleRef(DeviceDimRootName) & " " & vbCrLf
                 taskStr2 &= "<OPT>" & VR_Utilities.RuleRef("ByToList") & " </OPT> " & vbCrLf
                 taskStr2 &= "<OPT>" & VR_Utilities.RuleRef("PlusMinusList") & " </OPT> " & vbCrLf
                 taskStr2 &= "<OPT MAX=""2""> " & VR_Utilities.RuleRef("Num190List") & "</OPT> " & vbCrLf
