@@ -74,8 +74,8 @@ Partial Public Class clsVR
     Public Sub SetLastVR(ByRef raw_phrase As String, ByRef parsed_phrase As String, ByRef id As Integer, ByRef host As String, ByRef instance As String)
         gLegacyVR.gLastVoiceCommand = raw_phrase
         gLegacyVR.gLastVoiceCommandOriginal = raw_phrase
-        gLegacyVR.gLastVoiceCommandHost = host.Trim.ToUpper
-        gLegacyVR.gLastVoiceCommandInstance = instance.Trim.ToUpper
+        gLegacyVR.gLastVoiceCommandHost = If(host Is Nothing, Nothing, host.Trim.ToUpper)
+        gLegacyVR.gLastVoiceCommandInstance = If(instance Is Nothing, Nothing, instance.Trim.ToUpper)
         If gLegacyVR.gLastVoiceCommandInstance Is Nothing Then
             gLegacyVR.gLastVoiceCommandInstance = ""
         End If
