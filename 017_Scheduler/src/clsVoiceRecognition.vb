@@ -536,7 +536,7 @@ Partial Public Class clsVR
         Next
 
         sb.Append("<RULE NAME=""RULEMinute60"">" & vbCrLf)
-        sb.Append("<P><P PROPNAME=""TYPE_STRING"" VALSTR=""MN::00" & i.ToString & """>" & "oh clock</P></P>" & vbCrLf)
+        sb.Append("<P><P PROPNAME=""TYPE_STRING"" VALSTR=""MN::00"">" & "oh clock</P></P>" & vbCrLf)
         sb.Append("</RULE>" & vbCrLf)
 
         sb.Append("<RULE NAME=""MinuteNames"">" & vbCrLf)
