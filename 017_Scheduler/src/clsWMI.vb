@@ -31,7 +31,8 @@ Public Class clsWMI
         Try
             WmiOS = New ManagementObjectSearcher("SELECT * FROM Win32_OperatingSystem")
             Dim objItem As ManagementObject
-            For Each objItem In WmiOS.Get
+            Using searcher As ManagementObjectSearcher = WmiOS, results As ManagementObjectCollection = WmiOS.Get
+            For Each objItem In results
                 m_strOSName = objItem("name").ToString
                 m_strOSVersion = objItem("version").ToString
                 m_strComputerName = objItem("csname").ToString
@@ -40,22 +41,23 @@ Public Class clsWMI
                 m_NumUsers = CType(objItem("NumberOfUsers"), UInt32)
                 '
                 Try
-                    Select Case Convert.ToInt32(objItem("OSProductSuite"))
-                        Case 1
+                    Dim suite As Integer = Convert.ToInt32(objItem("OSProductSuite"))
+                    Select Case True
+                        Case (suite And 1) <> 0
                             m_OSProductSuite = "Small Business"
-                        Case 2
+                        Case (suite And 2) <> 0
                             m_OSProductSuite = "Enterprise"
-                        Case 4
+                        Case (suite And 4) <> 0
                             m_OSProductSuite = "BackOffice"
-                        Case 8
+                        Case (suite And 8) <> 0
                             m_OSProductSuite = "Communication Server"
-                        Case 16
+                        Case (suite And 16) <> 0
                             m_OSProductSuite = "Terminal Server"
-                        Case 32
+                        Case (suite And 32) <> 0
                             m_OSProductSuite = "Small Business (Restricted)"
-                        Case 64
+                        Case (suite And 64) <> 0
                             m_OSProductSuite = "Embedded NT"
-                        Case 128
+                        Case (suite And 128) <> 0
                             m_OSProductSuite = "Data Center"
                     End Select
                 Catch ex As Exception
@@ -78,7 +80,9 @@ Public Class clsWMI
                 m_FreePhysical = CType(objItem("FreePhysicalMemory"), UInt64)
                 m_FreeVirtual = CType(objItem("FreeVirtualMemory"), UInt64)
                 m_TotalVirtual = CType(objItem("TotalVirtualMemorySize"), UInt64)
+                objItem.Dispose()
             Next
+            End Using
         Catch ex As Exception
             WriteMon("Warning", "System information not available (WMI on OperatingSystem), " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
@@ -87,12 +91,15 @@ Public Class clsWMI
         Try
             WmiComputer = New ManagementObjectSearcher("SELECT * FROM Win32_ComputerSystem")
             Dim objItem As ManagementObject
-            For Each objItem In WmiComputer.Get
+            Using searcher As ManagementObjectSearcher = WmiComputer, results As ManagementObjectCollection = WmiComputer.Get
+            For Each objItem In results
                 m_strManufacturer = objItem("manufacturer").ToString
                 m_StrModel = objItem("model").ToString
                 m_strSystemType = objItem("systemtype").ToString
                 m_TotalPhysical = CType(objItem("totalphysicalmemory"), UInt64)
+                objItem.Dispose()
             Next
+            End Using
         Catch ex As Exception
             WriteMon("Warning", "System information not available (WMI on ComputerSystem), " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
@@ -101,7 +108,8 @@ Public Class clsWMI
         Try
             WmiProcessor = New ManagementObjectSearcher("SELECT * FROM Win32_Processor")
             Dim objItem As ManagementObject
-            For Each objItem In WmiProcessor.Get
+            Using searcher As ManagementObjectSearcher = WmiProcessor, results As ManagementObjectCollection = WmiProcessor.Get
+            For Each objItem In results
                 m_Processor = CStr(objItem("Description"))
                 m_ClockSpeed = CType(objItem("CurrentClockSpeed"), UInt32)
                 m_Processor_Type = GetProcTypeString(CType(objItem("Family"), UInt16))
@@ -110,7 +118,9 @@ Public Class clsWMI
                 End If
                 m_LoadPercent = CType(objItem("LoadPercentage"), UInt16)
                 m_Processor_Version = CStr(objItem("Version"))
+                objItem.Dispose()
             Next
+            End Using
         Catch ex As Exception
             WriteMon("Warning", "System information not available (WMI on Processor), " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
@@ -129,11 +139,12 @@ Public Class clsWMI
 
             ocoll = New ManagementObjectSearcher("SELECT * FROM Win32_NetworkAdapterConfiguration WHERE IPEnabled = TRUE")
             If Not ocoll Is Nothing Then
+                Using searcher As ManagementObjectSearcher = ocoll, results As ManagementObjectCollection = ocoll.Get
 
-                For Each objMgmt In ocoll.Get
+                For Each objMgmt In results
                     If Not objMgmt Is Nothing Then
                         Try
-                            newItem = Array.BinarySearch(Of String)(AdapterInfo.MACAddress, objMgmt("MACAddress").ToString)
+                            newItem = Array.IndexOf(Of String)(AdapterInfo.MACAddress, objMgmt("MACAddress").ToString)
                         Catch ex As Exception
                             newItem = 0
                         End Try
@@ -151,6 +162,7 @@ Public Class clsWMI
                         End If
                     End If
                 Next
+                End Using
             End If
             AdapterInfo.Count = item
         Catch ex As Exception
