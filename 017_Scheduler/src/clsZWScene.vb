@@ -110,7 +110,7 @@ Public Class clsZWScene
                     d(I) &= CInt(ZWData.ThermScene.ThermMode).ToString & ":"
                     ' ThermScale is written as its Boolean text and read back with CBool.
                     d(I) &= ZWData.ThermScene.ThermScale.ToString & ":"
-                    d(I) &= ZWData.ThermScene.ThermSetpoint.ToString & ":"
+                    d(I) &= ZWData.ThermScene.ThermSetpoint.ToString(System.Globalization.CultureInfo.InvariantCulture) & ":"
                     d(I) &= ZWData.ThermScene.ZWNodeID.ToString
                 End If
             Next
