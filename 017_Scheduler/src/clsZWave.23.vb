@@ -339,6 +339,7 @@ no_support:
 #End Region
 
 #Region "NONCE"
+    Private Shared ReadOnly SSNR_Lock As New Object
     ''' <summary>
     ''' Returns the 8 nonce bytes from a Security Nonce Report, or Nothing on any failure. The
     ''' frame must start 0x98 0x80 and hold at least 10 bytes. Example: a 10-byte reply gives AR
@@ -379,23 +380,25 @@ no_support:
     ''' caller does not wait for the report to be sent.
     ''' </summary>
     Friend Sub SecuritySendNonceReport(ByVal NodeID As Byte)
-        If SSNR_Queue Is Nothing Then SSNR_Queue = New Queue
-        SSNR_Queue.Enqueue(NodeID)
-        Dim ShouldStart As Boolean = False
-        If SSNR_Thread Is Nothing Then
-            ShouldStart = True
-        Else
-            If SSNR_Thread.IsAlive = False Then ShouldStart = True
-        End If
-        ' The event and the queue are both created before the worker starts, because the
-        ' worker reads SSNR_Queue.Count and waits on SSNR_AutoResetEvent without checking
-        ' either for Nothing.
-        If SSNR_AutoResetEvent Is Nothing Then SSNR_AutoResetEvent = New AutoResetEvent(False)
-        If ShouldStart Then
-            SSNR_Thread = New Thread(AddressOf SecuritySendNonceReport_Proc)
-            SSNR_Thread.Name = "Z-Wave Security Nonce Send Thread"
-            SSNR_Thread.Start()
-        End If
+        SyncLock SSNR_Lock
+            If SSNR_Queue Is Nothing Then SSNR_Queue = New Queue
+            SSNR_Queue.Enqueue(NodeID)
+            Dim ShouldStart As Boolean = False
+            If SSNR_Thread Is Nothing Then
+                ShouldStart = True
+            Else
+                If SSNR_Thread.IsAlive = False Then ShouldStart = True
+            End If
+            ' The event and the queue are both created before the worker starts, because the
+            ' worker reads SSNR_Queue.Count and waits on SSNR_AutoResetEvent without checking
+            ' either for Nothing.
+            If SSNR_AutoResetEvent Is Nothing Then SSNR_AutoResetEvent = New AutoResetEvent(False)
+            If ShouldStart Then
+                SSNR_Thread = New Thread(AddressOf SecuritySendNonceReport_Proc)
+                SSNR_Thread.Name = "Z-Wave Security Nonce Send Thread"
+                SSNR_Thread.Start()
+            End If
+        End SyncLock
         ' An AutoResetEvent stays signalled until one wait consumes it, so a Set issued while
         ' the worker is busy still wakes its next wait. Several Sets before one wait collapse
         ' into a single wake-up, which is why the worker re-checks Count before waiting.
@@ -418,7 +421,9 @@ no_support:
                 If Not SSNR_Queue Is Nothing Then
                     If SSNR_Queue.Count > 0 Then
                         If Not gZwave Is Nothing AndAlso Not gZWSecurity Is Nothing Then
-                            NodeID = SSNR_Queue.Dequeue()
+                            SyncLock SSNR_Lock
+                                NodeID = SSNR_Queue.Dequeue()
+                            End SyncLock
                             Dim NonceOut() As Byte = gZWSecurity.MakeInternalNonce(NodeID)
                             spec_NonceReport = Zensys.ZWave.FrameGenerator.Zw_SecurityNonceReportFrame(NonceOut)
                             ' wait is False, so no reply is expected. The report goes out
