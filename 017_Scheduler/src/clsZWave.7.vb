@@ -166,8 +166,8 @@ Partial Public Class clsZwave
                     For j = 0 To 7
                         If (bteIN(i) And Pow(2, j)) Then
 
-                            ' The IDs are one-based. With a count of 2, byte 4 bit 0 gives ID 9.
-                            bID = ((i - 3) * 8) + j + 1
+                            ' The IDs are zero-based. With a count of 2, byte 4 bit 0 gives ID 8.
+                            bID = ((i - 3) * 8) + j
                             Dim AlarmType As ZW_Constants.ZW_CLASS_ALARM_TYPES = Nothing
                             Try
                                 AlarmType = System.Enum.Parse(GetType(ZW_Constants.ZW_CLASS_ALARM_TYPES), CStr(bID))
