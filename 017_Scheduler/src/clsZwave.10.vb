@@ -314,8 +314,8 @@ Partial Public Class clsZwave
     ''' <summary>
     ''' Reads ZWave_Scene_Manual as "scene:ramp:members", with members separated by commas and each
     ''' member written as "node-level-x-flag". For example, "12:5:4-99-0-1,7-0-0-0" gives Scene ID
-    ''' 12, a ramp of 5 Seconds, node 4 to On Full with " (ns)", and node 7 Off. The empty Catch
-    ''' swallows every exception, so text already appended stays and the rest is dropped.
+    ''' 12, a ramp of 5 Seconds, node 4 to On Full with " (ns)", and node 7 Off. On an exception,
+    ''' text already appended stays, the rest is dropped, and one red error line is appended.
     ''' </summary>
     Friend Sub DisplayManualScene_ForAudit(ByRef dvButton As DeviceClass, ByRef bup As Text.StringBuilder)
 
@@ -422,7 +422,7 @@ Partial Public Class clsZwave
             End If
 
         Catch ex As Exception
-
+            bup.Append(HTML_StartFont("#FF0000") & "Exception working with manual scene data: </font>" & ex.Message & "<br>" & vbCrLf & vbCrLf)
         End Try
 
     End Sub
