@@ -118,8 +118,8 @@ Partial Public Class clsZwave
                 End If
 
                 ' The empty branch means there is no work; control falls to the delay path. The
-                ' indicator queue is not part of this test.
-                If Not PollCommandGenerated And zwCmdQ.Count < 1 And zwWakeUpQ.Count < 1 And zwStatPollQ.Count < 1 And SetLevelQ.Count < 1 Then
+                ' indicator queue is part of this test.
+                If Not PollCommandGenerated And zwCmdQ.Count < 1 And zwWakeUpQ.Count < 1 And zwCooperIndicatorQ.Count < 1 And zwStatPollQ.Count < 1 And SetLevelQ.Count < 1 Then
                 Else
                     ' SWATCH times how long pending work has waited. It keeps running across
                     ' passes spent waiting and is stopped once an item is taken, so the limits
