@@ -123,6 +123,7 @@ Inherits MarshalByRefObject
         Dim Resp() As Byte
         Dim ResFail As Integer
         Dim itm As Integer
+        Dim Multicast As Boolean = False
 
         ' An empty or missing collection reports success (0), not failure.
         If objCol Is Nothing Then Return 0
@@ -173,6 +174,7 @@ Inherits MarshalByRefObject
 
                 If Not UpdateOnError Then
                     If Res Then retstatus = 0 Else retstatus = -1
+                    Multicast = True
                 End If
             Else
                 If (gDebug And debug_flag.zwave_console) Then fDEBUG_ZW("Sending SINGLECAST frame to node " & NodeList)
@@ -185,7 +187,9 @@ Inherits MarshalByRefObject
             Else
                 cnt = 1
             End If
-            If cnt Then
+            If Multicast Then
+                ' Plain nodes were already reached by the multicast frame above.
+            ElseIf cnt Then
                 For i = 0 To NodesSP.Count - 1
 
                     sn = NodesSP(i)
@@ -209,7 +213,9 @@ Inherits MarshalByRefObject
                     Send_To_NodeList_Sub(Node, Frame, ResponseFrame, NoQueue, Res, ResFail, UpdateOnError, sn, HasResponded)
                 Next
             End If
-            If ResFail = 0 Then
+            If Multicast Then
+                ' The multicast status set above stands.
+            ElseIf ResFail = 0 Then
                 retstatus = 0
             Else
                 ' With UpdateOnError, failures count as success unless one of them hit a ScenePair
