@@ -278,6 +278,10 @@ Partial Public Class clsZwave
                                         i = Set_Basic_Real(SWITCHED_ON, alMember_BINARY, No_Queue, True)
                                         rtn = IIf(i = -1, -1, rtn + i)
                                     End If
+                                    If alMember_MULTILEVEL.Count > 0 Then
+                                        i = Set_Basic_Real(brightness, alMember_MULTILEVEL, No_Queue, True)
+                                        rtn = IIf(i = -1, -1, rtn + i)
+                                    End If
                                 End If
                         End Select
                     Case Types.BASIC_WINDOW_COVERING
