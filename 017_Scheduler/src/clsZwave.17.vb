@@ -217,17 +217,19 @@ Partial Public Class clsZwave
                 ' Empty entries, such as from a trailing comma, add no bytes.
                 If key_array(i) <> "" Then
                     Try
-                        ' The array upper bound is msglen, which leaves one extra element. Only
-                        ' the first msglen bytes are sent.
-                        msglen += 2
-                        ReDim Preserve msg(msglen)
                         ' Val returns 0 for text that is not a number, so such an entry sends key
                         ' 0.
                         value = Val(key_array(i))
                         ' Each key is sent as two bytes, high byte first. Key 275 becomes 0x01
                         ' 0x13.
-                        msg(msgidx) = value >> 8 ' High byte
-                        msg(msgidx + 1) = value And &HFF 'Low Byte
+                        Dim hiByte As Byte = value >> 8
+                        Dim loByte As Byte = value And &HFF
+                        ' The array upper bound is msglen, which leaves one extra element. Only
+                        ' the first msglen bytes are sent.
+                        msglen += 2
+                        ReDim Preserve msg(msglen)
+                        msg(msgidx) = hiByte ' High byte
+                        msg(msgidx + 1) = loByte 'Low Byte
                         msgidx += 2
                     Catch ex As Exception
                     End Try
