@@ -109,6 +109,7 @@ Partial Public Class clsZwave
 
                         Level = -2
                         Request_Node_Level_Real = Level
+                        Exit Try
                     Else
                         Select Case NodeLevelType
 
