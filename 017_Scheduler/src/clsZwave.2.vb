@@ -88,6 +88,9 @@ Partial Public Class clsZwave
             ElseIf Not PollThread.IsAlive Then
                 LaunchPollThread = True
             End If
+            If PollThread_AREV Is Nothing Then
+                PollThread_AREV = New AutoResetEvent(False)
+            End If
             If LaunchPollThread Then
                 WriteMon("Z-Wave", "Starting Z-Wave Polling...", "")
                 PollThread = New System.Threading.Thread(AddressOf PollThreadProc)
@@ -95,9 +98,6 @@ Partial Public Class clsZwave
                 PollThread.CurrentCulture = HSCulture
                 PollThread.Start()
                 If ThreadLogging Then AddSystemThread(PollThread)
-            End If
-            If PollThread_AREV Is Nothing Then
-                PollThread_AREV = New AutoResetEvent(False)
             End If
         Catch ex As Exception
             WriteMon("Error", "Starting Z-Wave Polling, exception is: " & ex.Message, "")
@@ -110,6 +110,7 @@ Partial Public Class clsZwave
         Dim Skip As Boolean = False
         Dim LastRunReceive As TimeSpan
         Dim LastRunTrans As TimeSpan
+        Dim LastRunCarry As Double = 0
 
         Dim LastRunTimer As New System.Diagnostics.Stopwatch
         LastRunTimer.Start()
@@ -159,7 +160,9 @@ Partial Public Class clsZwave
             If LastRunTimer.ElapsedMilliseconds < 1000 Then GoTo SkipRun
             LastRunTimer.Stop()
             Dim Ts As TimeSpan = LastRunTimer.Elapsed
-            Dim LastRun As Integer = Ts.Seconds
+            Dim LastRunSecs As Double = Ts.TotalSeconds + LastRunCarry
+            Dim LastRun As Integer = CInt(Math.Floor(LastRunSecs))
+            LastRunCarry = LastRunSecs - LastRun
             ' The timer stays stopped while devices are enumerated and is restarted after, so
             ' enumeration time is not counted towards the next second.
             LastRunTimer.Reset()
@@ -204,8 +207,8 @@ Partial Public Class clsZwave
                         ' it. Example: with Response_Wait 5000, a transmit 3 s ago and no reply
                         ' since is held back.
                         If zwPollQ(dv.zwave_nodeid) = False And (LastRunTrans.TotalSeconds > Response_Wait / 1000 Or LastRunReceive.TotalSeconds < Response_Wait / 1000) Then
-                            ' Ts.Seconds is only the seconds part of the elapsed time, so a pass
-                            ' 1.8 s after the last one subtracts 1 from the countdown.
+                            ' Whole elapsed seconds are subtracted from the countdown, and the
+                            ' leftover fraction is carried into the next pass.
                             dv.zwave_polltimer = dv.zwave_polltimer - LastRun
                             If dv.zwave_polltimer > 0 Then GoTo NODONE
                             ' The node is marked due and the countdown is reloaded from the poll
