@@ -400,7 +400,7 @@ Partial Module Web_UI_Events
                 If cParams.Visible Then
                     st.Append(FormCheckBoxEx(all_plugin_action_control_parameters(4), "param=" & Trim(Str(pivalues_index - 2)), "1", found, bNNLPrev, cParams.NoNewLine, cParams.ExpandColumns))
                 Else
-                    st.Append(AddHidden("param=" & Trim(Str(pivalues_index - 2)), "1"))
+                    st.Append(AddHidden("param=" & Trim(Str(pivalues_index - 2)), If(found, "1", "0")))
                 End If
 
                 If cParams.NoNewLine Then
