@@ -201,4 +201,11 @@ Public Class ZWaveTests
         Assert.Contains(tp.ThermName(n), page)
     End Sub
 
+    <Fact>
+    Public Sub TheAlarmTypesOfASupportedReportAreTheBitsOfItsMask()
+        ' Bit 1 of the first mask byte is type 1 (smoke), bit 0 of the second is type 8.
+        Dim types() As ZW_Constants.ZW_CLASS_ALARM_TYPES = Global_Vars.gZwave.Handle_Alarm_Supported_Report(New Byte() {&H71, &H8, 2, &H2, &H1})
+        Assert.Equal({ZW_Constants.ZW_CLASS_ALARM_TYPES.ALARM_SMOKE_V2, ZW_Constants.ZW_CLASS_ALARM_TYPES.ALARM_POWER_MANAGEMENT_V2}, types)
+    End Sub
+
 End Class
