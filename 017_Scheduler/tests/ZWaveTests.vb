@@ -208,4 +208,23 @@ Public Class ZWaveTests
         Assert.Equal({ZW_Constants.ZW_CLASS_ALARM_TYPES.ALARM_SMOKE_V2, ZW_Constants.ZW_CLASS_ALARM_TYPES.ALARM_POWER_MANAGEMENT_V2}, types)
     End Sub
 
+    <Fact>
+    Public Sub AScenesThermostatSetpointIsKeptUnderACommaDecimalCulture()
+        Dim was As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim d As New clsZWSceneData With {.NodeID = 4, .dvRef = 7}
+            d.ThermScene = New clsZwave.Cooper_Therm_Scene With {.ZWNodeID = 4, .SceneID = 3, .ThermSetpoint = 21.5}
+            Dim sc As New clsZWScene
+            sc.AllSceneData_Set_Array({d})
+            ' As zwscenes.json stores the scene and reads it back.
+            Dim back() As clsZWSceneData = New JsonZWScene(sc).GetScene().AllSceneData_Array
+            Assert.Equal(1, back.Length)
+            Assert.NotNull(back(0).ThermScene)
+            Assert.Equal(21.5, back(0).ThermScene.ThermSetpoint)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+    End Sub
+
 End Class
