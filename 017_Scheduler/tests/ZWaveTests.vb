@@ -227,4 +227,26 @@ Public Class ZWaveTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TheDevicePagesWakeUpIntervalListCoversTheWholeRange()
+        Dim dv As DeviceClass = EngineHarness.AddDevice("Z-Wave wake-up sensor")
+        dv.ZWave_Classes_Set_Array = {Zensys.ZWave.CommandClasses.Types.WakeUp}
+        Try
+            For Each interval As String In {"0", "60"}
+                ' 1 minute to 10 hours, by no step or by minutes: too many to list each one.
+                dv.ZWave_WakeUp_Supported_String = "60,36000,3600," & interval
+                Dim page As Task(Of String) = Task.Run(Function() Web_UI_Devices.ModDevice_Zwave("/zwcf?dvref=" & dv.HSRef.ToString, New StateObject, True))
+                Assert.True(page.Wait(30000), "the page did not finish for the interval step " & interval)
+                Dim sel As String = page.Result.Substring(page.Result.IndexOf("wakeup_interval_V2_1E"))
+                sel = sel.Substring(0, sel.IndexOf("</select>"))
+                Dim last As String = Text.RegularExpressions.Regex.Matches(sel, "value=""(\d+)""").Cast(Of Text.RegularExpressions.Match).Last.Groups(1).Value
+                Assert.True(CInt(last) > 30000, "the list ends at " & last & " s for the interval step " & interval)
+            Next
+        Finally
+            SyncLock Global_Lists.DeviceListSL.SyncRoot
+                Global_Lists.DeviceListSL.Remove("K" & dv.HSRef.ToString)
+            End SyncLock
+        End Try
+    End Sub
+
 End Class
