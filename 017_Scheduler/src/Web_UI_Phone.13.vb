@@ -101,43 +101,43 @@ Partial Module Web_UI_Phone
             ' SortColumn is marked selected, so the dropdown keeps showing the current sort after
             ' a post.
             SF = SSFields("last")
-            If SortColumn = SF.FieldNumber Then
+            If Val(SortColumn) = SF.FieldNumber Then
                 fs.Append("selected ")
             End If
             fs.Append("value=""" & SF.FieldNumber & """>" & SF.FieldLabel & "</option>")
             fs.Append("<option ")
             SF = SSFields("first")
-            If SortColumn = SF.FieldNumber Then
+            If Val(SortColumn) = SF.FieldNumber Then
                 fs.Append("selected ")
             End If
             fs.Append("value=""" & SF.FieldNumber & """>" & SF.FieldLabel & "</option>")
             fs.Append("<option ")
             SF = SSFields("company_name")
-            If SortColumn = SF.FieldNumber Then
+            If Val(SortColumn) = SF.FieldNumber Then
                 fs.Append("selected ")
             End If
             fs.Append("value=""" & SF.FieldNumber & """>" & SF.FieldLabel & "</option>")
             fs.Append("<option ")
             SF = SSFields("home_phone")
-            If SortColumn = SF.FieldNumber Then
+            If Val(SortColumn) = SF.FieldNumber Then
                 fs.Append("selected ")
             End If
             fs.Append("value=""" & SF.FieldNumber & """>" & SF.FieldLabel & "</option>")
             fs.Append("<option ")
             SF = SSFields("business_phone")
-            If SortColumn = SF.FieldNumber Then
+            If Val(SortColumn) = SF.FieldNumber Then
                 fs.Append("selected ")
             End If
             fs.Append("value=""" & SF.FieldNumber & """>" & SF.FieldLabel & "</option>")
             fs.Append("<option ")
             SF = SSFields("cell_phone")
-            If SortColumn = SF.FieldNumber Then
+            If Val(SortColumn) = SF.FieldNumber Then
                 fs.Append("selected ")
             End If
             fs.Append("value=""" & SF.FieldNumber & """>" & SF.FieldLabel & "</option>")
             fs.Append("<option ")
             SF = SSFields("home_city")
-            If SortColumn = SF.FieldNumber Then
+            If Val(SortColumn) = SF.FieldNumber Then
                 fs.Append("selected ")
             End If
             fs.Append("value=""" & SF.FieldNumber & """>" & SF.FieldLabel & "</option>")
