@@ -231,4 +231,24 @@ Public Class PhoneTests
         Assert.True(EngineHarness.WaitFor(Function() F.Line.gLineStatus = hspLine.line_status_values.LINE_IDLE, 5))
     End Sub
 
+    ''' <summary>The phone pages' form data, as the web server reads it from a request.</summary>
+    Private Shared Function Form(ByVal data As String) As StateObject
+        If Global_Vars.gWebServer Is Nothing Then Global_Vars.gWebServer = New Web_Server
+        Dim state As New StateObject
+        Global_Vars.gWebServer.GetFormData(data, state)
+        Return state
+    End Function
+
+    <Fact>
+    Public Sub Saving_a_contact_from_its_edit_form_keeps_its_misc_1_field()
+        Dim c As clsContact = PhoneGlobals.ghsp.ADRNew()
+        Try
+            Web_UI_Phone.PhoneWebPostHandle(Web_Server.confPage, Form("editentry=Save&editid=" & c.Ref.ToString & "&first=Ann&last=Lee&misc1=Gate4"))
+            Assert.Equal("Lee", c.Last)
+            Assert.Equal("Gate4", c.Misc1)
+        Finally
+            PhoneGlobals.ghsp.ADRDeleteByRef(c.Ref)
+        End Try
+    End Sub
+
 End Class
