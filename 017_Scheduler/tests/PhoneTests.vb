@@ -251,4 +251,25 @@ Public Class PhoneTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub The_caller_id_page_shows_the_latest_call_of_a_long_call_log()
+        Dim log As String = Path.Combine(F.ProgramFolder, "Data", "HSPhone", "Callers.log")
+        Dim kept As String = If(File.Exists(log), File.ReadAllText(log), Nothing)
+        Dim keepExePath As String = Global_Vars2.gExePath
+        Try
+            Directory.CreateDirectory(Path.GetDirectoryName(log))
+            Dim calls As New Text.StringBuilder
+            For i As Integer = 1 To 33000
+                calls.Append(Now.ToString & " ~!~Caller ID~!~Line 1 Number: 5550000001 Name: Old Caller" & vbCrLf)
+            Next
+            calls.Append(Now.ToString & " ~!~Caller ID~!~Line 1 Number: 5559876543 Name: Latest Caller" & vbCrLf)
+            File.WriteAllText(log, calls.ToString)
+            Global_Vars2.gExePath = F.ProgramFolder
+            Assert.Contains("Latest Caller", Web_UI_Phone.BuildPhoneWebPage(Web_Server.confPage, Form("page=callerid")))
+        Finally
+            Global_Vars2.gExePath = keepExePath
+            If kept Is Nothing Then File.Delete(log) Else File.WriteAllText(log, kept)
+        End Try
+    End Sub
+
 End Class
