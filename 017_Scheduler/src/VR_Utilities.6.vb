@@ -126,7 +126,7 @@ Partial Module VR_Utilities
                         End If
                     End If
                 Case Else
-                    If Not tokens(a).Contains("EVREF") And tokens(a).Contains(":") Then
+                    If Not tokens(a).ToUpper.Contains("EVREF") And Not tokens(a).StartsWith("day:") And tokens(a).Contains(":") Then
                         Try
                             Dim st() As String = Split(tokens(a), ":")
                             tokens(a) = "HR::" & WordToNumber(st(0), False) & " MN::" & WordToNumber(st(1), False)
@@ -142,6 +142,7 @@ Partial Module VR_Utilities
         VCommand = VCommand.Replace("   ", " ")
         VCommand = VCommand.Replace("  ", " ")
         VCommand = VCommand.Trim
+        LowerCommand = VCommand.ToLower
 
 
         Try
@@ -161,13 +162,6 @@ Partial Module VR_Utilities
                         Month = DateAndTime.Month(DateAndTime.Now) + 1
                     End If
 
-                    If Month = 13 Then
-                        Month = 1
-                        Year += 1
-                    ElseIf DateAndTime.Month(DateAndTime.Now) > Month Then
-                        Year += 1
-                    End If
-
                     If Left(Event_Reference, 1) = "0" Then
                         Month = DateAndTime.Month(DateAndTime.Now)
                     End If
@@ -176,6 +170,13 @@ Partial Module VR_Utilities
                     If Month = -1 Then
                         WriteMon("Warning", "Could not get month from """ & Event_Reference & """ of """ & VCommand, "", 0, "HomeSeer", 0, True)
                         GoTo e0
+                    End If
+
+                    If Month = 13 Then
+                        Month = 1
+                        Year += 1
+                    ElseIf DateAndTime.Month(DateAndTime.Now) > Month Then
+                        Year += 1
                     End If
                 End If
 
