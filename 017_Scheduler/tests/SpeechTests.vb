@@ -173,6 +173,23 @@ Public Class SpeechTests
         Assert.Equal({"door", "gate"}, ran.Cast(Of RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray)
     End Sub
 
+    ''' <summary>A voice command that begins with a month and a two-word day schedules its event on that date.</summary>
+    <Fact>
+    Public Sub MonthAndDayVoiceCommandSchedulesTheEventOnThatDate()
+        EngineHarness.AddEvent("Water roses", {New EvTrig_MANUAL}, New EvAct_BASE() {})
+        Dim target As Date = If(Now.Day <= 21, Now, Now.AddMonths(1)) ' this month or the next, so not a year ahead
+        Dim verify As Boolean = Global_Vars.gVerifyDateTimeCommands
+        Global_Vars.gVerifyDateTimeCommands = False
+        Try
+            WebUIJSONPage.RunVoiceCommand(CType(target.Month, eMonth).ToString & " twenty first run event water roses", USER)
+        Finally
+            Global_Vars.gVerifyDateTimeCommands = verify
+        End Try
+        Dim delayed = Global_Vars2.EventManager.GetEvents("All Groups", "All Types").FirstOrDefault(Function(e) e.Name.StartsWith("Water roses (Delayed Voice Action)"))
+        Assert.NotNull(delayed)
+        Assert.Equal(New Date(target.Year, target.Month, 21), DirectCast(delayed.Triggers.GetAll(0), EvTrig_TIME).ev_time.Date)
+    End Sub
+
 End Class
 
 ''' <summary>
