@@ -96,6 +96,8 @@ Partial Public Class clsVR
                                                 sro.ResponseType = eResponseType.MULTIPLE_CANCELLED_DEVICE_NAMES
                                                 device_match = False
                                             End If
+                                        Else
+                                            device_match = False
                                         End If
                                     End If
                                 End If
