@@ -147,6 +147,33 @@ Public Class ZWaveTests
     End Sub
 
     <Fact>
+    Public Sub AReportInAMultiCommandFrameAnswersTheGet()
+        ' Node 2 answers CONFIGURATION_GET of parameter 42 in a MULTI_CMD frame holding
+        ' CONFIGURATION_REPORT 42, size 1, value 7.
+        Dim before As Integer = F.Controller.SentToNodes.Length
+        Dim node As New Threading.Thread(Sub()
+                                             If EngineHarness.WaitFor(Function() F.Controller.SentToNodes.Skip(before).Any(Function(s) s.StartsWith("2: 70 05 2A")), 10) Then
+                                                 F.Controller.SendNodeReport(2, New Byte() {&H8F, &H1, 1, 5, &H70, &H6, 42, 1, 7})
+                                             End If
+                                         End Sub)
+        node.Start()
+        Dim v As Integer = -1
+        Assert.True(Global_Vars.gZwave.Get_Configuration_Value(2, 42, v, True), "no answer to the GET")
+        Assert.Equal(7, v)
+    End Sub
+
+    <Fact>
+    Public Sub ASensorChildTakesTheScaleTheNodeSupports()
+        ' Node 5 reports the supported scales of its air temperature as the bitmask 02: only
+        ' scale 1 (Fahrenheit).
+        Dim sn As DeviceClass = ZWaveFixture.DeviceOfNode(5)
+        ZWave_Devices.SyncNodes_Step2_ClassSubDevices_UtilChild_SensorMultilevel_Util(sn, ZW_Constants.ZW_Multilevel_Sensor_Type.Air_Temperature, 5, False)
+        Dim child As DeviceClass = Global_Vars.gZwave.Find_Associated_Device_by_ccType(5, Zensys.ZWave.CommandClasses.Types.SensorMultilevel, -1, ZW_Constants.ZW_Multilevel_Sensor_Type.Air_Temperature, -1)
+        Assert.NotNull(child)
+        Assert.Equal(1, child.ZWave_SensorScale)
+    End Sub
+
+    <Fact>
     Public Sub ADelayedDeviceActionOfASceneButtonBecomesAnEventOfTheEngine()
         ' What a scene controller button's manual scene makes for a node with a delay: a one-off
         ' event that dims the device to 30 % in five minutes, deleted after it ran.
