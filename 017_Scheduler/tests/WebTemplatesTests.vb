@@ -99,4 +99,11 @@ Public Class WebTemplatesTests
         Assert.Contains(">includes</a>", list)
     End Sub
 
+    <Fact>
+    Public Sub TheDownloadLinkOfTheRestoreListSendsTheBackup()
+        File.WriteAllText(Path.Combine(Folder, "html", "backups", "backup_20260316.zip"), "zip")
+        ' the file is sent on the request's connection, and no page is built
+        Assert.Equal("", page.GetPage(State("backup.html"), "action=downloadfile&file=backup_20260316.zip"))
+    End Sub
+
 End Class
