@@ -602,7 +602,10 @@ cleanup:
 
 
                     ' There  might be more data, so store the data received so far.
-                    sTemp = ByteArrayToString(state.buffer, bytesRead + state._BytesBuffered)
+                    Dim dec As Decoder = utf8Decoders.GetValue(state, Function(st As StateObject) System.Text.Encoding.UTF8.GetDecoder())
+                    Dim n As Integer = Math.Min(bytesRead + state._BytesBuffered, state.buffer.Length)
+                    Dim chars(dec.GetCharCount(state.buffer, 0, n) - 1) As Char
+                    sTemp = New String(chars, 0, dec.GetChars(state.buffer, 0, n, chars, 0))
                     state.bytesRead = bytesRead + state._BytesBuffered
 
 
