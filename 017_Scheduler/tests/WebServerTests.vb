@@ -92,6 +92,12 @@ Partial Public Class CoreHost
         Return ref
     End Function
 
+    Public Sub AddUser(ByVal name As String, ByVal password As String)
+        SyncLock Global_Lists.UserList.SyncRoot
+            Global_Lists.UserList(name) = New Users With {.username = name, .password = password, .Rights = Users.UserRights.vAdmin}
+        End SyncLock
+    End Sub
+
     Public Function EventName(ByVal ref As Integer) As String
         Dim ev As Classes.EventClass = Global_Vars2.EventManager.GetEvent(ref)
         If ev Is Nothing Then Return Nothing
@@ -180,13 +186,13 @@ Public Class WebServerFixture
     End Function
 
     ''' <summary>The raw answer to a GET whose path the client sends as it is (e.g. with "..").</summary>
-    Public Function RawGet(ByVal page As String) As String
+    Public Function RawGet(ByVal page As String, Optional ByVal headers As String = "") As String
         Using c As New TcpClient
             c.Connect(IPAddress.Loopback, Port)
             c.ReceiveTimeout = 60000
             Dim s As NetworkStream = c.GetStream
             Dim req() As Byte = Encoding.ASCII.GetBytes("GET " & page & " HTTP/1.0" & vbCrLf & "Host: 127.0.0.1" & vbCrLf &
-                                                       "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("default:default")) & vbCrLf & vbCrLf)
+                                                       "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("default:default")) & vbCrLf & headers & vbCrLf)
             s.Write(req, 0, req.Length)
             Using rd As New StreamReader(s)
                 Return rd.ReadToEnd
@@ -225,6 +231,13 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub APasswordWithAColonLogsIn()
+        F.Host.AddUser("colon", "pass:word")
+        Assert.Equal(200, F.Request("GET", "/about", "colon", "pass:word").Status)
+        Assert.Equal(401, F.Request("GET", "/about", "colon", "pass").Status)
+    End Sub
+
+    <Fact>
     Public Sub WithoutALicenceThePagesLeadToTheRegistrationPage()
         For Each page As String In {"/devices.html", "/events.html", "/log.html", "/timerscounters.html", "/energy.html",
                                     "/deviceutility", "/Events", "/files", "/json?request=getstatus"}
@@ -250,6 +263,38 @@ Public Class WebServerTests
         Assert.DoesNotContain(" 200 ", outside.Split(CChar(vbLf))(0))
         Assert.DoesNotContain("not-for-the-web", outside)
         Assert.NotEqual(200, F.Request("GET", "/css/missing.css").Status)
+    End Sub
+
+    <Fact>
+    Public Sub AStaticFileIsSentForAnUnreadableDateAndARangeEndsAtItsEnd()
+        Dim css As String = F.Request("GET", "/css/site.css").Body
+        Dim unread As String = F.RawGet("/css/site.css", "If-Modified-Since: not a date" & vbCrLf)
+        Assert.Contains(" 200 ", unread.Split(CChar(vbLf))(0))
+        Dim ranged As String = F.RawGet("/css/site.css", "Range: bytes=0-99999999" & vbCrLf)
+        Assert.Contains(" 206 ", ranged.Split(CChar(vbLf))(0))
+        Assert.Equal(css, ranged.Substring(ranged.IndexOf(vbCrLf & vbCrLf) + 4))
+    End Sub
+
+    <Fact>
+    Public Sub ACharacterSplitBetweenTwoReadsOfAPostIsKept()
+        Dim body() As Byte = Encoding.UTF8.GetBytes("action=new_event&groupid=-1&eventname=Caf" & ChrW(233))
+        Dim head() As Byte = Encoding.ASCII.GetBytes("POST /events.html HTTP/1.0" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf &
+                                                    "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("default:default")) & vbCrLf &
+                                                    "Content-Length: " & body.Length.ToString & vbCrLf & vbCrLf)
+        Using c As New TcpClient
+            c.NoDelay = True
+            c.Connect(IPAddress.Loopback, F.Port)
+            c.ReceiveTimeout = 60000
+            Dim s As NetworkStream = c.GetStream
+            ' the headers and the body up to the middle of the last character, then the rest
+            Dim first() As Byte = head.Concat(body.Take(body.Length - 1)).ToArray
+            s.Write(first, 0, first.Length)
+            Threading.Thread.Sleep(500)
+            s.Write(body, body.Length - 1, 1)
+            Dim m = RegularExpressions.Regex.Match(New StreamReader(s).ReadToEnd, "events\.html\?ref=(\d+)")
+            Assert.True(m.Success)
+            Assert.Equal("Caf" & ChrW(233), F.Host.EventName(CInt(m.Groups(1).Value)))
+        End Using
     End Sub
 
     <Fact>
