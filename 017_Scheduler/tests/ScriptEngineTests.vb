@@ -141,6 +141,15 @@ Public Class ScriptEngineTests
     End Sub
 
     <Fact>
+    Public Sub AnImmediateStatementThatRunsIsNotLoggedAsFailed()
+        Dim mark As Integer = ScriptFixture.LogMark()
+        Trigger.TriggerRunScript("&Call hs.WriteLog(""Immediate"", ""a statement"")", False, 1, "", False, "Manual Script Command")
+        Dim log As String = ScriptFixture.LogSince(mark)
+        Assert.Contains("a statement", log)
+        Assert.DoesNotContain("init error", log)
+    End Sub
+
+    <Fact>
     Public Sub AJScriptFileRunsThroughTheScriptControl()
         Dim mark As Integer = ScriptFixture.LogMark()
         Trigger.TriggerRunScript("EngineTest.js", False, 1, "", True, "Test")
