@@ -303,7 +303,7 @@ Partial Public Class clsZwave
 
                     ' Frame(1) is read with no length check. A frame shorter than two bytes throws
                     ' here, and the outer handler logs error 2.
-                    appStatusStr = "Application Status " & SLD.Frame(1).ToString & IIf(SLD.Frame.Length > 2, "/" & SLD.Frame(2).ToString, "")
+                    appStatusStr = "Application Status " & SLD.Frame(1).ToString & If(SLD.Frame.Length > 2, "/" & SLD.Frame(2).ToString, "")
 
                     If SLD.Frame(1) = &H1 Then
 
@@ -818,14 +818,14 @@ Partial Public Class clsZwave
                             Cnt += 1
 
                             Upto += SLD.Frame(Upto + 2) + 3
-                            ' The loop stops once the next record would start at or past the last
-                            ' index. Trailing bytes shorter than a record header are ignored.
-                            If Upto >= UBound(SLD.Frame) Then Exit Do
+                            ' The loop stops once the next record's three-byte header would not
+                            ' fit in the frame. Trailing bytes shorter than a record header are ignored.
+                            If Upto + 2 > UBound(SLD.Frame) Then Exit Do
                         Loop
 
                         Dim tmp2 As New StringBuilder
                         Dim NumResults As Integer
-                        For I = 1 To 16
+                        For I = 0 To 15
                             If NumResults >= Cnt Then Exit For
                             If Results(I) <> "" Then
                                 tmp2.Append(Results(I) & "<br>")
@@ -1659,7 +1659,7 @@ ParseSensor:
                             UpdateValueStatusArray(DeviceToSet.hc, DeviceToSet.dc, 2, SLD.level, 0, GetStatusNow, False)
                             UpdateValueStatusArray(DeviceToSet.hc, DeviceToSet.dc, 19, SLD.level, 0, GetStatusNow, True)
                         ElseIf SLD.level >= 51 And SLD.level <= SWITCHED_ON_FULL Then
-                            If Status <> 3 OrElse Val <> 1000 Then
+                            If Status <> 2 OrElse Val <> SLD.level Then
                                 If OKToLog(DeviceToSet) Then WriteMon("Device Update", "Device: " & DeviceName(DeviceToSet) & " Status set to SIREN (" & SLD.level.ToString & ")", "")
                             End If
                             UpdateValueStatusArray(DeviceToSet.hc, DeviceToSet.dc, 2, SLD.level, 0, GetStatusNow, False)
@@ -2741,17 +2741,17 @@ ParseSensor:
                                         For Each lbutton In kids
                                             If lbutton IsNot Nothing Then
                                                 If IsSceneControllerButton(lbutton) = True Then
-                                                    ' With no indicator data, DeviceToSet is marked
-                                                    ' unknown once for each button that is not itself
-                                                    ' unknown.
+                                                    ' With no indicator data, each button that is not
+                                                    ' already unknown is marked unknown.
                                                     If LED_Status = -1 Then
                                                         If (gDebug And DEBUG_Enum.DEBUG_ZWAVE) = DEBUG_Enum.DEBUG_ZWAVE Then fDEBUG_ZW("Set_New_Level_Real:  BASIC - COOPER - MINUS 1")
                                                         If GetDeviceStatus(lbutton.hc, lbutton.dc) <> 17 Then
                                                             If Status <> 17 Then
-                                                                If OKToLog(DeviceToSet) Then WriteMon("Device Update", "Device: " & DeviceName(lbutton) & " Status set to value " & SLD.level.ToString, "")
-                                                                UpdateValueStatusArray(DeviceToSet.hc, DeviceToSet.dc, 17, SLD.level, 0, GetStatusNow, False)
-                                                                UpdateValueStatusArray(DeviceToSet.hc, DeviceToSet.dc, 19, SLD.level, 0, GetStatusNow, False)
+                                                                If OKToLog(lbutton) Then WriteMon("Device Update", "Device: " & DeviceName(lbutton) & " Status set to value " & SLD.level.ToString, "")
+                                                                UpdateValueStatusArray(lbutton.hc, lbutton.dc, 17, SLD.level, 0, GetStatusNow, False)
+                                                                UpdateValueStatusArray(lbutton.hc, lbutton.dc, 19, SLD.level, 0, GetStatusNow, False)
                                                                 LevelChanged = True
+                                                                DeviceToSet = lbutton
                                                                 ' With GetStatusNow False, the change is applied
                                                                 ' without triggers, and the jump to ALLDONE skips
                                                                 ' FINISHUP and its commit.
