@@ -372,11 +372,13 @@ Partial Public Class clsZwave
             If (objZWAPI Is Nothing) Then
                 If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SEND RAW DATA) because the requested Z-Wave interface is not operational.")
                 WriteMon("Error", "BravoBex cannot handle a Z-Wave command (SEND RAW DATA) because the requested Z-Wave interface is not operational.", "")
+                gWaitingForResponse = False
                 Return "ERROR"
             End If
 
             ' A negative result from API_SendRaw means the send failed.
             If (objZWAPI.API_SendRaw(nodeid, sendbuf, Length, ZwaveAPI.transmit_options_values.DEFAULT_OPTION_ROUTE_ACK, True) < 0) Then
+                gWaitingForResponse = False
                 Return "ERROR"
             End If
 
