@@ -300,6 +300,8 @@ Partial Public Class clsZwave
         If dv.zwave_MFG_ID = &H1 And dv.zwave_MFG_Prod_Type = &H444D And dv.zwave_MFG_Prod_ID = &H3036 Then
             If group = 1 Then
                 dv.ZWave_Assoc_Groups_Remove_Group(group)
+                gen_error(0) = 0
+                Return gen_error
             End If
         End If
 
