@@ -152,6 +152,7 @@ Partial Public Class clsZwave
 		Catch ex1 As System.Threading.ThreadAbortException
 		Catch ex As Exception
 			WriteMon("Error", "Sending Z-Wave data (C): " & ex.Message, "")
+			RetVal2 = False
 		End Try
 
 		Return RetVal2
@@ -267,7 +268,9 @@ Partial Public Class clsZwave
 		NC.InterfaceNode = InterfaceNode
 		NC.Payload = PayLoad
 
-		NodeChangeEvent_Queue.Enqueue(NC)
+		SyncLock NodeChangeEvent_Queue
+			NodeChangeEvent_Queue.Enqueue(NC)
+		End SyncLock
 		' Set comes after Enqueue so the woken worker finds the item.
 		AREV_NodeChangeEvent.Set()
 	End Sub
@@ -295,8 +298,11 @@ Partial Public Class clsZwave
 			Do
 				Dim NOTIF As clsNodeChangeEvent
 				If (NodeChangeEvent_Queue IsNot Nothing) Then
-					If (NodeChangeEvent_Queue.Count > 0) Then
-						NOTIF = NodeChangeEvent_Queue.Dequeue
+					Dim fGot As Boolean = False
+					SyncLock NodeChangeEvent_Queue
+						If (NodeChangeEvent_Queue.Count > 0) Then NOTIF = NodeChangeEvent_Queue.Dequeue : fGot = True
+					End SyncLock
+					If fGot Then
 						' Events with no payload are dequeued and dropped.
 						If (NOTIF.Payload IsNot Nothing) Then
 							'Process the NOTIF
