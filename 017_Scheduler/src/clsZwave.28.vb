@@ -265,7 +265,7 @@ Partial Public Class clsZwave
         End Try
 
         Dim CurrentChildDev As DeviceClass = Nothing
-        If ChildDev IsNot Nothing Then
+        If ChildDev IsNot Nothing AndAlso ChildDev.Length > 0 Then
 
             'do via root and children
             If ChildDev.Length > 0 Then
@@ -311,8 +311,8 @@ Partial Public Class clsZwave
         Else
             'do the same device only 
             Try
-                ' This runs only when the child lookup returned Nothing. An empty array polls no
-                ' children and does not fall back to dv.
+                ' This runs when the child lookup returned Nothing or an empty array, so dv is
+                ' polled alone.
                 If ZWave_Devices.Valid_Device_Command_Class(dv.ZWave_CommandClass) Then
                     GetAllLevels_Process(ParentNodeID, eWait, dv.ZWave_CommandClass, dv.ZWave_CommandClass_Instance, dv, no_queue)
                 End If
