@@ -154,8 +154,8 @@ Partial Public Class clsZwave
         End If
 
         If get_data Then
-            ReDim retData(2)
-            For i As Integer = 0 To 2
+            ReDim retData(Data.Length - 1)
+            For i As Integer = 0 To Data.Length - 1
                 retData(i) = Data(i)
             Next
         Else
