@@ -323,12 +323,12 @@ Partial Public Class clsZwave
         Dim rbyte() As Byte
         Dim sMsg As String
 
-        ' Any nonzero mask lists all four of A1 to A4; this list is used only for the debug
+        ' Each of A1 to A4 is listed when its mask bit is set; this list is used only for the debug
         ' message.
-        If LED_MASK <> 0 Then sList.Add("A1")
-        If LED_MASK <> 0 Then sList.Add("A2")
-        If LED_MASK <> 0 Then sList.Add("A3")
-        If LED_MASK <> 0 Then sList.Add("A4")
+        If (LED_MASK And &H1) <> 0 Then sList.Add("A1")
+        If (LED_MASK And &H2) <> 0 Then sList.Add("A2")
+        If (LED_MASK And &H4) <> 0 Then sList.Add("A3")
+        If (LED_MASK And &H8) <> 0 Then sList.Add("A4")
 
         sMsg = ""
         If sList.Count > 0 Then
