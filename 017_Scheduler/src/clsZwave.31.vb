@@ -59,6 +59,7 @@ Partial Public Class clsZwave
                 Try
                     sdata = CShort(parameter_value)
                 Catch ex As Exception
+                    sdata = BitConverter.ToInt16(BitConverter.GetBytes(parameter_value), 0)
                 End Try
                 data_bytes = BitConverter.GetBytes(sdata)
                 ' The frame carries the value most significant byte first, so the little-endian
@@ -198,7 +199,7 @@ Partial Public Class clsZwave
             tmpByte <<= 8
             ReportNode = ReportNode + tmpByte + tmp2(4)
         Catch ex As Exception
-
+            Return -1
         End Try
         Return ReportNode
     End Function
@@ -319,6 +320,8 @@ Partial Public Class clsZwave
         ' -1 means an invalid node or no reply, and -2 a reply too short to hold the state.
         ' Otherwise byte 2 of the report is the protection state.
         If tmp2 Is Nothing Then Return -1
+        results = System.Text.Encoding.Default.GetString(tmp2)
+        If results = "ERROR" Then Return -1
         If tmp2.Length >= 3 Then
             Return tmp2(2)
         Else
