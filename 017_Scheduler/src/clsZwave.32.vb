@@ -28,17 +28,25 @@ Partial Public Class clsZwave
 
         Dim queue1 As Queue
         Dim fCont As Boolean
+        Dim fPageClosed As Boolean = False
 
         'clear interface cache
         ClearRemoteInterfaceCache()
 
-        If DeviceListSL.Count = 0 Then Exit Sub
+        If DeviceListSL.Count = 0 Then
+            RediscoverStatus = 0
+            LoadRemoteInterfaceCache()
+            Exit Sub
+        End If
 
         Try
 
             queue1 = Get_Optimize_Node_List(SkippedNodes, False, False)
-            If queue1 Is Nothing Then Exit Sub
-            If queue1.Count = 0 Then Exit Sub
+            If queue1 Is Nothing OrElse queue1.Count = 0 Then
+                RediscoverStatus = 0
+                LoadRemoteInterfaceCache()
+                Exit Sub
+            End If
 
             Dim ErrorList As String
 
@@ -63,9 +71,10 @@ Partial Public Class clsZwave
             Do While queue1.Count > 0
 
 
-                If Not Optimize_All_Nodes_State.workSocket.Connected Then
+                If Optimize_All_Nodes_State IsNot Nothing AndAlso Not Optimize_All_Nodes_State.workSocket.Connected Then
                     WriteMon("Warning", "Aborting Optimize because web page was closed.", "")
                     gZwave.RediscoverStatus = 0
+                    fPageClosed = True
                     Exit Do 'abort
                 End If
 
@@ -276,11 +285,14 @@ Partial Public Class clsZwave
             RediscoverStatus = 4
             Optimizing = False
             PollingSuspended = False
+            LoadRemoteInterfaceCache()
         End Try
 
         ' The flag is cleared so the next run does not stop at its first node; the status stays 5.
         If ZWave_ControllerFunc.ZWave_Replication_Abort_Flag Then
             ZWave_ControllerFunc.ZWave_Replication_Abort_Flag = False
+        ElseIf fPageClosed Or RediscoverStatus = 4 Then
+            ' Keeps the page-closed or error status.
         ElseIf FailedNodes.Trim = "" And SkippedNodes.Trim = "" Then
             WriteMon("Z-Wave", "Done Z-Wave node neighbor update for all Z-Wave devices.", "")
             RediscoverStatus = 2
