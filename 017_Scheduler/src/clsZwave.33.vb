@@ -83,10 +83,10 @@ Partial Public Class clsZwave
                 While Not zq.completed
                     System.Threading.Thread.Sleep(100)
                     Application.DoEvents()
-                    If Now.Subtract(StartTime) > TimeoutTime Then RNNUret = False
+                    If Now.Subtract(StartTime) > TimeoutTime Then Exit While
                 End While
 
-                RNNUret = zq.response_boolean
+                RNNUret = zq.completed AndAlso zq.response_boolean
             End If
             If Not RNNUret Then
                 ErrorList &= dv.zwave_nodeid & " "
@@ -223,13 +223,16 @@ Partial Public Class clsZwave
 
             If Not Quietly Then WriteMon("Z-Wave", "Device " & dv.zwave_nodeid.ToString & ", " & DeviceName(dv) & " successfully optimized.", "")
         Catch ex As Exception
+            ErrorList &= dv.zwave_nodeid & " "
+            If Not Quietly Then WriteMon("Warning", "Unable to optimize node " & dv.zwave_nodeid.ToString & ", " & DeviceName(dv) & ", an error occurred: " & ex.Message, "")
+            Return ZW_Constants.RNNU_ARR_Returns.RNNU_Error_ARR_Not_Done
         End Try
 
 
         'Find best interface
         Try
-            ' An exception in the steps above is caught silently, so execution still reaches this
-            ' point. Without remotes, or if the search throws, RemoteIFUpdated is still reported
+            ' An exception in the steps above returns an error before this point is reached.
+            ' Without remotes, or if the search throws, RemoteIFUpdated is still reported
             ' as True.
             If gZwaveRemoteCol.Count > 0 Then Me.Find_Best_Interface(dv, RemoteIFUpdated, NoQueue) Else RemoteIFUpdated = True
         Catch ex1 As Exception
@@ -402,7 +405,7 @@ Partial Public Class clsZwave
             ' Same copy as LoadOneRemoteInterfaceCache, applied to every enumerated device with
             ' bit 4096 set.
             z_dev = (dv.misc And 4096) <> 0
-            If z_dev Then
+            If z_dev AndAlso ZW_Constants.ValidNode(dv.zwave_nodeid) AndAlso zwave1.ZWNodes(dv.zwave_nodeid) IsNot Nothing Then
                 zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface = dv.zwave_remote_id
                 If zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface < 0 Then zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface = 0
             End If
