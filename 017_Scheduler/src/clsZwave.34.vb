@@ -166,6 +166,7 @@ Partial Public Class clsZwave
         ADD_NODE_TO_NETWORK = 26
         NODE_STOP = 27
         REMOVE_NODE_FROM_NETWORK = 28
+        GET_MULTI_CHANNEL_ASSOCIATION_GROUPINGS_LIMIT = 29
         ' The names the queue handler (ExecThreadProc, clsZwave.13) reads for the commands queued above:
         AllLevels = EXEC_HC_DC : SEND_RAW_BYTES_ZWAPI = SEND_RAW_BYTES : SEND_RAW_BYTES_BYTES = SEND_PROTOCOL_RAW : ADD_NODE_TO_NETWORK_REAL = ADD_NODE_STOP
         ASSIGN_RETURN_ROUTE = ADD_RETURN_ROUTES : DELETE_RETURN_ROUTE = DELETE_RETURN_ROUTES : GET_NODE_PROTOCOL_INFO = GET_NODEINFO : Get_AG_Max = GET_ASSOCIATION_GROUPINGS_LIMIT
@@ -755,6 +756,7 @@ Partial Public Class clsZwave
         Dim zw As New zwque_entry
         Try
             With zw
+                .command_type = command_type_values.GET_MULTI_CHANNEL_ASSOCIATION_GROUPINGS_LIMIT
                 .nodeid = dv.zwave_nodeid
                 .wait = True
                 .dv = dv '0x0200 Support for Cooper
