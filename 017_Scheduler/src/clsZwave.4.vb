@@ -214,7 +214,7 @@ skipCDev:
                                             ' unchanged.
                                             If csdev.Therm_Precision > 0 Then
                                                 Try
-                                                    sceneData.ThermScene.ThermSetpoint = csdev.Therm_Setpoint / (csdev.Therm_Precision * 10)
+                                                    sceneData.ThermScene.ThermSetpoint = csdev.Therm_Setpoint / (10 ^ csdev.Therm_Precision)
                                                 Catch ex As Exception
                                                 End Try
                                             Else
@@ -475,9 +475,9 @@ skipISD:
             idatFull(0) = &H60  'CC
             idatFull(1) = &HD  'Multi Channel Cmd
             idatFull(2) = &H1
-            ' Only the low three bits of the endpoint are sent, so endpoint 9 goes out as 1 and
-            ' endpoint 8 as 0. The match bytes below carry the unmasked value.
-            idatFull(3) = CByte(Endpoint And 7)
+            ' The endpoint is sent in the low seven bits, the same value the match bytes below
+            ' carry.
+            idatFull(3) = CByte(Endpoint And &H7F)
 
             Array.Copy(cmdEncapsulated, 0, idatFull, 4, cmdEncapsulated.Length)
 
@@ -520,8 +520,8 @@ skipISD:
             ' Shorter responses, or Nothing from the queued send, are returned as they are.
             If ret Is Nothing = False Then
                 If ret.Length > 4 Then
-                    ReDim idatFull(ret.Length - 6)
-                    Array.Copy(ret, 4, idatFull, 0, idatFull.Length - 1)
+                    ReDim idatFull(ret.Length - 5)
+                    Array.Copy(ret, 4, idatFull, 0, idatFull.Length)
                     Return idatFull
                 End If
             End If
