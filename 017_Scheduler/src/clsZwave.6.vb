@@ -121,11 +121,12 @@ Partial Public Class clsZwave
             If Data.Length < 7 Then
                 If (gDebug And Enums.DebugLogicTypes.ZWave) = Enums.DebugLogicTypes.ZWave Then _
                     fDEBUG_ZW("GetSet_Door_Lock called for " & Global_Utils.DeviceName(dv) & ", the request was made but the return was too short.")
-                ' A short reply is logged for Version1 locks, but the flag stays False. Only other
-                ' lock types return -3 here.
+                ' A short reply is also logged for Version1 locks. Every lock type returns -3
+                ' here.
                 If my_lock_version = ZWave_Devices.Schlage_Lock_Enum.Version1 Then
                     If (gDebug And Enums.DebugLogicTypes.ZWave) = Enums.DebugLogicTypes.ZWave Then _
                         fDEBUG_ZW("GetSet_Door_Lock failed, but this is a Schlage and so now attempting BASIC_GET")
+                    uselocaldata = True
                 Else
                     uselocaldata = True
                 End If
