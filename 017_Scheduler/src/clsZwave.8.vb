@@ -534,7 +534,7 @@ Partial Public Class clsZwave
 
             If sensor_PrecisionScaleSize.Precision > 0 Then
                 Value = Value / (10 ^ sensor_PrecisionScaleSize.Precision)
-                If Prev_Value > 0 Then
+                If bl_hasDelta AndAlso Prev_Value > 0 Then
                     Prev_Value = Prev_Value / (10 ^ sensor_PrecisionScaleSize.Precision)
                 End If
             End If
