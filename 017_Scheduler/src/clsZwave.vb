@@ -286,6 +286,7 @@ Partial Public Class clsZwave
                 Catch ex As Exception
                     gZwaveInitialized = False
                     WriteMon("Z-Wave Error", "(Init) Initializing Z-Wave on COM port: " & gZwaveComPort & ", " & ex.Message, "")
+                    ErrorStr = ex.Message
                 End Try
                 Try
                     ' Only the Z-Troller serial interface goes through this step. It runs
@@ -320,6 +321,7 @@ Partial Public Class clsZwave
                 Catch ex As Exception
                     gZwaveInitialized = False
                     WriteMon("Z-Wave Error", "(Init/Sync) Initializing Z-Wave on Ethernet: " & ex.Message, "")
+                    ErrorStr = ex.Message
                 End Try
                 If ErrorStr = "" Then
                     InitInterface()
