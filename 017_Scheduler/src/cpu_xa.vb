@@ -71,9 +71,9 @@ Public Class cpu_xa
     End Sub
 
     Public Function GetVar(ByRef vnum As Short) As Short
-        On Error Resume Next
-        ' A value outside -32768..32767 makes CShort fail, and the error is swallowed, so
-        ' GetVar returns 0 (e.g. 40000 gives 0).
+        On Error GoTo 0
+        ' A value outside -32768..32767 makes CShort fail, and the overflow error reaches
+        ' the caller (e.g. 40000).
         GetVar = CShort(gcpuxa.GetVar(vnum))
     End Function
 
