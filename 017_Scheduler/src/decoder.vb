@@ -120,7 +120,9 @@ Public MustInherit Class QuotedCoding
                 Decode = sb.ToString
                 Exit Do
             End If
-            iPosEnd = s.IndexOf(EndString, iPosBegin + 2)
+            iPosEnd = s.IndexOf("?", iPosBegin + 2) ' end of charset
+            If iPosEnd <> -1 Then iPosEnd = s.IndexOf("?", iPosEnd + 1) ' end of encoding
+            If iPosEnd <> -1 Then iPosEnd = s.IndexOf(EndString, iPosEnd + 1)
             ' With no closing "?=", the whole input is returned unchanged, including any words
             ' already decoded.
             If iPosEnd = -1 Then
