@@ -1018,7 +1018,7 @@ Partial Class eventsPageBuilder
                                                 tp.mvarPIName = sPlugName
                                                 tp.mvarPIInstance = sPlugInstance
                                                 tp.mvarTI.TANumber = lPaCount
-                                                tp.mvarTI.evRef = ctrlInfo.EventTriggerGroupID
+                                                tp.mvarTI.evRef = evGroup.Ref
                                                 Global_Vars2.EventManager.GenEvRef()
                                             End If
 
@@ -1058,7 +1058,7 @@ Partial Class eventsPageBuilder
                                                 tp.mvarPIName = sPlugName
                                                 tp.mvarPIInstance = sPlugInstance
                                                 tp.mvarTI.TANumber = lPaCount
-                                                tp.mvarTI.evRef = ctrlInfo.EventTriggerGroupID
+                                                tp.mvarTI.evRef = evGroup.Ref
 
                                             End If
 
