@@ -399,6 +399,8 @@ Partial Friend Class eventsPageBuilder
                             selected = False
                             If ANUI.Text Is Nothing Then Continue For
                             If String.IsNullOrEmpty(ANUI.Text.Trim) Then Continue For
+                            If ANUI.PlugInInst Is Nothing Then ANUI.PlugInInst = ""
+                            If ANUI.PlugIn Is Nothing Then ANUI.PlugIn = ""
                             If Action IsNot Nothing Then
                                 If Action.Action_Type = ACTION_TYPE.ACTION_PLUGIN Then
                                     PEA = Nothing
