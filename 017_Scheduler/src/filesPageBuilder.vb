@@ -15,8 +15,8 @@ Class filesPageBuilder
             'dir=C%3A%5C&ext=*
             Dim fileList As New StringBuilder
             Dim ffext As String = "*.*"
-            Dim fdir As String = Web.HttpUtility.UrlDecode(parts("dir"))
-            ffext = Web.HttpUtility.UrlDecode(parts("ext"))
+            Dim fdir As String = parts("dir")
+            If (parts("ext") <> "") Then ffext = Web.HttpUtility.UrlDecode(parts("ext"))
 
             Dim adir As IO.DirectoryInfo = Nothing
             Try
@@ -28,7 +28,8 @@ Class filesPageBuilder
                     End If
                 Next
             Catch ex As Exception
-
+                System.Diagnostics.Trace.WriteLine(ex.ToString)
+                Return "<ul class=""jqueryFileTree"" style=""display: none;"">" + vbLf + "</ul>" + vbCrLf
             End Try
 
             Dim filters() As String = Split(ffext, ",")
