@@ -225,7 +225,7 @@ Partial Module Global_UtilsHS4
                                     If do_stacked Then
                                         col_items(stack_row, stack_col) = col_item
                                         stack_col += 1
-                                        If stack_col > 3 Then
+                                        If stack_col > 2 Then
                                             stack_col = 0
                                             stack_row += 1
                                         End If
@@ -275,7 +275,7 @@ Partial Module Global_UtilsHS4
                                         If do_stacked Then
                                             col_items(stack_row, stack_col) = col_item
                                             stack_col += 1
-                                            If stack_col > 3 Then
+                                            If stack_col > 2 Then
                                                 stack_col = 0
                                                 stack_row += 1
                                             End If
@@ -297,7 +297,7 @@ Partial Module Global_UtilsHS4
                                     If do_stacked Then
                                         col_items(stack_row, stack_col) = col_item
                                         stack_col += 1
-                                        If stack_col > 3 Then
+                                        If stack_col > 2 Then
                                             stack_col = 0
                                             stack_row += 1
                                         End If
@@ -352,7 +352,7 @@ Partial Module Global_UtilsHS4
                                     If do_stacked Then
                                         col_items(stack_row, stack_col) = col_item
                                         stack_col += 1
-                                        If stack_col > 3 Then
+                                        If stack_col > 2 Then
                                             stack_col = 0
                                             stack_row += 1
                                         End If
@@ -378,13 +378,13 @@ Partial Module Global_UtilsHS4
 
                                 End If
                                 Dim col_item As New col_item
-                                col_item.control_html.Append("<input type='range' class='custom-range flex-fill' id='slider_" & ref & "' ref='" & ref & "' ccindex='" & cc.CCIndex.ToString & "' action='control' min='" & cc.Range.RangeStart.ToString & "' max='" & cc.Range.RangeEnd.ToString & "' step='1' value='" & vv.ToString & "'/>")
+                                col_item.control_html.Append("<input type='range' class='custom-range flex-fill' id='slider_" & ref & "' ref='" & ref & "' ccindex='" & cc.CCIndex.ToString & "' action='control' min='" & If(cc.Range Is Nothing, "", cc.Range.RangeStart.ToString) & "' max='" & If(cc.Range Is Nothing, "", cc.Range.RangeEnd.ToString) & "' step='1' value='" & vv.ToString & "'/>")
                                 col_item.CC = cc
                                 If honor_row_col Then
                                     If do_stacked Then
                                         col_items(stack_row, stack_col) = col_item
                                         stack_col += 1
-                                        If stack_col > 3 Then
+                                        If stack_col > 2 Then
                                             stack_col = 0
                                             stack_row += 1
                                         End If
@@ -429,7 +429,7 @@ Partial Module Global_UtilsHS4
                                         If do_stacked Then
                                             col_items(stack_row, stack_col) = col_item
                                             stack_col += 1
-                                            If stack_col > 3 Then
+                                            If stack_col > 2 Then
                                                 stack_col = 0
                                                 stack_row += 1
                                             End If
