@@ -161,7 +161,10 @@ Partial Module Global_UtilsHS4
             End Try
         End Sub
 
+        Private Shared ReadOnly _session_lock As New Object
+
         Public Shared Function NewSession() As Integer
+            SyncLock _session_lock
             ' The stored counter defaults to 100. If the stored text does not parse, 100 is used
             ' as well. For example, a stored "250" returns 251 and saves "251", and the first run
             ' returns 101.
@@ -175,6 +178,7 @@ Partial Module Global_UtilsHS4
             ' The new number is saved before returning, so the next call continues from it.
             Global_Utils.SaveConfigSetting("", "Settings", "last_session", _session.ToString, False, "")
             Return _session
+            End SyncLock
         End Function
 
 
@@ -328,7 +332,9 @@ Partial Module Global_UtilsHS4
                         ' other name and location sorts below follow the same two rules and only
                         ' swap which field is compared and in which direction.
                         session_object.Devices.Sort(Function(x As device, y As device)
-                                                        If Not x.filter_match_root Then
+                                                        If Not x.filter_match_root AndAlso Not y.filter_match_root Then
+                                                            Return 0
+                                                        ElseIf Not x.filter_match_root Then
                                                             Return 1
                                                         ElseIf Not y.filter_match_root Then
                                                             Return -1
@@ -345,7 +351,9 @@ Partial Module Global_UtilsHS4
 
                     Case sort_mode.name_descending
                         session_object.Devices.Sort(Function(x As device, y As device)
-                                                        If Not x.filter_match_root Then
+                                                        If Not x.filter_match_root AndAlso Not y.filter_match_root Then
+                                                            Return 0
+                                                        ElseIf Not x.filter_match_root Then
                                                             Return 1
                                                         ElseIf Not y.filter_match_root Then
                                                             Return -1
@@ -362,7 +370,9 @@ Partial Module Global_UtilsHS4
 
                     Case sort_mode.location2_ascending
                         session_object.Devices.Sort(Function(x As device, y As device)
-                                                        If Not x.filter_match_root Then
+                                                        If Not x.filter_match_root AndAlso Not y.filter_match_root Then
+                                                            Return 0
+                                                        ElseIf Not x.filter_match_root Then
                                                             Return 1
                                                         ElseIf Not y.filter_match_root Then
                                                             Return -1
@@ -379,7 +389,9 @@ Partial Module Global_UtilsHS4
 
                     Case sort_mode.location2_descending
                         session_object.Devices.Sort(Function(x As device, y As device)
-                                                        If Not x.filter_match_root Then
+                                                        If Not x.filter_match_root AndAlso Not y.filter_match_root Then
+                                                            Return 0
+                                                        ElseIf Not x.filter_match_root Then
                                                             Return 1
                                                         ElseIf Not y.filter_match_root Then
                                                             Return -1
@@ -396,7 +408,9 @@ Partial Module Global_UtilsHS4
 
                     Case sort_mode.location_ascending
                         session_object.Devices.Sort(Function(x As device, y As device)
-                                                        If Not x.filter_match_root Then
+                                                        If Not x.filter_match_root AndAlso Not y.filter_match_root Then
+                                                            Return 0
+                                                        ElseIf Not x.filter_match_root Then
                                                             Return 1
                                                         ElseIf Not y.filter_match_root Then
                                                             Return -1
@@ -413,7 +427,9 @@ Partial Module Global_UtilsHS4
 
                     Case sort_mode.location_descending
                         session_object.Devices.Sort(Function(x As device, y As device)
-                                                        If Not x.filter_match_root Then
+                                                        If Not x.filter_match_root AndAlso Not y.filter_match_root Then
+                                                            Return 0
+                                                        ElseIf Not x.filter_match_root Then
                                                             Return 1
                                                         ElseIf Not y.filter_match_root Then
                                                             Return -1
@@ -483,6 +499,7 @@ Partial Module Global_UtilsHS4
             End Try
             ' When no child has that ref, the device itself is returned as a child, carrying the
             ' root's filter match.
+            If oDevice Is Nothing Then Return Nothing
             Return New child With {
                 .ref = oDevice.ref,
             .name = oDevice.name,
@@ -514,7 +531,7 @@ Partial Module Global_UtilsHS4
 
                 Dim controls_raw As List(Of CAPI.CAPIControl)
 
-                If d.HSAssociatedDevices IsNot Nothing And d.HSAssociatedDevices.Count > 0 And d.HSRelationship = Enums.eRelationship.Parent_Root Then
+                If d.HSAssociatedDevices IsNot Nothing AndAlso d.HSAssociatedDevices.Count > 0 And d.HSRelationship = Enums.eRelationship.Parent_Root Then
 
                     '6-1-2018 Changed for AV Devices
                     controls_raw = CAPICode.CAPIGetAllControls(d.HSRef, True)
