@@ -44,7 +44,8 @@ Partial Public Class hsapplication
 
             Dim serializedPacked As Byte() = Serialize()
 
-            ' Whole 16-bit words only, read in machine byte order by BitConverter.
+            ' 16-bit words, an odd last byte padded with zero, read in machine byte order by BitConverter.
+            If serializedPacked.Length() Mod 2 = 1 Then ReDim Preserve serializedPacked(serializedPacked.Length())
             Dim buffer As UInt16() = New UInt16(serializedPacked.Length() \ 2 - 1) {}
             Dim it As Integer = 0
             For i As Integer = 0 To (buffer.Length() - 1) Step 1
