@@ -48,11 +48,15 @@ Partial Public Class hsapplication
             For Each ref In convDev.AssociatedDevices
                 Try
                     Dim convFeat As HsFeature = CType(Global_Lists.DeviceListSync("K" & ref.ToString), DeviceClass).ToModernFeature
-                    ' A feature with priority 0 takes the current entry count as its key. For
-                    ' example, priorities 0, 0, 5 give keys 0, 1, 5. A key that is already used
-                    ' makes Add throw, and that fails the whole call.
+                    ' A feature with priority 0 takes the current entry count as its key, or the
+                    ' next unused key above it. For example, priorities 0, 0, 5 give keys 0, 1, 5.
+                    ' A nonzero key that is already used makes Add throw, and that fails the whole call.
                     If convFeat.DisplayPriority = 0 Then
-                        dispPriority.Add(dispPriority.Count, convFeat.Ref)
+                        Dim freeKey As Integer = dispPriority.Count
+                        While dispPriority.ContainsKey(freeKey)
+                            freeKey += 1
+                        End While
+                        dispPriority.Add(freeKey, convFeat.Ref)
                     Else
                         dispPriority.Add(convFeat.DisplayPriority, convFeat.Ref)
                     End If
@@ -315,7 +319,7 @@ Partial Public Class hsapplication
                             Dim oFeature As DeviceClass
                             Try
                                 oFeature = CType(Global_Lists.DeviceListSync("K" & dis_pri(x - 1).ToString), DeviceClass)
-                                If oFeature IsNot Nothing Then oFeature.SetPropertyByType(change.Key, x)
+                                If oFeature IsNot Nothing Then oFeature.SetPropertyByType(EProperty.DisplayIndex, x)
                                 AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, oFeature, oFeature.HSRef)
                             Catch ex As Exception
                                 ' A feature that cannot be found or saved is logged in debug mode,
