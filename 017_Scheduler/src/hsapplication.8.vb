@@ -46,7 +46,9 @@ Partial Public Class hsapplication
             Dim si As New StatusChangeItem
             si.script = script
             si.func = func
-            gStatusChangeCBScript.Add(si)
+            SyncLock gStatusChangeCBScript
+                gStatusChangeCBScript.Add(si)
+            End SyncLock
             Return True
 
         Catch exception As Exception
@@ -267,10 +269,12 @@ Partial Public Class hsapplication
             cbqueue.Enqueue(obj)
             ' The worker thread is created on the first queued event, not at construction. cbqueue
             ' and cbev must already exist before this method is called.
-            If cbth Is Nothing Then
-                cbth = New Threading.Thread(AddressOf cbthread)
-                cbth.Start()
-            End If
+            SyncLock cbqueue
+                If cbth Is Nothing Then
+                    cbth = New Threading.Thread(AddressOf cbthread)
+                    cbth.Start()
+                End If
+            End SyncLock
             ' Wakes the worker at once instead of leaving it to its 100 ms poll.
             cbev.Set()
         Catch ex As Exception
@@ -299,7 +303,11 @@ Partial Public Class hsapplication
                                 If cbo.Event_Type = HomeSeerAPI.Enums.HSEvent.STATUS_CHANGE Then
                                     'special handler for status change callbacks via script
                                     If Not gStatusChangeCBScript Is Nothing AndAlso gStatusChangeCBScript.Count > 0 Then
-                                        For Each scr As StatusChangeItem In gStatusChangeCBScript
+                                        Dim scripts As StatusChangeItem()
+                                        SyncLock gStatusChangeCBScript
+                                            scripts = gStatusChangeCBScript.ToArray()
+                                        End SyncLock
+                                        For Each scr As StatusChangeItem In scripts
                                             If Not scr.script Is Nothing _
                                                 AndAlso Not String.IsNullOrEmpty(scr.script.Trim()) Then
                                                 Try
@@ -323,7 +331,10 @@ Partial Public Class hsapplication
                 End If
             Loop
         Catch ex As Exception
-
+            ' Clearing the worker lets the next queued event start a new one.
+            SyncLock cbqueue
+                cbth = Nothing
+            End SyncLock
         End Try
 
     End Sub
