@@ -111,6 +111,7 @@ Partial Public Class hsapplication
 			Else
 				WriteMon("Info", $"Plugin { PluginId} has connected. IP:{ CurrentClient.ipaddress.ToString()}")
 			End If
+			Return True
 
 		Catch ex As Exception
 			WriteMon("Error", "When plugin attempted to connect:" & " " & ex.Message & " IP:" + CurrentClient.ipaddress.ToString())
