@@ -189,6 +189,8 @@ Partial Public Class hspLine
         ' A grammar built earlier is reloaded instead of rebuilt.
         If Not mInternalVRGrammar = "" Then
             LoadGrammer(mInternalVRGrammar, False)
+            gInternalVRLoaded = True
+            gExternalVRLoaded = False
         Else
 
             ResetGrammarVariables()
@@ -253,6 +255,8 @@ Partial Public Class hspLine
 
         If Not mExternalVRGrammar = "" Then
             LoadGrammer(mExternalVRGrammar, False)
+            gExternalVRLoaded = True
+            gInternalVRLoaded = False
         Else
 
             ResetGrammarVariables()
