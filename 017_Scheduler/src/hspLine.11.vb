@@ -70,6 +70,7 @@ Partial Public Class hspLine
             ' Each range selects one phone field, and the offset is the entry number. For example,
             ' 200017 dials home_phone of entry 17. The bounds are exclusive, so an exact boundary
             ' such as 201000 matches no range and is treated as a spoken number.
+            Err.Clear()
             If (AddIndex > 200000 And AddIndex < 201000) Then 'Main Phone
                 AddnOption = AddIndex - 200000
 
@@ -166,7 +167,7 @@ Partial Public Class hspLine
                     NumToDial = RemoveAreaCode(NumToDial)
                 End If
                 DialNumber(NumToDial, bPhoneActive, True)
-            ElseIf (AddIndex > 204000 And AddIndex < 209990) Then '3rd Cell Phone
+            ElseIf (AddIndex > 204000 And AddIndex < 205000) Then '3rd Cell Phone
                 AddnOption = AddIndex - 204000
 
                 'have the phone dial the index
@@ -201,8 +202,14 @@ Partial Public Class hspLine
             End If
 
 
-            ' The status is set to connected after any branch has dialed, since On Error Resume
-            ' Next lets the method run on past a failed dial.
+            ' The status is set to connected only when the chosen branch dialed without an error.
+            If Err.Number <> 0 Then
+                WriteMon("Error", "Outgoing call dial failed: " & Err.Description, "", 0, "", 0, True)
+                m_HangUpRequested = True
+                OnHSEventsChange()
+                HandleLineBusy()
+                Exit Sub
+            End If
             gLineStatus = line_status_values.LINE_CONNECTED
 
             ' NumToDial is only set by the address-book branches. A spoken number leaves it empty,
