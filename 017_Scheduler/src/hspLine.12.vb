@@ -63,7 +63,7 @@ Partial Public Class hspLine
                             ' this gives home 200003, second home 201003, work 202003, second work
                             ' 203003 and cell 204003. Bands are 1000 apart, so they stay apart
                             ' only while the index is below 1000.
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_getty_done + overall_contact_index) & """>" & cName & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_getty_done + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -82,7 +82,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_home2 + overall_contact_index) & """>" & cName & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_home2 + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -101,7 +101,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_home + overall_contact_index) & """>" & cName & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_home + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -120,7 +120,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_work2 + overall_contact_index) & """>" & cName & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_work2 + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -144,7 +144,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_celly_done + overall_contact_index) & """>" & cName & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_celly_done + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -167,7 +167,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_celly_done + overall_contact_index) & """>" & cName & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_celly_done + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
