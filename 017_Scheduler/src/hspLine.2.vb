@@ -495,7 +495,7 @@ Partial Public Class hspLine
                     gCIDInfo.flags = gCIDInfo.flags Or cid_flags_values.LINECALLPARTYID_OUTOFAREA
                 End If
             Else
-                Number = ""
+                gCIDInfo.Number = ""
             End If
         Catch ex As Exception
             WriteMon("Error", "OnCallerID (number) error " & ex.Message, "", 0, "", 0, True)
