@@ -591,7 +591,7 @@ NotPrivateOrOOACall:
                             adbContact = entEnum.Current
                             ' The duplicate check compares first and last name, ignoring case and
                             ' padding. An existing name blocks adding even if the number differs.
-                            If adbContact.First.Trim.ToLower = tarray(1).Trim.ToLower And adbContact.Last.Trim.ToLower = tarray(0).Trim.ToLower Then
+                            If UBound(tarray) >= 1 AndAlso adbContact.First.Trim.ToLower = tarray(1).Trim.ToLower And adbContact.Last.Trim.ToLower = tarray(0).Trim.ToLower Then
                                 Matched = True
                                 Exit Do
                             End If
@@ -602,7 +602,7 @@ NotPrivateOrOOACall:
                             End If
                         End If
                         If Matched = False Then
-                            If tarray(0) <> "" And tarray(1) <> "" Then
+                            If UBound(tarray) >= 1 AndAlso tarray(0) <> "" And tarray(1) <> "" Then
                                 'adding
                                 cid = New clsContact
                                 cid.First = ProperCase(tarray(1))
