@@ -366,6 +366,7 @@ local_err:
             End If
         Catch ex As Exception
             WriteMon("Error", "In PlayWav: " & ex.Message, "", 0, "", 0, True)
+            Return False
         End Try
 
         Return True
