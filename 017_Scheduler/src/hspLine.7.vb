@@ -308,7 +308,7 @@ Partial Public Class hspLine
                 gStopRunningScript = True
                 Exit Sub
             End Try
-            If tmpline Is Nothing Then SkipLine()
+            If tmpline Is Nothing Then SkipLine() : Exit Sub
             tmpline = tmpline.Trim
             If tmpline = "" Then
                 SkipLine()
