@@ -275,7 +275,7 @@ Partial Public Class hspLine
                                     d = Nothing
 
                                 Else
-                                    If (lCommandID >= 90011 And lCommandID <= 90013) Then
+                                    If (lCommandID >= 90011 And lCommandID <= 90012) Then
 
                                         gStringEx = Replace(gDeviceVRInEx, "{phrase}", gCleanPhrase)
                                     Else
@@ -537,13 +537,13 @@ Partial Public Class hspLine
                 ' result is the position of the first operator character found. The text after it
                 ' becomes comparand and tempCompare1, and parms is cut to the name before it. For
                 ' "$DTMF_COUNT>2": result 12, comparator ">", comparand "2", parms "$DTMF_COUNT".
-                result = InStr(1, parms, ">")
+                result = InStr(1, parms, "<>")
                 If result = 0 Then
-                    result = InStr(1, parms, "<")
+                    result = InStr(1, parms, ">")
                     If result = 0 Then
-                        result = InStr(1, parms, "=")
+                        result = InStr(1, parms, "<")
                         If result = 0 Then
-                            result = InStr(1, parms, "<>")
+                            result = InStr(1, parms, "=")
                         End If
                     End If
                 End If
@@ -555,12 +555,12 @@ Partial Public Class hspLine
                     Else
                         comparator = Mid(parms, result, 1)
                     End If
-                    comparand = Mid(parms, result + 1)
+                    comparand = Mid(parms, result + Len(comparator))
 
                     'is this also a variable?
                     comparand = EvaluateIFTarget(CStr(comparand))
 
-                    tempCompare1 = Mid(parms, result + 1)
+                    tempCompare1 = Mid(parms, result + Len(comparator))
                     tempCompare1 = EvaluateIFTarget(tempCompare1)
 
                     parms = Mid(parms, 1, result - 1)
@@ -1010,9 +1010,9 @@ Partial Public Class hspLine
                         Err.Clear()
                         evt = Nothing
 
-                        ' Here 92001-92004 are also passed to hs.GetEventByRef. Other IDs of 90000
+                        ' IDs below 90000 are passed to hs.GetEventByRef. IDs of 90000
                         ' or more are resolved from the spoken phrase.
-                        If gLastVR_ID < 90000 Or (gLastVR_ID >= 92001 And gLastVR_ID <= 92004) Then
+                        If gLastVR_ID < 90000 Then
                             evt = EventManager.GetEvent(gLastVR_ID)
                         Else
 
@@ -1614,7 +1614,8 @@ Partial Public Class hspLine
             Case "FIRST_UNREAD_MESSAGE"
                 'uses mbx, the current selected mailbox
                 Dim amsg As clsMessageFile
-                If mbx.unread_messages > 0 Then
+                If mbx Is Nothing Then LogScriptError("Mailbox is not set, use FIRST_MAILBOX: or DEFAULT_MAILBOX:")
+                If Not mbx Is Nothing AndAlso mbx.unread_messages > 0 Then
                     ' Restarts the message list with only unread messages, starting at index 1.
                     read_msg_num = 1
                     mb_msg_list = Nothing
@@ -1666,7 +1667,8 @@ Partial Public Class hspLine
             Case "FIRST_READ_MESSAGE"
                 'uses mbx, the current selected mailbox
                 Dim amsg As clsMessageFile
-                If (mbx.total_messages - mbx.unread_messages) > 0 Then
+                If mbx Is Nothing Then LogScriptError("Mailbox is not set, use FIRST_MAILBOX: or DEFAULT_MAILBOX:")
+                If Not mbx Is Nothing AndAlso (mbx.total_messages - mbx.unread_messages) > 0 Then
                     ' Same as FIRST_UNREAD_MESSAGE but collects messages already read.
                     read_msg_num = 1
                     mb_msg_list = Nothing
