@@ -105,7 +105,11 @@ Partial Public Class hspLine
                         ReplaceVarFromVar = gHangUpTimer
                         Exit Function
                     Case "$DTMF_KEY"
-                        ReplaceVarFromVar = Mid(DTMFBuffer, DTMFCount, 1)
+                        If DTMFCount > 0 Then
+                            ReplaceVarFromVar = Mid(DTMFBuffer, DTMFCount, 1)
+                        Else
+                            ReplaceVarFromVar = ""
+                        End If
                         Exit Function
                     Case "$DTMF"
                         ReplaceVarFromVar = DTMFBuffer
@@ -115,7 +119,7 @@ Partial Public Class hspLine
                         ' returned unchanged at the Else below.
                         If InStr(1, stval, "$VAR", vbBinaryCompare) Then
                             Dim kx As Integer = 0
-                            For kx = 0 To 32
+                            For kx = 32 To 0 Step -1
                                 stval = Replace(stval, "$VAR" & kx.ToString, svTempVar(kx))
                             Next kx
                         End If
@@ -296,7 +300,7 @@ Partial Public Class hspLine
                 stval = Replace(stval, "$ADDRBOOK_SPEC_ANN", cid_addrbook.announcement)
                 stval = Replace(stval, "$CID_MATCH_ADDRBOOK", "TRUE")
                 stval = Replace(stval, "$ADDRBOOK_CUSTOM1", Convert.ToString(cid_addrbook.custom1))
-                stval = Replace(stval, "$ADDRBOOK_CUSTOM2", Convert.ToString(cid_addrbook.custom1))
+                stval = Replace(stval, "$ADDRBOOK_CUSTOM2", Convert.ToString(cid_addrbook.custom2))
                 stval = Replace(stval, "$ADDRBOOK_CELL", cid_addrbook.cell_phone)
                 stval = Replace(stval, "$ADDRBOOK_BUSINESS", cid_addrbook.business_phone)
                 stval = Replace(stval, "$ADDRBOOK_PHONE", cid_addrbook.home_phone)
@@ -341,7 +345,7 @@ Partial Public Class hspLine
                     varnum = Val(Mid(stval, (spos + 4), 1))
                 End If
 
-                stval = Replace(stval, "$VAR" & varnum.ToString, svTempVar(varnum).ToString)
+                stval = System.Text.RegularExpressions.Regex.Replace(stval, "\$VAR" & varnum.ToString & If(varnum < 10, "(?!\d)", ""), svTempVar(varnum).ToString.Replace("$", "$$"))
             End If
             stval = Replace(stval, "$DEFAULT_PROMPT", gExtTTSPrompt)
             stval = Replace(stval, "$INTERNAL_PROMPT", gTTSPrompt)
