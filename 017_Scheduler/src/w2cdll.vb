@@ -198,7 +198,10 @@ Class w2cdll
 
 		' IsInitialized stays False on failure, so every public call after that returns without
 		' queuing anything.
-		If InitResult <> 0 Then Return InitResult
+		If InitResult <> 0 Then
+			CommandThread.Abort()
+			Return InitResult
+		End If
 
         IsInitialized = True
 
@@ -239,9 +242,11 @@ Class w2cdll
                             theHiPhone.DeviceSwitchingMode = CHiPhoneObject.DeviceSwitchingModeConsts.Phone_AudioStream
 
                             ' Generate Caller ID (on-hook)
-                            theHiPhone.GenerateCallerID(CHiPhoneObject.CallerID_MesgType.CID_MSGTYPE_MDMF, i_cmd_item.gen_cid_name, i_cmd_item.gen_cid_number, CHiPhoneObject.CallerID_Flags.CID_FLAG_Normal_Message, True)
-
-                            theHiPhone.DeviceSwitchingMode = CType(index, CHiPhoneObject.DeviceSwitchingModeConsts)
+                            Try
+                                theHiPhone.GenerateCallerID(CHiPhoneObject.CallerID_MesgType.CID_MSGTYPE_MDMF, i_cmd_item.gen_cid_name, i_cmd_item.gen_cid_number, CHiPhoneObject.CallerID_Flags.CID_FLAG_Normal_Message, True)
+                            Finally
+                                theHiPhone.DeviceSwitchingMode = CType(index, CHiPhoneObject.DeviceSwitchingModeConsts)
+                            End Try
 
 
                         ElseIf i_cmd_item.gen_call_waiting_led Then
@@ -299,14 +304,13 @@ Class w2cdll
                         Exit Sub
 
                     Catch ex As System.DllNotFoundException
-                        Exit Sub
 
                     Catch ex As Exception
 
                     End Try
 
 
-                    ' Reached after any exception other than the two above, so a failing item is
+                    ' Reached after any exception other than a thread abort, so a failing item is
                     ' dropped rather than retried forever.
                     Cmdq.Dequeue()
 
