@@ -4,6 +4,7 @@ Partial Friend Class Web_Server
 
     Private host1 As ASPHost.ASPRuntimeHost
     Private ASPNetStarted As Boolean ' True if ASP.NET is started
+    Private Shared ReadOnly ASPNetStartLock As New Object
 
     Private Function HandleIncludes(ByRef data As String, ByRef cpath As String, ByRef lang As String) As String
         Const MAX_NEST = 10
@@ -48,7 +49,7 @@ Partial Friend Class Web_Server
                         If InStr(1, y, ":") = 0 Then
                             'just a filename or folder\filename given, so process it
                             If InStr(1, UCase(key), "FILE") <> 0 Then
-                                y = cpath & y 'cur_dir
+                                y = cpath & "\" & y 'cur_dir
                             ElseIf InStr(1, UCase(key), "VIRTUAL") <> 0 Then
                                 y = gExePath & "\html\" & y
                             End If
@@ -107,15 +108,17 @@ Partial Friend Class Web_Server
         Dim query_string As String = ""
 
         ' The host is created lazily on the first ASP.NET request.
-        If ASPNetStarted = False Then
-            ASPNetStarted = True
-            WriteMon("Startup", "Creating ASP.NET application host...", "", 0, "HomeSeer", 0, True)
-            gWebServer.CreateASPNETHost()
-            WriteMon("Startup", "ASP.NET application host created", "", 0, "HomeSeer", 0, True)
-            ' CreateASPNETHost clears ASPNetStarted when it throws, so this stops the request when
-            ' no host exists.
-            If ASPNetStarted = False Then Exit Sub
-        End If
+        SyncLock ASPNetStartLock
+            If ASPNetStarted = False Then
+                ASPNetStarted = True
+                WriteMon("Startup", "Creating ASP.NET application host...", "", 0, "HomeSeer", 0, True)
+                If Not gWebServer.CreateASPNETHost() Then ASPNetStarted = False
+                WriteMon("Startup", "ASP.NET application host created", "", 0, "HomeSeer", 0, True)
+                ' ASPNetStarted is cleared when CreateASPNETHost fails, so this stops the request
+                ' when no host exists and a later request tries again.
+                If ASPNetStarted = False Then Exit Sub
+            End If
+        End SyncLock
 
         Try
 
@@ -149,8 +152,9 @@ Partial Friend Class Web_Server
                 Console.WriteLine("host1 is nothing")
             End If
 
-            ' All requests share one cached host, and the per-request fields below overwrite each
-            ' other. Wait here until the host is no longer busy.
+            ' All requests share one cached host, so the per-request fields below are set under a
+            ' lock. Wait here until the host is no longer busy.
+            SyncLock host1
             Do
                 Thread.Sleep(1)
             Loop While host1.busy
@@ -193,7 +197,7 @@ Partial Friend Class Web_Server
             ' For other methods query_data is the query.
             If action = "POST" Then
                 If query_data IsNot Nothing Then
-                    If Mid(query_data, Len(query_data) - 1) = vbCrLf Then
+                    If query_data.EndsWith(vbCrLf, StringComparison.Ordinal) Then
                         query_data = Mid(query_data, 1, Len(query_data) - 2)
                     End If
 
@@ -203,6 +207,7 @@ Partial Friend Class Web_Server
             Else
                 host1.ProcessRequestToString(page, query_data)
             End If
+            End SyncLock
         Catch ex As Exception
             debug_msg = "Processing ASP.NET page: " & ex.Message
             WriteMon("Error", debug_msg, "", 0, "HomeSeer", 0, True)
@@ -323,9 +328,9 @@ Partial Friend Class Web_Server
         End If
 
         ' default to default language in html folder
-        dp = InStr(1, u, ".")
+        dp = InStrRev(u, ".")
 
-        ' This keeps the path without its leading "/" and ends three characters past the first
+        ' This keeps the path without its leading "/" and ends three characters past the last
         ' dot, so longer extensions are cut to three. For "/dir/page.asp", dp is 10 and Mid(u, 2,
         ' 12) gives "dir/page.asp".
         file = gExePath & "\html\" & Mid(u, 2, dp + 2)
@@ -392,6 +397,8 @@ Partial Friend Class Web_Server
                     asp.AddObject("Server", srv, False)
                 Catch e As Exception
                     WriteMon("Error", "Processing ASP page: " & e.Message, "", 0, "HomeSeer", 0, True)
+                    ' The page's blocks are not run; the error is sent in their place, with the header.
+                    aspdata = "<br><br>Error processing ASP page: " & System.Web.HttpUtility.HtmlEncode(e.Message)
                 End Try
 
                 Do
@@ -475,7 +482,7 @@ Partial Friend Class Web_Server
                     se = se.TrimStart()
 
                     ' "<%= expr %>" becomes "response.write Cstr( expr)".
-                    If se.Substring(0, 1) = "=" Then
+                    If se.StartsWith("=") Then
                         se = " " & se.Substring(1)
                         se = "response.write Cstr(" & se & ")"
                     End If
