@@ -15,7 +15,7 @@ Partial Module Web_UI_Events
 
         Dim actPTR As Integer
 
-        On Error Resume Next
+        On Error GoTo 0
 
         'Try parsing the url for the filter that might have been used to get here
         Dim sMsg As New clsString
