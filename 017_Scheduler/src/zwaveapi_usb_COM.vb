@@ -185,6 +185,12 @@ startfunc:
 
             Else
                 Try
+                    If rs232 Is Nothing = False Then
+                        Try
+                            rs232.Close()
+                        Catch ex2 As Exception
+                        End Try
+                    End If
                     rs232 = New ClsSerialPort
                     rs232.Port = ComPort
                     rs232.BaudRate = 115200
@@ -211,6 +217,12 @@ startfunc:
                     ' failure does the thread wait 20 s and start over.
                     Try
                         rs232.Open()
+                        rs232.ReceivedBytesThreshold = 1
+                        rs232.Encoding = System.Text.Encoding.Default
+                        rs232.RtsEnable = True
+                        rs232.DtrEnable = True
+                        rs232.Handshake = IO.Ports.Handshake.None
+                        rs232.DiscardNull = False
                     Catch ex1 As Exception
                         If gDebug And DebugTypes.eDebugType.Z_Wave Then fDEBUG_ZW("Exception starting the Z-Wave receive thread for COM: " & ex1.Message)
                         WriteMon("Error", "Cannot open COM port " & ComPort.ToString & ", will keep trying...: " & ex1.Message, "")
@@ -248,8 +260,10 @@ startloop:
                             End If
                             Application.DoEvents()
                             FT_Status = FT_GetQueueStatus(FT_Handle, FT_RxQ_Bytes)
+                            If FT_Status <> 0 Then Throw New Exception("USB queue status " & FT_Status.ToString)
                             If FT_RxQ_Bytes > 0 Then
                                 FT_Status = FT_Read_Bytes(FT_Handle, FT_In_Buffer, FT_RxQ_Bytes, ReadLength)
+                                If FT_Status <> 0 Then Throw New Exception("USB read status " & FT_Status.ToString)
 
                                 If ReadLength <> 0 Then
                                     For index = 0 To ReadLength - 1
@@ -280,6 +294,11 @@ startloop:
                             End If
                         Catch ex As Exception
                             PortInitStatus = "usb error"
+                            Try
+                                FT_Status = FT_Close(FT_Handle)
+                                FT_Handle = -1
+                            Catch ex3 As Exception
+                            End Try
                             Thread.Sleep(20000)
                             GoTo startfunc
 
@@ -345,6 +364,10 @@ startloop:
 
                                 ' A transmit failure leaves the loop and ends the thread. It does
                                 ' not retry.
+                                Try
+                                    rs232.Close()
+                                Catch ex3 As Exception
+                                End Try
                                 ExitReceiveThread = True
                                 Exit While
                             End Try
@@ -361,10 +384,10 @@ startloop:
                     Exit Sub
                 Catch ex As ObjectDisposedException
 
-                    ' This message during shutdown means the port was closed on purpose, so the
-                    ' thread ends quietly. Otherwise it reopens the port after 20 s.
-                    If ex.Message.Contains("Safe handle has been closed") Then
-                        If gStartShutdown Then Exit Sub
+                    ' During shutdown the port was closed on purpose, whatever the (possibly
+                    ' localized) message says, so the thread ends quietly. Otherwise it reopens the
+                    ' port after 20 s.
+                    If gStartShutdown Then Exit Sub
                         WriteMon("Warning", "(1) Reading COM port: " & ex.Message, "")
 
                         If gDebug And DebugTypes.eDebugType.Z_Wave Then fDEBUG_ZW("=========================================================================================================")
@@ -380,8 +403,6 @@ startloop:
                         Thread.Sleep(20000)
 
                         GoTo startfunc
-
-                    End If
 
                 Catch ex As Exception
                     WriteMon("Warning", "(2) Reading COM port: " & ex.Message, "")
@@ -456,7 +477,7 @@ startloop:
                     End Select
 
                 Catch ex As Exception
-
+                    If gDebug And DebugTypes.eDebugType.Z_Wave Then fDEBUG_ZW("ProcessFrame_Proc frame error: " & ex.Message)
                 End Try
 waitsome:
                 If FramesQ.Count > 0 Then Continue While
