@@ -15,7 +15,15 @@ namespace AZ_CallerID
             string unknownCaller = Unknown;
             string ErrorMsg = string.Empty;
             string Tel;
-            TelnetConnection tel = new TelnetConnection(HOST, PORT);
+            TelnetConnection tel = null;
+            try
+            {
+                tel = new TelnetConnection(HOST, PORT);
+            }
+            catch (System.Net.Sockets.SocketException)
+            {
+                tel = null;
+            }
             Tools T = new Tools();
             // HSConnect returns 0 on success and 1 on any failure.
             int HScon = T.HSConnect();
@@ -33,7 +41,7 @@ namespace AZ_CallerID
             }
 
 
-            if (tel.IsConnected)
+            if (tel != null && tel.IsConnected)
             {
                 Console.WriteLine("AZ_CallerID for CYNOREL v1.0");
                 Console.WriteLine("Now connected to {0}:{1}", HOST, PORT);
@@ -110,9 +118,11 @@ namespace AZ_CallerID
                     }
                     
                     T.WriteToLog(string.Format("{0} - Inbound: Caller {1} - {2}", DateTime.Now, number, calleName));
-                    // Convert.ToInt32 throws for a number with letters, a leading + or more than
-                    // ten digits, and nothing here catches it.
-                    T.DoDevice(Convert.ToInt32(number), calleName);
+                    // A number with letters, a leading + or more than ten digits does not fit an
+                    // int; the device then gets the caller's name with the value 0.
+                    int deviceNumber;
+                    int.TryParse(number, out deviceNumber);
+                    T.DoDevice(deviceNumber, calleName);
                 }
 
                 // CALL is outbound, and the dialled number is in field 5.
