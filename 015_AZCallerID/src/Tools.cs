@@ -76,10 +76,9 @@ namespace AZ_CallerID
         {
             try
             {
-                // The device string is written to the device looked up here, while the value on
-                // the next line goes to the ZMC- device built from PhoneDeviceID, so the two may
-                // differ.
-                int nRef = hs.GetDeviceRef("ZMC-W77");
+                // The device string and the value both go to the ZMC- device built from
+                // PhoneDeviceID.
+                int nRef = hs.GetDeviceRef(this.dvPhoneID);
                 hs.SetDeviceString(nRef, strText, true);
                 hs.SetDeviceValue(this.dvPhoneID, Value);
             } catch
@@ -142,12 +141,16 @@ namespace AZ_CallerID
             try
             {
                 WebRequest request = WebRequest.Create(Url);
-                WebResponse response = request.GetResponse();
-                Stream data = response.GetResponseStream();
-                StreamReader reader = new StreamReader(data);
-                Page = reader.ReadToEnd();
-                reader.Close();
-                response.Close();
+                using (WebResponse response = request.GetResponse())
+                {
+                    Stream data = response.GetResponseStream();
+                    using (StreamReader reader = new StreamReader(data))
+                    {
+                        Page = reader.ReadToEnd();
+                        reader.Close();
+                    }
+                    response.Close();
+                }
             } catch
             {
                 Name = "ERROR";
@@ -164,8 +167,9 @@ namespace AZ_CallerID
                 Page = Page.Substring(Page.Length - (Page.Length - Page.IndexOf(MarkerPattern)));
                 //html-doc minus the part before markerPattern is cut of
                 MarkerPattern = this.StartParsingMarker;
-                // If StartParsingMarker is missing, IndexOf gives -1 and Substring throws; nothing
-                // in this method catches that.
+                // If StartParsingMarker is missing, the UnknownCaller text is returned.
+                if (Page.IndexOf(MarkerPattern) < 0)
+                    return Name;
                 Page = Page.Substring(Page.Length - (Page.Length - Page.IndexOf(MarkerPattern)));
                 //html-doc minus the part before markerPattern is cut of
                 MarkerPattern = this.MiddleParsingMarker;
@@ -173,6 +177,8 @@ namespace AZ_CallerID
                 // dropped as well; e.g. index 10 with a 4-char marker keeps text from position 14.
                 Page = Page.Substring(Page.Length + MarkerPattern.Length - (Page.Length - Page.IndexOf(MarkerPattern)));
                 //html-doc minus the part up to and including markerPattern is cut of
+                if (Page.IndexOf(this.EndParsingMarker) < 0)
+                    return Name;
                 Name = Page.Substring(0, Page.IndexOf(this.EndParsingMarker));
                 //the part before the end marker is the name
             }
