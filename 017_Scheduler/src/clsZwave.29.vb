@@ -80,6 +80,7 @@ Partial Public Class clsZwave
         ' value.
         If eWait = eWaitOrNot.DoNotWait Then Return -1 'ignore response since we are not waiting for it
         If retData Is Nothing Then Return -1
+        If System.Text.Encoding.Default.GetString(retData) = "ERROR" Then Return -1
         Battery_Level = retData(2)
 
         'finally, we know the battery level
