@@ -36,6 +36,7 @@ Partial Public Class clsZwave
         If b Is Nothing = True Then
             Return 0
         End If
+        If System.Text.Encoding.Default.GetString(b) = "ERROR" Then Return 0
         Return b(2)
     End Function
 
