@@ -403,14 +403,18 @@ Partial Public Class clsZwave
                                 PollingSuspended = False
                                 NewCmd.completed = True
                             End If
-                        Case command_type_values.Get_AG_Max
+                        Case command_type_values.Get_AG_Max, command_type_values.GET_MULTI_CHANNEL_ASSOCIATION_GROUPINGS_LIMIT
                             If Replicating Then
                                 RequeueCommand(NewCmd, QueueName)
                             Else
                                 PollingSuspended = True
                                 Try
                                     NewCmd.CommandStarted = Now
-                                    NewCmd.returned_level = gZwave.Get_Assoc_Groupings_Limit_Real(NewCmd.dv)
+                                    If NewCmd.command_type = command_type_values.Get_AG_Max Then
+                                        NewCmd.returned_level = gZwave.Get_Assoc_Groupings_Limit_Real(NewCmd.dv)
+                                    Else
+                                        NewCmd.returned_level = gZwave.Get_Multi_Channel_Assoc_Groupings_Limit_Real(NewCmd.dv)
+                                    End If
                                 Catch ex As Exception
                                     NewCmd.returned_level = -1
                                 End Try
