@@ -15,11 +15,12 @@ Partial Public Class hsapplication
             If dv Is Nothing Then
                 ' do nothing
             Else
-                ' Lookup by name always passes trigger as True. Unknown names and any exception
-                ' are ignored silently.
+                ' Lookup by name always passes trigger as True. Unknown names are ignored
+                ' silently; exceptions are logged.
                 SetDevValue(dv, Value, True)
             End If
         Catch ex As Exception
+            WriteMon("Error", "In SetDeviceValueByName for device " & devname & ": " & ex.Message)
         End Try
     End Sub
 
@@ -186,7 +187,7 @@ Partial Public Class hsapplication
             ' default of 0, so callers cannot tell a failure from "not triggered".
             TriggerEventAndWait = CInt(IIf(TriggerEvent_local(e.evRef, "", 0, "", True), 1, 0))
         Catch ex2 As Exception
-
+            WriteMon("Error", "In TriggerEventAndWait for event " & Name & ": " & ex2.Message)
         End Try
     End Function
 
