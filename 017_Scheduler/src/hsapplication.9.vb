@@ -204,7 +204,7 @@ Partial Public Class hsapplication
         Try
             TriggerEvent = CInt(IIf(TriggerEvent_local(e.evRef, "", 0, "", False), 1, 0))
         Catch ex2 As Exception
-
+            WriteMon("Error", "In TriggerEvent for event " & Name & ": " & ex2.Message)
         End Try
     End Function
 
@@ -233,7 +233,7 @@ Partial Public Class hsapplication
             ' function returns its default of 0.
             TriggerEventEx = CInt(IIf(TriggerEvent_local(e.evRef, "", CShort(line), voice_command, False), 1, 0))
         Catch ex2 As Exception
-
+            WriteMon("Error", "In TriggerEventEx for event " & Name & ": " & ex2.Message)
         End Try
     End Function
 
