@@ -109,16 +109,20 @@ Public Module DeviceExtensions
                 If Util.Devices.Identification.IsFeature(device) Then
                     value = device.DisplayIndex
                 Else
-                    ' A zero priority takes the current entry count as its key, so the third entry
-                    ' read gets key 2. Add throws on any repeated key, and the catch below then
-                    ' ends the whole read.
+                    ' A zero priority takes the current entry count as its key, or the next unused
+                    ' key above it, so the third entry read gets key 2. Add throws on a repeated
+                    ' nonzero key, and the catch below then ends the whole read.
                     Dim tempSort As New SortedDictionary(Of Integer, Integer)
                     Dim feats As HsFeature
                     For Each child In device.HSAssociatedDevices
                         Try
                             feats = Util.Devices.Converters.ToModernFeature(Global_Lists.DeviceListSync("K" & child.ToString))
                             If feats.DisplayPriority = 0 Then
-                                tempSort.Add(tempSort.Count, feats.Ref)
+                                Dim freeKey As Integer = tempSort.Count
+                                While tempSort.ContainsKey(freeKey)
+                                    freeKey += 1
+                                End While
+                                tempSort.Add(freeKey, feats.Ref)
                             Else
                                 tempSort.Add(feats.DisplayPriority, feats.Ref)
                             End If
