@@ -62,6 +62,8 @@ Partial Module Global_UtilsHS4
                         For Each ui As structANUI In actions
                             isSelected = False
                             If ui.Text IsNot Nothing AndAlso Not String.IsNullOrEmpty(ui.Text.Trim) Then
+                                If ui.PlugInInst Is Nothing Then ui.PlugInInst = ""
+                                If ui.PlugIn Is Nothing Then ui.PlugIn = ""
                                 If Action IsNot Nothing AndAlso Action.Action_Type = Scheduler.Classes.ACTION_TYPE.ACTION_PLUGIN Then
                                     plugAction = Nothing
                                     Try
