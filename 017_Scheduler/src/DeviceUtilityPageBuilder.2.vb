@@ -256,8 +256,8 @@ Partial Public Class DeviceUtilityPageBuilder
                         Dim html_ext As String = "*.*"
 
                         ' Offloads extension checking to here for file filtering.
-                        url = HttpUtility.UrlDecode(parts("dir"))
-                        html_ext = HttpUtility.UrlDecode(parts("ext"))
+                        url = parts("dir")
+                        If parts("ext") <> "" Then html_ext = HttpUtility.UrlDecode(parts("ext"))
                         Dim di As DirectoryInfo = Nothing
 
                         Try
@@ -267,6 +267,8 @@ Partial Public Class DeviceUtilityPageBuilder
                                 sb.Append("" & vbTab & "<li class=""directory collapsed""><a href=""#"" rel=""" & url & d.Name & "/"">" & d.Name & "</a></li>" & vbLf)
                             Next
                         Catch ex As Exception
+                            PostBusy = False
+                            Return "<ul class=""jqueryFileTree"" style=""display: none;""></ul>" & vbCrLf
                         End Try
 
                         For Each sExt As String In Split(html_ext, ",")
