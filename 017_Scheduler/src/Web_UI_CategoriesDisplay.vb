@@ -235,7 +235,7 @@ Public Class Web_UI_CategoriesDisplay
             ' dir post back
             Dim sb As New StringBuilder
             Dim ext As String = "*.*"
-            Dim dir As String = HttpUtility.UrlDecode(parts("dir"))
+            Dim dir As String = parts("dir")
             If parts("ext") <> "" Then ext = HttpUtility.UrlDecode(parts("ext"))
             Dim di As DirectoryInfo = Nothing
             Try
