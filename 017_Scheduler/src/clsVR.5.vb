@@ -302,7 +302,7 @@ Partial Public Class clsVR
                                 'devices
                                 fDEBUG_VR("Recognize_Microphone: Device Default, mLastCommandID: " & mLastCommandID.ToString & "->mLastDeviceVR: " & mLastDeviceVR)
                                 DeviceVRName = VoiceCommandDevice(mLastCommand, mLastCommandID, mLastDeviceVR, vData.Host)
-                                If mLastCommandID >= 90011 And mLastCommandID <= 90013 Then
+                                If mLastCommandID >= 90011 And mLastCommandID <= 90012 Then
                                     gSpeech.speakdev(100, Replace(gDeviceVRInEx, "{phrase}", mLastDeviceVR), True, vData.Host, True, True)
                                 Else
                                     gSpeech.speakdev(100, Replace(gDeviceVREx, "{phrase}", mLastDeviceVR), True, vData.Host, True, True)
