@@ -2,12 +2,14 @@ Imports Xunit
 Imports Scheduler
 Imports Scheduler.Classes
 Imports HomeSeerAPI
+Imports HomeSeer.PluginSdk.Devices
 
 ''' <summary>
 ''' The API object (hsapplication) as plug-ins, scripts and clients use it: a device of the core's
 ''' device list is found, set and read back through it, a device string is set by the device's
 ''' code as the energy-monitor plug-in and the thermostat functions set it, and a control of a
-''' Z-Wave node's device reaches the node.
+''' Z-Wave node's device reaches the node. The controls of a device as the pages draw them
+''' (functions.controlsall) and the feature order as a plug-in reads and sets it.
 ''' </summary>
 Public Class ApiTests
 
@@ -100,6 +102,65 @@ Public Class ApiZWaveTests
         swc.ControlValue = 0
         hs.CAPIControlHandler(swc)
         Assert.True(EngineHarness.WaitFor(Function() F.Controller.Nodes(2).Level = 0, 30), "the switch was not turned off")
+    End Sub
+
+    Private Shared Sub AddControl(ByVal dv As DeviceClass, ByVal value As Double, ByVal label As String, ByVal render As Enums.CAPIControlType)
+        Dim p As New VSVGPairs.VSPair(ePairStatusControl.Control)
+        p.PairType = VSVGPairs.VSVGPairType.SingleValue
+        p.Value = value
+        p.Status = label
+        p.Render = render
+        p.Render_Location.Row = 1
+        p.Render_Location.Column = 1
+        dv.VSPairs.SetValue(p)
+    End Sub
+
+    <Fact>
+    Public Sub StackedControlsAreAllDrawnWithASliderWithoutRange()
+        Dim dv As DeviceClass = EngineHarness.AddDevice("Stacked buttons")
+        dv.VSPairs.ClearAll()
+        For i As Integer = 1 To 4
+            AddControl(dv, i, "Scene" & i.ToString, Enums.CAPIControlType.Button)
+        Next
+        AddControl(dv, 50, "Level", Enums.CAPIControlType.ValuesRangeSlider)
+        Dim html As String = Global_UtilsHS4.functions.controlsall(dv.HSRef.ToString)
+        Assert.NotNull(html)
+        For i As Integer = 1 To 4
+            Assert.Contains(">Scene" & i.ToString & "</button>", html)
+        Next
+        Assert.Contains("id='slider_" & dv.HSRef.ToString & "'", html)
+    End Sub
+
+    Private Shared Function DeviceWithFeatures(ByVal name As String, ByVal priorities() As Integer) As DeviceClass()
+        Dim root As DeviceClass = EngineHarness.AddDevice(name)
+        root.HSRelationshipRaw = HomeSeerAPI.Enums.eRelationship.Parent_Root
+        Dim all As New List(Of DeviceClass) From {root}
+        For i As Integer = 0 To priorities.Length - 1
+            Dim f As DeviceClass = EngineHarness.AddDevice(name & " feature " & (i + 1).ToString)
+            f.HSRelationshipRaw = HomeSeerAPI.Enums.eRelationship.Child
+            f.HSAssociatedDevice_Add(root.HSRef)
+            f.DisplayIndex = priorities(i)
+            root.HSAssociatedDevice_Add(f.HSRef)
+            all.Add(f)
+        Next
+        Return all.ToArray
+    End Function
+
+    <Fact>
+    Public Sub AFeatureWithoutPriorityAfterOneWithPriorityOneIsListedAfterIt()
+        Dim d = DeviceWithFeatures("Api thermostat", {1, 0})
+        Dim hs As New hsapplication
+        Dim dev As HsDevice = hs.GetDeviceWithFeaturesByRef(d(0).HSRef)
+        Assert.Equal({d(1).HSRef, d(2).HSRef}, dev.FeatureDisplayPriority.ToArray)
+        Assert.Equal({d(1).HSRef, d(2).HSRef}, CType(hs.GetPropertyByRef(d(0).HSRef, EProperty.DisplayIndex), List(Of Integer)).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub ANewFeatureOrderGivenAsAssociatedDevicesIsKept()
+        Dim d = DeviceWithFeatures("Api sensor", {1, 2})
+        Dim hs As New hsapplication
+        hs.UpdateDeviceByRef(d(0).HSRef, New Dictionary(Of EProperty, Object) From {{EProperty.AssociatedDevices, New List(Of Integer) From {d(2).HSRef, d(1).HSRef}}})
+        Assert.Equal({d(2).HSRef, d(1).HSRef}, hs.GetDeviceWithFeaturesByRef(d(0).HSRef).FeatureDisplayPriority.ToArray)
     End Sub
 
 End Class

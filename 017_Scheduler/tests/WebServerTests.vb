@@ -208,8 +208,8 @@ End Class
 
 ''' <summary>
 ''' The core's web server on 127.0.0.1: logins, the licence gate in front of the pages (no licence
-''' is found here), static files, and the page posts that create and control a device and create
-''' an event.
+''' is found here), static files, ASP and ASP.NET pages, and the page posts that create and
+''' control a device and create an event.
 ''' </summary>
 Public Class WebServerTests
     Implements IClassFixture(Of WebServerFixture)
@@ -317,6 +317,31 @@ Public Class WebServerTests
         Dim m = RegularExpressions.Regex.Match(created.Body, "events\.html\?ref=(\d+)")
         Assert.True(m.Success, created.Body)
         Assert.Equal("Porch light", F.Host.EventName(CInt(m.Groups(1).Value)))
+    End Sub
+
+    <Fact>
+    Public Sub AnAspPageShowsItsFileIncludeAndPassesAnEmptyBlock()
+        Dim html As String = Path.Combine(F.Folder, "html")
+        File.WriteAllText(Path.Combine(html, "part.inc"), "included-part")
+        File.WriteAllText(Path.Combine(html, "incpage.asp"), "<!--#include file=""part.inc""-->|<% Response.Write(""from-script"") %>")
+        Dim inc = F.Request("POST", "/incpage.asp", form:="a=1")
+        Assert.Equal(200, inc.Status)
+        Assert.Contains("included-part", inc.Body)
+        Assert.Contains("from-script", inc.Body)
+
+        File.WriteAllText(Path.Combine(html, "emptyblock.asp"), "before<% %>after")
+        Dim empty = F.Request("POST", "/emptyblock.asp", form:="a=1")
+        Assert.Equal(200, empty.Status)
+        Assert.Contains("before", empty.Body)
+        Assert.Contains("after", empty.Body)
+    End Sub
+
+    <Fact>
+    Public Sub AnAspxPageAnswersAPostWithAOneCharacterBody()
+        File.WriteAllText(Path.Combine(F.Folder, "html", "emptypost.aspx"), "<%@ Page Language=""C#"" %>aspx-answer")
+        Dim r = F.Request("POST", "/emptypost.aspx", form:="a")
+        Assert.Equal(200, r.Status)
+        Assert.Contains("aspx-answer", r.Body)
     End Sub
 
 End Class

@@ -276,4 +276,68 @@ Public Class ZWaveTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AGetToEndPointNineGoesToThatEndPointAndItsReportComesBack()
+        ' CONFIGURATION_GET of parameter 77 to end point 9 of node 5: MULTI_CHANNEL_CMD_ENCAP from
+        ' end point 1 to end point 9. End point 9 answers with CONFIGURATION_REPORT 77, size 1,
+        ' value 3.
+        Dim before As Integer = F.Controller.SentToNodes.Length
+        Dim node As New Threading.Thread(Sub()
+                                             If EngineHarness.WaitFor(Function() F.Controller.SentToNodes.Skip(before).Any(Function(s) s.StartsWith("5: 60 0D 01 09 70 05 4D")), 10) Then
+                                                 F.Controller.SendNodeReport(5, New Byte() {&H60, &HD, 9, 1, &H70, &H6, 77, 1, 3})
+                                             End If
+                                         End Sub)
+        node.Start()
+        Dim ret() As Byte = Global_Vars.gZwave.Command_MultiChannel_Real(5, 9, New Byte() {&H70, &H5, 77}, True, &H70, New Byte() {&H6}, True)
+        Assert.True(F.Controller.SentToNodes.Skip(before).Any(Function(s) s.StartsWith("5: 60 0D 01 09 70 05 4D")), "the GET did not go to end point 9: " & String.Join(" | ", F.Controller.SentToNodes.Skip(before)))
+        Assert.NotNull(ret)
+        Assert.True(ret.Length >= 5, "the answer is " & BitConverter.ToString(ret))
+        Assert.Equal(New Byte() {&H70, &H6, 77, 1, 3}, ret.Take(5).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub AConfigurationValueThatNeedsTwoBytesIsSentAsThoseBytes()
+        Dim before As Integer = F.Controller.SentToNodes.Length
+        ' 40000 is 9C 40: two bytes, sized from the value.
+        Assert.Equal("", Global_Vars.gZwave.Set_Configuration(2, 9, 40000, True))
+        Assert.True(EngineHarness.WaitFor(Function() F.Controller.SentToNodes.Skip(before).Any(Function(s) s.StartsWith("2: 70 04 09 02")), 10), "no CONFIGURATION_SET went to node 2")
+        Assert.Contains("2: 70 04 09 02 9C 40", F.Controller.SentToNodes.Skip(before))
+    End Sub
+
+    <Fact>
+    Public Sub AGetTheNodeDoesNotAnswerGivesNoLevel()
+        ' Node 2 (a switch) has neither PROTECTION nor BATTERY, so it answers neither get; the
+        ' send then gives the text "ERROR".
+        Assert.Equal(-1, Global_Vars.gZwave.Get_Protection_Level_Real(2, True))
+        Dim dv As DeviceClass = ZWaveFixture.DeviceOfNode(2)
+        Assert.Equal(-1, Global_Vars.gZwave.Get_Set_Battery_Level(dv, clsZwave.eWaitOrNot.Wait, True, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub TheMultiChannelGroupingsLimitAsksTheMultiChannelGroupings()
+        Dim dv As DeviceClass = ZWaveFixture.DeviceOfNode(2)
+        Dim was As Integer = dv.zwave_max_groups
+        Dim before As Integer = F.Controller.SentToNodes.Length
+        Try
+            ' The switch does not answer MULTI_CHANNEL_ASSOCIATION_GROUPINGS_GET, so the default
+            ' of 3 groups is taken.
+            Assert.Equal(3, Global_Vars.gZwave.Get_Multi_Channel_Assoc_Groupings_Limit(dv))
+            Assert.Contains("2: 8E 05", F.Controller.SentToNodes.Skip(before))
+        Finally
+            dv.zwave_max_groups = was
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OptimizingTheNetworkWithoutAPageUpdatesEveryNode()
+        Dim before As Integer = F.Controller.ReceivedFrames.Length
+        ' As started from a script or the controller functions: no web page follows the run.
+        Global_Vars.gZwave.Optimize_All_Nodes_NoARR()
+        Dim frames() As String = F.Controller.ReceivedFrames.Skip(before).ToArray
+        For Each node As Integer In {2, 3, 4, 5}
+            Assert.True(frames.Any(Function(s) s.StartsWith("REQ 48 0" & node.ToString)), "no neighbour update for node " & node.ToString & ": " & String.Join(" | ", frames))
+        Next
+        Assert.Equal(2, Global_Vars.gZwave.RediscoverStatus)
+    End Sub
+
 End Class

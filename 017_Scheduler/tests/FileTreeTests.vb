@@ -6,7 +6,7 @@ Imports Scheduler
 ''' The file browser of the setup pages (filesPageBuilder) as the file tree script posts to it:
 ''' the folder once encoded, and the extension list left out.
 ''' </summary>
-Public Class FileTreeMendTests
+Public Class FileTreeTests
     Implements IDisposable
 
     Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "filetree_" & Guid.NewGuid.ToString("N"))
