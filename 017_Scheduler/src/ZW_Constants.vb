@@ -155,7 +155,7 @@ Public Module ZW_Constants
         Invalid_Environment = &H8
         Controller_No_Function = &H9
         Unknown = &H63
-        ' The names the optimize callers read for the same outcomes (clsZwave.3/.11/.12/.32, Web_UI_Devices.6):
+        ' The names the optimize callers read for the same outcomes (clsZwave.3/.11/.12/.32, Web_UI_Devices.DevicePost):
         GoodResult = Successful : Optimization_Completed_Successfully = Successful : OptimizedSUCRT = Successful : Completed_OK = Successful : COMMAND_COMPLETE_UPDATE_DONE = Successful
         AddReturnRoute_Error = RNNU_Success_ARR_Error : ZW_SUC_EXEC_FAILED_ADD_ROUTE_FAILURE = RNNU_Success_ARR_Error : OptimizedFailed = RNNU_Success_ARR_Error : Completed_NoACK = RNNU_Success_ARR_Error : COMMAND_COMPLETE_CONTROLLER_CHANGE = RNNU_Success_ARR_Error
         No_Return_Route = RNNU_Success_ARR_NoRoute : ZW_SUC_EXEC_SUCCEEDED_ADD_ROUTE_NO_ROUTE_AVAIL = RNNU_Success_ARR_NoRoute : OptimizedNoRt = RNNU_Success_ARR_NoRoute : Completed_NoROUTE = RNNU_Success_ARR_NoRoute : COMMAND_COMPLETE_NO_INFO = RNNU_Success_ARR_NoRoute

@@ -213,7 +213,7 @@ Namespace Global.HomeSeerAPI
 
         ''' <summary>
         ''' Bits of a device type's Attributes (Classes.DeviceType), as the device page sets them
-        ''' from its dimming, status and protocol choices (Web_UI_Devices.6).
+        ''' from its dimming, status and protocol choices (Web_UI_Devices.DevicePost).
         ''' </summary>
         <Serializable()>
         Public Enum DevAttr
