@@ -310,12 +310,12 @@ Partial Module Web_UI_Config
     ''' <summary>The rights bits of a rights choice of the web users page (as UpdateWUUser maps them).</summary>
     Private Function RightsOf(ByVal choice As String) As Integer
         Select Case LCase(Trim(choice))
-            Case "guest" : Return 1
-            Case "normal" : Return 8
-            Case "admin" : Return 2
-            Case "guest + local" : Return 5
-            Case "normal + local" : Return 12
-            Case "admin + local" : Return 6
+            Case "guest" : Return USER_GUEST
+            Case "normal" : Return USER_NORMAL
+            Case "admin" : Return USER_ADMIN
+            Case "guest + local" : Return USER_GUEST Or USER_LOCAL
+            Case "normal + local" : Return USER_NORMAL Or USER_LOCAL
+            Case "admin + local" : Return USER_ADMIN Or USER_LOCAL
         End Select
         Return 0
     End Function

@@ -48,25 +48,25 @@ Partial Module Web_UI_Config
                     Case "wuUSERRIGH"
                         Select Case LCase(Trim(formvalue))
                             Case "guest"
-                                newrights = 1
+                                newrights = USER_GUEST
                             Case "normal"
-                                newrights = 8
+                                newrights = USER_NORMAL
                             Case "admin"
-                                newrights = 2
+                                newrights = USER_ADMIN
                             Case "no access"
                                 newrights = 0
                             Case "guest + local"
-                                newrights = 5
+                                newrights = USER_GUEST Or USER_LOCAL
                             Case "normal + local"
-                                newrights = 12
+                                newrights = USER_NORMAL Or USER_LOCAL
                             Case "admin + local"
-                                newrights = 6
+                                newrights = USER_ADMIN Or USER_LOCAL
                         End Select
                         If CurrUser.Rights <> newrights Then
                             bConfigSaved = True
                             bChanged = False
                             CurrUser.Rights = newrights
-                            If (CurrUser.Rights And 4) > 0 Then ' this user has local access rights, so we need to put them in the local user table.
+                            If (CurrUser.Rights And USER_LOCAL) > 0 Then ' this user has local access rights, so we need to put them in the local user table.
                                 FixLocalUser(CurrUser.username)
                             End If
                         End If

@@ -95,9 +95,9 @@ Partial Module Web_UI_Config
         ' Every item in TwuWebUsers must be a Users object, or the conversion in this loop fails.
         For Each user In TwuWebUsers
             If user.username <> suser Then
-                Dim nh As Boolean = (user.Rights And 4) > 0
+                Dim nh As Boolean = (user.Rights And USER_LOCAL) > 0
                 If nh Then
-                    user.Rights = user.Rights And Not 4
+                    user.Rights = user.Rights And Not USER_LOCAL
                     so = True
                 End If
             End If
