@@ -20,11 +20,11 @@ Partial Module Web_UI_Config
         Dim sDev As String
         Dim z() As Global_Enums.pair
 
-        Dim zootbif(1) As Global_Enums.pair
-        zootbif(0).Name = "Yes"
-        zootbif(0).Value = "YES"
-        zootbif(1).Name = "No"
-        zootbif(1).Value = "NO"
+        Dim yesNoPairs(1) As Global_Enums.pair
+        yesNoPairs(0).Name = "Yes"
+        yesNoPairs(0).Value = "YES"
+        yesNoPairs(1).Name = "No"
+        yesNoPairs(1).Value = "NO"
         Dim searchpattern As String
         Dim inputLine As String
         sDev = ""

@@ -91,20 +91,20 @@ Partial Module Web_UI_Config
     ''' </summary>
     Private Sub FixLocalUser(ByRef suser As String)
         Dim user As Users
-        Dim so As Boolean = False
+        Dim cleared As Boolean = False
         ' Every item in TwuWebUsers must be a Users object, or the conversion in this loop fails.
         For Each user In TwuWebUsers
             If user.username <> suser Then
-                Dim nh As Boolean = (user.Rights And USER_LOCAL) > 0
-                If nh Then
+                Dim isLocal As Boolean = (user.Rights And USER_LOCAL) > 0
+                If isLocal Then
                     user.Rights = user.Rights And Not USER_LOCAL
-                    so = True
+                    cleared = True
                 End If
             End If
         Next
         ' UserList is rebuilt and SaveUsers called only when at least one user actually lost the
         ' bit; an empty list, or one where only suser holds it, changes nothing.
-        If so Then
+        If cleared Then
             ' UserList is replaced outright by the working users, so a user held only in the old
             ' UserList is dropped.
             UserList = New HSCollections.HSCollection
