@@ -274,7 +274,7 @@ Partial Module Web_UI_Devices
     ''' </summary>
     Private Function OKToPassNVPair(ByRef n As String) As Boolean
         Dim s As String = ""
-        Dim AF As String = ""
+        Dim skipNames As String = ""
         Dim sb As New System.Text.StringBuilder()
         If n Is Nothing Then Return False
         If Len(n.Trim) = 0 Then Return False
@@ -344,8 +344,8 @@ Partial Module Web_UI_Devices
 
             End If
         End If
-        AF = sb.ToString
-        If InStr(AF.ToUpper, "{" & s.Trim.ToUpper & "}") = 0 Then
+        skipNames = sb.ToString
+        If InStr(skipNames.ToUpper, "{" & s.Trim.ToUpper & "}") = 0 Then
             Return True
         Else
             Return False

@@ -29,7 +29,7 @@ Partial Module Web_UI_Devices
         Dim active As Boolean = True
         Dim hasrow As Boolean = False
         Dim dv As DeviceClass = Nothing
-        Dim newstatum As String = ""
+        Dim newstatus As String = ""
         Dim newgraphic As String = ""
         Dim newvalue As String = ""
         Dim forval As triple
@@ -56,7 +56,7 @@ Partial Module Web_UI_Devices
                         saveforindex = Val(GetDVGPairKey(state.tPair(pair).Value))
                         newvalue = state.tPair(pair).Value.Trim
                     ElseIf state.tPair(pair).Name.ToLower = "newvalue" Then
-                        newstatum = state.tPair(pair).Value.Trim
+                        newstatus = state.tPair(pair).Value.Trim
                     ElseIf state.tPair(pair).Name.ToLower = "newgraphic" Then
                         newgraphic = state.tPair(pair).Value.Trim
                     ElseIf state.tPair(pair).Name.ToLower = "show" Then
@@ -172,10 +172,10 @@ Partial Module Web_UI_Devices
 
             ' A new pair is added only when it has a status or a graphic. Its key comes from the
             ' "newrow" value, and a key already in use is reported as an error.
-            If Len(Trim(newstatum) & Trim(newgraphic)) > 0 Then
+            If Len(Trim(newstatus) & Trim(newgraphic)) > 0 Then
                 lForVal = Nothing
                 lForVal.Value = newvalue
-                lForVal.Status = newstatum
+                lForVal.Status = newstatus
                 lForVal.Graphic = newgraphic
                 sKey = Format(saveforindex, "0000")
                 Try
@@ -186,7 +186,7 @@ Partial Module Web_UI_Devices
                 active = True
             End If
 
-            newstatum = ""
+            newstatus = ""
             newgraphic = ""
             newvalue = ""
 
@@ -204,10 +204,10 @@ Partial Module Web_UI_Devices
                     nextValue = lForVal.Value
                     If String.IsNullOrEmpty(nextValue) Then nextValue = saveforindex.ToString
                     If lForVal.Status <> "" Then 'status 
-                        If newstatum = "" Then
-                            newstatum = lForVal.Status & Chr(2) & nextValue
+                        If newstatus = "" Then
+                            newstatus = lForVal.Status & Chr(2) & nextValue
                         Else
-                            newstatum = newstatum & Chr(1) & lForVal.Status & Chr(2) & nextValue
+                            newstatus = newstatus & Chr(1) & lForVal.Status & Chr(2) & nextValue
                         End If
                     End If
                     If lForVal.Graphic <> "" Then 'graphic 
@@ -219,7 +219,7 @@ Partial Module Web_UI_Devices
                     End If
                 Next
 
-                dv.values = newstatum
+                dv.values = newstatus
                 dv.graphics = newgraphic
             Else
                 dv.values = ""

@@ -215,25 +215,25 @@ p_exit:
 
     Friend Function GetStatusPage_UpdateScript(ByRef dv As DeviceClass) As String
         ' String Builder
-        Dim sines As New StringBuilder()
+        Dim updateScript As New StringBuilder()
         On Error Resume Next
 
-        sines.Append("<Script Language=""JavaScript"">" & vbCrLf)
+        updateScript.Append("<Script Language=""JavaScript"">" & vbCrLf)
         ' For ref 9, this defines updatedev9, which writes to dv9, dv_Time9, dv_Status9 and
         ' dv_Control9 on window.top. The page must hold all four ids.
-        sines.Append("function updatedev" & dv.ref.ToString & "( NewST, NewTI, NewCT, NewCL ) {" & vbCrLf)
-        sines.Append("        uNewST = unescape(NewST);" & vbCrLf)
-        sines.Append("        uNewTI = unescape(NewTI);" & vbCrLf)
-        sines.Append("        uNewCT = unescape(NewCT);" & vbCrLf)
+        updateScript.Append("function updatedev" & dv.ref.ToString & "( NewST, NewTI, NewCT, NewCL ) {" & vbCrLf)
+        updateScript.Append("        uNewST = unescape(NewST);" & vbCrLf)
+        updateScript.Append("        uNewTI = unescape(NewTI);" & vbCrLf)
+        updateScript.Append("        uNewCT = unescape(NewCT);" & vbCrLf)
         ' Only time, class and status are compared. The control html is rewritten only when one of
         ' those three differs. NewCL is compared and set without unescaping.
-        sines.Append("    if((window.top.dv_Time" & dv.ref.ToString & ".innerHTML != uNewTI) || (window.top.dv" & dv.ref.ToString & ".className != NewCL) || (window.top.dv_Status" & dv.ref.ToString & ".innerHTML != uNewST)) {" & vbCrLf)
-        sines.Append("        window.top.dv_Time" & dv.ref.ToString & ".innerHTML = uNewTI;" & vbCrLf)
-        sines.Append("        window.top.dv_Status" & dv.ref.ToString & ".innerHTML = uNewST;" & vbCrLf)
-        sines.Append("        window.top.dv_Control" & dv.ref.ToString & ".innerHTML = uNewCT;" & vbCrLf)
-        sines.Append("        window.top.dv" & dv.ref.ToString & ".className = NewCL;" & vbCrLf)
-        sines.Append("    }" & vbCrLf)
-        sines.Append("}" & vbCrLf)
+        updateScript.Append("    if((window.top.dv_Time" & dv.ref.ToString & ".innerHTML != uNewTI) || (window.top.dv" & dv.ref.ToString & ".className != NewCL) || (window.top.dv_Status" & dv.ref.ToString & ".innerHTML != uNewST)) {" & vbCrLf)
+        updateScript.Append("        window.top.dv_Time" & dv.ref.ToString & ".innerHTML = uNewTI;" & vbCrLf)
+        updateScript.Append("        window.top.dv_Status" & dv.ref.ToString & ".innerHTML = uNewST;" & vbCrLf)
+        updateScript.Append("        window.top.dv_Control" & dv.ref.ToString & ".innerHTML = uNewCT;" & vbCrLf)
+        updateScript.Append("        window.top.dv" & dv.ref.ToString & ".className = NewCL;" & vbCrLf)
+        updateScript.Append("    }" & vbCrLf)
+        updateScript.Append("}" & vbCrLf)
 
         'This sets the time stamp for each DV on the page.
         'They use this ID name: dv_Time<ref no>
@@ -247,9 +247,9 @@ p_exit:
         'They use this ID name: dv_Control<ref no>
         '       e.g. <SPAN ID="dv_Control9"><IMG src="custom.gif">Power O/C</SPAN>
 
-        sines.Append("</SCRIPT>" & vbCrLf)
+        updateScript.Append("</SCRIPT>" & vbCrLf)
         ' Because errors are skipped, a failure part way returns only the script built so far.
-        GetStatusPage_UpdateScript = sines.ToString
+        GetStatusPage_UpdateScript = updateScript.ToString
 
     End Function
 

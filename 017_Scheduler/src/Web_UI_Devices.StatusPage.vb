@@ -17,8 +17,8 @@ Partial Module Web_UI_Devices
         Dim ZoneCtr As Integer
         Dim NextEvent As Short
         Dim i_RatioThisLoop As Short
-        Dim ZCT As Integer = 0
-        Dim ZMM As Double = 0
+        Dim refreshTicks As Integer = 0
+        Dim refreshDivisor As Double = 0
         Dim StatusPrefix As String = ""
         Dim DevList As Integer() = Nothing
         Dim DevListString As String = ""
@@ -741,18 +741,18 @@ PostProcessing:
             If gRefresh > 0 Then
 
                 If DeviceListSort.Count = 0 Then
-                    ZCT = gRefresh * 1000
+                    refreshTicks = gRefresh * 1000
                 Else
                     If DeviceListSort.Count >= 6 Then
-                        ZMM = DeviceListSort.Count / 6
+                        refreshDivisor = DeviceListSort.Count / 6
                     Else
-                        ZMM = 1
+                        refreshDivisor = 1
                     End If
-                    ZCT = CShort(gRefresh / ZMM)
-                    If ZCT < 4 Then ZCT = 4
+                    refreshTicks = CShort(gRefresh / refreshDivisor)
+                    If refreshTicks < 4 Then refreshTicks = 4
                 End If
 
-                stb.Append("         timerID = setTimeout(""UpdateTimer(" & ZCT.ToString & ")"", 1000);" & ControlChars.CrLf)
+                stb.Append("         timerID = setTimeout(""UpdateTimer(" & refreshTicks.ToString & ")"", 1000);" & ControlChars.CrLf)
 
             Else
                 stb.Append("         stopTimer = true;" & ControlChars.CrLf)
@@ -771,7 +771,7 @@ PostProcessing:
             stb.Append("" & ControlChars.CrLf)
             stb.Append("     function LaunchTimer() {" & ControlChars.CrLf)
             stb.Append("         if(stopTimer==false) {" & ControlChars.CrLf)
-            stb.Append("             timerID = setTimeout(""UpdateTimer(" & ZCT.ToString & ")"", 1000);" & ControlChars.CrLf)
+            stb.Append("             timerID = setTimeout(""UpdateTimer(" & refreshTicks.ToString & ")"", 1000);" & ControlChars.CrLf)
             stb.Append("         }" & ControlChars.CrLf)
             stb.Append(" " & vbTab & "}" & ControlChars.CrLf)
             stb.Append("" & ControlChars.CrLf)
