@@ -89,14 +89,14 @@ Partial Friend Class Web_Server
         p = clsPageBuilder.findRegisteredPage(page)
         If Not p Is Nothing Then
             p.PageUserName = state.UserName
-            Dim tJunk As String = ""
+            Dim originalFile As String = ""
             If post.Contains("qqfile") Then
-                tJunk = post.Substring(post.IndexOf("qqfile"))
+                originalFile = post.Substring(post.IndexOf("qqfile"))
                 post_data_is_a_file = True
             Else
                 For Each kvp As Pair In state.tPair
                     If kvp.Name.StartsWith("qqfile") Then
-                        tJunk = kvp.Name.Substring(kvp.Name.IndexOf("filename"))
+                        originalFile = kvp.Name.Substring(kvp.Name.IndexOf("filename"))
                         data = kvp.Value
                         post_data_is_a_file = True
                     End If
@@ -106,9 +106,9 @@ Partial Friend Class Web_Server
             If post_data_is_a_file = True Then
                 Try
                     Dim t As New aa(Nothing)
-                    tJunk = tJunk.Substring(tJunk.IndexOf("=") + 1)
-                    If tJunk.IndexOf(" ") <> -1 Then
-                        tJunk = tJunk.Substring(0, tJunk.IndexOf(" "))
+                    originalFile = originalFile.Substring(originalFile.IndexOf("=") + 1)
+                    If originalFile.IndexOf(" ") <> -1 Then
+                        originalFile = originalFile.Substring(0, originalFile.IndexOf(" "))
                     End If
                     FixPath(gExePath & "/temp/tempfile" & tempfilenumber.ToString)
                     tempfilenumber += 1
@@ -136,7 +136,7 @@ Partial Friend Class Web_Server
                     'need to store path to file in a form request variable
                     t.co.Add(id & "_Status", "success")
                     t.co.Add(id & "_Temp_File", FixPath(gExePath & "\temp\" & "post" & state.file_index.ToString))
-                    t.co.Add(id & "_Original_File", tJunk)
+                    t.co.Add(id & "_Original_File", originalFile)
                     Dim DataFromPost = String.Join("&", Array.ConvertAll(Of String, String)(t.co.AllKeys, New Converter(Of String, String)(AddressOf t.cp)))
                     DataFromPost = DataFromPost.Replace("_ID598385", "")
                     tcpsend_data(state, p.postBackProc(state, DataFromPost))
