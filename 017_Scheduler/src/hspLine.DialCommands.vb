@@ -3,10 +3,10 @@ Option Explicit On
 Imports System.Text
 Partial Public Class hspLine
 	
-    Private c242153e45c08c103c16247c5ffcf0153 As PhoneApp
-    Private c4b5c348056fe14d66c62c86f143d6fc1 As Boolean
-    Private c5feaa68958fec6d2c3da7cc877a61ad9 As String
-    Private c3d23f4763d9349e51243972be95ec6d0 As Queue
+    Private mParentApp As PhoneApp
+    Private mHangUpAfterMaxLength As Boolean
+    Private mDialGrammar As String
+    Private mLineEventQueue As Queue
 
     Enum VR_Mode_for_Dequeue
         ''' <summary>
@@ -27,11 +27,11 @@ Partial Public Class hspLine
         '<P><L><P>dial</P><P>call</P><P>phone</P></L><L><P PROPNAME="NUMBER" VAL="100000">Aunt May</P></L></P>
         Dim nNames As Integer   'number of names we found
         Dim isokay As Boolean, cName As String = "", vDTMF As grammar_dtmf
-        Dim dbase_offset_getty_done As Integer = 200000
-        Dim dbase_offset_fone_home As Integer = 202000
-        Dim dbase_offset_celly_done As Integer = 204000
-        Dim dbase_offset_fone_home2 As Integer = 201000
-        Dim dbase_offset_fone_work2 As Integer = 203000
+        Dim dbase_offset_home As Integer = 200000
+        Dim dbase_offset_work As Integer = 202000
+        Dim dbase_offset_cell As Integer = 204000
+        Dim dbase_offset_home2 As Integer = 201000
+        Dim dbase_offset_work2 As Integer = 203000
 
         Dim overall_contact_index As Integer
         Dim dup_checker As New SortedList 'Holds only uniques
@@ -63,7 +63,7 @@ Partial Public Class hspLine
                             ' this gives home 200003, second home 201003, work 202003, second work
                             ' 203003 and cell 204003. Bands are 1000 apart, so they stay apart
                             ' only while the index is below 1000.
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_getty_done + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_home + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -82,7 +82,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_home2 + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_home2 + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -101,7 +101,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_home + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_work + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -120,7 +120,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_fone_work2 + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_work2 + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -144,7 +144,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_celly_done + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_cell + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -167,7 +167,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_celly_done + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_cell + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If
@@ -180,15 +180,15 @@ Partial Public Class hspLine
         ' emitted at all, so no empty list is produced.
         If nNames Then
             sb.Append("</L></P>")
-            c5feaa68958fec6d2c3da7cc877a61ad9 = c5feaa68958fec6d2c3da7cc877a61ad9 & vbCr & vbLf & "<RULE ID=""200000"" TOPLEVEL=""ACTIVE"">" & vbCr & vbLf
-            c5feaa68958fec6d2c3da7cc877a61ad9 = c5feaa68958fec6d2c3da7cc877a61ad9 & sb.ToString
-            c5feaa68958fec6d2c3da7cc877a61ad9 = c5feaa68958fec6d2c3da7cc877a61ad9 & "</RULE>" & vbCr & vbLf
+            mDialGrammar = mDialGrammar & vbCr & vbLf & "<RULE ID=""200000"" TOPLEVEL=""ACTIVE"">" & vbCr & vbLf
+            mDialGrammar = mDialGrammar & sb.ToString
+            mDialGrammar = mDialGrammar & "</RULE>" & vbCr & vbLf
         End If
 
         ' The DTMF digit rule is appended whether or not any names were found.
         vDTMF = BuildDTMFGrammar("dial (1|2|3|4|5|6|7|8|9|0)+", True, "", True, 209990)
-        c5feaa68958fec6d2c3da7cc877a61ad9 = c5feaa68958fec6d2c3da7cc877a61ad9 & vbCr & vbLf & vDTMF.closerule
-        c5feaa68958fec6d2c3da7cc877a61ad9 = c5feaa68958fec6d2c3da7cc877a61ad9 & vbCr & vbLf & vDTMF.digitsrule
+        mDialGrammar = mDialGrammar & vbCr & vbLf & vDTMF.closerule
+        mDialGrammar = mDialGrammar & vbCr & vbLf & vDTMF.digitsrule
     End Sub ' BuildDialCommands
 
     ''' <summary>
@@ -409,7 +409,7 @@ Partial Public Class hspLine
             ev.text = ""
             ev.reco_result = Nothing
             ev.ev_type = line_event_type.EV_MAX_LENGTH
-            c3d23f4763d9349e51243972be95ec6d0.Enqueue(ev)
+            mLineEventQueue.Enqueue(ev)
         Catch ex As Exception
         End Try
     End Sub
@@ -425,10 +425,10 @@ Partial Public Class hspLine
             If gDetailedLogging Then WriteMon("HSPhone", "Maximum recording time exceeded, hanging up.", "", 0, "", 0, True)
             Speak("Your message was too long and the recording has ended.")
             SpeakWait()
-            Speak(c242153e45c08c103c16247c5ffcf0153.gExtExitPhrase)
+            Speak(mParentApp.gExtExitPhrase)
             SpeakWait()
             ' The flag is set only after both prompts have finished.
-            c4b5c348056fe14d66c62c86f143d6fc1 = True
+            mHangUpAfterMaxLength = True
         End If
     End Sub
 

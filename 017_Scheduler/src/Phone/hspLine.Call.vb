@@ -208,7 +208,7 @@ Partial Public Class hspLine
         WaitingForCommandKey = False
         gForceDisconnect = False
         gForceHangup = False
-        c4b5c348056fe14d66c62c86f143d6fc1 = False
+        mHangUpAfterMaxLength = False
         If HavePlayedRingEvent Then StopRinger()
     End Sub
 #End Region

@@ -22,7 +22,7 @@ Partial Public Class hspLine
     ''' </summary>
     Private Sub InitLineObjects()
         gSensorThreadCommands = Queue.Synchronized(New Queue)
-        c3d23f4763d9349e51243972be95ec6d0 = Queue.Synchronized(New Queue)
+        mLineEventQueue = Queue.Synchronized(New Queue)
         VRRecoQueue_INTERNAL = Queue.Synchronized(New Queue)
         VRCommandQueue_Held = Queue.Synchronized(New Queue)
         VRRecoThreadEvent = New ManualResetEvent(False)
@@ -55,7 +55,7 @@ Partial Public Class hspLine
         parent = app
         theApp = app
         gApp = app
-        c242153e45c08c103c16247c5ffcf0153 = app
+        mParentApp = app
         mPhoneCmd_prev_source = app
         mLineReady = True
     End Sub
@@ -188,8 +188,8 @@ Partial Public Class hspLine
             End Try
         Loop
         ' The PCI card's maximum-length event comes through the second queue (modem_hspci_EVMaxLength).
-        Do While c3d23f4763d9349e51243972be95ec6d0.Count > 0 AndAlso Not mClosing
-            Dim lev As LineEventData = CType(c3d23f4763d9349e51243972be95ec6d0.Dequeue(), LineEventData)
+        Do While mLineEventQueue.Count > 0 AndAlso Not mClosing
+            Dim lev As LineEventData = CType(mLineEventQueue.Dequeue(), LineEventData)
             If lev.ev_type = line_event_type.EV_MAX_LENGTH Then OnMaxLengthReached()
         Loop
     End Sub
@@ -238,9 +238,9 @@ Partial Public Class hspLine
             End If
         End If
 
-        If c4b5c348056fe14d66c62c86f143d6fc1 Then
+        If mHangUpAfterMaxLength Then
             ' the caller was told the message was too long: the call ends
-            c4b5c348056fe14d66c62c86f143d6fc1 = False
+            mHangUpAfterMaxLength = False
             DisconnectLine(False, False)
         End If
 
