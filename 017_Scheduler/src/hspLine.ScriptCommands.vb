@@ -37,7 +37,7 @@ Partial Public Class hspLine
 
         ' Only stuff(0) and stuff(1) are read, so anything after a second ":" is lost here. That
         ' is why SPEAK, RECORD and VBSCRIPT re-read the raw sLine for their arguments.
-        Dim stuff() As String = Split(CStr(pieces(xLine)), ":")
+        Dim stuff() As String = Split(pieces(xLine), ":")
         If Err.Number <> 0 Then
             Err.Clear()
 
@@ -50,8 +50,8 @@ Partial Public Class hspLine
 
         End If
 
-        action = CStr(stuff(0))
-        parms = CStr(stuff(1))
+        action = stuff(0)
+        parms = stuff(1)
         parms = parms.Trim
         action = action.Trim
 
@@ -463,7 +463,7 @@ Partial Public Class hspLine
                         LogScriptError("Unknown variable: " & parms)
 
                     Else
-                        vValue = CStr(Mid(parms, result + 1))
+                        vValue = Mid(parms, result + 1)
 
                         Select Case Mid(parms, result, 1)
                             Case "+"
@@ -498,7 +498,7 @@ Partial Public Class hspLine
                         'is a number, just append it
                     Else
                         'is a string
-                        result2 = CStr(value)
+                        result2 = value
                         Call ReplaceStrings(result2)
                         value = result2
                     End If
