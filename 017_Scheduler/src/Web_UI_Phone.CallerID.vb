@@ -112,7 +112,7 @@ Partial Module Web_UI_Phone
                         ' The name goes through CallerHtml and then CallerJs, because showMe
                         ' writes it with innerHTML. The number gets only CallerJs, because it is
                         ' shown through a text node and sent through encodeURIComponent.
-                        sStrBuild.Append("new Array(""" & CStr(Format(objCall.CallDateTime, "ddd, MMM d, yyyy")) & """,""" & CStr(FormatDateTime(objCall.CallDateTime, DateFormat.LongTime)) & """,""" & CallerJs(CallerHtml(Trim(objCall.CallFrom))) & """,""" & CallerJs(objCall.CallNumber) & """,""")
+                        sStrBuild.Append("new Array(""" & Format(objCall.CallDateTime, "ddd, MMM d, yyyy") & """,""" & FormatDateTime(objCall.CallDateTime, DateFormat.LongTime) & """,""" & CallerJs(CallerHtml(Trim(objCall.CallFrom))) & """,""" & CallerJs(objCall.CallNumber) & """,""")
                         ' Types shorter than 6 characters are padded with non-breaking spaces so
                         ' they line up. Length 3 gets three, 4 gets two and 5 gets one, so "Home"
                         ' becomes two spaces plus "Home". Lengths 0 to 2 append nothing, so the
@@ -327,7 +327,7 @@ Partial Module Web_UI_Phone
                         sStrBuild.Append("<tr valign=""top"" bgcolor=""" & trColor & """>")
                         ' The commas are stripped from the "ddd, MMM d, yyyy" date in this layout.
                         ' All text fields are HTML-encoded.
-                        sStrBuild.Append("<td>" & Replace(CStr(Format(objCall.CallDateTime, "ddd, MMM d, yyyy")), ",", "") & "<br>" & CStr(FormatDateTime(objCall.CallDateTime, DateFormat.LongTime)) & "<br>" & CallerHtml(objCall.CallFromFull) & "<br>" & CallerHtml(objCall.NumType) & ": " & CallerHtml(objCall.CallNumber) & "<br>" & CallerHtml(objCall.CallDirection) & "</td>")
+                        sStrBuild.Append("<td>" & Replace(Format(objCall.CallDateTime, "ddd, MMM d, yyyy"), ",", "") & "<br>" & FormatDateTime(objCall.CallDateTime, DateFormat.LongTime) & "<br>" & CallerHtml(objCall.CallFromFull) & "<br>" & CallerHtml(objCall.NumType) & ": " & CallerHtml(objCall.CallNumber) & "<br>" & CallerHtml(objCall.CallDirection) & "</td>")
                         sStrBuild.Append("</tr>" & vbCrLf & vbNewLine)
                         If objCall.Display <> "" Then
 
@@ -578,7 +578,7 @@ Partial Module Web_UI_Phone
                 sStrBuild.Append("<td align=""right"" class=""messagetext"">Called:</td>")
                 sStrBuild.Append("<td nowrap class=""messagetext"">")
                 sStrBuild.Append("<span id=""calldt"">")
-                sStrBuild.Append(CStr(Format(objCall.CallDateTime, "ddd, MMM d, yyyy")))
+                sStrBuild.Append(Format(objCall.CallDateTime, "ddd, MMM d, yyyy"))
                 sStrBuild.Append("</span>")
                 sStrBuild.Append("</td>")
                 sStrBuild.Append("</tr>" & vbCrLf & vbNewLine)
@@ -587,7 +587,7 @@ Partial Module Web_UI_Phone
                 sStrBuild.Append("<td align=""right"" class=""messagetext"">Time:</td>")
                 sStrBuild.Append("<td nowrap class=""messagetext"">")
                 sStrBuild.Append("<span id=""calltm"">")
-                sStrBuild.Append(CStr(FormatDateTime(objCall.CallDateTime, DateFormat.LongTime)))
+                sStrBuild.Append(FormatDateTime(objCall.CallDateTime, DateFormat.LongTime))
                 sStrBuild.Append("</span>")
                 sStrBuild.Append("</td>")
                 sStrBuild.Append("</tr>" & vbCrLf & vbNewLine)

@@ -122,7 +122,7 @@ Partial Module Web_UI_Phone
         strout = strout & "<tr class=""" & strTRclass & """>"
         strout = strout & "<td>Column View - Entries Per Row</td>"
         strout = strout & "<td><input type=""text"" class=""formtext"" size=""2"" name=""colWide"" value="""
-        strout = strout & HttpUtility.HtmlEncode(CStr(GetSettingWithFile("", "Settings", strUserName & "colWide", 3, PluginINI)))
+        strout = strout & HttpUtility.HtmlEncode(GetSettingWithFile("", "Settings", strUserName & "colWide", 3, PluginINI))
         strout = strout & """></td>"
         strout = strout & "</tr>" & vbCrLf
         strout = strout & vbCrLf
@@ -323,7 +323,7 @@ Partial Module Web_UI_Phone
             strout.Add("value=""" & HttpUtility.HtmlEncode(CStr(arrList(X))) & """>" & HttpUtility.HtmlEncode(CStr(arrList(X))) & "</option>")
         Next
         strout.Add("</select>" & vbCrLf)
-        strout.Add("<input size=""10"" type=""text"" class=""formtext"" name=""searchfor"" value=""" & HttpUtility.HtmlEncode(CStr(GetSettingWithFile("", "Settings", strUserName & "SearchCriteria", "", PluginINI))) & """><input type=""submit"" class=""formbutton"" name=""sortby"" value=""Filter"">")
+        strout.Add("<input size=""10"" type=""text"" class=""formtext"" name=""searchfor"" value=""" & HttpUtility.HtmlEncode(GetSettingWithFile("", "Settings", strUserName & "SearchCriteria", "", PluginINI)) & """><input type=""submit"" class=""formbutton"" name=""sortby"" value=""Filter"">")
         strout.Add("&nbsp;(Uses Sort Field Selected)")
 
         strout.Add(vbCrLf)
