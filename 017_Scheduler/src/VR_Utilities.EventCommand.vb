@@ -411,7 +411,6 @@ e1:
 
         'Returns a single device based on "dvref:" include in the voice command
 
-        Dim dvc As DeviceClass
         Dim Device_Reference As String = ""
         Dim varWords() As String
         Dim result As Integer
@@ -452,8 +451,7 @@ e1:
         ' A command with no "dvref:" word returns Nothing without a warning.
         If dev Is Nothing Then Return Nothing
 
-        dvc = dev
-        Return dvc
+        Return dev
 
     End Function
 
