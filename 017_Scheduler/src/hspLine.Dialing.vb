@@ -55,11 +55,11 @@ Partial Public Class hspLine
 
             ' Phrase IDs 94001 and 94002 replace the parsed phrase with plain "yes" or "no", so
             ' triggers and scripts test one word whatever was actually said.
-            If vrPhraseID = 94001 Then
+            If vrPhraseID = VC_YES Then
                 CurrentVRPhrase = "yes"
                 Me.gVRPhrase = "yes"
             End If
-            If vrPhraseID = 94002 Then
+            If vrPhraseID = VC_NO Then
                 CurrentVRPhrase = "no"
                 Me.gVRPhrase = "no"
             End If
@@ -88,10 +88,10 @@ Partial Public Class hspLine
         Try
             ' This runs after BroadcastVR and SetLastVR, so those still get the spoken raw text.
             ' Only later readers of vrRawPhrase see "yes" or "no".
-            If vrPhraseID = 94001 Then
+            If vrPhraseID = VC_YES Then
                 vrRawPhrase = "yes"
             End If
-            If vrPhraseID = 94002 Then
+            If vrPhraseID = VC_NO Then
                 vrRawPhrase = "no"
             End If
         Catch

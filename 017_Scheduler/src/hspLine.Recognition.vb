@@ -29,19 +29,19 @@ Partial Public Class hspLine
 
         ' Dispatch by code range: 92001-92005 run VR events and 93011-93012 cancel them. Codes
         ' below 90000 are event groups. Any other code, including 90000-92000, does nothing here.
-        If mCurHSPEvent >= 92001 And mCurHSPEvent <= 92004 Then
+        If mCurHSPEvent >= VC_EVENT_1 And mCurHSPEvent <= VC_EVENT_4 Then
             fDEBUG_VR("Recognize_Phone: Event 1-4")
 
             VoiceCommandEventComplex(mPhoneNumber, mCurHSPEvent, mRecognizedText, "", gLineNumber)
 
-        ElseIf mCurHSPEvent >= 93011 And mCurHSPEvent <= 93012 Then
+        ElseIf mCurHSPEvent >= VC_CANCEL_EV_1 And mCurHSPEvent <= VC_CANCEL_EV_2 Then
             fDEBUG_VR("Recognize_Phone: Cancel Event 1-2")
             RemoveVREvents(mPhoneNumber, mCurHSPEvent, mRecognizedText, "")
-        ElseIf mCurHSPEvent = 92005 Then
+        ElseIf mCurHSPEvent = VC_EVENT_5 Then
             fDEBUG_VR("Recognize_Phone: Event 5")
             VoiceCommandEventComplex(mPhoneNumber, mCurHSPEvent, mRecognizedText, "", gLineNumber)
 
-        ElseIf mCurHSPEvent < 90000 Then
+        ElseIf mCurHSPEvent < DV_VC_BASE Then
             fDEBUG_VR("Recognize_Phone: Event (plain)")
             Dim myevent As Classes.EventClass = Nothing
             Try
@@ -209,15 +209,15 @@ Partial Public Class hspLine
 
             ' Fixed result codes: 94001 yes, 94002 no, 94000 exit, 100003 message, 100004 help. A
             ' help command of "*" adds no help entry.
-            AddCommand(gYesPhrase, 94001)
-            AddCommand(gNoPhrase, 94002)
+            AddCommand(gYesPhrase, VC_YES)
+            AddCommand(gNoPhrase, VC_NO)
 
-            If Not gIntExitCommand = "" Then AddCommand(gIntExitCommand, 94000)
-            If Not gMsgCommand = "" Then AddCommand(gMsgCommand, 100003)
-            If Not gHelpVRCommand = "*" Then AddCommand(gHelpVRCommand, 100004)
+            If Not gIntExitCommand = "" Then AddCommand(gIntExitCommand, VC_EXIT)
+            If Not gMsgCommand = "" Then AddCommand(gMsgCommand, VC_MESSAGES)
+            If Not gHelpVRCommand = "*" Then AddCommand(gHelpVRCommand, VC_HELP)
 
             ' leaving a message
-            Dim i As Integer = 100100
+            Dim i As Integer = VC_LEAVE_MESSAGE_START
             Dim thismbox As clsMailbox
             For Each thismbox In PhoneApp.MailBoxes
                 ' The bit 8 mailbox gets the plain phrase. Others are named by user. Codes are
@@ -271,15 +271,15 @@ Partial Public Class hspLine
             If gNoPhrase Is Nothing Then gNoPhrase = "+no ?thank ?you"
             If gNoPhrase.Trim = "" Then gNoPhrase = "+no ?thank ?you"
 
-            AddCommand(gYesPhrase, 94001)
-            AddCommand(gNoPhrase, 94002)
+            AddCommand(gYesPhrase, VC_YES)
+            AddCommand(gNoPhrase, VC_NO)
 
-            If Not gIntExitCommand = "" Then AddCommand(gIntExitCommand, 94000)
-            If Not gMsgCommand = "" Then AddCommand(gMsgCommand, 100003)
-            If Not gHelpVRCommand = "*" Then AddCommand(gHelpVRCommand, 100004)
+            If Not gIntExitCommand = "" Then AddCommand(gIntExitCommand, VC_EXIT)
+            If Not gMsgCommand = "" Then AddCommand(gMsgCommand, VC_MESSAGES)
+            If Not gHelpVRCommand = "*" Then AddCommand(gHelpVRCommand, VC_HELP)
 
             ' leaving a message
-            Dim i As Integer = 100100
+            Dim i As Integer = VC_LEAVE_MESSAGE_START
             Dim thismbox As clsMailbox
             For Each thismbox In PhoneApp.MailBoxes
                 If ((thismbox.attributes And 8) <> 0) Then

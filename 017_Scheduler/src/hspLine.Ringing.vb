@@ -395,11 +395,11 @@ punch:
         End If
         gVROrigPhrase = phrasecommand
         ' Rule IDs 94001 and 94002 are reported as "yes" and "no" in place of the heard text.
-        If gVRCommandID = 94001 Then
+        If gVRCommandID = VC_YES Then
             gCollectedText = "yes"
             gVRPhrase = "yes"
         End If
-        If gVRCommandID = 94002 Then
+        If gVRCommandID = VC_NO Then
             gCollectedText = "no"
             gVRPhrase = "no"
         End If
@@ -407,10 +407,10 @@ punch:
         ' call.
         gLegacyVR.SetLastVR(gVROrigPhrase, gVRPhrase, gVRCommandID, "Phone", gLineNumber.ToString)
 
-        If gVRCommandID = 94001 Then
+        If gVRCommandID = VC_YES Then
             gVROrigPhrase = "yes"
         End If
-        If gVRCommandID = 94002 Then
+        If gVRCommandID = VC_NO Then
             gVROrigPhrase = "no"
         End If
         StopSpeaking()
