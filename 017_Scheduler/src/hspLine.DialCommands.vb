@@ -27,11 +27,11 @@ Partial Public Class hspLine
         '<P><L><P>dial</P><P>call</P><P>phone</P></L><L><P PROPNAME="NUMBER" VAL="100000">Aunt May</P></L></P>
         Dim nNames As Integer   'number of names we found
         Dim isokay As Boolean, cName As String = "", vDTMF As grammar_dtmf
-        Dim dbase_offset_home As Integer = 200000
-        Dim dbase_offset_work As Integer = 202000
-        Dim dbase_offset_cell As Integer = 204000
-        Dim dbase_offset_home2 As Integer = 201000
-        Dim dbase_offset_work2 As Integer = 203000
+        Dim dbase_offset_home As Integer = VC_DIAL_START
+        Dim dbase_offset_work As Integer = VC_DIAL_START_B
+        Dim dbase_offset_cell As Integer = VC_DIAL_START_C
+        Dim dbase_offset_home2 As Integer = VC_DIAL_START2
+        Dim dbase_offset_work2 As Integer = VC_DIAL_START_B2
 
         Dim overall_contact_index As Integer
         Dim dup_checker As New SortedList 'Holds only uniques
@@ -186,7 +186,7 @@ Partial Public Class hspLine
         End If
 
         ' The DTMF digit rule is appended whether or not any names were found.
-        vDTMF = BuildDTMFGrammar("dial (1|2|3|4|5|6|7|8|9|0)+", True, "", True, 209990)
+        vDTMF = BuildDTMFGrammar("dial (1|2|3|4|5|6|7|8|9|0)+", True, "", True, VC_DIALRAW_START)
         mDialGrammar = mDialGrammar & vbCr & vbLf & vDTMF.closerule
         mDialGrammar = mDialGrammar & vbCr & vbLf & vDTMF.digitsrule
     End Sub ' BuildDialCommands

@@ -71,8 +71,8 @@ Partial Public Class hspLine
             ' 200017 dials home_phone of entry 17. The bounds are exclusive, so an exact boundary
             ' such as 201000 matches no range and is treated as a spoken number.
             Err.Clear()
-            If (AddIndex > 200000 And AddIndex < 201000) Then 'Main Phone
-                AddnOption = AddIndex - 200000
+            If (AddIndex > VC_DIAL_START And AddIndex < VC_DIAL_START2) Then 'Main Phone
+                AddnOption = AddIndex - VC_DIAL_START
 
                 'have the phone dial the index
                 'write a line to the log if we are logging
@@ -91,8 +91,8 @@ Partial Public Class hspLine
                 End If
                 DialNumber(NumToDial, bPhoneActive, True)
 
-            ElseIf (AddIndex > 201000 And AddIndex < 202000) Then 'Alternate Phone
-                AddnOption = AddIndex - 201000
+            ElseIf (AddIndex > VC_DIAL_START2 And AddIndex < VC_DIAL_START_B) Then 'Alternate Phone
+                AddnOption = AddIndex - VC_DIAL_START2
 
                 'have the phone dial the index
                 'write a line to the log if we are logging
@@ -110,8 +110,8 @@ Partial Public Class hspLine
                     NumToDial = RemoveAreaCode(NumToDial)
                 End If
                 DialNumber(NumToDial, bPhoneActive, True)
-            ElseIf (AddIndex > 202000 And AddIndex < 203000) Then 'Work Phone
-                AddnOption = AddIndex - 202000
+            ElseIf (AddIndex > VC_DIAL_START_B And AddIndex < VC_DIAL_START_B2) Then 'Work Phone
+                AddnOption = AddIndex - VC_DIAL_START_B
 
                 'have the phone dial the index
                 'write a line to the log if we are logging
@@ -129,8 +129,8 @@ Partial Public Class hspLine
                     NumToDial = RemoveAreaCode(NumToDial)
                 End If
                 DialNumber(NumToDial, bPhoneActive, True)
-            ElseIf (AddIndex > 203000 And AddIndex < 204000) Then 'Work2 Phone
-                AddnOption = AddIndex - 203000
+            ElseIf (AddIndex > VC_DIAL_START_B2 And AddIndex < VC_DIAL_START_C) Then 'Work2 Phone
+                AddnOption = AddIndex - VC_DIAL_START_B2
 
                 'have the phone dial the index
                 'write a line to the log if we are logging
@@ -148,8 +148,8 @@ Partial Public Class hspLine
                     NumToDial = RemoveAreaCode(NumToDial)
                 End If
                 DialNumber(NumToDial, bPhoneActive, True)
-            ElseIf (AddIndex > 205000 And AddIndex < 209990) Then '2nd Cell Phone
-                AddnOption = AddIndex - 205000
+            ElseIf (AddIndex > VC_DIAL_START_C2 And AddIndex < VC_DIALRAW_START) Then '2nd Cell Phone
+                AddnOption = AddIndex - VC_DIAL_START_C2
 
                 'have the phone dial the index
                 'write a line to the log if we are logging
@@ -167,8 +167,8 @@ Partial Public Class hspLine
                     NumToDial = RemoveAreaCode(NumToDial)
                 End If
                 DialNumber(NumToDial, bPhoneActive, True)
-            ElseIf (AddIndex > 204000 And AddIndex < 205000) Then '3rd Cell Phone
-                AddnOption = AddIndex - 204000
+            ElseIf (AddIndex > VC_DIAL_START_C And AddIndex < VC_DIAL_START_C2) Then '3rd Cell Phone
+                AddnOption = AddIndex - VC_DIAL_START_C
 
                 'have the phone dial the index
                 'write a line to the log if we are logging
