@@ -13,7 +13,7 @@ Partial Module Web_UI_Phone
         Dim strBar As String = ""
         Dim strOut As String = ""
         Dim temp As Integer
-        Dim foo As Short
+        Dim showTab As Short
 
         strOut = strOut & vbCrLf
         strOut = strOut & "<table border=""0"" cellpadding=""0"" cellspacing=""0"">"
@@ -34,12 +34,12 @@ Partial Module Web_UI_Phone
         For temp = 0 To UBound(letters)
 
             If intShowLetters = 1 Then
-                foo = LetterInclude(letters(temp))
+                showTab = LetterInclude(letters(temp))
             Else
-                foo = 1
+                showTab = 1
             End If
 
-            If foo = 1 Then
+            If showTab = 1 Then
                 strOut = strOut & HTML_StartRow("", "", Nothing, "", Nothing)
 
                 ' Each tab gets its own row and form, so clicking an image posts only that tab's
