@@ -116,7 +116,7 @@ Partial Public Class DeviceUtilityPageBuilder
         End If
         Dim devs As New List(Of DeviceClass)
         For Each dv As DeviceClass In AllDevices()
-            If CBool(dv.Misc And 32UL) AndAlso (gHideDevices OrElse Not CheckUserAccess(2)) Then Continue For
+            If CBool(dv.Misc And Enums.dvMISC.HIDDEN) AndAlso (gHideDevices OrElse Not CheckUserAccess(USER_ADMIN)) Then Continue For
             Try
                 If Not gSelectors.MatchesSelectors(dv, UserName) Then Continue For
             Catch ex As Exception

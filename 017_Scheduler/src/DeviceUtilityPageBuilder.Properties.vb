@@ -10,7 +10,7 @@ Partial Public Class DeviceUtilityPageBuilder
         Dim devc As Scheduler.Classes.DeviceClass = Nothing
         Dim AddingDevice As Boolean
         ' Access is denied if either check returns true; Or evaluates both checks.
-        Dim accessDenied As Boolean = CheckUserAccess(1) Or CheckUserAccess(8)
+        Dim accessDenied As Boolean = CheckUserAccess(USER_GUEST) Or CheckUserAccess(USER_NORMAL)
 
         If user = "" Then user = "Unknown"
         tabToDisplay = tabToDisplay.Replace(" ", "_")

@@ -281,8 +281,8 @@ Partial Public Class DeviceUtilityPageBuilder
                 End If
             End If
 
-            ' When CheckUserAccess(1) holds, the title is marked as Guest Mode.
-            If CheckUserAccess(1) Then
+            ' When CheckUserAccess(USER_GUEST) holds, the title is marked as Guest Mode.
+            If CheckUserAccess(USER_GUEST) Then
                 stb.Append(AddTitleBar(gWebPageTitle & " (Guest Mode)", state.UserName, False))
             Else
                 stb.Append(AddTitleBar(gWebPageTitle, state.UserName, False))
@@ -476,9 +476,9 @@ Partial Public Class DeviceUtilityPageBuilder
 
         stb.Append(HTML_StartCell("tablecell", VD.NumCols - 3, HTML_Align.RIGHT, False, 0, "", Nothing, 0, "") & vbCrLf) ' HStack 
 
-        ' Add, page-width and hide/show buttons need CheckUserAccess(2); the poll and grouping
+        ' Add, page-width and hide/show buttons need CheckUserAccess(USER_ADMIN); the poll and grouping
         ' buttons below are shown to every user.
-        If CheckUserAccess(2) = True Then ' Only display these edit buttons if user has full access
+        If CheckUserAccess(USER_ADMIN) = True Then ' Only display these edit buttons if user has full access
 
             'Add a add_virtual_device button to table
             Dim add_deviceB As New clsJQuery.jqButton("add_virtual_device", "", PAGE_NAME, False)
@@ -591,10 +591,10 @@ Partial Public Class DeviceUtilityPageBuilder
         While sel.Finished = False
             evv = sel.GetNext
             If Not evv Is Nothing Then
-                ' Devices with the 32 bit of Misc set are left out of the count whenever
-                ' gHideDevices is on or CheckUserAccess(2) fails; otherwise they are counted like
+                ' Devices with the HIDDEN bit of Misc set are left out of the count whenever
+                ' gHideDevices is on or CheckUserAccess(USER_ADMIN) fails; otherwise they are counted like
                 ' any other device.
-                If CBool(evv.Misc And 32UL) = True And (gHideDevices = True Or CheckUserAccess(2) = False) Then Continue While
+                If CBool(evv.Misc And Enums.dvMISC.HIDDEN) = True And (gHideDevices = True Or CheckUserAccess(USER_ADMIN) = False) Then Continue While
                 If gSelectors.MatchesSelectors(evv, UserName) = True Then ct += 1
             End If
         End While

@@ -224,11 +224,10 @@ Partial Public Class DeviceUtilityPageBuilder
 
     ''' <summary>
     ''' Returns an empty string when the device is missing, is status-only, has no controls, or
-    ''' CheckUserAccess(1) returns True.
+    ''' CheckUserAccess(USER_GUEST) returns True.
     ''' </summary>
     Friend Function GetStatusPage_Control(ByRef dv As DeviceClass) As String
-        Dim access As Integer = 1
-        If Global_Utils.CheckUserAccess(access) Then Return ""
+        If Global_Utils.CheckUserAccess(USER_GUEST) Then Return ""
         If dv Is Nothing Then Return ""
         If (dv.Misc And HomeSeerAPI.Enums.dvMISC.STATUS_ONLY) > 0 Then Return ""
         Dim html = New Text.StringBuilder
