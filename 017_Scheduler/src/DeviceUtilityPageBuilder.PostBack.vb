@@ -278,9 +278,8 @@ Partial Public Class DeviceUtilityPageBuilder
                                     SExt_1 = f.Extension.Substring(1).ToLower
                                     If Not SExt_1.StartsWith("*") Then SExt_1 = "*" & SExt_1
                                 End If
-                                Dim xcmid As String = url
                                 If (Not f.Name.Contains("_64_64")) Then
-                                    sb.Append("" & vbTab & "<li class=""file ext_" & SExt_1 & """><a href=""#"" rel=""" & xcmid & f.Name & """>" & f.Name & "</a></li>" & vbLf)
+                                    sb.Append("" & vbTab & "<li class=""file ext_" & SExt_1 & """><a href=""#"" rel=""" & url & f.Name & """>" & f.Name & "</a></li>" & vbLf)
                                 End If
                             Next
                         Next
@@ -343,7 +342,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                             Dim rapi As HomeSeerAPI.CAPI.CAPIControl = Nothing
                             Try
-                                rapi = CAPICode.CAPIGetControlByRefAndIndex(CInt(m), Convert.ToInt32(parts("CAPIControl")))
+                                rapi = CAPICode.CAPIGetControlByRefAndIndex(m, Convert.ToInt32(parts("CAPIControl")))
                             Catch ex As Exception
                             End Try
                             If (rapi Is Nothing) Then Exit Select
@@ -1269,8 +1268,7 @@ Partial Public Class DeviceUtilityPageBuilder
                             Case "devactions"
                                 ' Get the form ready for processing
                                 Dim devactionsdialog As New StringBuilder
-                                Dim tforjq As String = parts("devactions")
-                                Select Case tforjq
+                                Select Case parts("devactions")
                                     Case "CATEGORY"
                                         'just set the category...we offload the edit to the category page
                                         devactionsdialog.Append(FormStart("devactionsdialog", "controlform", "post", ""))
