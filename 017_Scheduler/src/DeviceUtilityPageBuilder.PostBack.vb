@@ -273,13 +273,13 @@ Partial Public Class DeviceUtilityPageBuilder
 
                         For Each sExt As String In Split(html_ext, ",")
                             For Each f As FileInfo In di.GetFiles(sExt)
-                                Dim SExt_1 As String = ""
+                                Dim fileExt As String = ""
                                 If f.Extension.Length > 1 Then
-                                    SExt_1 = f.Extension.Substring(1).ToLower
-                                    If Not SExt_1.StartsWith("*") Then SExt_1 = "*" & SExt_1
+                                    fileExt = f.Extension.Substring(1).ToLower
+                                    If Not fileExt.StartsWith("*") Then fileExt = "*" & fileExt
                                 End If
                                 If (Not f.Name.Contains("_64_64")) Then
-                                    sb.Append("" & vbTab & "<li class=""file ext_" & SExt_1 & """><a href=""#"" rel=""" & url & f.Name & """>" & f.Name & "</a></li>" & vbLf)
+                                    sb.Append("" & vbTab & "<li class=""file ext_" & fileExt & """><a href=""#"" rel=""" & url & f.Name & """>" & f.Name & "</a></li>" & vbLf)
                                 End If
                             Next
                         Next
@@ -328,57 +328,57 @@ Partial Public Class DeviceUtilityPageBuilder
                         Case "devicecontrol"
                             Dim DoError As Boolean = False
                             Dim setme As String = ""
-                            Dim capiAction1 As Boolean = False
+                            Dim sliderPosted As Boolean = False
                             m = Convert.ToInt32(parts("ref"))
                             For j = 0 To parts.Count - 1
                                 key = parts.GetKey(j)
                                 If (key.StartsWith("slider_")) Then
                                     setme = CStr(Convert.ToInt32(parts(key).Trim))
-                                    capiAction1 = True
+                                    sliderPosted = True
                                     Exit For
                                 End If
                             Next
                             If (m = 0) Then Exit Select
 
-                            Dim rapi As HomeSeerAPI.CAPI.CAPIControl = Nothing
+                            Dim control As HomeSeerAPI.CAPI.CAPIControl = Nothing
                             Try
-                                rapi = CAPICode.CAPIGetControlByRefAndIndex(m, Convert.ToInt32(parts("CAPIControl")))
+                                control = CAPICode.CAPIGetControlByRefAndIndex(m, Convert.ToInt32(parts("CAPIControl")))
                             Catch ex As Exception
                             End Try
-                            If (rapi Is Nothing) Then Exit Select
-                            If (capiAction1) Then rapi.ControlValue = setme
+                            If (control Is Nothing) Then Exit Select
+                            If (sliderPosted) Then control.ControlValue = setme
 
                             For j = 0 To parts.Count - 1
                                 key = parts.GetKey(j)
                                 If (key.StartsWith("droplist") Or key.StartsWith("capi_action_radio_")) Then  'like the boolean thermostat modes
                                     value = parts.Item(key).Trim
-                                    rapi.ControlValue = Convert.ToDouble(value)
+                                    control.ControlValue = Convert.ToDouble(value)
                                 ElseIf (key.StartsWith("textbox")) Then
                                     value = parts.Item(key).Trim
-                                    If (rapi.ControlType = HomeSeerAPI.Enums.CAPIControlType.TextBox_Number) Then 'like thermostat setpoint
+                                    If (control.ControlType = HomeSeerAPI.Enums.CAPIControlType.TextBox_Number) Then 'like thermostat setpoint
                                         Try
-                                            rapi.ControlValue = Convert.ToDouble(value.Trim)
+                                            control.ControlValue = Convert.ToDouble(value.Trim)
                                         Catch ex As Exception
-                                            rapi.ControlValue = 0.0
+                                            control.ControlValue = 0.0
                                             DoError = True
                                         End Try
 
                                     Else
-                                        rapi.ControlString = value
+                                        control.ControlString = value
                                     End If
                                 ElseIf (key.StartsWith("multiselect") And key.EndsWith("close")) Then  'a tag field
                                     value = parts.Item(key)
-                                    rapi.ControlStringList = value.Split("|"c)
+                                    control.ControlStringList = value.Split("|"c)
                                 ElseIf key.StartsWith("colorpicker") Then
                                     value = parts.Item(key)
                                     If value.Contains(",") Then
                                         value = value.Split(","c)(0)
-                                        rapi.ControlString = value
+                                        control.ControlString = value
                                     End If
                                 End If
                             Next
-                            If Not rapi Is Nothing AndAlso (Not DoError) Then
-                                If (CAPICode.CAPIControlHandler(rapi) <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success) Then
+                            If Not control Is Nothing AndAlso (Not DoError) Then
+                                If (CAPICode.CAPIControlHandler(control) <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success) Then
                                     WriteMon("Error", "CAPIControlHandler reports a failure to carry out a control command(aa) - see the log for more information.", "", 0, "HomeSeer", 0, True)
                                 End If
                             End If

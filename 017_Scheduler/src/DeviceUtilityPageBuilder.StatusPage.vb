@@ -587,15 +587,15 @@ Partial Public Class DeviceUtilityPageBuilder
         If DeviceListSync.Count < 1 Then Return 0
 
         Dim ct As Integer = 0
-        Dim evv As DeviceClass = Nothing
+        Dim dv As DeviceClass = Nothing
         While sel.Finished = False
-            evv = sel.GetNext
-            If Not evv Is Nothing Then
+            dv = sel.GetNext
+            If Not dv Is Nothing Then
                 ' Devices with the HIDDEN bit of Misc set are left out of the count whenever
                 ' gHideDevices is on or CheckUserAccess(USER_ADMIN) fails; otherwise they are counted like
                 ' any other device.
-                If CBool(evv.Misc And Enums.dvMISC.HIDDEN) = True And (gHideDevices = True Or CheckUserAccess(USER_ADMIN) = False) Then Continue While
-                If gSelectors.MatchesSelectors(evv, UserName) = True Then ct += 1
+                If CBool(dv.Misc And Enums.dvMISC.HIDDEN) = True And (gHideDevices = True Or CheckUserAccess(USER_ADMIN) = False) Then Continue While
+                If gSelectors.MatchesSelectors(dv, UserName) = True Then ct += 1
             End If
         End While
         Return ct
