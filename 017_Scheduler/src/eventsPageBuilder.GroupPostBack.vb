@@ -404,38 +404,38 @@ Partial Class eventsPageBuilder
                         ElseIf value.ToLower.Trim = "submit" And ref1.Trim.StartsWith("CollapseAllEventsIn_") Then
                             ' 20 is the length of "CollapseAllEventsIn_".
                             Dim grouprefStr = ref1.Trim.Substring(20)
-                            Dim grouRef = -1
+                            Dim groupRef = -1
                             Try
-                                grouRef = CInt(Val(grouprefStr))
+                                groupRef = CInt(Val(grouprefStr))
                             Catch ex As Exception
-                                grouRef = -1
+                                groupRef = -1
                             End Try
 
-                            If grouRef < 1 Then Continue For
-                            Util_Collapse_Group_Events_Slider(grouRef, state.UserName)
+                            If groupRef < 1 Then Continue For
+                            Util_Collapse_Group_Events_Slider(groupRef, state.UserName)
 
                         ElseIf value.ToLower.Trim = "submit" And ref1.Trim.StartsWith("ExpandAllEventsIn_") Then
                             ' 18 is the length of "ExpandAllEventsIn_".
                             Dim grouprefStr = ref1.Trim.Substring(18)
-                            Dim grouRef = -1
+                            Dim groupRef = -1
                             Try
-                                grouRef = CInt(Val(grouprefStr))
+                                groupRef = CInt(Val(grouprefStr))
                             Catch ex As Exception
-                                grouRef = -1
+                                groupRef = -1
                             End Try
 
-                            If grouRef < 1 Then Continue For
+                            If groupRef < 1 Then Continue For
 
-                            Util_Expand_Group_Events_Slider(grouRef, state.UserName)
+                            Util_Expand_Group_Events_Slider(groupRef, state.UserName)
 
                         ElseIf value.ToLower.Trim = "submit" And ref1.Trim.StartsWith("DeleteAllEventsIn_") Then
                             ' 18 is the length of "DeleteAllEventsIn_".
                             Dim grouprefStr = ref1.Trim.Substring(18)
-                            Dim grouRef = -1
+                            Dim groupRef = -1
                             Try
-                                grouRef = CInt(Val(grouprefStr))
+                                groupRef = CInt(Val(grouprefStr))
                             Catch ex As Exception
-                                grouRef = -1
+                                groupRef = -1
                             End Try
                             'delete all event group validate first
                             Dim sbH As New StringBuilder
@@ -445,7 +445,7 @@ Partial Class eventsPageBuilder
                             ' is then rejected by the ref >= 1 check.
                             sbH.Append(FormStart("eventdelate", "controlform", "post", ""))
                             sbH.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PageName, "", "Delete Events", "Ok", -1, -1, True, False, False))
-                            sbH.Append("<input  name='Yes_DeleteAll_" & grouRef.ToString & "' value='Yes' type='hidden'>")
+                            sbH.Append("<input  name='Yes_DeleteAll_" & groupRef.ToString & "' value='Yes' type='hidden'>")
                             sbH.Append("Do you wish to permanently delete this event group and all events in it?")
                             sbH.Append(FormEnd)
 
@@ -453,18 +453,18 @@ Partial Class eventsPageBuilder
                             pageCommands.Add("opendialog", "dyndialog")
 
                         ElseIf value.ToLower.Trim = "submit" And ref1.Trim.StartsWith("AddEventTo_") Then
-                            Dim grouRef = -1
+                            Dim groupRef = -1
                             Try
                                 ' 11 is the length of "AddEventTo_".
-                                grouRef = CInt(Val(ref1.Trim.Substring(11)))
+                                groupRef = CInt(Val(ref1.Trim.Substring(11)))
                             Catch ex As Exception
-                                grouRef = -1
+                                groupRef = -1
                             End Try
 
-                            If grouRef < 1 Then Continue For
+                            If groupRef < 1 Then Continue For
 
                             Try
-                                evGroup = Global_Vars2.EventManager.GetEvGroup(grouRef)
+                                evGroup = Global_Vars2.EventManager.GetEvGroup(groupRef)
                             Catch ex As Exception
                                 evGroup = Nothing
                             End Try
