@@ -46,7 +46,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
             devc.HSName = "New Device"
 
-            devc.MISC_Set(Nothing, CType(256, Enums.dvMISC))
+            devc.MISC_Set(Nothing, Enums.dvMISC.SHOW_VALUES)
 
             SyncLock Global_Lists.DeviceListSync.SyncRoot
 
@@ -117,9 +117,9 @@ Partial Public Class DeviceUtilityPageBuilder
         TimerStartsDisabled = True
 
 
-        stb.Append(HTML_StartTable(0, 0, -1, "", "full_width_table", CType(0, Scheduler.Classes.HTML_TableAlign), -1, -1))
-        stb.Append(HTML_StartRow("", "", CType(0, Scheduler.Classes.HTML_Align), "", CType(0, Scheduler.Classes.HTML_VertAlign)))
-        stb.Append(HTML_StartCell("", 1, CType(0, Scheduler.Classes.HTML_Align), False, 0, "", CType(0, Scheduler.Classes.HTML_VertAlign), 0, ""))
+        stb.Append(HTML_StartTable(0, 0, -1, "", "full_width_table", Scheduler.Classes.HTML_TableAlign.NONE, -1, -1))
+        stb.Append(HTML_StartRow("", "", Scheduler.Classes.HTML_Align.NONE, "", Scheduler.Classes.HTML_VertAlign.NONE))
+        stb.Append(HTML_StartCell("", 1, Scheduler.Classes.HTML_Align.NONE, False, 0, "", Scheduler.Classes.HTML_VertAlign.NONE, 0, ""))
 
         'tabs
         Dim DeviceTabs As New clsJQuery.jqTabs("devtabs", PAGE_NAME)
