@@ -161,7 +161,7 @@ Partial Class eventsPageBuilder
             If AndOr = enumAndOr._Or Then 'add a line before each new OR IF sentence, this only happens in a group
 
                 stb.Append(Web_UI_Util.HTML_StartRow(sRowType) & vbCrLf)
-                stb.Append(Web_UI_Util.HTML_StartCell("event_CondThen_Width_Or_Spacer", 20, CType(0, HTML_Align), True, 6) & vbCrLf)
+                stb.Append(Web_UI_Util.HTML_StartCell("event_CondThen_Width_Or_Spacer", 20, HTML_Align.NONE, True, 6) & vbCrLf)
                 stb.Append(Web_UI_Util.AddNBSP(1))
                 stb.Append("</td>" & vbCrLf)
 
@@ -183,7 +183,7 @@ Partial Class eventsPageBuilder
 
 
             stb.Append(Web_UI_Util.HTML_StartRow(sRowType) & vbCrLf)
-            stb.Append(Web_UI_Util.HTML_StartCell("event_CondThen_Width", 1, CType(0, HTML_Align), True) & vbCrLf)
+            stb.Append(Web_UI_Util.HTML_StartCell("event_CondThen_Width", 1, HTML_Align.NONE, True) & vbCrLf)
             Dim AndIf As New clsJQuery.jqDropList("TrigIFANDIFORIF" & sUnique, "Events", True)
             If AndOr = enumAndOr._And Then
                 stb.Append(Web_UI_Util.AddNBSP(3) & vbCrLf)
