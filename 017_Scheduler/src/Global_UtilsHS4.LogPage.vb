@@ -95,7 +95,7 @@ Partial Module Global_UtilsHS4
             End Try
             Return ret
         End Function
-#If False Then ' Out of the build: functions.timer_item and counter_item are declared in Global_UtilsHS4.13.vb (same members).
+#If False Then ' Out of the build: functions.timer_item and counter_item are declared in Global_UtilsHS4.Classes.vb (same members).
         Public Class timer_item
             Public Property timername As String
             Public Property running As Boolean
