@@ -72,7 +72,7 @@ Namespace Global.HomeSeer.PluginSdk.Logging
 
     ''' <summary>
     ''' The kind of a log entry, from the least to the most severe; the name is what the log shows
-    ''' (WriteMon), and 4 is an error (Global_UtilsHS4.7, Global_Utils.HS4).
+    ''' (WriteMon), and 4 is an error (Global_UtilsHS4.Menus, Global_Utils.HS4).
     ''' </summary>
     Public Enum ELogType
         Trace = 0
