@@ -274,8 +274,8 @@ Partial Module Global_UtilsHS4
                         new_device.status = cs.Status
                         new_device.status_short = cs.Status
                     Else
-                        new_device.status = CStr(cs.Status)
-                        new_device.status_short = CStr(cs.Status)
+                        new_device.status = cs.Status
+                        new_device.status_short = cs.Status
                         ' Only the first Range pair supplies the suffix; later Range pairs are
                         ' ignored.
                         For Each v As VSVGPairs.VSPair In vsp
@@ -341,8 +341,8 @@ Partial Module Global_UtilsHS4
                                 Dim csc As CAPI.CAPIStatus = CAPICode.CAPIGetStatus(child_ref)
                                 Dim vspc As VSVGPairs.VSPair() = cdv.VSPairs.GetStatusPairs
                                 If vspc Is Nothing OrElse vspc.Count = 0 Then
-                                    new_child.status = CStr(csc.Status) 'get the device status
-                                    new_child.status_short = CStr(csc.Status)
+                                    new_child.status = csc.Status 'get the device status
+                                    new_child.status_short = csc.Status
                                 Else
                                     new_child.status = csc.Status
                                     new_child.status_short = csc.Status
