@@ -34,7 +34,7 @@ Partial Module Global_UtilsHS4
             If t.HasErrors() Then
                 ' Only the first parse message is logged, and rendering still goes ahead on the
                 ' template with errors.
-                WriteMon(CType(4, HomeSeer.PluginSdk.Logging.ELogType), "HomeSeer", "Template parse error: " & t.Messages(0).Message)
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Template parse error: " & t.Messages(0).Message)
             End If
             Dim html_output = t.Render(context)
             t = Nothing

@@ -282,7 +282,7 @@ Partial Module Global_UtilsHS4
                     Return s_l_plugin_sub_item
                 End If
             Catch ex As Exception
-                WriteMon(CType(4, Logging.ELogType), "HomeSeer", "Building plugin menus: " & ex.Message)
+                WriteMon(Logging.ELogType.Error, "HomeSeer", "Building plugin menus: " & ex.Message)
             End Try
             ' Any exception above ends up here and returns whatever entries were built before it.
             Return s_l_plugin_sub_item
