@@ -264,7 +264,7 @@ Partial Module Global_UtilsHS4
                     ' A zero ApiType is replaced by a fixed default, so every entry carries a
                     ' non-zero API value.
                     If new_device.device_api = 0 Then
-                        new_device.device_api = CType(512, HomeSeer.PluginSdk.Devices.Identification.EApiType)
+                        new_device.device_api = HomeSeer.PluginSdk.Devices.Identification.EApiType.Device
                     End If
                     new_device.edevice_type = tinfo.Type
                     new_device.device_sub_type = tinfo.SubType
@@ -314,7 +314,7 @@ Partial Module Global_UtilsHS4
                                 Dim tinfoc As HomeSeer.PluginSdk.Devices.Identification.TypeInfo = HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(cdv.HSDeviceType)
                                 new_child.device_api = tinfoc.ApiType
                                 If new_child.device_api = 0 Then
-                                    new_child.device_api = CType(513, DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI)
+                                    new_child.device_api = CType(HomeSeer.PluginSdk.Devices.Identification.EApiType.Feature, DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI)
                                 End If
                                 new_child.edevice_type = tinfoc.Type
                                 new_child.device_sub_type = tinfoc.SubType
