@@ -17,7 +17,7 @@ Partial Module Global_Utils
     Public Sub SetStringChangeEvent(ByRef dv As Classes.DeviceClass, strval As String)
         Dim EO(3) As Object
         Try
-            EO(0) = CInt(64)
+            EO(0) = CInt(HomeSeerAPI.Enums.HSEvent.STRING_CHANGE)
             Try
                 ' The address is read in its own Try so a failure sends an empty address instead
                 ' of dropping the event.
@@ -40,7 +40,7 @@ Partial Module Global_Utils
     Public Sub SetSpeakerConnectEvent(host As String, instance As String, cStatus As Short, IPAddr As String)
         Dim EO(4) As Object
         Try
-            EO(0) = CInt(128)
+            EO(0) = CInt(HomeSeerAPI.Enums.HSEvent.SPEAKER_CONNECT)
             EO(1) = host
             EO(2) = instance
             EO(3) = cStatus
@@ -122,7 +122,7 @@ Partial Module Global_Utils
         If dv Is Nothing Then Exit Sub
         Dim EO(4) As Object
         Try
-            EO(0) = CInt(1024)
+            EO(0) = CInt(HomeSeerAPI.Enums.HSEvent.VALUE_CHANGE)
             EO(1) = dv.HSAddress
             ' Both values are rounded to the decimals of the device's status range before they are
             ' sent.
@@ -161,7 +161,7 @@ Partial Module Global_Utils
             If log_data Is Nothing Then log_data = ""
             If color Is Nothing Then color = ""
             If sFrom Is Nothing Then sFrom = ""
-            EO(0) = CInt(2)
+            EO(0) = CInt(HomeSeerAPI.Enums.HSEvent.LOG)
             ' The time is sent twice, as culture-formatted text at index 1 and as a DateTime at
             ' index 8. The null checks above make every text slot a string.
             EO(1) = log_date_time.ToString
@@ -183,7 +183,7 @@ Partial Module Global_Utils
     Public Sub SetAudioEvent(started As Boolean, device As Integer, host As String, instance As String)
         Dim EO(4) As Object
         Try
-            EO(0) = CInt(8)
+            EO(0) = CInt(HomeSeerAPI.Enums.HSEvent.AUDIO)
             EO(1) = started
             EO(2) = device
             EO(3) = host
