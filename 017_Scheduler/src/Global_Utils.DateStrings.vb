@@ -60,7 +60,7 @@ Partial Module Global_Utils
         Dim EO() As Object
         ReDim EO(2)
         Try
-            EO(0) = CInt(4096)
+            EO(0) = 4096
             EO(1) = VR
             EO(2) = Host
             If Not hsiface Is Nothing Then
@@ -141,7 +141,7 @@ Partial Module Global_Utils
         If dv Is Nothing Then Exit Sub
         Dim EO(4) As Object
         Try
-            EO(0) = CInt(2048)
+            EO(0) = 2048
             EO(1) = dv.HSAddress
             EO(2) = Global_Utils.SetDecPlacesForDouble(dv.HSRef, new_value)
             EO(3) = Global_Utils.SetDecPlacesForDouble(dv.HSRef, old_value)
