@@ -212,7 +212,7 @@ Partial Module Global_UtilsHS4
                                         If Not d2 Is Nothing Then
                                             Dim d1 As New devicedesc
 
-                                            Dim devpairs2 As VSVGPairs.VSPair() = DirectCast(d2, DeviceClass).VSPairs.GetControlPairs()
+                                            Dim devpairs2 As VSVGPairs.VSPair() = d2.VSPairs.GetControlPairs()
                                             If Not devpairs2 Is Nothing AndAlso devpairs2.Count > 0 Then d1.has_controls = True
                                             d1.vspairs = devpairs2
 
