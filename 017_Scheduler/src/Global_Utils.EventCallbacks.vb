@@ -386,7 +386,7 @@ Partial Module Global_Utils
 
         End If
 
-        whev.Set()
+        WebHookSignal.Set()
 
       End If
 
@@ -401,7 +401,7 @@ Partial Module Global_Utils
     Do While Not gInShutDown ' primary loop, runs until Scheduler is shut down
 
       ' The 100 ms timeout lets the loop recheck gInShutDown even when nothing is signalled.
-      whev.WaitOne(100)
+      WebHookSignal.WaitOne(100)
 
       If whqueue.Count > 0 Then
 

@@ -588,7 +588,7 @@ Partial Module Global_Utils
 	End Function
 
 	Public whqueue As New ConcurrentQueue(Of Integer)
-	Private whev As New AutoResetEvent(False)
+	Private WebHookSignal As New AutoResetEvent(False)
 
 	Private WebHookErrorMessageDisplayed As New Dictionary(Of String, Boolean)
 	Dim wb As Object = Nothing
