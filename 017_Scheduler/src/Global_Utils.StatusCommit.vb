@@ -415,10 +415,10 @@ Partial Friend Module Global_Utils
         Dim speakerlist As List(Of Scheduler.Classes.clsSpeakerClientInfo) = Nothing
         Dim rList As New List(Of Scheduler.Classes.clsSpeakerClientInfo)
 
-        aCount += 1
-        ' aCount grows on every call, so each picker built in this process gets a distinct
+        SpeakerPickerCount += 1
+        ' SpeakerPickerCount grows on every call, so each picker built in this process gets a distinct
         ' element id.
-        Dim aSel As New clsJQuery.jqSelector("SpeakerClients" & sUnique & "_XX" & aCount.ToString, "Events", True)
+        Dim aSel As New clsJQuery.jqSelector("SpeakerClients" & sUnique & "_XX" & SpeakerPickerCount.ToString, "Events", True)
         aSel.allowAddingMoreSelections = AddUnlisted
         aSel.dialogCaption = "Select or Add Speaker Clients"
         aSel.labelLeft = "Connected/Added Speaker Clients"

@@ -558,7 +558,7 @@ Partial Module Global_Utils
 
 	Dim ServerDataWriteLock As New Object
 
-	Private aCount As Integer = 1
+	Private SpeakerPickerCount As Integer = 1
 	Private dvRefReserved As New ConcurrentDictionary(Of Integer, Integer)
 	Private GenRefLock As New Object
 
