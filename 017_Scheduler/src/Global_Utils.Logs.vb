@@ -612,8 +612,7 @@ error_called: On Error Resume Next
         If m.Success Then
             Hours = Convert.ToInt32(m.Groups("hours").Value)
             Minutes = Convert.ToInt32(m.Groups("minutes").Value)
-            Dim mins As Integer = (Hours * 60) + Minutes
-            Return mins
+            Return (Hours * 60) + Minutes
         End If
         Return 0
     End Function
