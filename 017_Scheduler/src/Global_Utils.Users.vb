@@ -513,8 +513,7 @@ trap:
     Public Function stripHTMLutil(ByVal strHTML As String) As String
         'Strips HTML from strings, basically returning just text the way you would see it in HTML
         Dim objRegEx As System.Text.RegularExpressions.Regex = New System.Text.RegularExpressions.Regex("<(.|\n)+?>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-        Dim strOutput As String = objRegEx.Replace(strHTML, "")
-        Return strOutput
+        Return objRegEx.Replace(strHTML, "")
     End Function
 
     Public Function stripLatLong(ByVal sIn As String) As String
