@@ -1250,7 +1250,7 @@ Public Module ZW_Constants
         GAS = &H2
         WATER = &H3
         UNKNOWN = 0 ' /* Used in Meter SUPPORTED REPORT. */
-        ELECTRIC_METER = ELECTRIC : GAS_METER = GAS : WATER_METER = WATER ' the names clsZwave.18/.20 and ZWave_Devices.7 read
+        ELECTRIC_METER = ELECTRIC : GAS_METER = GAS : WATER_METER = WATER ' the names clsZwave.18/.20 and ZWave_Devices.CommandClasses read
     End Enum
     ''' <summary>
     ''' Bit form of a scale: each value is 2 ^ the matching ZW_CLASS_METER_V2_SCALE index, e.g. W at
@@ -1292,7 +1292,7 @@ Public Module ZW_Constants
         ''' &amp;HF lies outside the index range 0 to 3 yet is a defined member.
         ''' </summary>
         UNKNOWN = &HF ' /* Used to note invalid Scale was requested. */
-        kWh = ELECTRIC_kWh : kVAh = ELECTRIC_kVAh : Watt = ELECTRIC_W : PULSE_COUNT = ELECTRIC_Pulse ' the names ZWave_Devices.7 reads
+        kWh = ELECTRIC_kWh : kVAh = ELECTRIC_kVAh : Watt = ELECTRIC_W : PULSE_COUNT = ELECTRIC_Pulse ' the names ZWave_Devices.CommandClasses reads
     End Enum
     <Serializable()> _
     Public Enum ZW_CLASS_METER_SCALE

@@ -530,7 +530,7 @@ Partial Module ZWave_Devices
                     If ((gDebug And 64) = 64) Then fDEBUG_ZW("  Creating Non-MultiInstance (E) child device of " & DeviceName(dv) & " of class " & Zcc1.ToString)
                     If ((gDebug And 64) = 64) Then fDEBUG_ZW("xxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx")
 
-                    If Zcc1 = CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL Then SyncNodes_Step2_ClassSubDevices_UtilChild_SensorMultilevel(dv, Zcc1, NoQueue, -1, True) Else SyncNodes_Step2_ClassSubDevices_UtilChild(dv, Zcc1, NoQueue, -1, True) ' a sensor's type comes from its report (as in ZWave_Devices.6)
+                    If Zcc1 = CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL Then SyncNodes_Step2_ClassSubDevices_UtilChild_SensorMultilevel(dv, Zcc1, NoQueue, -1, True) Else SyncNodes_Step2_ClassSubDevices_UtilChild(dv, Zcc1, NoQueue, -1, True) ' a sensor's type comes from its report (as in ZWave_Devices.MultiChannel)
 
                     If DontSetChildNames = True Then dv.Name = RootNameCleaned
 

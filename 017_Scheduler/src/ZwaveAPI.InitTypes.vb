@@ -15,7 +15,7 @@ Partial Public Class ZwaveAPI
         COMPORT_USB = 1
         BOCA_ETHERNET = 2
         USB_HID = 3
-        Com_USB = COMPORT_USB : Ethernet = BOCA_ETHERNET : COM_USB_HID = USB_HID ' the names the receive loop reads (ZwaveAPI.2)
+        Com_USB = COMPORT_USB : Ethernet = BOCA_ETHERNET : COM_USB_HID = USB_HID ' the names the receive loop reads (ZwaveAPI.Receive)
     End Enum
 
 

@@ -522,7 +522,7 @@ Partial Public Class ZwaveAPI
 
     ''' <summary>
     ''' The multi-channel (version 2 of class &amp;H60) class id the report matcher compares
-    ''' (ZwaveAPI.2).
+    ''' (ZwaveAPI.Receive).
     ''' </summary>
     Private Const COMMAND_CLASS_MULTI_CHANNEL_V2 As Byte = &H60
 

@@ -33,7 +33,7 @@ Namespace Zensys.ZWave.CommandClasses.CommandFactory
 End Namespace
 
 Namespace Zensys.ZWave.Devices
-    ' Named only by an Imports alias (ZWave_Devices.5: ZWaveNode = Zensys.ZWave.Devices.ZWaveNode);
+    ' Named only by an Imports alias (ZWave_Devices.SyncSecurity: ZWaveNode = Zensys.ZWave.Devices.ZWaveNode);
     ' nothing uses it.
     Public Class ZWaveNode
     End Class

@@ -9,6 +9,6 @@ Public Enum TXStatus
     CompleteNoRoute = &H4
     NoAcknowledge = &H5
     ResMissing = &H6
-    OK = CompleteOk : Incomplete_PreviousTxActive = &H3 ' the names ZWave_Devices.2 reads
+    OK = CompleteOk : Incomplete_PreviousTxActive = &H3 ' the names ZWave_Devices.NewDevice reads
 End Enum
 End Namespace
