@@ -154,14 +154,14 @@ Partial Friend Class HSTServer
 
                     Dim mindim As Integer = GetMinDimValue(dvRef)
                     Dim maxdim As Integer = GetMaxDimValue(dvRef)
-                    tcc = GetTheOneIWant(dvRef, ePairControlUse._Dim, dimval)
+                    tcc = FindControl(dvRef, ePairControlUse._Dim, dimval)
                     If tcc Is Nothing Then
                         ' No Dim control exists, so the level is clamped into the device's min and
                         ' max. It is then sent through whichever control's value or range covers
                         ' it, so 300 with a max of 255 becomes 255.
                         If dimval > maxdim Then dimval = maxdim
                         If dimval < mindim Then dimval = mindim
-                        tcc = GetTheOneIWant(dvRef, CDbl(dimval))
+                        tcc = FindControl(dvRef, CDbl(dimval))
                         If hsiface.CAPIControlHandler(tcc) <> CAPI.CAPIControlResponse.All_Success Then
                             WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
                         End If
@@ -172,9 +172,9 @@ Partial Friend Class HSTServer
                         ' On control. For example, with min 0 and max 99, a request of 99 sends On
                         ' and 40 sends Dim at 40.
                         If tcc.ControlValue <= mindim Then
-                            tcc = GetTheOneIWant(dvRef, ePairControlUse._Off, dimval)
+                            tcc = FindControl(dvRef, ePairControlUse._Off, dimval)
                         ElseIf tcc.ControlValue >= maxdim Then
-                            tcc = GetTheOneIWant(dvRef, ePairControlUse._On, dimval)
+                            tcc = FindControl(dvRef, ePairControlUse._On, dimval)
                         End If
                         If hsiface.CAPIControlHandler(tcc) <> CAPI.CAPIControlResponse.All_Success Then
                             WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
@@ -198,7 +198,7 @@ Partial Friend Class HSTServer
                         ' from GetMaxDimValue.
                         If Not handled Then
                             Dim mxdim As Integer = GetMaxDimValue(dvRef)
-                            tcc = GetTheOneIWant(dvRef, CDbl(mxdim))
+                            tcc = FindControl(dvRef, CDbl(mxdim))
                             If tcc IsNot Nothing Then
                                 handled = True
                                 If hsiface.CAPIControlHandler(tcc) <> CAPI.CAPIControlResponse.All_Success Then
@@ -226,7 +226,7 @@ Partial Friend Class HSTServer
                         Dim mindim As Integer = GetMinDimValue(dvRef)
                         ' Fallback sends the control covering the lowest level from
                         ' GetMinDimValue.
-                        tcc = GetTheOneIWant(dvRef, CDbl(mindim))
+                        tcc = FindControl(dvRef, CDbl(mindim))
                         If tcc IsNot Nothing Then
                             handled = True
                             If hsiface.CAPIControlHandler(tcc) <> CAPI.CAPIControlResponse.All_Success Then
@@ -242,16 +242,16 @@ Partial Friend Class HSTServer
                     dimval = hsiface.DeviceValue(dvRef)
                     WriteDebug("Current value & " & dimval.ToString)
                     'get the dim cc
-                    tcc = GetTheOneIWant(dvRef, CDbl(dimval))
+                    tcc = FindControl(dvRef, CDbl(dimval))
                     If tcc IsNot Nothing Then
                         WriteDebug("found ccobj for dimval, controluse:" & tcc.ControlUse.ToString)
                         ' On or Dim sends Off, and Off sends On. Any other use leaves tcc as the
                         ' matched control, which is then sent again.
                         If tcc.ControlUse = ePairControlUse._On Or tcc.ControlUse = ePairControlUse._Dim Then 'on
-                            tcc = GetTheOneIWant(dvRef, ePairControlUse._Off, dimval)
+                            tcc = FindControl(dvRef, ePairControlUse._Off, dimval)
                             WriteDebug("got ccobj for _On or _Dim")
                         ElseIf tcc.ControlUse = ePairControlUse._Off Then 'off
-                            tcc = GetTheOneIWant(dvRef, ePairControlUse._On, dimval)
+                            tcc = FindControl(dvRef, ePairControlUse._On, dimval)
                             WriteDebug("got ccobj for _Off")
                         End If
                         'now send tcc 
@@ -325,7 +325,7 @@ Partial Friend Class HSTServer
     ''' a range, whose ControlValue equals Value exactly. Returns Nothing when none matches. The
     ''' control list is fetched again on every call.
     ''' </summary>
-    Private Function GetTheOneIWant(dvRef As Integer, ByVal Value As Double) As CAPI.CAPIControl
+    Private Function FindControl(dvRef As Integer, ByVal Value As Double) As CAPI.CAPIControl
 
         Dim ccp, tcc As CAPI.CAPIControl
         Dim ccl() As CAPI.CAPIControl = hsiface.CAPIGetControl(dvRef)
@@ -352,7 +352,7 @@ Partial Friend Class HSTServer
     ''' control's ControlValue before returning, so the caller sends the requested level. For other
     ''' uses DimValue is ignored.
     ''' </summary>
-    Private Function GetTheOneIWant(dvRef As Integer, Which As ePairControlUse, Optional DimValue As Double = 0) As CAPI.CAPIControl
+    Private Function FindControl(dvRef As Integer, Which As ePairControlUse, Optional DimValue As Double = 0) As CAPI.CAPIControl
 
         Dim ccp, tcc As CAPI.CAPIControl
         Dim ccl() As CAPI.CAPIControl = hsiface.CAPIGetControl(dvRef)
