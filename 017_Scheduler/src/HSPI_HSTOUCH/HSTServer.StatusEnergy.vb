@@ -327,19 +327,17 @@ Partial Friend Class HSTServer
     ''' </summary>
     Private Function FindControl(dvRef As Integer, ByVal Value As Double) As CAPI.CAPIControl
 
-        Dim ccp, tcc As CAPI.CAPIControl
+        Dim ccp As CAPI.CAPIControl
         Dim ccl() As CAPI.CAPIControl = hsiface.CAPIGetControl(dvRef)
         For Each ccp In ccl
             If ccp Is Nothing Then Continue For
             If ccp.Range IsNot Nothing Then
                 If Value >= ccp.Range.RangeStart And Value <= ccp.Range.RangeEnd Then
-                    tcc = ccp
-                    Return tcc
+                    Return ccp
                 End If
             Else
                 If ccp.ControlValue = Value Then
-                    tcc = ccp
-                    Return tcc
+                    Return ccp
                 End If
             End If
         Next
@@ -354,7 +352,7 @@ Partial Friend Class HSTServer
     ''' </summary>
     Private Function FindControl(dvRef As Integer, Which As ePairControlUse, Optional DimValue As Double = 0) As CAPI.CAPIControl
 
-        Dim ccp, tcc As CAPI.CAPIControl
+        Dim ccp As CAPI.CAPIControl
         Dim ccl() As CAPI.CAPIControl = hsiface.CAPIGetControl(dvRef)
         For Each ccp In ccl
             If ccp Is Nothing Then Continue For
@@ -362,8 +360,7 @@ Partial Friend Class HSTServer
                 If Which = ePairControlUse._Dim Then
                     ccp.ControlValue = DimValue
                 End If
-                tcc = ccp
-                Return tcc
+                Return ccp
             End If
         Next
         Return Nothing
