@@ -86,7 +86,7 @@ Partial Public Class ZwaveAPI
             'Write Home ID & Node ID to controller
             buf(0) = &H8
             buf(1) = &H0
-            buf(2) = &H84
+            buf(2) = ZW_Constants.FUNC_ID.FUNC_ID_STORE_HOMEID
             buf(3) = Controller_Data.HomeID(0)
             buf(4) = Controller_Data.HomeID(1)
             buf(5) = Controller_Data.HomeID(2)
@@ -162,7 +162,7 @@ Partial Public Class ZwaveAPI
                                 'Write the node information buffer
                                 buf(0) = buf.Length
                                 buf(1) = &H0
-                                buf(2) = &H83
+                                buf(2) = ZW_Constants.FUNC_ID.FUNC_ID_STORE_NODEINFO
                                 buf(3) = n.a00_NodeID
                                 buf(4) = n.a0_Capability
                                 buf(5) = n.a1_Security
@@ -323,7 +323,7 @@ Partial Public Class ZwaveAPI
         ' RestoreNodeInfoFromControllerData writes.
         writebuf(0) = &HA
         writebuf(1) = &H0
-        writebuf(2) = &H83
+        writebuf(2) = ZW_Constants.FUNC_ID.FUNC_ID_STORE_NODEINFO
         writebuf(3) = NodeID
 
         'get old value imbedded node

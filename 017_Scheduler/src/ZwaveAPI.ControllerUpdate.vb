@@ -146,7 +146,7 @@ Partial Public Class ZwaveAPI
         ' This is the whole new frame's length, so a ShortFrame of 253 or more bytes overflows
         ' the Byte.
         NewFrame(0) = NewFrame.Length
-        NewFrame(2) = 4
+        NewFrame(2) = ZW_Constants.FUNC_ID.FUNC_ID_APPLICATION_COMMAND_HANDLER
         If (gDebug And 64) = 64 Then fDEBUG_ZW("STUFFING frame from security layer into ApplicationCommandHandler: " & Debug_Frame(NewFrame))
         ApplicationCommandHandler(NewFrame)
     End Sub

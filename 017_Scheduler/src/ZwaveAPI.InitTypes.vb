@@ -187,7 +187,7 @@ Partial Public Class ZwaveAPI
             ' ZTroller_What_Is_Baud.
             Buf(0) = &H4
             Buf(1) = &H0
-            Buf(2) = &HF5
+            Buf(2) = ZW_Constants.FUNC_ID.FUNC_ID_PROPRIETARY_5
             ' The last byte is the only difference between this request (1) and
             ' ZTroller_Set_40K_Baud (0).
             Buf(3) = &H1
@@ -222,7 +222,7 @@ Partial Public Class ZwaveAPI
         Try
             Buf(0) = &H4
             Buf(1) = &H0
-            Buf(2) = &HF5
+            Buf(2) = ZW_Constants.FUNC_ID.FUNC_ID_PROPRIETARY_5
             Buf(3) = &H0
             If SendToZWInterface(Buf, Buf.Length, False, 0, True) = False Then
                 If (gDebug And 64I) = 64I Then fDEBUG_ZW("ERROR Sending 40K message to Z-Troller")
@@ -250,7 +250,7 @@ Partial Public Class ZwaveAPI
         Try
             Buf(0) = &H3
             Buf(1) = &H0
-            Buf(2) = &HF4
+            Buf(2) = ZW_Constants.FUNC_ID.FUNC_ID_PROPRIETARY_4
             If SendToZWInterface(Buf, Buf.Length, True, 0, True) = False Then
                 If (gDebug And 64I) = 64I Then fDEBUG_ZW("ERROR requesting Z-Troller baud information")
                 WriteMon("Warning", "Could not get Z-Troller Z-Wave baud rate information.", "")

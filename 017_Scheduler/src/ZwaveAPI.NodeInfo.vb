@@ -46,7 +46,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
         Try
             tbuf(0) = 4
             tbuf(1) = 0
-            tbuf(2) = &H42
+            tbuf(2) = ZW_Constants.FUNC_ID.FUNC_ID_ZW_SET_DEFAULT
             tbuf(3) = &H3
 
             If Not SendToZWInterface(tbuf, 4, False, 0, True) Then
@@ -122,7 +122,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
         Try
             tbuf(0) = 4
             tbuf(1) = 0
-            tbuf(2) = &H17
+            tbuf(2) = ZW_Constants.FUNC_ID.FUNC_ID_ZW_RF_POWER_LEVEL_SET
             ' A level outside 0 to 255 throws in CByte and returns False.
             tbuf(3) = CByte(new_level)
 
@@ -151,7 +151,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
             ' Tying the length byte to tbuf.Length keeps it equal to the 4 bytes sent.
             tbuf(0) = CByte(tbuf.Length)
             tbuf(1) = 0
-            tbuf(2) = &H1C
+            tbuf(2) = ZW_Constants.FUNC_ID.FUNC_ID_ZW_GET_RANDOM
             tbuf(3) = NumBytes
 
             If Not SendToZWInterface(tbuf, tbuf.Length, True, 0, True) Then
@@ -180,7 +180,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
             ' sent. Example: a 2-byte frame gives bufptr 7 and sends 9 bytes with tbuf(0) = 9.
             ReDim tbuf(6 + frame_length + 1)
             tbuf(1) = 0
-            tbuf(2) = &H13
+            tbuf(2) = ZW_Constants.FUNC_ID.FUNC_ID_ZW_SEND_DATA
             ' CByte throws for a node ID or frame_length outside 0 to 255. The Catch turns that
             ' into False.
             tbuf(3) = CByte(nodeid)
@@ -242,7 +242,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
             ' tbuf(0) = 12.
             ReDim tbuf(6 + frame_length + number_of_nodes + 1 + 1)
             tbuf(1) = 0
-            tbuf(2) = &H14
+            tbuf(2) = ZW_Constants.FUNC_ID.FUNC_ID_ZW_SEND_DATA_MULTI
             tbuf(3) = CByte(number_of_nodes)
             For i = 0 To number_of_nodes - 1
                 ' Val returns 0 for non-numeric text. nodelist needs at least number_of_nodes
@@ -525,7 +525,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
             ' data(0) always equals the number of bytes handed to SendToZWInterface: 8 here, 10 for
             ' each node frame.
             data(1) = 0
-            data(2) = &H84
+            data(2) = ZW_Constants.FUNC_ID.FUNC_ID_STORE_HOMEID
             data(3) = CByte(HexToDec(Mid(lines(0), 1, 2)))            ' Set your HomeID byte 1
             data(4) = CByte(HexToDec(Mid(lines(0), 3, 2)))            ' Set your HomeID byte 2
             data(5) = CByte(HexToDec(Mid(lines(0), 5, 2)))            ' Set your HomeID byte 3
@@ -563,7 +563,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                 Try
                     data(0) = 10
                     data(1) = 0
-                    data(2) = &H83
+                    data(2) = ZW_Constants.FUNC_ID.FUNC_ID_STORE_NODEINFO
 
                     ' bar(0) to bar(6) go to data(3) to data(9) in the order SaveNodeInfoToFile
                     ' writes them: node ID, capability, security, reserved, basic, generic,

@@ -275,7 +275,7 @@ Partial Public Class ZwaveAPI
             If ShiftPrimary Then
                 ' With ShiftPrimary set, the same mode byte is sent under a different function ID
                 ' instead of ADD_NODE_TO_NETWORK.
-                RequestBuf(2) = &H4D 'FUNC_ID_ZW_CONTROLLER_CHANGE
+                RequestBuf(2) = ZW_Constants.FUNC_ID.FUNC_ID_ZW_CONTROLLER_CHANGE
             Else
                 RequestBuf(2) = ZW_Constants.FUNC_ID_ZW_ADD_NODE_TO_NETWORK
             End If

@@ -314,7 +314,7 @@ SendData_Wait_For_Response:
         Dim sendBUF(2) As Byte
         sendBUF(0) = 3
         sendBUF(1) = 0 'nodeid  (not required for function ID_ZW_SEND_DATA_ABORT)
-        sendBUF(2) = &H16 'FUNC_ID_ZW_SEND_DATA_ABORT
+        sendBUF(2) = ZW_Constants.FUNC_ID.FUNC_ID_ZW_SEND_DATA_ABORT
 
         'only allow 1 send to occur at a time
         If FUNC_ID_ZW_SEND_DATA_ABORT_Lock Is Nothing Then FUNC_ID_ZW_SEND_DATA_ABORT_Lock = New Queue
