@@ -553,24 +553,24 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
         ' SEND NODE INFORMATION FRAMES
         Dim llen As Integer
         Dim line As String
-        Dim bar() As String
+        Dim fields() As String
 
         For l = 2 To UBound(lines)
             line = lines(l)
             line = line.Replace(vbLf, "")
             If line <> "" Then
-                bar = line.Split(","c)
+                fields = line.Split(","c)
                 Try
                     data(0) = 10
                     data(1) = 0
                     data(2) = ZW_Constants.FUNC_ID.FUNC_ID_STORE_NODEINFO
 
-                    ' bar(0) to bar(6) go to data(3) to data(9) in the order SaveNodeInfoToFile
+                    ' fields(0) to fields(6) go to data(3) to data(9) in the order SaveNodeInfoToFile
                     ' writes them: node ID, capability, security, reserved, basic, generic,
                     ' specific. A line with fewer than seven fields throws and ends the restore.
-                    data(3) = CByte(Val(bar(0)))            ' Set your nodeID
+                    data(3) = CByte(Val(fields(0)))         ' Set your nodeID
                     WriteMon("Z-Wave", "Restoring node information for node " & data(3).ToString & "...", "")
-                    data(4) = CByte(Val(bar(1)))            ' Options/security value
+                    data(4) = CByte(Val(fields(1)))         ' Options/security value
                     If Go9600 Then    'This will prevent new nodes (ones required for control of) which are 9.6K capable from being set to 40K
                         ' In VB "7 << 3" binds before And, so the mask is &H38 (bits 3 to 5).
                         ' Example: capability &H93 masks to &H10, a 40K node. And 199 (&HC7)
@@ -581,21 +581,21 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                         speedtype = data(4) And 7 << 3   'Get the current speed settings
                         Select Case speedtype
                             Case &H8 'the node is a 9.6K speed type
-                                If (gDebug And DebugLevels.ZW) = DebugLevels.ZW Then fDEBUG_ZW("Node " & bar(0) & " is a 9.6K node.")
+                                If (gDebug And DebugLevels.ZW) = DebugLevels.ZW Then fDEBUG_ZW("Node " & fields(0) & " is a 9.6K node.")
                             Case &H10       'the node is a 40K speed type
-                                If (gDebug And DebugLevels.ZW) = DebugLevels.ZW Then fDEBUG_ZW("Node " & bar(0) & " is a 40K node.")
+                                If (gDebug And DebugLevels.ZW) = DebugLevels.ZW Then fDEBUG_ZW("Node " & fields(0) & " is a 40K node.")
                                 speedtype = data(4) And 199
                                 speedtype = speedtype Or &H8    ' Set it's speed to 9.6 
                                 data(4) = speedtype
                             Case Else
-                                If (gDebug And DebugLevels.ZW) = DebugLevels.ZW Then fDEBUG_ZW("Node " & bar(0) & " is an UNKNOWN speed node.")
+                                If (gDebug And DebugLevels.ZW) = DebugLevels.ZW Then fDEBUG_ZW("Node " & fields(0) & " is an UNKNOWN speed node.")
                         End Select
                     End If
-                    data(5) = CByte(Val(bar(2)))            ' Node basic type
-                    data(6) = CByte(Val(bar(3)))            ' Node generic type
-                    data(7) = CByte(Val(bar(4)))            ' Node specific type
-                    data(8) = CByte(Val(bar(5)))            ' Number of Command Classes
-                    data(9) = CByte(Val(bar(6)))            ' Seems to be a termination character or something
+                    data(5) = CByte(Val(fields(2)))         ' Node basic type
+                    data(6) = CByte(Val(fields(3)))         ' Node generic type
+                    data(7) = CByte(Val(fields(4)))         ' Node specific type
+                    data(8) = CByte(Val(fields(5)))         ' Number of Command Classes
+                    data(9) = CByte(Val(fields(6)))         ' Seems to be a termination character or something
 
                     If Not SendToZWInterface(data, 10, False, 0, True) Then
                         RestoreNodeInfoError = "Error sending node information to interface"
