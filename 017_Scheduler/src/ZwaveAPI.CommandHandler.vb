@@ -510,7 +510,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                         ' 0x81 and 0xC1 are handled the same way: the frame tail goes to the
                         ' security object. Without that object the frame is dropped, with only a
                         ' debug trace.
-                        If frame(7) = &H81 Then
+                        If frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_MESSAGE_ENCAP Then
                             If (gDebug And 64) = 64 Then
                                 fDEBUG_ZW("Received SECURITY MESSAGE ENCAPSULATION from Node " & NodeNo.ToString)
                             End If
@@ -527,7 +527,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                                 End If
                             End If
                         Else
-                            If frame(7) = &HC1 Then
+                            If frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_MESSAGE_ENCAP_NONCE_GET Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY MESSAGE ENCAPSULATION NONCE GET from Node " & NodeNo.ToString)
                                 End If
@@ -540,7 +540,7 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                                         fDEBUG_ZW("CANNOT PROCESS SECURE FRAME - SECURITY OBJECT IS NOTHING.")
                                     End If
                                 End If
-                            ElseIf frame(7) = 2 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_COMMANDS_SUPPORTED_GET Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY COMMANDS SUPPORTED GET from Node " & NodeNo.ToString)
                                 End If
@@ -551,28 +551,28 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                                     ' is empty fields if the length byte was zero.
                                     ReportSecureQ.Add(tmpReportData)   'TO BE PROCESSED BY CLSZWSECURITY.vB
                                 End If
-                            ElseIf frame(7) = 3 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_COMMANDS_SUPPORTED_REPORT Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY COMMANDS SUPPORTED REPORT from Node " & NodeNo.ToString)
                                 End If
                                 If clsZwave.gZWSecurity IsNot Nothing Then
                                     ReportSecureQ.Add(tmpReportData)   'TO BE PROCESSED BY CLSZWSECURITY.vB
                                 End If
-                            ElseIf frame(7) = 6 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NETWORK_KEY_SET Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY KEY SET from Node " & NodeNo.ToString)
                                 End If
                                 If clsZwave.gZWSecurity IsNot Nothing Then
                                     ReportSecureQ.Add(tmpReportData)   'TO BE PROCESSED BY CLSZWSECURITY.vB
                                 End If
-                            ElseIf frame(7) = 7 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NETWORK_KEY_VERIFY Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY KEY VERIFY from Node " & NodeNo.ToString)
                                 End If
                                 If clsZwave.gZWSecurity IsNot Nothing Then
                                     ReportSecureQ.Add(tmpReportData)   'TO BE PROCESSED BY CLSZWSECURITY.vB
                                 End If
-                            ElseIf frame(7) = &H40 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NONCE_GET Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY NONCE GET from Node " & NodeNo.ToString)
                                 End If
@@ -581,28 +581,28 @@ Partial Public Class ZwaveAPI : Inherits MarshalByRefObject
                                     ' NodeNo came from a single byte, so CByte cannot overflow.
                                     gZwave.SecuritySendNonceReport(CByte(NodeNo))
                                 End If
-                            ElseIf frame(7) = &H80 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NONCE_REPORT Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY NONCE REPORT from Node " & NodeNo.ToString)
                                 End If
                                 If clsZwave.gZWSecurity IsNot Nothing Then
                                     ReportSecureQ.Add(tmpReportData)   'TO BE PROCESSED BY CLSZWSECURITY.vB
                                 End If
-                            ElseIf frame(7) = 4 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_SCHEME_GET Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY SCHEME GET from Node " & NodeNo.ToString)
                                 End If
                                 If clsZwave.gZWSecurity IsNot Nothing Then
                                     ReportSecureQ.Add(tmpReportData)   'TO BE PROCESSED BY CLSZWSECURITY.vB
                                 End If
-                            ElseIf frame(7) = 8 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_SCHEME_INHERIT Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY SCHEME INHERIT from Node " & NodeNo.ToString)
                                 End If
                                 If clsZwave.gZWSecurity IsNot Nothing Then
                                     ReportSecureQ.Add(tmpReportData)   'TO BE PROCESSED BY CLSZWSECURITY.vB
                                 End If
-                            ElseIf frame(7) = 5 Then
+                            ElseIf frame(7) = ZW_Constants.ZW_CLASS_SECURITY.SECURITY_SCHEME_REPORT Then
                                 If (gDebug And 64) = 64 Then
                                     fDEBUG_ZW("Received SECURITY SCHEME REPORT from Node " & NodeNo.ToString)
                                 End If
