@@ -70,7 +70,7 @@ Partial Public Class ZwaveAPI
 
             ' The length check keeps the index valid for short frames. A byte 5 of &H98 selects
             ' the secure wait times below.
-            If buf.Length > 5 Then If buf(5) = &H98 Then ControlByte = True
+            If buf.Length > 5 Then If buf(5) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY Then ControlByte = True
             ' These are cleared on every attempt, including NAK retries, so values left from an
             ' earlier send or attempt cannot satisfy the waits. buf must hold at least 3 bytes for
             ' buf(2); a shorter one throws and the send ends as TRANSMIT_COMPLETE_FAIL.
