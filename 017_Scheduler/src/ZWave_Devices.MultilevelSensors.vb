@@ -479,7 +479,7 @@ Partial Module ZWave_Devices
 
             ' The first three bytes must be the expected header and must echo the requested sensor
             ' type. Otherwise the scale byte would belong to another reply.
-            If resp(0) = &H31 AndAlso resp(1) = &H6 AndAlso resp(2) = CByte(SensorType) Then
+            If resp(0) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL AndAlso resp(1) = ZW_Constants.ZW_CLASS_SENSOR_MULTILEVEL.SENSOR_MULTILEVEL_SUPPORTED_SCALE_REPORT AndAlso resp(2) = CByte(SensorType) Then
             Else
                 WriteMon("Z-Wave Error", "Failed to get the supported scale for sensor type " & SensorType.ToString & " of new child device for node " & dvParent.zwave_nodeid.ToString & " (" & Global_Utils.DeviceName(dvParent) & "). Error D", "")
                 Exit Sub
