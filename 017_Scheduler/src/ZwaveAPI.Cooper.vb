@@ -579,44 +579,44 @@ Partial Public Class ZwaveAPI
                                 Exit Sub
                             End If
 
-                            Dim anomString As String 'Holds the location string.
-                            Dim anomLocIndex As Integer
-                            Dim anomCount As Integer
-                            Dim anomLastPos As Integer
+                            Dim LocationName As String 'Holds the location string.
+                            Dim LocationIndex As Integer
+                            Dim NamePos As Integer
+                            Dim NameEnd As Integer
 
-                            anomString = ""
+                            LocationName = ""
 
                             ' CLocations holds indices 0 to 74, the same range the new-protocol
                             ' start clears. A higher index is ignored but is still acknowledged
                             ' below.
                             If privateFrame(10) < 75 Then
 
-                                anomLocIndex = privateFrame(10)
+                                LocationIndex = privateFrame(10)
 
-                                anomLastPos = 27
+                                NameEnd = 27
 
                                 ' The name occupies bytes 11 to 26 and ends at the first 0. If no
-                                ' 0 is found, anomLastPos stays 27 and all 16 bytes are used.
+                                ' 0 is found, NameEnd stays 27 and all 16 bytes are used.
                                 ' Example: index 3 followed by "Kitchen",0 stores "Kitchen" in
                                 ' CLocations(3).
-                                For anomCount = 11 To 26
+                                For NamePos = 11 To 26
 
-                                    If privateFrame(anomCount) = 0 Then
+                                    If privateFrame(NamePos) = 0 Then
 
-                                        anomLastPos = anomCount
+                                        NameEnd = NamePos
                                         Exit For
 
                                     End If
 
                                 Next
 
-                                anomString = System.Text.Encoding.ASCII.GetString(privateFrame, 11, anomLastPos - 11)
+                                LocationName = System.Text.Encoding.ASCII.GetString(privateFrame, 11, NameEnd - 11)
 
                                 ' An empty name leaves any earlier name at that index in place.
-                                If String.IsNullOrEmpty(anomString) = False Then
+                                If String.IsNullOrEmpty(LocationName) = False Then
 
-                                    CLocations(anomLocIndex) = anomString
-                                    If (gDebug And 64) = 64 Then fDEBUG_ZW("Cooper Replication - Received Location Name: " & anomString)
+                                    CLocations(LocationIndex) = LocationName
+                                    If (gDebug And 64) = 64 Then fDEBUG_ZW("Cooper Replication - Received Location Name: " & LocationName)
 
                                 End If
 
