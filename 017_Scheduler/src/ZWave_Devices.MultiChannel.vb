@@ -103,9 +103,8 @@ Partial Module ZWave_Devices
         ' Bytes 0 and 1 are the class and command, byte 2 the flags and byte 3 the endpoint count,
         ' so fewer than 4 bytes cannot be parsed.
         If ret.Length < 4 Then Return False
-        ' 96 is the class byte that the capability checks below name MULTI_CHANNEL_V2.
-        If ret(0) <> 96 Then Return False
-        If ret(1) <> 8 Then Return False
+        If ret(0) <> Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_V2 Then Return False
+        If ret(1) <> ZW_Constants.ZW_CLASS_MULTI_CHANNEL.END_POINT_REPORT Then Return False
         Dim Identical As Boolean = False 'We are ignoring the identical feature of EP handling
         Dim Dynamic As Boolean = False 'We are ignoring the dynamic feature of the EP handling
 
@@ -129,11 +128,11 @@ Partial Module ZWave_Devices
             ' A report needs class, command, endpoint, generic and specific bytes; each byte after
             ' those is one command class.
             If cmd.Length < 5 Then Continue For
-            If cmd(0) <> 96 Then
+            If cmd(0) <> Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_V2 Then
                 If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then fDEBUG_ZW("Error, expected command class MULTI_CHANNEL_V2 from node " & dv.zwave_nodeid.ToString & ", but got " & cmd(0).ToString & " instead.")
                 Continue For
             End If
-            If cmd(1) <> 10 Then
+            If cmd(1) <> ZW_Constants.ZW_CLASS_MULTI_CHANNEL.CAPABILITY_REPORT Then
                 If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then fDEBUG_ZW("Error, expected command class MULTI_CHANNEL_V2/CAPABILITY_REPORT from node " & dv.zwave_nodeid.ToString & ", but got " & cmd(1).ToString & " instead.")
                 Continue For
             End If
