@@ -136,7 +136,7 @@ Partial Module ZWave_Devices
                 If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then fDEBUG_ZW("Error, expected command class MULTI_CHANNEL_V2/CAPABILITY_REPORT from node " & dv.zwave_nodeid.ToString & ", but got " & cmd(1).ToString & " instead.")
                 Continue For
             End If
-            If (CInt(cmd(2)) And 127) <> CInt(EP) Then
+            If (CInt(cmd(2)) And 127) <> EP Then
                 If (gDebug And DebugVals.ZWV_Debug) = DebugVals.ZWV_Debug Then fDEBUG_ZW("Error, expected command class MULTI_CHANNEL_V2/CAPABILITY_REPORT number " & EP.ToString & " from node " & dv.zwave_nodeid.ToString & ", but got " & (cmd(2) And 127).ToString & " instead.")
                 Continue For
             End If
