@@ -472,7 +472,7 @@ Partial Friend Class AlvoTrabaseOld
             'Counter Does Not Exist, ADD A NEW ONE
             fDEBUG_DATABASE("CounterAddUpdate(Counter=" & COUNTER.CounterName & ") CALLING ADD")
             Return CounterAdd(COUNTER)
-        ElseIf Existy = 0 Then
+        ElseIf Existy = enumExistsDB.Yes Then
             'Counter Exists, Update It
             fDEBUG_DATABASE("CounterAddUpdate(Counter=" & COUNTER.CounterName & ") CALLING UPDATE")
             Return CounterUpdate(COUNTER)
