@@ -531,13 +531,13 @@ Namespace AlvoTra
             ' SaveEvents does not log a failure.
             If gPauseSystem Then Return True
 
-            Dim ee As enumExistsDB
+            Dim Exists As enumExistsDB
             Try
-                ee = EventExistsInDB(ev.evRef)
+                Exists = EventExistsInDB(ev.evRef)
             Catch
-                ee = enumExistsDB.Error_Occurred
+                Exists = enumExistsDB.Error_Occurred
             End Try
-            Select Case ee
+            Select Case Exists
                 Case enumExistsDB.No
                     fDEBUG_DATABASE("EventAddUpdate(evRef=" & ev.evRef.ToString & ") CALLING ADD")
                     Return EventAdd(ev) 'Add the event

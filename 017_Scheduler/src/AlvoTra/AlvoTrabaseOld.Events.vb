@@ -459,20 +459,20 @@ Partial Friend Class AlvoTrabaseOld
         If StringIsNullOrEmpty(COUNTER.CounterName) = True Then Return False
         fDEBUG_DATABASE("CounterAddUpdate(Counter=" & COUNTER.CounterName & ")")
 
-        Dim Existy As enumExistsDB  'IF a Counter per the Counter.CounterName exists
+        Dim Exists As enumExistsDB  'IF a Counter per the Counter.CounterName exists
 
         Try
-            Existy = CounterExistsInDB(COUNTER.CounterName) 'Does a Counter already exist?
+            Exists = CounterExistsInDB(COUNTER.CounterName) 'Does a Counter already exist?
 
         Catch
-            Existy = enumExistsDB.Error_Occurred
+            Exists = enumExistsDB.Error_Occurred
         End Try
 
-        If Existy = enumExistsDB.No Then
+        If Exists = enumExistsDB.No Then
             'Counter Does Not Exist, ADD A NEW ONE
             fDEBUG_DATABASE("CounterAddUpdate(Counter=" & COUNTER.CounterName & ") CALLING ADD")
             Return CounterAdd(COUNTER)
-        ElseIf Existy = enumExistsDB.Yes Then
+        ElseIf Exists = enumExistsDB.Yes Then
             'Counter Exists, Update It
             fDEBUG_DATABASE("CounterAddUpdate(Counter=" & COUNTER.CounterName & ") CALLING UPDATE")
             Return CounterUpdate(COUNTER)
