@@ -316,7 +316,6 @@ Partial Class EnergyDatabase
 
 		Dim conn As SQLiteConnection = Nothing
 		Dim m_Command As SQLiteCommand = Nothing
-		Dim ret As Integer
 		' Every call here opens its own connection inside DBLock, so these database operations run
 		' one at a time.
 		SyncLock DBLock
@@ -328,8 +327,7 @@ Partial Class EnergyDatabase
 				' SQLite compares these values as text. Stored dates must use the same fixed-width
 				' layout for text order to match time order.
 				m_Command.Parameters.AddWithValue("@EarlierThan", EarlierThan.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
-				ret = m_Command.ExecuteNonQuery
-				Return ret
+				Return m_Command.ExecuteNonQuery
 			Catch Ex As Exception
 				WriteMon("Error", "Delete (Energy/Date) Error: " & Ex.Message, "", 0, "HomeSeer", 0, True)
 				Return -1
