@@ -18,7 +18,7 @@ Namespace AlvoTra
             Dim DBPath As String = ""
             Dim DBFilename As String = ""
             Dim Result As Boolean = True
-            Dim EngergyObj As EnergyMod.Energy
+            Dim EnergyObj As EnergyMod.Energy
 
             ' Recorded even when the call returns early below.
             gLastSaveConfigTime = Now
@@ -68,13 +68,13 @@ Namespace AlvoTra
                             ' Energy entries are keyed "K" plus the device ref, for example "K42".
                             ' Any failure here, including a missing entry, is ignored and does not
                             ' change Result.
-                            EngergyObj = DirectCast(EnergyList.Item("K" & DEV.HSRef.ToString), EnergyMod.Energy)
-                            If (EngergyObj IsNot Nothing) Then
+                            EnergyObj = DirectCast(EnergyList.Item("K" & DEV.HSRef.ToString), EnergyMod.Energy)
+                            If (EnergyObj IsNot Nothing) Then
                                 'update
-                                EngergyObj.Name = DEV.HSName
-                                EngergyObj.Location = DEV.HSLocation
-                                EngergyObj.Location2 = DEV.HSLocation2
-                                HSDBEnergy.AddUpdateEnergy(EngergyObj)
+                                EnergyObj.Name = DEV.HSName
+                                EnergyObj.Location = DEV.HSLocation
+                                EnergyObj.Location2 = DEV.HSLocation2
+                                HSDBEnergy.AddUpdateEnergy(EnergyObj)
                             End If
                         Catch ex As Exception
                         End Try
