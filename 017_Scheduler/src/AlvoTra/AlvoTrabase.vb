@@ -473,7 +473,7 @@ exitsub:
         If bMakeNew = True Then
             SaveItemThread = New System.Threading.Thread(AddressOf SaveItemThreadProc)
             ' The time stamp in the name tells restarted save threads apart.
-            SaveItemThread.Name = "(System)_" & CStr(Format(Now, "dd-MMM-yyyy HH:mm:ss.ffff")) & "_Save Items"
+            SaveItemThread.Name = "(System)_" & Format(Now, "dd-MMM-yyyy HH:mm:ss.ffff") & "_Save Items"
             SaveItemThread.Start()
         End If
     End Sub
