@@ -153,7 +153,7 @@ Imports System.Net
     Dim ReceivedEcm2Packets As Boolean = False
     Dim ReceivedEcm3Packets As Boolean = False
     Dim NetworkInterface As IPAddress
-    Dim SelectedNetworkInterface As String = CStr("Any")
+    Dim SelectedNetworkInterface As String = "Any"
 
     Dim aChartPage As New ChartPage
     Dim aStatsPage As New StatsPage
