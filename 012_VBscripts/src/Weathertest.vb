@@ -65,7 +65,7 @@ Public Class Weathertest
 		Dim DevRef As Integer = hs.GetDeviceRefByName(DeviceName)
 		' Collects every device associated with the hour device. These children hold that hour's
 		' individual readings.
-		For Each tmpdev As Integer In DirectCast(DirectCast(hs.GetDeviceByRef(DevRef), DeviceClass), DeviceClass).AssociatedDevices(Nothing)
+		For Each tmpdev As Integer In DirectCast(hs.GetDeviceByRef(DevRef), DeviceClass).AssociatedDevices(Nothing)
 			SearchDevsList.Add(DirectCast(hs.GetDeviceByRef(tmpdev), DeviceClass))
 		Next
 
