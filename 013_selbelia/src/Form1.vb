@@ -777,8 +777,7 @@ Public Class Form1
 
         Dim objType As Type = GetType(Object)
         Dim modulePath As String = objType.Module.FullyQualifiedName
-        Dim frameworkDir As String = System.IO.Path.GetDirectoryName(modulePath)
-        Return frameworkDir
+        Return System.IO.Path.GetDirectoryName(modulePath)
 
     End Function
 
