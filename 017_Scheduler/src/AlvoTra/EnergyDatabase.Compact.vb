@@ -112,7 +112,7 @@ Namespace AlvoTra
 
         ''' <summary>
         ''' Merges older readings into coarser blocks by age (30 days, 7 days, 1 day, 4 hours, 1
-        ''' hour, 20 minutes), then runs CEDU on the last four months. Returns rows removed, or -1
+        ''' hour, 20 minutes), then runs CompactToSizeLimit on the last four months. Returns rows removed, or -1
         ''' if already running or on an exception.
         ''' </summary>
         Friend Function Compact_Energy_Data() As Integer
@@ -308,7 +308,7 @@ Namespace AlvoTra
                     WriteMon("Energy DB Info", "Compacting remaining data...", "", 0, "HomeSeer", 0, True)
 
                     'we need to compact those last 4 months
-                    CEDU()
+                    CompactToSizeLimit()
 
                 End If
 CompactDone:
@@ -347,7 +347,7 @@ CompactDone:
         ''' Merges the readings of the last four months into blocks of a computed length, one device
         ''' at a time, repeating until the database file is no larger than gEnergySizeMB.
         ''' </summary>
-        Private Function CEDU() As Boolean
+        Private Function CompactToSizeLimit() As Boolean
             Dim eDataList As List(Of EnergyAPIModule.EnergyData)
             Dim eData As EnergyAPIModule.EnergyData = Nothing
             Dim SQL As String
