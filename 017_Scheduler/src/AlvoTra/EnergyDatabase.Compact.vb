@@ -125,7 +125,7 @@ Namespace AlvoTra
 
             WriteMon("Energy DB Info", "Energy database compaction initiated.", "", 0, "HomeSeer", 0, True)
 
-            Dim Records_Deleted As Integer
+            Dim WindowRecordLimit As Integer
 
             'Get number of records in the DB, return if no records
             Dim NumRecords As Integer = 0
@@ -162,12 +162,12 @@ Namespace AlvoTra
                         'nothing to compact in this window
                     Else
 
-                        Records_Deleted = GetEnergyRefs(StartDate, EndDate)
+                        WindowRecordLimit = GetEnergyRefs(StartDate, EndDate)
                         ' The 10 to 50 year window is 40 years, which is 480 thirty-day blocks.
                         ' Compaction only runs when there are more readings than 480 per count
                         ' from GetEnergyRefs.
-                        Records_Deleted *= 60 * 8
-                        If eDataList.Count > Records_Deleted Then
+                        WindowRecordLimit *= 60 * 8
+                        If eDataList.Count > WindowRecordLimit Then
                             ' A false result skips every later tier. CompactDone still logs
                             ' completion and clears In_Compact.
                             If Not Compact_Energy_Data_Util(eDataList, New TimeSpan(30, 0, 0, 0)) Then GoTo CompactDone
@@ -200,12 +200,12 @@ Namespace AlvoTra
                     If eDataList Is Nothing OrElse eDataList.Count < 1 Then
                         'nothing to compact in this window
                     Else
-                        Records_Deleted = GetEnergyRefs(StartDate, EndDate)
+                        WindowRecordLimit = GetEnergyRefs(StartDate, EndDate)
                         ' 5 years of weekly blocks is 52 * 5 = 260 per count from GetEnergyRefs.
-                        Records_Deleted *= 260
+                        WindowRecordLimit *= 260
 
                         'If we have more than that number of Records for that Window then compact
-                        If eDataList.Count > Records_Deleted Then
+                        If eDataList.Count > WindowRecordLimit Then
                             If Not Compact_Energy_Data_Util(eDataList, New TimeSpan(7, 0, 0, 0)) Then GoTo CompactDone
                         End If
                     End If
@@ -225,13 +225,13 @@ Namespace AlvoTra
                     If eDataList Is Nothing OrElse eDataList.Count < 1 Then
                         'nothing to compact in this window
                     Else
-                        Records_Deleted = GetEnergyRefs(StartDate, EndDate)
+                        WindowRecordLimit = GetEnergyRefs(StartDate, EndDate)
                         ' The 3 to 5 year window is two years, up to 731 days (one leap day), so
                         ' at most 731 daily rows per count.
-                        Records_Deleted *= 731
+                        WindowRecordLimit *= 731
 
                         'If we have more than that number of Records for that Window then compact 
-                        If eDataList.Count > Records_Deleted Then
+                        If eDataList.Count > WindowRecordLimit Then
                             If Not Compact_Energy_Data_Util(eDataList, New TimeSpan(1, 0, 0, 0)) Then GoTo CompactDone
                         End If
                     End If 
@@ -248,12 +248,12 @@ Namespace AlvoTra
                     If eDataList Is Nothing OrElse eDataList.Count < 1 Then
                         'nothing to compact in this window
                     Else
-                        Records_Deleted = GetEnergyRefs(StartDate, EndDate)
+                        WindowRecordLimit = GetEnergyRefs(StartDate, EndDate)
                         ' One 366-day year of 4-hour blocks is 366 * 6 = 2196.
-                        Records_Deleted *= 2196
+                        WindowRecordLimit *= 2196
 
                         'If we have more than that number of Records for that Window then compact
-                        If eDataList.Count > Records_Deleted Then
+                        If eDataList.Count > WindowRecordLimit Then
                             If Not Compact_Energy_Data_Util(eDataList, New TimeSpan(4, 0, 0)) Then GoTo CompactDone
                         End If
                     End If
@@ -272,12 +272,12 @@ Namespace AlvoTra
                     If eDataList Is Nothing OrElse eDataList.Count < 1 Then
                         'nothing to compact in this window
                     Else
-                        Records_Deleted = GetEnergyRefs(StartDate, EndDate)
+                        WindowRecordLimit = GetEnergyRefs(StartDate, EndDate)
                         ' One 366-day year of hourly blocks is 366 * 24 = 8784.
-                        Records_Deleted *= 8784
+                        WindowRecordLimit *= 8784
 
                         'If we have more than that number of Records for that Window then compact
-                        If eDataList.Count > Records_Deleted Then
+                        If eDataList.Count > WindowRecordLimit Then
                             If Not Compact_Energy_Data_Util(eDataList, New TimeSpan(1, 0, 0)) Then GoTo CompactDone
                         End If
                     End If
@@ -295,12 +295,12 @@ Namespace AlvoTra
                     If eDataList Is Nothing OrElse eDataList.Count < 1 Then
                         'nothing to compact in this window
                     Else
-                        Records_Deleted = GetEnergyRefs(StartDate, EndDate)
+                        WindowRecordLimit = GetEnergyRefs(StartDate, EndDate)
                         ' 366 days of 20-minute blocks is 366 * 72 = 26352.
-                        Records_Deleted *= 26352
+                        WindowRecordLimit *= 26352
 
                         'If we have more than that number of Records for that Window then compact
-                        If eDataList.Count > Records_Deleted Then
+                        If eDataList.Count > WindowRecordLimit Then
                             If Not Compact_Energy_Data_Util(eDataList, New TimeSpan(0, 20, 0)) Then GoTo CompactDone
                         End If
                     End If
