@@ -2,8 +2,8 @@ Imports HomeSeerAPI
 Imports Scheduler.Classes
 
 ''' <summary>
-''' The members that the plug-in SDK controller calls on this class (HSApplication.5,
-''' hsapplication.vb, .3, .4) and that the other pieces do not hold: the speaker and media state of
+''' The members that the plug-in SDK controller calls on this class (hsapplication.ControllerMethods,
+''' hsapplication.vb, .FeatureUpdates, .StatusEnergy) and that the other pieces do not hold: the speaker and media state of
 ''' a host, the speaker instances and volume, the edition and licence state, the operating system,
 ''' removing an interface's devices, and adding a device action to an event from a legacy control
 ''' record.

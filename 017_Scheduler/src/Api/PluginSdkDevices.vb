@@ -9,7 +9,7 @@ Namespace Global.HomeSeer.PluginSdk.Devices
     ''' The properties of a device or feature that the controller reads and writes by name
     ''' (GetPropertyByRef, UpdatePropertyByRef, the change dictionaries of UpdateDeviceByRef and the
     ''' data of NewDeviceData/NewFeatureData). Name, LastChange and Value are 12, 36 and 39: the
-    ''' three properties whose change refreshes the last-change time (hsapplication.2/.3).
+    ''' three properties whose change refreshes the last-change time (hsapplication.DeviceLookup/.FeatureUpdates).
     ''' </summary>
     Public Enum EProperty
         Ref = 0
