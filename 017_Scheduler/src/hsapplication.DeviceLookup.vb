@@ -329,7 +329,7 @@ Partial Public Class hsapplication
                         Next
                     ' Only these three properties set dvChanged. That is what refreshes
                     ' HSLast_Change.
-                    Case CType(12, EProperty), CType(36, EProperty), CType(39, EProperty)
+                    Case EProperty.Name, EProperty.LastChange, EProperty.Value
                         dv.SetPropertyByType(change.Key, change.Value)
                         dvChanged = True
                     Case Else

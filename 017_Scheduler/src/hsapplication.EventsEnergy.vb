@@ -390,7 +390,7 @@ Partial Public Class hsapplication
             Else
                 'if data is added to a lights device
                 'enable energy for that device on the fly
-                Dim devType As EnergyAPIModule.enumEnergyDevice = CType(1, EnergyAPIModule.enumEnergyDevice)
+                Dim devType As EnergyAPIModule.enumEnergyDevice = EnergyAPIModule.enumEnergyDevice.Consumer
                 ' If this fails, for example because the device does not exist, the Item lookup
                 ' below throws and the catch turns it into a False return.
                 Energy_SetEnergyDevice(dvRef, devType)
