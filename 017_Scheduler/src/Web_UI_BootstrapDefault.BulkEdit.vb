@@ -425,7 +425,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             ' again.
                             If (dv.Misc And 512UI) = 0 Then
                                 WriteMon("MultiDevice Enable Local Voice Control", "Device: " + DeviceName(dv, False) + " is enabled.", "", 0, "HomeSeer", 0, True)
-                                dv.MISC_Set(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC))
+                                dv.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND)
                                 DoDBConfigItem(DBDoWhat.SaveDevice, dv, 0)
                                 SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.HSRef, Delete_Add_Change.Change, "Device Local Voice Enabled")
                             End If
@@ -443,7 +443,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             ' Enabling Amazon discovery (8388608) always sets voice bit 512 too.
                             ' This keeps the rule that a discovery bit is never set without 512.
                             dv.MISC_Set(Nothing, CType(8388608, HomeSeerAPI.Enums.dvMISC))
-                            dv.MISC_Set(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC)) 'must also enable voice control
+                            dv.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND) 'must also enable voice control
                             DoDBConfigItem(DBDoWhat.SaveDevice, dv, 0)
                             SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.HSRef, Delete_Add_Change.Change, "Device Amazon Alexa Discovery Enabled")
                         End If
@@ -474,7 +474,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             ' Google discovery (4194304) follows the same rule as Amazon: bit 512
                             ' is set with it.
                             dv.MISC_Set(Nothing, CType(4194304, HomeSeerAPI.Enums.dvMISC))
-                            dv.MISC_Set(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC)) 'must also enable voice control
+                            dv.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND) 'must also enable voice control
                             DoDBConfigItem(DBDoWhat.SaveDevice, dv, 0)
                             SetConfigChangeEvent(ConfigChangeType.change_device, 0, dv.HSRef, Delete_Add_Change.Change, "Device Google Home Discovery Enabled")
                         End If
@@ -504,7 +504,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             ' the other direction. Devices without 512 are left alone.
                             If (dv.Misc And 512UI) > 0 Then
                                 WriteMon("MultiDevice Disable Local Voice Control (disables Google/Amazon discovery also)", "Device: " + DeviceName(dv, False) + " is disable.", "", 0, "HomeSeer", 0, True)
-                                dv.MISC_Clear(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC))
+                                dv.MISC_Clear(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND)
                                 dv.MISC_Clear(Nothing, CType(4194304, HomeSeerAPI.Enums.dvMISC)) 'must also disable Google discovery if Local voice control is disable
                                 dv.MISC_Clear(Nothing, CType(8388608, HomeSeerAPI.Enums.dvMISC)) 'must also disable Amazon discovery if Local voice control is disable
                                 DoDBConfigItem(DBDoWhat.SaveDevice, dv, 0)
