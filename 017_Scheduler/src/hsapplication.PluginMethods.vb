@@ -59,8 +59,7 @@ Partial Public Class hsapplication
 
         Get
             ' CInt throws if the player's reply is not numeric.
-            Dim result As Integer = CInt(gSpeech.REMSpeech.MEDIAFunction(media_operation_values.GET_VOLUME, "", Host))
-            Return result
+            Return CInt(gSpeech.REMSpeech.MEDIAFunction(media_operation_values.GET_VOLUME, "", Host))
         End Get
         Set(ByVal Value As Integer)
             gSpeech.REMSpeech.MEDIAFunction(media_operation_values.SET_VOLUME, Convert.ToString(Value), Host)
@@ -74,8 +73,7 @@ Partial Public Class hsapplication
 
     Public Property MuteSpeech() As Boolean Implements IHSApplication.MuteSpeech
         Get
-            Dim result As Boolean = gSpeech.gMuteSpeech
-            Return result
+            Return gSpeech.gMuteSpeech
         End Get
         Set(ByVal Value As Boolean)
             gSpeech.gMuteSpeech = Value

@@ -387,8 +387,7 @@ Partial Public Class hsapplication
 
             ' Any failure in the lookup or the conversion returns Nothing rather than throwing to
             ' the plugin.
-            Dim dev = ToModernDevice(CType(DeviceListSync(("K" & (ref.ToString))), DeviceClass))
-            Return dev
+            Return ToModernDevice(CType(DeviceListSync(("K" & (ref.ToString))), DeviceClass))
 
         Catch ex As Exception
             Return Nothing
