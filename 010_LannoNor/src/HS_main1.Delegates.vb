@@ -282,9 +282,7 @@ Partial Public NotInheritable Class HS_main1
     End Sub
 
     Public Function GetINISetting(ByVal section As String, ByVal key As String, ByVal default_val As String, Optional ByVal FileName As String = "") As String Implements Scheduler.IAdminMessageReceiver.GetINISetting
-        Dim s As String
-        s = GetSettingWithFile("", section, key, default_val, FileName)
-        Return s
+        Return GetSettingWithFile("", section, key, default_val, FileName)
     End Function
 
     ''' <summary>
