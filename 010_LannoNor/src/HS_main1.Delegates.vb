@@ -291,7 +291,7 @@ Partial Public NotInheritable Class HS_main1
     ''' </summary>
     Public Function GetSettingWithFile(ByVal loc_Renamed As String, ByVal section As String, ByVal key As String, ByVal default_Renamed As String, ByVal FileName As String) As String
         Dim s As String
-        Dim DefaultValue As String = ""
+        Dim storedValue As String = ""
         Dim INI As New CiniFile
         s = ""
 
@@ -303,10 +303,10 @@ Partial Public NotInheritable Class HS_main1
             INI.INIFile = gEXEPath & "\Config\settings.ini"
         End If
 
-        DefaultValue = INI.GetFile(section, key)
-        s = DefaultValue
+        storedValue = INI.GetFile(section, key)
+        s = storedValue
 
-        If DefaultValue = "" Then s = default_Renamed
+        If storedValue = "" Then s = default_Renamed
         GetSettingWithFile = s
 
     End Function
