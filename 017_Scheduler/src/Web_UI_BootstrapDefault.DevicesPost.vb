@@ -290,10 +290,10 @@ Partial Public Class Web_UI_BootstrapDefault
                         ' delanotes a list of individual reference numbers
                         ' add each ref to the select list.
                         ' otherwise a single ref can not be added
-                        Dim TempVar As String = sFilter.Substring(sFilter.IndexOf("=") + 1)
+                        Dim refList As String = sFilter.Substring(sFilter.IndexOf("=") + 1)
 
-                        If TempVar.Contains(",") Then
-                            Dim TheSplit As String() = TempVar.Split(","c)
+                        If refList.Contains(",") Then
+                            Dim TheSplit As String() = refList.Split(","c)
 
                             For Each line As String In TheSplit
                                 If line <> "" Then
@@ -351,14 +351,14 @@ Partial Public Class Web_UI_BootstrapDefault
 
                 For i As Integer = 0 To Parts.Count - 1
                     Try
-                        Dim objekey As String = Parts.GetKey(i)
+                        Dim partKey As String = Parts.GetKey(i)
 
-                        If objekey Is Nothing Then
+                        If partKey Is Nothing Then
                             Continue For
                         End If
 
-                        If objekey.StartsWith("location_") Then
-                            Dim sRef As String = objekey.Substring(9)
+                        If partKey.StartsWith("location_") Then
+                            Dim sRef As String = partKey.Substring(9)
                             functions.selected_location.Add(functions.locations(Convert.ToInt32(sRef)))
                         End If
                     Catch ex As Exception
@@ -374,16 +374,16 @@ Partial Public Class Web_UI_BootstrapDefault
                 functions.selected_category.Clear()
                 For i As Integer = 0 To Parts.Count - 1
                     Try
-                        Dim objekey As String = Parts.GetKey(i)
+                        Dim partKey As String = Parts.GetKey(i)
 
-                        If objekey Is Nothing Then
+                        If partKey Is Nothing Then
                             Continue For
                         End If
 
-                        Parts(objekey).Trim()
+                        Parts(partKey).Trim()
 
-                        If objekey.StartsWith("category_") Then
-                            Dim sRef As String = objekey.Substring(9)
+                        If partKey.StartsWith("category_") Then
+                            Dim sRef As String = partKey.Substring(9)
                             functions.selected_category.Add(functions.allcategories(Convert.ToInt32(sRef)))
                         End If
 
@@ -486,17 +486,17 @@ Partial Public Class Web_UI_BootstrapDefault
                         If ac IsNot Nothing Then
                             If ac.ControlType = HomeSeerAPI.Enums.CAPIControlType.Color_Picker Then
 
-                                Dim TempCol As String = Parts("color")
+                                Dim colorText As String = Parts("color")
 
-                                If TempCol.Contains(",") Then
-                                    TempCol = TempCol.Split(","c)(0)
+                                If colorText.Contains(",") Then
+                                    colorText = colorText.Split(","c)(0)
                                 End If
 
-                                If TempCol.StartsWith("#") Then
-                                    TempCol = TempCol.Substring(1)
+                                If colorText.StartsWith("#") Then
+                                    colorText = colorText.Substring(1)
                                 End If
 
-                                ac.ControlString = TempCol
+                                ac.ControlString = colorText
 
                             ElseIf ac.ControlType = HomeSeerAPI.Enums.CAPIControlType.TextBox_Number Then
                                 Try
