@@ -30,7 +30,7 @@ Partial Public Class clsZwave
 
 #Region "Library Constants"
     ' Number of nodes in group
-    ' Private Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZWave.16.vb
+    ' Private Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZwave.SwitchAllAlarm.vb
     ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
 
 #End Region

@@ -14,20 +14,20 @@ Partial Public Class clsZwave
     Inherits MarshalByRefObject
 
 #Region "Names the pieces read"
-    ' Alarm (clsZWave.16)
+    ' Alarm (clsZwave.SwitchAllAlarm.vb)
     Private Const COMMAND_CLASS_ALARM As Byte = &H71
     Private Const ALARM_GET As Byte = ZW_Constants.ZW_CLASS_ALARM.ALARM_GET
     Private Const ALARM_REPORT As Byte = ZW_Constants.ZW_CLASS_ALARM.ALARM_REPORT
     Private Const ALARM_SET As Byte = ZW_Constants.ZW_CLASS_ALARM.ALARM_SET_V2
 
-    ' Basic, lock and door lock reports (clsZwave.19)
+    ' Basic, lock and door lock reports (clsZwave.LevelGets.vb)
     Private Const CmdID_BASIC_REPORT As Byte = ZW_Constants.ZW_CLASS_BASIC.BASIC_REPORT
     Private Const CmdClassID_LOCK As Byte = &H76
     Private Const Lock_Report As Byte = ZW_Constants.ZW_CLASS_LOCK.LOCK_REPORT
     Private Const CmdClassID_DOOR_LOCK As Byte = &H62
     Private Const CmdID_DoorLockOperationReport As Byte = &H3
 
-    ' Value/status separators of the old values string (clsZwave.21)
+    ' Value/status separators of the old values string (clsZwave.SendRaw.vb)
     Private ReadOnly v1s As String = Chr(1)
     Private ReadOnly v2s As String = Chr(2)
 
@@ -41,14 +41,14 @@ Partial Public Class clsZwave
     End Enum
 
     ''' <summary>
-    ''' The status a device gets when a command to it could not be sent (clsZwave.14): unknown.
+    ''' The status a device gets when a command to it could not be sent (clsZwave.SendToNodes.vb): unknown.
     ''' </summary>
     Private Enum zwsafeValueEnum As Integer
         zwsenderr = 17
     End Enum
 
     ''' <summary>
-    ''' Command classes read by short names (clsZwave.5).
+    ''' Command classes read by short names (clsZwave.MultiInstance.vb).
     ''' </summary>
     Private Enum ZWCCs As Byte
         SENSOR_BINARY = &H30
@@ -62,14 +62,14 @@ Partial Public Class clsZwave
     End Enum
 
     ''' <summary>
-    ''' Configuration class commands (clsZwave.31).
+    ''' Configuration class commands (clsZwave.Configuration.vb).
     ''' </summary>
     Private Enum ConfigParameters As Byte
         CONFIGURATION_REPORT = &H6
     End Enum
 
     ''' <summary>
-    ''' Device MISC bits read by clsZwave.24: association groups are asked of a node's root device
+    ''' Device MISC bits read by clsZwave.AssociationInfo.vb: association groups are asked of a node's root device
     ''' (the Z-Wave device bit, 4096), not of its child devices.
     ''' </summary>
     Private Enum EnumMisc As Integer
@@ -456,7 +456,7 @@ Partial Module ZWave_Devices
     End Sub
 
     ''' <summary>
-    ''' Manufacturer ids the lock handling compares against (clsZwave.6).
+    ''' Manufacturer ids the lock handling compares against (clsZwave.GetSet.vb).
     ''' </summary>
     Friend Enum ePanelMFG_lookup As Integer
         Schlage = 59

@@ -14,7 +14,7 @@ Imports System.Net.Sockets
 Partial Public Class clsZwave
     Inherits MarshalByRefObject
 #If ZWAVE Then
-    ' Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZWave.16.vb
+    ' Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZwave.SwitchAllAlarm.vb
 
 #Region "Module Variables"
 

@@ -9,7 +9,7 @@ Partial Public Class clsZwave
     Inherits MarshalByRefObject
 
 
-    ' Private Const MAX_NODES_IN_GROUP As Integer = &H40   '/* R1: 1A 02: Change #13: Support for a maximum of 64 nodes in a group for lifeline device class. See policy in INS10679 */  ' declared in clsZWave.16.vb
+    ' Private Const MAX_NODES_IN_GROUP As Integer = &H40   '/* R1: 1A 02: Change #13: Support for a maximum of 64 nodes in a group for lifeline device class. See policy in INS10679 */  ' declared in clsZwave.SwitchAllAlarm.vb
     ' Private Const SWITCHED_ON As Integer = 255  ' declared in clsZwave.vb
 
 #Region " ZWave Routing Functions "

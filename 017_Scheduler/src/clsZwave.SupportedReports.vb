@@ -26,7 +26,7 @@ Partial Public Class clsZwave
     ''' In this file this constant is used only as the &amp;H40 bit of gDebug that gates Z-Wave
     ''' logging.
     ''' </summary>
-    ' Private Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZWave.16.vb
+    ' Private Const MAX_NODES_IN_GROUP As Integer = 64  ' declared in clsZwave.SwitchAllAlarm.vb
 
     Friend Function Handle_SensorAlarm_Supported_Report(ByVal bteIN() As Byte) As ZW_Constants.ZW_CLASS_SENSOR_ALARM_TYPES()
         Dim alarm_list As New List(Of ZW_Constants.ZW_CLASS_SENSOR_ALARM_TYPES)

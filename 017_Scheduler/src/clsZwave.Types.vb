@@ -125,7 +125,7 @@ Partial Public Class clsZwave
         Meter = 11
         Meter_Pulse = 12
         zzz_Undefined = 13
-        ' The names Request_Node_Level_Real (clsZwave.18) reads:
+        ' The names Request_Node_Level_Real (clsZwave.NodeLevel.vb) reads:
         DoorLock = Door_Lock : EntryControl = Entry_Control : BinarySensor = Sensor_Binary : MultilevelSensor = Sensor_Multilevel : WindowCover = Window_Covering
         Switch = Switch_Binary : Basic = Remote_Switch : ScreenMD = AV_Control_Point
     End Enum
@@ -167,7 +167,7 @@ Partial Public Class clsZwave
         NODE_STOP = 27
         REMOVE_NODE_FROM_NETWORK = 28
         GET_MULTI_CHANNEL_ASSOCIATION_GROUPINGS_LIMIT = 29
-        ' The names the queue handler (ExecThreadProc, clsZwave.13) reads for the commands queued above:
+        ' The names the queue handler (ExecThreadProc, clsZwave.ExecThread.vb) reads for the commands queued above:
         AllLevels = EXEC_HC_DC : SEND_RAW_BYTES_ZWAPI = SEND_RAW_BYTES : SEND_RAW_BYTES_BYTES = SEND_PROTOCOL_RAW : ADD_NODE_TO_NETWORK_REAL = ADD_NODE_STOP
         ASSIGN_RETURN_ROUTE = ADD_RETURN_ROUTES : DELETE_RETURN_ROUTE = DELETE_RETURN_ROUTES : GET_NODE_PROTOCOL_INFO = GET_NODEINFO : Get_AG_Max = GET_ASSOCIATION_GROUPINGS_LIMIT
         Get_Controller_Route = GET_ROUTING_INFO : Send_NULL = NULL_COMMAND : REQUEST_NEIGHBOR_UPDATE_Only = REQUEST_NEIGHBOR_UPDATE
