@@ -184,7 +184,7 @@ Partial Public Class clsZwave
         Dim rbyte() As Byte
         Try
             ' When bit &H40000 of misc is set, the command goes to the parent device's node.
-            If (dv.misc And &H40000) <> 0 Then
+            If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
                 Dim parent_dv As DeviceClass = Nothing
                 Try
                     parent_dv = ZWave_Utils.Get_ZWave_Parent(dv)

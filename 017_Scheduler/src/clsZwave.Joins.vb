@@ -160,7 +160,7 @@ Partial Public Class clsZwave
             Do While Not DEnum.Finished
                 dv = DEnum.GetNext
                 If dv Is Nothing Then Continue Do
-                If (dv.misc And 4096) = 0 Then Continue Do
+                If (dv.misc And dvMISC.ZWAVE) = 0 Then Continue Do
                 If ZW_Constants.InvalidNode(dv.zwave_nodeid) Then Continue Do
                 If Not dv.ZWave_Classes_Present Then Continue Do
                 Dim ZI As ZwaveAPI = GetInterfaceZWAPI(dv.zwave_nodeid)
@@ -266,8 +266,8 @@ Partial Public Class clsZwave
     ''' </summary>
     Public Function IsRoot(ByVal dv As DeviceClass) As Boolean
         If dv Is Nothing Then Return False
-        If (dv.misc And &H40000) <> 0 Then Return False
-        If (dv.misc And 4096) = 0 Then Return False
+        If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then Return False
+        If (dv.misc And dvMISC.ZWAVE) = 0 Then Return False
         Return ZW_Constants.ValidNode(dv.zwave_nodeid)
     End Function
 

@@ -141,7 +141,7 @@ Partial Public Class clsZwave
         ' When this bit of misc is set, the node ID is taken from the Z-Wave parent device. If the
         ' parent lookup throws or finds nothing, nodeid stays 0 and goes to the InvalidNode check
         ' below.
-        If (dv.misc And 262144) <> 0 Then
+        If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
             Try
                 Parent = Get_ZWave_Parent(dv)
             Catch ex As Exception

@@ -210,7 +210,7 @@ Partial Public Class clsZwave
       Dim NodeID As Integer = dv.zwave_nodeid
       ' Flag &H40000 marks a channel device whose requests go to the parent's node ID. If the
       ' parent lookup throws or finds nothing, the device's own node ID is kept.
-      If (dv.misc And &H40000) <> 0 Then
+      If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
          'We need to use the Multi-instance/channel Node ID to receive calls.
          Dim chnl As DeviceClass = Nothing
          Try
@@ -309,7 +309,7 @@ Partial Public Class clsZwave
       Dim NodeID As Integer
       ' NodeID stays 0 when no parent is found. InvalidNode then decides whether a request may be
       ' sent.
-      If (dv.misc And &H40000) <> 0 Then
+      If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
          'We need to use the Multi-instance/channel Node ID to receive calls.
          Dim chnl As DeviceClass = Nothing
          Try
@@ -370,7 +370,7 @@ Partial Public Class clsZwave
 
       'Check setting which appear to be asking for levels or settings incorrectly
       Dim NodeID As Integer
-      If (dv.misc And &H40000) <> 0 Then
+      If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
          'We need to use the Multi-instance/channel Node ID to receive calls.
          Dim chnl As DeviceClass = Nothing
          Try
@@ -440,7 +440,7 @@ Partial Public Class clsZwave
 
       'Check setting which appear to be asking for levels or settings incorrectly
       Dim NodeID As Integer
-      If (dv.misc And &H40000) <> 0 Then
+      If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
          'We need to use the Multi-instance/channel Node ID to receive calls.
          Dim chnl As DeviceClass = Nothing
          Try
@@ -501,7 +501,7 @@ Partial Public Class clsZwave
 
       'Check setting which appear to be asking for levels or settings incorrectly
       Dim NodeID As Integer
-      If (dv.misc And &H40000) <> 0 Then
+      If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
          'We need to use the Multi-instance/channel Node ID to receive calls.
          Dim chnl As DeviceClass = Nothing
          Try
@@ -561,7 +561,7 @@ Partial Public Class clsZwave
 
       'Check setting which appear to be asking for levels or settings incorrectly
       Dim NodeID As Integer
-      If (dv.misc And &H40000) <> 0 Then
+      If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
          'We need to use the Multi-instance/channel Node ID to receive calls.
          Dim chnl As DeviceClass = Nothing
          Try

@@ -76,7 +76,7 @@ Partial Public Class clsZwave
                     If Not (d Is Nothing) Then
                         ' When the flag is set and a parent resolves, the parent replaces d, so
                         ' all handling below targets the parent device.
-                        If (d.misc And &H40000) Then ' virtual device, find the parent
+                        If (d.misc And dvMISC.ZWAVE_CHILD) Then ' virtual device, find the parent
                             p = Nothing
                             Try
                                 p = Get_ZWave_Parent(d) 'get the device's parent
@@ -686,7 +686,7 @@ Partial Public Class clsZwave
                         Else
                             ' The siren refresh runs first and does not replace the level handling
                             ' below; both happen.
-                            If d.misc And &H1000 Then
+                            If d.misc And dvMISC.ZWAVE Then
                                 If d.zwave_MFG_ID = &H1E Then 'This is an Aeon siren
                                     If d.zwave_MFG_Prod_Type = &H2 And (d.zwave_MFG_Prod_ID = &H1 Or d.zwave_MFG_Prod_ID = &H2) Then
                                         If d.ZWave_SensorSubType = SWITCHED_ON_FULL Then

@@ -446,7 +446,7 @@ Partial Public Class clsZwave
     Friend Function Set_Reset_Return_Route(ByRef dv As DeviceClass, ByVal NoQueue As Boolean) As ZW_Constants.ARR_Returns
         If dv Is Nothing Then Return ZW_Constants.ARR_Returns.Invalid_Environment
         ' Only devices with bit 4096 of misc set take part.
-        If (dv.misc And 4096) = 0 Then
+        If (dv.misc And dvMISC.ZWAVE) = 0 Then
             Return ZW_Constants.ARR_Returns.Invalid_Environment
         End If
         If ZW_Constants.InvalidNode(dv.zwave_nodeid) Then Return ZW_Constants.ARR_Returns.Invalid_Environment

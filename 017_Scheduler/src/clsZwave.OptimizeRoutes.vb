@@ -380,7 +380,7 @@ Partial Public Class clsZwave
 
         'since there is a change update here - Lets set the remote_interface if it is 
         'a Z-Wave device only assign the remote interface if it is related to a local dongle
-        If (dv.misc And 4096) <> 0 Then
+        If (dv.misc And dvMISC.ZWAVE) <> 0 Then
             If ZW_Constants.ValidNode(dv.zwave_nodeid) Then
                 zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface = dv.zwave_remote_id
                 If zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface < 0 Then zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface = 0
@@ -404,7 +404,7 @@ Partial Public Class clsZwave
             If dv Is Nothing Then Continue While
             ' Same copy as LoadOneRemoteInterfaceCache, applied to every enumerated device with
             ' bit 4096 set.
-            z_dev = (dv.misc And 4096) <> 0
+            z_dev = (dv.misc And dvMISC.ZWAVE) <> 0
             If z_dev AndAlso ZW_Constants.ValidNode(dv.zwave_nodeid) AndAlso zwave1.ZWNodes(dv.zwave_nodeid) IsNot Nothing Then
                 zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface = dv.zwave_remote_id
                 If zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface < 0 Then zwave1.ZWNodes(dv.zwave_nodeid).RemoteInterface = 0
@@ -425,7 +425,7 @@ Partial Public Class clsZwave
     ''' model checks run.
     ''' </summary>
     Friend Shared Function IsSceneControllerButton(ByRef dv As DeviceClass) As Boolean
-        If (dv.misc And 262144) <> 0 Then
+        If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
         Else
             Return False
         End If

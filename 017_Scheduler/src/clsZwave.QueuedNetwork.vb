@@ -21,7 +21,7 @@ Partial Class clsZwave
         Dim MyDaq As Classes.DeviceClass = ZWave_Utils.Find_First_Device_Using_ZWave_NodeID(nodeid)
         If MyDaq Is Nothing Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
         If MyDaq.zwave_nodeid <> nodeid Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
-        If (MyDaq.misc And 4096) <> 0 Then
+        If (MyDaq.misc And dvMISC.ZWAVE) <> 0 Then
             ' do nothing
         Else
             Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
@@ -363,7 +363,7 @@ Partial Class clsZwave
             Else
                 ' This uses the same misc bit 4096 requirement as Optimize_Node. Devices
                 ' without it return False before anything is queued.
-                If (dv.misc And 4096) <> 0 Then
+                If (dv.misc And dvMISC.ZWAVE) <> 0 Then
                     ' do nothing
                 Else
                     Return False

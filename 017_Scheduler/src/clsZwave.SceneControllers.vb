@@ -142,8 +142,8 @@ Partial Public Class clsZwave
                 retDv = ndv.GetNext
                 If retDv Is Nothing Then Continue Do
 
-                If (retDv.misc And 4096) = 0 Then Continue Do
-                If (retDv.misc And 262144) = 0 Then Continue Do
+                If (retDv.misc And dvMISC.ZWAVE) = 0 Then Continue Do
+                If (retDv.misc And dvMISC.ZWAVE_CHILD) = 0 Then Continue Do
                 If retDv.zwave_nodeid = NodeID And retDv.zwave_scene_button = ButtonID Then Return retDv
             Loop
         End If
@@ -195,7 +195,7 @@ Partial Public Class clsZwave
         ' A button device is swapped for its parent controller; any other device is treated as the
         ' controller itself. Option Strict Off lets the masked misc value act as a Boolean, where
         ' any nonzero value counts as true.
-        If IsSceneControllerButton(dvIN) And (dvIN.misc And 262144) Then
+        If IsSceneControllerButton(dvIN) And (dvIN.misc And dvMISC.ZWAVE_CHILD) Then
             dv = ZWave_Utils.Get_ZWave_Parent(dvIN)
             If dv Is Nothing Then
                 Return "Could not find parent controller device for " & DeviceName(dvIN)
@@ -250,7 +250,7 @@ Partial Public Class clsZwave
                 If GotDV Is Nothing Then Continue For
 
                 ' Only devices with misc bit 262144 set take part.
-                If (GotDV.misc And 262144) = 0 Then
+                If (GotDV.misc And dvMISC.ZWAVE_CHILD) = 0 Then
                     Continue For  'bypass devices that are not buttons
                 End If
                 If Not (GotDV.ZWave_CommandClass = Zensys.ZWave.CommandClasses.Types.SCENE_CONTROLLER_CONF) Then

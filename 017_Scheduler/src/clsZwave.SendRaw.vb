@@ -233,7 +233,7 @@ Partial Public Class clsZwave
                     'we are dealing with Z-Wave device
 
                     'Check Polling only when device state is enabled
-                    If ((DV.misc And 4096) <> 0) Then
+                    If ((DV.misc And dvMISC.ZWAVE) <> 0) Then
                         ' Devices without bit 4096 keep their running countdown.
                         DV.zwave_polltimer = DV.zwave_pollrate
                     End If

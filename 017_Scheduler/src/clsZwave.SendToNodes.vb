@@ -84,7 +84,7 @@ Inherits MarshalByRefObject
                 ' When this misc bit is set, the command is addressed to the parent device's node.
                 ' If the parent lookup throws or returns Nothing, the device's own node id is
                 ' kept.
-                If (dv.misc And &H40000) <> 0 Then
+                If (dv.misc And dvMISC.ZWAVE_CHILD) <> 0 Then
                     dvParent = Nothing
                     Try
                         dvParent = ZWave_Utils.Get_ZWave_Parent(dv)

@@ -174,7 +174,7 @@ Partial Public Class clsZwave
                     'If the device does not have a Poll Rate, skip it.
                     If dv.zwave_pollrate = 0 Then Continue Do
                     'Skip devices that do not have the polling flag set
-                    If (dv.misc And 4096) <> 4096 Then Continue Do
+                    If (dv.misc And dvMISC.ZWAVE) <> dvMISC.ZWAVE Then Continue Do
                     ' The node ID indexes the per-node arrays, so it must be valid before they are
                     ' read.
                     If Not ZW_Constants.ValidNode(dv.zwave_nodeid) Then Continue Do

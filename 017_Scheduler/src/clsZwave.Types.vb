@@ -737,7 +737,7 @@ Partial Public Class clsZwave
 
         If dv Is Nothing Then Return -1
 
-        If (dv.misc And 4096) = 0 Then
+        If (dv.misc And dvMISC.ZWAVE) = 0 Then
             Return -1
         End If
 

@@ -374,7 +374,7 @@ Partial Public Class clsZwave
                             ' Only devices with bit 4096 of misc set, a valid node ID and a
                             ' non-empty secure class array are copied. Others keep whatever
                             ' the node table already holds.
-                            If (dv.misc And 4096) <> 0 Then
+                            If (dv.misc And dvMISC.ZWAVE) <> 0 Then
                                 If ZW_Constants.ValidNode(dv.zwave_nodeid) Then
                                     If Not dv.ZWave_Class_Array_Secure Is Nothing Then
                                         If dv.ZWave_Class_Array_Secure.Length > 0 Then
