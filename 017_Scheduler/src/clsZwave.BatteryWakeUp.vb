@@ -592,7 +592,7 @@ Partial Public Class clsZwave
             ' Enumeration errors are swallowed. If one happens before a match, the class is
             ' reported as unsupported.
             Try
-                enumerator = DirectCast(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
+                enumerator = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, "")
                 If Not enumerator Is Nothing Then
                     Do While Not enumerator.Finished
                         d = enumerator.GetNext

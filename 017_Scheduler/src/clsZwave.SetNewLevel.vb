@@ -2402,7 +2402,7 @@ ParseSensor:
                         ' The current value is shown with up to four decimals, the scale text and
                         ' Used or Prod from the rate; for example, "12.5 kWh Used".
                         Dim CurrentValueSet As String
-                        CurrentValueSet = CStr(Format(MeterValue, "######0.####"))
+                        CurrentValueSet = Format(MeterValue, "######0.####")
                         CurrentValueSet &= " " & MeterScaleString
                         If MeterRate = ZW_Constants.ZW_CLASS_METER_RATES.IMPORT_CONSUMED Then
                             CurrentValueSet &= " Used"
@@ -2491,7 +2491,7 @@ ParseSensor:
                         If HavePreviousValue = True Then
                             ' The previous value goes on its own line, indented six spaces, in the
                             ' same format and with the same tags as the current one.
-                            PrevValueSet = "<br>" & vbCrLf & Web_UI_Util_Post.AddNBSP(6) & CStr(Format(MeterPreviousValue, "######0.####"))
+                            PrevValueSet = "<br>" & vbCrLf & Web_UI_Util_Post.AddNBSP(6) & Format(MeterPreviousValue, "######0.####")
                             PrevValueSet &= " " & MeterScaleString
                             If MeterRate = ZW_Constants.ZW_CLASS_METER_RATES.IMPORT_CONSUMED Then
                                 PrevValueSet &= " Used"

@@ -365,7 +365,7 @@ Partial Public Class clsZwave
             ' Restores each node's secure command class list from the saved devices so secure
             ' messaging works without asking the nodes again.
             Try
-                Dim DEnum As clsDeviceEnumeration = CType(DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, ""), clsDeviceEnumeration)
+                Dim DEnum As clsDeviceEnumeration = DV_Request(Global_Enums.DeviceList_Request.Get_Enumerator, "")
                 Dim dv As Scheduler.Classes.DeviceClass = Nothing
                 If Not DEnum Is Nothing Then
                     Do While Not DEnum.Finished
