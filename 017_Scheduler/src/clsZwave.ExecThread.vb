@@ -300,17 +300,17 @@ Partial Public Class clsZwave
                     ' This test passes if gDebug shares any bit with MAX_NODES_IN_GROUP. The inner
                     ' lines require every bit of it.
                     If gDebug And MAX_NODES_IN_GROUP Then
-                        Dim zxyz As String = ""
+                        Dim CommandTypeName As String = ""
                         Try
                             ' Enum.GetName returns Nothing for a value with no name, and that case
                             ' is shown as "EXCEPTION NULL SCMD".
-                            zxyz = [Enum].GetName(GetType(command_type_values), NewCmd.command_type)
+                            CommandTypeName = [Enum].GetName(GetType(command_type_values), NewCmd.command_type)
                         Catch ex As Exception
-                            zxyz = "Unknown"
+                            CommandTypeName = "Unknown"
                         End Try
-                        If String.IsNullOrEmpty(zxyz) Then zxyz = "EXCEPTION NULL SCMD"
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Z-Wave is issuing Command type: " & QueueName & ", sub-type=" & zxyz)
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Handling COMMAND=" & QueueName & ", sub-type=" & zxyz & " Node=" & NewCmd.nodeid.ToString & " Wait=" & NewCmd.wait.ToString & IIf(Not NewCmd.dv Is Nothing, " Device=" & DeviceName(NewCmd.dv), ""))
+                        If String.IsNullOrEmpty(CommandTypeName) Then CommandTypeName = "EXCEPTION NULL SCMD"
+                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Z-Wave is issuing Command type: " & QueueName & ", sub-type=" & CommandTypeName)
+                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Handling COMMAND=" & QueueName & ", sub-type=" & CommandTypeName & " Node=" & NewCmd.nodeid.ToString & " Wait=" & NewCmd.wait.ToString & IIf(Not NewCmd.dv Is Nothing, " Device=" & DeviceName(NewCmd.dv), ""))
                     End If
                     Application.DoEvents()
                     Select Case NewCmd.command_type

@@ -21,13 +21,13 @@ Partial Public Class clsZwave
 		Dim RootNode As ZwaveAPI
 		Dim tmpAPI As ZWAPINodes
 
-		Dim XXD As Boolean = False
+		Dim NoRemoteNetworks As Boolean = False
 		If (gZwaveRemoteCol Is Nothing) Then
-			XXD = True
+			NoRemoteNetworks = True
 		ElseIf (gZwaveRemoteCol.Count < 1) Then
-			XXD = True
+			NoRemoteNetworks = True
 		End If
-		If XXD Then
+		If NoRemoteNetworks Then
 			'No Remote Network specified... so just one ZW_API
 			Dim obj(0) As ZWAPINodes
 			obj(0) = New ZWAPINodes
@@ -163,7 +163,7 @@ Partial Public Class clsZwave
 
 	Public Sub Handle_Manufacturer_Report(ByVal frame() As Byte)
 
-		Dim XXD As Boolean
+		Dim FoundNode As Boolean
 		WriteMon("Z-Wave", "Z-Wave Manufacturer report for node " & frame(4), "")
 
 		Dim DLIST As clsDeviceEnumeration, DV As Scheduler.Classes.DeviceClass = Nothing
@@ -185,7 +185,7 @@ Partial Public Class clsZwave
 					DV = DLIST.GetNext
 					If (DV Is Nothing) Then Continue Do
 					If (DV.zwave_nodeid = NodeID) Then
-						XXD = True
+						FoundNode = True
 						Exit Do
 					End If
 				Loop
@@ -197,7 +197,7 @@ Partial Public Class clsZwave
 
 		' DV is the last device enumerated, so the save runs only when the loop ended on a
 		' matching node ID.
-		If (XXD) Then
+		If (FoundNode) Then
 			SaveManufacID(DV, FrameData)
 		End If
 	End Sub
@@ -240,20 +240,20 @@ Partial Public Class clsZwave
 
 	Public Sub NodeChangeEvent(ByVal NodeID As Integer, ByVal Level_or_Duration As Integer, ByVal Scene_ID As Integer, ByVal Command_Class As Zensys.ZWave.CommandClasses.Types, ByVal InterfaceNode As Integer, ByVal PayLoad() As Byte)
 
-		Dim XXD As Boolean
+		Dim StartThread As Boolean
 		If AREV_NodeChangeEvent Is Nothing Then AREV_NodeChangeEvent = New System.Threading.AutoResetEvent(False)
 		If NodeChangeEvent_Queue Is Nothing Then NodeChangeEvent_Queue = New Queue
 
-		XXD = False
+		StartThread = False
 		' The worker is restarted if it has died, for example after an exception ended its loop.
 		If Not (NodeChangeEvent_Thread Is Nothing) Then
 			If Not NodeChangeEvent_Thread.IsAlive Then
-				XXD = True
+				StartThread = True
 			End If
 		Else
-			XXD = True
+			StartThread = True
 		End If
-		If XXD Then
+		If StartThread Then
 			NodeChangeEvent_Thread = New System.Threading.Thread(AddressOf NodeChangeEvent_Proc)
 			NodeChangeEvent_Thread.Name = "NodeChangeEvent Thread"
 			NodeChangeEvent_Thread.Start()
@@ -276,7 +276,7 @@ Partial Public Class clsZwave
 	End Sub
 
 	Private Sub NodeChangeEvent_Proc()
-		Dim XXD As Boolean = False
+		Dim QueueEmpty As Boolean = False
 
 		If (ThreadLogging) Then
 			Try
@@ -312,15 +312,15 @@ Partial Public Class clsZwave
 				End If
 
 
-				XXD = False
+				QueueEmpty = False
 				If (NodeChangeEvent_Queue IsNot Nothing) Then
-					If (NodeChangeEvent_Queue.Count < 1) Then XXD = True
+					If (NodeChangeEvent_Queue.Count < 1) Then QueueEmpty = True
 				Else
-					XXD = True
+					QueueEmpty = True
 				End If
 				' Waits only when the queue is empty. The 20-second timeout re-checks the queue
 				' even if a signal was missed.
-				If XXD Then AREV_NodeChangeEvent.WaitOne(20000, False)
+				If QueueEmpty Then AREV_NodeChangeEvent.WaitOne(20000, False)
 			Loop
 		Catch ex As System.Threading.ThreadAbortException
 		Catch ex As Exception

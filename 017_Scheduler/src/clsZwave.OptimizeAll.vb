@@ -464,12 +464,12 @@ Partial Public Class clsZwave
         Else
             ReturnRouteRemoteID = zwave1.NodeID
         End If
-        Dim skt As ZwaveAPI = Nothing
+        Dim nodeAPI As ZwaveAPI = Nothing
         Dim success As Boolean = False
         Try
             If (gDebug And 64) = 64 Then fDEBUG_ZW("Removing current return routes for node " & dv.zwave_nodeid.ToString)
-            skt = GetInterfaceZWAPI(dv.zwave_nodeid)
-            If skt Is Nothing Then
+            nodeAPI = GetInterfaceZWAPI(dv.zwave_nodeid)
+            If nodeAPI Is Nothing Then
                 If (gDebug And 64) = 64 Then
                     fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SET/RESET RETURN ROUTE) because the requested Z-Wave interface is not operational.")
                 End If
@@ -478,7 +478,7 @@ Partial Public Class clsZwave
             End If
             ' Only the direct call reports success; the queued delete is taken as done.
             If NoQueue Then
-                success = skt.FUNC_ID_ZW_DELETE_RETURN_ROUTE(dv.zwave_nodeid)
+                success = nodeAPI.FUNC_ID_ZW_DELETE_RETURN_ROUTE(dv.zwave_nodeid)
             Else
                 DeleteReturnRoutes_Queued(dv.zwave_nodeid)
                 success = True

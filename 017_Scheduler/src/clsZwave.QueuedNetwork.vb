@@ -18,10 +18,10 @@ Partial Class clsZwave
     Public Function Optimize_Node(ByVal nodeid As Integer, ByVal SkipARR As Integer, Optional ByVal Quietly As Boolean = False, Optional ByVal DoListener As Boolean = False) As ZW_Constants.RNNU_ARR_Returns
         If Not gZwaveInitialized Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
 
-        Dim MyDaq As Classes.DeviceClass = ZWave_Utils.Find_First_Device_Using_ZWave_NodeID(nodeid)
-        If MyDaq Is Nothing Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
-        If MyDaq.zwave_nodeid <> nodeid Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
-        If (MyDaq.misc And dvMISC.ZWAVE) <> 0 Then
+        Dim dv As Classes.DeviceClass = ZWave_Utils.Find_First_Device_Using_ZWave_NodeID(nodeid)
+        If dv Is Nothing Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
+        If dv.zwave_nodeid <> nodeid Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
+        If (dv.misc And dvMISC.ZWAVE) <> 0 Then
             ' do nothing
         Else
             Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
@@ -30,7 +30,7 @@ Partial Class clsZwave
         ' DoListener True skips both listener checks, so non-listening nodes can be queued for
         ' optimization.
         If Not DoListener Then
-            If Not IsListener(MyDaq) Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
+            If Not IsListener(dv) Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
             If gZwave.zwave1.ZWNodes(nodeid).IgnorantNonListener Then Return ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
         End If
 
@@ -41,12 +41,12 @@ Partial Class clsZwave
         ' defined.
         Dim MaxTimeTimeSpan As TimeSpan = New TimeSpan(0, 0, 105)
         Dim zq1 As New zwque_entry ' reusable
-        zq1.dv = MyDaq
+        zq1.dv = dv
         ' Controllers are refused before anything is queued.
-        If gZwave.zwave1.ZWNodes(MyDaq.zwave_nodeid).GenericType = ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_STATIC_CONTROLLER Or _
-           gZwave.zwave1.ZWNodes(MyDaq.zwave_nodeid).GenericType = ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_GENERIC_CONTROLLER Then
+        If gZwave.zwave1.ZWNodes(dv.zwave_nodeid).GenericType = ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_STATIC_CONTROLLER Or _
+           gZwave.zwave1.ZWNodes(dv.zwave_nodeid).GenericType = ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_GENERIC_CONTROLLER Then
             WriteMon("Z-Wave", _
-                     "Node " & MyDaq.zwave_nodeid.ToString & " (" & DeviceName(MyDaq) & ") is a controller and cannot be optimized - please use REPLICATION to update its routing table.", "")
+                     "Node " & dv.zwave_nodeid.ToString & " (" & DeviceName(dv) & ") is a controller and cannot be optimized - please use REPLICATION to update its routing table.", "")
             Return ZW_Constants.RNNU_ARR_Returns.Controller_No_Function
         Else
             If Quietly Then
@@ -90,25 +90,25 @@ Partial Class clsZwave
                 If Not Quietly Then
                     Select Case result ' added 20101126
                         Case ZW_Constants.RNNU_ARR_Returns.ZW_SUC_EXEC_SUCCEEDED_ADD_ROUTE_NA
-                            WriteMon("Z-Wave", "Device " & DeviceName(MyDaq) & " Optimization succeeded, Add Route is not applicable for this node.", "")
+                            WriteMon("Z-Wave", "Device " & DeviceName(dv) & " Optimization succeeded, Add Route is not applicable for this node.", "")
                         Case ZW_Constants.RNNU_ARR_Returns.Controller_Optimization_Not_Done
-                            WriteMon("Z-Wave", "Optimization of " & DeviceName(MyDaq) & " was not done. (Controller)", "")
+                            WriteMon("Z-Wave", "Optimization of " & DeviceName(dv) & " was not done. (Controller)", "")
                         Case ZW_Constants.RNNU_ARR_Returns.Invalid_Environment
-                            WriteMon("Z-Wave Warning", DeviceName(MyDaq) & " optimization was not done due to an invalid environment problem.", "")
+                            WriteMon("Z-Wave Warning", DeviceName(dv) & " optimization was not done due to an invalid environment problem.", "")
                         Case ZW_Constants.RNNU_ARR_Returns.NONZERO_LVL_STR_11_ERR_ZOBJ_NULL_OR_PT_NODE_ID_INVALID_
-                            WriteMon("Z-Wave Error", "Device " & DeviceName(MyDaq) & " Optimization encountered an error, Add Route was not attempted.", "")
+                            WriteMon("Z-Wave Error", "Device " & DeviceName(dv) & " Optimization encountered an error, Add Route was not attempted.", "")
                         Case ZW_Constants.RNNU_ARR_Returns.NONZERO_LVL_STR_12_NODE_UNREACHABLE_OR_STARTZERO
-                            WriteMon("Z-Wave Error", "Device " & DeviceName(MyDaq) & " Optimization did NOT start successfully, Add Route was not attempted.", "")
+                            WriteMon("Z-Wave Error", "Device " & DeviceName(dv) & " Optimization did NOT start successfully, Add Route was not attempted.", "")
                         Case ZW_Constants.RNNU_ARR_Returns.ZW_SUC_EXEC_FAILED_ADD_ROUTE_FAILURE
-                            WriteMon("Z-Wave Error", "Device " & DeviceName(MyDaq) & " Optimization succeeded, Add Route experienced a failure.", "")
+                            WriteMon("Z-Wave Error", "Device " & DeviceName(dv) & " Optimization succeeded, Add Route experienced a failure.", "")
                         Case ZW_Constants.RNNU_ARR_Returns.ZW_SUC_EXEC_SUCCEEDED_ADD_ROUTE_NO_ROUTE_AVAIL
-                            WriteMon("Z-Wave Warning", "Device " & DeviceName(MyDaq) & " Optimization succeeded, Add Route could not find a return route.", "")
+                            WriteMon("Z-Wave Warning", "Device " & DeviceName(dv) & " Optimization succeeded, Add Route could not find a return route.", "")
                         Case ZW_Constants.RNNU_ARR_Returns.Optimization_Completed_Add_Return_Route_Not_Done
-                            WriteMon("Z-Wave", "Device " & DeviceName(MyDaq) & " Optimization succeeded, Add Return Route was not done.", "")
+                            WriteMon("Z-Wave", "Device " & DeviceName(dv) & " Optimization succeeded, Add Return Route was not done.", "")
                         Case ZW_Constants.RNNU_ARR_Returns.Optimization_Completed_Successfully
-                            WriteMon("Z-Wave", "Device " & DeviceName(MyDaq) & " Optimization and Add Route completed successfully.", "")
+                            WriteMon("Z-Wave", "Device " & DeviceName(dv) & " Optimization and Add Route completed successfully.", "")
                         Case Else
-                            WriteMon("Z-Wave Error", "Device " & DeviceName(MyDaq) & " Optimization and Add Route result could not be determined. Return=" & zq1.returned_level.ToString, "")
+                            WriteMon("Z-Wave Error", "Device " & DeviceName(dv) & " Optimization and Add Route result could not be determined. Return=" & zq1.returned_level.ToString, "")
                     End Select
                 End If
                 ' The routing data is refreshed for any defined result, even when Quietly is
@@ -119,16 +119,16 @@ Partial Class clsZwave
                     If gZwave.zwave1.LibType = ZW_Constants.ZW_Controller_Types.ZW_LIB_INSTALLER Or gZwave.zwave1.SerialAPIVersion >= 5 Then
                         Try
                             ' update the routing information for this device
-                            Dim _routInfo As Byte() = GetRoutingInfo(MyDaq.zwave_nodeid, False)
+                            Dim _routInfo As Byte() = GetRoutingInfo(dv.zwave_nodeid, False)
                             If _routInfo IsNot Nothing Then
                                 ' Routing data is stored only when it is 29 bytes or longer.
                                 ' Nothing, or a shorter array, leaves the existing
                                 ' ZWave_GRI_Bytes in place.
                                 If _routInfo.Length > 28 Then
-                                    MyDaq.ZWave_GRI_Bytes = _routInfo
+                                    dv.ZWave_GRI_Bytes = _routInfo
                                     Try
                                         ' Notice the false on the end.  Saving this config item does not result in another save of it.
-                                        SaveConfigItem(DBSaveWhat.Devices, MyDaq, False, MyDaq.ref)
+                                        SaveConfigItem(DBSaveWhat.Devices, dv, False, dv.ref)
                                     Catch ex As Exception
                                     End Try
                                 End If
@@ -141,7 +141,7 @@ Partial Class clsZwave
             Else
                 ' This is logged even when Quietly is True, and no routing refresh is done for
                 ' an undefined result.
-                WriteMon("Z-Wave Error", "Device " & DeviceName(MyDaq) & " Optimization and Add Route result could not be determined.", "")
+                WriteMon("Z-Wave Error", "Device " & DeviceName(dv) & " Optimization and Add Route result could not be determined.", "")
                 Return ZW_Constants.RNNU_ARR_Returns.Unknown
             End If
         End If
