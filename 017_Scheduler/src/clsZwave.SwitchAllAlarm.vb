@@ -4,7 +4,7 @@ Imports interop
 Imports interop_x64
 #End If
 
-Imports System.Netsocket
+Imports System.Net.Sockets
 Imports Zensys.ZWave
 Imports System.Threading
 Imports HS2Util
