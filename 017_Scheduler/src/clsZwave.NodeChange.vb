@@ -113,7 +113,7 @@ Partial Public Class clsZwave
                         If Not d Is Nothing Then 'we have a device
                             ' A device that checks both of these classes is left alone, and the
                             ' event ends without updating anything.
-                            If d.ZWave_CheckClass(MAX_NODES_IN_GROUP) And d.ZWave_CheckClass(71) Then
+                            If d.ZWave_CheckClass(CommandClasses.Types.THERMOSTAT_MODE) And d.ZWave_CheckClass(CommandClasses.Types.THERMOSTAT_SETBACK) Then
                                 GoTo NodeChangeEvent_Exit
                             End If
                         End If
