@@ -120,9 +120,7 @@ Partial Public Class clsZwave
             ' is checked before the frame is parsed.
             AS_String = System.Text.Encoding.Default.GetString(b)
             If AS_String = "ERROR" Then
-                ' The debug switch is bit 64 of gDebug, which has the same value as
-                ' MAX_NODES_IN_GROUP.
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW("ERROR returned to Get BravoBex Association")
                 End If
                 Return False
@@ -132,22 +130,22 @@ Partial Public Class clsZwave
         End Try
 
         If b Is Nothing Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association returned null response.")
             End If
             Return False
         ElseIf (b.Length - 1) < 5 Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association returned short response.")
             End If
             Return False
         ElseIf b(1) <> &H3 Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association returned " & Hex(b(1)) & " response.")
             End If
             Return False
         ElseIf b(2) <> group Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association returned data for wrong group (" & b(2).ToString & ").")
             End If
             Return False
@@ -185,7 +183,7 @@ Partial Public Class clsZwave
             Next
         End If
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW("====> ASSOCIATION REPORT RESPONSE: " & Association_String)
         End If
 
@@ -276,22 +274,22 @@ Partial Public Class clsZwave
         End Try
 
         If b Is Nothing Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association (Nodes) returned null response.")
             End If
             Return gen_error
         ElseIf (b.Length - 1) < 5 Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association (Nodes) returned short response.")
             End If
             Return gen_error
         ElseIf b(1) <> &H3 Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association (Nodes) returned " & Hex(b(1)) & " response.")
             End If
             Return gen_error
         ElseIf b(2) <> group Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("ERROR Get BravoBex Association (Nodes) returned data for wrong group (" & b(2).ToString & ").")
             End If
             Return gen_error
@@ -387,7 +385,7 @@ Partial Public Class clsZwave
                     If Assoc_Group_Limit_Str Is Nothing Then
                         Assoc_Group_Limit_Str = ""
                     End If
-                    If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Associations for " & DeviceName(dv) & ", Group=" & i.ToString & ", List=" & Assoc_Group_Limit_Str)
+                    If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Associations for " & DeviceName(dv) & ", Group=" & i.ToString & ", List=" & Assoc_Group_Limit_Str)
                     ' An error on group 1 is ignored. The first error on a later group is
                     ' tolerated. If the device claims more than 250 groups, that first error jumps
                     ' straight to group 255 (254 plus the increment below); for example, with 255
@@ -441,7 +439,7 @@ Partial Public Class clsZwave
         End If
 
         If ZW_Constants.InvalidNode(dv.zwave_nodeid) Then Return -1
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW_RAW("Get_Assoc_Groupings_Limit, device: " & DeviceName(dv))
         End If
 
@@ -536,7 +534,7 @@ Partial Public Class clsZwave
             If Not failure And b = 0 Then failure = True
             If Not failure Then
 
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW("Device " & DeviceName(dv) & " number of association groups (" & b.ToString & ") obtained without an error.")
                 End If
             End If
@@ -591,7 +589,7 @@ Partial Public Class clsZwave
             hid = zwave1.NodeID
         End If
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Association Add to BravoBex: Associating node " & dv.zwave_nodeid.ToString & ", with BravoBex interface at node " & hid.ToString)
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Association Add to BravoBex: Associating node " & dv.zwave_nodeid.ToString & ", with BravoBex interface at node " & hid.ToString)
 
         Try
             retval = Set_Association_Add_SingleNode_Real(dv.zwave_nodeid, hid, group, no_queue)
@@ -678,7 +676,7 @@ Partial Public Class clsZwave
         If b(0) = 114 Then
             Return True
         Else
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Return from Get_Manufacturer_ID for node " & node_id.ToString & " is " & ZwaveAPI.Debug_Frame(b))
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Return from Get_Manufacturer_ID for node " & node_id.ToString & " is " & ZwaveAPI.Debug_Frame(b))
             Return False
         End If
     End Function

@@ -58,8 +58,7 @@ Partial Public Class clsZwave
         data(3) = scene_id '1-4 in mode 1, 1-256 in mode 2 (mode is default)
         data(4) = duration
         spec_frame = gZwave.SendRawBytes(nodeid, data, data.Length, False, 0, Nothing, ZWSecureTrans.Undefined)
-        ' Logging is gated on bit 64 of gDebug, with MAX_NODES_IN_GROUP serving as that mask.
-        If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) Then
+        If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) Then
             Global_Utils.fDEBUG_ZW("SET SCENE CONFIG IN CONTROLLER AT NODE " & nodeid.ToString & " FOR SCENE " & scene_id.ToString & " ON BUTTON " & button_number.ToString)
         End If
         Try
@@ -196,7 +195,7 @@ Partial Public Class clsZwave
         Catch ex As Exception
             sDevName = "(Unknown)"
         End Try
-        If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) Then
+        If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) Then
             Global_Utils.fDEBUG_ZW("ASSOCIATION REPORT: Device " & sDevName & " supports " & b(3).ToString & " associations on group " & group.ToString)
         End If
         If b(3) < 1 Then
@@ -532,7 +531,7 @@ no_support:
             End If
             If eWait = eWaitOrNot.DoNotWait Then Return Nothing
             If ret Is Nothing Then Return Nothing
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) Then
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) Then
                 Global_Utils.fDEBUG_ZW("GET_SWITCH_REAL for node " & NodeID.ToString & " received: " & ZwaveAPI.Debug_Frame(ret))
             End If
             If ret.Length < 3 Then Return Nothing

@@ -84,8 +84,7 @@ Partial Public Class clsZwave
 
         ' The size byte sent is the length of data, so it always matches the bytes that follow.
         tmp = Zensys.ZWave.FrameGenerator.Zw_ConfigurationSetFrame(CByte(parameter_number), CByte(data.Length), data)
-        ' The debug bit tested is 64, the same number as MAX_NODES_IN_GROUP.
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SETTING NON-SCENE DEVICE CONFIGURATION TO NODE " & nodeid.ToString & " VALUE " & parameter_value.ToString)
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SETTING NON-SCENE DEVICE CONFIGURATION TO NODE " & nodeid.ToString & " VALUE " & parameter_value.ToString)
 
         If NoQueue Then
             If SendRawBytesLocal(tmp2, nodeid, tmp, tmp.Length, False, 0, Nothing, ZWSecureTrans.Undefined) = False Then 'not seeing zensys reply

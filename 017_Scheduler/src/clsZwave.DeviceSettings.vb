@@ -148,7 +148,7 @@ Partial Public Class clsZwave
         If InvalidNode(nodeid) Then
             WriteMon("Z-Wave Warning", "Invalid Node ID given to Get Climate Control Schedule Override: " & nodeid.ToString, "")
             ' Debug output is written only when the bit with value 64 is set in gDebug.
-            If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Invalid Node ID given to Get Climate Control Schedule Override: " & nodeid.ToString)
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Invalid Node ID given to Get Climate Control Schedule Override: " & nodeid.ToString)
             Return response
         End If
 
@@ -199,26 +199,26 @@ Partial Public Class clsZwave
                 nodeid = dv.zwave_nodeid
             End If
             If InvalidNode(nodeid) Then
-                If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("ERROR: Get_Set_Climate_Control_Schedule_Override called with an invalid Node ID: " & nodeid.ToString)
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("ERROR: Get_Set_Climate_Control_Schedule_Override called with an invalid Node ID: " & nodeid.ToString)
                 Exit Sub
             End If
             rbyte = Get_Climate_Control_Schedule_Override_Real(nodeid, no_queue)
             If rbyte Is Nothing Then
-                If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("WARNING: Get_Set_Climate_Control_Schedule_Override called _Real and was returned no data.  Node ID: " & nodeid.ToString)
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("WARNING: Get_Set_Climate_Control_Schedule_Override called _Real and was returned no data.  Node ID: " & nodeid.ToString)
                 Exit Sub
             End If
             If rbyte.Length < 1 Then
-                If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("WARNING: Get_Set_Climate_Control_Schedule_Override called _Real and was returned no data.  Node ID: " & nodeid.ToString)
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("WARNING: Get_Set_Climate_Control_Schedule_Override called _Real and was returned no data.  Node ID: " & nodeid.ToString)
                 Exit Sub
             End If
             If rbyte.Length < 4 Then
-                If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("WARNING: Get_Set_Climate_Control_Schedule_Override called _Real and was returned short data.  Node ID: " & nodeid.ToString)
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("WARNING: Get_Set_Climate_Control_Schedule_Override called _Real and was returned short data.  Node ID: " & nodeid.ToString)
                 Exit Sub
             End If
 
         Catch ex As Exception
             WriteMon("Z-Wave Error", "Exception getting climate control schedule override for node " & nodeid.ToString & ": " & ex.Message, "")
-            If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Exception getting climate control schedule override for node " & nodeid.ToString & ": " & ex.Message)
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Exception getting climate control schedule override for node " & nodeid.ToString & ": " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -337,7 +337,7 @@ Partial Public Class clsZwave
             sMsg = "(All Reset)"
         End If
 
-        If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Setting LEDs on nodes " & NodeList & " to: " & sMsg)
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Setting LEDs on nodes " & NodeList & " to: " & sMsg)
         rbyte_list = New List(Of Byte)
         ' The set frame is 145, 0, 29, 13 with 1 in byte 4, followed by the mask and value bytes.
         rbyte_list.Add(145) 'Manufacturer Proprietary
@@ -374,14 +374,14 @@ Partial Public Class clsZwave
             rbyte = gZwave.SendRawBytes(NodeID, frame, frame.Length, True, 145, New Byte() {0, 29, 13, 3}, ZWSecureTrans.Undefined)
         End If
         If rbyte Is Nothing Then
-            If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Get_Leviton_Controller_LED for node " & NodeID.ToString & " (No_Queue=" & No_Queue.ToString & ") returned NOTHING")
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Get_Leviton_Controller_LED for node " & NodeID.ToString & " (No_Queue=" & No_Queue.ToString & ") returned NOTHING")
             Exit Sub
         Else
             ' Only a 5-byte reply can be the "ERROR" marker, so longer LED reports skip the string
             ' conversion.
             If rbyte.Length = 5 Then
                 If System.Text.ASCIIEncoding.Default.GetString(rbyte) = "ERROR" Then
-                    If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Get_Leviton_Controller_LED for node " & NodeID.ToString & " (No_Queue=" & No_Queue.ToString & ") returned ERROR")
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Get_Leviton_Controller_LED for node " & NodeID.ToString & " (No_Queue=" & No_Queue.ToString & ") returned ERROR")
                     Exit Sub
                 End If
             End If
@@ -396,7 +396,7 @@ Partial Public Class clsZwave
             Exit Sub
         End If
         If Data.Length < 5 Then
-            If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Leviton BAD FRAME LED Data for node " & NodeID.ToString & " = " & ZwaveAPI.Debug_Frame(Data))
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Leviton BAD FRAME LED Data for node " & NodeID.ToString & " = " & ZwaveAPI.Debug_Frame(Data))
             WriteMon("DEBUG Error", "Leviton BAD FRAME LED Data for node " & NodeID.ToString & " = " & ZwaveAPI.Debug_Frame(Data), "")
             Exit Sub
         End If
@@ -429,7 +429,7 @@ Partial Public Class clsZwave
         ' receives notifications.
         Dim b(7), rb() As Byte
 
-        If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("ENABLING LEVITON CONTROLLER INDICATOR NOTIFICATION: Node " & NodeID.ToString & " will send notifications to BravoBex controller at node " & BravoBexNode.ToString)
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("ENABLING LEVITON CONTROLLER INDICATOR NOTIFICATION: Node " & NodeID.ToString & " will send notifications to BravoBex controller at node " & BravoBexNode.ToString)
         If InvalidNode(NodeID) Then Return False
         If InvalidNode(BravoBexNode) Then Return False
 
@@ -454,7 +454,7 @@ Partial Public Class clsZwave
             End If
 
         Catch ex As Exception
-            If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Error enabling Leviton controller indicator notifications for node " & NodeID.ToString & " to BravoBex at node " & BravoBexNode.ToString & " :" & ex.Message)
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Error enabling Leviton controller indicator notifications for node " & NodeID.ToString & " to BravoBex at node " & BravoBexNode.ToString & " :" & ex.Message)
             Return False
         End Try
     End Function
@@ -467,7 +467,7 @@ Partial Public Class clsZwave
         ' than 16.
         If location.Length > 16 Then location = Microsoft.VisualBasic.Left(location, 16)
         location = location.Trim
-        If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Changing location name for node " & nodeid.ToString & " to /" & location & "/")
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Changing location name for node " & nodeid.ToString & " to /" & location & "/")
         If ASCII Then
             coding = ZW_Constants.ZW_Char_Encoding.ASCII
             ' ASCII encoding replaces non-ASCII characters with '?'.
@@ -501,7 +501,7 @@ Partial Public Class clsZwave
         If name.Length > 16 Then name = Microsoft.VisualBasic.Left(name, 16)
         name = name.Trim
 
-        If (gDebug And clsZwave.MAX_NODES_IN_GROUP) = clsZwave.MAX_NODES_IN_GROUP Then fDEBUG_ZW("Changing name of node " & nodeid.ToString & " to /" & name & "/")
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Changing name of node " & nodeid.ToString & " to /" & name & "/")
         If ASCII Then
             short_name = System.Text.ASCIIEncoding.ASCII.GetBytes(name)
             coding = ZW_Constants.ZW_Char_Encoding.ASCII

@@ -134,11 +134,11 @@ Partial Public Class clsZwave
                         Application.DoEvents()
                         ' Logs only while the clock second is a multiple of 5. With 50 ms sleeps
                         ' this can log up to about 20 times in that second.
-                        If gDebug And MAX_NODES_IN_GROUP Then If Microsoft.VisualBasic.DateAndTime.Second(Now) Mod 5 = 0 Then WriteDebugLog("Z-Wave Exec Thread waiting on replication to finish (1)...", MAX_NODES_IN_GROUP, False, False, False, False, False)
+                        If gDebug And DEBUG_ZWAVE_BIT Then If Microsoft.VisualBasic.DateAndTime.Second(Now) Mod 5 = 0 Then WriteDebugLog("Z-Wave Exec Thread waiting on replication to finish (1)...", DEBUG_ZWAVE_BIT, False, False, False, False, False)
                         Application.DoEvents()
                         If SWATCH.Elapsed.TotalSeconds > 300 Then
                             SWATCH.Stop()
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("StopWatch Safety is resetting the replication flag (1).")
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("StopWatch Safety is resetting the replication flag (1).")
                             WriteMon("Warning", "A Z-Wave Replication flag appears to have been stuck - it is being reset after 5 minutes.", "")
                             zwave1.m_replicationStatus = ZwaveAPI.replication_status_values.REPLICATION_DONE
                             Replicating = False
@@ -163,10 +163,10 @@ Partial Public Class clsZwave
                     ' A controller restart gets a shorter cap of 30 seconds on the same watch
                     ' before its flag is forced off.
                     If RestartingZWI Then
-                        If gDebug And MAX_NODES_IN_GROUP Then If Microsoft.VisualBasic.DateAndTime.Second(Now) Mod 5 = 0 Then WriteDebugLog("Z-Wave Exec Thread waiting on Controller Restart...", MAX_NODES_IN_GROUP, False, False, False, False, False)
+                        If gDebug And DEBUG_ZWAVE_BIT Then If Microsoft.VisualBasic.DateAndTime.Second(Now) Mod 5 = 0 Then WriteDebugLog("Z-Wave Exec Thread waiting on Controller Restart...", DEBUG_ZWAVE_BIT, False, False, False, False, False)
                         If SWATCH.Elapsed.TotalSeconds > 30 Then
                             SWATCH.Stop()
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("StopWatch Safety is resetting the RESTART flag.")
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("StopWatch Safety is resetting the RESTART flag.")
                             WriteMon("Warning", "A Z-Wave interface restart flag appears to have been stuck - it is being reset after 30 seconds.", "")
                             RestartingZWI = False
                         Else
@@ -175,16 +175,16 @@ Partial Public Class clsZwave
                     End If
                     Application.DoEvents()
                     NewCmd = Nothing
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Checking Z-Wave Command Queues...")
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_EXEC("Checking Z-Wave Command Queues...")
                     ' Wake-ups wait while replicating and the other queues are served instead.
                     ' This branch leaves NewCmd as Nothing, so no command is run below.
                     If zwWakeUpQ.Count > 0 And Not Replicating Then
                         HandleWakeUpQ()
                     ElseIf zwCmdQ.Count > 0 Then
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Handling COMMAND")
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_EXEC("Handling COMMAND")
                         ' A backlog of more than 4 entries is logged only.
                         If zwCmdQ.Count > 4 Then
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("The Z-Wave command queue has " & zwCmdQ.Count.ToString & " entries.")
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("The Z-Wave command queue has " & zwCmdQ.Count.ToString & " entries.")
                         End If
                         Try
                             NewCmd = zwCmdQ.Dequeue
@@ -210,7 +210,7 @@ Partial Public Class clsZwave
                                 End If
                             End If
                             If zwInterface Is Nothing Then
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command because the requested Z-Wave interface is not operational. (Command # " & NewCmd.command_type.ToString & ")")
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command because the requested Z-Wave interface is not operational. (Command # " & NewCmd.command_type.ToString & ")")
                                 WriteMon("Error", "BravoBex cannot handle a Z-Wave command because the requested Z-Wave interface is not operational. (Command # " & NewCmd.command_type.ToString & ")", "")
                                 ' Marked completed with no response value set, so nothing waits on
                                 ' a command that was never sent.
@@ -220,7 +220,7 @@ Partial Public Class clsZwave
                         End If
                     ElseIf zwCooperIndicatorQ.Count > 0 Then
                         Try
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Handling INDICATORS")
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_EXEC("Handling INDICATORS")
                             ' Dequeue from the untyped Queue is converted to clsZWCI_Data at run
                             ' time. An entry of another type throws and is only logged.
                             CI = zwCooperIndicatorQ.Dequeue
@@ -228,10 +228,10 @@ Partial Public Class clsZwave
                                 Recheck_Cooper_Indicators(CI)
                             End If
                         Catch ex As Exception
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Exception in ExecThreadProc checking indicators: " & ex.Message)
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Exception in ExecThreadProc checking indicators: " & ex.Message)
                         End Try
                     ElseIf zwStatPollQ.Count > 0 Then
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Handling STATUS PAGE POLL item")
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_EXEC("Handling STATUS PAGE POLL item")
                         Try
                             NewCmd = zwStatPollQ.Dequeue
                         Catch ex As Exception
@@ -252,13 +252,13 @@ Partial Public Class clsZwave
                             End If
                         End If
                         If zwInterface Is Nothing Then
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (poll) initiated from the status page because the requested Z-Wave interface is not operational.")
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (poll) initiated from the status page because the requested Z-Wave interface is not operational.")
                             WriteMon("Error", "BravoBex cannot handle a Z-Wave command (poll) initiated from the status page because the requested Z-Wave interface is not operational.", "")
                             NewCmd.completed = True
                             GoTo FinishedWithoutDelay
                         End If
                     ElseIf PollCommandGenerated And Not Replicating Then
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Handling POLL for node " & PollIndex.ToString)
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_EXEC("Handling POLL for node " & PollIndex.ToString)
                         ' The pending flag is consumed here, before the lookup, so the next pass
                         ' resumes the round-robin scan.
                         PollCommandGenerated = False
@@ -271,7 +271,7 @@ Partial Public Class clsZwave
                         If NewCmd.dv Is Nothing Then GoTo FinishedWithoutDelay
                         zwInterface = GetInterfaceZWAPI(PollIndex)
                         If zwInterface Is Nothing Then
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave POLL command for node " & PollIndex.ToString & " because the requested Z-Wave interface is not operational.")
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave POLL command for node " & PollIndex.ToString & " because the requested Z-Wave interface is not operational.")
                             WriteMon("Error", "BravoBex cannot handle a Z-Wave POLL command for node " & PollIndex.ToString & " because the requested Z-Wave interface is not operational.", "")
                             ' Stamps the poll time, clears the flag and reloads the poll timer, so
                             ' this node waits a full poll interval before it is tried again.
@@ -297,9 +297,7 @@ Partial Public Class clsZwave
                     ' The network-wide commands and any item without a resolved interface fall
                     ' back to zwave1.
                     If zwInterface Is Nothing Then zwInterface = zwave1
-                    ' This test passes if gDebug shares any bit with MAX_NODES_IN_GROUP. The inner
-                    ' lines require every bit of it.
-                    If gDebug And MAX_NODES_IN_GROUP Then
+                    If gDebug And DEBUG_ZWAVE_BIT Then
                         Dim CommandTypeName As String = ""
                         Try
                             ' Enum.GetName returns Nothing for a value with no name, and that case
@@ -309,8 +307,8 @@ Partial Public Class clsZwave
                             CommandTypeName = "Unknown"
                         End Try
                         If String.IsNullOrEmpty(CommandTypeName) Then CommandTypeName = "EXCEPTION NULL SCMD"
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Z-Wave is issuing Command type: " & QueueName & ", sub-type=" & CommandTypeName)
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_EXEC("Handling COMMAND=" & QueueName & ", sub-type=" & CommandTypeName & " Node=" & NewCmd.nodeid.ToString & " Wait=" & NewCmd.wait.ToString & IIf(Not NewCmd.dv Is Nothing, " Device=" & DeviceName(NewCmd.dv), ""))
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Z-Wave is issuing Command type: " & QueueName & ", sub-type=" & CommandTypeName)
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_EXEC("Handling COMMAND=" & QueueName & ", sub-type=" & CommandTypeName & " Node=" & NewCmd.nodeid.ToString & " Wait=" & NewCmd.wait.ToString & IIf(Not NewCmd.dv Is Nothing, " Device=" & DeviceName(NewCmd.dv), ""))
                     End If
                     Application.DoEvents()
                     Select Case NewCmd.command_type
@@ -362,7 +360,7 @@ Partial Public Class clsZwave
                             ' device-based choice. There is no zwave1 fallback here.
                             zwInterface = GetInterfaceZWAPI(NewCmd.nodeid)
                             If zwInterface Is Nothing Then
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave 'Send Null' command because the requested Z-Wave interface is not operational.")
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave 'Send Null' command because the requested Z-Wave interface is not operational.")
                                 WriteMon("Error", "BravoBex cannot handle a Z-Wave 'Send Null' command because the requested Z-Wave interface is not operational.", "")
                                 NewCmd.response_boolean = False
                                 NewCmd.completed = True
@@ -379,7 +377,7 @@ Partial Public Class clsZwave
                                 ' command is still completed.
                                 If zwInterface.FUNC_ID_GET_ROUTING_TABLE_LINE(NewCmd.nodeid, NewCmd.RemoveNonRepeatingNodes) Then
                                     Try
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_THREAD("Thread GetBuf: " & System.Threading.Thread.CurrentThread.Name & " (" & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is calling GetReportBuf from ExecThreadProc.")
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_THREAD("Thread GetBuf: " & System.Threading.Thread.CurrentThread.Name & " (" & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is calling GetReportBuf from ExecThreadProc.")
                                     Catch ex As Exception
                                     End Try
                                     NewCmd.response_bytes = ZwaveAPI.GetReportBuf(0, 128, False)
@@ -498,7 +496,7 @@ Partial Public Class clsZwave
                                 RequeueCommand(NewCmd, QueueName)
                             Else
                                 If NewCmd.dv IsNot Nothing Then
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & " (" & NewCmd.dv.location & " " & NewCmd.dv.Name & ").")
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & " (" & NewCmd.dv.location & " " & NewCmd.dv.Name & ").")
                                     ' Stamps the poll time before the read, so it is recorded even
                                     ' if the read throws.
                                     If ValidNode(NewCmd.nodeid) Then zwPollTrans(NewCmd.nodeid) = Now
@@ -539,7 +537,7 @@ Partial Public Class clsZwave
                                 RequeueCommand(NewCmd, QueueName)
                             Else
                                 If NewCmd.dv IsNot Nothing Then
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then WriteDebugLog("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & " (" & NewCmd.dv.location & " " & NewCmd.dv.Name & ").", MAX_NODES_IN_GROUP, False, False, False, False, False)
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then WriteDebugLog("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & " (" & NewCmd.dv.location & " " & NewCmd.dv.Name & ").", DEBUG_ZWAVE_BIT, False, False, False, False, False)
                                     If ValidNode(NewCmd.nodeid) Then zwPollQ(NewCmd.nodeid) = False
                                     Dim DevName As String = DeviceName(NewCmd.dv)
                                     ExecNow_ZWave(NewCmd.dv, NewCmd.hc, NewCmd.dc, NewCmd.command, NewCmd.brightness, True)
@@ -550,7 +548,7 @@ Partial Public Class clsZwave
                         ' Raw sends do not check Replicating and are run at once.
                         Case command_type_values.SEND_RAW_STRING
                             If ValidNode(NewCmd.nodeid) Then zwPollQ(NewCmd.nodeid) = False
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then WriteDebugLog("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & " data is:" & NewCmd.data_string, MAX_NODES_IN_GROUP, False, False, False, False, False)
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then WriteDebugLog("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & " data is:" & NewCmd.data_string, DEBUG_ZWAVE_BIT, False, False, False, False, False)
 
                             NewCmd.response_string = SendRawLocal(NewCmd.nodeid, NewCmd.data_string, NewCmd.data_length, NewCmd.wait, NewCmd.Func_ID, NewCmd.MoreMatch)
                             NewCmd.completed = True
@@ -570,14 +568,14 @@ Partial Public Class clsZwave
 
                             Dim hexString As String = ""
                             hexString = BytesToDebugString(NewCmd.data_bytes)
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & ", Func_ID_Return=0x" & Hex(NewCmd.Func_ID) & ", bytes=" & hexString)
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " node is " & NewCmd.nodeid.ToString & ", Func_ID_Return=0x" & Hex(NewCmd.Func_ID) & ", bytes=" & hexString)
                             NewCmd.response_boolean = SendRawBytesLocal(NewCmd.response_bytes, NewCmd.nodeid, NewCmd.data_bytes, NewCmd.data_length, NewCmd.wait, NewCmd.Func_ID, NewCmd.MoreMatch, NewCmd.Secure)
                             NewCmd.completed = True
                         Case command_type_values.SEND_RAW_BYTES_MULTI
                             If Not String.IsNullOrEmpty(NewCmd.data_string) Then
                                 Dim hexString As String = ""
                                 hexString = BytesToDebugString(NewCmd.data_bytes)
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then WriteDebugLog("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " sending Multicast, bytes=" & hexString, MAX_NODES_IN_GROUP, False, False, False, False, False)
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then WriteDebugLog("Handling ZW command from the " & QueueName & " queue, command is " & NewCmd.command_type.ToString & " sending Multicast, bytes=" & hexString, DEBUG_ZWAVE_BIT, False, False, False, False, False)
                                 ' A brightness of 1 is passed on as True and any other value as
                                 ' False.
                                 NewCmd.response_boolean = SendRawBytesLocalMulti(NewCmd.data_string, NewCmd.data_bytes, NewCmd.data_length, IIf(NewCmd.brightness = 1, True, False))
@@ -604,7 +602,7 @@ Partial Public Class clsZwave
                             End If
                         ' An unknown command type is logged but never marked completed.
                         Case Else
-                            If gDebug And MAX_NODES_IN_GROUP Then WriteDebugLog("ExecThreadProc processed an unknown command: " & NewCmd.command_type.ToString, MAX_NODES_IN_GROUP, False, False, False, False, False)
+                            If gDebug And DEBUG_ZWAVE_BIT Then WriteDebugLog("ExecThreadProc processed an unknown command: " & NewCmd.command_type.ToString, DEBUG_ZWAVE_BIT, False, False, False, False, False)
                     End Select
                     If SyncingNodes Then
                         If SPollWatch.IsRunning Then
@@ -646,11 +644,11 @@ FinishedWithDelay:
             Catch ex As System.Threading.ThreadAbortException
                 If Not gStartShutdown Then
                     WriteMon("Error", "Z-Wave Queue Proc experienced thread abort error " & Err.Number.ToString & ", " & ex.Message & " Line: " & Err.Erl.ToString, "")
-                    If gDebug And MAX_NODES_IN_GROUP Then WriteDebugLog("Z-Wave Queue Proc experienced thread abort error " & Err.Number.ToString & ", " & ex.Message & " Line: " & Err.Erl.ToString, MAX_NODES_IN_GROUP, False, False, False, False, False)
+                    If gDebug And DEBUG_ZWAVE_BIT Then WriteDebugLog("Z-Wave Queue Proc experienced thread abort error " & Err.Number.ToString & ", " & ex.Message & " Line: " & Err.Erl.ToString, DEBUG_ZWAVE_BIT, False, False, False, False, False)
                 End If
             Catch ex As Exception
                 WriteMon("Error", "Z-Wave Queue Proc experienced error " & Err.Number.ToString & ", " & ex.Message & " Line: " & Err.Erl, "")
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Z-Wave Queue Proc experienced error " & Err.Number.ToString & ", " & ex.Message & " Line: " & Err.Erl)
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Z-Wave Queue Proc experienced error " & Err.Number.ToString & ", " & ex.Message & " Line: " & Err.Erl)
                 SyncingNodes = False
                 PollingSuspended = False
                 Optimizing = False

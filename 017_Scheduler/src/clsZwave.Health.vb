@@ -512,13 +512,11 @@ Partial Public Class clsZwave
             Do While gZwave.zwave1.BaudChange.Count > 0
                 NodeID = CInt(gZwave.zwave1.BaudChange.Dequeue)
                 If InvalidNode(NodeID) Then Continue Do
-                ' MAX_NODES_IN_GROUP is used here as a bit mask on gDebug, so bit 64 turns on this
-                ' logging.
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Attempting to make a rate change for node " & NodeID.ToString)
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Attempting to make a rate change for node " & NodeID.ToString)
                 gZwave.zwave1.Set_Node_Baud_9600(NodeID)
             Loop
         Catch ex As Exception
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Rate change exception for node " & NodeID.ToString & " : " & ex.Message)
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Rate change exception for node " & NodeID.ToString & " : " & ex.Message)
         End Try
     End Sub
 

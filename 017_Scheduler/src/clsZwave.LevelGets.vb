@@ -157,7 +157,7 @@ Partial Public Class clsZwave
 
         If ZW_Constants.InvalidNode(nodeid) Then
             ' Debug output is gated on bit 64 of gDebug.
-            If (Global.Scheduler.Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (Global.Scheduler.Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("Get_User_Code_Count could not determine the ZWave Node ID for " & DeviceName(dv))
             End If
             Return -1
@@ -197,7 +197,7 @@ Partial Public Class clsZwave
 #Region "SET_NEW_LEVEL"
 
     Private Sub Set_New_Level_Proc()
-        If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc STARTING")
+        If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc STARTING")
 
         Try
             While True
@@ -212,7 +212,7 @@ Partial Public Class clsZwave
                     End If
                     Dim CCtoSet As SetLevelData = CType(SetLevelQ.Dequeue(), SetLevelData)
                     If Not CCtoSet Is Nothing Then
-                        If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc is handling item: " & IIf(CCtoSet.dv IsNot Nothing, DeviceName(CCtoSet.dv), "(Unknown Device)") & ", CCType=" & CCtoSet.ccType.ToString() & ", Level=" & CCtoSet.level.ToString())
+                        If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc is handling item: " & IIf(CCtoSet.dv IsNot Nothing, DeviceName(CCtoSet.dv), "(Unknown Device)") & ", CCType=" & CCtoSet.ccType.ToString() & ", Level=" & CCtoSet.level.ToString())
                         Set_New_Level_Real(CCtoSet, True, False)
                     End If
                 Else
@@ -222,9 +222,9 @@ Partial Public Class clsZwave
                 End If
             End While
         Catch ex As ThreadAbortException
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc STOPPING due to the thread being aborted.")
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc STOPPING due to the thread being aborted.")
         Catch ex As Exception
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc STOPPING due to exception: " & ex.Message)
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SET_NEW_LEVEL Thread Proc STOPPING due to exception: " & ex.Message)
         End Try
     End Sub
 

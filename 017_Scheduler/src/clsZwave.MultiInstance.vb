@@ -25,25 +25,23 @@ Partial Public Class clsZwave
       Dim bRes As Byte() = System.Text.Encoding.Default.GetBytes("ERROR")
 
       If Instance < 1 Then
-         ' Z-Wave debug output is switched on by the 64 bit of gDebug. In this file
-         ' MAX_NODES_IN_GROUP is used only as that mask.
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Multi Instance Command called with an invalid instance for node " & NodeID.ToString)
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Multi Instance Command called with an invalid instance for node " & NodeID.ToString)
          Return bRes
       End If
 
       If InvalidNode(NodeID) Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Multi Instance Command called with an invalid node number " & NodeID.ToString)
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Multi Instance Command called with an invalid node number " & NodeID.ToString)
          Return bRes
       End If
 
       If cmdEncapsulated Is Nothing Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Multi Instance Command called with an invalid payload for node " & NodeID.ToString)
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Multi Instance Command called with an invalid payload for node " & NodeID.ToString)
          Return bRes
       End If
 
       ' The encapsulated payload needs at least its command class byte and its command byte.
       If cmdEncapsulated.Length < 2 Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Multi Instance Command called with an invalid length payload for node " & NodeID.ToString)
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Multi Instance Command called with an invalid length payload for node " & NodeID.ToString)
          Return bRes
       End If
 
@@ -186,7 +184,7 @@ Partial Public Class clsZwave
       If dv Is Nothing Then Exit Sub
       If dv.ZWave_SensorType < 1 Then
          WriteMon("Warning", "Z-Wave Multilevel Sensor device " & DeviceName(dv) & " is missing Sensor Type information - cannot update sensor status.", "")
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Z-Wave Multilevel Sensor device " & DeviceName(dv) & " is missing Sensor Type information - cannot update sensor status.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Z-Wave Multilevel Sensor device " & DeviceName(dv) & " is missing Sensor Type information - cannot update sensor status.")
          Exit Sub
       End If
 
@@ -229,7 +227,7 @@ Partial Public Class clsZwave
       End If
 
       If BadData Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Get_Set_SensorMultilevel is requesting the level for device " & DeviceName(dv) & ", Instance=" & dv.ZWave_CommandClass_Instance.ToString)
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Get_Set_SensorMultilevel is requesting the level for device " & DeviceName(dv) & ", Instance=" & dv.ZWave_CommandClass_Instance.ToString)
          ' Before version 5 the request carries 0 for both sensor type and scale. From version 5
          ' it carries the configured type and scale. CByte throws for a sensor type above 255, and
          ' there is no Try here to catch it.
@@ -275,7 +273,7 @@ Partial Public Class clsZwave
             If eWait = eWaitOrNot.Wait Then WriteMon("Warning", "Failed to get updated sensor information for " & DeviceName(dv) & ", Sensor: " & dv.ZWave_SensorType.ToString & ".", "")
          End If
          ' Failures are reported only when the caller waited for the reply.
-         If eWait = eWaitOrNot.Wait Then If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Failed to get updated sensor information for " & DeviceName(dv) & ", Sensor: " & dv.ZWave_SensorType.ToString & ".")
+         If eWait = eWaitOrNot.Wait Then If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Failed to get updated sensor information for " & DeviceName(dv) & ", Sensor: " & dv.ZWave_SensorType.ToString & ".")
       End If
 
 
@@ -325,7 +323,7 @@ Partial Public Class clsZwave
 
       ' The node ID is needed only when a request has to be sent. Supplied data skips this check.
       If BadData And InvalidNode(NodeID) Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_SensorAlarm called for " & DeviceName(dv) & " but the Node ID could not be found.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_SensorAlarm called for " & DeviceName(dv) & " but the Node ID could not be found.")
          Exit Sub
       End If
 
@@ -338,11 +336,11 @@ Partial Public Class clsZwave
 
       If Data IsNot Nothing Then
          If Data.Length < 7 Then
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_SensorAlarm called for " & DeviceName(dv) & ", the request was made but the return was Nothing.")
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_SensorAlarm called for " & DeviceName(dv) & ", the request was made but the return was Nothing.")
             Exit Sub
          End If
       Else
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_SensorAlarm called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_SensorAlarm called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
          Exit Sub
       End If
 
@@ -385,7 +383,7 @@ Partial Public Class clsZwave
 
 
       If BadData And InvalidNode(NodeID) Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_BasicWindow called for " & DeviceName(dv) & " but the Node ID could not be found.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_BasicWindow called for " & DeviceName(dv) & " but the Node ID could not be found.")
          Exit Sub
       End If
 
@@ -399,11 +397,11 @@ Partial Public Class clsZwave
       BadData = False
       If Data IsNot Nothing Then
          If Data.Length < 3 Then
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_BasicWindow called for " & DeviceName(dv) & ", the request was made but the return was Nothing.")
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_BasicWindow called for " & DeviceName(dv) & ", the request was made but the return was Nothing.")
             BadData = True
          End If
       Else
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_BasicWindow called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_BasicWindow called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
          BadData = True
       End If
 
@@ -454,7 +452,7 @@ Partial Public Class clsZwave
       End If
 
       If BadData And InvalidNode(NodeID) Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Alarm_V1 called for " & DeviceName(dv) & " but the Node ID could not be found.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Alarm_V1 called for " & DeviceName(dv) & " but the Node ID could not be found.")
          Exit Sub
       End If
 
@@ -468,11 +466,11 @@ Partial Public Class clsZwave
       BadData = False
       If Data IsNot Nothing Then
          If Data.Length < 4 Then
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Alarm_V1 called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Alarm_V1 called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
             BadData = True
          End If
       Else
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Alarm_V1 called for " & DeviceName(dv) & ", the request was made but the return was NOTHING.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Alarm_V1 called for " & DeviceName(dv) & ", the request was made but the return was NOTHING.")
          BadData = True
       End If
 
@@ -515,7 +513,7 @@ Partial Public Class clsZwave
       End If
 
       If BadData And InvalidNode(NodeID) Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Alarm_V2 called for " & DeviceName(dv) & " but the Node ID could not be found.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Alarm_V2 called for " & DeviceName(dv) & " but the Node ID could not be found.")
          Exit Sub
       End If
 
@@ -530,11 +528,11 @@ Partial Public Class clsZwave
       BadData = False
       If Data IsNot Nothing Then
          If Data.Length < 9 Then
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Alarm_V2 called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Alarm_V2 called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
             BadData = True
          End If
       Else
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Alarm_V2 called for " & DeviceName(dv) & ", the request was made but the return was NOTHING.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Alarm_V2 called for " & DeviceName(dv) & ", the request was made but the return was NOTHING.")
          BadData = True
       End If
 
@@ -578,7 +576,7 @@ Partial Public Class clsZwave
       ' As in the other methods, an invalid node ends the call only when fresh data has to be
       ' requested.
       If BadData And InvalidNode(NodeID) Then
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Lock called for " & DeviceName(dv) & " but the Node ID could not be found.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Lock called for " & DeviceName(dv) & " but the Node ID could not be found.")
          Exit Sub
       End If
 
@@ -592,11 +590,11 @@ Partial Public Class clsZwave
       BadData = False
       If Data IsNot Nothing Then
          If Data.Length < 3 Then
-            If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Lock called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
+            If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Lock called for " & DeviceName(dv) & ", the request was made but the return was incomplete.")
             BadData = True
          End If
       Else
-         If (Global_Vars.gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("GetSet_Lock called for " & DeviceName(dv) & ", the request was made but the return was NOTHING.")
+         If (Global_Vars.gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("GetSet_Lock called for " & DeviceName(dv) & ", the request was made but the return was NOTHING.")
          BadData = True
       End If
 

@@ -17,18 +17,18 @@ Partial Public Class clsZwave
     ''' Routes one node change report to the device it concerns, or to that device's parent. A
     ''' NodeID of 0 or below, or an empty device list, does nothing. Every exception is caught. A
     ''' ThreadAbortException goes unlogged, though the runtime still re-raises it after the catch.
-    ''' All other exceptions are written to the monitor. Each fDEBUG_ZW trace is gated on gDebug
-    ''' having all bits of MAX_NODES_IN_GROUP set.
+    ''' All other exceptions are written to the monitor. Each fDEBUG_ZW trace is gated on the
+    ''' Z-Wave bit of gDebug.
     ''' </summary>
     Private Sub NodeChangeEvent_Real(ByVal NodeID As Integer, ByVal Level_or_Duration As Integer, ByVal Scene_ID As Integer, ByVal Command_Class As Zensys.ZWave.CommandClasses.Types, ByVal InterfaceNode As Integer, ByVal PayLoad() As Byte)
 
         Dim d As DeviceClass = Nothing
         Dim p As DeviceClass = Nothing
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW("Z-Wave --------------------------------------------------------------------------------------------------------------------------------------------------------------")
         End If
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW("Z-Wave Node Change from interface node " & InterfaceNode.ToString & ", Source Node: " & NodeID.ToString & " Level: " & Level_or_Duration.ToString & " command_class: " & Command_Class.ToString & ", SceneID/SubClassID: " & Scene_ID.ToString)
         End If
         Try
@@ -45,7 +45,7 @@ Partial Public Class clsZwave
                     ' Keeping in mind that we would like to group all CC together for a single node, and allow multiple nodes to respond to a Sensor Alarm group
                     ' In the following code we will find the first device using OUR zwave node ID AND the CC type reporting.
 
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         fDEBUG_ZW("Z-Wave Node Change PROCESSING NON MULTI-INSTANCE/CHANNEL")
                     End If
                     d = Find_Associated_Device_by_ccType(NodeID, Command_Class, -1, -1, -1)
@@ -67,7 +67,7 @@ Partial Public Class clsZwave
                     'Most or all multi instance or multi channel devices have only one instance or channel
                     'Only these devices can beVirtual devices
                     'In this case we can uae a more basic search for our device
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         fDEBUG_ZW("Z-Wave Node Change LOOKING FOR ASSOCIATED DEVICE")
                     End If
                     ' This path takes the node's first device regardless of class. The
@@ -89,7 +89,7 @@ Partial Public Class clsZwave
 
                 End If
 
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW("Z-Wave Node Change PARENT=" & IIf(p Is Nothing, "(Nothing)", DeviceName(p)) & ", CHILD=" & IIf(d Is Nothing, "(Nothing)", DeviceName(d)))
                 End If
 
@@ -139,7 +139,7 @@ Partial Public Class clsZwave
                     ' Setpoint and mode reports go to the node's thermostat object (Set_New_Level_Real).
                     Case CommandClasses.Types.THERMOSTAT_SETPOINT, CommandClasses.Types.THERMOSTAT_MODE
                         'Thermostat Setpoint Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: " & Command_Class.ToString)
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
@@ -147,7 +147,7 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.ALARM
                         'Alarm Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: ALARM")
                         End If
                         ' if it has an additional payload, pass the sub command class within the Scene_ID
@@ -161,13 +161,13 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.APPLICATION_STATUS
                         'Application Status Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: APPLICATION STATUS")
                         End If
 
                         If Not d Is Nothing Then
                             If IsCooperSceneController(d) Then
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Application Status for Cooper Controller - Exiting NodeChangeEvent")
                                 End If
                                 ' Exit Sub bypasses NodeChangeEvent_Exit, so the exit trace lines
@@ -181,7 +181,7 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.METER_PULSE
                         'Meter Pulse Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: METER PULSE")
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
@@ -189,28 +189,28 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.CLIMATE_CONTROL_SCHEDULE
                         'Climate Control Schedule Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: CLIMATE CONTROL SCHEDULE")
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
 
                     Case CommandClasses.Types.SWITCH_BINARY
                         'Switch Binary Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: SWITCH BINARY")
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
 
                     Case CommandClasses.Types.SWITCH_MULTILEVEL
                         'Switch Multi Level Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: SWITCH MULTILEVEL")
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
 
                     Case CommandClasses.Types.DOOR_LOCK
                         'Door Lock Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
 
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: DOOR LOCK")
                         End If
@@ -218,7 +218,7 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.LOCK
                         'Door Lock Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
 
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: LOCK")
                         End If
@@ -226,7 +226,7 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.METER
                         'Meter Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: METER")
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
@@ -235,13 +235,13 @@ Partial Public Class clsZwave
                     Case CommandClasses.Types.MTP_WINDOW_COVERING
                         'Window Covering Class
 
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: MTP WINDOW COVERING")
                         End If
 
                     Case CommandClasses.Types.SENSOR_ALARM
                         'Sensor Alarm Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: SENSOR ALARM")
                         End If
 
@@ -263,14 +263,14 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.SENSOR_BINARY
                         'Sensor Binary Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: SENSOR BINARY")
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
 
                     Case CommandClasses.Types.SENSOR_MULTILEVEL
                         'Sensor MultiLevel Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: SENSOR MULTILEVEL - CHECKING PAYLOAD")
                         End If
                         'look at the payload to decode the openzwave report
@@ -280,7 +280,7 @@ Partial Public Class clsZwave
                                 ' Level_or_Duration, not from the payload bytes.
                                 If PayLoad(0) = &H31 Then
                                     If PayLoad(1) = &H5 Then
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: SENSOR MULTILEVEL - PAYLOAD VALID")
                                         End If
                                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
@@ -291,7 +291,7 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.MULTI_INSTANCE_CHANNEL
                         'Mutli instance Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: MULTI INSTANCE")
                         End If
 
@@ -305,13 +305,13 @@ Partial Public Class clsZwave
                             ' of four bytes or fewer end handling here.
                             If PayLoad.Length > 4 Then 'commandclass.report for multi-instance
                             Else 'if not commandclass.report then no change caused by this
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Z-Wave Node Change for " & DeviceName(d) & " or node " & NodeID.ToString & ", for Multi-Instance.  Payload is empty or short.")
                                 End If
                                 Exit Select
                             End If
                         Else 'if not Payload() then no change caused by this
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                 fDEBUG_ZW("Z-Wave Node Change for " & DeviceName(d) & " or node " & NodeID.ToString & ", for Multi-Instance.  Payload is empty or short.")
                             End If
                             Exit Select
@@ -372,7 +372,7 @@ Partial Public Class clsZwave
                                 cd = Nothing
                             End Try
                             If cd Is Nothing Then
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Z-Wave Node Change for " & DeviceName(d) & ", Node " & NodeID.ToString & ", Multi-Instance class=" & Hex(PayLoad(3)) & ", Inst=" & inst.ToString & ", but the child device was not found.")
                                 End If
 
@@ -383,7 +383,7 @@ Partial Public Class clsZwave
                             ' bytes or fewer there is no such byte, so the caller's
                             ' Level_or_Duration is used.
                             If PayLoad.Length > 5 Then this_p = PayLoad(5) Else this_p = Level_or_Duration
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                 fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: MULTI INSTANCE - Calling SNL for " & DeviceName(cd))
                             End If
                             ' The inner class from byte 3 and the unwrapped payload are passed, so
@@ -415,7 +415,7 @@ Partial Public Class clsZwave
                                 cd = Nothing
                             End Try
                             If cd Is Nothing Then
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Z-Wave Node Change for " & DeviceName(d) & ", Node " & NodeID.ToString & ", Multi-Channel class=" & Hex(PayLoad(4)) & ", Inst=" & inst.ToString & ", but the child device was not found.")
                                 End If
 
@@ -425,20 +425,20 @@ Partial Public Class clsZwave
                             ' In the example this is byte 6, 0x06. Shorter payloads fall back to
                             ' Level_or_Duration.
                             If PayLoad.Length > 6 Then this_p = PayLoad(6) Else this_p = Level_or_Duration
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                 fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: MULTI CHANNEL - Calling SNL for " & DeviceName(cd))
                             End If
                             ' The inner class pl(0), not MULTI_INSTANCE_CHANNEL, is passed on with
                             ' the unwrapped payload.
                             Set_New_Level_Enqueue(cd, this_p, pl(0), pl, True, inst, "", -1, False)
                         Else
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                 fDEBUG_ZW("Z-Wave Node Change for " & DeviceName(d) & ", Node " & NodeID.ToString & ", Multi-Instance payload unknown: " & Hex(PayLoad(0)) & "-" & Hex(PayLoad(1)))
                             End If
                         End If
 
                     Case CommandClasses.Types.SCENE_ACTUATOR_CONF
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: SCENE ACTUATOR CONF")
                         End If
                         ' The device's own class and instance are used, not SCENE_ACTUATOR_CONF.
@@ -446,7 +446,7 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.HAIL
                         'Hail Class  (if value is -1 then this is simply a hail, otherwise a real value
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             ' Only the -1 form acts. A HAIL carrying a real level changes nothing.
                             fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: HAIL")
                         End If
@@ -456,7 +456,7 @@ Partial Public Class clsZwave
                             'test for multiple zwave dev types that do not respond to the REQUEST_STATUS class -
                             'generating multiple status calls when they send out Hail commands has the potential of locking
                             'up the zwave driver queue
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                 fDEBUG_ZW("Node change received HAIL from " & NodeID.ToString & ", " & DeviceName(d))
                             End If
                             ' d may be a parent, so its own node id is tested rather than NodeID.
@@ -466,11 +466,11 @@ Partial Public Class clsZwave
                             If cNodeId > 0 And cNodeId < 256 Then
                                 If Not IgnoreHAIL(cNodeId) Then
                                     If IsCooperSceneController(d) Or IsLevitonWallController(d) Or IsACTSceneController(d) Then 'These devices do not respond to the REQUEST_STATUS class
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("HAIL Ignored from node " & NodeID.ToString & ", device is a controller (" & DeviceName(d) & ")")
                                         End If
                                     Else
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("Received HAIL from " & NodeID.ToString & ", requesting status.")
                                         End If
                                         Request_Node_Level(d, True)
@@ -482,14 +482,14 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.BATTERY
                         'Battery Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Calling SET_NEW_LEVEL Z-Wave Node Change HANDLING COMMAND CLASS: BATTERY")
                         End If
                         Set_New_Level_Enqueue(d, Level_or_Duration, Command_Class, PayLoad, True, -1, "", -1, False)
 
                     Case CommandClasses.Types.SCENE_ACTIVATION
                         'Scene Activation Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: SCENE ACTIVATION")
                         End If
                         Dim processScene = False
@@ -518,7 +518,7 @@ Partial Public Class clsZwave
                                     ' The loop reuses d, so after this point d no longer holds the
                                     ' reporting device.
                                     For Each d In da
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("Checking device " & DeviceName(d) & " for matching Scene IDs to scene: " & Scene_ID.ToString)
                                         End If
                                         ' Only devices supporting SCENE_CONTROLLER_CONF take part;
@@ -535,7 +535,7 @@ Partial Public Class clsZwave
 
                                             s = 0
                                             If d.ZWave_Scene_Is_Manual Then
-                                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                                     fDEBUG_ZW("Checking manual scene for matching scene: " & Scene_ID.ToString & " manual scene data=" & d.ZWave_Scene_Manual)
                                                 End If
                                                 'First find the scene number
@@ -546,7 +546,7 @@ Partial Public Class clsZwave
                                                     ' gives 12 and "" gives 0. A result of 0 means no
                                                     ' scene, and the device is skipped.
                                                     s = Val(ss(0))
-                                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                                         fDEBUG_ZW("Scene ID from manual scene is " & s)
                                                     End If
                                                 End If
@@ -562,17 +562,17 @@ Partial Public Class clsZwave
                                                     ' scene is not found, s stays 0.
                                                     If d.ZWave_Scene_Number > 0 Then
                                                         s = d.ZWave_Scene_Number
-                                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                                             fDEBUG_ZW("Scene ID from saved scene (" & d.ZWave_Scene_Named & ") is " & s)
                                                         End If
                                                     ElseIf sss.AspireScene > 0 Then
                                                         s = sss.AspireScene
-                                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                                             fDEBUG_ZW("Scene ID from Aspire Remote Controller scene (" & d.ZWave_Scene_Named & ") is " & s)
                                                         End If
                                                     End If
                                                 End If
-                                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                                     fDEBUG_ZW("Checking saved scene for matching scene: " & Scene_ID.ToString & " saved scene number=" & s.ToString)
                                                 End If
                                             End If
@@ -657,7 +657,7 @@ Partial Public Class clsZwave
                                                     ' the only call here with the last argument True.
                                                     If GetDeviceStatus(d.hc, d.dc) = 2 Then
                                                         'turn it off
-                                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                                             fDEBUG_ZW("Calling SET_NEW_LEVEL from NodeChangeEvent for SCENE ON")
                                                         End If
                                                         Set_New_Level_Enqueue(d, 0, d.ZWave_CommandClass, PayLoad, True, d.ZWave_CommandClass_Instance, "", -1, True)
@@ -672,7 +672,7 @@ Partial Public Class clsZwave
 
                     Case CommandClasses.Types.BASIC
                         'Basic Class
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: BASIC")
                         End If
 
@@ -708,7 +708,7 @@ Partial Public Class clsZwave
                                     d.zwave_MFG_ID = &H7A And d.zwave_MFG_Prod_Type = &H1 And d.zwave_MFG_Prod_ID = &H2 Or _
                                     d.zwave_MFG_ID = &H7A And d.zwave_MFG_Prod_Type = &H1 And d.zwave_MFG_Prod_ID = &H4 Then
 
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: BASIC - DEVICE REQUESTING LEVEL")
                                     End If
 
@@ -729,7 +729,7 @@ Partial Public Class clsZwave
                                     End If
                                     SendRawBytes(NodeID, msg2, msg2.Length, False, 0, Nothing, ZWSecureTrans.Undefined)
                                 Else
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: BASIC - DEVICE REQUESTING LEVEL (RESPOND ON)")
                                     End If
                                     'We are repsonding with ON to whatever level the device is at. this is used on the Aeon motion device in our lab
@@ -747,13 +747,13 @@ Partial Public Class clsZwave
                                 ' Only Scene_ID 1 or 3 is forwarded to NodeChangeEvent_SetLevel;
                                 ' any other value becomes -1.
                                 If Scene_ID = 1 Or Scene_ID = 3 Then
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: BASIC - BASIC REPORT WITH SCENE_id")
                                     End If
                                     NodeChangeEvent_SetLevel(d, NodeID, Level_or_Duration, Scene_ID)
 
                                 Else 'write something to the log
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: BASIC - BASIC REPORT")
                                     End If
                                     NodeChangeEvent_SetLevel(d, NodeID, Level_or_Duration, -1)
@@ -763,7 +763,7 @@ Partial Public Class clsZwave
                         End If
 
                     Case Else
-                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                             fDEBUG_ZW("Z-Wave Node Change HANDLING COMMAND CLASS: BASIC - FALL THROUGH CALL")
                         End If
                         ' Classes without their own case go straight to NodeChangeEvent_SetLevel
@@ -788,12 +788,12 @@ Partial Public Class clsZwave
 NodeChangeEvent_Exit:
 
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW("Z-Wave Node Change EXIT")
         End If
 
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW("Z-Wave --------------------------------------------------------------------------------------------------------------------------------------------------------------")
         End If
 

@@ -82,7 +82,7 @@ Partial Public Class clsZwave
 
                     If IsCooperSceneController(dv) Then
                         If IsSceneControllerButton(dv) Then
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                 fDEBUG_ZW("RNLR: Getting LED status for Cooper Controller " & DeviceName(dv) & " (Node " & node.ToString & ")")
                             End If
                             ' The result of Set_Cooper_LEDs is taken as the button state: True is
@@ -120,7 +120,7 @@ Partial Public Class clsZwave
                                 If dv.ZWave_CommandClass = Zensys.ZWave.CommandClasses.Types.Battery Then
                                     ' Get battery level
 
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Getting battery level for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
 
@@ -132,7 +132,7 @@ Partial Public Class clsZwave
                                     If WaitForResponse = False Then
                                         Level = -2
                                         Request_Node_Level_Real = -2
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                         End If
                                         Exit Try
@@ -156,7 +156,7 @@ Partial Public Class clsZwave
 
                             Case GetNodeLevelType.DoorLock
                                 ' Lock that is exposed as a dimmer
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("RNLR: Getting DOOR LOCK status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                 End If
 
@@ -164,7 +164,7 @@ Partial Public Class clsZwave
                                 If WaitForResponse = False Then
                                     Level = -2
                                     Request_Node_Level_Real = -2
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
                                     Exit Try
@@ -185,7 +185,7 @@ Partial Public Class clsZwave
                                 ' Without ScreenMeta the request is skipped and the device reports
                                 ' 0 below.
                                 If dv.ZWave_CommandClass = Zensys.ZWave.CommandClasses.Types.ScreenMeta Then
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Getting SCREEN MD status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
                                     Dim fail As Boolean
@@ -194,7 +194,7 @@ Partial Public Class clsZwave
                                     If WaitForResponse = False Then
                                         Level = -2
                                         Request_Node_Level_Real = -2
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                         End If
                                         Exit Try
@@ -228,7 +228,7 @@ Partial Public Class clsZwave
 
                             Case GetNodeLevelType.EntryControl
                                 ' Lock that is an Entry Control device
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("RNLR: Getting ENTRY CONTROL status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                 End If
 
@@ -237,7 +237,7 @@ Partial Public Class clsZwave
                                 If WaitForResponse = False Then
                                     Level = -2
                                     Request_Node_Level_Real = -2
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
                                     Exit Try
@@ -263,7 +263,7 @@ Partial Public Class clsZwave
                             Case GetNodeLevelType.Basic
                                 If IsPollable(dv) Then
                                     ' Remote Switch
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Getting REMOTE SWITCH status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
 
@@ -272,7 +272,7 @@ Partial Public Class clsZwave
                                     If WaitForResponse = False Then
                                         Level = -2
                                         Request_Node_Level_Real = -2
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                         End If
                                         Exit Try
@@ -299,14 +299,14 @@ Partial Public Class clsZwave
                                 Dim fail As Boolean
 
                                 Dim Result() As Byte = Nothing
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("RNLR: Getting BINARY SENSOR status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                 End If
                                 Result = Get_SensorBinary_Real(node, IIf(WaitForResponse, eWaitOrNot.Wait, eWaitOrNot.DoNotWait), dv.ZWave_CommandClass_Instance, DoNotQueueCommand)
                                 If WaitForResponse = False Then
                                     Level = -2
                                     Request_Node_Level_Real = -2
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
                                     Exit Try
@@ -343,7 +343,7 @@ Partial Public Class clsZwave
                                     End If
 
 
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Getting MULTILEVEL SENSOR status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
                                     Dim Value As Double
@@ -364,7 +364,7 @@ Partial Public Class clsZwave
                                     If WaitForResponse = False Then
                                         Level = -2
                                         Request_Node_Level_Real = -2
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                         End If
                                         Exit Try
@@ -394,7 +394,7 @@ Partial Public Class clsZwave
 
                             Case GetNodeLevelType.Switch, GetNodeLevelType.Switch_Multilevel
                                 ' Multilevel Switch or Binary switch
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("RNLR: Getting SWITCH MULTILEVEL status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                 End If
 
@@ -406,7 +406,7 @@ Partial Public Class clsZwave
                                 If WaitForResponse = False Then
                                     Level = -2
                                     Request_Node_Level_Real = -2
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
                                     Exit Try
@@ -432,7 +432,7 @@ Partial Public Class clsZwave
 
                             Case GetNodeLevelType.Meter
                                 Dim Result() As Byte = Nothing
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("RNLR: Getting METER status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                 End If
                                 Dim fail As Boolean
@@ -449,7 +449,7 @@ Partial Public Class clsZwave
                                         If WaitForResponse = False Then
                                             Level = -2
                                             Request_Node_Level_Real = -2
-                                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                                 fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                             End If
                                             Exit Try
@@ -476,7 +476,7 @@ Partial Public Class clsZwave
                                     ' Poll_Failures.
                                     Case Else
                                         WriteMon("Z-Wave Warning", "Device " & DeviceName(dv) & " has no associated meter type for the meter command class - the node may need to be Rescanned by BravoBex.", "")
-                                        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                             fDEBUG_ZW("Device " & DeviceName(dv) & " has no associated meter type for the meter command class - the node may need to be Rescanned by BravoBex.")
                                         End If
                                         Request_Node_Level_Real = -3
@@ -485,7 +485,7 @@ Partial Public Class clsZwave
 
                             Case GetNodeLevelType.Thermostat
                                 If ThermPlug IsNot Nothing Then
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Getting THERMOSTAT status for Node " & node.ToString)
                                     End If
                                     ' The level is the temperature of the first thermostat whose
@@ -528,7 +528,7 @@ Partial Public Class clsZwave
                                 End If
 
                             Case GetNodeLevelType.WindowCover
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("RNLR: Getting WINDOW COVERING status for " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                 End If
                                 Dim fail As Boolean
@@ -536,7 +536,7 @@ Partial Public Class clsZwave
                                 If WaitForResponse = False Then
                                     Level = -2
                                     Request_Node_Level_Real = -2
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW("RNLR: Not waiting for response on " & DeviceName(dv) & " (Node " & dv.zwave_nodeid.ToString & ")")
                                     End If
                                     Exit Try
@@ -591,7 +591,7 @@ Partial Public Class clsZwave
                             If dv.Poll_Failures >= gZwavePollFailures Then
                                 ' too many response failures
                                 WriteMon("Z-Wave Warning", "No response from device when getting level: " & DeviceName(dv) & ", Node: " & node.ToString, "")
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("SET_NEW_LEVEL is called from REQUEST_NODE_LEVEL_REAL for device " & DeviceName(dv) & ", Instance=" & dv.ZWave_CommandClass_Instance.ToString)
                                 End If
                                 Set_New_Level_Enqueue(dv, -1, dv.ZWave_CommandClass, Nothing, False, -1, "", -1, False)
@@ -604,11 +604,11 @@ Partial Public Class clsZwave
                     ' including the -4 set above.
                     Request_Node_Level_Real = Level
 
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         ' The time is measured from DEBUG_START_TIME and is logged only on paths
                         ' that reach this point.
                         Wait = Now().Subtract(DEBUG_START_TIME)
-                        WriteDebugLog("GetNodeLevel for node " & dv.zwave_nodeid.ToString & " (" & dv.location & " " & dv.Name & ") took " & Wait.TotalMilliseconds.ToString & "ms. ", MAX_NODES_IN_GROUP, False, False, False, False, False)
+                        WriteDebugLog("GetNodeLevel for node " & dv.zwave_nodeid.ToString & " (" & dv.location & " " & dv.Name & ") took " & Wait.TotalMilliseconds.ToString & "ms. ", DEBUG_ZWAVE_BIT, False, False, False, False, False)
                     End If
                 Catch ex As System.Threading.ThreadAbortException
                 Catch ex As Exception
@@ -620,11 +620,11 @@ Partial Public Class clsZwave
                 End Try
 
                 If dv IsNot Nothing Then
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         fDEBUG_ZW("EXITING RNLR for " & DeviceName(dv) & ", Node " & node.ToString)
                     End If
                 Else
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         fDEBUG_ZW("EXITING RNLR for (Unknown Device), Node " & node.ToString)
                     End If
                 End If

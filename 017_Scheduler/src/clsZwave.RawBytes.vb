@@ -53,8 +53,7 @@ Partial Public Class clsZwave
             ' so a 5-byte reply with that text means no answer.
             If localresponse.Length = 5 And System.Text.Encoding.Default.GetString(localresponse) = "ERROR" Then Return ""
 
-            ' Debug output is gated on bit 64 of gDebug, which MAX_NODES_IN_GROUP happens to hold.
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 ' A reply shorter than 7 bytes throws here or below, and the outer Catch turns
                 ' that into "".
                 fDEBUG_ZW("Node " & dv.zwave_nodeid.ToString & " version bytes: " & Hex(localresponse(3)) & "-" & Hex(localresponse(4)) & "-" & Hex(localresponse(5)) & "-" & Hex(localresponse(6)))
@@ -121,7 +120,7 @@ Partial Public Class clsZwave
             ' A report about some other class is not an answer to this request.
             If localresponse(2) <> CByte(CC) Then Return SWITCHED_ON
 
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("Node " & dv.zwave_nodeid.ToString & " " & CC.ToString & " version is: " & localresponse(3).ToString)
             End If
 
@@ -156,7 +155,7 @@ Partial Public Class clsZwave
     Public Function SendRawBytes(ByVal nodeid As Integer, ByVal byteData() As Byte, ByVal Length As Integer, ByVal wait_for_data_response As Boolean, ByVal Func_ID As Integer, ByVal MoreMatch() As Byte, Optional ByVal Secure As ZWSecureTrans = ZWSecureTrans.Undefined) As Byte()
         Dim NodeInfo As New zwque_entry
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW_RAW("SEND RAW BYTES, nodeid: " & nodeid.ToString)
         End If
 
@@ -172,7 +171,7 @@ Partial Public Class clsZwave
             NodeInfo.MoreMatch = MoreMatch
 
             Try
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW_THREAD("Thread zwQ: " & System.Threading.Thread.CurrentThread.Name & " (" & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is adding the " & NodeInfo.command_type.ToString & " command from SendRawBytes for node " & NodeInfo.nodeid.ToString & " to the zwCmdQ, which now has " & zwCmdQ.Count.ToString & " entries.")
                 End If
             Catch ex As Exception
@@ -208,7 +207,7 @@ Partial Public Class clsZwave
     Public Function SendRawBytesMulti(ByVal NodeList As String, ByVal byteData() As Byte, ByVal Length As Integer, ByVal NoSingleCasts As Boolean) As Boolean
         Dim NodeInfo As New zwque_entry
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW_RAW("SEND RAW BYTES MULTICAST, nodeid: " & NodeList)
         End If
         If String.IsNullOrEmpty(NodeList) Then
@@ -229,7 +228,7 @@ Partial Public Class clsZwave
             NodeInfo.dv = Nothing
 
             Try
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW_THREAD("Thread zwQ: " & System.Threading.Thread.CurrentThread.Name & " (" & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is adding the " & NodeInfo.command_type.ToString & " command from SendRawBytesMulti for node " & NodeInfo.nodeid.ToString & " to the zwCmdQ, which now has " & zwCmdQ.Count.ToString & " entries.")
                 End If
             Catch ex As Exception
@@ -259,7 +258,7 @@ Partial Public Class clsZwave
         End If
 
         If byteData Is Nothing Then
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW("Data to send in SendRawBytesLocal is NOTHING")
             End If
             Return False
@@ -272,7 +271,7 @@ Partial Public Class clsZwave
         devcode = byteData(1)
         Dim dv As Classes.DeviceClass = Nothing
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW_RAW("   Sending message to node " & nodeid.ToString & ", Class=" & class_type.ToString & ", Data=" & ZwaveAPI.Debug_Frame(byteData))
         End If
 
@@ -317,13 +316,13 @@ Partial Public Class clsZwave
 
             If Secure = ZWSecureTrans.Secure Then
 
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW_RAW("++++++++++++++++++++++++++++++++")
                 End If
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW_RAW("   Sending SECURE message to node " & nodeid.ToString & ", Class=" & class_type.ToString & ", Data=" & ZwaveAPI.Debug_Frame(byteData))
                 End If
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW_RAW("++++++++++++++++++++++++++++++++")
                 End If
 
@@ -337,7 +336,7 @@ Partial Public Class clsZwave
 
                 iface = GetInterfaceZWAPI(nodeid)
                 If iface Is Nothing Then
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SEND BYTES LOCAL SECURE) because the requested Z-Wave interface is not operational.")
                     End If
                     WriteMon("Error", "BravoBex cannot handle a Z-Wave command (SEND BYTES LOCAL SECURE) because the requested Z-Wave interface is not operational.", "")
@@ -358,13 +357,13 @@ Partial Public Class clsZwave
                 If tx_stat = ZWSecurity.Communication.TXStatus.CompleteOk Or tx_stat = ZWSecurity.Communication.TXStatus.CompleteNoRoute Then
                     If wait_response Then
                         If class_type = CommandClasses.Types.COMMAND_CLASS_SECURITY Then
-                            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                 fDEBUG_ZW_THREAD("CALLING 3 GetSecureReportBuf from " & System.Threading.Thread.CurrentThread.Name & " = " & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString)
                             End If
                             Results = ZwaveAPI.GetSecureReportBuf(CByte(nodeid), Func_ID, MoreMatch, False)
                         Else
                             Try
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW_THREAD("Thread GetBuf: " & System.Threading.Thread.CurrentThread.Name & " (" & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is calling GetReportBuf from SendRawBytesLocal.")
                                 End If
                             Catch ex As Exception
@@ -372,7 +371,7 @@ Partial Public Class clsZwave
                             ' Check Mode first
                             If Func_ID = 152 And (class_type <> CommandClasses.Types.COMMAND_CLASS_SECURITY) Then
                                 ' Do not use command class. Set to not care (true)
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("CORRECTION TO FUNC_ID ISSUED!")
                                 End If
                                 ' With Func_ID 152 the wait matches on the frame's class byte
@@ -392,7 +391,7 @@ Partial Public Class clsZwave
                         Return True
                     End If
                 Else
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         fDEBUG_ZW_RAW("Secure transmission to node " & nodeid.ToString & " resulted in: " & tx_stat.ToString)
                     End If
                     Results = System.Text.Encoding.Default.GetBytes("ERROR")
@@ -400,7 +399,7 @@ Partial Public Class clsZwave
                 End If
             Else
 
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW_EXEC("SendRawBytesLocal Mode=REGULAR")
                 End If
 
@@ -420,7 +419,7 @@ Partial Public Class clsZwave
                 End If
 
                 If iface Is Nothing Then
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                         fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SEND BYTES LOCAL) because the requested Z-Wave interface is not operational.")
                     End If
                     WriteMon("Error", "BravoBex cannot handle a Z-Wave command (SEND BYTES LOCAL) because the requested Z-Wave interface is not operational.", "")
@@ -434,13 +433,13 @@ Partial Public Class clsZwave
                     If z = 0 Then
                         If wait_response Then
                             If class_type = CommandClasses.Types.COMMAND_CLASS_SECURITY Then
-                                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW_THREAD("CALLING 4 GetSecureReportBuf from " & System.Threading.Thread.CurrentThread.Name & " = " & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString)
                                 End If
                                 Results = ZwaveAPI.GetSecureReportBuf(CByte(nodeid), Func_ID, MoreMatch, False)
                             Else
                                 Try
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                         fDEBUG_ZW_THREAD("Thread GetBuf: " & System.Threading.Thread.CurrentThread.Name & " (" & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is calling GetReportBuf from SendRawBytesLocal(2).")
                                     End If
                                 Catch ex As Exception
@@ -482,11 +481,11 @@ Partial Public Class clsZwave
 
         dummy = Nothing
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW_RAW("SEND RAW BYTES LOCAL w/ZW Return to nodeid: " & nodeid.ToString & ", bytes=" & ZwaveAPI.Debug_Frame(byteData))
         End If
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
             fDEBUG_ZW("SEND RAW BYTES LOCAL w/ZW Return to nodeid: " & nodeid.ToString & ", bytes=" & ZwaveAPI.Debug_Frame(byteData))
         End If
 
@@ -497,14 +496,14 @@ Partial Public Class clsZwave
         Try
             iface = GetInterfaceZWAPI(nodeid)
             If iface Is Nothing Then
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                     fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SEND BYTES LOCAL ZW) because the requested Z-Wave interface is not operational.")
                 End If
                 WriteMon("Error", "BravoBex cannot handle a Z-Wave command (SEND BYTES LOCAL ZW) because the requested Z-Wave interface is not operational.", "")
                 Return ZWSecurity.Communication.TXStatus.CompleteFail
             End If
 
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                 fDEBUG_ZW_RAW("SEND RAW BYTES LOCAL w/ZW Return, nodeid: " & nodeid.ToString & " using interface " & iface.gFriendlyName & " (" & iface.NodeID.ToString & ")")
             End If
 

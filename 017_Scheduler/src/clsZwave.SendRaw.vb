@@ -21,9 +21,7 @@ Partial Public Class clsZwave
 
             If String.IsNullOrEmpty(ScaleText) Then ScaleText = ""
 
-            ' Debug output in this class runs only when bit 64 of gDebug is set. That bit is
-            ' tested through MAX_NODES_IN_GROUP.
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SNLRFB with Parent=" & DeviceName(dvParent) _
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SNLRFB with Parent=" & DeviceName(dvParent) _
                                            & ", Node=" & NodeID.ToString & ", Inst=" & Instance.ToString _
                                            & ", SType=" & SensorType.ToString _
                                            & ", Value=" & Value.ToString _
@@ -55,7 +53,7 @@ Partial Public Class clsZwave
             End Try
 
             If dvChild Is Nothing Then
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("ERROR: Could not find the child device in SNLRFB for node " & NodeID.ToString & ", Device=" & DeviceName(dvParent))
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("ERROR: Could not find the child device in SNLRFB for node " & NodeID.ToString & ", Device=" & DeviceName(dvParent))
                 Exit Sub
             End If
 
@@ -171,17 +169,17 @@ Partial Public Class clsZwave
                                 'If indicator is set then toggle the primary button device to on
                                 If GetDeviceStatus(dv.hc, dv.dc) <> HSSTATUS_ON Then
                                     UpdateValueStatusArray(dv.hc, dv.dc, HSSTATUS_ON, 100, 0, True, True)
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: START  E >>>>>>>>>>>>>>>")
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: START  E >>>>>>>>>>>>>>>")
                                     CommitDeviceStatusNow()
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: FINISH E >>>>>>>>>>>>>>>")
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: FINISH E >>>>>>>>>>>>>>>")
                                 End If
                             Else
                                 'else toggle the primary button device to off
                                 If GetDeviceStatus(dv.hc, dv.dc) <> HSSTATUS_OFF Then
                                     UpdateValueStatusArray(dv.hc, dv.dc, HSSTATUS_OFF, 0, 0, True, True)
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: START  F >>>>>>>>>>>>>>>")
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: START  F >>>>>>>>>>>>>>>")
                                     CommitDeviceStatusNow()
-                                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: FINISH F >>>>>>>>>>>>>>>")
+                                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW(">>>>>>>>> CommitDeviceStatusNow: FINISH F >>>>>>>>>>>>>>>")
                                 End If
                             End If
                         End If
@@ -259,7 +257,7 @@ Partial Public Class clsZwave
         ' entry is completed.
         Dim ozq As New zwque_entry
         Dim Timer As New Stopwatch
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW_RAW("SEND RAW, nodeid: " & nodeid.ToString & ", Data: " & data)
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW_RAW("SEND RAW, nodeid: " & nodeid.ToString & ", Data: " & data)
 
         ozq.command_type = command_type_values.SEND_RAW_STRING
         ozq.nodeid = nodeid
@@ -273,7 +271,7 @@ Partial Public Class clsZwave
         ' Logging reads the queue count and thread name. A failure there must not stop the command
         ' from being queued.
         Try
-            If ((gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP) Then
+            If ((gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT) Then
                 fDEBUG_ZW_THREAD("Thread zwQ: " & Threading.Thread.CurrentThread.Name & _
                                 " (" & Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is adding the " & ozq.command_type.ToString & _
                                 " command from SendRaw for node " & ozq.nodeid.ToString & " to the zwCmdQ, which now has " & zwCmdQ.Count.ToString & " entries.")
@@ -305,7 +303,7 @@ Partial Public Class clsZwave
         Dim ozq As New zwque_entry
         Dim Timer As New Stopwatch
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SEND PROTOCOL RAW, nodeid: " & nodeid.ToString)
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SEND PROTOCOL RAW, nodeid: " & nodeid.ToString)
 
         ozq.command_type = command_type_values.SEND_PROTOCOL_RAW
         ozq.nodeid = nodeid
@@ -316,7 +314,7 @@ Partial Public Class clsZwave
         ozq.dv = Nothing
 
         Try
-            If ((gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP) Then
+            If ((gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT) Then
                 fDEBUG_ZW_THREAD("Thread zwQ: " & Threading.Thread.CurrentThread.Name & _
                                 " (" & Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is adding the " & ozq.command_type.ToString & _
                                 " command from SendProtocolRaw for node " & ozq.nodeid.ToString & " to the zwCmdQ, which now has " & zwCmdQ.Count.ToString & " entries.")
@@ -348,7 +346,7 @@ Partial Public Class clsZwave
         Dim sendbuf As Byte()
         Dim dataout As String = ""
 
-        If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SendRawLocal, nodeid: " & nodeid.ToString)
+        If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SendRawLocal, nodeid: " & nodeid.ToString)
         If Not gZwaveInitialized Then Return ("zWave is Disabled")
 
         Dim objZWAPI As ZwaveAPI = Nothing
@@ -370,7 +368,7 @@ Partial Public Class clsZwave
             End Try
 
             If (objZWAPI Is Nothing) Then
-                If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SEND RAW DATA) because the requested Z-Wave interface is not operational.")
+                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SEND RAW DATA) because the requested Z-Wave interface is not operational.")
                 WriteMon("Error", "BravoBex cannot handle a Z-Wave command (SEND RAW DATA) because the requested Z-Wave interface is not operational.", "")
                 gWaitingForResponse = False
                 Return "ERROR"
@@ -386,7 +384,7 @@ Partial Public Class clsZwave
             If wait_response Then
 
                 Try
-                    If ((gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP) Then
+                    If ((gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT) Then
                         fDEBUG_ZW_THREAD("Thread GetBuf: " & Threading.Thread.CurrentThread.Name & " (" & Threading.Thread.CurrentThread.ManagedThreadId.ToString & ") is calling GetReportBuf from SendRawLocal.")
                     End If
                 Catch ex As Exception
@@ -482,7 +480,7 @@ Partial Public Class clsZwave
                 End Try
 
                 If (objZWAPI Is Nothing) Then
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SET ASSOCIATION) because the requested Z-Wave interface is not operational.")
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("BravoBex cannot handle a Z-Wave command (SET ASSOCIATION) because the requested Z-Wave interface is not operational.")
                     WriteMon("Error", "BravoBex cannot handle a Z-Wave command (SET ASSOCIATION) because the requested Z-Wave interface is not operational.", "")
 
                     status = "BravoBex cannot handle a Z-Wave command (SET ASSOCIATION) because the requested Z-Wave interface is not operational."
@@ -494,7 +492,7 @@ Partial Public Class clsZwave
                 success = objZWAPI.FUNC_ID_ZW_DELETE_RETURN_ROUTE(source_id)
 
                 If Not success Then
-                    If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("Delete Return Route for " & source_id.ToString & " FAILED.")
+                    If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Delete Return Route for " & source_id.ToString & " FAILED.")
                 End If
 
             Else
@@ -515,7 +513,7 @@ Partial Public Class clsZwave
                 ReportBuf = SendRawBytes(source_id, buf, buf.Length, False, 0, Nothing, ZWSecureTrans.Undefined)
             End If
 
-            If (gDebug And MAX_NODES_IN_GROUP) = MAX_NODES_IN_GROUP Then fDEBUG_ZW("SET ASSOCIATION FROM " & source_id.ToString & " TO " & dest_id.ToString & " FOR GROUP " & group.ToString)
+            If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then fDEBUG_ZW("SET ASSOCIATION FROM " & source_id.ToString & " TO " & dest_id.ToString & " FOR GROUP " & group.ToString)
 
             Try
                 If ReportBuf Is Nothing Then

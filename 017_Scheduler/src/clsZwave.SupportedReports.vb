@@ -73,7 +73,7 @@ Partial Public Class clsZwave
 
         Catch ex As Exception
             ' The And is a bitwise mask: this logs only when gDebug has the &H40 bit set.
-            If gDebug And MAX_NODES_IN_GROUP Then fDEBUG_ZW("Exception in Alarm_Sensor_Supported_Report: " & ex.Message)
+            If gDebug And DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Exception in Alarm_Sensor_Supported_Report: " & ex.Message)
             Return Nothing
         End Try
 
@@ -115,7 +115,7 @@ Partial Public Class clsZwave
             End If
 
         Catch ex As Exception
-            If gDebug And MAX_NODES_IN_GROUP Then fDEBUG_ZW("Exception in Handle_SensorMultilevel_Supported_Report: " & ex.Message)
+            If gDebug And DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Exception in Handle_SensorMultilevel_Supported_Report: " & ex.Message)
             Return Nothing
         End Try
 
@@ -188,7 +188,7 @@ Partial Public Class clsZwave
             End If
 
         Catch ex As Exception
-            If gDebug And MAX_NODES_IN_GROUP Then fDEBUG_ZW("Exception in Alarm_Supported_Report: " & ex.Message)
+            If gDebug And DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Exception in Alarm_Supported_Report: " & ex.Message)
             Return Nothing
         End Try
 
@@ -218,7 +218,7 @@ Partial Public Class clsZwave
             End If
             Return ret_value
         Catch ex As Exception
-            If gDebug And MAX_NODES_IN_GROUP Then fDEBUG_ZW("Exception in Handle_Meter_Supported_Report: " & ex.Message)
+            If gDebug And DEBUG_ZWAVE_BIT Then fDEBUG_ZW("Exception in Handle_Meter_Supported_Report: " & ex.Message)
             Return Nothing
         End Try
 
@@ -243,7 +243,7 @@ Partial Public Class clsZwave
             Seconds = 0
         End Try
 
-        If (gDebug And MAX_NODES_IN_GROUP) Then fDEBUG_ZW("SensorAlarm Report from " & SourceNode.ToString & ": Type=" & SensorType.ToString & ", State=" & Hex(SensorState) & ", Seconds=" & Seconds.ToString)
+        If (gDebug And DEBUG_ZWAVE_BIT) Then fDEBUG_ZW("SensorAlarm Report from " & SourceNode.ToString & ": Type=" & SensorType.ToString & ", State=" & Hex(SensorState) & ", Seconds=" & Seconds.ToString)
 
         Return True
     End Function
@@ -270,11 +270,11 @@ Partial Public Class clsZwave
                 Array.Copy(bteIN, 9, EventParms, 0, bteIN.Length - 9)
             End If
         Catch ex As Exception
-            If (gDebug And MAX_NODES_IN_GROUP) Then fDEBUG_ZW("Exception processing ALARM REPORT from " & SourceNode.ToString)
+            If (gDebug And DEBUG_ZWAVE_BIT) Then fDEBUG_ZW("Exception processing ALARM REPORT from " & SourceNode.ToString)
             Return False
         End Try
 
-        If (gDebug And MAX_NODES_IN_GROUP) Then fDEBUG_ZW("Alarm Report from " & SourceNode.ToString & ": Type=" & AlarmType.ToString & ", Level=0x" & Hex(AlarmLevel) & ", ZNetSource=0x" & Hex(ZensorNet_SourceNode) & ", Status=0x" & Hex(AlarmStatus) & ", StatusType=0x" & Hex(AlarmStatusType) & ", Event=0x" & Hex(AlarmStatusEvent))
+        If (gDebug And DEBUG_ZWAVE_BIT) Then fDEBUG_ZW("Alarm Report from " & SourceNode.ToString & ": Type=" & AlarmType.ToString & ", Level=0x" & Hex(AlarmLevel) & ", ZNetSource=0x" & Hex(ZensorNet_SourceNode) & ", Status=0x" & Hex(AlarmStatus) & ", StatusType=0x" & Hex(AlarmStatusType) & ", Event=0x" & Hex(AlarmStatusEvent))
         Return True
     End Function
 
