@@ -22,7 +22,7 @@ Partial Public Module ZW_Constants
     Public Const FUNC_ID_ZW_REQUEST_NODE_NEIGHBOR_UPDATE As Byte = FUNC_ID.FUNC_ID_ZW_REQUEST_NODE_NEIGHBOR_UPDATE
     Public Const FUNC_ID_GET_ROUTING_TABLE_LINE As Byte = FUNC_ID.FUNC_ID_GET_ROUTING_TABLE_LINE
 
-    ' Command-class ids read by name (clsZwave.31, ZwaveAPI.Requests).
+    ' Command-class ids read by name (clsZwave.Configuration, ZwaveAPI.Requests).
     Public Const ZW_COMMAND_CLASS_CONFIGURATION As Byte = ZW_Command_Classes_OLD.COMMAND_CLASS_CONFIGURATION
     Public Const ZW_COMMAND_CLASS_PROTECTION As Byte = ZW_Command_Classes_OLD.COMMAND_CLASS_PROTECTION
     Public Const ZW_COMMAND_CLASS_WAKE_UP As Byte = ZW_Command_Classes_OLD.COMMAND_CLASS_WAKE_UP

@@ -59,7 +59,7 @@ Public Module ZW_Constants
         ASCII
         ExtASCII
         UTF16
-        Numeric = ExtASCII : Unicode = UTF16 ' the names the node-naming report reads (clsZwave.30)
+        Numeric = ExtASCII : Unicode = UTF16 ' the names the node-naming report reads (clsZwave.DeviceSettings)
     End Enum
 
 #Region "Z-Wave Display Usages"
@@ -155,7 +155,7 @@ Public Module ZW_Constants
         Invalid_Environment = &H8
         Controller_No_Function = &H9
         Unknown = &H63
-        ' The names the optimize callers read for the same outcomes (clsZwave.3/.11/.12/.32, Web_UI_Devices.DevicePost):
+        ' The names the optimize callers read for the same outcomes (clsZwave.Health/ControllerAudit/QueuedNetwork/OptimizeAll, Web_UI_Devices.DevicePost):
         GoodResult = Successful : Optimization_Completed_Successfully = Successful : OptimizedSUCRT = Successful : Completed_OK = Successful : COMMAND_COMPLETE_UPDATE_DONE = Successful
         AddReturnRoute_Error = RNNU_Success_ARR_Error : ZW_SUC_EXEC_FAILED_ADD_ROUTE_FAILURE = RNNU_Success_ARR_Error : OptimizedFailed = RNNU_Success_ARR_Error : Completed_NoACK = RNNU_Success_ARR_Error : COMMAND_COMPLETE_CONTROLLER_CHANGE = RNNU_Success_ARR_Error
         No_Return_Route = RNNU_Success_ARR_NoRoute : ZW_SUC_EXEC_SUCCEEDED_ADD_ROUTE_NO_ROUTE_AVAIL = RNNU_Success_ARR_NoRoute : OptimizedNoRt = RNNU_Success_ARR_NoRoute : Completed_NoROUTE = RNNU_Success_ARR_NoRoute : COMMAND_COMPLETE_NO_INFO = RNNU_Success_ARR_NoRoute
@@ -746,7 +746,7 @@ Public Module ZW_Constants
         GENERIC_TYPE_NON_INTEROPERABLE = &HFF
         GENERIC_TYPE_SPECIFIC_TYPE_NOT_USED = &H0       'SPECIFIC_TYPE_NOT_USED is "unused" specific device option
 
-        GENERIC_TYPE_SWITCH_REMOTE = GENERIC_TYPE_REMOTE_SWITCH ' the name clsZwave.17 reads
+        GENERIC_TYPE_SWITCH_REMOTE = GENERIC_TYPE_REMOTE_SWITCH ' the name clsZwave.SimpleAV reads
     End Enum
 
 
@@ -1250,7 +1250,7 @@ Public Module ZW_Constants
         GAS = &H2
         WATER = &H3
         UNKNOWN = 0 ' /* Used in Meter SUPPORTED REPORT. */
-        ELECTRIC_METER = ELECTRIC : GAS_METER = GAS : WATER_METER = WATER ' the names clsZwave.18/.20 and ZWave_Devices.CommandClasses read
+        ELECTRIC_METER = ELECTRIC : GAS_METER = GAS : WATER_METER = WATER ' the names clsZwave.NodeLevel/SetNewLevel and ZWave_Devices.CommandClasses read
     End Enum
     ''' <summary>
     ''' Bit form of a scale: each value is 2 ^ the matching ZW_CLASS_METER_V2_SCALE index, e.g. W at
@@ -1541,7 +1541,7 @@ Public Module ZW_Constants
         Electrical_Conductivity = &H1D
         Loudness = &H1E
         Moisture = &H1F
-        Temperature = Air_Temperature ' the name clsZwave.7/.8 read
+        Temperature = Air_Temperature ' the name clsZwave.SupportedReports/SensorMeter read
     End Enum
 
 

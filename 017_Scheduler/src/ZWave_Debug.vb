@@ -81,7 +81,7 @@ Partial Public Class clsZwave
     End Enum
 
     ''' <summary>
-    ''' Read as debug.Z_Wave inside clsZwave (clsZwave.28).
+    ''' Read as debug.Z_Wave inside clsZwave (clsZwave.LevelEvents).
     ''' </summary>
     Friend Enum Debug As Integer
         Z_Wave = 64

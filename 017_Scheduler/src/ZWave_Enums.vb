@@ -1,4 +1,4 @@
-' The Enums.* names that the Z-Wave files (clsZwave.6/.11/.20/.28/.29/.31) read: device MISC bits
+' The Enums.* names that the Z-Wave files (clsZwave.GetSet/ControllerAudit/SetNewLevel/LevelEvents/BatteryWakeUp/Configuration) read: device MISC bits
 ' under the names those files give them, the Z-Wave debug bit, and the wake-up and protection
 ' command ids. The MISC values are the bits the Z-Wave device sync sets (ZWave_Devices: 4096 on a
 ' node's root device, 262144 on its child devices, 8 no-log).

@@ -290,7 +290,7 @@ Partial Public Class ZwaveAPI
         ZW_FAILED_NODE_REPLACE            ''  The failed node has not been removed due to that traffic was disabled. 
         ZW_FAILED_NODE_REPLACE_DONE       ''  The failed node has been replaced by a new node in the network. 
         ZW_FAILED_NODE_REPLACE_FAILED     ''  The failed node has not been replaced. 
-        ' The names the remove-failed-node callers read (clsZwave.12, Web_UI_Devices.CooperSwitchLinc):
+        ' The names the remove-failed-node callers read (clsZwave.QueuedNetwork, Web_UI_Devices.CooperSwitchLinc):
         FAILED_NODE_NOT_REMOVED__COMM_ACK_RECEIVED_WAKEUP_OR_INCLUSION = ZW_NODE_OK : REMOVE_FAILED_NODE_FAILED_NODE_NOT_FOUND = ZW_NODE_OK
         FAILED_NODE_REMOVED = ZW_FAILED_NODE_REMOVED : REMOVE_FAILED_NODE_FAILED_NODE_REMOVED = ZW_FAILED_NODE_REMOVED
         FAILED_NODE_NOT_REMOVED__CONTROLLER_NOT_PRIMARY__NODE_NOT_FOUND = ZW_FAILED_NODE_NOT_REMOVED : REMOVE_FAILED_NODE_FAILED_NODE_NOT_REMOVED = ZW_FAILED_NODE_NOT_REMOVED
@@ -447,7 +447,7 @@ Partial Public Class ZwaveAPI
     Public Enum ZW_Therm_Scale
         Celsius = 0
         Fahrenheit = 1
-        C = Celsius : F = Fahrenheit ' the names clsZwave.4 reads
+        C = Celsius : F = Fahrenheit ' the names clsZwave.CooperThermostat reads
     End Enum
 
     Public Class CThermInfo

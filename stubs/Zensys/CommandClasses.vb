@@ -317,7 +317,7 @@ Namespace Zensys.ZWave.CommandClasses
 
     ''' <summary>
     ''' Command ids kept per class, as the security-support query names its reply
-    ''' (clsZwave.6 Get_SECURITY_SUPPORTED_Real).
+    ''' (clsZwave.GetSet Get_SECURITY_SUPPORTED_Real).
     ''' </summary>
     Public NotInheritable Class Enumerations
         Private Sub New()
@@ -333,7 +333,7 @@ End Namespace
 Namespace Zensys.ZWave.CommandClasses.Maps
 
     ''' <summary>
-    ''' Command ids by name, as the meter-support check reads them (clsZwave.17:
+    ''' Command ids by name, as the meter-support check reads them (clsZwave.SimpleAV:
     ''' Maps.Command.ID.Meter_Supported_Report).
     ''' </summary>
     Public NotInheritable Class Command

@@ -4,7 +4,7 @@
 Namespace Zensys.ZWave
 
     ''' <summary>
-    ''' Command-class ids under the names clsZwave.30 uses for the reply it waits for.
+    ''' Command-class ids under the names clsZwave.DeviceSettings uses for the reply it waits for.
     ''' </summary>
     Public Enum CommandClass As Byte
         SWITCH_ALL = &H27
