@@ -403,7 +403,7 @@ Namespace Classes
 
                                 If tDev IsNot Nothing Then
 
-                                    hscapi = GetDeviceCAPIControlMatch(tDev, CStr(sp(2)), "", "", "")
+                                    hscapi = GetDeviceCAPIControlMatch(tDev, sp(2), "", "", "")
                                     If hscapi Is Nothing Then Continue For
 
                                     If CAPIControlHandler(hscapi) <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then
@@ -417,7 +417,7 @@ Namespace Classes
 
                                 If tDev IsNot Nothing Then
 
-                                    hscapi = GetDeviceCAPIControlMatch(tDev, CStr(sp(2)), "", "", "")
+                                    hscapi = GetDeviceCAPIControlMatch(tDev, sp(2), "", "", "")
                                     If hscapi Is Nothing Then Continue For
 
                                     If CAPIControlHandler(hscapi) <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then
