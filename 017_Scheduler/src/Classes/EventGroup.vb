@@ -324,7 +324,7 @@ Namespace Classes
     If TempList Is Nothing OrElse (Index < 0 Or Index > (TempList.Count - 1)) Then Exit Sub
 
     Try
-      atrig = DirectCast(TempList.Item(Index), EvTrig_BASE)
+      atrig = TempList.Item(Index)
     Catch ex As Exception
       atrig = Nothing
     End Try
