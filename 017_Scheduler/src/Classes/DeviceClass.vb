@@ -2012,9 +2012,7 @@ Namespace Classes
         ''' </summary>
         Friend Property SortCode() As String
             Get
-                Dim s As String
-                s = mvarSortCode
-                Return s
+                Return mvarSortCode
             End Get
             Set(ByVal Value As String)
                 mvarSortCode = Value
@@ -2026,9 +2024,7 @@ Namespace Classes
         ''' </summary>
         Friend Property SortString() As String
             Get
-                Dim s As String
-                s = mvarSortString
-                Return s
+                Return mvarSortString
             End Get
             Set(ByVal Value As String)
                 mvarSortString = Value
@@ -2040,9 +2036,7 @@ Namespace Classes
         ''' </summary>
         Friend Property SortTime() As String
             Get
-                Dim s As String
-                s = mvarSortTime
-                Return s
+                Return mvarSortTime
             End Get
             Set(ByVal Value As String)
                 mvarSortTime = Value
@@ -2136,9 +2130,7 @@ Namespace Classes
         ''' </summary>
         Friend Property HSUserNote() As String
             Get
-                Dim s As String
-                s = mvarUserNote
-                Return s
+                Return mvarUserNote
             End Get
             Set(ByVal Value As String)
                 If Value Is Nothing Then Value = ""
@@ -2187,9 +2179,7 @@ Namespace Classes
         ''' </summary>
         Friend Property HSUserAccess() As String
             Get
-                Dim s As String
-                s = mvarUserAccess
-                Return s
+                Return mvarUserAccess
             End Get
             Set(ByVal Value As String)
                 If Value Is Nothing Then Value = ""
@@ -2380,9 +2370,7 @@ Namespace Classes
 #Region "Property Misc"
         Friend Property Misc() As UInteger
             Get
-                Dim i As UInteger
-                i = mvarmisc
-                Return i
+                Return mvarmisc
             End Get
 
             Set(ByVal Value As UInteger)
