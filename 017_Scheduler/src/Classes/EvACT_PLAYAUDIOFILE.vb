@@ -191,7 +191,7 @@ Namespace Classes
                 Dim Loaded As Boolean = False
 
                 ' check for previously uploaded file
-                Dim dd2 As New clsJQuery.jqLocalFileSelector("PlayFileName" & sUnique, "Events", True)
+                Dim fileSelector As New clsJQuery.jqLocalFileSelector("PlayFileName" & sUnique, "Events", True)
                 If Not file_to_play Is Nothing AndAlso Not String.IsNullOrEmpty(file_to_play.Trim) Then
                     If file_to_play.Trim.ToLower.StartsWith(gExePath.ToLower) Then
                         ' previously uploaded
@@ -208,11 +208,11 @@ Namespace Classes
                         End If
                     End If
                 End If
-                dd2.path = gExePath & "\Media"
-                If dd2.path.Contains(":\") Then
-                    dd2.path = "/" & dd2.path.Substring(3)
+                fileSelector.path = gExePath & "\Media"
+                If fileSelector.path.Contains(":\") Then
+                    fileSelector.path = "/" & fileSelector.path.Substring(3)
                 End If
-                dd2.path = dd2.path.Replace("\", "/")
+                fileSelector.path = fileSelector.path.Replace("\", "/")
 
 
                 If Loaded Then
@@ -220,7 +220,7 @@ Namespace Classes
                     stb.Append("<br>" & vbCrLf)
                 End If
                 stb.Append("Browse: ")
-                stb.Append(dd2.Build)
+                stb.Append(fileSelector.Build)
                 stb.Append("<br>" & vbCrLf)
 
                 stb.Append("<br>" & vbCrLf)
