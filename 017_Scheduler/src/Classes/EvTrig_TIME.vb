@@ -614,23 +614,23 @@ Friend Class EvTrig_TIME
 			Dim CheckTime As TimeSpan
 			Dim secure As Boolean = False
 
-			Dim EO As EventClass = Nothing
+			Dim ownerEvent As EventClass = Nothing
 
 			Try
-				EO = EventManager.GetEvent(evRef)
+				ownerEvent = EventManager.GetEvent(evRef)
 			Catch
-				EO = Nothing
+				ownerEvent = Nothing
 			End Try
 		
 			' A trigger whose owning event can't be found never fires.
-			If (EO Is Nothing) Then Return False
+			If (ownerEvent Is Nothing) Then Return False
 			
 			' Don't evaluate any time triggers if is catching up and the PF flag is not set
-			If (gCatchingUp) AndAlso Not EO.MiscCheck(evMISC.INCLUDE_PF) Then Return False
+			If (gCatchingUp) AndAlso Not ownerEvent.MiscCheck(evMISC.INCLUDE_PF) Then Return False
 
 			' Determine if we are in security mode for this event
 			secure = False
-			If EO.MiscCheck(evMISC.SECURITY) Then secure = True
+			If ownerEvent.MiscCheck(evMISC.SECURITY) Then secure = True
 			
 			' Make sure we have a security offset set
 			If (secure) And (security_offset < 1) Then SetSecOffset(Me)
@@ -653,7 +653,7 @@ Friend Class EvTrig_TIME
 						CheckTime = TimeSpanRound(CheckTime, DateInterval.Second, True, False)
 					End If
 				Catch
-					WriteMon("Warning", "Incorrect trigger date/time format in event Val=" & ev_time.ToString() & ": " & EventName(EO), "", 0, "HomeSeer", 0, True)
+					WriteMon("Warning", "Incorrect trigger date/time format in event Val=" & ev_time.ToString() & ": " & EventName(ownerEvent), "", 0, "HomeSeer", 0, True)
 					Return False
 				End Try
 				
