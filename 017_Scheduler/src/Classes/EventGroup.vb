@@ -265,7 +265,7 @@ Namespace Classes
 
           ' Status values below 2 count as failure. The failure is only logged, and the trigger is
           ' still added to the group.
-          If CInt(eStatus) < 2 Then
+          If eStatus < clsEventManager.eTrigActRefStatus.Success Then
             WriteMon("Error", "Failed to add trigger reference to event " & Global_Utils.EventName(Trig.evRef) & ", Plug-In trigger.  Status is " & eStatus.ToString(), "", 0, "HomeSeer", 0, True)
           End If
         End If
@@ -360,7 +360,7 @@ Namespace Classes
             Dim eStatus As clsEventManager.eTrigActRefStatus = clsEventManager.eTrigActRefStatus.Error_Unknown
             eStatus = EventManager.RemoveTrigRef(PlugTrig.mvarTI.UID)
 
-            If CInt(eStatus) < 2 Then
+            If eStatus < clsEventManager.eTrigActRefStatus.Success Then
               WriteMon("Error", "Failed to remove trigger reference from event " & Global_Utils.EventName(atrig.evRef) & ", Plug-In trigger.  Status is " & eStatus.ToString(), "", 0, "HomeSeer", 0, True)
             End If
 

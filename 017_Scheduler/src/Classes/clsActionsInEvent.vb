@@ -131,7 +131,7 @@ Namespace Classes
                         Status = EventManager.AddActRef(Act)
                         ' Status values below 2 are logged as failures, but the action is still
                         ' added to the list.
-                        If CInt(Status) < 2 Then
+                        If Status < clsEventManager.eTrigActRefStatus.Success Then
                             WriteMon("Error", "Failed to add action reference to event " & EventName(Act.evRef) & ", Plug-In action.  Status is " & Status.ToString, "", 0, "HomeSeer", 0, True)
                         End If
                     End If
