@@ -456,8 +456,7 @@ Namespace Classes
                                         ' fixed to "Custom Color", which both summaries and Handle
                                         ' rely on.
                                         If ctrl_info.Additional.Contains("ccp") Then
-                                            Dim HexValue As Double = HexToDec(value.Split(","c)(0))
-                                            DA.ControlValue = HexValue
+                                            DA.ControlValue = HexToDec(value.Split(","c)(0))
                                             DA.ControlLabel = "Custom Color"
                                         Else
                                             DA.ControlLabel = value
