@@ -176,16 +176,16 @@ Public Class ClsPhoneData
         If IO.File.Exists(PhoneUtil.OsPath(gExePath & "\Data\HSPhone\mailboxes.xml")) = False Then
             PhoneAppRef.log("Warning", "No mailboxes.xml file exists, creating default")
 
-            Dim fmy As New clsMailbox
+            Dim box As New clsMailbox
 
-            fmy.attributes = 10
-            fmy.Number = 1
-            fmy.username = "Default"
-            fmy.greeting = "Please leave your message at the beep"
-            fmy.messages = New Collection
+            box.attributes = 10
+            box.Number = 1
+            box.username = "Default"
+            box.greeting = "Please leave your message at the beep"
+            box.messages = New Collection
             ' The default mailbox is keyed by its username, "Default". Message lookups by
             ' MailboxName use this key.
-            PhoneApp.MailBoxes.Add(fmy, fmy.username)
+            PhoneApp.MailBoxes.Add(box, box.username)
             ' Saving right away writes mailboxes.xml, so the next start takes the normal load
             ' path.
             SaveMailboxes()
@@ -450,21 +450,21 @@ Public Class ClsPhoneData
             PhoneAppRef.log("Warning", "No addressbook.xml file exists, creating default")
 
             'INCOMING CALLS
-            Dim fmy As New clsContact
-            fmy.First = "Private"
+            Dim privateContact As New clsContact
+            privateContact.First = "Private"
             ' 32 and 64 are the &H20 (Private) and &H40 (OOA) bits that the duplicate check below
             ' looks for.
-            fmy.cidflags = 32
-            fmy.Ref = GenContactRef()
+            privateContact.cidflags = 32
+            privateContact.Ref = GenContactRef()
             ' Each entry is added before the next GenContactRef call, so the two defaults cannot
             ' receive the same Ref.
-            PhoneApp.AddressBook.Add(fmy, "K" & fmy.Ref.ToString)
+            PhoneApp.AddressBook.Add(privateContact, "K" & privateContact.Ref.ToString)
 
-            Dim fmy1 As New clsContact
-            fmy1.First = "Out of Area"
-            fmy1.cidflags = 64
-            fmy1.Ref = GenContactRef()
-            PhoneApp.AddressBook.Add(fmy1, "K" & fmy1.Ref.ToString)
+            Dim outOfAreaContact As New clsContact
+            outOfAreaContact.First = "Out of Area"
+            outOfAreaContact.cidflags = 64
+            outOfAreaContact.Ref = GenContactRef()
+            PhoneApp.AddressBook.Add(outOfAreaContact, "K" & outOfAreaContact.Ref.ToString)
             SaveAddressBook()
             Exit Sub
         End If
@@ -478,77 +478,77 @@ Public Class ClsPhoneData
 
         Dim RecCount As Integer = Rst.Rows.Count
         For i = 1 To RecCount
-            Dim fmy As New clsContact
-            fmy.announce_local_wav = Rst.Rows(Pos)("announce_local_wav")
-            fmy.announce_wav = Rst.Rows(Pos)("announce_wav")
-            fmy.announcement = Rst.Rows(Pos)("announcement")
-            fmy.business_phone = Rst.Rows(Pos)("business_phone")
-            fmy.cell_phone = Rst.Rows(Pos)("cell_phone")
-            fmy.cidflags = Rst.Rows(Pos)("cidflags")
-            fmy.email_address = Rst.Rows(Pos)("email_address")
-            fmy.First = Rst.Rows(Pos)("first")
-            fmy.flags = Rst.Rows(Pos)("flags")
-            fmy.home_phone = Rst.Rows(Pos)("home_phone")
-            fmy.Last = Rst.Rows(Pos)("last")
-            fmy.pager_phone = Rst.Rows(Pos)("pager_phone")
-            fmy.answer_rings = Rst.Rows(Pos)("answer_rings")
-            fmy.answer_rings_count = Rst.Rows(Pos)("answer_rings_count")
-            fmy.cid_name = Rst.Rows(Pos)("cid_name")
-            fmy.profile = Rst.Rows(Pos)("profile")
-            fmy.EnableRingPattern = Rst.Rows(Pos)("EnableRingPattern")
-            fmy.RingOn = Rst.Rows(Pos)("RingOn")
-            fmy.RingOff = Rst.Rows(Pos)("RingOff")
-            fmy.RingDelay = Rst.Rows(Pos)("RingDelay")
-            fmy.custom1 = Rst.Rows(Pos)("custom1")
-            fmy.custom2 = Rst.Rows(Pos)("custom2")
-            fmy.business_phone_2 = Rst.Rows(Pos)("business_phone_2")
-            fmy.cell_phone_2 = Rst.Rows(Pos)("cell_phone_2")
-            fmy.email_address_2 = Rst.Rows(Pos)("email_address_2")
-            fmy.email_address_3 = Rst.Rows(Pos)("email_address_3")
-            fmy.home_phone_2 = Rst.Rows(Pos)("home_phone_2")
-            fmy.fax_home = Rst.Rows(Pos)("fax_home")
-            fmy.fax_work = Rst.Rows(Pos)("fax_work")
-            fmy.company_name = Rst.Rows(Pos)("company_name")
-            fmy.pager_pin = Rst.Rows(Pos)("pager_pin")
-            fmy.cid_group_category = Rst.Rows(Pos)("cid_group_category")
-            fmy.business_address_1 = Rst.Rows(Pos)("business_address_1")
-            fmy.business_address_2 = Rst.Rows(Pos)("business_address_2")
-            fmy.business_address_3 = Rst.Rows(Pos)("business_address_3")
-            fmy.business_city = Rst.Rows(Pos)("business_city")
-            fmy.business_country = Rst.Rows(Pos)("business_country")
-            fmy.business_postal_code = Rst.Rows(Pos)("business_postal_code")
-            fmy.business_state_province = Rst.Rows(Pos)("business_state_province")
-            fmy.home_address_1 = Rst.Rows(Pos)("home_address_1")
-            fmy.home_address_2 = Rst.Rows(Pos)("home_address_2")
-            fmy.home_address_3 = Rst.Rows(Pos)("home_address_3")
-            fmy.home_city = Rst.Rows(Pos)("home_city")
-            fmy.home_country = Rst.Rows(Pos)("home_country")
-            fmy.home_postal_code = Rst.Rows(Pos)("home_postal_code")
-            fmy.home_state_province = Rst.Rows(Pos)("home_state_province")
-            fmy.Misc1 = Rst.Rows(Pos)("misc1")
-            fmy.Misc2 = Rst.Rows(Pos)("misc2")
-            fmy.Misc3 = Rst.Rows(Pos)("misc3")
-            fmy.Misc4 = Rst.Rows(Pos)("misc4")
-            fmy.Misc5 = Rst.Rows(Pos)("misc5")
-            fmy.Misc6 = Rst.Rows(Pos)("misc6")
-            fmy.MiscNum1 = Rst.Rows(Pos)("miscnum1")
-            fmy.MiscNum2 = Rst.Rows(Pos)("miscnum2")
-            fmy.MiscNum3 = Rst.Rows(Pos)("miscnum3")
-            fmy.MiscNum4 = Rst.Rows(Pos)("miscnum4")
+            Dim contact As New clsContact
+            contact.announce_local_wav = Rst.Rows(Pos)("announce_local_wav")
+            contact.announce_wav = Rst.Rows(Pos)("announce_wav")
+            contact.announcement = Rst.Rows(Pos)("announcement")
+            contact.business_phone = Rst.Rows(Pos)("business_phone")
+            contact.cell_phone = Rst.Rows(Pos)("cell_phone")
+            contact.cidflags = Rst.Rows(Pos)("cidflags")
+            contact.email_address = Rst.Rows(Pos)("email_address")
+            contact.First = Rst.Rows(Pos)("first")
+            contact.flags = Rst.Rows(Pos)("flags")
+            contact.home_phone = Rst.Rows(Pos)("home_phone")
+            contact.Last = Rst.Rows(Pos)("last")
+            contact.pager_phone = Rst.Rows(Pos)("pager_phone")
+            contact.answer_rings = Rst.Rows(Pos)("answer_rings")
+            contact.answer_rings_count = Rst.Rows(Pos)("answer_rings_count")
+            contact.cid_name = Rst.Rows(Pos)("cid_name")
+            contact.profile = Rst.Rows(Pos)("profile")
+            contact.EnableRingPattern = Rst.Rows(Pos)("EnableRingPattern")
+            contact.RingOn = Rst.Rows(Pos)("RingOn")
+            contact.RingOff = Rst.Rows(Pos)("RingOff")
+            contact.RingDelay = Rst.Rows(Pos)("RingDelay")
+            contact.custom1 = Rst.Rows(Pos)("custom1")
+            contact.custom2 = Rst.Rows(Pos)("custom2")
+            contact.business_phone_2 = Rst.Rows(Pos)("business_phone_2")
+            contact.cell_phone_2 = Rst.Rows(Pos)("cell_phone_2")
+            contact.email_address_2 = Rst.Rows(Pos)("email_address_2")
+            contact.email_address_3 = Rst.Rows(Pos)("email_address_3")
+            contact.home_phone_2 = Rst.Rows(Pos)("home_phone_2")
+            contact.fax_home = Rst.Rows(Pos)("fax_home")
+            contact.fax_work = Rst.Rows(Pos)("fax_work")
+            contact.company_name = Rst.Rows(Pos)("company_name")
+            contact.pager_pin = Rst.Rows(Pos)("pager_pin")
+            contact.cid_group_category = Rst.Rows(Pos)("cid_group_category")
+            contact.business_address_1 = Rst.Rows(Pos)("business_address_1")
+            contact.business_address_2 = Rst.Rows(Pos)("business_address_2")
+            contact.business_address_3 = Rst.Rows(Pos)("business_address_3")
+            contact.business_city = Rst.Rows(Pos)("business_city")
+            contact.business_country = Rst.Rows(Pos)("business_country")
+            contact.business_postal_code = Rst.Rows(Pos)("business_postal_code")
+            contact.business_state_province = Rst.Rows(Pos)("business_state_province")
+            contact.home_address_1 = Rst.Rows(Pos)("home_address_1")
+            contact.home_address_2 = Rst.Rows(Pos)("home_address_2")
+            contact.home_address_3 = Rst.Rows(Pos)("home_address_3")
+            contact.home_city = Rst.Rows(Pos)("home_city")
+            contact.home_country = Rst.Rows(Pos)("home_country")
+            contact.home_postal_code = Rst.Rows(Pos)("home_postal_code")
+            contact.home_state_province = Rst.Rows(Pos)("home_state_province")
+            contact.Misc1 = Rst.Rows(Pos)("misc1")
+            contact.Misc2 = Rst.Rows(Pos)("misc2")
+            contact.Misc3 = Rst.Rows(Pos)("misc3")
+            contact.Misc4 = Rst.Rows(Pos)("misc4")
+            contact.Misc5 = Rst.Rows(Pos)("misc5")
+            contact.Misc6 = Rst.Rows(Pos)("misc6")
+            contact.MiscNum1 = Rst.Rows(Pos)("miscnum1")
+            contact.MiscNum2 = Rst.Rows(Pos)("miscnum2")
+            contact.MiscNum3 = Rst.Rows(Pos)("miscnum3")
+            contact.MiscNum4 = Rst.Rows(Pos)("miscnum4")
 
-            fmy.LastCalled = Rst.Rows(Pos)("LastCalled")
+            contact.LastCalled = Rst.Rows(Pos)("LastCalled")
 
             ' An entry with all three ring values at zero gets the defaults 3 on, 2 off, 10 delay.
             ' If any one of them is nonzero, all three are kept as stored.
-            If fmy.RingDelay = 0 And fmy.RingOff = 0 And fmy.RingOn = 0 Then
-                fmy.RingOn = 3
-                fmy.RingOff = 2
-                fmy.RingDelay = 10
+            If contact.RingDelay = 0 And contact.RingOff = 0 And contact.RingOn = 0 Then
+                contact.RingOn = 3
+                contact.RingOff = 2
+                contact.RingDelay = 10
             End If
             ' Refs are not written by SaveAddressBook, so each load hands out new ones. A Ref held
             ' from before a reload will not match the same contact.
-            fmy.Ref = GenContactRef()
-            PhoneApp.AddressBook.Add(fmy, "K" & fmy.Ref.ToString)
+            contact.Ref = GenContactRef()
+            PhoneApp.AddressBook.Add(contact, "K" & contact.Ref.ToString)
             Pos += 1
         Next
 
@@ -592,11 +592,11 @@ Public Class ClsPhoneData
             ' The new entry lives only in memory until SaveAddressBook is next called.
             If OOASet = False Then
                 'If there is no entry named Out of Area, then make one and mark it with CID flag of 64
-                Dim fmy As New clsContact
-                fmy.First = "Out of Area"
-                fmy.cidflags = 64
-                fmy.Ref = GenContactRef()
-                PhoneApp.AddressBook.Add(fmy, "K" & fmy.Ref.ToString)
+                Dim contact As New clsContact
+                contact.First = "Out of Area"
+                contact.cidflags = 64
+                contact.Ref = GenContactRef()
+                PhoneApp.AddressBook.Add(contact, "K" & contact.Ref.ToString)
             End If
         End If
 
@@ -635,11 +635,11 @@ Public Class ClsPhoneData
 
             If OOASet = False Then
                 'If there is no entry named Private, then make one and mark it with CID flag of 32
-                Dim fmy As New clsContact
-                fmy.First = "Private"
-                fmy.cidflags = 32
-                fmy.Ref = GenContactRef()
-                PhoneApp.AddressBook.Add(fmy, "K" & fmy.Ref.ToString)
+                Dim contact As New clsContact
+                contact.First = "Private"
+                contact.cidflags = 32
+                contact.Ref = GenContactRef()
+                PhoneApp.AddressBook.Add(contact, "K" & contact.Ref.ToString)
             End If
         End If
 
