@@ -240,37 +240,37 @@ Class clsLogging
         If sIN Is Nothing Then Return ""
         ' Whitespace-only input comes back unchanged, control characters included.
         If String.IsNullOrEmpty(sIN.Trim) Then Return sIN
-        Dim bTruncated As Boolean = False
+        Dim bEscaped As Boolean = False
         Dim bLogTruncated As Boolean = False
-        Dim grover As String
-        Dim nextangel As Integer
+        Dim sChar As String
+        Dim iCode As Integer
         Dim sEntry As New System.Text.StringBuilder
         Dim sOUT As String = ""
-        Dim bAddedO As Boolean = False
+        Dim bBraceOpen As Boolean = False
 
         ' Characters below 32 and '<', '>' and ';' are written as hex, and a run of them shares
         ' one brace group. For example, "a<>b" becomes "a{0x3C3E}b". Hex digits are not padded, so
         ' a tab appears as "9".
         For i = 0 To sIN.Length - 1
-            grover = sIN.Substring(i, 1)
-            bTruncated = False
-            nextangel = Asc(grover)
-            If (nextangel < 32 Or nextangel = 60 Or nextangel = 62 Or nextangel = 59) Then
-                bTruncated = True
-                If bAddedO Then
-                    grover = Hex(nextangel)
+            sChar = sIN.Substring(i, 1)
+            bEscaped = False
+            iCode = Asc(sChar)
+            If (iCode < 32 Or iCode = 60 Or iCode = 62 Or iCode = 59) Then
+                bEscaped = True
+                If bBraceOpen Then
+                    sChar = Hex(iCode)
                 Else
-                    grover = "{0x" & Hex(nextangel)
-                    bAddedO = True
+                    sChar = "{0x" & Hex(iCode)
+                    bBraceOpen = True
                 End If
             End If
-            If bTruncated = False And bAddedO Then
-                bAddedO = False
+            If bEscaped = False And bBraceOpen Then
+                bBraceOpen = False
                 sEntry.Append("}")
             End If
-            sEntry.Append(grover)
+            sEntry.Append(sChar)
         Next
-        If bAddedO Then
+        If bBraceOpen Then
             sEntry.Append("}")
         End If
         If bLogTruncated Then
