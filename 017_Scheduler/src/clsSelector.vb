@@ -217,7 +217,7 @@ ResetFor:
             Exit Sub
         End If
 
-        Dim SelectorCrap As clsSelectorData = Nothing
+        Dim Selector_Data As clsSelectorData = Nothing
 
         Dim sString As String = ""
         Dim fName As String = ""
@@ -225,17 +225,17 @@ ResetFor:
 
         If Which = D_or_E._Device Then
             Try
-                SelectorCrap = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
+                Selector_Data = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
             Catch ex As Exception
-                SelectorCrap = Nothing
+                Selector_Data = Nothing
             End Try
-            If SelectorCrap Is Nothing Then Exit Sub
+            If Selector_Data Is Nothing Then Exit Sub
 
             sString = GetFND(User)
             fName = Global_Utils.FixPath(gExePath & "\Config\Selectors\" & sString)
             binary_data = Nothing
             Try
-                If Global_Utils.SerializeObject(SelectorCrap, binary_data) = False Then Exit Sub
+                If Global_Utils.SerializeObject(Selector_Data, binary_data) = False Then Exit Sub
             Catch ex As Exception
             End Try
             Try
@@ -244,19 +244,19 @@ ResetFor:
             Catch ex As Exception
             End Try
         Else
-            SelectorCrap = Nothing
+            Selector_Data = Nothing
             Try
-                SelectorCrap = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
+                Selector_Data = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
             Catch ex As Exception
-                SelectorCrap = Nothing
+                Selector_Data = Nothing
             End Try
-            If SelectorCrap Is Nothing Then Exit Sub
+            If Selector_Data Is Nothing Then Exit Sub
 
             sString = GetFNE(User)
             fName = Global_Utils.FixPath(gExePath & "\Config\Selectors\" & sString)
             binary_data = Nothing
             Try
-                If Global_Utils.SerializeObject(SelectorCrap, binary_data) = False Then Exit Sub
+                If Global_Utils.SerializeObject(Selector_Data, binary_data) = False Then Exit Sub
             Catch ex As Exception
             End Try
             Try
@@ -354,16 +354,16 @@ ResetFor:
             Return Nothing
         End If
 
-        Dim SelectorCrap As clsSelectorData = Nothing
+        Dim Selector_Data As clsSelectorData = Nothing
 
         If Which = D_or_E._Device Then
             Try
-                SelectorCrap = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
+                Selector_Data = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
             Catch ex As Exception
-                SelectorCrap = Nothing
+                Selector_Data = Nothing
             End Try
 
-            If SelectorCrap Is Nothing Then
+            If Selector_Data Is Nothing Then
 
                 'We need to create the selector data
                 Dim binary_data() As Byte = Nothing
@@ -373,34 +373,34 @@ ResetFor:
                 Try
                     If IO.File.Exists(fName) = True Then
                         binary_data = My.Computer.FileSystem.ReadAllBytes(fName)
-                        SelectorCrap = New clsSelectorData(User)
+                        Selector_Data = New clsSelectorData(User)
                         ' Deserializes into a new instance built for this user.
-                        If Global_Utils.DeSerializeObject(binary_data, SelectorCrap) = False Then
+                        If Global_Utils.DeSerializeObject(binary_data, Selector_Data) = False Then
                             Global_Utils.WriteMon("Warning", "Unable to load device selectors(1).", "", 0, "HomeSeer", 0, True)
-                            SelectorCrap = New clsSelectorData(User)
-                            SelectorCrap.SetToAll()
+                            Selector_Data = New clsSelectorData(User)
+                            Selector_Data.SetToAll()
                         End If
                     Else
-                        SelectorCrap = New clsSelectorData(User)
-                        SelectorCrap.SetToAll()
+                        Selector_Data = New clsSelectorData(User)
+                        Selector_Data.SetToAll()
                     End If
 
                 Catch ex As Exception
-                    SelectorCrap = New clsSelectorData(User)
-                    SelectorCrap.SetToAll()
+                    Selector_Data = New clsSelectorData(User)
+                    Selector_Data.SetToAll()
                 End Try
 
 
                 'We need to add it to the list
 
-                If SelectorCrap Is Nothing = False Then
+                If Selector_Data Is Nothing = False Then
                     Try
                         Dim SyncObject As Object = UsersD.SyncRoot
                         SyncLock SyncObject
                             If UsersD.ContainsKey(User.Trim.ToLower) Then
-                                SelectorCrap = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
+                                Selector_Data = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
                             Else
-                                UsersD.Add(User.Trim.ToLower, SelectorCrap)
+                                UsersD.Add(User.Trim.ToLower, Selector_Data)
                             End If
                         End SyncLock
                     Catch ex As Exception
@@ -412,11 +412,11 @@ ResetFor:
 
         Else
             Try
-                SelectorCrap = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
+                Selector_Data = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
             Catch ex As Exception
-                SelectorCrap = Nothing
+                Selector_Data = Nothing
             End Try
-            If SelectorCrap Is Nothing Then
+            If Selector_Data Is Nothing Then
 
                 'We need to create the selector data
                 Dim binary_data() As Byte = Nothing
@@ -426,33 +426,33 @@ ResetFor:
                 Try
                     If IO.File.Exists(fName) = True Then
                         binary_data = My.Computer.FileSystem.ReadAllBytes(fName)
-                        SelectorCrap = New clsSelectorData(User)
-                        If Global_Utils.DeSerializeObject(binary_data, SelectorCrap) = False Then
+                        Selector_Data = New clsSelectorData(User)
+                        If Global_Utils.DeSerializeObject(binary_data, Selector_Data) = False Then
                             Global_Utils.WriteMon("Warning", "Unable to load device selectors(2).", "", 0, "HomeSeer", 0, True)
-                            SelectorCrap = New clsSelectorData(User)
-                            SelectorCrap.SetToAll()
+                            Selector_Data = New clsSelectorData(User)
+                            Selector_Data.SetToAll()
                         End If
                     Else
-                        SelectorCrap = New clsSelectorData(User)
-                        SelectorCrap.SetToAll()
+                        Selector_Data = New clsSelectorData(User)
+                        Selector_Data.SetToAll()
                     End If
 
                 Catch ex As Exception
-                    SelectorCrap = New clsSelectorData(User)
-                    SelectorCrap.SetToAll()
+                    Selector_Data = New clsSelectorData(User)
+                    Selector_Data.SetToAll()
                 End Try
 
 
                 'We need to add it to the list
 
-                If SelectorCrap Is Nothing = False Then
+                If Selector_Data Is Nothing = False Then
                     Try
                         Dim SyncObject As Object = UsersE.SyncRoot
                         SyncLock SyncObject
                             If UsersE.ContainsKey(User.Trim.ToLower) Then
-                                SelectorCrap = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
+                                Selector_Data = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
                             Else
-                                UsersE.Add(User.Trim.ToLower, SelectorCrap)
+                                UsersE.Add(User.Trim.ToLower, Selector_Data)
                             End If
                         End SyncLock
                     Catch ex As Exception
@@ -462,7 +462,7 @@ ResetFor:
             End If
         End If
 
-        Return SelectorCrap
+        Return Selector_Data
     End Function
     ''' <summary>
     ''' Gives False when Which or Selector is outside its enum, when there is no selector for the
