@@ -41,7 +41,7 @@ Public Class clsREMSpeech
                     RemoteHostsList(i).valid = False
                     RemoteHostsList(i).client = Nothing
                     If RemoteHostsList(i).vr IsNot Nothing Then
-                        DirectCast(RemoteHostsList(i).vr, clsVR).Shutdown()
+                        RemoteHostsList(i).vr.Shutdown()
                     End If
                     RemoteHostsList(i).vr = Nothing
 
