@@ -105,7 +105,7 @@ Public Class clsREMSpeech
 
             For Each DE In UserList
                 tUser = DE.Value
-                If tUser.username = user And tUser.password = pw And ((tUser.Rights And 8) = 8 Or (tUser.Rights And 2) = 2) Then
+                If tUser.username = user And tUser.password = pw And ((tUser.Rights And USER_NORMAL) = USER_NORMAL Or (tUser.Rights And USER_ADMIN) = USER_ADMIN) Then
                     allow_con = True
                     Exit For
                 End If
@@ -220,7 +220,7 @@ Public Class clsREMSpeech
 
             For Each DE In UserList
                 tUser = DE.Value
-                If tUser.username = user And tUser.password = pw And ((tUser.Rights And 8) = 8 Or (tUser.Rights And 2) = 2) Then
+                If tUser.username = user And tUser.password = pw And ((tUser.Rights And USER_NORMAL) = USER_NORMAL Or (tUser.Rights And USER_ADMIN) = USER_ADMIN) Then
                     allow_con = True
                     Exit For
                 End If
