@@ -558,7 +558,7 @@ Public Class clsHSMedia
     ''' Amount and Direction are forwarded unchanged. The default Direction is whatever value 2 maps
     ''' to in eVolumeDirection.
     ''' </summary>
-    Public Sub AdjustVolume(ByVal Amount As Integer, Optional Direction As eVolumeDirection = CType(2, eVolumeDirection)) Implements IMediaAPI_HS.AdjustVolume
+    Public Sub AdjustVolume(ByVal Amount As Integer, Optional Direction As eVolumeDirection = eVolumeDirection.Exact) Implements IMediaAPI_HS.AdjustVolume
         Try
             DirectCast(MediaPlugins.Item(CInt(Me.CurrentClient.ClientId)), IMediaAPI_3).AdjustVolume(Amount, Direction)
         Catch
