@@ -89,7 +89,7 @@ Partial Public Class clsZwave
 
                             If Thermostat_Ok Then
                                 ' Debug
-                                If (gDebug And 64) = 64 Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed ThermAddress")
                                 End If
                                 GoTo NextLoop
@@ -102,7 +102,7 @@ Partial Public Class clsZwave
                             End If
                             If Not IsNumeric(thermAddress.Trim) Then
                                 ' Debug
-                                If (gDebug And 64) = 64 Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed (2) ThermAddress")
                                 End If
                                 GoTo NextLoop
@@ -114,7 +114,7 @@ Partial Public Class clsZwave
                             ' Check for valid nodeID
                             If InvalidNode(ThermObj.ZWNodeID) Then
                                 ' Debug
-                                If (gDebug And 64) = 64 Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed (3) ThermAddress")
                                 End If
                                 GoTo NextLoop
@@ -132,7 +132,7 @@ Partial Public Class clsZwave
 
                             If Thermostat_Ok Then
                                 ' Debug
-                                If (gDebug And 64) = 64 Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed SupportedModes")
                                 End If
                                 GoTo NextLoop
@@ -147,7 +147,7 @@ Partial Public Class clsZwave
                             End Try
                             If Thermostat_Ok Then
                                 ' Debug
-                                If (gDebug And 64) = 64 Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed SupportedFanModes")
                                 End If
                                 GoTo NextLoop
@@ -161,7 +161,7 @@ Partial Public Class clsZwave
                             End Try
                             If Thermostat_Ok Then
                                 ' Debug
-                                If (gDebug And 64) = 64 Then
+                                If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed SupportedSetpoints")
                                 End If
                                 GoTo NextLoop
