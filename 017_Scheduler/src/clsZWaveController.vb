@@ -64,7 +64,7 @@ Partial Public Class clsZwave
 
                         'New Plugin Found, get its name
                         Dim ThermObj As Cooper_Therm_Obj = Nothing
-                        Dim Thermostat_Ok As Boolean = False
+                        Dim Thermostat_Failed As Boolean = False
                         Dim PluginName As String = ""
                         Try
                             PluginName = gfplugin.Name
@@ -77,17 +77,17 @@ Partial Public Class clsZwave
                             ThermObj = New Cooper_Therm_Obj
                             ThermObj.ThermID = ThermIdx
 
-                            Thermostat_Ok = False
+                            Thermostat_Failed = False
                             Try
                                 thermAddress = gfplugin.ThermAddress(ThermIdx)
                             Catch ex2 As Exception
                                 thermAddress = ""
-                                ' Despite its name, Thermostat_Ok is set True only when a call
-                                ' fails, and True means this thermostat is skipped.
-                                Thermostat_Ok = True
+                                ' Thermostat_Failed is set True only when a call fails, and True
+                                ' means this thermostat is skipped.
+                                Thermostat_Failed = True
                             End Try
 
-                            If Thermostat_Ok Then
+                            If Thermostat_Failed Then
                                 ' Debug
                                 If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed ThermAddress")
@@ -122,15 +122,15 @@ Partial Public Class clsZwave
 
 
                             'New Plugin (Thermostat Plugin), get the modes
-                            Thermostat_Ok = False
+                            Thermostat_Failed = False
                             Try
                                 ThermObj.Modes = gfplugin.SupportedModes(ThermIdx)
                             Catch ex As Exception
-                                Thermostat_Ok = True
+                                Thermostat_Failed = True
                                 ThermObj.Modes = Nothing
                             End Try
 
-                            If Thermostat_Ok Then
+                            If Thermostat_Failed Then
                                 ' Debug
                                 If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed SupportedModes")
@@ -142,10 +142,10 @@ Partial Public Class clsZwave
                             Try
                                 ThermObj.FanModes = gfplugin.SupportedFanModes(ThermIdx)
                             Catch ex As Exception
-                                Thermostat_Ok = True
+                                Thermostat_Failed = True
                                 ThermObj.FanModes = Nothing
                             End Try
-                            If Thermostat_Ok Then
+                            If Thermostat_Failed Then
                                 ' Debug
                                 If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed SupportedFanModes")
@@ -156,10 +156,10 @@ Partial Public Class clsZwave
                             Try
                                 ThermObj.Setpoints = gfplugin.SupportedSetpoints(ThermIdx)
                             Catch ex As Exception
-                                Thermostat_Ok = True
+                                Thermostat_Failed = True
                                 ThermObj.Setpoints = Nothing
                             End Try
-                            If Thermostat_Ok Then
+                            If Thermostat_Failed Then
                                 ' Debug
                                 If (gDebug And DEBUG_ZWAVE_BIT) = DEBUG_ZWAVE_BIT Then
                                     fDEBUG_ZW("Thermostat: " & PluginName & ", Number: " & ThermIdx.ToString & " Failed SupportedSetpoints")
