@@ -44,7 +44,7 @@ Public Class clsContact
 
             ' Asc gives the code in the current ANSI code page. Characters outside ASCII are
             ' tested by that code, so their fate can differ between systems.
-            test = CInt(Asc(Mid(inp, i, 1)))
+            test = Asc(Mid(inp, i, 1))
             ' Codes 0 to 31 are control characters and are dropped. Codes below 0 pass this test
             ' and go on to the checks below.
             If test < 0 OrElse test > 31 Then
