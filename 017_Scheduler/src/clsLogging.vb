@@ -433,7 +433,7 @@ Class clsLogging
                     If StringIsNullOrEmpty(sItem.LogType) Then sItem.LogType = ""
 
                     Try
-                        LE = sItem.LogTime.ToString.ToString & sItem.LogType & sItem.LogText
+                        LE = sItem.LogTime.ToString & sItem.LogType & sItem.LogText
                     Catch ex As Exception
                         LE = ""
                     End Try
@@ -441,7 +441,7 @@ Class clsLogging
                     If LE <> "" Then
                         ' Writes one line per entry: time, type and text joined by Separator,
                         ' ending in CRLF.
-                        St.Append(sItem.LogTime.ToString.ToString & mvarSeparator & sItem.LogType & mvarSeparator & sItem.LogText & vbCrLf)
+                        St.Append(sItem.LogTime.ToString & mvarSeparator & sItem.LogType & mvarSeparator & sItem.LogText & vbCrLf)
                     End If
 
                 Catch ex As Exception
