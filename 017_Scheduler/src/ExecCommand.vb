@@ -199,7 +199,7 @@ Public Module ExecCommand
             loc_dv = dv
         End If
         ' Misc bit 4096 sends the command to Z-Wave and skips the IO and X10 paths.
-        If ((loc_dv IsNot Nothing) AndAlso (loc_dv.misc And 4096)) Then
+        If ((loc_dv IsNot Nothing) AndAlso (loc_dv.misc And dvMISC.ZWAVE)) Then
             gZwave.Exec_ZWave(loc_dv, housecode, devicecode, command, brightness)
             Exit Function
         End If
@@ -269,7 +269,7 @@ Public Module ExecCommand
                 Else
                     loc_dv = dv
                 End If
-                If loc_dv IsNot Nothing AndAlso ((loc_dv.misc And 4096) Or (loc_dv.misc And 262144)) Then
+                If loc_dv IsNot Nothing AndAlso ((loc_dv.misc And dvMISC.ZWAVE) Or (loc_dv.misc And dvMISC.ZWAVE_CHILD)) Then
                     ' A generic controller node only gets the command if it supports command class
                     ' 43 or 45.
                     If (loc_dv.zwave_nodetype = ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_GENERIC_CONTROLLER) Then
@@ -281,7 +281,7 @@ Public Module ExecCommand
                     End If
                     Dim pdev As Classes.DeviceClass = Nothing
                     ' check to see if this device is supported via a parent node like "Group"
-                    If ((loc_dv.misc And 262144) Or ZW_Constants.InvalidNode(loc_dv.zwave_nodeid) Or clsZwave.IsSceneControllerButton(loc_dv)) Then
+                    If ((loc_dv.misc And dvMISC.ZWAVE_CHILD) Or ZW_Constants.InvalidNode(loc_dv.zwave_nodeid) Or clsZwave.IsSceneControllerButton(loc_dv)) Then
                         Try
                             pdev = Get_ZWave_Parent(loc_dv)
                         Catch ex As Exception
@@ -432,19 +432,19 @@ Public Module ExecCommand
             ' Devices with misc bit 1, 2, 4096 or 8192 take an absolute level, so absolute-bright
             ' is handled as absolute for them.
             If dimto = Classes.device_dimto_value.DIMTO_ABSOLUTE_BRIGHT Then
-                If (dv.misc And 1) Or (dv.misc And 2) _
-                        Or (dv.misc And 4096) Or (dv.misc And 8192) Then
+                If (dv.misc And dvMISC.PRESET_DIM) Or (dv.misc And dvMISC.EXTENDED_DIM) _
+                        Or (dv.misc And dvMISC.ZWAVE) Or (dv.misc And dvMISC.DIRECT_DIM) Then
                     dimto = Classes.device_dimto_value.DIMTO_ABSOLUTE
                 End If
             End If
-            If ((dv.misc And 1) And (dimto = Classes.device_dimto_value.DIMTO_ABSOLUTE)) Then
+            If ((dv.misc And dvMISC.PRESET_DIM) And (dimto = Classes.device_dimto_value.DIMTO_ABSOLUTE)) Then
                 ' Preset dim uses a 0-31 scale, e.g. 50% gives 15.5, which is rounded to 16 when
                 ' passed as an Integer.
                 Exec(dv, dv.hc, dv.dc, 10, 31 * (dimp / 100), 0, 0, False, True, 0, voice_command, host)
                 If LogIt Then
                     If OKToLog(dv.dc, dv.hc, dv.ref) Then WriteMon("Device Control", "Device: " & dv.location & dv.Name & " Preset Dim Level " & CInt(CStr(31 * (dimp / 100))) & " [" & dimp.ToString & "%]")
                 End If
-            ElseIf ((dv.misc And 2) And (dimto = Classes.device_dimto_value.DIMTO_ABSOLUTE)) Then
+            ElseIf ((dv.misc And dvMISC.EXTENDED_DIM) And (dimto = Classes.device_dimto_value.DIMTO_ABSOLUTE)) Then
                 If dimp = 0 Then
                     Exec(dv, dv.hc, dv.dc, 3, 0, 0, 0, False, True, 0, voice_command, host)
                     If LogIt Then
@@ -458,12 +458,12 @@ Public Module ExecCommand
                         If OKToLog(dv.dc, dv.hc, dv.ref) Then WriteMon("Device Control", "Device: " & dvname & " Extended " & 63 * (dimp / 100) & " [" & dimp.ToString & "%]")
                     End If
                 End If
-            ElseIf ((dv.misc And 4096) > 0) Or ((dv.misc And 262144) > 0) Then
+            ElseIf ((dv.misc And dvMISC.ZWAVE) > 0) Or ((dv.misc And dvMISC.ZWAVE_CHILD) > 0) Then
                 Exec(dv, dv.hc, dv.dc, 4, dimp, 0, 0, False, True, 0, voice_command, host)
                 If LogIt Then
                     If OKToLog(dv.dc, dv.hc, dv.ref) Then WriteMon("Device Control", "Device: " & dvname & " Dim " & dimp.ToString & "%")
                 End If
-            ElseIf ((dv.misc And 8192) = 8192) Then
+            ElseIf ((dv.misc And dvMISC.DIRECT_DIM) = dvMISC.DIRECT_DIM) Then
                 Exec(dv, dv.hc, dv.dc, 4, dimp, 0, 0, False, True, 0, voice_command, host)
                 If LogIt Then
                     If OKToLog(dv.dc, dv.hc, dv.ref) Then WriteMon("Device Control", "Device: " & dvname & " Dim " & dimp.ToString & "%")
