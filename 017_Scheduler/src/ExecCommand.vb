@@ -273,7 +273,7 @@ Public Module ExecCommand
                     ' A generic controller node only gets the command if it supports command class
                     ' 43 or 45.
                     If (loc_dv.zwave_nodetype = ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_GENERIC_CONTROLLER) Then
-                        If (loc_dv.ZWave_CheckClass(CType(43, Zensys.ZWave.CommandClasses.Types)) Or loc_dv.ZWave_CheckClass(CType(45, Zensys.ZWave.CommandClasses.Types))) Then
+                        If (loc_dv.ZWave_CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_ACTIVATION) Or loc_dv.ZWave_CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_CONTROLLER_CONF)) Then
                             'Skip check for nodeType
                         Else
                             Exit Sub
@@ -315,7 +315,7 @@ Public Module ExecCommand
                     If (gZwave.zwave1.ZWNodes(zNodeID).IgnorantNonListener) Then Exit Sub
                     ' A node that is not listening only gets the command if the device supports
                     ' command class 132.
-                    If ((gZwave.zwave1.IsListening(zNodeID) = False) And (Not loc_dv.ZWave_CheckClass(CType(132, Zensys.ZWave.CommandClasses.Types)))) Then
+                    If ((gZwave.zwave1.IsListening(zNodeID) = False) And (Not loc_dv.ZWave_CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_WAKE_UP))) Then
                         Exit Sub
                     End If
                     gZwave.Exec_ZWave(loc_dv, housecode, devicecode, command, brightness)
