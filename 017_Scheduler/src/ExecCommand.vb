@@ -52,8 +52,8 @@ Public Module ExecCommand
         Try
             ' dv.Name is only read when debug bit 2 is set. With a Nothing device that fails, and
             ' the command is logged as an error and not queued.
-            If (gDebug And 2) Then
-                WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Queuing Exec Action " & dv.Name & " Queue size is: " & ExecQ.Count, 2)
+            If (gDebug And DEBUG_EVENTS) Then
+                WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Queuing Exec Action " & dv.Name & " Queue size is: " & ExecQ.Count, DEBUG_EVENTS)
             End If
             Q.dv = dv
             Q.housecode = housecode
@@ -131,12 +131,12 @@ Public Module ExecCommand
                         ExecQe = ExecQ.Dequeue
                         Exit Do
                     End If
-                    If (gDebug And 2) Then
-                        WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Executing Exec Action " & ExecQe.dv.Name, 2)
+                    If (gDebug And DEBUG_EVENTS) Then
+                        WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Executing Exec Action " & ExecQe.dv.Name, DEBUG_EVENTS)
                     End If
                     ExecWork(ExecQe.dv, ExecQe.housecode, ExecQe.devicecode, ExecQe.command, ExecQe.brightness, ExecQe.data1, ExecQe.data2, ExecQe.send_raw, ExecQe.do_update, ExecQe.out_interface, ExecQe.voice_command, ExecQe.host)
-                    If (gDebug And 2) Then
-                        WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Finished Executing Exec Action " & ExecQe.dv.Name, 2)
+                    If (gDebug And DEBUG_EVENTS) Then
+                        WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Finished Executing Exec Action " & ExecQe.dv.Name, DEBUG_EVENTS)
                     End If
                     CommitDeviceStatusNow()
                     ' The entry is removed only after ExecWork and the status commit, so Count
@@ -363,8 +363,8 @@ Public Module ExecCommand
         Else
             dvname = dv1.location2 & " " & dv1.location & " " & dv1.Name & " (" & dv1.hc & dv1.dc & ")"
         End If
-        If (gDebug And 2) Then
-            WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Control Device " & dvname & " cmd:" & cmd.ToString & ", dimp:" & dimp.ToString & ", vc:" & voice_command & ", host:" & host, 2)
+        If (gDebug And DEBUG_EVENTS) Then
+            WriteDebugLog(Format(Now, "hh:mm:ss:ffff") & " Control Device " & dvname & " cmd:" & cmd.ToString & ", dimp:" & dimp.ToString & ", vc:" & voice_command & ", host:" & host, DEBUG_EVENTS)
         End If
         If cmd = 2 Or cmd = 3 Then
             Exec(dv, dv.hc, dv.dc, cmd, 0, 0, 0, False, True, 0, voice_command)
