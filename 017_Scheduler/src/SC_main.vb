@@ -1551,7 +1551,7 @@ Imports Scheduler.Classes
                         End If
                         DYNDNSLastUpdate = Now
 
-                        SaveConfigSetting("AutoHome", "Settings", "DYNDNSLastUpdate", CStr(DYNDNSLastUpdate.ToString(en_US)))
+                        SaveConfigSetting("AutoHome", "Settings", "DYNDNSLastUpdate", DYNDNSLastUpdate.ToString(en_US))
 
                         LastWANIP = WANIP
 
