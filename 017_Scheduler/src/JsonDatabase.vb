@@ -907,8 +907,7 @@ Class JsonDatabase
         Try
             Dim eventGroupsLoadString As String
             eventGroupsLoadString = File.ReadAllText(loadFile)
-            Dim eventGroupList = Me.DeserializeFromJsonString(Of List(Of EventGroup))(eventGroupsLoadString)
-            Return eventGroupList
+            Return Me.DeserializeFromJsonString(Of List(Of EventGroup))(eventGroupsLoadString)
         Catch ex As Exception
             WriteMon("Error", $"Error while reading eventgroups.bson : {ex.Message}", "", 0, "HomeSeer", 0, True)
             Return Nothing
