@@ -32,8 +32,7 @@ Public Class Server
     ''' Returns the string unchanged.
     ''' </summary>
     Function HTMLEncode(ByRef stringval As String) As String
-        Dim HTMLEncodedString As String = stringval
-        Return HTMLEncodedString
+        Return stringval
     End Function
     ''' <summary>
     ''' Placeholder for error information; does nothing.
