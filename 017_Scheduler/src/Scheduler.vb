@@ -574,7 +574,7 @@ Module Global_Vars2
 
     Friend WebUserInformation As New clsWebUserInformation
     Friend Class clsWebUserInformation
-        Private col As New SortedList
+        Private usersByName As New SortedList
         ''' <summary>
         ''' The lookup key is trimmed and lower-cased, so " Bob" and "bob" share one entry. A name
         ''' that is Nothing, empty or all blanks returns Nothing and creates no entry. Any other
@@ -583,15 +583,15 @@ Module Global_Vars2
         Friend Function Data(UserName As String) As clsWebUserData
             If String.IsNullOrEmpty(UserName) Then Return Nothing
             If String.IsNullOrEmpty(UserName.Trim) Then Return Nothing
-            If col Is Nothing Then col = New SortedList
+            If usersByName Is Nothing Then usersByName = New SortedList
             Dim d As clsWebUserData = Nothing
-            If col.ContainsKey(UserName.Trim.ToLower) = False Then
+            If usersByName.ContainsKey(UserName.Trim.ToLower) = False Then
                 ' The untrimmed name is passed here; the constructor trims and lower-cases it
                 ' itself.
                 d = New clsWebUserData(UserName)
-                col.Add(UserName.Trim.ToLower, d)
+                usersByName.Add(UserName.Trim.ToLower, d)
             Else
-                d = DirectCast(col(UserName.Trim.ToLower), clsWebUserData)
+                d = DirectCast(usersByName(UserName.Trim.ToLower), clsWebUserData)
             End If
             Return d
         End Function
