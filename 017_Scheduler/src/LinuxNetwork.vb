@@ -196,7 +196,7 @@ Public Class LinuxNetwork
                 Case "255.0.0.0"
                     newfullip &= "/8"
                 Case Else
-                    newfullip &= ConverMask(gWIFIIPSubnetMask)
+                    newfullip &= ConvertMask(gWIFIIPSubnetMask)
             End Select
 
             newfullip &= "," & gWIFIIPGateway
@@ -209,9 +209,9 @@ Public Class LinuxNetwork
 
     ''' <summary>
     ''' This needs an exact dotted string with no trimming. Masks that are not contiguous or not
-    ''' listed return "". It is the inverse of ConverMaskFromSlash.
+    ''' listed return "". It is the inverse of ConvertMaskFromSlash.
     ''' </summary>
-    Private Shared Function ConverMask(ByVal subnetmask As String) As String
+    Private Shared Function ConvertMask(ByVal subnetmask As String) As String
         Dim conv As String = ""
         Try
             Select Case subnetmask
@@ -291,7 +291,7 @@ Public Class LinuxNetwork
 
     End Function
 
-    Private Shared Function ConverMaskFromSlash(ByVal slashmask As String) As String
+    Private Shared Function ConvertMaskFromSlash(ByVal slashmask As String) As String
         Dim conv As String = ""
         ' The leading slash is required. "24" without it returns "".
         slashmask = slashmask.Trim
@@ -419,7 +419,7 @@ Public Class LinuxNetwork
                 gWIFIIPSubnetMask = gWIFIIPAddress.Substring(gWIFIIPAddress.IndexOf("/") + 1)
 
                 ' Prefixes 8, 16, 24 and 32 are turned into dotted masks here. Any other prefix,
-                ' such as "23", is turned into a dotted mask by ConverMaskFromSlash.
+                ' such as "23", is turned into a dotted mask by ConvertMaskFromSlash.
                 Select Case gWIFIIPSubnetMask
                     Case "8"
                         gWIFIIPSubnetMask = "255.0.0.0"
@@ -430,7 +430,7 @@ Public Class LinuxNetwork
                     Case "32"
                         gWIFIIPSubnetMask = "255.255.255.255"
                     Case Else
-                        gWIFIIPSubnetMask = ConverMaskFromSlash("/" & gWIFIIPSubnetMask)
+                        gWIFIIPSubnetMask = ConvertMaskFromSlash("/" & gWIFIIPSubnetMask)
                 End Select
 
                 ' With no "/" this Substring throws, and the catch keeps whatever fields were
@@ -482,7 +482,7 @@ Public Class LinuxNetwork
                     Case "32"
                         gIPSubnetMask = "255.255.255.255"
                     Case Else
-                        gIPSubnetMask = ConverMaskFromSlash("/" & gIPSubnetMask)
+                        gIPSubnetMask = ConvertMaskFromSlash("/" & gIPSubnetMask)
                 End Select
 
                 gIPAddress = gIPAddress.Substring(0, gIPAddress.IndexOf("/"))
