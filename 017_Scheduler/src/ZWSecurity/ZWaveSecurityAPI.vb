@@ -384,11 +384,11 @@ Namespace ZWSecurity
 
                     Try
                         Select Case CmdClass
-                            Case 152 ' SECURITY
+                            Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY
 
                                 Select Case b
 
-                                    Case 4 ' SECURITY_SCHEME_GET
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_SCHEME_GET
                                         Dim SecScheme As Byte = DeObfData(2)
 
                                         Select Case SecScheme
@@ -425,7 +425,7 @@ Namespace ZWSecurity
 
                                         Global_Vars.gZwave.SendRawBytesLocal_ZW(SrcId, Zensys.ZWave.FrameGenerator.Zw_SecuritySchemeReportFrame(m_securityScheme))
 
-                                    Case 5 ' SECURITY_SCHEME_REPORT
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_SCHEME_REPORT
 
                                         Dim SecScheme As Byte
 
@@ -469,7 +469,7 @@ Namespace ZWSecurity
                                         End If
 
 
-                                    Case 8 ' SECURITY_SCHEME_INHERIT
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_SCHEME_INHERIT
 
                                         If isSecure Then
 
@@ -501,14 +501,14 @@ Namespace ZWSecurity
                                             ZW_SendDataSecure(SrcId, Zensys.ZWave.FrameGenerator.Zw_SecuritySchemeReportFrame(m_securityScheme), CType(Zensys.ZWave.FrameGenerator.Zw_SecuritySchemeReportFrame(m_securityScheme).Length, Byte), False, 0, False, ZWInterface)
                                             Global_Utils.fDEBUG_ZW("Inherited Security Scheme from Including controller: " & m_securityScheme.ToString)
                                         End If
-                                    Case 7 ' NETWORK_KEY_VERIFY
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NETWORK_KEY_VERIFY
                                         If isSecure Then
                                             ' Indicate that a Network Verify Packet was sent from the node & Successfully received
                                             NetworkKeyVerifyReceived = True
                                             Global_Utils.fDEBUG_ZW("Received Valid Network Key Verify command from Node Id: " & SrcId.ToString)
                                         End If
 
-                                    Case 6 ' NETWORK_KEY_SET
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NETWORK_KEY_SET
 
                                         If isSecure Then
 
@@ -527,7 +527,7 @@ Namespace ZWSecurity
                                             ZW_SendDataSecure(SrcId, Zensys.ZWave.FrameGenerator.Zw_NetworkKeyVerifyFrame(), CType(Zensys.ZWave.FrameGenerator.Zw_NetworkKeyVerifyFrame.Length, Byte), False, 0, False, ZWInterface)
                                         End If
 
-                                    Case 2 ' SECURITY_COMMANDS_SUPPORTED_GET
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_COMMANDS_SUPPORTED_GET
                                         ' The message is sent out encrypted
                                         If isSecure Then
                                             Dim SecureCommands As Byte() = Nothing
@@ -540,13 +540,13 @@ Namespace ZWSecurity
                                             ZW_SendDataSecure(SrcId, suptArray, CType(suptArray.Length, Byte), False, 0, False, ZWInterface)
                                         End If
 
-                                    Case 3 ' SECURITY_COMMANDS_SUPPORTED_REPORT
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_COMMANDS_SUPPORTED_REPORT
                                         Global_Utils.WriteZWSecureLog("**** SECURITY_COMMANDS_SUPPORTED_REPORT: START - IsSecure=" & isSecure.ToString)
                                         If isSecure Then
                                             Dim s As New List(Of Zensys.ZWave.CommandClasses.Types)
                                             For i As Integer = 3 To DeObfData.Length - 1
                                                 Try
-                                                    If DeObfData(i) = 239 Then
+                                                    If DeObfData(i) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK Then
                                                         Global_Utils.fDEBUG_ZW("SECURE command classes received MARK - import of command classes is STOPPING")
                                                         Exit For ' We have reached the MARK and do not support the mark feature
                                                     End If
@@ -595,7 +595,7 @@ Namespace ZWSecurity
 
                                 ' If this was a nonce request, send our internal nonce.
                                 Select Case b
-                                    Case 64, 193 ' SECURITY_NONCE_GET, SECURITY_MESSAGE_ENCAPSULATION_NONCE_GET
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NONCE_GET, ZW_Constants.ZW_CLASS_SECURITY.SECURITY_MESSAGE_ENCAP_NONCE_GET
                                         Dim nc As Byte() = Nonces.MakeInternalNonce(SrcId)
                                         Global_Utils.fDEBUG_ZW("Sent EN: " & DisplayAsBytes(nc))
 
@@ -605,7 +605,7 @@ Namespace ZWSecurity
 
                                         Nonces.NonceCompleted(Global_Vars.gZwave.SendRawBytesLocal_ZW(SrcId, frm))
 
-                                    Case 128
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_NONCE_REPORT
                                         Dim u_nc(7) As Byte
                                         Dim x1 As Integer
 
@@ -636,7 +636,7 @@ Namespace ZWSecurity
 
 
                                 Select Case b
-                                    Case 193, 129
+                                    Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_MESSAGE_ENCAP_NONCE_GET, ZW_Constants.ZW_CLASS_SECURITY.SECURITY_MESSAGE_ENCAP
                                         ' This is for the Obfiscated data.
 
                                         If DataLen < 19 Then ' Complete Data Size
@@ -757,7 +757,7 @@ Namespace ZWSecurity
                                                 newAppFrame(cmd) = decryptData(cmd - 3)
                                             Next
 
-                                            If newAppFrame(3) = 152 Then
+                                            If newAppFrame(3) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY Then
                                                 ' We possibly have a Multi-Command inside.
                                                 Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure, SECURITY MESSAGE ENCAP: Recursively calling ProcessIncomingSecure")
                                                 ProcessIncomingSecure(newAppFrame, True)
@@ -769,7 +769,7 @@ Namespace ZWSecurity
                                                 Try
                                                     nePayload = CType(newAppFrame(3), Zensys.ZWave.CommandClasses.Types)
                                                 Catch ex As Exception
-                                                    nePayload = CType(239, Zensys.ZWave.CommandClasses.Types)
+                                                    nePayload = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
                                                 End Try
                                                 Global_Utils.fDEBUG_ZW("   DECRYPTED SECURITY PAYLOAD Class=" & nePayload.ToString & ", Passing it back to the ApplicationCommandHandler.")
                                                 Global_Utils.fDEBUG_ZW("################################")
