@@ -311,7 +311,7 @@ Namespace ZWSecurity
                     Dim SrcId As Byte = AppFrame(1)
                     Dim DataLen As Byte = AppFrame(2)
 
-                    Dim DeObfData As Byte() = Nothing
+                    Dim commandData As Byte() = Nothing
                     Dim CmdClass As Zensys.ZWave.CommandClasses.Types
                     Dim bUnknownCmdCls As Boolean = False
                     Dim cmd As Integer
@@ -328,18 +328,18 @@ Namespace ZWSecurity
                     Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure: Source Node " & SrcId.ToString & " using interface: " & IIf(String.IsNullOrEmpty(ZWInterface.gFriendlyName), "Node " & ZWInterface.NodeID.ToString, ZWInterface.gFriendlyName))
                     Dim b As Byte = 0
                     If DataLen > 0 Then
-                        ReDim DeObfData(DataLen - 1)
+                        ReDim commandData(DataLen - 1)
                         For cmd = 0 To (DataLen - 1)
-                            DeObfData(cmd) = AppFrame(3 + cmd)
+                            commandData(cmd) = AppFrame(3 + cmd)
                         Next
                         Try
                             ' Convert our Byte to the Security Command Type
-                            CmdClass = DeObfData(0)
+                            CmdClass = commandData(0)
                         Catch ex As Exception
                             ' Don't process this command class - unknown
                             bUnknownCmdCls = True
                         End Try
-                        If DeObfData.Length > 1 Then b = DeObfData(1)
+                        If commandData.Length > 1 Then b = commandData(1)
                     End If
 
                     Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure: Datalen=" & DataLen.ToString & ", CmdClass=" & CmdClass.ToString)
@@ -373,9 +373,9 @@ Namespace ZWSecurity
                     If bUnknownCmdCls Then
                         Global_Utils.fDEBUG_ZW("    Processing incoming secure packet, Class=UNKNOWN")
                         Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure: Class=UNKNOWN")
-                    ElseIf DeObfData.Length > 1 Then
-                        Global_Utils.fDEBUG_ZW("    Processing incoming secure packet, Class=" & CmdClass.ToString & ", " & "Cmd=" & SecCmdCls.ToString & ", Data Len=" & DeObfData.Length.ToString)
-                        Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure: Class=" & CmdClass.ToString & ", " & "Cmd=" & SecCmdCls.ToString & ", Data Len=" & DeObfData.Length.ToString)
+                    ElseIf commandData.Length > 1 Then
+                        Global_Utils.fDEBUG_ZW("    Processing incoming secure packet, Class=" & CmdClass.ToString & ", " & "Cmd=" & SecCmdCls.ToString & ", Data Len=" & commandData.Length.ToString)
+                        Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure: Class=" & CmdClass.ToString & ", " & "Cmd=" & SecCmdCls.ToString & ", Data Len=" & commandData.Length.ToString)
                     Else
                         Global_Utils.fDEBUG_ZW("    Processing incoming secure packet, Class=" & CmdClass.ToString & ", Cmd=(NO DATA)")
                         Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure: Class=" & CmdClass.ToString & ", " & "Cmd=(NO DATA)")
@@ -389,7 +389,7 @@ Namespace ZWSecurity
                                 Select Case b
 
                                     Case ZW_Constants.ZW_CLASS_SECURITY.SECURITY_SCHEME_GET
-                                        Dim SecScheme As Byte = DeObfData(2)
+                                        Dim SecScheme As Byte = commandData(2)
 
                                         Select Case SecScheme
 
@@ -430,7 +430,7 @@ Namespace ZWSecurity
                                         Dim SecScheme As Byte
 
                                         If Not m_secureNodelist.Contains(SrcId) Then
-                                            SecScheme = DeObfData(2)
+                                            SecScheme = commandData(2)
 
                                             Select Case SecScheme
 
@@ -463,7 +463,7 @@ Namespace ZWSecurity
                                             End Select
                                             m_secureNodelist.Add(SrcId)
                                         Else
-                                            SecScheme = DeObfData(2)
+                                            SecScheme = commandData(2)
                                             Global_Utils.fDEBUG_ZW("Newly included node reports following Security Scheme: " & SecScheme.ToString)
                                             If SecScheme <> m_securityScheme Then Global_Utils.fDEBUG_ZW("Newly included node fails to comply with our security scheme")
                                         End If
@@ -473,7 +473,7 @@ Namespace ZWSecurity
 
                                         If isSecure Then
 
-                                            Dim SecScheme As Byte = DeObfData(2)
+                                            Dim SecScheme As Byte = commandData(2)
 
                                             Select Case SecScheme
 
@@ -514,7 +514,7 @@ Namespace ZWSecurity
 
                                             Dim NewNetworkKey As Byte() = New Byte(15) {}
                                             For cmd = 0 To 15
-                                                NewNetworkKey(cmd) = DeObfData(2 + cmd)
+                                                NewNetworkKey(cmd) = commandData(2 + cmd)
                                             Next
 
                                             NewNetworkKey.CopyTo(networkKey, 0)
@@ -544,14 +544,14 @@ Namespace ZWSecurity
                                         Global_Utils.WriteZWSecureLog("**** SECURITY_COMMANDS_SUPPORTED_REPORT: START - IsSecure=" & isSecure.ToString)
                                         If isSecure Then
                                             Dim s As New List(Of Zensys.ZWave.CommandClasses.Types)
-                                            For i As Integer = 3 To DeObfData.Length - 1
+                                            For i As Integer = 3 To commandData.Length - 1
                                                 Try
-                                                    If DeObfData(i) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK Then
+                                                    If commandData(i) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK Then
                                                         Global_Utils.fDEBUG_ZW("SECURE command classes received MARK - import of command classes is STOPPING")
                                                         Exit For ' We have reached the MARK and do not support the mark feature
                                                     End If
-                                                    s.Add(DeObfData(i))
-                                                    Global_Utils.WriteZWSecureLog("**** SECURITY_COMMANDS_SUPPORTED_REPORT: Supports..." & CType(DeObfData(i), Zensys.ZWave.CommandClasses.Types).ToString)
+                                                    s.Add(commandData(i))
+                                                    Global_Utils.WriteZWSecureLog("**** SECURITY_COMMANDS_SUPPORTED_REPORT: Supports..." & CType(commandData(i), Zensys.ZWave.CommandClasses.Types).ToString)
                                                 Catch ex As Exception
                                                     ' byte is not a commandclass
                                                 End Try
@@ -609,8 +609,8 @@ Namespace ZWSecurity
                                         Dim u_nc(7) As Byte
                                         Dim x1 As Integer
 
-                                        For x1 = 2 To DeObfData.Length - 1
-                                            u_nc(x1 - 2) = DeObfData(x1)
+                                        For x1 = 2 To commandData.Length - 1
+                                            u_nc(x1 - 2) = commandData(x1)
                                         Next
 
                                         Nonces.RegisterExternalNonce(SrcId, u_nc)
@@ -648,7 +648,7 @@ Namespace ZWSecurity
 
                                         ' The AUTHTAG IV is from the INITIALIZATION_VECTOR portion of the packet
                                         For cmd = 2 To 9
-                                            AuthData.IV(cmd - 2) = DeObfData(cmd)
+                                            AuthData.IV(cmd - 2) = commandData(cmd)
                                         Next
 
                                         ' Record the INITIALIZATION_VECTOR
@@ -656,7 +656,7 @@ Namespace ZWSecurity
 
                                         ' Test our Initialization Vector
                                         ' Check if our nonce is In our Vector List
-                                        If Not Nonces.GetInternalNonce(DeObfData(DataLen - 9)) Then
+                                        If Not Nonces.GetInternalNonce(commandData(DataLen - 9)) Then
 
                                             Global_Utils.fDEBUG_ZW("Invalid Security Encapsulated data received, Nonce not found - fake or expired RI")
                                             Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure, SECURITY MESSAGE ENCAP: Invalid Nonce - Fake or Expired")
@@ -673,15 +673,15 @@ Namespace ZWSecurity
                                         ' Rebuild our Authtag
                                         ' This only uses the payload, therefore packet length - 20 bytes (9-DestinationHomeID, beaminfo,node,length, last 9 bytes Not counted 22-20=2, starts at 0 and is inclusive therefore add 1)
                                         AuthData.PayloadLength = DataLen - 19
-                                        If Not VerifyAuthTag(DeObfData) Then
+                                        If Not VerifyAuthTag(commandData) Then
                                             Global_Utils.fDEBUG_ZW("Invalid Security Encapsulated frame received, Authentication Tag is not Valid")
                                             Global_Utils.WriteZWSecureLog("----ProcessIncomingSecure, SECURITY MESSAGE ENCAP: Authentication Tag NOT VERIFIED!!!")
                                             Exit Sub    ' We have Invalid Data, Drop this Packet (FALSE)
                                         End If
 
-                                        Dim cmdBytes As Byte() = New Byte(DeObfData.Length - 20) {}
+                                        Dim cmdBytes As Byte() = New Byte(commandData.Length - 20) {}
                                         For cmd = 10 To (cmdBytes.Length + 9)
-                                            cmdBytes(cmd - 10) = DeObfData(cmd)
+                                            cmdBytes(cmd - 10) = commandData(cmd)
                                         Next
 
                                         Dim decryptData As Byte() = DecryptPayload(cmdBytes)
@@ -1043,8 +1043,8 @@ Namespace ZWSecurity
                 End If
 
                 ' Generate our Sender's Nonce
-                Dim SeNoncde As Byte() = Nonces.MakeInternalNonce(nodeId)
-                Global_Utils.WriteZWSecureLog("ZW_SendDataSecure: Sender's Nonce=" & DisplayAsBytes(SeNoncde))
+                Dim senderNonce As Byte() = Nonces.MakeInternalNonce(nodeId)
+                Global_Utils.WriteZWSecureLog("ZW_SendDataSecure: Sender's Nonce=" & DisplayAsBytes(senderNonce))
 
                 ' STEP 1: Generate our header and Message
                 Dim header() As Byte = New Byte(0) {}
@@ -1119,9 +1119,9 @@ Namespace ZWSecurity
                 '
                 If requestNonce Then
                     ' OK, lets call the NonceGet version instead!
-                    frame2 = ZW_SecurityEncapsulationMessageNonceGetFrame(SeNoncde, encrypted, NK, MAC)
+                    frame2 = ZW_SecurityEncapsulationMessageNonceGetFrame(senderNonce, encrypted, NK, MAC)
                 Else
-                    frame2 = ZW_SecurityEncapsulationMessageFrame(SeNoncde, encrypted, NK, MAC)
+                    frame2 = ZW_SecurityEncapsulationMessageFrame(senderNonce, encrypted, NK, MAC)
                 End If
 
                 ' Load our keys if they've changed
