@@ -187,8 +187,7 @@ Namespace ZWSecurity
 #Region "Internal Functions - Nonce"
 
         Public Function MakeInternalNonce(ByVal nodeId As Byte) As Byte()
-            Dim b As Byte() = Nonces.MakeInternalNonce(nodeId)
-            Return b
+            Return Nonces.MakeInternalNonce(nodeId)
         End Function
 
         Friend Sub SaveKey()
