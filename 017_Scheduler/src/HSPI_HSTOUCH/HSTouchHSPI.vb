@@ -675,7 +675,7 @@ Namespace HSPI_HSTOUCH
         End Function
 
         Public Function ConfigDevicePost(ByVal ref As Integer, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As Enums.ConfigDevicePostReturn Implements IPlugInAPI.ConfigDevicePost
-            Return CType(4, Enums.ConfigDevicePostReturn)
+            Return Enums.ConfigDevicePostReturn.CallbackOnce
         End Function
 
         Public Function GenPage(ByVal link As String) As String Implements IPlugInAPI.GenPage
@@ -1005,7 +1005,7 @@ Namespace HSPI_HSTOUCH
 
         End Sub
 
-        Public Sub AdjustVolume(Amount As Integer, Optional Direction As eVolumeDirection = CType(2, eVolumeDirection)) Implements IAllRemoteAPI.AdjustVolume
+        Public Sub AdjustVolume(Amount As Integer, Optional Direction As eVolumeDirection = eVolumeDirection.Exact) Implements IAllRemoteAPI.AdjustVolume
 
         End Sub
 
