@@ -1201,8 +1201,7 @@ Namespace HSPI_ZWAVETHERM
     End Function
     Public Function GetCAPICurrentFan(ByVal Therm As Integer, Optional ByVal Partition As Integer = 1) As Integer
         Try
-            Dim tVal As Integer = StatObj(Therm).GetCurrentFan(Therm, Partition)
-            Return tVal
+            Return StatObj(Therm).GetCurrentFan(Therm, Partition)
         Catch ex As Exception
             Log("Error in HSPI.GetCAPICurrentFan, " & ex.Message & " Plugins may be out of sync, restart HomeSeer", LT.Normal)
         End Try
