@@ -1588,7 +1588,7 @@ Namespace HSPI_ZWAVETHERM
                 dv.zwave_wakeup_queue.Enqueue(tqi)
 
                 ' When misc flag 8 is set, no monitor message is written.
-                If (dv.misc And 8) <> 0 Then
+                If (dv.misc And dvMISC.NO_LOG) <> 0 Then
                 Else
                     If gZwave.IsDanfossRETBZ(dv) Then
                         WriteMon("Z-Wave", "Temperature setpoint for Danfoss RET BZ (" & DeviceName(dv) & ") has been set to " & Temp.ToString & " and will be sent to the thermostat when it wakes up.", "")
