@@ -101,7 +101,7 @@ Partial Public Class hspLine
                     StopListening()
                     VRMode = VR_Mode_for_Dequeue.Confirm
 
-                    gdriver.EnableRecognitionRule(94001)
+                    gdriver.EnableRecognitionRule(VC_YES)
                     PointerPastRecord()
                     Exit Sub
 
@@ -114,7 +114,7 @@ Partial Public Class hspLine
                     ' cannot tell them apart. $VR_PHRASE compares the recognized text itself.
                     pieces = Split(parms, ",")
                     For i = 0 To UBound(pieces)
-                        AddCommand(pieces(i), 401000)
+                        AddCommand(pieces(i), VC_FROM_SCRIPT)
                     Next
 
                     gdriver.EnableRecognitionRule(99999)
@@ -144,7 +144,7 @@ Partial Public Class hspLine
                 ' Continues once any command ID above 0 is set, or once the key count differs from
                 ' the nDTMFCount snapshot. Storing the snapshot means the next WAITVR only fires
                 ' on keys pressed after this one.
-                If lCommandID > 0 Or DTMFCount <> nDTMFCount Or lCommandID = 94001 Or lCommandID = 94002 Or lCommandID = 94000 Or lCommandID = 94003 Then
+                If lCommandID > 0 Or DTMFCount <> nDTMFCount Or lCommandID = VC_YES Or lCommandID = VC_NO Or lCommandID = VC_EXIT Or lCommandID = VC_ATTENTION Then
                     PauseCommands = False
 
                     nDTMFCount = DTMFCount
@@ -183,14 +183,14 @@ Partial Public Class hspLine
 
                 Select Case parms
                     Case "#VRCMD_HELP"
-                        If lCommandID = 100004 Then
+                        If lCommandID = VC_HELP Then
                             'true
                             ExecuteCommand(sLine, 1)
                         End If
 
                     Case "#VRCMD_MESSAGES"
 
-                        If lCommandID = 100003 Then
+                        If lCommandID = VC_MESSAGES Then
                             'true
                             ExecuteCommand(sLine, 1)
                         End If
@@ -198,7 +198,7 @@ Partial Public Class hspLine
 
                     Case "#VRCMD_EXIT"
 
-                        If lCommandID = 94000 Then
+                        If lCommandID = VC_EXIT Then
                             'true
                             ExecuteCommand(sLine, 1)
                         End If
@@ -209,7 +209,7 @@ Partial Public Class hspLine
                         ' IDs 100101 to 100998 select a mailbox by number ID minus 100100; for
                         ' example 100103 selects mailbox 3. If no mailbox has that number, mbx
                         ' stays Nothing and RECORD:$MAILBOX records nothing.
-                        If lCommandID > 100100 And lCommandID < 100999 Then
+                        If lCommandID > VC_LEAVE_MESSAGE_START And lCommandID < VC_LEAVE_MESSAGE_END Then
                             gLastVR_ID = lCommandID
                             gLastPhrase = gVRPhrase
                             gCleanPhrase = gCleanVRPhrase
@@ -218,7 +218,7 @@ Partial Public Class hspLine
 
 
                             For Each l_MB As clsMailBox In PhoneApp.MailBoxes
-                                If l_MB.Number = (lCommandID - 100100) Then
+                                If l_MB.Number = (lCommandID - VC_LEAVE_MESSAGE_START) Then
                                     mbx = l_MB
                                     Exit For
                                 End If
@@ -231,7 +231,7 @@ Partial Public Class hspLine
 
                     Case "#VRCMD_DIAL"
 
-                        If lCommandID >= 200000 And lCommandID < 300000 Then
+                        If lCommandID >= VC_DIAL_START And lCommandID < VC_DIAL_END Then
                             gLastVR_ID = lCommandID
                             gLastPhrase = gVRPhrase
                             gCleanPhrase = gCleanVRPhrase
@@ -243,15 +243,15 @@ Partial Public Class hspLine
                     Case "#VRCMD_DEVICE"
 
                         ' Device IDs are 90000-90057, plus 93001.
-                        If (lCommandID >= 90000 And lCommandID < 90058) Or lCommandID = 93001 Then
+                        If (lCommandID >= DV_VC_BASE And lCommandID < DV_VC_ALL_21B) Or lCommandID = VC_CANCEL_DV_1 Then
                             gLastVR_ID = lCommandID
                             gLastPhrase = gVRPhrase
                             gCleanPhrase = gCleanVRPhrase
                             CheckDateTimeCommands()
 
-                            If (lCommandID >= 90011 And lCommandID <= 90012) Then
+                            If (lCommandID >= DV_VC_IN_1 And lCommandID <= DV_VC_IN_2) Then
                                 gStringVR = Replace(gDeviceVRInConfirm, "{phrase}", gCleanVRPhrase) & "?"
-                            ElseIf lCommandID = 93001 Then
+                            ElseIf lCommandID = VC_CANCEL_DV_1 Then
                                 'remove delay from device event
                                 gStringVR = Replace(gRemoveDelayDeviceConfirm, "{phrase}", gCleanVRPhrase) & "?"
                             Else
@@ -262,7 +262,7 @@ Partial Public Class hspLine
                             If gvrDevId > 0 Then
 
                                 Err.Clear()
-                                If lCommandID = 93001 Then 'remove delay
+                                If lCommandID = VC_CANCEL_DV_1 Then 'remove delay
 
                                     ' Devices are keyed by "K" and the id; gvrDevId 42 looks up
                                     ' "K42". A failed lookup gets the fixed wording.
@@ -275,7 +275,7 @@ Partial Public Class hspLine
                                     d = Nothing
 
                                 Else
-                                    If (lCommandID >= 90011 And lCommandID <= 90012) Then
+                                    If (lCommandID >= DV_VC_IN_1 And lCommandID <= DV_VC_IN_2) Then
 
                                         gStringEx = Replace(gDeviceVRInEx, "{phrase}", gCleanPhrase)
                                     Else
@@ -295,7 +295,7 @@ Partial Public Class hspLine
 
                     Case "#VRCMD_DEVSTAT"
 
-                        If lCommandID >= 90061 And lCommandID < 90063 Then
+                        If lCommandID >= DV_VC_STAT_1 And lCommandID < DV_VC_STAT_3 Then
                             gLastVR_ID = lCommandID
                             gLastPhrase = gVRPhrase
                             gCleanPhrase = gCleanVRPhrase
@@ -310,19 +310,19 @@ Partial Public Class hspLine
                     Case "#VRCMD_HOMESEER", "#VRCMD_EVENT"
 
                         ' Event IDs: 1-89999, 92001-92005 and 93011-93012.
-                        If (lCommandID > 0 And lCommandID < 90000) Or (lCommandID >= 92001 And lCommandID <= 92005) Or (lCommandID >= 93011 And lCommandID <= 93012) Then
+                        If (lCommandID > 0 And lCommandID < DV_VC_BASE) Or (lCommandID >= VC_EVENT_1 And lCommandID <= VC_EVENT_5) Or (lCommandID >= VC_CANCEL_EV_1 And lCommandID <= VC_CANCEL_EV_2) Then
                             gLastVR_ID = lCommandID
                             gLastPhrase = gVRPhrase
                             gCleanPhrase = gCleanVRPhrase
 
-                            If lCommandID >= 93011 And lCommandID <= 93012 Then
+                            If lCommandID >= VC_CANCEL_EV_1 And lCommandID <= VC_CANCEL_EV_2 Then
                                 ' Remove delay from event
                                 gStringVR = Replace(gRemoveDelayEventConfirm, "{phrase}", gCleanVRPhrase) & "?"
-                            ElseIf lCommandID = 92005 Then
+                            ElseIf lCommandID = VC_EVENT_5 Then
                                 ' given event name
 
                                 gStringVR = Replace(gEventNameConfirm, "{phrase}", gCleanVRPhrase) & "?"
-                            ElseIf lCommandID >= 92001 And lCommandID <= 92002 Then
+                            ElseIf lCommandID >= VC_EVENT_1 And lCommandID <= VC_EVENT_2 Then
                                 'given event group and name
                                 If gLastPhrase.ToLower.Contains("run event") Then
                                     gStringVR = Replace(gEventInNameConfirm, "{phrase}", gCleanVRPhrase) & "?"
@@ -346,7 +346,7 @@ Partial Public Class hspLine
 
                             ' IDs below 90000 are passed straight to hs.GetEventByRef. Higher IDs
                             ' are resolved from the phrase.
-                            If gLastVR_ID < 90000 Then
+                            If gLastVR_ID < DV_VC_BASE Then
                                 evt = EventManager.GetEvent(gLastVR_ID)
                             Else
                                 evt = GetEventByGroupNameSub(gLastPhrase, gLastVR_ID, gCleanPhrase)
@@ -358,10 +358,10 @@ Partial Public Class hspLine
                                 gStringEx = "OK, Executing."
                             Else
 
-                                If lCommandID >= 93011 And lCommandID <= 93012 Then
+                                If lCommandID >= VC_CANCEL_EV_1 And lCommandID <= VC_CANCEL_EV_2 Then
                                     ' Remove delay from event
                                     gStringEx = Replace(gRemoveDelayEventEx, "{event}", evt.Name)
-                                ElseIf lCommandID >= 92001 And lCommandID <= 92002 Then
+                                ElseIf lCommandID >= VC_EVENT_1 And lCommandID <= VC_EVENT_2 Then
                                     'given event group and name
                                     If gLastPhrase.ToLower.Contains("run event") Then
                                         gStringEx = Replace(gEventInNameEx, "{event}", evt.Name)
@@ -370,7 +370,7 @@ Partial Public Class hspLine
                                         gStringEx = Replace(gEventInVREx, "{event}", evt.Name)
 
                                     End If
-                                ElseIf lCommandID >= 92003 And lCommandID <= 92004 Then
+                                ElseIf lCommandID >= VC_EVENT_3 And lCommandID <= VC_EVENT_4 Then
                                     If gLastPhrase.ToLower.Contains("run event") Then
                                         gStringEx = Replace(gEventNameEx, "{event}", evt.Name)
                                     Else
@@ -392,13 +392,13 @@ Partial Public Class hspLine
                         Dim sReminderResult As String
                         ' Reminder IDs are 91000-91003. 91000-91001 use the "In" confirmation
                         ' wording.
-                        If lCommandID >= 91000 And lCommandID <= 91003 Then
+                        If lCommandID >= VC_REMINDER_1 And lCommandID <= VC_REMINDER_4 Then
                             gLastVR_ID = lCommandID
                             gLastPhrase = gVRPhrase
                             gCleanPhrase = gCleanVRPhrase
                             CheckDateTimeCommands()
 
-                            If lCommandID >= 91000 And lCommandID <= 91001 Then
+                            If lCommandID >= VC_REMINDER_1 And lCommandID <= VC_REMINDER_2 Then
                                 gStringVR = Replace(gRemindInVRConfirm, "{phrase}", gCleanVRPhrase) & "?"
                             Else
                                 gStringVR = Replace(gRemindVRConfirm, "{phrase}", gCleanVRPhrase) & "?"
@@ -965,14 +965,14 @@ Partial Public Class hspLine
                     Case "$EVENT_VC_CONFIRM"
                         'turn on recognition for confirmation
 
-                        If lCommandID >= 93011 And lCommandID <= 93012 Then
+                        If lCommandID >= VC_CANCEL_EV_1 And lCommandID <= VC_CANCEL_EV_2 Then
                             ' Remove delay from event
                             gStringVR = Replace(gRemoveDelayEventConfirm, "{phrase}", gCleanVRPhrase) & "?"
-                        ElseIf lCommandID = 92005 Then
+                        ElseIf lCommandID = VC_EVENT_5 Then
                             ' given event name
 
                             gStringVR = Replace(gEventNameConfirm, "{phrase}", gCleanVRPhrase) & "?"
-                        ElseIf lCommandID >= 92001 And lCommandID <= 92002 Then
+                        ElseIf lCommandID >= VC_EVENT_1 And lCommandID <= VC_EVENT_2 Then
                             'given event group and name
                             If gLastPhrase.ToLower.Contains("run event") Then
                                 gStringVR = Replace(gEventInNameConfirm, "{phrase}", gCleanVRPhrase) & "?"
@@ -993,13 +993,13 @@ Partial Public Class hspLine
 
                         ' With date/time verification on, 92001-92004 go to the true branch
                         ' without looking the event up.
-                        If gLastVR_ID >= 92001 And gLastVR_ID <= 92004 And gVerifyDateTimeCommands Then
+                        If gLastVR_ID >= VC_EVENT_1 And gLastVR_ID <= VC_EVENT_4 And gVerifyDateTimeCommands Then
                             ExecuteCommand(sLine, 1)
                             Exit Sub
 
                         End If
 
-                        If gLastVR_ID >= 93011 And gLastVR_ID <= 93012 Then
+                        If gLastVR_ID >= VC_CANCEL_EV_1 And gLastVR_ID <= VC_CANCEL_EV_2 Then
 
                             'Don't check for Remove delay from event, it doesn't matter if it exists or not
                             ExecuteCommand(sLine, 1)
@@ -1012,7 +1012,7 @@ Partial Public Class hspLine
 
                         ' IDs below 90000 are passed to hs.GetEventByRef. IDs of 90000
                         ' or more are resolved from the spoken phrase.
-                        If gLastVR_ID < 90000 Then
+                        If gLastVR_ID < DV_VC_BASE Then
                             evt = EventManager.GetEvent(gLastVR_ID)
                         Else
 
@@ -1038,9 +1038,9 @@ Partial Public Class hspLine
                         End If
                         evt = Nothing
                     Case "$DEVICE_VC_CONFIRM"
-                        If lCommandID >= 90011 And lCommandID <= 90012 Then
+                        If lCommandID >= DV_VC_IN_1 And lCommandID <= DV_VC_IN_2 Then
                             gStringVR = Replace(gDeviceVRInConfirm, "{phrase}", gCleanVRPhrase) & "?"
-                        ElseIf lCommandID = 93001 Then
+                        ElseIf lCommandID = VC_CANCEL_DV_1 Then
                             gStringVR = Replace(gRemoveDelayDeviceConfirm, "{phrase}", gCleanVRPhrase) & "?"
                         Else
                             gStringVR = Replace(gDeviceVRConfirm, "{phrase}", gCleanVRPhrase) & "?"
@@ -1078,18 +1078,18 @@ Partial Public Class hspLine
                             ' allowed. 90011-90043 are allowed by the bit or by
                             ' gVerifyDateTimeCommands. 90051-90058 follow gVerifyAllCommands
                             ' alone. 93001 is always allowed. Any other ID keeps the bit's result.
-                            If gLastVR_ID >= 90061 And gLastVR_ID <= 90063 Then
+                            If gLastVR_ID >= DV_VC_STAT_1 And gLastVR_ID <= DV_VC_STAT_3 Then
                                 bAllow = False 'do not send status devices to VR if even verification in enabled
-                            ElseIf gLastVR_ID >= 90011 And gLastVR_ID <= 90043 Then
+                            ElseIf gLastVR_ID >= DV_VC_IN_1 And gLastVR_ID <= DV_VC_CAL_3 Then
                                 If bAllow = False Then
                                     'only allow if dev verification is active
                                     If gVerifyDateTimeCommands Then
                                         bAllow = True
                                     End If
                                 End If
-                            ElseIf gLastVR_ID >= 90051 And gLastVR_ID <= 90058 Then
+                            ElseIf gLastVR_ID >= DV_VC_ALL_1 And gLastVR_ID <= DV_VC_ALL_21B Then
                                 bAllow = gVerifyAllCommands
-                            ElseIf gLastVR_ID = 93001 Then
+                            ElseIf gLastVR_ID = VC_CANCEL_DV_1 Then
                                 ' Remove delay from device event, do always
                                 bAllow = True
                             End If
