@@ -554,7 +554,7 @@ Module ZWave_ControllerFunc
             ' transmitted.
             Dim sendData5(5) As Byte
 
-            sendData5(0) = 145 '0x91
+            sendData5(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
             sendData5(1) = 0 '0x00
             sendData5(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
             sendData5(3) = MostSignificantByte
@@ -626,7 +626,7 @@ Module ZWave_ControllerFunc
         Dim Thermostat As Classes.DeviceClass = Nothing
         Dim Found_Dev_UI As Boolean = False
         Dim ByteBuffer(12) As Byte
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = 8
@@ -833,7 +833,7 @@ Module ZWave_ControllerFunc
                 Dim StringLen As Integer
                 Dim StringBuffer As Byte()
 
-                ByteBuffer(0) = 145 '0x91
+                ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
                 ByteBuffer(1) = 0 '0x00
                 ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
                 ByteBuffer(3) = 7
@@ -923,7 +923,7 @@ Module ZWave_ControllerFunc
             Dim ByteBuffer(26) As Byte
             Dim EventUIIndex As Integer = 0
 
-            ByteBuffer(0) = 145 '0x91
+            ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
             ByteBuffer(1) = 0    '0x00
             ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
             ByteBuffer(3) = 2
@@ -1134,7 +1134,7 @@ Module ZWave_ControllerFunc
         Dim SceneLevel As Integer
 
         Dim ByteBuffer(9) As Byte
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = 4
@@ -1297,7 +1297,7 @@ Module ZWave_ControllerFunc
         Dim returnsceneindexhash As New System.Collections.SortedList
 
         Dim ByteBuffer(22) As Byte
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = 3
@@ -1422,7 +1422,7 @@ Module ZWave_ControllerFunc
         Dim DeviceCounter As Integer
         Dim LocationName As String = ""
         Dim ByteBuffer(32) As Byte
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = 1
@@ -2012,7 +2012,7 @@ Module ZWave_ControllerFunc
             ' ******************************************************************
             ' Initial (start) message with the counts of devices, events and scenes.
             ' ******************************************************************
-            ByteBuffer(0) = 145 '0x91
+            ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
             ' Start message, 30 bytes. Bytes 0-2 are the header and bytes 3-4 the signature
             ' pair. Byte 5 is 6, and bytes 6-8 are the device, event and scene counts, each
             ' small enough for a byte after the caps above. Byte 9 is 0. Bytes 10-25 are four
@@ -2171,7 +2171,7 @@ Module ZWave_ControllerFunc
 
         Call fDEBUG_ZW("--------------> Sending COOPER Loc-Stat")
 
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = 5
@@ -2202,7 +2202,7 @@ Module ZWave_ControllerFunc
 
         Call fDEBUG_ZW("--------------> Sending COOPER RESET")
 
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = 6
@@ -2231,7 +2231,7 @@ Module ZWave_ControllerFunc
 
         Call fDEBUG_ZW("--------------> Sending COOPER SYNC")
 
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = &HA9
@@ -2360,7 +2360,7 @@ Module ZWave_ControllerFunc
 
         Call fDEBUG_ZW("--------------> Sending COOPER ACK")
 
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = &HA9
@@ -2393,7 +2393,7 @@ Module ZWave_ControllerFunc
 
         If destNodeId = 0 Then Exit Sub
 
-        ByteBuffer(0) = 145 '0x91
+        ByteBuffer(0) = ZW_Constants.ZW_Command_Classes_OLD.COMMAND_CLASS_MANUFACTURER_PROPRIETARY '0x91
         ByteBuffer(1) = 0 '0x00
         ByteBuffer(2) = 26 '0x1a - 26 decimal, cooper's manufacturer_id
         ByteBuffer(3) = 5
