@@ -2173,7 +2173,7 @@ trigger_run:
     Public Sub CatchUp(ByVal old_time As Date)
         Dim cur_time As DateTime = old_time
         Dim n As Date
-        Dim tempswep As Int64
+        Dim minutesBehind As Int64
 
         gCatchingUp = True
         Try
@@ -2183,14 +2183,14 @@ trigger_run:
             cur_time = DateAdd(DateInterval.Hour, -PowerfailHours, n)
             WriteMon("System", "Synchronizing events from " & cur_time.ToString & " until now")
 
-            tempswep = 0
+            minutesBehind = 0
             Do
                 ' DoEvents keeps the message loop running during a long replay.
                 Application.DoEvents()
                 HandleTimeChange(cur_time)
                 cur_time = cur_time.AddMinutes(1)
-                tempswep = DateDiff(DateInterval.Minute, cur_time, Now)
-            Loop While (tempswep > 0)
+                minutesBehind = DateDiff(DateInterval.Minute, cur_time, Now)
+            Loop While (minutesBehind > 0)
         Catch ex As Exception
             WriteMon("Error", "Event CatchUp, " & ex.Message & " at " & ex.StackTrace)
         End Try
