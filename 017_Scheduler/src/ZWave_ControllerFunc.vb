@@ -1878,8 +1878,8 @@ Module ZWave_ControllerFunc
             num_events = 0
 
             Dim TempEvent As ZWaveEvent = Nothing ' the Z-Wave view of an engine event (ZWave_Events.vb)
-            Dim hea As Scheduler.Classes.EventActionClass = Nothing
-            Dim GotItThree As Boolean = False
+            Dim ThisEventAction As Scheduler.Classes.EventActionClass = Nothing
+            Dim SceneFound As Boolean = False
             MustSend = False
 
             Dim myHashTable As clsEventEnumeration = Nothing
@@ -1897,14 +1897,14 @@ Module ZWave_ControllerFunc
                             If Not TempEvent.actions Is Nothing Then
 
                                 MustSend = False
-                                For Each hea In TempEvent.actions
-                                    If hea.action_type = Scheduler.Classes.action_type_value.ACTION_ZWAVE Then
-                                        If hea.zwave_action_subtype = 3 Then
+                                For Each ThisEventAction In TempEvent.actions
+                                    If ThisEventAction.action_type = Scheduler.Classes.action_type_value.ACTION_ZWAVE Then
+                                        If ThisEventAction.zwave_action_subtype = 3 Then
                                             'This is a SCENE event
-                                            If hea.zwave_action_string Is Nothing Then hea.zwave_action_string = ""
-                                            If hea.zwave_action_string.Trim <> "" Then
+                                            If ThisEventAction.zwave_action_string Is Nothing Then ThisEventAction.zwave_action_string = ""
+                                            If ThisEventAction.zwave_action_string.Trim <> "" Then
                                                 'Look up the scene by the name in the action
-                                                GotItThree = False
+                                                SceneFound = False
                                                 workScene = Nothing
 
                                                 If Send_Scenes.Count > 0 Then
@@ -1915,8 +1915,8 @@ Module ZWave_ControllerFunc
                                                         End If
 
                                                         If Not String.IsNullOrEmpty(ThisScene.SceneName) Then
-                                                            If hea.zwave_action_string.Trim = ThisScene.SceneName.Trim Then
-                                                                GotItThree = True
+                                                            If ThisEventAction.zwave_action_string.Trim = ThisScene.SceneName.Trim Then
+                                                                SceneFound = True
                                                                 workScene = ThisScene
                                                                 Exit For
                                                             End If
@@ -1924,7 +1924,7 @@ Module ZWave_ControllerFunc
                                                     Next
                                                 End If
 
-                                                If GotItThree And workScene IsNot Nothing Then
+                                                If SceneFound And workScene IsNot Nothing Then
                                                     If workScene.InController And (workScene.AspireScene > 0 And workScene.AspireScene < 256) Then
                                                         MustSend = True
                                                     End If
