@@ -2004,7 +2004,7 @@ Friend Class WebUIInterfaces
         For loop_lines = 2 To UBound(UpdatesFileLines)
             If StringIsNullOrEmpty(UpdatesFileLines(loop_lines)) Then Continue For
 
-            key = "U" & CStr(loop_lines.ToString("0000"))
+            key = "U" & loop_lines.ToString("0000")
 
             rest_no_name = ""
             header_type = ""
@@ -2232,15 +2232,15 @@ Friend Class WebUIInterfaces
             If StringIsNullOrEmpty(plug_auth) Then plug_auth = ""
 
             Select Case item_parts(9).Trim
-                Case CStr(1) 'EXE
+                Case "1" 'EXE
                     plug_file = "EXE"
-                Case CStr(2) 'installer
+                Case "2" 'installer
                     plug_file = "Installer"
-                Case CStr(3) '   scripts
+                Case "3" '   scripts
                     plug_file = "Script"
-                Case CStr(4) '   plug-in
+                Case "4" '   plug-in
                     plug_file = "Plug-in"
-                Case CStr(5) '   other
+                Case "5" '   other
                     plug_file = "Other"
                 Case Else
                     plug_file = "Unknown"
