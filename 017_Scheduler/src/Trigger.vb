@@ -304,7 +304,7 @@ Module Trigger
                     ' equal.
                     clDV.HSdevValue = clDV.NewDevValue
                     clDV.HSdevString = clDV.NewDevString
-                    If clDV.dvMISC_Check(CType(4096, HomeSeerAPI.Enums.dvMISC)) = False Then clDV.HSLast_Change = dvEval.TimeVal
+                    If clDV.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.ZWAVE) = False Then clDV.HSLast_Change = dvEval.TimeVal
                     clDV.ChangedValueORString = False
 
                     'UPDATE INFO IN DEVICE DATABASE ******************************** END
