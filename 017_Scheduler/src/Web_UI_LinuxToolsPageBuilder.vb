@@ -229,7 +229,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
 
                 For Each ws_user In UserList
                     de_user = ws_user.Value
-                    If de_user.username.ToLower = "default" And (de_user.Rights And 2) = 2 And (de_user.Rights And 4) = 4 Then
+                    If de_user.username.ToLower = "default" And (de_user.Rights And USER_ADMIN) = USER_ADMIN And (de_user.Rights And USER_LOCAL) = USER_LOCAL Then
                         have_web_user = True
                         Exit For
                     End If
