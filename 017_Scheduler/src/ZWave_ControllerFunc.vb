@@ -1643,7 +1643,7 @@ Module ZWave_ControllerFunc
                     CoopDeviceCapabilitiesAndInfoCodes = CoopDeviceCapabilitiesAndInfoCodes Or 4096
                 End If
 
-                If (ThisDevice.misc And 32) <> 0 Then
+                If (ThisDevice.misc And dvMISC.HIDDEN) <> 0 Then
                     CoopDeviceCapabilitiesAndInfoCodes = CoopDeviceCapabilitiesAndInfoCodes Or 8192
                 End If
 
@@ -1775,9 +1775,9 @@ Module ZWave_ControllerFunc
                 If thisDevice Is Nothing Then Continue Do
                 ' A device is queued only if misc bit 4096 is set, bit 262144 is clear, and
                 ' its node type is not generic controller.
-                If (thisDevice.misc And 4096) = 0 Then Continue Do
+                If (thisDevice.misc And dvMISC.ZWAVE) = 0 Then Continue Do
                 If thisDevice.zwave_nodetype <> ZW_Constants.ZW_GENERIC_DEVICE_CLASS.GENERIC_TYPE_GENERIC_CONTROLLER Then
-                    If (thisDevice.misc And 262144) = 0 Then
+                    If (thisDevice.misc And dvMISC.ZWAVE_CHILD) = 0 Then
                         ' The key is "A" plus the node id padded to three digits, so the queue
                         ' is in node id order. Example: node 7 gives "A007". A second device
                         ' with the same node id hits a duplicate key and is dropped. The key
