@@ -1084,7 +1084,7 @@ Manual_Scene:
 
         ' The parent must have the same 4096 bit that the device finders require. Without it the
         ' function returns False with no log entry.
-        If Not ((dvParent.misc And 4096) = 4096) Then Return False
+        If Not ((dvParent.misc And dvMISC.ZWAVE) = dvMISC.ZWAVE) Then Return False
 
         Dim Result As String = ""
 
@@ -1301,7 +1301,7 @@ Manual_Scene:
 
         Dim Result As String = "ERROR"
 
-        If (dv.misc And 4096) <> 0 Then
+        If (dv.misc And dvMISC.ZWAVE) <> 0 Then
             If gZwave.NodeSupportsClass(dv, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_ACTIVATION) Then
                 WriteMon("Z-Wave", "Programming " & DeviceName(dv) & " for scene " & SceneID.ToString & ", Level " & Level.ToString, "")
                 Try
@@ -1469,7 +1469,7 @@ Manual_Scene:
             Do Until devEnum.Finished
                 Dim dv As Classes.DeviceClass = devEnum.GetNext
                 If dv Is Nothing Then Continue Do
-                If (dv.misc And 4096) <> 0 Then
+                If (dv.misc And dvMISC.ZWAVE) <> 0 Then
                     'you can send zwave commands to this device
                     If dv.zwave_nodeid = nodeid Then
                         Return dv
@@ -1500,7 +1500,7 @@ Manual_Scene:
             Do Until devEnum.Finished
                 Dim dv As Classes.DeviceClass = devEnum.GetNext
                 If dv Is Nothing Then Continue Do
-                If (dv.misc And 4096) <> 0 Then
+                If (dv.misc And dvMISC.ZWAVE) <> 0 Then
                     'you can send zwave commands to this device
                     If dv.zwave_nodeid = nodeid Then
                         genericDevices.Add(dv)
