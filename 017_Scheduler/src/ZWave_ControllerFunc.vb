@@ -1015,25 +1015,25 @@ Module ZWave_ControllerFunc
                                 ' days is sent. When no bit is set, byte 8 keeps the value
                                 ' from the previous event in this loop, or 0 for the first
                                 ' event, because the buffer is reused.
-                                If (ThisEvent.ev_days And 127) = 127 Then
+                                If (ThisEvent.ev_days And Global_Enums.HSDAY.All_Days) = Global_Enums.HSDAY.All_Days Then
                                     ByteBuffer(8) = &H7
-                                ElseIf (ThisEvent.ev_days And 31) = 31 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Weekdays) = Global_Enums.HSDAY.Weekdays Then
                                     ByteBuffer(8) = &H8
-                                ElseIf (ThisEvent.ev_days And 96) = 96 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Weekends) = Global_Enums.HSDAY.Weekends Then
                                     ByteBuffer(8) = &H9
-                                ElseIf (ThisEvent.ev_days And 1) = 1 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Monday) = Global_Enums.HSDAY.Monday Then
                                     ByteBuffer(8) = &H0
-                                ElseIf (ThisEvent.ev_days And 2) = 2 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Tuesday) = Global_Enums.HSDAY.Tuesday Then
                                     ByteBuffer(8) = &H1
-                                ElseIf (ThisEvent.ev_days And 4) = 4 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Wednesday) = Global_Enums.HSDAY.Wednesday Then
                                     ByteBuffer(8) = &H2
-                                ElseIf (ThisEvent.ev_days And 8) = 8 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Thursday) = Global_Enums.HSDAY.Thursday Then
                                     ByteBuffer(8) = &H3
-                                ElseIf (ThisEvent.ev_days And 16) = 16 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Friday) = Global_Enums.HSDAY.Friday Then
                                     ByteBuffer(8) = &H4
-                                ElseIf (ThisEvent.ev_days And 32) = 32 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Saturday) = Global_Enums.HSDAY.Saturday Then
                                     ByteBuffer(8) = &H5
-                                ElseIf (ThisEvent.ev_days And 64) = 64 Then
+                                ElseIf (ThisEvent.ev_days And Global_Enums.HSDAY.Sunday) = Global_Enums.HSDAY.Sunday Then
                                     ByteBuffer(8) = &H6
                                 Else
                                     WriteMon("Warning", "Cannot transfer the proper day to Cooper remote, day format not supported in event " & ThisEvent.Name & ", Data=" & Hex(ThisEvent.ev_days) & "H", "")
