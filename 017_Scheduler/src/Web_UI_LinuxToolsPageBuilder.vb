@@ -97,7 +97,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
                         Dim ws As New Users
                         ws.username = ws_user
                         ws.password = ws_pass
-                        ws.Rights = 6 'Reset rights
+                        ws.Rights = USER_ADMIN Or USER_LOCAL 'Reset rights
                         UserList.Remove("default")
                         UserList.Add("default", ws)
                         SaveUsers()
