@@ -243,7 +243,7 @@ Module Trigger
 
                 Case TRIGGER_TYPE.TYPE_VALUE_CHANGE
                     Dim dvEval As clsEventTriggerEval_DEVICE = CType(TrigEval, clsEventTriggerEval_DEVICE)
-                    If (gDebug And 2) = 2 Then
+                    If (gDebug And DEBUG_EVENTS) = DEBUG_EVENTS Then
                         fDEBUG_EVENTS("ProcessEventTriggerEvalItem, device value change, ref,name: " & dvEval.dvRef.ToString & "," & DeviceName(dvEval.dvRef))
                     End If
 
@@ -1025,7 +1025,7 @@ Module Trigger
 
         If Not gEnableEventProcessing Then Exit Sub
 
-        If (gDebug And 2) <> 0 Then
+        If (gDebug And DEBUG_EVENTS) <> 0 Then
             Dim workers, completionPorts As Integer
             ThreadPool.GetAvailableThreads(workers, completionPorts)
             fDEBUG_EVENTS("Available threads for events: " & workers.ToString)
@@ -1046,12 +1046,12 @@ Module Trigger
             ' ProcessEventTriggerEvalItem that is the evaluator thread, so later trigger records
             ' wait until the event's actions finish. All other events go to the thread pool.
             If ev.MiscCheck(evMISC.PRIORITY_EVENT) Then
-                If (gDebug And 2) <> 0 Then
+                If (gDebug And DEBUG_EVENTS) <> 0 Then
                     fDEBUG_EVENTS("Executing Priority Event " & ev.Name)
                 End If
                 ProcessEventItem(ei)
             Else
-                If (gDebug And 2) <> 0 Then
+                If (gDebug And DEBUG_EVENTS) <> 0 Then
                     fDEBUG_EVENTS("Executing Event " & ev.Name)
                 End If
                 fDEBUG_THREADPOOL("Launching thread from EventEnqueue ev.evref: " & ev.evRef.ToString)
@@ -1074,7 +1074,7 @@ Module Trigger
         If gAutomationEnginePaused = True Then Exit Sub
         If (gEnableEventProcessing = False) Then Exit Sub
 
-        If (gDebug And 2) = 2 Then
+        If (gDebug And DEBUG_EVENTS) = DEBUG_EVENTS Then
             fDEBUG_EVENTS("Queuing Trigger Evaluation: " & TrigEval.EventTriggerEvalType.ToString & " Queue size is: " & gEventTriggerEvalQueue.Count.ToString)
         End If
 
@@ -1175,7 +1175,7 @@ Module Trigger
                         'it is possible that events were missed because of a system function
                         'occuring, so we would actually need to process the events which 
                         'should have occured during this time.
-                        If (gDebug And 2) <> 0 Then
+                        If (gDebug And DEBUG_EVENTS) <> 0 Then
                             WriteMon("Warning", "Lost " & DiffVal.ToString & " seconds, maybe system busy, catching up...")
                         End If
                         ' Each missed second is handled in order, 10 ms apart. The gap is measured
@@ -2247,7 +2247,7 @@ trigger_run:
 
                 If evToRun.MiscCheck(evMISC.EVNO_LOG) = False Then
                     WriteMon("Event", "Event Trigger """ & Global_Utils.EventName(evToRun.evRef) & """")
-                    If (gDebug And 2) <> 0 Then
+                    If (gDebug And DEBUG_EVENTS) <> 0 Then
                         fDEBUG_EVENTS("Event Trigger Event " & evToRun.Name)
                     End If
                 End If
