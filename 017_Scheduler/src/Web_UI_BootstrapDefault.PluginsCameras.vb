@@ -331,7 +331,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim video_file = parts("file")
                 Dim date_captured = parts("date")
                 Global_UtilsHS4.functions._video_to_play = video_file
-                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & video_file & "'></iframe>")
+                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & HttpUtility.HtmlEncode(video_file) & "'></iframe>")
 
         End Select
 
@@ -406,7 +406,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim date_captured = parts("date")
                 Global_UtilsHS4.functions._video_to_play = video_file
 
-                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & video_file & "'></iframe>")
+                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & HttpUtility.HtmlEncode(video_file) & "'></iframe>")
 
             Case "updatecam"
                 Dim width As Integer = 0
