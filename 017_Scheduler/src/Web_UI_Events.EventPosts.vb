@@ -280,6 +280,7 @@ Partial Module Web_UI_Events
                 exportto = Replace(exportto, "\\", "\")
                 For p = Len(exportto) To 1 Step -1
                     If Mid(exportto, p, 1) = "." Then Exit For
+                    If Mid(exportto, p, 1) = "\" Or Mid(exportto, p, 1) = "/" Then p = 0 : Exit For
                 Next
                 If p < 2 Then
                     exportto = exportto & ".mdb"
@@ -290,6 +291,10 @@ Partial Module Web_UI_Events
 
                 exportto = Trim(exportto)
                 If Trim(exportto.ToUpper) = gConfigFilename.ToUpper Then Exit Sub
+                If Not IsPathInFolder(gExePath, exportto) Then
+                    WriteMon("Multi-Device Export", "Export failed due to not being provided a valid export database destination filename.", "")
+                    Exit Sub
+                End If
                 Err.Clear()
                 If My.Computer.FileSystem.FileExists(exportto) And exportover = True Then File.Delete(exportto)
 
