@@ -109,4 +109,18 @@ Public Class EngineTests
         Assert.True(EngineHarness.WaitFor(Function() dv.HSdevValue = 100, 10), "the device value trigger's event did not run")
     End Sub
 
+    <Fact>
+    Public Sub ActionsAfterARemovedOneAreKeptWhenTheListIsFirstRead()
+        Dim dv = EngineHarness.AddDevice("Lamp E")
+        Dim acts As New clsActionsInEvent(0)
+        For i As Integer = 1 To 3
+            Dim a As EvAct_BASE = EngineHarness.DeviceAction(dv, "On")
+            a.Action_Order = -1
+            acts.Add(a)
+        Next
+        acts.Remove(0)
+        Assert.Equal(2, acts.GetAll().Length)
+        Assert.Equal(2, acts.Count())
+    End Sub
+
 End Class

@@ -186,9 +186,9 @@ Namespace Classes
         End Function
 
         ''' <summary>
-        ''' The first call sorts actions by Action_Order and rebuilds the keys. It keeps only orders
-        ''' from 0 to Count-1 and takes the first match for each order, so orders 0 and 2 with a
-        ''' Count of 2 leave only order 0.
+        ''' The first call sorts actions by Action_Order and rebuilds the keys, numbering the actions
+        ''' from 0 in that order, so orders 0 and 2 become 0 and 1 and actions that share an order
+        ''' are all kept.
         ''' </summary>
         Public Function GetAll() As EvAct_BASE()
             SyncLock actionLock
@@ -199,7 +199,7 @@ Namespace Classes
                 If mvarActions Is Nothing Then Return Actions.ToArray()
 
                 If Not loaded Then
-                    For i As Integer = 0 To mvarActions.Count - 1
+                    For i As Integer = 0 To GenerateActionOrder() - 1
                         For j As Integer = 0 To mvarActions.Count - 1
                             Act = CType(mvarActions(j), EvAct_BASE)
                             If Not Act Is Nothing Then
@@ -208,7 +208,6 @@ Namespace Classes
                                         Dim Act2 As EvACT_SPEAK = CType(Act, EvACT_SPEAK)
                                     End If
                                     Actions.Add(Act)
-                                    Exit For
                                 End If
                             End If
                         Next
@@ -216,6 +215,7 @@ Namespace Classes
 
                     mvarActions.Clear()
                     For i As Integer = 0 To Actions.Count - 1
+                        Actions(i).Action_Order = i
                         mvarActions.Add("K" & Actions(i).Action_Order.ToString, Actions(i))
                     Next
                     loaded = True
