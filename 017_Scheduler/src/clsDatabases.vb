@@ -151,7 +151,7 @@ Public Class ClsDataBases
 		If System.IO.File.Exists(gExePath & "\config\mailboxes.xml") = False Then
 			PhoneAppRef.log("Warning", "No mailboxes.xml file exists, creating default")
 			mb = New clsMailbox
-			' 10 = 8 + 2, so bit 1, tested at the end as the default-box mark, is clear. The Exit
+			' 10 = 8 + 2: bit 8, tested at the end as the default-box mark, and bit 2. The Exit
 			' Sub below means that check is not reached on this path.
 			mb.attributes = 10
 			mb.Number = 1
@@ -229,9 +229,9 @@ Public Class ClsDataBases
 		Next I
 		rs.Dispose()
 		For Each mb In PhoneApp.MailBoxes
-			' Bit 1 of attributes marks the default mailbox. If none has it, only a warning is
+			' Bit 8 of attributes marks the default mailbox. If none has it, only a warning is
 			' shown and loading still completes.
-			If (mb.attributes And 1) <> 0 Then
+			If (mb.attributes And 8) <> 0 Then
 				mailboxes_have_default_box = True
 				Exit For
 			End If

@@ -150,6 +150,35 @@ Public Class MailTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DefaultMailboxMadeAtFirstStartIsStillTheDefaultAfterARestart()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "mailboxes" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(folder, "config"))
+        Dim keep As New List(Of clsMailbox)
+        For Each mb As clsMailbox In PhoneApp.MailBoxes
+            keep.Add(mb)
+        Next
+        PhoneApp.MailBoxes.Clear()
+        Try
+            Dim db As New ClsDataBases With {.gExePath = folder}
+            db.Init(New PhoneApp)
+            db.LoadMailboxes()
+            Dim msg As New clsMessageFile With {.FileName = "m1.wav", .MailboxName = "Default", .mdate = Now, .CIDName = "Bob", .CIDNumber = "555"}
+            CType(PhoneApp.MailBoxes("Default"), clsMailbox).messages.Add(msg)
+            db.SaveMailboxes()
+            Dim mark As Integer = Log().Length
+            db.LoadMailboxes()
+            Assert.Equal(1, CType(PhoneApp.MailBoxes("Default"), clsMailbox).messages.Count)
+            Assert.DoesNotContain("No default mailbox is set", Log().Substring(mark))
+        Finally
+            PhoneApp.MailBoxes.Clear()
+            For Each mb As clsMailbox In keep
+                PhoneApp.MailBoxes.Add(mb, mb.username)
+            Next
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>
