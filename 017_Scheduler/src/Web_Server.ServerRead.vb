@@ -154,19 +154,20 @@ Partial Class Web_Server
         End If
 
         g = state.hdrs(1).ToString.ToUpper
+        Dim gt As String = If(g.Contains("?") OrElse g.Split(" "c).Length <> 3, "", g) ' the tests below that let a page through without a login: on a plain request line alone, not on one with a query
 
-        If g.Contains("GET / HTTP") And gStartWithCustom And (gCustomPageFile1.Trim <> "") And (gCustomPassword = False) Then
+        If gt.Contains("GET / HTTP") And gStartWithCustom And (gCustomPageFile1.Trim <> "") And (gCustomPassword = False) Then
             If (Global_Vars.gDebug And 512) = 512 Then
                 Global_Utils.fDEBUG_SERVER("Authorized by Custom Start Page No Password")
             End If
             NeedToLogIn = True
-        ElseIf g.Contains(".WML HTTP") Then
+        ElseIf gt.Contains(".WML HTTP") Then
             If (Global_Vars.gDebug And 512) = 512 Then
                 Global_Utils.fDEBUG_SERVER("Authorized by WML")
             End If
             NeedToLogIn = True
-        ElseIf g.Contains(" HTTP") Then
-            If g.Contains(".ZIP HTTP") Or g.Contains(".JPG HTTP") Or g.Contains(".WAV HTTP") Or g.Contains(".JPEG HTTP") Or g.Contains(".MOV HTTP") Or g.Contains(".WMA HTTP") Or g.Contains(".GIF HTTP") Or g.Contains(".CSS HTTP") Or g.Contains(".MP3 HTTP") Or g.Contains(".MPG HTTP") Or g.Contains(".MPEG HTTP") Or g.Contains(".PNG HTTP") Or g.Contains(".SVG HTTP") Or g.Contains(".WMV HTTP") Or g.Contains(".ICO HTTP") Or g.Contains(".AVI HTTP") Then
+        ElseIf gt.Contains(" HTTP") Then
+            If gt.Contains(".ZIP HTTP") Or gt.Contains(".JPG HTTP") Or gt.Contains(".WAV HTTP") Or gt.Contains(".JPEG HTTP") Or gt.Contains(".MOV HTTP") Or gt.Contains(".WMA HTTP") Or gt.Contains(".GIF HTTP") Or gt.Contains(".CSS HTTP") Or gt.Contains(".MP3 HTTP") Or gt.Contains(".MPG HTTP") Or gt.Contains(".MPEG HTTP") Or gt.Contains(".PNG HTTP") Or gt.Contains(".SVG HTTP") Or gt.Contains(".WMV HTTP") Or gt.Contains(".ICO HTTP") Or gt.Contains(".AVI HTTP") Then
                 Global_Utils.fDEBUG_SERVER("Authorized by MEDIA")
                 NeedToLogIn = True
             End If

@@ -344,4 +344,11 @@ Public Class WebServerTests
         Assert.Contains("aspx-answer", r.Body)
     End Sub
 
+    <Fact>
+    Public Sub APageAskedWithAQueryEndingInAPictureNameStillNeedsALogin()
+        Assert.Equal(200, F.Request("GET", "/css/site.css", Nothing).Status)
+        Assert.Equal(401, F.Request("GET", "/devices.html?photo=garden.jpg", Nothing).Status)
+        Assert.Equal(200, F.Request("GET", "/devices.html?photo=garden.jpg").Status)
+    End Sub
+
 End Class
