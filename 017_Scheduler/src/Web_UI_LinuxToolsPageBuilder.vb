@@ -6,7 +6,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
 
     Public Const PAGE_NAME As String = "LinuxTools"
 
-    Dim last_authorized As Date
+    Dim last_authorized As Hashtable = Hashtable.Synchronized(New Hashtable) ' the time of the last tools login of each visitor (address and web user)
 
     Sub New(pagename As String)
         MyBase.New(pagename)
@@ -36,7 +36,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
             Dim cmd As New LinuxCommand
             Dim ret As Integer = cmd.Execute("./check_passwd", QuoteArgument(toolsuser) & " " & QuoteArgument(pwd), True)
             If ret = 0 Then 'Good to go
-                last_authorized = Now
+                last_authorized(state.remoteip & " " & state.UserName) = Now
                 pageCommands.Add("newpage", "LinuxTools?show_tools=yes")
             Else
                 pageCommands.Add("popmessage", "Password incorrect.")
@@ -124,7 +124,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
         End If
 
         If parts("id") = "command" Then
-            If last_authorized.AddMinutes(10) > Now Then
+            If CDate(last_authorized(state.remoteip & " " & state.UserName)).AddMinutes(10) > Now Then
                 Dim cmd2 As String = ""
                 cmd2 = parts("commandtext")
                 cmd2 = QuoteArgument(cmd2)
@@ -285,7 +285,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
             stb.Append(clsPageBuilder.FormEnd())
             stb.Append("<br>")
         ElseIf parts("show_tools") = "yes" Then
-            If last_authorized.AddMinutes(10) > Now Then
+            If CDate(last_authorized(state.remoteip & " " & state.UserName)).AddMinutes(10) > Now Then
                 stb.Append("Linux version: " & RunLinuxCommand("uname -a"))
                 stb.Append("<br><br>")
                 stb.Append("Execute a Linux command:<br>")

@@ -351,4 +351,20 @@ Public Class WebServerTests
         Assert.Equal(200, F.Request("GET", "/devices.html?photo=garden.jpg").Status)
     End Sub
 
+    <Fact>
+    Public Sub ALoginToTheLinuxToolsCountsForTheVisitorWhoLoggedInOnly()
+        ' a stand-in for the unit's password check script, which accepts the password
+        Dim check As String = Path.Combine(Environment.CurrentDirectory, "check_passwd")
+        File.WriteAllText(check, "#!/bin/sh" & vbLf & "exit 0" & vbLf)
+        Process.Start("chmod", "+x " & check).WaitForExit()
+        Try
+            F.Host.AddUser("second", "visitor")
+            Assert.Contains("show_tools=yes", F.Request("POST", "/LinuxTools", form:="id=toolslogin&toolsuser=homeseer&toolspassword=system").Body)
+            Assert.DoesNotContain("show_tools=yes", F.Request("POST", "/LinuxTools", form:="id=command&commandtext=ls").Body)
+            Assert.Contains("show_tools=yes", F.Request("POST", "/LinuxTools", "second", "visitor", "id=command&commandtext=ls").Body)
+        Finally
+            File.Delete(check)
+        End Try
+    End Sub
+
 End Class
