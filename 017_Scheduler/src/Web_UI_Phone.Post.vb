@@ -860,7 +860,7 @@ Partial Module Web_UI_Phone
 			lcpage = "mailbox"
 		End If
 
-		If blnPermissions = 1 Then
+		If blnPermissions = 1 AndAlso GetPageSecurity("page_useradmin") <> 0 Then ' only a user who may open the user admin page saves permissions
 			If lcPageAMResponse = "1" Then
 				SaveSettingWithFile("", "permission_" & lcSelecteduser, "page_answer", "1", PluginINI)
 			Else

@@ -252,6 +252,29 @@ Public Class PhoneTests
     End Sub
 
     <Fact>
+    Public Sub Page_permissions_are_saved_only_by_a_user_who_may_open_the_user_admin_page()
+        Dim keepUser As Users = Global_Vars2.gCurrentUserObj
+        Dim post As String = "pagepermissionsave=Save+Changes&selecteduser=phoneguest&page_admin=1"
+        Try
+            Global_Vars2.gCurrentUserObj = New Users With {.username = "phoneguest", .password = "guest", .Rights = Users.UserRights.vNormal}
+            Web_UI_Phone.PhoneWebPostHandle(Web_Server.confPage, Form(post))
+            Assert.Equal("0", GetSettingWithFile("", "permission_phoneguest", "page_admin", "0", PhoneApp.PHONE_INI))
+            Global_Vars2.gCurrentUserObj = New Users With {.username = "phoneadmin", .password = "admin", .Rights = Users.UserRights.vAdmin}
+            SyncLock Global_Lists.UserList.SyncRoot
+                Global_Lists.UserList("phoneadmin") = Global_Vars2.gCurrentUserObj
+            End SyncLock
+            Web_UI_Phone.PhoneWebPostHandle(Web_Server.confPage, Form(post))
+            Assert.Equal("1", GetSettingWithFile("", "permission_phoneguest", "page_admin", "0", PhoneApp.PHONE_INI))
+        Finally
+            SaveSettingWithFile("", "permission_phoneguest", "page_admin", "0", PhoneApp.PHONE_INI)
+            SyncLock Global_Lists.UserList.SyncRoot
+                Global_Lists.UserList.Remove("phoneadmin")
+            End SyncLock
+            Global_Vars2.gCurrentUserObj = keepUser
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub The_caller_id_page_shows_the_latest_call_of_a_long_call_log()
         Dim log As String = Path.Combine(F.ProgramFolder, "Data", "HSPhone", "Callers.log")
         Dim kept As String = If(File.Exists(log), File.ReadAllText(log), Nothing)
