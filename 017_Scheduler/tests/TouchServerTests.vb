@@ -38,6 +38,11 @@ Public Class TouchCoreHost
         Return dv.HSRef
     End Function
 
+    ''' <summary>A media player plug-in (MediaPlayerStandIn) in the plug-in list, under its name.</summary>
+    Public Sub AddMediaPlayer(ByVal name As String, ByVal volume As Integer)
+        Global_Vars2.gHSPI.IOobjs.Add(name, New PluginHolder With {.PluginName = name, .obj_ref = New MediaPlayerStandIn(volume).GetTransparentProxy})
+    End Sub
+
     Private Shared Function OnOff(ByVal value As Double, ByVal label As String, ByVal use As ePairControlUse) As VSVGPairs.VSPair
         Dim p As New VSVGPairs.VSPair(ePairStatusControl.Both)
         p.PairType = VSVGPairs.VSVGPairType.SingleValue
@@ -45,6 +50,37 @@ Public Class TouchCoreHost
         p.Status = label
         p.ControlUse = use
         Return p
+    End Function
+End Class
+
+''' <summary>
+''' A media player plug-in: its capabilities are media (&H20), its volume the one given; every other
+''' call gives the empty value of its type.
+''' </summary>
+Public Class MediaPlayerStandIn
+    Inherits Runtime.Remoting.Proxies.RealProxy
+    Implements Runtime.Remoting.IRemotingTypeInfo
+
+    Private ReadOnly mVolume As Integer
+
+    Public Sub New(ByVal volume As Integer)
+        MyBase.New(GetType(MarshalByRefObject))
+        mVolume = volume
+    End Sub
+
+    Public Overrides Function Invoke(ByVal msg As Runtime.Remoting.Messaging.IMessage) As Runtime.Remoting.Messaging.IMessage
+        Dim c As Runtime.Remoting.Messaging.IMethodCallMessage = CType(msg, Runtime.Remoting.Messaging.IMethodCallMessage)
+        Dim t As Type = CType(c.MethodBase, Reflection.MethodInfo).ReturnType
+        Dim ret As Object = If(t.IsValueType AndAlso t IsNot GetType(Void), Activator.CreateInstance(t), Nothing)
+        If c.MethodName = "Capabilities" Then ret = &H20
+        If c.MethodName = "get_Volume" Then ret = mVolume
+        Return New Runtime.Remoting.Messaging.ReturnMessage(ret, Nothing, 0, c.LogicalCallContext, c)
+    End Function
+
+    Public Property TypeName As String Implements Runtime.Remoting.IRemotingTypeInfo.TypeName
+
+    Public Function CanCastTo(ByVal fromType As Type, ByVal o As Object) As Boolean Implements Runtime.Remoting.IRemotingTypeInfo.CanCastTo
+        Return True
     End Function
 End Class
 
@@ -212,6 +248,19 @@ Public Class TouchServerTests
             Assert.Equal("OK", c.Ask("COMMAND", "authenticate", "default|default"))
             Assert.Equal("OK", c.Ask("COMMAND", "capihandlestatus", F.LampRef.ToString & "|dimab|100"))
             Assert.Equal(100.0, F.Host.DeviceValue(F.LampRef))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThePlayerStatusIsOfTheRequestedPlugIn()
+        F.Host.AddMediaPlayer("Player A", 10)
+        F.Host.AddMediaPlayer("Player B", 20)
+        Using c As New TouchClient(F.TouchPort)
+            Assert.Equal("ok", c.Ask("CONNECT", "connect", "Lounge:Panel"))
+            Assert.Equal("OK", c.Ask("COMMAND", "authenticate", "default|default"))
+            Assert.StartsWith("2|2|", c.Ask("COMMAND", "musiccount", Nothing))
+            ' state|volume|...: the volume of player 1 of plug-in 2
+            Assert.Equal("20", c.Ask("COMMAND", "playerstatus", "2|1").Split("|"c)(1))
         End Using
     End Sub
 

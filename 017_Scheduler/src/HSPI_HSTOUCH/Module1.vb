@@ -749,6 +749,7 @@ Public Enum player_status_change
 
                     MP.Name = tmpString
                     MP.PINum = music_index
+                    MP.PI = HomeSeerAPI_Plugin
                     MusicPlugs.Add("K" & music_index.ToString, MP)
 
                     Dim API As MusicAPI = Nothing
