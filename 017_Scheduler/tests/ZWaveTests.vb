@@ -236,6 +236,21 @@ Public Class ZWaveTests
     End Sub
 
     <Fact>
+    Public Sub AWaterMetersReportTakesAWaterUnit()
+        ' METER_REPORT of a water meter (type 3, rate 1 in &H23), scale 2 (US gallons), one value byte: 12.
+        Dim value, prev As Double
+        Dim delta As Integer
+        Dim text As String = ""
+        Dim scale As ZW_Constants.ZW_CLASS_METER_V2_SCALE
+        Dim type As ZW_Constants.ZW_CLASS_METER_TYPE
+        Dim rate As ZW_Constants.ZW_CLASS_METER_RATES
+        Assert.True(Global_Vars.gZwave.Handle_Meter_Report(New Byte() {&H32, 2, &H23, &H11, 12}, value, prev, delta, text, scale, type, rate))
+        Assert.Equal(ZW_Constants.ZW_CLASS_METER_TYPE.WATER, type)
+        Assert.Equal(12.0, value)
+        Assert.Equal("US Gallons", text)
+    End Sub
+
+    <Fact>
     Public Sub AScenesThermostatSetpointIsKeptUnderACommaDecimalCulture()
         Dim was As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
