@@ -216,9 +216,10 @@ Partial Public Class clsZwave
                         Set_New_Level_Real(CCtoSet, True, False)
                     End If
                 Else
-                    ' The worker sleeps here until Set_New_Level_Enqueue sets the event.
+                    ' The worker sleeps here until Set_New_Level_Enqueue sets the event. The queue is
+                    ' looked at again after the reset, so an item queued just before it is not left waiting.
                     Set_New_Level_MRE.Reset()
-                    Set_New_Level_MRE.WaitOne()
+                    If SetLevelQ.Count = 0 Then Set_New_Level_MRE.WaitOne()
                 End If
             End While
         Catch ex As ThreadAbortException
