@@ -399,7 +399,7 @@ Partial Public Class DeviceUtilityPageBuilder
                         Case "update_status"
                             If ForceViewSortKey < 1 Or (ForceViewSort Is Nothing) Then
                                 pageCommands.Add("newpage", PAGE_NAME)
-                                Exit Try
+                                GoTo PostDone
                             End If
                             If ((Convert.ToInt32(parts("device_count")) <> DeviceListSync.Count)) Then
                                 pageCommands.Add("newpage", PAGE_NAME)
@@ -1247,7 +1247,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                             Case "add_virtual_device"
                                 pageCommands.Add("newpage", "/deviceutility?edit=1")
-                                Exit Try
+                                GoTo PostDone
                             Case "wide_screen_on"
                                 gWideScreen = True
                                 pageCommands.Add("newpage", "/deviceutility")
@@ -1477,6 +1477,7 @@ PostDone:
             PostBusy = False
 
         Catch ex As Exception
+            PostBusy = False
             WriteMon("Error", "In device utility postback: " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
 
