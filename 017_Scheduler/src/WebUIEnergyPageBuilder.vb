@@ -416,7 +416,7 @@ Public Class WebUIEnergyPageBuilder
                             BuildDisplayGraphicsArea(True)
                         End If
                     Else
-                        DisplaydvRefs &= "|"
+                        DisplaydvRefs = "|" & Replace(DisplaydvRefs, ",", "|") & "|"
                         For Each tmp In parts
                             If InStr(Data, "DisplaydvRefs") <> 0 Then
                                 ' Keys look like "<list>_<ref>", so "dlDisplaydvRefs_42" gives ref
@@ -424,21 +424,21 @@ Public Class WebUIEnergyPageBuilder
                                 Dim parts2() As String = tmp.ToString.Split("_")
                                 Select Case (parts.Item(tmp))
                                     Case "checked"
-                                        If InStr(DisplaydvRefs, parts2(1) & "|") = 0 Then
+                                        If InStr(DisplaydvRefs, "|" & parts2(1) & "|") = 0 Then
                                             DisplaydvRefs &= parts2(1) & "|"
                                         End If
                                     Case "unchecked"
-                                        If InStr(DisplaydvRefs, parts2(1) & "|") <> 0 Then
-                                            DisplaydvRefs = DisplaydvRefs.Replace(parts2(1) & "|", "")
+                                        If InStr(DisplaydvRefs, "|" & parts2(1) & "|") <> 0 Then
+                                            DisplaydvRefs = DisplaydvRefs.Replace("|" & parts2(1) & "|", "|")
                                         End If
                                 End Select
 
                             End If
                         Next
-                        ' The trailing delimiter is dropped before the list is switched back to
-                        ' commas.
+                        ' The delimiters at both ends are dropped before the list is switched back
+                        ' to commas.
                         If Right(DisplaydvRefs, 1) = "|" Then
-                            DisplaydvRefs = Left(DisplaydvRefs, DisplaydvRefs.Length - 1)
+                            DisplaydvRefs = DisplaydvRefs.Trim("|"c)
                         End If
                         DisplaydvRefs = Replace(DisplaydvRefs, "|", ",")
                     End If
@@ -451,7 +451,9 @@ Public Class WebUIEnergyPageBuilder
                     If parts("dlGraphdvRefs.close") <> "" Then
                         GraphdvRefs = parts("dlGraphdvRefs.close")
                     Else
-                        ' A trailing "|" is kept so appending "ref|" keeps entries separated.
+                        ' A "|" at both ends lets each ref be matched whole as "|ref|", and
+                        ' appending "ref|" keeps entries separated.
+                        GraphdvRefs = "|" & GraphdvRefs
                         If Right(GraphdvRefs, 1) <> "|" Then
                             GraphdvRefs &= "|"
                         End If
@@ -463,19 +465,19 @@ Public Class WebUIEnergyPageBuilder
                                 Select Case (s)
 
                                     Case "checked"
-                                        If InStr(GraphdvRefs, parts2(1) & "|") = 0 Then
+                                        If InStr(GraphdvRefs, "|" & parts2(1) & "|") = 0 Then
                                             GraphdvRefs &= parts2(1) & "|"
                                         End If
                                     Case "unchecked"
-                                        If InStr(GraphdvRefs, parts2(1) & "|") <> 0 Then
-                                            GraphdvRefs = GraphdvRefs.Replace(parts2(1) & "|", "")
+                                        If InStr(GraphdvRefs, "|" & parts2(1) & "|") <> 0 Then
+                                            GraphdvRefs = GraphdvRefs.Replace("|" & parts2(1) & "|", "|")
                                         End If
                                 End Select
 
                             End If
                         Next
                         If Right(GraphdvRefs, 1) = "|" Then
-                            GraphdvRefs = Left(GraphdvRefs, GraphdvRefs.Length - 1)
+                            GraphdvRefs = GraphdvRefs.Trim("|"c)
                         End If
 
                     End If
