@@ -508,7 +508,7 @@ Partial Module Global_Utils
 
     End Function
 
-    Function TextFileToString(ByVal fname As String, ByVal absolute As Boolean, ByVal ErrorCode As Integer, Optional ByVal UseCrLf As Boolean = False) As String
+    Function TextFileToString(ByVal fname As String, ByVal absolute As Boolean, ByRef ErrorCode As Integer, Optional ByVal UseCrLf As Boolean = False) As String
         'reads a text file and returns the string
         '
         Dim v As String = ""
