@@ -34,8 +34,9 @@ Public Class LinuxCommand
             End If
             pr.Close()
         Catch ex As Exception
-            ' On failure the message goes to StandardOutput and Execute returns 0.
+            ' On failure the message goes to StandardOutput and Execute returns -1.
             StandardOutput = ex.Message
+            Execute = -1
         End Try
     End Function
 End Class

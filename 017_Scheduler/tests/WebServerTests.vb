@@ -365,6 +365,8 @@ Public Class WebServerTests
         Finally
             File.Delete(check)
         End Try
+        ' without the password check script no tools login is taken
+        Assert.Contains("Password incorrect", F.Request("POST", "/LinuxTools", form:="id=toolslogin&toolsuser=homeseer&toolspassword=system").Body)
     End Sub
 
 End Class
