@@ -348,6 +348,10 @@ Partial Module Web_UI_Devices
                 If Trim(expfile).ToUpper = gConfigFilename.ToUpper Then
                     Exit Sub
                 End If
+                If Not IO.Path.GetFullPath(expfile).StartsWith(IO.Path.GetFullPath(gExePath).TrimEnd("\"c, "/"c) & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
+                    WriteMon("Multi-Device Export", "Export failed due to not being provided a valid export database destination filename.", "")
+                    Exit Sub
+                End If
                 If My.Computer.FileSystem.FileExists(expfile) And bExportOver Then
                     IO.File.Delete(expfile)
                 End If
