@@ -248,8 +248,9 @@ Module Zip
                                 outBuffer.Write(data, 0, dataSize)
                                 ' Copying ends when the running total reaches the entry's size or
                                 ' Read returns 0, e.g. a 5000-byte entry takes reads of 2049, 2049
-                                ' and 902.
-                                If totalBytesUnzipped >= theEntry.Size Then
+                                ' and 902. An entry written as a stream has no size before its data
+                                ' (-1), and is copied until Read returns 0.
+                                If theEntry.Size >= 0 AndAlso totalBytesUnzipped >= theEntry.Size Then
                                     Exit Do
                                 End If
                             Else

@@ -88,4 +88,36 @@ Public Class PendingUpdateTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A package zip written as a stream (to a stream that cannot seek, as a download or a pipe): the
+    ''' size of each entry follows its data, so the entry's header gives none. The updater's unzip
+    ''' still writes the whole file.
+    ''' </summary>
+    <Fact>
+    Public Sub AZipWrittenAsAStreamIsUnzippedWhole()
+        Dim prog As String = Path.Combine(Path.GetTempPath(), "h43_streamzip_" & Guid.NewGuid.ToString("N"))
+        Try
+            Directory.CreateDirectory(prog)
+            Dim text As String = String.Join(vbCrLf, Enumerable.Range(1, 2000).Select(Function(i) "' line " & i.ToString)) & vbCrLf
+            Dim zipFile As String = Path.Combine(prog, "package.zip")
+            ' A CryptoStream cannot seek; the hash it computes passes the bytes through unchanged.
+            Using fs As FileStream = File.Create(zipFile),
+                  oneWay As New System.Security.Cryptography.CryptoStream(fs, System.Security.Cryptography.MD5.Create(), System.Security.Cryptography.CryptoStreamMode.Write),
+                  zs As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(oneWay)
+                zs.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry("HouseStatus.vb"))
+                Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(text)
+                zs.Write(bytes, 0, bytes.Length)
+            End Using
+
+            Zip.Updater_UnZipFile(zipFile, "", True, True, "")
+
+            Assert.Equal(text, File.ReadAllText(Path.Combine(prog, "HouseStatus.vb")))
+        Finally
+            Try
+                Directory.Delete(prog, True)
+            Catch ex As Exception
+            End Try
+        End Try
+    End Sub
+
 End Class
