@@ -769,6 +769,7 @@ Class JsonDatabase
 
             Dim serializer As JsonSerializer = New JsonSerializer()
             serializer.TypeNameHandling = TypeNameHandling.Auto
+            serializer.SerializationBinder = StoredTypes
             Using sr As StreamReader = New StreamReader(loadFile)
                 Using reader As JsonTextReader = New JsonTextReader(sr)
                     While reader.Read()
@@ -1175,6 +1176,7 @@ Class JsonDatabase
         Try
             Dim settings = New JsonSerializerSettings()
             settings.TypeNameHandling = TypeNameHandling.Auto
+            settings.SerializationBinder = StoredTypes
 
             Return JsonConvert.DeserializeObject(Of TObjectType)(jsonString, settings)
         Catch ex As Exception
@@ -1182,6 +1184,29 @@ Class JsonDatabase
             Return Nothing
         End Try
     End Function
+
+    ''' <summary>
+    ''' The types the type names in a JSON file may make: the program's own (triggers, actions and the
+    ''' rest of what it stores), the public generic collections of them, arrays of them, and the plain
+    ''' values. Any other named type stops the read.
+    ''' </summary>
+    Private Class StoredTypesBinder
+        Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim t As Type = MyBase.BindToType(assemblyName, typeName)
+            If Not IsStoredType(t) Then Throw New JsonSerializationException($"Type {typeName}, {assemblyName} is not one the program stores")
+            Return t
+        End Function
+
+        Private Shared Function IsStoredType(ByVal t As Type) As Boolean
+            If t.IsArray Then Return IsStoredType(t.GetElementType)
+            If t.IsGenericType AndAlso t.IsPublic AndAlso t.Namespace = "System.Collections.Generic" Then Return t.GetGenericArguments.All(AddressOf IsStoredType)
+            Return t.Assembly Is GetType(JsonDatabase).Assembly OrElse t.IsPrimitive OrElse t Is GetType(String)
+        End Function
+    End Class
+
+    Private Shared ReadOnly StoredTypes As New StoredTypesBinder
 #End Region
 
 End Class

@@ -195,4 +195,19 @@ Public Class StoreTests
         Assert.EndsWith(".json", Global_Vars.gConfigFilename)
     End Sub
 
+    ''' <summary>
+    ''' An events file from outside (the import of the setup page) makes the program's own triggers
+    ''' and actions that it names; a type that the program does not store, named in the file, is not
+    ''' made and the import fails.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEventsImportMakesOnlyTheTypesTheProgramStores()
+        Dim db As New JsonDatabase
+        Dim json As String = "[{""Name"":""Imported"",""Actions"":{""mvarActions"":{""K0"":{""$type"":""Scheduler.Classes.EvACT_RUN_EVENT, Scheduler"",""run_event_ref"":1}}}}]"
+        Dim events As List(Of EventClass) = db.ImportEventsFromHS3File(json)
+        Assert.Equal("Imported", events.Single.Name)
+        Assert.IsType(Of EvACT_RUN_EVENT)(events.Single.Actions.mvarActions("K0"))
+        Assert.Null(db.ImportEventsFromHS3File(json.Replace("Scheduler.Classes.EvACT_RUN_EVENT, Scheduler", "System.Text.StringBuilder, mscorlib")))
+    End Sub
+
 End Class
