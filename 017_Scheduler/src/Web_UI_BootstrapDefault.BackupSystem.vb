@@ -19,7 +19,7 @@ Partial Public Class Web_UI_BootstrapDefault
         If Not parts("uploadfile") Is Nothing AndAlso parts("uploadfile") = "true" Then
 
             Dim temp_file As String = parts("upload_config_Temp_File")
-            temp_file = Global_Utils.FixPath(temp_file)
+            temp_file = Global_Utils.FixPath(Global_Vars2.gExePath & "\temp\" & IO.Path.GetFileName(temp_file))
             Dim original As String = parts("upload_config_Original_File")
             Dim destination As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\html\backups\" & IO.Path.GetFileName(original))
 
