@@ -203,7 +203,7 @@ Public Class Web_UI_CategoriesDisplay
                     Dim filepath As String = parts("CatFileUpload_" & guid & "_Temp_File")
                     Dim filename As String = System.IO.Path.GetFileName(parts("CatFileUpload_" & guid & "_Original_File"))
                     Try
-                        File.Copy(FixPath(filepath), gExePath & "\html\images\Categories\" & filename)
+                        File.Copy(FixPath(gExePath & "\temp\" & System.IO.Path.GetFileName(filepath)), gExePath & "\html\images\Categories\" & filename)
                         cat = gCategories.GetCategoryByGUID(guid)
                         If cat IsNot Nothing Then
                             cat.image = filename
