@@ -215,7 +215,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             If Not IsPathInsideFolder(FixPath(gExePath & "\Media\"), destPath) Then
                                 Throw New ArgumentException("Invalid file name.")
                             End If
-                            System.IO.File.Copy(fileNameTemp, destPath)
+                            System.IO.File.Copy(FixPath(gExePath & "\temp\" & System.IO.Path.GetFileName(fileNameTemp)), destPath)
                             pa.file_to_play = FixPath("Media\" & fileName)
                         Catch ex As Exception
                             pageCommands.Add("popwarningmessage", "Error uploading file:  " & ex.Message)
