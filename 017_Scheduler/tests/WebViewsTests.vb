@@ -9,8 +9,9 @@ Imports Scheduler
 
 ''' <summary>
 ''' The views' own forms posted as a browser posts them, through the core's page code
-''' (Web_UI_BootstrapDefault.GetPage and postBackProc): the setup page's tabs and settings and the
-''' devices page's new device; and the phone pages through the web server's request switches.
+''' (Web_UI_BootstrapDefault.GetPage and postBackProc): the setup page's tabs and settings, the
+''' devices page's new device and the uploads of the backup, categories and event pages; and the
+''' phone pages through the web server's request switches.
 ''' </summary>
 <Collection("Run alone")>
 Public Class WebViewsTests
@@ -72,6 +73,46 @@ Public Class WebViewsTests
         Dim m As Match = Regex.Match(answer, "devices\.html\?ref=(\d+)")
         Assert.True(m.Success, answer)
         Assert.Equal("Garage light", Global_Utils.GetDeviceByRef(CInt(m.Groups(1).Value)).HSName)
+    End Sub
+
+    <Fact>
+    Public Sub AFileUploadedOnTheBackupCategoriesOrEventPageIsTakenFromTheTempFolder()
+        ' the uploads as the web server posts them: the file in temp\, its own name beside it
+        For Each d As String In {"temp", "Media", Path.Combine("html", "backups")}
+            Directory.CreateDirectory(Path.Combine(Folder, d))
+        Next
+        File.WriteAllText(Path.Combine(Folder, "temp", "post2"), "uploaded file")
+        File.WriteAllText(Path.Combine(Folder, "Data", "upload_test.txt"), "data of the test")
+        Dim posted As String = Uri.EscapeDataString(Path.Combine(Folder, "temp", "post2"))
+        Dim other As String = Uri.EscapeDataString(Path.Combine(Folder, "Data", "upload_test.txt"))
+
+        ' the backup page's restore upload; a temp-file field that names a file outside the temp folder: nothing is copied
+        Post("backup.html", "uploadfile=true&upload_config_Temp_File=" & posted & "&upload_config_Original_File=upload1.zip")
+        Assert.Equal("uploaded file", File.ReadAllText(Path.Combine(Folder, "html", "backups", "upload1.zip")))
+        Post("backup.html", "uploadfile=true&upload_config_Temp_File=" & other & "&upload_config_Original_File=upload2.zip")
+        Assert.False(File.Exists(Path.Combine(Folder, "html", "backups", "upload2.zip")))
+
+        ' a category's image
+        Dim cats As New Web_UI_CategoriesDisplay(Web_UI_CategoriesDisplay.PAGE_NAME)
+        Dim cat As String = Global_Vars2.gCategories.AddCategoryByName("Upload test", "")
+        Dim f As String = "&CatFileUpload_" & cat & "_Temp_File="
+        cats.postBackProc(State("categories"), "action=uploadfile&guid=" & cat & f & posted & "&CatFileUpload_" & cat & "_Original_File=cat1.png")
+        Assert.Equal("uploaded file", File.ReadAllText(Path.Combine(Folder, "html", "images", "Categories", "cat1.png")))
+        cats.postBackProc(State("categories"), "action=uploadfile&guid=" & cat & f & other & "&CatFileUpload_" & cat & "_Original_File=cat2.png")
+        Assert.False(File.Exists(Path.Combine(Folder, "html", "images", "Categories", "cat2.png")))
+
+        ' the play-audio action of an event, as the event page uploads its file
+        Dim ev = EngineHarness.AddEvent("Upload chime", {New Classes.EvTrig_MANUAL}, {New Classes.EvACT_PLAYAUDIOFILE})
+        Dim keepRef As String = Global_UtilsHS4.functions.refid
+        Global_UtilsHS4.functions.refid = ev.evRef.ToString
+        Try
+            Post("event.html", "action=action_playaudio_set_file&index=0&grpact=false&qqfile=chime1.wav&PlayFileUpload_Temp_File=" & posted)
+            Assert.Equal("uploaded file", File.ReadAllText(Path.Combine(Folder, "Media", "chime1.wav")))
+            Post("event.html", "action=action_playaudio_set_file&index=0&grpact=false&qqfile=chime2.wav&PlayFileUpload_Temp_File=" & other)
+            Assert.False(File.Exists(Path.Combine(Folder, "Media", "chime2.wav")))
+        Finally
+            Global_UtilsHS4.functions.refid = keepRef
+        End Try
     End Sub
 
 End Class
