@@ -392,7 +392,15 @@ Partial Module ZWave_Devices
 
     End Function
 
-    Friend Function Get_Meter_Scale_String(ByVal MeterScale As ZW_Constants.ZW_CLASS_METER_V2_SCALE) As String
+    Friend Function Get_Meter_Scale_String(ByVal MeterScale As ZW_Constants.ZW_CLASS_METER_V2_SCALE, Optional ByVal MeterType As ZW_Constants.ZW_CLASS_METER_TYPE = ZW_Constants.ZW_CLASS_METER_TYPE.ELECTRIC) As String
+        ' Gas and water meters give the scale numbers 0 to 2 their own units; scale 2 of gas is reserved.
+        If MeterType = ZW_Constants.ZW_CLASS_METER_TYPE.GAS Or MeterType = ZW_Constants.ZW_CLASS_METER_TYPE.WATER Then
+            Select Case MeterScale
+                Case ZW_Constants.ZW_CLASS_METER_V2_SCALE.WATER_cuM : Return "Cubic Meters"
+                Case ZW_Constants.ZW_CLASS_METER_V2_SCALE.WATER_cuF : Return "Cubic Feet"
+                Case ZW_Constants.ZW_CLASS_METER_V2_SCALE.WATER_USGal : Return If(MeterType = ZW_Constants.ZW_CLASS_METER_TYPE.WATER, "US Gallons", "Unknown")
+            End Select
+        End If
         Select Case MeterScale
             Case ZW_Constants.ZW_CLASS_METER_V2_SCALE.kVAh : Return "kVA Hours"
             Case ZW_Constants.ZW_CLASS_METER_V2_SCALE.kWh : Return "kW Hours"

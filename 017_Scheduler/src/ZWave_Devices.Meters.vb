@@ -271,7 +271,7 @@ Partial Module ZWave_Devices
 
             SaveLoc2 = Get_Meter_Type_String(Supp.Meter_Type) & " Meter "
 
-            SaveLoc2 &= Get_Meter_Scale_String(MeterScaleType)
+            SaveLoc2 &= Get_Meter_Scale_String(MeterScaleType, Supp.Meter_Type)
 
             ' SaveLoc holds the parent's name, captured on entry. With parent "Kitchen", SaveLoc2
             ' "X Meter Y" and Instance 2, the result is "Kitchen X Meter Y Inst 2". With no parent

@@ -426,13 +426,10 @@ Partial Public Class clsZwave
                     Select Case sensor_PrecisionScaleSize.Scale
                         Case 0
                             ScaleType = ZW_CLASS_METER_V2_SCALE.GAS_cuM
-                            ScaleText = "Cubic Meters"
                         Case 1
                             ScaleType = ZW_CLASS_METER_V2_SCALE.GAS_cuF
-                            ScaleText = "Cubic Feet"
                         Case 2
                             ScaleType = ZW_CLASS_METER_V2_SCALE.GAS_Reserved
-                            ScaleText = "Unknown"
                         Case 3
                             ScaleType = ZW_CLASS_METER_V2_SCALE.GAS_Pulse
                         Case Else
@@ -442,13 +439,10 @@ Partial Public Class clsZwave
                     Select Case sensor_PrecisionScaleSize.Scale
                         Case 0
                             ScaleType = ZW_CLASS_METER_V2_SCALE.WATER_cuM
-                            ScaleText = "Cubic Meters"
                         Case 1
                             ScaleType = ZW_CLASS_METER_V2_SCALE.WATER_cuF
-                            ScaleText = "Cubic Feet"
                         Case 2
                             ScaleType = ZW_CLASS_METER_V2_SCALE.WATER_USGal
-                            ScaleText = "US Gallons"
                         Case 3
                             ScaleType = ZW_CLASS_METER_V2_SCALE.WATER_Pulse
                         Case Else
@@ -460,9 +454,9 @@ Partial Public Class clsZwave
                     MeterType = ZW_CLASS_METER_TYPE.UNKNOWN
                     ScaleType = ZW_CLASS_METER_V2_SCALE.UNKNOWN
             End Select
-            ' A gas or water unit has its text set above; any other ScaleText comes from ScaleType,
-            ' so it is assigned even when the type is UNKNOWN.
-            If ScaleText = "" Then ScaleText = Get_Meter_Scale_String(ScaleType)
+            ' ScaleText comes from ScaleType and the meter type, so it is assigned even when the
+            ' type is UNKNOWN.
+            ScaleText = Get_Meter_Scale_String(ScaleType, MeterType)
 
             Dim bl_hasDelta As Boolean = False
 

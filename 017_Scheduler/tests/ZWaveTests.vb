@@ -236,7 +236,7 @@ Public Class ZWaveTests
     End Sub
 
     <Fact>
-    Public Sub AWaterMetersReportTakesAWaterUnit()
+    Public Sub AWaterMetersReportAndChildTakeAWaterUnit()
         ' METER_REPORT of a water meter (type 3, rate 1 in &H23), scale 2 (US gallons), one value byte: 12.
         Dim value, prev As Double
         Dim delta As Integer
@@ -248,6 +248,11 @@ Public Class ZWaveTests
         Assert.Equal(ZW_Constants.ZW_CLASS_METER_TYPE.WATER, type)
         Assert.Equal(12.0, value)
         Assert.Equal("US Gallons", text)
+        ' the meter child made for that scale, on the node 5 device
+        Dim supp As New ZW_Constants.ZW_CLASS_METER_SUPPORTED With {.Populate = New Byte() {&H3, &H4}}
+        ZWave_Devices.SyncNodes_Step2_ClassSubDevices_UtilChild_Meter_Util(ZWaveFixture.DeviceOfNode(5), supp, ZW_Constants.ZW_CLASS_METER_V2_SCALE.WATER_USGal)
+        Dim child As DeviceClass = Global_Vars.gZwave.Find_Associated_Device_by_ccType(5, Zensys.ZWave.CommandClasses.Types.ClassMeter, -1, ZW_Constants.ZW_CLASS_METER_TYPE.WATER, ZW_Constants.ZW_CLASS_METER_V2_SCALE.WATER_USGal)
+        Assert.EndsWith("Water Meter US Gallons", child.Name)
     End Sub
 
     <Fact>
