@@ -290,7 +290,7 @@ Class JsonDatabase
                 Do
                     Application.DoEvents()
                     Thread.Sleep(100)
-                Loop Until ShutDown
+                Loop Until ShutDown OrElse Not databaseThread.IsAlive OrElse watch.Elapsed.TotalSeconds > 299
                 watch.Stop()
                 If databaseThread IsNot Nothing Then
                     If databaseThread.IsAlive Then
