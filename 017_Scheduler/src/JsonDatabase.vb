@@ -310,9 +310,11 @@ Class JsonDatabase
         Select Case whatToDo
             Case DBDoWhat.SaveDevice, DBDoWhat.SaveDeviceStates, DBDoWhat.DeleteDevice
                 AddSaveToQueue(whatToDo)
-                If Not _updatedDevices.ContainsKey(device.HSRef) Then
-                    _updatedDevices.Add(device.HSRef, device)
-                End If
+                SyncLock _updatedDevices
+                    If Not _updatedDevices.ContainsKey(device.HSRef) Then
+                        _updatedDevices.Add(device.HSRef, device)
+                    End If
+                End SyncLock
             Case Else
                 Throw New Exception($"Cannot execute requested action {whatToDo.ToString} because it does not effect devices.")
         End Select
@@ -429,8 +431,11 @@ Class JsonDatabase
 
                                 If _updatedDevices IsNot Nothing AndAlso _updatedDevices.Count > 0 Then
                                     ' Loop through list of devices changed.
-                                    Dim devicesToBeChecked As New Dictionary(Of Integer, DeviceClass)(_updatedDevices)
-                                    _updatedDevices = New Dictionary(Of Integer, DeviceClass)
+                                    Dim devicesToBeChecked As Dictionary(Of Integer, DeviceClass)
+                                    SyncLock _updatedDevices
+                                        devicesToBeChecked = New Dictionary(Of Integer, DeviceClass)(_updatedDevices)
+                                        _updatedDevices.Clear()
+                                    End SyncLock
                                     For Each kvp As KeyValuePair(Of Integer, DeviceClass) In devicesToBeChecked
                                         Try
                                             If DeviceListSL.ContainsKey($"K{kvp.Key}") Then
@@ -440,6 +445,11 @@ Class JsonDatabase
                                                         If Now.Subtract(dv.SettingChanged_Time).TotalMilliseconds > 1999 Then
                                                             Dim why = dv.ChangedSetting_Process
                                                             DeviceSettingChanged(dv, why)
+                                                        Else
+                                                            ' Too new: checked again at the next pump.
+                                                            SyncLock _updatedDevices
+                                                                _updatedDevices(kvp.Key) = kvp.Value
+                                                            End SyncLock
                                                         End If
                                                     End If
                                                 End If
