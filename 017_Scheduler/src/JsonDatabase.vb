@@ -366,7 +366,10 @@ Class JsonDatabase
         Dim watch As New Stopwatch
         Dim thisTask As DBDoWhat
         Dim itemSaved As Boolean = False
-        Dim copiedQueue As New Queue(Of DBDoWhat)(_dataEventTasks)
+        Dim copiedQueue As Queue(Of DBDoWhat)
+        SyncLock _dataEventTasks
+            copiedQueue = New Queue(Of DBDoWhat)(_dataEventTasks)
+        End SyncLock
         Try
             Do
                 If gPauseSystem Then
