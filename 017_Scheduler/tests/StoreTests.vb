@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Threading
 Imports System.Data.SQLite
 Imports Xunit
 Imports Scheduler
@@ -208,6 +209,45 @@ Public Class StoreTests
         Assert.Equal("Imported", events.Single.Name)
         Assert.IsType(Of EvACT_RUN_EVENT)(events.Single.Actions.mvarActions("K0"))
         Assert.Null(db.ImportEventsFromHS3File(json.Replace("Scheduler.Classes.EvACT_RUN_EVENT, Scheduler", "System.Text.StringBuilder, mscorlib")))
+    End Sub
+
+    ''' <summary>
+    ''' A device whose setting changed just before the save thread's device pump (a second after
+    ''' the thread starts) is reported at a later pump, not dropped.
+    ''' </summary>
+    <Fact>
+    Public Sub ADeviceSettingChangedJustBeforeThePumpIsReportedLater()
+        Dim db As New JsonDatabase
+        Global_Vars2.HSDB = db
+        Assert.True(db.LoadConfig(Global_Utils.FixPath(Global_Vars2.gExePath & "\Data\pump" & RunId & ".json"), True))
+        Dim dv = EngineHarness.AddDevice("Hall lamp")
+        Dim saver As Thread = Nothing
+        db.SaveItemThreadInit(saver)
+        Try
+            dv.ChangedSetting("Name")
+            dv.SettingChanged_Time = Now
+            db.QueueDeviceSave(DBDoWhat.SaveDevice, dv)
+            Dim watch = Stopwatch.StartNew
+            Do While dv.ChangedSetting_Count > 0 AndAlso watch.ElapsedMilliseconds < 20000
+                Thread.Sleep(200)
+            Loop
+            Assert.Equal(0, dv.ChangedSetting_Count)
+        Finally
+            saver.Abort()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Stopping the save thread returns once that thread has ended, though it never said so.
+    ''' </summary>
+    <Fact>
+    Public Sub StoppingTheSaveThreadReturnsWhenTheThreadHasDied()
+        Dim db As New JsonDatabase
+        Dim saver As New Thread(Sub() Thread.Sleep(500))
+        saver.Start()
+        db.SaveItemThreadInit(saver)
+        Dim stopping = Tasks.Task.Run(Sub() db.StopSaveItemThread(saver))
+        Assert.True(stopping.Wait(10000), "StopSaveItemThread still waits for a save thread that has ended")
     End Sub
 
 End Class
