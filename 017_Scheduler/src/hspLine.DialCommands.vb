@@ -32,6 +32,7 @@ Partial Public Class hspLine
         Dim dbase_offset_cell As Integer = VC_DIAL_START_C
         Dim dbase_offset_home2 As Integer = VC_DIAL_START2
         Dim dbase_offset_work2 As Integer = VC_DIAL_START_B2
+        Dim dbase_offset_cell2 As Integer = VC_DIAL_START_C2
 
         Dim overall_contact_index As Integer
         Dim dup_checker As New SortedList 'Holds only uniques
@@ -167,7 +168,7 @@ Partial Public Class hspLine
                             If gDetailedLogging Then WriteMon("HSPhone", "Warning, dial voice command not added, name already exists " & cName, "", 0, "", 0, True)
                         End Try
                         If isokay Then
-                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_cell + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
+                            sb.Append("<P PROPNAME=""NUMBER"" VAL=""" & Convert.ToString(dbase_offset_cell2 + overall_contact_index) & """>" & System.Security.SecurityElement.Escape(cName) & "</P>" & vbCr & vbLf)
                             nNames = nNames + 1
                             If gDetailedLogging Then WriteMon("HSPhone", "Adding DIAL VC: " & cName, "", 0, "", 0, True)
                         End If

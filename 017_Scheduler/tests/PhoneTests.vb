@@ -329,4 +329,26 @@ Public Class PhoneTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub The_dial_command_of_a_contacts_second_cell_phone_dials_that_number()
+        Dim c As clsContact = PhoneGlobals.ghsp.ADRNew()
+        Try
+            c.First = "Ann"
+            c.Last = "Lee"
+            c.flags = 1
+            c.cell_phone = "5550000001"
+            c.cell_phone_2 = "5550000002"
+            F.Line.BuildDialCommands()
+            Dim grammar As String = CStr(GetType(hspLine).GetField("mDialGrammar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F.Line))
+            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(grammar, "VAL=""(\d+)"">Ann Lee&apos;s Second Cell Phone<")
+            Assert.True(m.Success, "no dial command for the second cell phone")
+            ' as the outgoing call reads the value: the second cell phone band, then the contact's place
+            Dim value As Integer = CInt(m.Groups(1).Value)
+            Assert.InRange(value, Global_Vars2.VC_DIAL_START_C2 + 1, Global_Vars2.VC_DIALRAW_START - 1)
+            Assert.Equal("5550000002", CType(PhoneApp.AddressBook(value - Global_Vars2.VC_DIAL_START_C2), clsContact).cell_phone_2)
+        Finally
+            PhoneGlobals.ghsp.ADRDeleteByRef(c.Ref)
+        End Try
+    End Sub
+
 End Class
