@@ -497,12 +497,12 @@ enqueue:
 
             Do
 
-                ' The event is manual-reset and each wake-up dequeues at most one item. Every
-                ' Enqueue must therefore be followed by a Set, or items wait until the next one.
+                ' The event is manual-reset and each wake-up empties the queue, so an item
+                ' enqueued while the event is being reset is not left waiting.
                 VRRecoThreadEvent.WaitOne()
                 VRRecoThreadEvent.Reset()
 
-                If VRRecoQueue_INTERNAL.Count > 0 Then
+                Do While VRRecoQueue_INTERNAL.Count > 0
 
                     Dim phrase As clsVR.RecognitionInfo = Nothing
 
@@ -512,7 +512,7 @@ enqueue:
                         ProcessVRPhrase(phrase)
                     End If
 
-                End If
+                Loop
 
             Loop
 

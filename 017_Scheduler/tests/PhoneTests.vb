@@ -351,4 +351,19 @@ Public Class PhoneTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Two_phrases_heard_before_the_recognition_thread_wakes_are_both_taken()
+        Dim queue As Queue = CType(GetType(hspLine).GetField("VRRecoQueue_INTERNAL", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F.Line), Queue)
+        Dim heard As Threading.ManualResetEvent = CType(GetType(hspLine).GetField("VRRecoThreadEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F.Line), Threading.ManualResetEvent)
+        Try
+            ' two recognitions enqueue and set the event before the thread runs: one wake-up
+            queue.Enqueue(New clsVR.RecognitionInfo With {.Raw_Phrase = "first phrase", .Parsed_Phrase = "first phrase"})
+            queue.Enqueue(New clsVR.RecognitionInfo With {.Raw_Phrase = "second phrase", .Parsed_Phrase = "second phrase"})
+            heard.Set()
+            Assert.True(EngineHarness.WaitFor(Function() F.Line.gVRPhrase = "second phrase", 5), "the second phrase was left in the queue")
+        Finally
+            F.Line.gVRPhrase = ""
+        End Try
+    End Sub
+
 End Class
