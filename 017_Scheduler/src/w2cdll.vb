@@ -273,7 +273,7 @@ Class w2cdll
                         ElseIf i_cmd_item.wave_file <> "" Then
                             hsrec.Play(i_cmd_item.wave_file, 0)
                         ElseIf i_cmd_item.record_file <> "" Then
-                            hsrec.Record(i_cmd_item.record_file, 0, 0)
+                            hsrec.Record(i_cmd_item.record_file, 0, i_cmd_item.max_record_time)
 
                         ElseIf i_cmd_item.stop_record Then
                             hsrec.StopRecording()

@@ -366,4 +366,21 @@ Public Class PhoneTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub A_recording_on_the_usb_line_box_stops_at_its_maximum_time()
+        Dim box As New w2cdll
+        Dim wav As String = Path.Combine(F.ProgramFolder, "w2c_record_test.wav")
+        Assert.Equal(0, box.Init())
+        Try
+            box.StartRecord(wav, 1)
+            Threading.Thread.Sleep(2500)
+            box.StopRecording()
+            ' one second of 8 kHz 16 bit mono after the 44 byte header
+            Assert.Equal(44 + 8000 * 2, New FileInfo(wav).Length)
+        Finally
+            box.ShutDown()
+            File.Delete(wav)
+        End Try
+    End Sub
+
 End Class
