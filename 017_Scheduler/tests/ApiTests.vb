@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Xunit
 Imports Scheduler
 Imports Scheduler.Classes
@@ -60,6 +61,42 @@ Public Class ApiTests
         hs.UpdateDeviceByRef(dv.HSRef, New Dictionary(Of HomeSeer.PluginSdk.Devices.EProperty, Object) From {{HomeSeer.PluginSdk.Devices.EProperty.IsEnabled, False}})
         Assert.True(dv.MISC_Check(Nothing, Enums.dvMISC.DISABLE))
         Assert.False(CBool(hs.GetPropertyByRef(dv.HSRef, HomeSeer.PluginSdk.Devices.EProperty.IsEnabled)))
+    End Sub
+
+    <Fact>
+    Public Sub AnEnergyDatabaseLeftMidWriteIsRolledBackWhenRead()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "energyjournal_" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim live As String = Path.Combine(folder, "Energy.hsd")
+        Dim left As String = Path.Combine(folder, "Left.hsd")
+        Dim db As New AlvoTra.EnergyDatabase
+        Assert.True(db.CreateEnergyDB(live))
+        Using conn As New System.Data.SQLite.SQLiteConnection With {.ConnectionString = "data source=" & live}
+            conn.Open()
+            Dim cmd = conn.CreateCommand
+            cmd.CommandText = "PRAGMA cache_size=2"
+            cmd.ExecuteNonQuery()
+            For i As Integer = 1 To 100
+                cmd.CommandText = "INSERT INTO Energy (dvRef, Name, DateAdded) VALUES (" & i & ", 'Meter " & New String("m"c, 200) & "', '2026-01-01')"
+                cmd.ExecuteNonQuery()
+            Next
+            Using tx = conn.BeginTransaction
+                cmd.CommandText = "UPDATE Control SET Database_Version = 999; UPDATE Energy SET Name = 'Gone'"
+                cmd.ExecuteNonQuery()
+                ' the program stops here: the file and its journal as a crash leaves them
+                File.Copy(live, left)
+                File.Copy(live & "-journal", left & "-journal")
+            End Using
+        End Using
+        db.SetDB(left)
+        Assert.Equal(102, db.GetDBVersion(False))
+        Using conn As New System.Data.SQLite.SQLiteConnection With {.ConnectionString = "data source=" & left}
+            conn.Open()
+            Dim cmd = conn.CreateCommand
+            cmd.CommandText = "SELECT count(*) FROM Energy WHERE Name LIKE 'Meter%'"
+            Assert.Equal(100L, CLng(cmd.ExecuteScalar))
+        End Using
+        Directory.Delete(folder, True)
     End Sub
 
 End Class

@@ -731,9 +731,9 @@ Namespace AlvoTra
         ''' <summary>
         ''' Opens the file named by mDBFileName, so SetDB or CreateEnergyDB must run first. An
         ''' existing file gets up to three open attempts: the first failure waits 5 seconds and
-        ''' retries, the second deletes the "-journal" file beside it and retries, and the third
-        ''' renames ".hsd" to "-bad.hsd" and returns Nothing. The caller owns the returned
-        ''' connection and must close and dispose it.
+        ''' retries, the second retries read/write so SQLite rolls back a "-journal" file left
+        ''' beside it, and the third renames ".hsd" to "-bad.hsd" and returns Nothing. The caller
+        ''' owns the returned connection and must close and dispose it.
         ''' </summary>
         Private Function GetConnectionADODB(ByVal Mode As DBOpenMode) As SQLite.SQLiteConnection
             Dim DBFile As String = ""
@@ -779,13 +779,10 @@ TryAgain:
                             GoTo TryAgain
                         Else
                             If bCreatedJournal = False Then
-                                'Try to delete the journal
-                                Try
-                                    File.Delete(DBFile & "-journal")
-                                Catch ex2 As Exception
-                                End Try
-
-
+                                ' A read-only open cannot roll back a journal left by a crash, so
+                                ' retry read/write, where SQLite replays the journal itself. The
+                                ' journal holds the recovery data and is never deleted here.
+                                ReadOnly_Renamed = False
                                 bCreatedJournal = True
                                 GoTo TryAgain
                             Else
