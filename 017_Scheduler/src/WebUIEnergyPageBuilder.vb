@@ -1824,10 +1824,10 @@ Public Class WebUIEnergyPageBuilder
     Public Sub SaveGraphLinks(Layers As String)
         If Me.Graph.ID > 0 Then
             Dim IDs As New List(Of Integer)
-            Dim parts() As String = Layers.Split(",")
+            ' Layers is a comma-separated list of integers. Nothing or "", when no layer is
+            ' picked, gives no IDs, so the graph's links are cleared.
+            Dim parts() As String = If(Layers, "").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
 
-            ' Layers must be a comma-separated list of integers. "" splits into one empty part,
-            ' and Integer.Parse throws on it.
             IDs.AddRange(Array.ConvertAll(parts, Function(str) As Integer
                                                      Return Integer.Parse(str)
                                                  End Function))
@@ -1886,10 +1886,11 @@ Public Class WebUIEnergyPageBuilder
                 CurrentDate = DateAdd(DateInterval.Weekday, -CInt(CurrentDate.DayOfWeek), CurrentDate)
                 CurrentDate = CurrentDate.ToString(sdate)
             Case eInterval.Month
-                CurrentDate = DateAdd(DateInterval.Day, -CurrentDate.Day, CurrentDate)
+                CurrentDate = DateAdd(DateInterval.Day, 1 - CurrentDate.Day, CurrentDate)
+                CurrentDate = CurrentDate.ToString(sdate)
             Case eInterval.Quarter
                 'First move to beginning of month, then figure out the first day of the quarter.
-                CurrentDate = DateAdd(DateInterval.Day, -CurrentDate.Day, CurrentDate)
+                CurrentDate = DateAdd(DateInterval.Day, 1 - CurrentDate.Day, CurrentDate)
                 Select Case CurrentDate.Month
                     ' Months 2,5,8,11 are second in a quarter and 3,6,9,12 are third. Going back 1
                     ' or 2 lands on 1,4,7,10.
@@ -1900,8 +1901,9 @@ Public Class WebUIEnergyPageBuilder
                 End Select
                 CurrentDate = CurrentDate.ToString(sdate)
             Case eInterval.Year
-                CurrentDate = DateAdd(DateInterval.Day, -CurrentDate.Day, CurrentDate)
-                CurrentDate = DateAdd(DateInterval.Month, -CurrentDate.Month, CurrentDate)
+                CurrentDate = DateAdd(DateInterval.Day, 1 - CurrentDate.Day, CurrentDate)
+                CurrentDate = DateAdd(DateInterval.Month, 1 - CurrentDate.Month, CurrentDate)
+                CurrentDate = CurrentDate.ToString(sdate)
         End Select
         Return CurrentDate
 
@@ -2213,13 +2215,13 @@ Public Class WebUIEnergyPageBuilder
                         StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.DayOfWeek, StartDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Day, 6 - EndDateFirstOfInterval.DayOfWeek, EndDateFirstOfInterval)
                     Case EnergyAPIModule.eGraphInterval.Month
-                        StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
-                        EndDateFirstOfInterval = DateAdd(DateInterval.Day, -EndDateFirstOfInterval.Day, EndDateFirstOfInterval)
+                        StartDateFirstOfInterval = DateAdd(DateInterval.Day, 1 - StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
+                        EndDateFirstOfInterval = DateAdd(DateInterval.Day, 1 - EndDateFirstOfInterval.Day, EndDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Month, 1, EndDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Day, -1, EndDateFirstOfInterval)
                     Case EnergyAPIModule.eGraphInterval.Quarter
-                        StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
-                        EndDateFirstOfInterval = DateAdd(DateInterval.Day, -EndDateFirstOfInterval.Day, EndDateFirstOfInterval)
+                        StartDateFirstOfInterval = DateAdd(DateInterval.Day, 1 - StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
+                        EndDateFirstOfInterval = DateAdd(DateInterval.Day, 1 - EndDateFirstOfInterval.Day, EndDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Month, 1, EndDateFirstOfInterval)
                         EndDateFirstOfInterval = DateAdd(DateInterval.Day, -1, EndDateFirstOfInterval)
 
@@ -2239,8 +2241,8 @@ Public Class WebUIEnergyPageBuilder
                                 EndDateFirstOfInterval = DateAdd(DateInterval.Month, 1, EndDateFirstOfInterval)
                         End Select
                     Case EnergyAPIModule.eGraphInterval.Year
-                        StartDateFirstOfInterval = DateAdd(DateInterval.Month, -StartDateFirstOfInterval.Month, StartDateFirstOfInterval)
-                        StartDateFirstOfInterval = DateAdd(DateInterval.Day, -StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
+                        StartDateFirstOfInterval = DateAdd(DateInterval.Month, 1 - StartDateFirstOfInterval.Month, StartDateFirstOfInterval)
+                        StartDateFirstOfInterval = DateAdd(DateInterval.Day, 1 - StartDateFirstOfInterval.Day, StartDateFirstOfInterval)
                         ' Static yearly ranges move the end to December, then to day 31. For
                         ' example, June 15 becomes December 15 and then December 31.
                         EndDateFirstOfInterval = DateAdd(DateInterval.Month, 12 - EndDateFirstOfInterval.Month, EndDateFirstOfInterval)

@@ -106,4 +106,36 @@ Public Class WebTemplatesTests
         Assert.Equal("", page.GetPage(State("backup.html"), "action=downloadfile&file=backup_20260316.zip"))
     End Sub
 
+    <Fact>
+    Public Sub TheEnergyPageSavesAGraphWithNoLayersPicked()
+        Dim keepDB As AlvoTra.EnergyDatabase = Global_Vars2.HSDBEnergy
+        Dim db As New AlvoTra.EnergyDatabase
+        Assert.True(db.CreateEnergyDB(Path.Combine(Folder, "Data", "Energy.hsd")))
+        db.AlterEnergyDB()
+        Global_Vars2.HSDBEnergy = db
+        Try
+            Dim energy As New WebUIEnergyPageBuilder("energy links test")
+            energy.Graph = New HomeSeerAPI.EnergyAPIModule.EnergyGraph With {.Name = "Porch"}
+            ' a new graph saved without a touch of the layer list (oSaveGraph)
+            energy.SaveGraph(energy.Graph)
+            energy.SaveGraphLinks(Nothing)
+            energy.SaveGraphLinks("3,4")
+            Assert.True(db.GetGraph(energy.Graph.ID).MultiLayered)
+            ' every layer unticked
+            energy.SaveGraphLinks("")
+            Assert.False(db.GetGraph(energy.Graph.ID).MultiLayered)
+        Finally
+            Global_Vars2.HSDBEnergy = keepDB
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ADynamicEnergyLayerStartsOnTheFirstDayOfItsInterval()
+        Dim energy As New WebUIEnergyPageBuilder("energy dates test")
+        Dim afternoon As New DateTime(2026, 5, 15, 14, 30, 0)
+        Assert.Equal(New DateTime(2026, 5, 1), energy.SetToIntervalFirst(afternoon, WebUIEnergyPageBuilder.eInterval.Month))
+        Assert.Equal(New DateTime(2026, 4, 1), energy.SetToIntervalFirst(afternoon, WebUIEnergyPageBuilder.eInterval.Quarter))
+        Assert.Equal(New DateTime(2026, 1, 1), energy.SetToIntervalFirst(afternoon, WebUIEnergyPageBuilder.eInterval.Year))
+    End Sub
+
 End Class
