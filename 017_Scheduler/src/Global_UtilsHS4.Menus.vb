@@ -152,9 +152,12 @@ Partial Module Global_UtilsHS4
                                 Try
                                     pi_item.sLink = RLReg.wpdObj.link
                                     pi_item.sPlug = RLReg.wpdObj.plugInName
-                                    ' Config pages always get the fixed text "Config" and leave
-                                    ' the id unset.
+                                    ' Config pages always get the fixed text "Config". The id is
+                                    ' the plugin ID, or the plugin name when that is empty, as for
+                                    ' the links above.
                                     pi_item.sText = "Config"
+                                    pi_item.id = RLReg.wpdObj.PluginID
+                                    If pi_item.id = "" Then pi_item.id = pi_item.sPlug.Trim
                                 Catch
                                     ' A config entry whose link or name can't be read is skipped.
                                     Continue While

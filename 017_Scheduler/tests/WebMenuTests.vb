@@ -44,6 +44,17 @@ Public Class WebMenuTests
     End Sub
 
     <Fact>
+    Public Sub APluginsTopMenuItemHasAnIdWhenItsConfigPageComesFirst()
+        Global_Vars.hsiface.RegisterConfigLink(New PorchPage With {.link = "porch_config", .linktext = "Porch setup", .page_title = "Porch setup"}, "Porch")
+        Try
+            Dim menu = Global_UtilsHS4.functions.plugin_menu_items(True, "Porch")
+            Assert.Equal("Porch", menu.Single.sub_menu_id)
+        Finally
+            Global_Vars.gWebServer.UnRegisterConfigLink("Porch", "")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub APackageInstalledFromTheShopSendsTheBrowserToTheInterfacesPage()
         ' the package: a file of the project and its install.txt (copy it into scripts\), at a file address
         Dim content As String = Path.Combine(Folder, "package")
