@@ -62,6 +62,8 @@ Public Class MediaPlayerStandIn
     Implements Runtime.Remoting.IRemotingTypeInfo
 
     Private ReadOnly mVolume As Integer
+    ''' <summary>The names of the methods called, in order.</summary>
+    Public ReadOnly Calls As New List(Of String)
 
     Public Sub New(ByVal volume As Integer)
         MyBase.New(GetType(MarshalByRefObject))
@@ -70,6 +72,7 @@ Public Class MediaPlayerStandIn
 
     Public Overrides Function Invoke(ByVal msg As Runtime.Remoting.Messaging.IMessage) As Runtime.Remoting.Messaging.IMessage
         Dim c As Runtime.Remoting.Messaging.IMethodCallMessage = CType(msg, Runtime.Remoting.Messaging.IMethodCallMessage)
+        Calls.Add(c.MethodName)
         Dim t As Type = CType(c.MethodBase, Reflection.MethodInfo).ReturnType
         Dim ret As Object = If(t.IsValueType AndAlso t IsNot GetType(Void), Activator.CreateInstance(t), Nothing)
         If c.MethodName = "Capabilities" Then ret = &H20
@@ -262,6 +265,14 @@ Public Class TouchServerTests
             ' state|volume|...: the volume of player 1 of plug-in 2
             Assert.Equal("20", c.Ask("COMMAND", "playerstatus", "2|1").Split("|"c)(1))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClearingThePlaylistClearsThePlayersPlaylist()
+        Dim player As New MediaPlayerStandIn(10)
+        Dim api As New HSPI_HSTOUCH.MusicAPI(CType(player.GetTransparentProxy, IMediaAPI_HS))
+        api.ClearCurrentPlaylist()
+        Assert.Contains("CurrentPlayListClear", player.Calls)
     End Sub
 
 End Class

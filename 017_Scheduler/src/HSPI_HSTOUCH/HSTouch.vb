@@ -123,6 +123,7 @@ Namespace HSPI_HSTOUCH
 
         Public Sub ClearCurrentPlaylist()
             MusicClient.Halt()
+            MusicClient.CurrentPlayListClear()
         End Sub
 
 
