@@ -451,7 +451,7 @@ Public Enum player_status_change
                 newTitle = ""
             End Try
             If newTitle Is Nothing Then newTitle = ""
-            If newTitle.Trim <> "" Then
+            If newTitle.Trim = "" Then
                 Try
                     newTitle = MusicAPIHold.API.CurrentStreamTitle
                 Catch
