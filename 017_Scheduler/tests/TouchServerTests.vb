@@ -38,10 +38,25 @@ Public Class TouchCoreHost
         Return dv.HSRef
     End Function
 
-    ''' <summary>A media player plug-in (MediaPlayerStandIn) in the plug-in list, under its name.</summary>
+    ''' <summary>A media player plug-in (MediaPlayerStandIn) in the plug-in list, under its name (once).</summary>
     Public Sub AddMediaPlayer(ByVal name As String, ByVal volume As Integer)
+        If Global_Vars2.gHSPI.IOobjs.ContainsKey(name) Then Exit Sub
         Global_Vars2.gHSPI.IOobjs.Add(name, New PluginHolder With {.PluginName = name, .obj_ref = New MediaPlayerStandIn(volume).GetTransparentProxy})
     End Sub
+
+    Private mKeptTimer As HSPI_HSTOUCH.Module1.clsMusicTimers
+
+    ''' <summary>Keeps the poll timer of the first music player in the list.</summary>
+    Public Sub KeepFirstMusicTimer()
+        mKeptTimer = CType(HSPI_HSTOUCH.Module1.MusicTimers.GetByIndex(0), HSPI_HSTOUCH.Module1.clsMusicTimers)
+    End Sub
+
+    ''' <summary>The kept poll timer still runs.</summary>
+    Public ReadOnly Property KeptMusicTimerRuns As Boolean
+        Get
+            Return mKeptTimer.MTimer.Enabled
+        End Get
+    End Property
 
     Private Shared Function OnOff(ByVal value As Double, ByVal label As String, ByVal use As ePairControlUse) As VSVGPairs.VSPair
         Dim p As New VSVGPairs.VSPair(ePairStatusControl.Both)
@@ -264,6 +279,20 @@ Public Class TouchServerTests
             Assert.StartsWith("2|2|", c.Ask("COMMAND", "musiccount", Nothing))
             ' state|volume|...: the volume of player 1 of plug-in 2
             Assert.Equal("20", c.Ask("COMMAND", "playerstatus", "2|1").Split("|"c)(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AskingTheMusicCountAgainLeavesOnePollTimerAPlayer()
+        F.Host.AddMediaPlayer("Player A", 10)
+        F.Host.AddMediaPlayer("Player B", 20)
+        Using c As New TouchClient(F.TouchPort)
+            Assert.Equal("ok", c.Ask("CONNECT", "connect", "Study:Panel"))
+            Assert.Equal("OK", c.Ask("COMMAND", "authenticate", "default|default"))
+            c.Ask("COMMAND", "musiccount", Nothing)
+            F.Host.KeepFirstMusicTimer()
+            c.Ask("COMMAND", "musiccount", Nothing)
+            Assert.False(F.Host.KeptMusicTimerRuns)
         End Using
     End Sub
 

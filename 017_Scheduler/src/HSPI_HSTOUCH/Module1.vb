@@ -799,6 +799,7 @@ Public Enum player_status_change
                                 If MusicTimers.ContainsKey(Instance) Then
                                     'already there
                                     Dim MTimer As New clsMusicTimers(MMAPI)
+                                    Try : CType(MusicTimers(Instance), clsMusicTimers).MTimer.Stop() : Catch : End Try
                                     Try : MusicTimers.Remove(Instance) : Catch : End Try
                                     Try : MusicTimers.Add(Instance, MTimer) : Catch : End Try
 
