@@ -206,7 +206,7 @@ Partial Public Class hsapplication
         Return NumThreadsReal()
     End Function
 
-    Public Sub GetPreviousEventRan(ByVal sEvent As String, ByVal dtEvent As Date) Implements IHSApplication.GetPreviousEventRan
+    Public Sub GetPreviousEventRan(ByRef sEvent As String, ByRef dtEvent As Date) Implements IHSApplication.GetPreviousEventRan
         sEvent = ""
         Try
             sEvent = gPRELastEventTriggered

@@ -123,4 +123,17 @@ Public Class EngineTests
         Assert.Equal(2, acts.Count())
     End Sub
 
+    <Fact>
+    Public Sub ThePreviousEventRanReachesTheCaller()
+        Dim t As New Date(2026, 3, 4, 5, 6, 7)
+        Global_Vars2.gPRELastEventTriggered = "Lights : Porch on"
+        Global_Vars2.gPRELastEventTriggeredTime = t
+        Dim name As String = ""
+        Dim ran As Date = Date.MinValue
+        Dim hs As HomeSeerAPI.IHSApplication = New hsapplication
+        hs.GetPreviousEventRan(name, ran)
+        Assert.Equal("Lights : Porch on", name)
+        Assert.Equal(t, ran)
+    End Sub
+
 End Class

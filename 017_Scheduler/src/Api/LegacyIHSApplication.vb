@@ -43,7 +43,7 @@ Namespace Global.HomeSeerAPI
         Function GetEventVoiceCommand(ByVal evref As Integer) As String
         Function GetLastWeekday(ByVal ForMonth As Date) As Date
         Function GetPluginsList() As String()
-        Sub GetPreviousEventRan(ByVal sEvent As String, ByVal dtEvent As Date)
+        Sub GetPreviousEventRan(ByRef sEvent As String, ByRef dtEvent As Date)
         Function GetRemoteTimeout() As Integer
         Function GetSpecialDay(ByVal DOW As DayOfWeek, ByVal inst As CD_DAY_IS_TYPE, ByVal ForMonth As Date, ByVal GetNext As Boolean) As Date
         Function HSMemoryUsed() As String
