@@ -347,19 +347,12 @@ Partial Public Class Web_UI_BootstrapDefault
                             Exit Sub
                         End If
 
-                        ' Every event is removed before the groups and events are parsed, so
-                        ' if either import below returns Nothing or throws, the system is left
-                        ' with no events. The file checks above are the only steps that run
-                        ' before this.
-                        EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
-
                         'import groups first so we can assign all events to them
                         Dim Groups = HSDB.ImportEventGroupsFromCYNOREL(groupjson)
                         If Groups Is Nothing Then
                             pageCommands.Add("popwarningmessage", "Failed to load groups!")
                             Exit Sub
                         End If
-                        EventManager.DBSetGroups(Groups.ToArray)
 
                         'This will fill the EventList array with all events imported
                         Dim events = HSDB.ImportEventsFromHS3File(eventsjson)
@@ -367,6 +360,11 @@ Partial Public Class Web_UI_BootstrapDefault
                             pageCommands.Add("popwarningmessage", "Failed to load events!")
                             Exit Sub
                         End If
+
+                        ' The existing events and groups are replaced only once both files
+                        ' have been read.
+                        EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
+                        EventManager.DBSetGroups(Groups.ToArray)
 
                         ' Events are added one at a time. If an exception occurs partway, the
                         ' events added so far remain and no message is shown.

@@ -143,4 +143,28 @@ Public Class EventsPageTests
         Assert.Equal(100.0, CType(ev.Triggers.GetAll(0), EvTrig_DEVICE_VALUE).Value)
     End Sub
 
+    <Fact>
+    Public Sub AnEventsFileThatWillNotReadLeavesTheEventsAsTheyWere()
+        Dim ev = NewEvent("Kept through an import", {})
+        Dim html As String = Global_Utils.FixPath(Global_Vars2.gExePath & "\html")
+        IO.Directory.CreateDirectory(html)
+        IO.File.WriteAllText(IO.Path.Combine(html, "event_groups.json"), "[]")
+        IO.File.WriteAllText(IO.Path.Combine(html, "events.json"), "not events")
+        Dim keepTab As String = Global_UtilsHS4.functions.setup_tab_selected_id
+        Dim keepDb As JsonDatabase = Global_Vars2.HSDB
+        Global_Vars2.HSDB = New JsonDatabase
+        Try
+            Dim page As New Web_UI_BootstrapDefault(Web_UI_BootstrapDefault.PAGE_NAME)
+            Dim st As New StateObject With {.htmlpage = "setup.html", .UserName = "default"}
+            page.postBackProc(st, "action=change_tab&id=labs")
+            page.postBackProc(st, "action=import_events")
+        Finally
+            Global_UtilsHS4.functions.setup_tab_selected_id = keepTab
+            Global_Vars2.HSDB = keepDb
+            IO.File.Delete(IO.Path.Combine(html, "event_groups.json"))
+            IO.File.Delete(IO.Path.Combine(html, "events.json"))
+        End Try
+        Assert.Same(ev, Global_Vars2.EventManager.GetEvent(ev.evRef))
+    End Sub
+
 End Class
