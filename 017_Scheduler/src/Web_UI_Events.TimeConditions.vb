@@ -147,7 +147,7 @@ Partial Module Web_UI_Events
                   c = COND_DATE.AT
                End If
 
-               dy = CInt(Val(cd.cond_value1))
+               dy = cd.cond_parm3
                ' Nothing becomes "" so that Date.Parse throws and falls into the reset below.
                If cd.cond_value1 Is Nothing Then cd.cond_value1 = ""
                If cd.cond_value2 Is Nothing Then cd.cond_value2 = ""
