@@ -5,8 +5,9 @@ Imports Scheduler.Classes
 ''' <summary>
 ''' The event editor (/Events, eventsPageBuilder) as the page's own script posts to it: the kind of
 ''' a trigger, the first action of an event, a device action's command, the message of a wrong
-''' value, a phone trigger kept by the store, a deleted action, a trigger's type changed twice, and
-''' a device trigger's value set after its device.
+''' value, a phone trigger kept by the store, a deleted action, a trigger's type changed twice,
+''' a device trigger's value set after its device, and the events kept when an import's file will
+''' not read (the setup page's import_events).
 ''' </summary>
 Public Class EventsPageTests
 
