@@ -13,9 +13,8 @@ Imports microsoft.Win32
         'This call is required by the Component Designer.
         InitializeComponent()
 
-        ' FixReg runs when the installer is constructed and only edits an existing service entry;
-        ' it does nothing if the service is not yet registered.
-        FixReg()
+        ' FixReg only edits an existing service entry, so it runs once the service is installed
+        ' (ServiceInstaller1_AfterInstall), when the entry exists.
 
         'Add any initialization after the InitializeComponent() call
 
@@ -63,6 +62,10 @@ Imports microsoft.Win32
     End Sub
 
 #End Region
+
+    Private Sub ServiceInstaller1_AfterInstall(ByVal sender As Object, ByVal e As InstallEventArgs) Handles ServiceInstaller1.AfterInstall
+        FixReg()
+    End Sub
 
     Private Sub FixReg()
         Dim key As Microsoft.Win32.RegistryKey
