@@ -420,9 +420,9 @@ skipit:
             ' "a.txt". Without it, it is stored as "Data\Logs\a.txt".
             If RemoveBase Then
                 'do we remove the base directory(folder) into which we are compressing?
-                If InStr(cEntry, strBaseDir) > 0 Then
-                    'remove base directory
-                    cEntry = Replace(cEntry, strBaseDir, "")
+                If InStr(cEntry, strBaseDir) = 1 Then
+                    'remove base directory (the leading one only)
+                    cEntry = Mid(cEntry, Len(strBaseDir) + 1)
 
                     If Left(cEntry, 1) = Path.DirectorySeparatorChar Then
                         'remove leading directory separator (if present)
