@@ -268,7 +268,7 @@ Partial Public Class clsZwave
 
                     For Each z In gZwaveRemoteCol
                         If Not z Is Nothing Then
-                            gZwave.NodeStopQueued()
+                            z.FUNC_ID_ZW_ADD_NODE_TO_NETWORK__NodeStop(False)
                         End If
                     Next
 
