@@ -227,13 +227,13 @@ Partial Module Global_Utils
         End Sub
 
         ''' <summary>
-        ''' This runs after success, failure and cancellation alike, and e is not inspected, so done
-        ''' only signals that the transfer has ended.
+        ''' This runs after success, failure and cancellation alike; done is set only when the file
+        ''' came whole (no error, not cancelled), busy is cleared in every case.
         ''' </summary>
         Private Sub DownloadCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
             Try
                 busy = False
-                done = True
+                done = e.Error Is Nothing AndAlso Not e.Cancelled
             Catch ex As Exception
                 WriteMon(ELogType.Error, "HomeSeer", "Error downloading file: " & ex.Message)
                 busy = False
