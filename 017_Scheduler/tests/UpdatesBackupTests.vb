@@ -209,4 +209,44 @@ Public Class UpdatesBackupTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ADownloadIsDoneOnlyWhenTheServerGaveTheFile()
+        ' the download with progress (as the restore takes a backup file): a file the server has, and one it has not (404)
+        Dim port As Integer = FreePort()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "downloadserver_" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(root, "packages"))
+        File.WriteAllText(Path.Combine(root, "packages", "here.zip"), "a package")
+        Using server As New UpdateServer.UpdateServer(root, port)
+            server.Start()
+            Try
+                For Each name As String In {"here.zip", "gone.zip"}
+                    Dim dl As New WebDownloadFileWithProgress
+                    dl.DownloadData("http://127.0.0.1:" & port.ToString & "/packages/" & name, "", "", Path.Combine(root, "got_" & name))
+                    Assert.True(EngineHarness.WaitFor(Function() Not dl.busy, 30), "the download of " & name & " did not end")
+                    Assert.True(EngineHarness.WaitFor(Function() dl.done, 2) = (name = "here.zip"), name & " done: " & dl.done.ToString)
+                Next
+            Finally
+                Directory.Delete(root, True)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AZippedFolderKeepsTheNamesThatRepeatItsOwnPath()
+        ' a folder that keeps copies of files under their full path, as a backup of the folder itself does
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "zipnames_" & Guid.NewGuid.ToString("N"))
+        Dim rel As String = folder.Substring(Path.GetPathRoot(folder).Length)
+        Directory.CreateDirectory(Path.Combine(folder, "copy", rel))
+        File.WriteAllText(Path.Combine(folder, "copy", rel, "a.txt"), "a")
+        Try
+            Zip.ZipFile(folder, folder & ".zip")
+            Using z As New ICSharpCode.SharpZipLib.Zip.ZipFile(folder & ".zip")
+                Assert.Equal(Path.Combine("copy", rel, "a.txt").Replace("\"c, "/"c), z(0).Name.Replace("\"c, "/"c))
+            End Using
+        Finally
+            Directory.Delete(folder, True)
+            File.Delete(folder & ".zip")
+        End Try
+    End Sub
+
 End Class

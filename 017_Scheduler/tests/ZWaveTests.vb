@@ -360,4 +360,22 @@ Public Class ZWaveTests
         Assert.Equal(2, Global_Vars.gZwave.RediscoverStatus)
     End Sub
 
+    <Fact>
+    Public Sub OptimizingTheNetworkEndsWithANodeStopOnEachRemoteInterface()
+        ' a remote interface: a second controller on loopback, brought up as the start-up brings up a remote Ethernet unit
+        Dim remoteController As New SerialApiController
+        Dim remote As New ZwaveAPI
+        Try
+            Assert.Equal("", remote.Init(remoteController.Start(IPAddress.Loopback, 0), "127.0.0.1", ZwaveAPI.ZwaveInterfaceType.BOCA_ETHERNET))
+            Global_Vars.gZwaveRemoteCol.Add(remote)
+            Global_Vars.gZwave.Optimize_All_Nodes_NoARR()
+            Assert.True(EngineHarness.WaitFor(Function() remoteController.ReceivedFrames.Any(Function(s) s.StartsWith("REQ 4A 05")), 10),
+                        "no node stop on the remote interface: " & String.Join(" | ", remoteController.ReceivedFrames))
+        Finally
+            Global_Vars.gZwaveRemoteCol.Remove(remote)
+            remote.ShutDown_ZWaveAPI()
+            remoteController.Stop()
+        End Try
+    End Sub
+
 End Class
