@@ -21,7 +21,7 @@ namespace AZ_CallerID
         
         /// <summary>
         /// Returns null when the socket is not connected, and an empty string when nothing arrived
-        /// during the pause.
+        /// during the pause or the router closed the connection.
         /// </summary>
         public string Read()
         {
@@ -35,6 +35,10 @@ namespace AZ_CallerID
                 ParseTelnet(sb);
                 System.Threading.Thread.Sleep(TimeOutMs);
             } while (tcpSocket.Available > 0);
+            // A socket that reads as ready with nothing to read was closed by the router; closing
+            // it here makes IsConnected false.
+            if (sb.Length == 0 && tcpSocket.Client.Poll(0, SelectMode.SelectRead) && tcpSocket.Available == 0)
+                tcpSocket.Client.Close();
             return sb.ToString();
         }
 

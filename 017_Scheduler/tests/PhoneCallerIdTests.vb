@@ -233,6 +233,12 @@ Public Class PhoneCallerIdTests
             Assert.True(shows("Unknown", 408888), "a page without the end marker: " & dv.devString(hs) & " / " & dv.devValue(hs).ToString & vbCrLf & azOut.ToString)
 
             Assert.False(az.HasExited, "AZCallerID ended: " & azOut.ToString)
+
+            ' the router closes the call monitor: the program reports the drop with exit code 3
+            monitor.StandardInput.WriteLine("QUIT")
+            monitor.StandardInput.Flush()
+            Assert.True(az.WaitForExit(15000), "AZCallerID did not notice the closed call monitor: " & azOut.ToString)
+            Assert.Equal(3, az.ExitCode)
         Finally
             If az IsNot Nothing AndAlso Not az.HasExited Then az.Kill()
             Try
