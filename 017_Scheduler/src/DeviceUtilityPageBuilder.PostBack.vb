@@ -1138,8 +1138,8 @@ Partial Public Class DeviceUtilityPageBuilder
 
                             If (uc_drop Is Nothing) Then uc_drop = ""
 
-                            ' Make sure something is filled out
-                            If (String.IsNullOrEmpty(hc_drop.Trim()) Or String.IsNullOrEmpty(uc_drop.Trim())) Then
+                            ' Make sure something is filled out; a post without the code fields keeps the code
+                            If (parts("hc_drop") IsNot Nothing Or parts("uc_drop") IsNot Nothing) AndAlso (String.IsNullOrEmpty(hc_drop.Trim()) Or String.IsNullOrEmpty(uc_drop.Trim())) Then
                                 dv.HSCode = ""
                             Else
                                 ' Make sure the strings are numerical values

@@ -947,7 +947,7 @@ Public Class WebUIEnergyPageBuilder
         If GraphData Is Nothing Then
             GraphData = New EnergyAPIModule.EnergyGraphData
         End If
-        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "DisplaydvRefs")
+        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "PagedvRefs")
         DisplayYAxis = GetConfigSetting(PAGE_NAME, "Settings", "DisplayYAxis")
 
 
@@ -1466,6 +1466,8 @@ Public Class WebUIEnergyPageBuilder
         devs = "|" & devs.Replace(",", "|") & "|"
 
         If dvRefs IsNot Nothing Then
+            ' A new graph's list is shown all checked on each build, so it is collected afresh.
+            If Name = "GraphdvRefs" And Me.Graph.ID = 0 Then GraphdvRefs = ""
             For Each item In dvRefs
                 ' A new graph, ID 0, starts with every device checked.
                 If devs.Contains("|" & CStr(item.Key) & "|") Or Me.Graph.ID = 0 Then
@@ -2279,7 +2281,8 @@ Public Class WebUIEnergyPageBuilder
 
             Dim SectionLength As TimeSpan
             Dim ISeconds As Integer
-            ISeconds = DateInterval.ToSeconds
+            ' One zero row a bucket: the walk below takes at most one row a bucket.
+            ISeconds = PointInterval
 
             'set default start datetime based on start date
 
@@ -2289,7 +2292,7 @@ Public Class WebUIEnergyPageBuilder
             End If
 
             'Make datapoint to BeginDate Midnight
-            CurrentDateSeconds = DateDiff(DateInterval, StartDateFirstOfInterval, CurrentDate)
+            CurrentDateSeconds = DateDiff(DateInterval.Second, StartDateFirstOfInterval, CurrentDate) \ ISeconds
             'Make sure process starts at Midnight
             CurrentDate = StartDateFirstOfInterval
             For i = 1 To CurrentDateSeconds
@@ -2325,7 +2328,7 @@ Public Class WebUIEnergyPageBuilder
                 ' PointInterval is a Single, so "\" rounds both operands to whole numbers before
                 ' dividing. For an Hour layer (3600 s), a 5400 s duration gives 1 point and leaves
                 ' 1800 s in LastAmount_remaining for the next record. Each of those NumPoints rows
-                ' carries the full Points amount.
+                ' carries an equal share of the Points amount.
                 Dim NumPoints As Integer = CLng(Math.Round(LastAmount_Duration)) \ PointInterval
                 LastAmount_remaining = LastAmount_Duration Mod PointInterval
 
@@ -2339,9 +2342,8 @@ Public Class WebUIEnergyPageBuilder
 
                 'Make list so that process starts midnight at first datapoint
                 For i = 0 To CInt(NumPoints - 1)
-                    ' Rows are spaced one unit of the step chosen above, not one PointInterval. An
-                    ' Hour layer with NumPoints 2 adds rows one minute apart.
-                    dtDateData.Rows.Add(DateAdd(DateInterval, i, CurrentDate), Points)
+                    ' Rows are spaced one PointInterval apart, so each falls in a bucket of its own.
+                    dtDateData.Rows.Add(DateAdd(DateInterval.Second, i * PointInterval, CurrentDate), Points / NumPoints)
                 Next
 
             Next T_EnergyData
@@ -2620,8 +2622,9 @@ Public Class WebUIEnergyPageBuilder
                     Dim labels(PointPairData.Count - 1) As String
                     j = 0
                     For Each PPP In PointPairData
-                        dPie(j) = PPP.X
-                        labels(j) = CStr(PPP.Y / 1000000)
+                        ' Slices are sized by the amounts and named by the interval labels this layer made.
+                        dPie(j) = PPP.Y
+                        labels(j) = If(InitialLayer, oPane.XAxis.Scale.TextLabels(j), CStr(PPP.Y))
                         j += 1
                     Next
                     oPane.AddPieSlices(dPie, labels)

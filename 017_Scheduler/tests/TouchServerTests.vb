@@ -304,4 +304,11 @@ Public Class TouchServerTests
         Assert.Contains("CurrentPlayListClear", player.Calls)
     End Sub
 
+    <Fact>
+    Public Sub APlaylistOfOneTrackIsListed()
+        Dim hold As New HSPI_HSTOUCH.Module1.clsMusicAPIHold
+        hold.Set_CurrentPlaylist = {New HSPI_HSTOUCH.Module1.track_desc With {.name = "Only song", .artist = "Band"}}
+        Assert.StartsWith("Only song" & Chr(5) & "Band" & Chr(5), hold.Get_CurrentPlaylist(1)(0))
+    End Sub
+
 End Class

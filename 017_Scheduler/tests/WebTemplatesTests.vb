@@ -130,6 +130,51 @@ Public Class WebTemplatesTests
     End Sub
 
     <Fact>
+    Public Sub AnEnergyLayerSpreadsARecordOverItsHoursAndANewGraphListsEachDeviceOnce()
+        Dim keepDB As AlvoTra.EnergyDatabase = Global_Vars2.HSDBEnergy
+        Dim db As New AlvoTra.EnergyDatabase
+        Assert.True(db.CreateEnergyDB(Path.Combine(Folder, "Data", "Energy.hsd")))
+        db.AlterEnergyDB()
+        Global_Vars2.HSDBEnergy = db
+        ' the database's size as the settings give it by default (0 turns it off)
+        Dim keepSize As Integer = Global_Vars.gEnergySizeMB
+        Global_Vars.gEnergySizeMB = 50
+        Try
+            Dim meter As New EnergyMod.Energy With {.dvRef = EngineHarness.AddDevice("Meter").HSRef, .Name = "Meter"}
+            Assert.True(db.AddUpdateEnergy(meter))
+            Dim heater As New EnergyMod.Energy With {.dvRef = EngineHarness.AddDevice("Heater").HSRef, .Name = "Heater"}
+            Assert.True(db.AddUpdateEnergy(heater))
+            ' 2 kWh over the two hours from 08:00
+            Dim start As New DateTime(2026, 5, 15, 8, 0, 0)
+            Assert.True(meter.AddData(New HomeSeerAPI.EnergyAPIModule.EnergyData(HomeSeerAPI.EnergyAPIModule.enumEnergyDirection.Consumed) With {
+                                      .Amount = 2, .Amount_Start = start, .Amount_End = start.AddHours(2), .Duration = 7200}))
+            Dim energy As New WebUIEnergyPageBuilder("energy layer test")
+            For Each kind As WebUIEnergyPageBuilder.eGraphType In {WebUIEnergyPageBuilder.eGraphType.Bar, WebUIEnergyPageBuilder.eGraphType.Pie}
+                Dim layer As New HomeSeerAPI.EnergyAPIModule.EnergyGraphData With {.Name = "Usage", .Type = kind, .dvRefs = meter.dvRef.ToString, .AdditionalParameters = "0,0,0,0,0",
+                    .Interval = HomeSeerAPI.EnergyAPIModule.eGraphInterval.Hour, .StartDate = start.Date, .EndDate = start.Date}
+                Dim pane As New ZedGraph.GraphPane
+                energy.GeneratePaneLayer(layer, pane)
+                Dim amounts As New List(Of Double)
+                For Each c As ZedGraph.CurveItem In pane.CurveList
+                    If TypeOf c Is ZedGraph.PieItem Then amounts.Add(CType(c, ZedGraph.PieItem).Value) Else amounts.AddRange(Enumerable.Range(0, c.Points.Count).Select(Function(i) c.Points(i).Y))
+                Next
+                Assert.Equal(2.0, amounts.Sum(), 3)
+                Assert.Equal(2, amounts.Where(Function(a) a > 0).Count())
+            Next
+
+            ' the device list of a new graph built twice (a tab switched), then the graph saved
+            energy.Graph = New HomeSeerAPI.EnergyAPIModule.EnergyGraph With {.Name = "Porch"}
+            energy.BuildGraphDeviceDropList()
+            energy.BuildGraphDeviceDropList()
+            energy.PopulateGraph(New Specialized.NameValueCollection From {{"GraphID", "0"}, {"GraphName", "Porch"}})
+            Assert.Equal(meter.dvRef & "," & heater.dvRef, energy.Graph.dvRefs)
+        Finally
+            Global_Vars.gEnergySizeMB = keepSize
+            Global_Vars2.HSDBEnergy = keepDB
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ADynamicEnergyLayerStartsOnTheFirstDayOfItsInterval()
         Dim energy As New WebUIEnergyPageBuilder("energy dates test")
         Dim afternoon As New DateTime(2026, 5, 15, 14, 30, 0)

@@ -181,7 +181,7 @@ Public Enum player_status_change
         Public Function Get_CurrentPlaylist(ByVal Direction As Int32, Optional ByVal index As Int32 = -1) As String()
             Dim Last As Int32 = mvarList_CurrentPlaylist.Length - 1
             Dim RetArray() As String = Nothing
-            If Last < 1 Then Return RetArray
+            If Last < 0 Then Return RetArray
 
             If index < 0 Then
                 index = mvarIndex_CurrentPlaylist
