@@ -270,22 +270,6 @@ Friend Module WebUIEnumExtensions
         Return name.Replace("_", " ")
     End Function
 
-    ''' <summary>The length of one interval in seconds (a month as 30 days, a year as 365).</summary>
-    <Extension()>
-    Public Function ToSeconds(ByVal i As DateInterval) As Integer
-        Select Case i
-            Case DateInterval.Second : Return 1
-            Case DateInterval.Minute : Return 60
-            Case DateInterval.Hour : Return 3600
-            Case DateInterval.Day, DateInterval.DayOfYear, DateInterval.Weekday : Return 86400
-            Case DateInterval.WeekOfYear : Return 7 * 86400
-            Case DateInterval.Month : Return 30 * 86400
-            Case DateInterval.Quarter : Return 91 * 86400
-            Case DateInterval.Year : Return 365 * 86400
-        End Select
-        Return 86400
-    End Function
-
 End Module
 
 ''' <summary>The key parts of the development page's string encryption (placeholders).</summary>
